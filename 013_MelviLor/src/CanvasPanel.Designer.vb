@@ -1,0 +1,4 @@
+Partial Class CanvasPanel
+    Inherits System.Windows.Forms.Panel
+
+End Class

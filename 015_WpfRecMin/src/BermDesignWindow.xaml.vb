@@ -1,0 +1,2 @@
+Partial Class BermDesignWindow
+End Class

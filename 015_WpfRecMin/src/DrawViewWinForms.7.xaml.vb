@@ -1,0 +1,5 @@
+Partial Public Class DrawViewWinForms
+
+    Inherits System.Windows.Controls.UserControl
+
+End Class

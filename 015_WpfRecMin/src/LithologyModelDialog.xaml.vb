@@ -1,0 +1,4 @@
+Partial Public Class LithologyModelDialog
+    Inherits ParameterWindow
+
+End Class

@@ -1,0 +1,36 @@
+Imports System.IO
+Imports System.Text.Json
+
+Public Class SurfaceEnvelopeOptions
+    Public Property Upper As Boolean = True
+    Public Property HideSources As Boolean = True
+    Public Property CleanGeometry As Boolean = True
+    Public Property OmitVerticalFaces As Boolean = False
+End Class
+
+Public NotInheritable Class SurfaceEnvelopePreferences
+    Private ReadOnly _path As String
+    Private _options As SurfaceEnvelopeOptions
+
+    Public Function GetOptions() As SurfaceEnvelopeOptions
+        ' Returns a copy, so callers cannot alter the cached settings.
+        Return New SurfaceEnvelopeOptions With {.Upper = _options.Upper, .HideSources = _options.HideSources, .CleanGeometry = _options.CleanGeometry, .OmitVerticalFaces = _options.OmitVerticalFaces}
+    End Function
+
+    Public Sub SaveOptions(upper As Boolean, hideSources As Boolean, cleanGeometry As Boolean, Optional omitVerticalFaces As Boolean = False)
+        Dim opts = New SurfaceEnvelopeOptions With {.Upper = upper, .HideSources = hideSources, .CleanGeometry = cleanGeometry, .OmitVerticalFaces = omitVerticalFaces}
+        ' GetFullPath keeps the directory non-empty when _path is a bare file name.
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(_path)))
+        Dim tempPath = _path & "." & Guid.NewGuid.ToString("N") & ".tmp"
+        Try
+            File.WriteAllText(tempPath, JsonSerializer.Serialize(opts))
+            ' Replaces the target in one step, so the file holds either the old or the new
+            ' complete JSON.
+            File.Move(tempPath, _path, True)
+            ' Cached options change only after the file write succeeds.
+            _options = opts
+        Finally
+            If File.Exists(tempPath) Then File.Delete(tempPath)
+        End Try
+    End Sub
+End Class

@@ -1,0 +1,23 @@
+Imports MelviLor
+Imports GalvaRo.Import
+
+Public NotInheritable Class ViewportImportTransfer
+
+    Public Shared Function IsAvailable(state As ViewState) As Boolean
+        ' Accepts view types ordered from YZ through _3D.
+        Return state IsNot Nothing AndAlso state.TipoVista >= ViewTypes.YZ AndAlso state.TipoVista <= ViewTypes._3D
+    End Function
+
+    Public Shared Function Add(source As ProyectoGeom, destination As ProyectoGeom, window As ProjectedImportWindow, description As String) As Integer
+        If destination Is Nothing OrElse destination.IsDisposed Then Return 0
+
+        ' Filtering runs first so the Deleted check sees its result.
+        ViewportImportFilter.Apply(source, window)
+        Dim keys = source.GetDrawItemsOrdered().Where(Function(item) Not item.Deleted).Select(Function(item) item.Key).ToArray()
+        If keys.Length = 0 Then Return 0
+
+        ' One command, so the copy undoes in one step.
+        destination.EjecutarComando(New CopyProjectEntitiesCommand(source, destination, keys, description))
+        Return keys.Length
+    End Function
+End Class
