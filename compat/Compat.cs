@@ -1,0 +1,7 @@
+// Shared by every C# project: the few .NET APIs that net48 lacks and the Polyfill package does not give,
+// written as C# 14 static extension members so that the call sites stay as they are.
+namespace System;
+
+static class RecMinCompat
+{
+}
