@@ -4,4 +4,71 @@ namespace System;
 
 static class RecMinCompat
 {
+
+    // 007 GalvaRo
+    extension(float)
+    {
+        public static bool IsFinite(float f) => !float.IsNaN(f) && !float.IsInfinity(f);
+    }
+    extension(Math)
+    {
+        /// <summary>The next double towards +infinity.</summary>
+        public static double BitIncrement(double x)
+        {
+            if (double.IsNaN(x) || double.IsPositiveInfinity(x)) return x;
+            if (x == 0) return double.Epsilon;
+            long bits = BitConverter.DoubleToInt64Bits(x);
+            return BitConverter.Int64BitsToDouble(x > 0 ? bits + 1 : bits - 1);
+        }
+    }
+    extension(Array)
+    {
+        public static int MaxLength => 0x7FFFFFC7;
+        public static void Fill<T>(T[] array, T value) { for (int i = 0; i < array.Length; i++) array[i] = value; }
+    }
+    extension(System.Runtime.ExceptionServices.ExceptionDispatchInfo)
+    {
+        public static void Throw(Exception source) => System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(source).Throw();
+    }
+    extension(System.IO.TextReader reader)
+    {
+        public int Read(char[] buffer) => reader.Read(buffer, 0, buffer.Length);
+    }
+}
+
+// 007 GalvaRo: a min-priority queue (binary heap); ties leave in no set order.
+class PriorityQueue<TElement, TPriority>
+{
+    private readonly List<(TElement Element, TPriority Priority)> _heap = [];
+    private readonly IComparer<TPriority> _comparer = Comparer<TPriority>.Default;
+    public int Count => _heap.Count;
+    public void Enqueue(TElement element, TPriority priority)
+    {
+        _heap.Add((element, priority));
+        for (int i = _heap.Count - 1; i > 0;)
+        {
+            int parent = (i - 1) / 2;
+            if (_comparer.Compare(_heap[i].Priority, _heap[parent].Priority) >= 0) break;
+            (_heap[i], _heap[parent]) = (_heap[parent], _heap[i]);
+            i = parent;
+        }
+    }
+    public TElement Dequeue() => TryDequeue(out var element, out _) ? element : throw new InvalidOperationException("EmptyQueue");
+    public bool TryDequeue(out TElement element, out TPriority priority)
+    {
+        if (_heap.Count == 0) { element = default!; priority = default!; return false; }
+        (element, priority) = _heap[0];
+        _heap[0] = _heap[_heap.Count - 1];
+        _heap.RemoveAt(_heap.Count - 1);
+        for (int i = 0; ;)
+        {
+            int left = 2 * i + 1, right = left + 1, least = i;
+            if (left < _heap.Count && _comparer.Compare(_heap[left].Priority, _heap[least].Priority) < 0) least = left;
+            if (right < _heap.Count && _comparer.Compare(_heap[right].Priority, _heap[least].Priority) < 0) least = right;
+            if (least == i) break;
+            (_heap[i], _heap[least]) = (_heap[least], _heap[i]);
+            i = least;
+        }
+        return true;
+    }
 }

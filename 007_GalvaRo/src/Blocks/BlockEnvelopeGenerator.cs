@@ -1,4 +1,3 @@
-using DelaunatorSharp;
 using GarmeRen;
 using System.Collections.Generic;
 

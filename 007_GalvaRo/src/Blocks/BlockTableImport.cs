@@ -58,7 +58,7 @@ public static class BlockTableImport
         // The index of each alias list matches the numeric value of its BlockImportRole; entry 0
         // is unused.
         for (int i = 1; i < aliases.Length; i++) if (aliases[i].Contains(n)) return (BlockImportRole)i;
-        return BlockImportRole.Attribute;
+        return BlockImportRole.ExplicitAttribute;
     }
     private static BlockFieldType Infer(IEnumerable<string> cells, CancellationToken token)
     {
@@ -103,11 +103,11 @@ public static class BlockTableImport
             var role = m?.Role ?? Role(name);
             // Each role may belong to only one column; later columns claiming the same role fall
             // back to Attribute.
-            if (role != BlockImportRole.Attribute && !used.Add(role)) role = BlockImportRole.Attribute;
-            var column = new BlockImportColumn { Source = i, Original = name, Name = name, Role = role, Include = role == BlockImportRole.Attribute && BlockImportMetadata.Key(name) != "id", Type = Infer(table.Rows.Select(r => Cell(r, i)), token), Example = string.Join(" | ", table.Rows.Take(3).Select(r => Cell(r, i))) };
+            if (role != BlockImportRole.ExplicitAttribute && !used.Add(role)) role = BlockImportRole.ExplicitAttribute;
+            var column = new BlockImportColumn { Source = i, Original = name, Name = name, Role = role, Include = role == BlockImportRole.ExplicitAttribute && BlockImportMetadata.Key(name) != "id", Type = Infer(table.Rows.Select(r => Cell(r, i)), token), Example = string.Join(" | ", table.Rows.Take(3).Select(r => Cell(r, i))) };
             // A truncated sample may miss non-integer values further on, so attribute integers are
             // widened to Double.
-            if (table.IsTruncated && role == BlockImportRole.Attribute && column.Type == BlockFieldType.Int32) column.Type = BlockFieldType.Double;
+            if (table.IsTruncated && role == BlockImportRole.ExplicitAttribute && column.Type == BlockFieldType.Int32) column.Type = BlockFieldType.Double;
             if (metadata.Fields.TryGetValue(name, out var inner))
             {
                 if ((inner.TryGetValue("type", out var tn) || inner.TryGetValue("tipo", out tn) || inner.TryGetValue("datatype", out tn)) && TypeName(tn) is { } t) column.Type = t;
@@ -122,7 +122,7 @@ public static class BlockTableImport
         for (int a = 0; a < 3; a++)
         {
             string axis = "xyz"[a].ToString();
-            int size = columns.FirstOrDefault(c => c.Role == BlockImportRole.SizeX + a)?.Source ?? -1;
+            int size = columns.FirstOrDefault(c => c.Role == BlockImportRole.DX + a)?.Source ?? -1;
             int pos = columns.FirstOrDefault(c => c.Role == BlockImportRole.X + a)?.Source ?? -1;
             if (Number(metadata.Get("size" + axis, "tamano" + axis, "dim" + axis) ?? "", out double fixedSize) && fixedSize > 0) s.Size[a] = fixedSize;
             if (size >= 0)
@@ -198,10 +198,10 @@ public static class BlockTableImport
         int generatedWeightSuffix = 2;
         while (included.Any(c => c.Name.Equals(generatedWeight, StringComparison.OrdinalIgnoreCase))) generatedWeight = "Peso_" + generatedWeightSuffix++;
         if (included.Any(c => string.IsNullOrWhiteSpace(c.Name) || c.Name.Trim() != c.Name || c.Name.Any(char.IsControl)) || included.Select(c => c.Name).Distinct(StringComparer.OrdinalIgnoreCase).Count() != included.Length) throw new ArgumentException("DuplicateFields");
-        if (columns.Any(c => c.Source < 0 || c.Source >= table.Headers.Length) || columns.Where(c => c.Role != BlockImportRole.Attribute).GroupBy(c => c.Role).Any(g => g.Count() > 1)) throw new ArgumentException("DuplicateRoles");
+        if (columns.Any(c => c.Source < 0 || c.Source >= table.Headers.Length) || columns.Where(c => c.Role != BlockImportRole.ExplicitAttribute).GroupBy(c => c.Role).Any(g => g.Count() > 1)) throw new ArgumentException("DuplicateRoles");
         int Role(BlockImportRole role) => columns.FirstOrDefault(c => c.Role == role)?.Source ?? -1;
         int[] position = Enumerable.Range(0, 3).Select(i => Role((settings.Position == BlockImportPosition.Centroid ? BlockImportRole.X : BlockImportRole.IndexX) + i)).ToArray();
-        int[] size = Enumerable.Range(0, 3).Select(i => Role(BlockImportRole.SizeX + i)).ToArray();
+        int[] size = Enumerable.Range(0, 3).Select(i => Role(BlockImportRole.DX + i)).ToArray();
         int posIndex = Array.FindIndex(table.Headers, n => n.Equals("block_pose", StringComparison.OrdinalIgnoreCase));
         if (position.Any(i => i < 0)) throw new ArgumentException("MissingPositionColumns");
         var problems = new List<BlockImportProblem>();

@@ -130,7 +130,7 @@ public static class LithologyModel
             var sizeX = Math.Min(options.SizeX, options.MaxX - midX); var sizeY = Math.Min(options.SizeY, options.MaxY - midY); var sizeZ = Math.Min(options.SizeZ, options.MaxZ - midZ);
             var center = new Point3D(midX + sizeX / 2, midY + sizeY / 2, midZ + sizeZ / 2);
             // Bloc situé au-dessus de la surface : jamais de modèle, quel que soit le mode.
-            if (limit != null && (options.UpperLimitMode == ModuleUpperLimitMode.CenterHeight
+            if (limit != null && (options.UpperLimitMode == LithologyUpperLimitMode.CenterHeight
                 ? !(limit.TryHeight(center.X, center.Y, out var upperZ) && center.Z <= upperZ + 1e-9)
                 : !limit.IntersectsBelow(midX, midY, midX + sizeX, midY + sizeY, midZ, cancellation))) continue;
             var p = ToFraction(center);

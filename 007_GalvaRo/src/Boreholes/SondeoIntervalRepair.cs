@@ -19,7 +19,7 @@ public static class SondeoIntervalRepair
         // the issue are repairable.
         if (issue.Warning || issue.Code != "OverlappingIntervals" ||
             file.Kind != issue.File || file.Kind is not
-            (SondeoImportKind.Geology or SondeoImportKind.Assay)) return null;
+            (SondeoImportKind.Lithology or SondeoImportKind.Assays)) return null;
         // Issue rows are absolute file rows; subtracting FirstDataRow gives table indices.
         int previous = issue.RelatedRow - file.FirstDataRow, current = issue.Row - file.FirstDataRow;
         if (previous < 0 || previous >= file.Table.Rows.Count ||

@@ -128,8 +128,8 @@ internal sealed class AdaptiveImplicitIsoSurface
             features.Add(new(new(group.Min(c => c.Position.X) - halo, group.Min(c => c.Position.Y) - halo,
                 group.Min(c => c.Position.Z) - halo), new(group.Max(c => c.Position.X) + halo,
                 group.Max(c => c.Position.Y) + halo, group.Max(c => c.Position.Z) + halo), coarse));
-            var unsigned = group.Where(c => c.Kind == ImplicitControlKind.Unknown && c.Confidence >= 1).ToArray();
-            foreach (var control in group.Where(c => c.Confidence >= 1 && c.Kind != ImplicitControlKind.Unknown))
+            var unsigned = group.Where(c => c.Kind == ImplicitControlKind.Contact && c.Confidence >= 1).ToArray();
+            foreach (var control in group.Where(c => c.Confidence >= 1 && c.Kind != ImplicitControlKind.Contact))
             {
                 token.ThrowIfCancellationRequested();
                 double separation = unsigned.Length == 0 ? coarse :
@@ -480,7 +480,7 @@ internal sealed class AdaptiveImplicitIsoSurface
         s.AddFeatures(controls, links, local);
         // Interior controls that the clip rejects are not checked. Only points strictly inside the
         // model box are considered.
-        var checks = controls.Where(c => c.Confidence >= 1 && c.Kind != ImplicitControlKind.Unknown &&
+        var checks = controls.Where(c => c.Confidence >= 1 && c.Kind != ImplicitControlKind.Contact &&
             InBounds(c.Position, options) && (c.Kind != ImplicitControlKind.Interior || clipped?.Invoke(c.Position) != true)).ToArray();
         foreach (var c in checks)
         {

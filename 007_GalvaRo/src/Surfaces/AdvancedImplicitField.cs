@@ -30,7 +30,7 @@ public sealed class AdvancedImplicitField
         for(var i=0;i<controls.Count;i++)
         {
             cancellation.ThrowIfCancellationRequested();var c=controls[i];
-            if(c.Kind==ImplicitControlKind.Outside)continue;
+            if(c.Kind==ImplicitControlKind.Contact)continue;
             var connected=Manual(c)?manual:(connectedGroups.GetValueOrDefault(c.Source)??[]);
             // Closest is capped at 1, and a control with no connected contacts also gets 1.
             var closest=connected.Length==0?1:Math.Min(1,connected.Min(p=>Distance(c.Position,p.Position)));
@@ -47,7 +47,7 @@ public sealed class AdvancedImplicitField
                 // Contacts and non-manual controls are always fitted; manual inside/outside
                 // controls join only when they are violated.
                 var ordinary=Enumerable.Range(0,controls.Count).Where(i=>!Manual(controls[i])||controls[i].Kind==ImplicitControlKind.Contact).ToArray();
-                var adaptive=Enumerable.Range(0,controls.Count).Where(i=>Manual(controls[i])&&controls[i].Kind!=ImplicitControlKind.Outside).ToArray();
+                var adaptive=Enumerable.Range(0,controls.Count).Where(i=>Manual(controls[i])&&controls[i].Kind!=ImplicitControlKind.Contact).ToArray();
                 // The removal budget grows with the adaptive count (8 per control plus 8, at least
                 // 32) so the active-set loop always ends.
                 var active=new List<int>();var safeWeights=new Dictionary<int,double>();AdvancedRbfFit? fit=null;var removedLimit=Math.Max(32,8*adaptive.Length+8);
@@ -95,7 +95,7 @@ public sealed class AdvancedImplicitField
                     if(violationIndex>=0){active.Add(violationIndex);safeWeights[violationIndex]=0;continue;}
                     // Full-confidence non-manual controls must land on their kind's side; if not,
                     // regularization is cut tenfold, and at the 1e-9 floor it is a data conflict.
-                    if(controls.Where(c=>c.Confidence>=1&&!Manual(c)&&c.Kind!=ImplicitControlKind.Outside).Any(c=>fit.Evaluate(c.Position)*(int)c.Kind<=0))
+                    if(controls.Where(c=>c.Confidence>=1&&!Manual(c)&&c.Kind!=ImplicitControlKind.Contact).Any(c=>fit.Evaluate(c.Position)*(int)c.Kind<=0))
                     {if(value>1e-9)break;throw new ArgumentException("ImplicitLinkDataConflict");}
                     return (fit,value,active.Count);
                 }
@@ -136,9 +136,9 @@ public sealed class AdvancedImplicitField
             {
                 // Manual inside/contact controls only count shortfall below their target; other
                 // controls count absolute misfit.
-                var residual=Manual(c)&&c.Kind!=ImplicitControlKind.Outside?Math.Max(0,(targets[i]-value)*(int)c.Kind):Math.Abs(value-targets[i]);
+                var residual=Manual(c)&&c.Kind!=ImplicitControlKind.Contact?Math.Max(0,(targets[i]-value)*(int)c.Kind):Math.Abs(value-targets[i]);
                 worst=Math.Max(worst,residual);
-                if(c.Kind!=ImplicitControlKind.Outside&&value*(int)c.Kind<=0)throw new ArgumentException("ImplicitLinkDataConflict");
+                if(c.Kind!=ImplicitControlKind.Contact&&value*(int)c.Kind<=0)throw new ArgumentException("ImplicitLinkDataConflict");
                 if(Manual(c)&&residual>1e-6)throw new ArgumentException("ImplicitFitFailed");
             }
         }

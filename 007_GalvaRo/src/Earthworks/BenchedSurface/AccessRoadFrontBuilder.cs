@@ -21,7 +21,7 @@ static class AccessRoadFrontBuilder
     internal static Result Build(OrderedPolyline3D input, AccessRoadSection portal, BenchedSurfaceParameters p,
         GenerationSide localSide, CancellationToken token, double? height = null)
     {
-        var sign = p.VerticalDirection == JalviVexEarth.RadarFillVerticalDirection.Up ? 1.0 : -1.0;
+        var sign = p.VerticalDirection == VerticalDirection.Up ? 1.0 : -1.0;
         var side = localSide == GenerationSide.Left ? 1.0 : -1.0;
         var portalElevation = portal.Inner.Z;
         var level = portalElevation + sign * (height ?? p.BenchHeight);
@@ -29,7 +29,7 @@ static class AccessRoadFrontBuilder
         // Splitting at the target level guarantees a vertex where the terrain crosses it, so later
         // corner tests can compare against vertices directly.
         input = VariableElevationOffsetEngine.Split(input, level, token);
-        int? quality = p.SegmentIntersection == JalviVexEarth.BenchSegmentIntersection.Extend ? p.Quality : null;
+        int? quality = p.SegmentIntersection == SegmentIntersectionMode.Curved ? p.Quality : null;
         var innerIndex = Find(input, portal.Inner);
         var outerIndex = Find(input, portal.Outer);
         // The portal must span two consecutive vertices with the outer one first, wrapping past

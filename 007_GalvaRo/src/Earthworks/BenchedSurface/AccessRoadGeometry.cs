@@ -29,8 +29,8 @@ internal static class AccessRoadGeometry
     {
         // Exterior generation gives +1, which turns the edge normal to the left through Normal.
         // Interior gives -1.
-        double sideSign = side == GenerationSide.Exterior ? 1 : -1;
-        double sign = vertical == VerticalDirection.Inward ? 1 : -1;
+        double sideSign = side == GenerationSide.Left ? 1 : -1;
+        double sign = vertical == VerticalDirection.Up ? 1 : -1;
         double maxMetric = Math.Tan(slopeDegrees * Math.PI / 180);
         Vector[] faceRays = new Vector[input.EdgeCount];
         for (int i = 0; i < faceRays.Length; i++)

@@ -19,7 +19,7 @@ namespace GalvaRo.Earthworks.BenchedSurface
             // side of the reversed line, so the road front is built against the side that is not
             // being generated.
             var side = p.AccessRoadSide == p.Side
-                ? (p.Side == GenerationSide.External ? GenerationSide.Internal : GenerationSide.External)
+                ? (p.Side == GenerationSide.Left ? GenerationSide.Right : GenerationSide.Left)
                 : p.Side;
             // The input is reversed in this same case so that the traversal direction matches the
             // swapped side. InitialPolyline and FinalPolyline reverse it back before they are
@@ -91,14 +91,14 @@ namespace GalvaRo.Earthworks.BenchedSurface
                     var maximum = roadSlope * roadSlope;
                     if (available <= maximum)
                         throw new ArgumentException("La pendiente de pista debe ser menor que la pendiente disponible en la cara.", nameof(input));
-                    var sides = p.VerticalDirection == VerticalDirection.Ascending ? 1d : -1d;
+                    var sides = p.VerticalDirection == VerticalDirection.Up ? 1d : -1d;
                     // This solves for the grade along the road direction so that the road keeps
                     // roadSlope while the face still has its natural slope. sides picks the root
                     // that matches ascending or descending generation.
                     var tangentSlope = (-maximum * rise
                         + sides * roadSlope * Math.Sqrt(available) * Math.Sqrt(naturalSlope * naturalSlope - maximum))
                         / (available - maximum);
-                    var firstSide = side == GenerationSide.External ? 1d : -1d;
+                    var firstSide = side == GenerationSide.Left ? 1d : -1d;
                     var outward = (tangent + tangent.Normal(firstSide)
                         * (sides * (tangentSlope - rise) / Math.Sqrt(available))).Unit;
                     // The new outer point lies one road width from the selected vertex,
@@ -146,7 +146,7 @@ namespace GalvaRo.Earthworks.BenchedSurface
                 var steps = checked(p.IntermediateLines + 1);
                 for (var line = 1; line <= steps; line++)
                 {
-                    var sides = p.VerticalDirection == VerticalDirection.Ascending ? 1d : -1d;
+                    var sides = p.VerticalDirection == VerticalDirection.Up ? 1d : -1d;
                     // Each intermediate line raises or lowers the road inner point by BenchHeight
                     // / steps. For example, a height of 10 with 1 intermediate line gives steps of
                     // 5.
@@ -265,7 +265,7 @@ namespace GalvaRo.Earthworks.BenchedSurface
                         benchResult.Corners, token, 0, true);
                     result.Steps.Add(new BenchedSurfaceStep
                     {
-                        Type = BenchedSurfaceStepType.Bench,
+                        Type = BenchedSurfaceStepType.GenerateBench,
                         Value = p.BenchWidth,
                         InputPolyline = benchResult.Input,
                         OutputPolyline = benchResult.Output

@@ -79,6 +79,9 @@ internal static class BenchedSurfaceDesign
 	private sealed class ConstantContourDesign(double face, double berm) : IBenchedSurfaceDesignField
 	{
 		public BenchedSurfaceLocalDesign Sample(BenchedSurfaceDesignQuery query) => new(face, berm);
+		public IEnumerable<double> SegmentBreaks(Point3D start, Point3D end) => [];
+		public IEnumerable<double> ElevationBreaks(double from, double to) => [];
+		public IEnumerable<double> ElevationBreaks(IReadOnlyList<Point3D> contour, double from, double to, double padding) => [];
 	}
 
 	internal static bool Variable(BenchedSurfaceParameters p) => p.DesignField is not null || (p.Rosette is not null && p.Rosette.Sectors.Any(s => s.MeanSlopeDegrees != p.Rosette.Sectors[0].MeanSlopeDegrees || s.BenchWidth != p.Rosette.Sectors[0].BenchWidth));
@@ -217,7 +220,7 @@ internal static class BenchedSurfaceDesign
 			// grade is taken out. It is clamped at zero because the minimum is set just below the
 			// absolute longitudinal grade.
 			double vertical = Math.Sqrt(Math.Max(0, t * t - longitudinal * longitudinal));
-			int sign = p.VerticalDirection == DitchDirection.Left ? 1 : -1;
+			int sign = p.VerticalDirection == VerticalDirection.Up ? 1 : -1;
 			double delta = elevation - point.Z;
 			AccessRoadGeometry.Vector vector = (direction * (longitudinal / (t * t))) + (normal * (sign * vertical / (t * t)));
 			return new(point.X + (vector.X * delta), point.Y + (vector.Y * delta), elevation);

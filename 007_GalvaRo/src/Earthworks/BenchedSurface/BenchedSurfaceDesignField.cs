@@ -21,32 +21,28 @@ public readonly record struct BenchedSurfaceLocalDesign(double FaceSlopeDegrees,
 
 /// <summary>
 /// The Design Point Query interface: query in, local design values out.
-/// Segment and elevation breaks are optional extensions with empty defaults,
-/// so a simple field implements only <see cref="Sample"/>.
+/// Segment and elevation breaks are extensions that a simple field answers with none.
 /// </summary>
 public interface IBenchedSurfaceDesignField
 {
     /// <summary>
-    /// This is the only member an implementation must supply; the break methods default to no
-    /// breaks.
+    /// The local design values at the query point.
     /// </summary>
     BenchedSurfaceLocalDesign Sample(BenchedSurfaceDesignQuery query);
 
     /// <summary>
     /// Interior measurements between start and end at which this field's
-    /// local values change. None by default.
+    /// local values change.
     /// </summary>
-    public IEnumerable<double> SegmentBreaks(Point3D start, Point3D end) => [];
+    IEnumerable<double> SegmentBreaks(Point3D start, Point3D end);
 
     /// <summary>
-    /// Breaks in the elevation parameter between from and to. None by default.
+    /// Breaks in the elevation parameter between from and to.
     /// </summary>
-    public IEnumerable<double> ElevationBreaks(double from, double to) => [];
+    IEnumerable<double> ElevationBreaks(double from, double to);
 
     /// <summary>
     /// Contour-aware variant of <see cref="ElevationBreaks(double, double)"/>.
-    /// The default ignores the contour and the padding.
     /// </summary>
-    public IEnumerable<double> ElevationBreaks(IReadOnlyList<Point3D> contour, double from, double to, double padding) =>
-        ElevationBreaks(from, to);
+    IEnumerable<double> ElevationBreaks(IReadOnlyList<Point3D> contour, double from, double to, double padding);
 }

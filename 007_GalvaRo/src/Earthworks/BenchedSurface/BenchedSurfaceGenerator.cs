@@ -120,9 +120,9 @@ namespace GalvaRo.Earthworks.BenchedSurface
             };
             var mesh = new BenchedSurfaceMeshBuilder(result);
             AddContour(result, current);
-            double elevationSign = parameters.VerticalDirection == VerticalDirection.Ascending ? 1 : -1;
+            double elevationSign = parameters.VerticalDirection == VerticalDirection.Up ? 1 : -1;
             int intermediateSteps = checked(parameters.IntermediateLines + 1);
-            int? generatorQuality = parameters.SegmentIntersection == SegmentIntersectionMode.Minimum
+            int? generatorQuality = parameters.SegmentIntersection == SegmentIntersectionMode.Straight
                 ? null : parameters.Quality;
 
             for (int bench = 0; bench < parameters.BenchCount; bench++)
@@ -183,7 +183,7 @@ namespace GalvaRo.Earthworks.BenchedSurface
 
                     result.Steps.Add(new BenchedSurfaceStep
                     {
-                        Type = BenchedSurfaceStepType.Bench,
+                        Type = BenchedSurfaceStepType.GenerateBench,
                         Value = parameters.BenchWidth,
                         InputPolyline = current,
                         OutputPolyline = next

@@ -215,7 +215,9 @@ public enum BenchedSurfaceStepType
     CleanVertices,
     ImproveCorners,
     GenerateBench,
-    FinalPolyline
+    FinalPolyline,
+    Slope,
+    ContourAdjustment
 }
 
 public sealed class BenchedSurfaceStep

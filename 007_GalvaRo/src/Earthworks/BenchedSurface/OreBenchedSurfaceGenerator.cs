@@ -12,7 +12,7 @@ internal static class OreBenchedSurfaceGenerator
         if (!input.IsClosed) throw new ArgumentException("Ore.ClosedOnly");
         // Signed area, flipped for reverse traversal and for the right-hand side, must have the
         // opposite sign to the offset side so that benches step outward.
-        double area = PolylineOffsetEngine.SignedArea(input), oriented = p.TraversalDirection == TraversalDirection.Reverse ? -area : area, sign = p.Side == OffsetSideMode.Right ? -1 : 1;
+        double area = PolylineOffsetEngine.SignedArea(input), oriented = p.TraversalDirection == TraversalDirection.Reverse ? -area : area, sign = p.Side == GenerationSide.Right ? -1 : 1;
         if (oriented * sign >= 0) throw new ArgumentException("Ore.OutwardOnly");
         if (p.IncludeAccessRoad) return CoordinatedOreRoadGenerator.Generate(input, p, token);
         if (p.IncludeOreIntermediateLevels) return DetailedOreBenchedSurfaceGenerator.Generate(input, p, token);

@@ -56,7 +56,7 @@ public static class PolylineOffsetEngine
         var directions = GetDirections(input);
         // The normal is the direction rotated by +90 degrees times sign, so the Outside side
         // offsets to the left of the direction of travel.
-        double sign = side == GenerationSide.Outside ? 1 : -1;
+        double sign = side == GenerationSide.Left ? 1 : -1;
 
         for (var i = 0; i < input.Count; i++)
         {

@@ -26,7 +26,7 @@ internal static class RosetteSurfaceGenerator
         var mesh = new BenchedSurfaceMeshBuilder(result, false, null, 0, 0);
         var current = input;
         var z = p.VerticalDirection == VerticalDirection.Up ? 1 : -1;
-        var quality = p.SegmentIntersection == SegmentIntersectionMode.None ? null : (int?)p.Quality;
+        var quality = p.SegmentIntersection == SegmentIntersectionMode.Straight ? null : (int?)p.Quality;
         var slices = p.IntermediateLines + 1;
         BenchedSurfaceGenerator.AddContour(result, current);
         for (var bench = 0; bench < p.BenchCount; bench++)
@@ -67,7 +67,7 @@ internal static class RosetteSurfaceGenerator
                     : RosetteOffsetEngine.Offset(current, current.Vertices.Select(v =>
                         RosetteOffsetEngine.Distance(rosette, v, p.BenchHeight, true)).ToArray(),
                         p.Side, current.Vertices[0].Z, quality, token);
-                Add(benchOffset, both ? inputCorners : BenchedSurfaceGenerator.IdentityCorners(current.Count), BenchedSurfaceStepType.Bench, d2.Max());
+                Add(benchOffset, both ? inputCorners : BenchedSurfaceGenerator.IdentityCorners(current.Count), BenchedSurfaceStepType.GenerateBench, d2.Max());
             }
         }
 
@@ -88,7 +88,7 @@ internal static class RosetteSurfaceGenerator
             BenchedSurfaceStepType type, double value)
         {
             mesh.AddStrip(current, offset.Polyline, inputCorners, offset.Corners, token,
-                type == BenchedSurfaceStepType.Bench ? 0 : 90, false, null);
+                type == BenchedSurfaceStepType.GenerateBench ? 0 : 90, false, null);
             if (p.IncludeVertexConnections)
                 BenchedSurfaceGenerator.AddConnections(result, current, offset.Polyline, inputCorners, offset.Corners);
             result.Steps.Add(new BenchedSurfaceStep

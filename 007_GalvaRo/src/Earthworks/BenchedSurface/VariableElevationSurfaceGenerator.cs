@@ -94,7 +94,7 @@ internal static class VariableElevationSurfaceGenerator
         var z = parameters.VerticalDirection == VerticalDirection.Up ? 1 : -1;
         var initialElevation = z > 0 ? input.Vertices.Min(p => p.Z) : input.Vertices.Max(p => p.Z);
         var slices = parameters.IntermediateLines + 1;
-        var quality = parameters.SegmentIntersection == SegmentIntersectionMode.None ? null : (int?)parameters.Quality;
+        var quality = parameters.SegmentIntersection == SegmentIntersectionMode.Straight ? null : (int?)parameters.Quality;
         // Connections whose start equals their end are removed in place, keeping only the segments
         // added by this call.
         void AddConnections(OrderedPolyline3D from, OrderedPolyline3D to,
@@ -182,7 +182,7 @@ internal static class VariableElevationSurfaceGenerator
                         AddConnections(offset.Input, offset.Polyline, inputCorners, offset.Corners);
                     result.Steps.Add(new BenchedSurfaceStep
                     {
-                        Type = target == limit ? BenchedSurfaceStepType.Bench : BenchedSurfaceStepType.Slope,
+                        Type = target == limit ? BenchedSurfaceStepType.GenerateBench : BenchedSurfaceStepType.Slope,
                         Value = Math.Abs(target - startElevation),
                         InputPolyline = offset.Input,
                         OutputPolyline = offset.Polyline
@@ -229,7 +229,7 @@ internal static class VariableElevationSurfaceGenerator
                 AddConnections(current, bench2.Polyline, corners, bench2.Corners);
             result.Steps.Add(new BenchedSurfaceStep
             {
-                Type = BenchedSurfaceStepType.Bench,
+                Type = BenchedSurfaceStepType.GenerateBench,
                 Value = parameters.BenchWidth,
                 InputPolyline = current,
                 OutputPolyline = bench2.Polyline
