@@ -12,7 +12,7 @@ public sealed record BlockFieldFilterResult(
 public static class BlockFieldFilter
 {
     public static bool IsNumeric(BlockFieldDef field) =>
-        field.Index >= 0 && field.DataType is BlockFieldType.Int or BlockFieldType.Float or BlockFieldType.Double;
+        field.Index >= 0 && field.DataType is BlockFieldType.Integer or BlockFieldType.Single or BlockFieldType.Double;
 
     public static bool IsFilterable(BlockFieldDef field) =>
         IsNumeric(field) || (field.Index >= 0 && field.DataType == BlockFieldType.String);

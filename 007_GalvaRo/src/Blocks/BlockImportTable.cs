@@ -9,7 +9,7 @@ public sealed class BlockImportTable
     public string Sheet { get; set; } = "";
     public string[] Sheets { get; set; } = [];
     /// <summary>The text separator; '\0' for a workbook.</summary>
-    public char? Separator { get; set; }
+    public char Separator { get; set; }
     public bool HasHeader { get; set; } = true;
     /// <summary>The row cap stopped the read before the end of the file.</summary>
     public bool IsTruncated { get; set; }

@@ -19,7 +19,7 @@ public static class BlockSurfaceCone
  sealed class Node<T>{public double MinX,MinY,MaxX,MaxY,MinZ;public Node<T>? Left,Right;public T[] Items=System.Array.Empty<T>();}
  [System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Auto)]struct HeightQuery{public double x,y,value;}
  [System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Auto)]struct ConeQuery{public double x,y,best;}
- sealed class ConeContext{public BlockEntity anchor=null!;public double sx,sy,sz,tolerance,tangent;public Node<Face> heightRoot=null!;public Node<Seed> seedRoot=null!;
+ sealed class ConeContext{public BlockEntity anchor;public double sx,sy,sz,tolerance,tangent;public Node<Face> heightRoot=null!;public Node<Seed> seedRoot=null!;
   /// <summary>
   /// Maps a block to integer offsets from the anchor block. Every block must share the anchor's
   /// sizes, and its center must sit on the anchor's lattice within tolerance (or 2e-15 of the

@@ -45,7 +45,7 @@ public static class BlockTableImport
         {
             if (type == BlockFieldType.Double) return x;
             if (type == BlockFieldType.Single && x is >= -3.4028234663852886E+38 and <= 3.4028234663852886E+38) return (float)x;
-            if (type == BlockFieldType.Int32 && x == Math.Truncate(x) && x is >= -2147483648 and <= 2147483647) return (int)x;
+            if (type == BlockFieldType.Integer && x == Math.Truncate(x) && x is >= -2147483648 and <= 2147483647) return (int)x;
         }
         // Reached also when a Boolean or Date cell does not parse, and when a number is out of
         // range for its type.
@@ -84,10 +84,10 @@ public static class BlockTableImport
         }
         // The order of preference is Int32, Double, Boolean, Date, String. So a column of only "0"
         // and "1" becomes Int32, not Boolean.
-        return !any ? BlockFieldType.String : integer ? BlockFieldType.Int32 : numeric ? BlockFieldType.Double : boolean ? BlockFieldType.Boolean : date ? BlockFieldType.Date : BlockFieldType.String;
+        return !any ? BlockFieldType.String : integer ? BlockFieldType.Integer : numeric ? BlockFieldType.Double : boolean ? BlockFieldType.Boolean : date ? BlockFieldType.Date : BlockFieldType.String;
     }
     public static BlockFieldType InferType(IEnumerable<string> cells, CancellationToken token = default) => Infer(cells, token);
-    public static BlockFieldType? TypeName(string name) => BlockImportMetadata.Key(name) switch { "int" or "integer" or "entero" or "long" or "integertype" => BlockFieldType.Int32, "numeric" or "decimal" or "double" or "number" or "numero" or "real" or "doubletype" => BlockFieldType.Double, "single" or "singletype" or "float" => BlockFieldType.Single, "varchar" or "string" or "text" or "stringtype" or "texto" => BlockFieldType.String, "boolean" or "bool" or "booleantype" or "booleano" => BlockFieldType.Boolean, "date" or "fecha" or "datetime" or "datetype" => BlockFieldType.Date, _ => null };
+    public static BlockFieldType? TypeName(string name) => BlockImportMetadata.Key(name) switch { "int" or "integer" or "entero" or "long" or "integertype" => BlockFieldType.Integer, "numeric" or "decimal" or "double" or "number" or "numero" or "real" or "doubletype" => BlockFieldType.Double, "single" or "singletype" or "float" => BlockFieldType.Single, "varchar" or "string" or "text" or "stringtype" or "texto" => BlockFieldType.String, "boolean" or "bool" or "booleantype" or "booleano" => BlockFieldType.Boolean, "date" or "fecha" or "datetime" or "datetype" => BlockFieldType.Date, _ => null };
 
     public static BlockImportAnalysis Analyze(BlockImportTable table, BlockImportMetadata? metadata = null, CancellationToken token = default, IReadOnlyList<BlockImportColumn>? mapped = null)
     {
@@ -107,7 +107,7 @@ public static class BlockTableImport
             var column = new BlockImportColumn { Source = i, Original = name, Name = name, Role = role, Include = role == BlockImportRole.ExplicitAttribute && BlockImportMetadata.Key(name) != "id", Type = Infer(table.Rows.Select(r => Cell(r, i)), token), Example = string.Join(" | ", table.Rows.Take(3).Select(r => Cell(r, i))) };
             // A truncated sample may miss non-integer values further on, so attribute integers are
             // widened to Double.
-            if (table.IsTruncated && role == BlockImportRole.ExplicitAttribute && column.Type == BlockFieldType.Int32) column.Type = BlockFieldType.Double;
+            if (table.IsTruncated && role == BlockImportRole.ExplicitAttribute && column.Type == BlockFieldType.Integer) column.Type = BlockFieldType.Double;
             if (metadata.Fields.TryGetValue(name, out var inner))
             {
                 if ((inner.TryGetValue("type", out var tn) || inner.TryGetValue("tipo", out tn) || inner.TryGetValue("datatype", out tn)) && TypeName(tn) is { } t) column.Type = t;
@@ -188,7 +188,7 @@ public static class BlockTableImport
         var included = columns.Where(c => c.Include).ToArray();
         bool modelFields = settings.RequireModelFields || !string.IsNullOrEmpty(settings.WeightField) || !string.IsNullOrEmpty(settings.DensityField) || !string.IsNullOrEmpty(settings.LithologyField);
         int Field(string name) => Array.FindIndex(included, c => c.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
-        bool Num(int i) => i >= 0 && included[i].Type is BlockFieldType.Int32 or BlockFieldType.Single or BlockFieldType.Double;
+        bool Num(int i) => i >= 0 && included[i].Type is BlockFieldType.Integer or BlockFieldType.Single or BlockFieldType.Double;
         int ley = Field(settings.WeightField), lito = Field(settings.LithologyField), den = Field(settings.DensityField);
         bool calculate = modelFields && string.IsNullOrEmpty(settings.WeightField);
         // Lithology is always required. Weight must be numeric, or when it is computed, density

@@ -77,7 +77,7 @@ public static class SondeoAssayImport
     /// Determines whether the field type holds numeric values.
     /// </summary>
     public static bool Numeric(BlockFieldType type) =>
-        (uint)type <= (uint)BlockFieldType.Number;
+        (uint)type <= (uint)BlockFieldType.Double;
 
     /// <summary>Infers a column type from the values of its assay cells, which may also hold special values.</summary>
     public static BlockFieldType Infer(
@@ -100,9 +100,9 @@ public static class SondeoAssayImport
         }
 
         if (!numericUnit && values)
-            return BlockFieldType.Text;
+            return BlockFieldType.String;
         
-        return BlockFieldType.Number;
+        return BlockFieldType.Double;
     }
 
     /// <summary>

@@ -359,7 +359,7 @@ public static class SondeoTableImport
         // assay interval.
         for (int i=0;i<numeric.Length;i++)
         {
-            var c=numeric[i]; bool use=c.Type is BlockFieldType.Integer or BlockFieldType.Decimal;
+            var c=numeric[i]; bool use=c.Type is BlockFieldType.Integer or BlockFieldType.Double;
             group.AssayFields.Add(new(){Name=SondeoAssayImport.FieldName(c,settings), Unit=c.Unit.Trim(), Description=c.Description,
                 Order=i+1,IsNumeric=use,UseInCalculations=use,IsVisible=true,NumDecimals=c.Type==BlockFieldType.Integer?0:4});
         }

@@ -105,9 +105,9 @@ public static class CapaTableReader {
     /// Types not listed, including unsigned integers, fall back to String.
     /// </summary>
     private static BlockFieldType FieldType(Type t) =>
-        t == typeof(bool) ? BlockFieldType.Bool :
+        t == typeof(bool) ? BlockFieldType.Boolean :
         t == typeof(DateTime) ? BlockFieldType.Date :
-        t == typeof(float) ? BlockFieldType.Float :
+        t == typeof(float) ? BlockFieldType.Single :
         t == typeof(double) || t == typeof(decimal) ? BlockFieldType.Double :
         t == typeof(byte) || t == typeof(short) || t == typeof(int) || t == typeof(long) ? BlockFieldType.Integer : BlockFieldType.String;
 }

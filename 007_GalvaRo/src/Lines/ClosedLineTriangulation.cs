@@ -180,10 +180,7 @@ public static class ClosedLineTriangulation
         for (int i = 0; i < points.Length; i++)
             polygon.Add(new Segment(points[i], points[(i + 1) % points.Length], 1));
 
-        var mesh = polygon.Triangulate(
-            conformingDelaunay: false,
-            token: token,
-            allowNonConvexSegments: true);
+        var mesh = polygon.Triangulate(false, token);
         // A simple polygon with n vertices and no added points has exactly n - 2 triangles. The
         // reference check also ensures face indices refer to the boundary order.
         if (mesh.Vertices.Count != raw.Length ||

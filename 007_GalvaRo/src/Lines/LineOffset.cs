@@ -49,14 +49,14 @@ public static class LineOffset
             left = (area > 0.0) == (side == LineOffsetSide.Interior);
         }
         // Rounded corners pass 75 to the engine; sharp corners pass null.
-        var result = PolylineOffsetEngine.OffsetWithCorners(xy, distance, left ? GenerationSide.Left : GenerationSide.Right, 0.0, 1e-6, cancellationToken, rounded ? 75 : null, false, emitCorners: true);
+        var result = PolylineOffsetEngine.OffsetWithCorners(xy, distance, left ? GenerationSide.Left : GenerationSide.Right, 0.0, 1e-6, cancellationToken, rounded ? 75 : null, false);
         var heights = new double[result.Polyline.Count];
         var counts = new int[heights.Length];
         for (var sourceIndex = 0; sourceIndex < input.Count; sourceIndex++)
         {
             cancellationToken.ThrowIfCancellationRequested();
             var span = result.Corners[sourceIndex];
-            for (var i = span.Offset; i < span.Offset + span.Count; i++)
+            for (var i = span.FirstPoint; i < span.FirstPoint + span.PointCount; i++)
                 heights[i] += (input.Vertices[sourceIndex].Z - heights[i]) / ++counts[i];
         }
         var sourceVertices = result.Polyline.Vertices.Select((p, i) => new Point3D(p.X, p.Y, heights[i])).ToArray();

@@ -2,7 +2,7 @@ using GarmeRen;
 using DalleTo;
 namespace GalvaRo.Lines;
 
-public readonly record struct AlignmentStation(Point3D Point, double DirectionX, double DirectionY, double Grade);
+public record struct AlignmentStation(Point3D Point, double DirectionX, double DirectionY, double Grade);
 /// <summary>
 /// LastLegStartIndex defaults to 0, the first station.
 /// </summary>

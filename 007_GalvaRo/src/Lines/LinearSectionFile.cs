@@ -91,7 +91,7 @@ public static class LinearSectionFile
         if(profiles.Count==0)throw new ArgumentException("InvalidCustomSection");
         return profiles;
     }
-    static (List<SectionPoint>,bool) ReadLin(string path)
+    static (List<SectionPoint> Points,bool Closed) ReadLin(string path)
     {
         using var file=new Microsoft.VisualBasic.FileIO.TextFieldParser(path);
         file.SetDelimiters(",");file.HasFieldsEnclosedInQuotes=true;file.TrimWhiteSpace=true;

@@ -69,7 +69,7 @@ public static class AdvancedImplicitLithology
 			? AdaptiveImplicitIsoSurface.GenerateWithEllipsoids(
 				evaluate, options, linked, links, color, cancellation, triangleProgress,
 				reject, field.LocalEllipsoids)
-			: (ImplicitIsoSurface.Generate(evaluate, options, color, cancellation, triangleProgress), null);
+			: (AdaptiveImplicitIsoSurface.Generate(evaluate, options, [], [], color, cancellation, triangleProgress).Mesh, null);
 		reporter.Report(new(ImplicitModelStage.CheckingMesh, 95, 0, double.NaN));
 		// Per undirected edge: how many triangle sides use it, and the balance of its two
 		// directions. A closed, consistently oriented mesh gives exactly 2 and 0.

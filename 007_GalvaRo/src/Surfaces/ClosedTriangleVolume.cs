@@ -15,7 +15,7 @@ public static class ClosedTriangleVolume
 		List<int> sourceIndices = new();
 		// A tolerance of 1e-8 with minimum 0 is applied during cleanup; faces it rejects come back
 		// through invalid, and kept faces map back to input indices through sourceIndices.
-		CleanedSurfaceFaces geometry = SurfaceGeometryCleanup.Faces(input, cancellation, minimum: 0, tolerance: 0.00000001d, invalid.Add, sourceIndices.Add);
+		CleanedSurfaceFaces geometry = SurfaceGeometryCleanup.Faces(input, cancellation, invalidIndices: 0, tolerance: 0.00000001d, invalid.Add, sourceIndices.Add);
 		if (invalid.Count > 0) throw new ClosedTriangleVolumeException("InvalidGeometry", invalid);
 		if (geometry.Faces.Length == 0) throw new ArgumentException("EmptySource");
 

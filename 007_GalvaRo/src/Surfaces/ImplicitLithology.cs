@@ -242,8 +242,8 @@ public static class ImplicitLithology
                 p => surface is not null && (!surface.TryHeight(p.X, p.Y, out var height)
                     || p.Z >= height), field.LocalEllipsoids);
         }
-        else mesh = ImplicitIsoSurface.Generate(detectionField,
-            options, color, cancellation, meshProgress);
+        else mesh = AdaptiveImplicitIsoSurface.Generate(detectionField,
+            options, [], [], color, cancellation, meshProgress).Mesh;
         reporter.Report(new ImplicitModelProgress(ImplicitModelStage.CheckingMesh, 95, 0, double.NaN));
         var edges = new Dictionary<(int, int), (int Faces, int Orientation)>();
         // Signed volume is summed as tetrahedra from the first vertex to each face; shifting by

@@ -496,7 +496,7 @@ namespace GalvaRo.Surfaces;
                 result.Vertices.Select(p => new TriVertex(p, 0, 0f)).ToArray(),
                 result.Triangles.Select(t => new GarmeRen.Triangle { V0 = t.A, V1 = t.B, V2 = t.C }).ToArray());
 
-            var roof = GalvaRo.Surfaces.RoofBaseModel.EmptyBlock(), bottom = RoofBaseModel.EmptyBlock(), solid = RoofBaseModel.EmptyBlock();
+            var roof = GalvaRo.Surfaces.RoofBaseModel.EmptyBlock(); var bottom = RoofBaseModel.EmptyBlock(); var solid = RoofBaseModel.EmptyBlock();
             foreach (var node in nodes)
             {
                 roof.Vertices.Add(node.Roof);
@@ -814,7 +814,7 @@ namespace GalvaRo.Surfaces;
                 return result;
             }
 
-            var roof = EmptyMesh(), bottom = EmptyMesh(), solid = EmptyMesh();
+            var roof = EmptyMesh(); var bottom = EmptyMesh(); var solid = EmptyMesh();
             foreach (var p in positions) { roof.Vertices.Add(p); bottom.Vertices.Add(p); solid.Vertices.Add(p); }
             double area = 0, extrapolated = 0;
             foreach (var (f, kind, extra) in cuts.Values)

@@ -278,14 +278,14 @@ static class AccessRoadFrontBuilder
             connector, level, portal.Inner.Z, p, localSide, token);
         var flattenedInner = Flatten(innerSource, input.IsClosed, null);
         var flattened = Flatten(outerSource, input.IsClosed, front);
-        var crest = VariableElevationOffsetEngine.Offset(flattened.Points, level, p.FaceSlopeDegrees, localSide,
+        var crest = VariableElevationOffsetEngine.Offset(flattened.Polyline, level, p.FaceSlopeDegrees, localSide,
             p.VerticalDirection, null, token, true, p, portal.Inner.Z);
         var crestResult = new OrderedPolyline3D(crest.Polyline.Vertices, input.IsClosed, front);
         // Both calls are for their throw: they confirm the new portal survived the crest offset as
         // vertices of the crest line.
         Find(crestResult, front.Outer); Find(crestResult, front.Inner);
-        return new(result, flattenedInner.Points, crestResult, flattenedInner.Corners, road, crest.Input, crest.Corners)
-        { CrestSource = flattened.Points, InnerDesignLimits = innerLimits, CrestDesignLimits = crest.DesignLimits };
+        return new(result, flattenedInner.Polyline, crestResult, flattenedInner.Corners, road, crest.Input, crest.Corners)
+        { CrestSource = flattened.Polyline, InnerDesignLimits = innerLimits, CrestDesignLimits = crest.DesignLimits };
     }
 
     internal static int Find(OrderedPolyline3D input, Point3D point)

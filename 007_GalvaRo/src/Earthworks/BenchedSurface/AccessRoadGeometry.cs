@@ -164,7 +164,7 @@ internal static class AccessRoadGeometry
         return new Section(inner, Shift(inner, unit * width));
     }
 
-    internal static (OrderedPolyline3D Line, (int Start, int Count)[] Spans) Flatten(
+    internal static (OrderedPolyline3D Polyline, (int Start, int Count)[] Corners) Flatten(
         IReadOnlyList<List<Point3D>> fans, bool closed, AccessRoadSection? section = null)
     {
         var points = new List<Point3D>();

@@ -122,7 +122,7 @@ namespace GalvaRo.Earthworks.BenchedSurface
             current = new OrderedPolyline3D(current.Vertices, current.IsClosed, section);
             // Road preparation is not allowed at this point, because the section has already been
             // built into the line above.
-            PolylineOffsetEngine.Validate(current, 1e-6, token, allowSlopeChanges: true, allowAccessRoadPreparation: false);
+            PolylineOffsetEngine.Validate(current, 1e-6, token, allowVariableElevation: true);
             var result = new BenchedSurfaceResult
             {
                 InitialPolyline = p.AccessRoadSide == p.Side ? current.Reversed() : current.Clone(),

@@ -88,8 +88,7 @@ namespace GalvaRo.Earthworks.BenchedSurface
                 && input.Vertices.Max(p => p.Z) - input.Vertices.Min(p => p.Z) > 1e-6;
 
             PolylineOffsetEngine.Validate(input, 1e-6,
-                cancellationToken, allowSlopeChanges: variable,
-                allowAccessRoadPreparation: parameters.IncludeAccessRoad);
+                cancellationToken, allowVariableElevation: variable);
 
             // This check is repeated because cleaning may have changed the count, and IndexOf
             // returns -1 when the start vertex is missing.

@@ -11,6 +11,3 @@ public enum SegmentIntersectionMode { Straight, Curved, Both }
 
 /// <summary>Smoothing of the ore contour envelope.</summary>
 public enum OreEnvelopeDetail { Balanced, Smooth }
-
-/// <summary>Side of the input polyline the benches are generated on.</summary>
-public enum GenerationSide { Left, Right }

@@ -1,4 +1,5 @@
 using System.Text.Json.Serialization;
+using GarmeRen;
 
 namespace GalvaRo.Earthworks.BenchedSurface;
 

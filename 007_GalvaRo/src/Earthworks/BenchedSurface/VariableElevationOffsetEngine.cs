@@ -272,9 +272,9 @@ internal static class VariableElevationOffsetEngine
             {
                 int vertexIndex = run[localIndex];
                 var range = localOffset.Corners[localIndex];
-                var corner = new List<Point3D>(range.Length + 1);
-                for (int point = 0; point < range.Length; ++point)
-                    corner.Add(localPoints[range.Start + point]);
+                var corner = new List<Point3D>(range.PointCount + 1);
+                for (int point = 0; point < range.PointCount; ++point)
+                    corner.Add(localPoints[range.FirstPoint + point]);
                 // Source vertices are added at the run ends so the bench joins the unchanged
                 // neighbouring corners.
                 if (localIndex == 0 && (input.IsClosed || vertexIndex > 0))
@@ -308,7 +308,7 @@ internal static class VariableElevationOffsetEngine
         }
 
         var polyline = new OrderedPolyline3D(stitched, input.IsClosed);
-        PolylineOffsetEngine.Validate(polyline, Tolerance, token, rejectCollapse: true);
+        PolylineOffsetEngine.Validate(polyline, Tolerance, token);
         return new OffsetResult(input, polyline, corners);
     }
 
@@ -569,7 +569,7 @@ internal static class VariableElevationOffsetEngine
         points = resolved.Points;
         corners = resolved.Corners;
         var polyline = new OrderedPolyline3D(points, split.IsClosed);
-        PolylineOffsetEngine.Validate(polyline, Tolerance, token, rejectCollapse: true);
+        PolylineOffsetEngine.Validate(polyline, Tolerance, token);
         return new OffsetResult(split, polyline, corners) { DesignLimits = resolved.DesignLimits };
     }
 

@@ -213,7 +213,7 @@ internal static class VariableElevationSurfaceGenerator
                     hasContourField ? parameters : null, null);
                 var benchOffset = VariableElevationOffsetEngine.Bench(parentOffset.Polyline, elevation, parameters.BenchWidth,
                     parameters.Side, null, token);
-                var corner = parentOffset.Corners.Select(c => benchOffset.Corners[c.Original]).ToArray();
+                var corner = parentOffset.Corners.Select(c => benchOffset.Corners[c.Start]).ToArray();
                 bench2 = new VariableElevationOffsetEngine.OffsetResult(parentOffset.Input, benchOffset.Polyline, corner);
                 corners = lastOffset.Corners;
             }
