@@ -78,7 +78,7 @@ public static class DialogLayout {
     /// <summary>
     /// The table is keyed weakly, so a state never keeps a closed form alive.
     /// </summary>
-    private static readonly ConditionalWeakTable<Form, State> States = [];
+    private static readonly ConditionalWeakTable<Form, State> States = new();
 
     [SuppressMessage("Performance", "CA1812:Avoid uninstantiated internal classes", Justification = "It is instantiated")]
     private sealed class State {
