@@ -4,4 +4,14 @@ namespace System;
 
 static class RecMinCompat
 {
+    // 011 QuavaRex.Pseudoflow
+    extension(Array)
+    {
+        public static int MaxLength => 0x7FFFFFC7;
+
+        public static void Fill<T>(T[] array, T value)
+        {
+            for (int i = 0; i < array.Length; i++) array[i] = value;
+        }
+    }
 }
