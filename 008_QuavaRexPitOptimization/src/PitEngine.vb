@@ -657,13 +657,13 @@ Public Class PitEngine
         If blocks.Count = 0 Then Throw New ArgumentException("El modelo no contiene bloques.")
         ' Prices must be finite, positive, distinct and in strictly descending order. The shell
         ' coding and the index reversal rely on that order.
-        If prices.Length = 0 OrElse prices.Any(Function(p) Not Single.IsFinite(p) OrElse p <= 0.0F) OrElse
+        If prices.Length = 0 OrElse prices.Any(Function(p) Not IsFinite(p) OrElse p <= 0.0F) OrElse
            prices.Distinct().Count() <> prices.Length OrElse
            Not prices.SequenceEqual(prices.OrderByDescending(Function(p) p)) Then _
             Throw New ArgumentException("Los precios deben ser positivos, distintos y estar ordenados de mayor a menor.")
-        If Not Single.IsFinite(defaultSlope) OrElse defaultSlope <= 0.0F OrElse defaultSlope >= 90.0F Then _
+        If Not IsFinite(defaultSlope) OrElse defaultSlope <= 0.0F OrElse defaultSlope >= 90.0F Then _
             Throw New ArgumentException("El talud debe estar entre 0 y 90 grados.")
-        If Not Single.IsFinite(sizeX) OrElse Not Single.IsFinite(sizeY) OrElse Not Single.IsFinite(sizeZ) OrElse
+        If Not IsFinite(sizeX) OrElse Not IsFinite(sizeY) OrElse Not IsFinite(sizeZ) OrElse
            sizeX <= 0.0F OrElse sizeY <= 0.0F OrElse sizeZ <= 0.0F Then _
             Throw New ArgumentException("Dimensiones de bloque incorrectas.")
 
@@ -702,7 +702,7 @@ Public Class PitEngine
             blk_EXISTE(lx, ly, lz) = 1
             blkang(lx, ly, lz) = If(b.Angle > 0, b.Angle, defaultSlope)
             blkposx(i) = b.X : blkposy(i) = b.Y : blkposz(i) = b.Z : SQL_valor(i) = b.InitialValue
-            If Not Single.IsFinite(SQL_valor(i)) Then Throw New ArgumentException("Valor económico no finito.")
+            If Not IsFinite(SQL_valor(i)) Then Throw New ArgumentException("Valor económico no finito.")
             envelopePositive(i) = SQL_valor(i) > 0
         Next
 
