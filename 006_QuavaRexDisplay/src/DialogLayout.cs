@@ -53,7 +53,8 @@ public static class DialogLayout {
 
         // DeviceDpi over the 96 DPI baseline; at 144 DPI the factor is 1.5, so a 400x300 form
         // becomes 600x450.
-        var scale = form.DeviceDpi / 96f;
+        var dpi = Dpi(form);
+        var scale = dpi / 96f;
         // Size and minimum size are read before Scale runs, so the final size comes from the
         // unscaled values and is set only once.
         var size = form.Size;
@@ -69,7 +70,7 @@ public static class DialogLayout {
         form.Size = new Size((int)Math.Ceiling(size.Width * scale), (int)Math.Ceiling(size.Height * scale));
         // With AutoScaleDimensions equal to the current DPI, switching to Dpi mode finds a ratio
         // of 1 and applies no further scaling.
-        form.AutoScaleDimensions = new SizeF(form.DeviceDpi, form.DeviceDpi);
+        form.AutoScaleDimensions = new SizeF(dpi, dpi);
         form.AutoScaleMode = AutoScaleMode.Dpi;
 
         Fit(form);
@@ -84,6 +85,15 @@ public static class DialogLayout {
     private sealed class State {
         public bool Done;
     }
+
+    // Mono's WinForms has no Control.DeviceDpi; there the DPI of the form's graphics is used.
+    private static float Dpi(Form form) {
+        try { return DeviceDpi(form); }
+        catch (MissingMethodException) { using var graphics = form.CreateGraphics(); return graphics.DpiX; }
+    }
+
+    [MethodImpl(MethodImplOptions.NoInlining)]
+    private static int DeviceDpi(Form form) => form.DeviceDpi;
 
     private static void Scale(Control c, float scale) {
 
