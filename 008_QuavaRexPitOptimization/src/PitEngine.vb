@@ -725,9 +725,10 @@ Public Class PitEngine
         DirectCast(miHashSetarcos, CompactArcDictionary).Seal()
 
         dictionaryXY = New Dictionary(Of (Integer, Integer), Integer)()
-        ' For each (x, y) column this keeps the lowest block that is an end of any arc. The
-        ' vertical chain is then built upward from that block.
-        For Each keynn In miHashSetarcos.Keys
+        ' For each (x, y) column this keeps the lowest block that is an end of any arc or is
+        ' positive (a cone that reaches no other column adds no arc). The vertical chain is then
+        ' built upward from that block.
+        For Each keynn In miHashSetarcos.Keys.Concat(Enumerable.Range(1, blocks.Count).Where(Function(i) envelopePositive(i)).Select(Function(i) (i, i)))
             _token.ThrowIfCancellationRequested()
             For arcN = 0 To 1
                 Dim old = If(arcN = 0, keynn.Item1, keynn.Item2)
