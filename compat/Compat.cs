@@ -5,3 +5,33 @@ namespace System;
 static class RecMinCompat
 {
 }
+
+// 004 GarmeRen
+static class GarmeRenCompat
+{
+    extension(double)
+    {
+        public static bool IsFinite(double d) => !double.IsNaN(d) && !double.IsInfinity(d);
+    }
+    extension(float)
+    {
+        public static bool IsFinite(float f) => !float.IsNaN(f) && !float.IsInfinity(f);
+    }
+    extension(Math)
+    {
+        public static (double Sin, double Cos) SinCos(double x) => (Math.Sin(x), Math.Cos(x));
+    }
+    extension(Array)
+    {
+        public static void Clear(Array array) => Array.Clear(array, 0, array.Length);
+    }
+    extension(System.Numerics.BitOperations)
+    {
+        public static int PopCount(uint value)
+        {
+            int count = 0;
+            for (; value != 0; value &= value - 1) count++;
+            return count;
+        }
+    }
+}

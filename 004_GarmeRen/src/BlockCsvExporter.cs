@@ -146,7 +146,7 @@ public static class BlockCsvExporter
                     if (i < metadataRows)
                     {
                         // Fixed columns have intrinsic semantic types.
-                        type = hasOrientation && i == metadataRows - 1 ? BlockFieldType.StringType : i < 4 ? BlockFieldType.IntegerType : BlockFieldType.DoubleType;
+                        type = hasOrientation && i == metadataRows - 1 ? BlockFieldType.String : i < 4 ? BlockFieldType.Integer : BlockFieldType.Double;
                     }
                     else
                     {
@@ -170,7 +170,7 @@ public static class BlockCsvExporter
         }
         finally { if (File.Exists(dataTemporary)) File.Delete(dataTemporary); if (File.Exists(metadataTemporary)) File.Delete(metadataTemporary); }
     }
-static BlockFieldType ValueType(object? value) => value is sbyte or byte or short or ushort or int ? BlockFieldType.IntegerType : value is float ? BlockFieldType.SingleType : value is double or decimal or long or ulong or uint ? BlockFieldType.DoubleType : value is bool ? BlockFieldType.BooleanType : value is DateTime or DateTimeOffset ? BlockFieldType.DateType : BlockFieldType.StringType;
+static BlockFieldType ValueType(object? value) => value is sbyte or byte or short or ushort or int ? BlockFieldType.Integer : value is float ? BlockFieldType.Single : value is double or decimal or long or ulong or uint ? BlockFieldType.Double : value is bool ? BlockFieldType.Boolean : value is DateTime or DateTimeOffset ? BlockFieldType.Date : BlockFieldType.String;
     /// <summary>
     /// CreateNew fails instead of overwriting, and UTF-8 is written without a byte-order mark.
     /// </summary>

@@ -1,0 +1,62 @@
+namespace GarmeRen;
+
+// Small enums of the project model. Where callers use other spellings, the comment above the enum says
+// which member they are pointed at.
+
+/// <summary>Why a line group cannot be turned into an open or closed polyline.</summary>
+public enum LineGeometryValidationError
+{
+    None = 0,
+    InvalidGroup,
+    NoSegments,
+    NotEnoughVertices,
+    ZeroLengthSegment,
+    // DiscontinuousSegment, InconsistentTopology, NotEnoughSegments -> Discontinuous.
+    Discontinuous,
+}
+
+// Faces of a block, one bit each (stored as bytes). MinX..MaxZ -> NegativeX..PositiveZ.
+[Flags]
+public enum BlockFaces : byte
+{
+    None = 0,
+    NegativeX = 1,
+    PositiveX = 2,
+    NegativeY = 4,
+    PositiveY = 8,
+    NegativeZ = 16,
+    PositiveZ = 32,
+    All = 63,
+}
+
+// Which zones a drillhole group shows; 015's choice list maps 0 and 1 straight to None and All, any other
+// choice to one zone. Specific, Single -> Selected.
+public enum SondeoZoneSelection
+{
+    None = 0,
+    All = 1,
+    Selected = 2,
+}
+
+/// <summary>What the label of a point shows; other values give "number: value".</summary>
+public enum PointLabelMode
+{
+    None = 0,
+    Number,
+    Value,
+}
+
+// The frame drawn around a note (013 NoteDrawing draws a rectangle for any other value). No -> None.
+public enum NoteOutline
+{
+    None = 0,
+    Rectangle,
+    Circle,
+    Rounded,
+}
+
+/// <summary>Which result of a CAPA calculation a group holds; the values come from the calculation.</summary>
+public enum CapaVariant
+{
+    Default = 0,
+}

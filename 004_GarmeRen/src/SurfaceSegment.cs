@@ -1,0 +1,16 @@
+namespace GarmeRen;
+
+/// <summary>One segment of a surface group, stored in SurfaceManager.Segments.</summary>
+public class SurfaceSegment
+{
+    public Point3D StartPoint { get; set; }
+    public Point3D EndPoint { get; set; }
+    public Point3D ViewStart { get; set; }
+    public Point3D ViewEnd { get; set; }
+    public int GroupIndex { get; set; }
+    public int Id { get; set; }
+    public int ColorArgb { get; set; }
+    public int LineType { get; set; }
+    public int LineWidth { get; set; }
+    public float SlopeY { get; set; }
+}

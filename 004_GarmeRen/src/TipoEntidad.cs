@@ -1,0 +1,25 @@
+namespace GarmeRen;
+
+// One member per kind of project entity, in the order of the managers' ordinals: 013 ProjectDocumentFiles
+// casts 4..8 for the kinds the .tot scene drops (notes, blocks, capas, drillholes, images), and
+// EntityTransformParameters' default mask 511 covers ordinals 0 to 8. Callers that use other spellings are
+// pointed at these members: Line/Lines/Lineas/iLinea/LINEA/PoliLinea/Polilinea/PolyLine/Polylines/Poligono -> Linea;
+// Surface/Surfaces/Superficies/iSuperficie/Superficie_Rapida/TramoDeSuperficie/Arista/Frontera -> Superficie;
+// Point/Points/Puntos/iPunto/TPuntos/TipoPunto/PointGroup/PuntoVacioCategoria/PC -> Punto;
+// Triangle/Triangles/Triangulos/Triangulacion/Triangulation/TriangleGroup/Mesh/Mesh3d/TriangleMesh/Triangulo3D/
+// SuperficieTriangulada/SuperficieTIN/CaraPoly3D/T3/Volumen/Solid/Ellipsoid(s) -> Triangulo;
+// Note/Notes/Notas/Texto/Textos/Etiquetas -> Nota; Block/Blocks/Bloques/BlockGroup/BlockModels/MALLA_BLOQUES/
+// EBloqueModelo/EconomicBlock -> Bloque; Capas/Layers/Layer3D/GrupoCapas/Units -> Capa; Sondeos/Hole/Holes/
+// Drillhole(s)/Collar/Perforacion/Litologia/Zone/Composite -> Sondeo; Raster/Rasters/RasterImage/ImagenRaster -> Imagen.
+public enum TipoEntidad
+{
+    Linea = 0,
+    Superficie = 1,
+    Punto = 2,
+    Triangulo = 3,
+    Nota = 4,
+    Bloque = 5,
+    Capa = 6,
+    Sondeo = 7,
+    Imagen = 8,
+}

@@ -1,0 +1,25 @@
+namespace GarmeRen;
+
+/// <summary>A face of a triangle group: three indices into TriangleManager.Vertices.</summary>
+public struct Triangle
+{
+    public int V0 { get; set; }
+    public int V1 { get; set; }
+    public int V2 { get; set; }
+    public int GroupIndex { get; set; }
+    public int ColorArgb { get; set; }
+    /// <summary>ColorArgb shaded by the sun (TriangleManager.UpdateRenderColorsFromSun).</summary>
+    public int RenderColorArgb { get; set; }
+    public int SmoothingGroup { get; set; }
+    /// <summary>-1 or 0 when the face is linked to no layer.</summary>
+    public long LayerLink { get; set; }
+    public string? Marca { get; set; }
+}
+
+/// <summary>A vertex shared by the triangles of TriangleManager.</summary>
+public struct TriVertex
+{
+    public Point3D Position { get; set; }
+    public int ColorArgb { get; set; }
+    public float DataValue { get; set; }
+}
