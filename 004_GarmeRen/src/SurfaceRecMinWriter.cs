@@ -5,6 +5,44 @@ namespace GarmeRen
     /// <summary>Streaming writer for the VB6 REC MIN surface format.</summary>
     public static class SurfaceRecMinWriter
     {
+        /// <summary>
+        /// Writes one "SUP" block per group: header, style, name and visibility, then one row of six
+        /// coordinates (start, end) per segment. The file at path is replaced.
+        /// </summary>
+        public static void Write(SurfaceManager manager, IReadOnlyList<int> groups, string path,
+                                 CancellationToken cancellation = default, IProgress<SurfaceExportProgress>? progress = null)
+        {
+            foreach (int index in groups)
+                if (index < 0 || index >= manager.Groups.Count) throw new ArgumentException("InvalidGroup");
+            var segments = groups.Select(g => manager.GetSegmentsOfGroup(g).ToArray()).ToArray();
+            long total = segments.Sum(s => (long)s.Length), written = 0;
+            using var writer = new StreamWriter(path, false, new System.Text.UTF8Encoding(false), 65536) { NewLine = "\r\n" };
+            Span<char> row = stackalloc char[256];
+            for (int i = 0; i < segments.Length; i++)
+            {
+                cancellation.ThrowIfCancellationRequested();
+                var group = manager.Groups[groups[i]];
+                writer.WriteLine("\"RecMin\",\"SUP\",2,4," + segments[i].Length.ToString(CultureInfo.InvariantCulture) + ",6");
+                writer.WriteLine(string.Join(",", VbColor(group.ColorArgb), group.LineWidth, group.LineType, 0));
+                Quoted(writer, group.Name ?? string.Empty);
+                writer.WriteLine(group.Visible ? ",0,0,#TRUE#" : ",0,0,#FALSE#");
+                foreach (var segment in segments[i])
+                {
+                    cancellation.ThrowIfCancellationRequested();
+                    int position = 0;
+                    Point(row, ref position, segment.StartPoint);
+                    Point(row, ref position, segment.EndPoint);
+                    writer.Write(row[..(position - 1)]);
+                    writer.WriteLine();
+                    if (++written % 10000 == 0) progress?.Report(new SurfaceExportProgress(written, total));
+                }
+            }
+            progress?.Report(new SurfaceExportProgress(written, total));
+        }
+
+        /// <summary>Swaps the red and blue bytes and drops alpha, as VB6 colours are stored.</summary>
+        private static int VbColor(int argb) => ((argb >> 16) & 0xFF) | (argb & 0xFF00) | ((argb & 0xFF) << 16);
+
         private static void Point(Span<char> row, ref int position, Point3D point)
         {
             Number(row, ref position, point.X);
