@@ -60,3 +60,36 @@ public enum CapaVariant
 {
     Default = 0,
 }
+
+// Which side of a polyline benched surfaces and roads are generated on; BenchedSurfaceContinuationState stores
+// it as an int (-1 for none). Callers that use other spellings are pointed at these members:
+// External/Outside/Exterior -> Left (the side most engines give the sign +1), Internal -> Right.
+public enum GenerationSide
+{
+    Left = 0,
+    Right = 1,
+}
+
+// LineGroup.FillMode: the VB6 fill styles (default 1, transparent) plus 8 for the group's bitmap.
+// Callers that use other spellings are pointed at these members: AllBlack -> Solid; BackwardDiagonal -> DiagonalUp;
+// ForwardDiagonal -> DiagonalDown; HorizontalVertical -> Cross.
+public enum LineFillStyle
+{
+    Solid = 0,
+    None = 1,
+    Horizontal = 2,
+    Vertical = 3,
+    DiagonalUp = 4,
+    DiagonalDown = 5,
+    Cross = 6,
+    DiagonalCross = 7,
+    Raster = 8,
+}
+
+/// <summary>How black pixels of a draped raster are made transparent (015's choices Preserve, Border, All).</summary>
+public enum TextureBlackTransparency
+{
+    Off = 0,
+    BorderConnectedOnly = 1,
+    All = 2,
+}

@@ -8,8 +8,9 @@ public class TriangleTextureLayer
     public bool Visible { get; set; } = true;
     public double Opacity { get; set; } = 1;
     public int Order { get; set; }
-    public bool BlackTransparency { get; set; }
-    public double BlackTolerance { get; set; }
+    public TextureBlackTransparency BlackTransparency { get; set; }
+    /// <summary>Largest channel value (0 to 64) that still counts as black.</summary>
+    public int BlackTolerance { get; set; }
 
     public TriangleTextureLayer Clone() => (TriangleTextureLayer)MemberwiseClone();
 }
