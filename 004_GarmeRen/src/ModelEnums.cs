@@ -3,7 +3,9 @@ namespace GarmeRen;
 // Small enums of the project model. Where callers use other spellings, the comment above the enum says
 // which member they are pointed at.
 
-/// <summary>Why a line group cannot be turned into an open or closed polyline.</summary>
+// Why a line group cannot be turned into an open or closed polyline. Callers that use other spellings are pointed
+// at these members: InconsistentTopology (a missing group) -> InvalidGroup; NotEnoughSegments -> NoSegments;
+// DiscontinuousSegment -> Discontinuous.
 public enum LineGeometryValidationError
 {
     None = 0,
@@ -11,7 +13,6 @@ public enum LineGeometryValidationError
     NoSegments,
     NotEnoughVertices,
     ZeroLengthSegment,
-    // DiscontinuousSegment, InconsistentTopology, NotEnoughSegments -> Discontinuous.
     Discontinuous,
 }
 

@@ -20,6 +20,8 @@ public class Sondeo
     public List<SondeoIntervalo> Zonas { get; set; } = new();
     public List<SondeoIntervaloMulti> Assays { get; set; } = new();
     public double LongitudTotal { get; set; }
+    /// <summary>Distance along the hole where its samples start (0 at the collar).</summary>
+    public double DesdeDistancia { get; set; }
 }
 
 /// <summary>

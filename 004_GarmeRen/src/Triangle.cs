@@ -14,6 +14,11 @@ public struct Triangle
     /// <summary>-1 or 0 when the face is linked to no layer.</summary>
     public long LayerLink { get; set; }
     public string? Marca { get; set; }
+    /// <summary>Draw order of the face in the plan (NE), front (ZE), side (ZN) and 3D (VI) views.</summary>
+    public int OrderNE { get; set; }
+    public int OrderZE { get; set; }
+    public int OrderZN { get; set; }
+    public int OrderVI { get; set; }
 }
 
 /// <summary>A vertex shared by the triangles of TriangleManager.</summary>
