@@ -25,7 +25,8 @@ namespace GarmeRen
                 writer.WriteLine("\"RecMin\",\"SUP\",2,4," + segments[i].Length.ToString(CultureInfo.InvariantCulture) + ",6");
                 writer.WriteLine(string.Join(",", VbColor(group.ColorArgb), group.LineWidth, group.LineType, 0));
                 Quoted(writer, group.Name ?? string.Empty);
-                writer.WriteLine(group.Visible ? ",0,0,#TRUE#" : ",0,0,#FALSE#");
+                // The reader takes the visibility as text (TRUE/1/S/SI or FALSE/0/N/NO), so it is written as 1 or 0.
+                writer.WriteLine(group.Visible ? ",0,0,1" : ",0,0,0");
                 foreach (var segment in segments[i])
                 {
                     cancellation.ThrowIfCancellationRequested();

@@ -53,7 +53,7 @@ public class GarmeRenExportTests : IDisposable
 
         SurfaceRecMinWriter.Write(manager, new[] { g }, path);
 
-        Assert.Equal(new[] { "\"RecMin\",\"SUP\",2,4,1,6", "3351057,1,0,0", "\"pit \"\"A\"\"\",0,0,#TRUE#", "1,2,3,4.5,5,6" }, File.ReadAllLines(path));
+        Assert.Equal(new[] { "\"RecMin\",\"SUP\",2,4,1,6", "3351057,1,0,0", "\"pit \"\"A\"\"\",0,0,1", "1,2,3,4.5,5,6" }, File.ReadAllLines(path));
     }
 
     [Fact]
