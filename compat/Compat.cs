@@ -4,4 +4,9 @@ namespace System;
 
 static class RecMinCompat
 {
+    // 001 DalleTo
+    extension(double)
+    {
+        public static bool IsFinite(double d) => !double.IsNaN(d) && !double.IsInfinity(d);
+    }
 }

@@ -12,7 +12,7 @@ namespace DalleTo
         /// Source must be non-empty (Min throws otherwise) and tolerance positive; segment keys
         /// index into source. Returned edges index into the returned vertex list.
         /// </summary>
-        internal static (List<Vertex> Vertices, Dictionary<CDT.Edge, int> Edges) Prepare(List<Vertex> source, Dictionary<CDT.Edge, int> segments, double tolerance, CancellationToken token)
+        internal static (List<Vertex> Vertices, Dictionary<CDT.Edge, int> Constraints) Prepare(List<Vertex> source, Dictionary<CDT.Edge, int> segments, double tolerance, CancellationToken token)
         {
             var ox = source.Min(p => p.X);
             var oy = source.Min(p => p.Y);
