@@ -16,7 +16,7 @@ static class RecMinCompat
     }
 }
 
-// 004 GarmeRen
+// 004 GarmeRen (double.IsFinite also 001 DalleTo)
 static class GarmeRenCompat
 {
     extension(double)
