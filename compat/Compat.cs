@@ -4,12 +4,51 @@ namespace System;
 
 static class RecMinCompat
 {
+    // 011 QuavaRex.Pseudoflow
+    extension(Array)
+    {
+        public static int MaxLength => 0x7FFFFFC7;
 
-    // 007 GalvaRo
+        public static void Fill<T>(T[] array, T value)
+        {
+            for (int i = 0; i < array.Length; i++) array[i] = value;
+        }
+    }
+}
+
+// 004 GarmeRen (double.IsFinite also 001 DalleTo)
+static class GarmeRenCompat
+{
+    extension(double)
+    {
+        public static bool IsFinite(double d) => !double.IsNaN(d) && !double.IsInfinity(d);
+    }
     extension(float)
     {
         public static bool IsFinite(float f) => !float.IsNaN(f) && !float.IsInfinity(f);
     }
+    extension(Math)
+    {
+        public static (double Sin, double Cos) SinCos(double x) => (Math.Sin(x), Math.Cos(x));
+    }
+    extension(Array)
+    {
+        public static void Clear(Array array) => Array.Clear(array, 0, array.Length);
+    }
+    extension(System.Numerics.BitOperations)
+    {
+        public static int PopCount(uint value)
+        {
+            int count = 0;
+            for (; value != 0; value &= value - 1) count++;
+            return count;
+        }
+    }
+}
+
+// 007 GalvaRo
+static class GalvaRoCompat
+{
     extension(Math)
     {
         /// <summary>The next double towards +infinity.</summary>
@@ -20,11 +59,6 @@ static class RecMinCompat
             long bits = BitConverter.DoubleToInt64Bits(x);
             return BitConverter.Int64BitsToDouble(x > 0 ? bits + 1 : bits - 1);
         }
-    }
-    extension(Array)
-    {
-        public static int MaxLength => 0x7FFFFFC7;
-        public static void Fill<T>(T[] array, T value) { for (int i = 0; i < array.Length; i++) array[i] = value; }
     }
     extension(System.Runtime.ExceptionServices.ExceptionDispatchInfo)
     {
