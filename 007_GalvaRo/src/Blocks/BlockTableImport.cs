@@ -55,9 +55,9 @@ public static class BlockTableImport
     {
         string n = BlockImportMetadata.Key(name);
         string[][] aliases = { Array.Empty<string>(), new[] { "x", "posx", "xc", "east", "easting", "este", "coordx", "xcoord", "xcoordinate" }, new[] { "y", "posy", "yc", "north", "northing", "norte", "coordy", "ycoord", "ycoordinate" }, new[] { "z", "posz", "zc", "elevation", "elevacion", "cota", "rl", "coordz", "zcoord", "zcoordinate" }, new[] { "idx", "idxbloque", "ix", "i", "indexx", "blockx", "xindex" }, new[] { "idy", "iy", "j", "indexy", "blocky", "yindex" }, new[] { "idz", "iz", "k", "indexz", "blockz", "zindex" }, new[] { "sizex", "dx", "dimx", "tamx", "tamanox", "xsize", "xlength", "xinc" }, new[] { "sizey", "dy", "dimy", "tamy", "tamanoy", "ysize", "ylength", "yinc" }, new[] { "sizez", "dz", "dimz", "tamz", "tamanoz", "zsize", "zlength", "zinc" } };
-        // The index of each alias list matches the numeric value of its BlockImportRole; entry 0
-        // is unused.
-        for (int i = 1; i < aliases.Length; i++) if (aliases[i].Contains(n)) return (BlockImportRole)i;
+        // The alias lists are X, Y, Z, then the three indices, then the three sizes; entry 0 is
+        // unused.
+        for (int i = 1; i < aliases.Length; i++) if (aliases[i].Contains(n)) return (i < 4 ? BlockImportRole.X - 1 : i < 7 ? BlockImportRole.IndexX - 4 : BlockImportRole.DX - 7) + i;
         return BlockImportRole.ExplicitAttribute;
     }
     private static BlockFieldType Infer(IEnumerable<string> cells, CancellationToken token)

@@ -36,6 +36,66 @@ public static class VolumeBlockFiller
         return new PreparedVolume(faces, axis, cancellation);
     }
 
+    /// <summary>
+    /// Fills a closed triangle mesh with blocks of the given size on the grid anchored at the
+    /// origin: a block is kept when its centre lies inside the mesh, and carries its weight
+    /// (volume times density) as value 0.
+    /// </summary>
+    public static VolumeBlockFillResult Generate(IReadOnlyList<Point3D> vertices, IReadOnlyList<(int, int, int)> triangles,
+        VolumeBlockParameters parameters, CancellationToken cancellation = default, IProgress<BlockFillProgress>? progress = null)
+    {
+        parameters.Validate();
+        var mesh = new List<ProjectionFace>(triangles.Count);
+        foreach (var (a, b, c) in triangles)
+        {
+            if ((uint)a >= (uint)vertices.Count || (uint)b >= (uint)vertices.Count || (uint)c >= (uint)vertices.Count)
+                throw new ArgumentException("InvalidMesh");
+            mesh.Add(new ProjectionFace(vertices[a], vertices[b], vertices[c]));
+        }
+        var volume = Prepare(mesh, cancellation, false);
+        double[] size = [parameters.SizeX, parameters.SizeY, parameters.SizeZ];
+        double[] origin = [parameters.Origin.X, parameters.Origin.Y, parameters.Origin.Z];
+        double[] min = [vertices.Min(p => p.X), vertices.Min(p => p.Y), vertices.Min(p => p.Z)];
+        double[] max = [vertices.Max(p => p.X), vertices.Max(p => p.Y), vertices.Max(p => p.Z)];
+        // Index range of the blocks whose centres fall inside the mesh bounds on each axis.
+        long First(int a) => (long)Math.Ceiling((min[a] - origin[a]) / size[a] - .5);
+        long Last(int a) => (long)Math.Floor((max[a] - origin[a]) / size[a] - .5);
+        long Count(int a) => Math.Max(0, Last(a) - First(a) + 1);
+        long total = Count(volume.UAxis) * Count(volume.VAxis);
+        double weight = BlockMass.Weight((float)size[0], (float)size[1], (float)size[2], parameters.AverageDensity);
+        var blocks = new List<BlockEntity>();
+        var hits = new List<double>();
+        var intervals = new List<double>();
+        int open = 0;
+        long processed = 0;
+        var index = new long[3];
+        for (index[volume.UAxis] = First(volume.UAxis); index[volume.UAxis] <= Last(volume.UAxis); index[volume.UAxis]++)
+            for (index[volume.VAxis] = First(volume.VAxis); index[volume.VAxis] <= Last(volume.VAxis); index[volume.VAxis]++)
+            {
+                cancellation.ThrowIfCancellationRequested();
+                double Centre(int a) => origin[a] + (index[a] + .5) * size[a];
+                volume.Intervals(Centre(volume.UAxis), Centre(volume.VAxis), hits, intervals);
+                if ((intervals.Count & 1) != 0) open++;
+                else
+                    for (int i = 0; i < intervals.Count; i += 2)
+                        for (index[volume.Axis] = (long)Math.Ceiling((intervals[i] - origin[volume.Axis]) / size[volume.Axis] - .5);
+                             Centre(volume.Axis) <= intervals[i + 1]; index[volume.Axis]++)
+                        {
+                            if (blocks.Count == Array.MaxLength) throw new ArgumentException("TooManyBlocks");
+                            blocks.Add(new BlockEntity
+                            {
+                                Center = new Point3D(Centre(0), Centre(1), Centre(2)),
+                                SizeX = (float)size[0], SizeY = (float)size[1], SizeZ = (float)size[2],
+                                Idx = checked((int)index[0]), Idy = checked((int)index[1]), Idz = checked((int)index[2]),
+                                Values = [weight]
+                            });
+                        }
+                if ((++processed & 255) == 0) progress?.Report(new BlockFillProgress(processed, total, blocks.Count));
+            }
+        progress?.Report(new BlockFillProgress(total, total, blocks.Count));
+        return new VolumeBlockFillResult(blocks, volume.Axis, open);
+    }
+
     private static bool Finite(Point3D p) => double.IsFinite(p.X) && double.IsFinite(p.Y) && double.IsFinite(p.Z);
 }
 

@@ -1,0 +1,92 @@
+using System.IO.Compression;
+using GalvaRo.Blocks;
+using GarmeRen;
+
+namespace RecMin.Tests;
+
+public class GalvaRoBlockModelTests
+{
+    static BlockEntity Cell(int i, int j, int k, double size = 2) => new()
+    {
+        Center = new Point3D((i + .5) * size, (j + .5) * size, (k + .5) * size), SizeX = (float)size, SizeY = (float)size, SizeZ = (float)size,
+        Idx = i, Idy = j, Idz = k
+    };
+
+    [Fact]
+    public void BlockTableImport_reads_a_csv_block_table()
+    {
+        string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".csv");
+        File.WriteAllText(path, "x;y;z;dx;dy;dz;cu\n1;1;1;2;2;2;0,5\n3;1;1;2;2;2;1,5\n");
+        try
+        {
+            var table = BlockImportFile.Read(path);
+            Assert.Equal(';', table.Separator);
+            var analysis = BlockTableImport.Analyze(table);
+            Assert.Equal(BlockImportRole.X, analysis.Columns[0].Role);
+            Assert.Equal(BlockImportRole.DX, analysis.Columns[3].Role);
+            var result = BlockTableImport.Build(table, analysis.Columns, analysis.Settings);
+            Assert.Equal(2, result.Blocks.Count);
+            Assert.Equal(new Point3D(3, 1, 1), result.Blocks[1].Center);
+            int cu = result.Fields.Single(f => f.Name == "cu").Index;
+            Assert.Equal(1.5, Convert.ToDouble(result.Blocks[1].Values[cu]), 9);
+        }
+        finally { File.Delete(path); }
+    }
+
+    [Fact]
+    public void BlockImportFile_reads_an_xlsx_sheet_with_shared_strings()
+    {
+        string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".xlsx");
+        const string ns = "http://schemas.openxmlformats.org/spreadsheetml/2006/main";
+        using (var zip = ZipFile.Open(path, ZipArchiveMode.Create))
+        {
+            void Entry(string name, string xml) { using var w = new StreamWriter(zip.CreateEntry(name).Open()); w.Write(xml); }
+            Entry("xl/workbook.xml", $"<workbook xmlns=\"{ns}\" xmlns:r=\"http://schemas.openxmlformats.org/officeDocument/2006/relationships\"><sheets><sheet name=\"Model\" sheetId=\"1\" r:id=\"rId1\"/></sheets></workbook>");
+            Entry("xl/_rels/workbook.xml.rels", "<Relationships xmlns=\"http://schemas.openxmlformats.org/package/2006/relationships\"><Relationship Id=\"rId1\" Target=\"worksheets/sheet1.xml\"/></Relationships>");
+            Entry("xl/sharedStrings.xml", $"<sst xmlns=\"{ns}\"><si><t>x</t></si><si><t>rock</t></si><si><t>ox</t></si></sst>");
+            Entry("xl/worksheets/sheet1.xml", $"<worksheet xmlns=\"{ns}\"><sheetData><row r=\"1\"><c r=\"A1\" t=\"s\"><v>0</v></c><c r=\"B1\" t=\"s\"><v>1</v></c></row><row r=\"2\"><c r=\"A2\"><v>12.5</v></c><c r=\"B2\" t=\"s\"><v>2</v></c></row></sheetData></worksheet>");
+        }
+        try
+        {
+            var table = BlockImportFile.Read(path);
+            Assert.Equal(["x", "rock"], table.Headers);
+            Assert.Equal(["12.5", "ox"], Assert.Single(table.Rows));
+            Assert.Equal("Model", table.Sheet);
+        }
+        finally { File.Delete(path); }
+    }
+
+    [Fact]
+    public void BlockEnvelope_of_two_touching_blocks_keeps_only_outer_faces_and_smoothing_keeps_it_closed()
+    {
+        var result = BlockEnvelopeGenerator.Generate([Cell(0, 0, 0), Cell(1, 0, 0)]);
+        // The closed envelope of two 2 m cubes side by side holds 16 m³.
+        Assert.Equal(16, Volume(result), 9);
+        Assert.Equal(2, result.Blocks);
+        var top = BlockEnvelopeGenerator.Generate([Cell(0, 0, 0), Cell(1, 0, 0)], BlockEnvelopeFaces.Top);
+        Assert.All(top.Triangles, t => Assert.Equal(2, top.Vertices[t.A].Z, 9));
+        var smooth = BlockEnvelopeSmoother.Smooth(result, 2);
+        Assert.True(smooth.Triangles.Count > result.Triangles.Count);
+        Assert.Equal(2, smooth.SmoothingLevel);
+        // Smoothing rounds the box corners inwards.
+        Assert.InRange(Volume(smooth), 1, 16 - 1e-6);
+    }
+
+    static double Volume(BlockEnvelopeResult mesh) => mesh.Triangles.Sum(t =>
+    {
+        Point3D a = mesh.Vertices[t.A], b = mesh.Vertices[t.B], c = mesh.Vertices[t.C];
+        return (a.X * (b.Y * c.Z - b.Z * c.Y) - a.Y * (b.X * c.Z - b.Z * c.X) + a.Z * (b.X * c.Y - b.Y * c.X)) / 6;
+    });
+
+    [Fact]
+    public void EconomicBlockGrouping_absorbs_a_waste_gap_between_ore_blocks()
+    {
+        var input = new[] { (0, 2.0), (1, 0.0), (2, 2.0), (4, 0.0) }
+            .Select(b => new EconomicBlockInput(Cell(b.Item1, 0, 0), b.Item2, 1)).ToArray();
+        var result = EconomicBlockGrouping.Generate(input, 0.5, 1);
+        Assert.Equal(2, result.InitialOre);
+        Assert.Equal(1, result.AddedWaste);
+        Assert.Equal(3, result.Blocks.Count);
+        Assert.Equal(4.0 / 3, result.MeanGrade, 9);
+    }
+}
