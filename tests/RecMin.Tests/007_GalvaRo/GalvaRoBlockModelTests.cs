@@ -90,3 +90,34 @@ public class GalvaRoBlockModelTests
         Assert.Equal(4.0 / 3, result.MeanGrade, 9);
     }
 }
+
+public class GalvaRoEconomicTests
+{
+    static BlockEntity Cell(int i) => new() { Center = new Point3D(i * 2 + 1, 1, 1), SizeX = 2, SizeY = 2, SizeZ = 2, Idx = i };
+
+    [Fact]
+    public void EconomicMiningBoxes_cover_the_grouped_ore_with_one_box_of_the_minimum_size()
+    {
+        var input = new[] { 3.0, 3.0, 0.0, 0.0 }.Select((g, i) => new EconomicBlockInput(Cell(i), g, 1)).ToArray();
+        var grouping = EconomicBlockGrouping.Generate(input, 1, 0);
+        var result = EconomicMiningBoxes.Generate(input, grouping, 1, new EconomicBlockMinimums(), new EconomicBoxOptions(4, 4, 2, 2, 2, 1));
+        var box = Assert.Single(result.Boxes);
+        Assert.Equal(new Point3D(0, 0, 0), box.Minimum);
+        Assert.Equal(new Point3D(4, 2, 2), box.Maximum);
+        Assert.Equal(2, box.Grouped.Blocks);
+        Assert.Equal(2, result.CoveredGroupedBlocks);
+        Assert.Equal(3, box.Total.Grade, 9);
+    }
+
+    [Fact]
+    public void BlockSurfaceCone_adds_the_blocks_between_the_ore_and_the_terrain()
+    {
+        var ore = new BlockEntity { Center = new Point3D(11, 11, 1), SizeX = 2, SizeY = 2, SizeZ = 2 };
+        var terrain = GalvaRoSurfaceTests.Plane(22, 2, (x, y) => 10);
+        var result = BlockSurfaceCone.Generate([ore], terrain, 45);
+        Assert.Equal(1, result.OreBlocks);
+        Assert.Contains(result.Blocks, b => b.Center.Equals(new Point3D(11, 11, 9)));
+        Assert.All(result.Blocks, b => Assert.True(b.Center.Z < 10));
+        Assert.Equal(result.Blocks.Count * 8, result.Volume, 6);
+    }
+}
