@@ -171,4 +171,43 @@ public class GarmeRenGeometryTests
         index.Query(10, 100, 2, found.Add);
         Assert.Empty(found);
     }
+
+    static Sondeo StraightHole() => new()
+    {
+        Puntos3D = { new Point3D(0, 0, 0), new Point3D(0, 0, -50), new Point3D(0, 0, -100) },
+        Zonas = { new SondeoIntervalo { Desde = 10, Hasta = 30, Valor = "Ore" }, new SondeoIntervalo { Desde = 60, Hasta = 150, Descripcion = "waste" } },
+        Lithologias = { new SondeoIntervalo { Desde = 0, Hasta = 40, Valor = "granite" } },
+    };
+
+    [Fact]
+    public void SondeoZoneDisplayShowsTheChosenZones()
+    {
+        var hole = StraightHole();
+        var group = new SondeoGroup { ZoneSelection = SondeoZoneSelection.Selected, SelectedZones = { "ore" } };
+
+        var display = new SondeoZoneDisplay(hole, group);
+
+        var zone = display.Zones.Single();
+        Assert.Equal(("Ore", 10.0, 30.0), (zone.Name, zone.From, zone.To));
+        Near(new Point3D(0, 0, -20), zone.LabelPoint);
+        // The lithology row is cut at the zone's ends; the parts outside it are faded.
+        var parts = display.LithologyIntervals().ToList();
+        Assert.Equal(new[] { 0.0, 10, 30 }, parts.Select(p => p.Desde));
+        Assert.Equal(new[] { true, false, true }, parts.Select(p => SondeoZoneDisplay.DisplayColor(-1, p) != -1));
+
+        var all = new SondeoZoneDisplay(hole, new SondeoGroup { ZoneSelection = SondeoZoneSelection.All });
+        Assert.Equal(100, all.Zones.Single(z => z.Name == "waste").To);
+        Assert.False(new SondeoZoneDisplay(hole, new SondeoGroup { ZoneSelection = SondeoZoneSelection.Selected }).Enabled);
+        Assert.Empty(new SondeoZoneDisplay(hole, new SondeoGroup()).Zones);
+    }
+
+    [Fact]
+    public void SondeoIntervalHighlightMergesAndClipsIntervals()
+    {
+        var highlight = SondeoIntervalHighlight.Create(StraightHole(), new SondeoIntervalHighlight.Interval[] { new(40, 60), new(55, 70), new(90, 120), new(5, 5) });
+
+        Assert.Equal(2, highlight.Paths.Count);
+        Assert.Equal(new[] { -40.0, -50, -70 }, highlight.Paths[0].Select(p => p.Z));
+        Assert.Equal(new[] { -90.0, -100 }, highlight.Paths[1].Select(p => p.Z));
+    }
 }
