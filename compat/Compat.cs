@@ -4,9 +4,19 @@ namespace System;
 
 static class RecMinCompat
 {
+    // 011 QuavaRex.Pseudoflow
+    extension(Array)
+    {
+        public static int MaxLength => 0x7FFFFFC7;
+
+        public static void Fill<T>(T[] array, T value)
+        {
+            for (int i = 0; i < array.Length; i++) array[i] = value;
+        }
+    }
 }
 
-// 004 GarmeRen
+// 004 GarmeRen (double.IsFinite also 001 DalleTo)
 static class GarmeRenCompat
 {
     extension(double)
