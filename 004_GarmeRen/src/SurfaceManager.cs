@@ -188,8 +188,7 @@ public class SurfaceManager
         foreach (var replacement in replacements)
             foreach (var segment in replacement.Value)
             {
-                segment.GroupIndex = replacement.Key;
-                output[position[replacement.Key]++] = segment;
+                output[position[replacement.Key]++] = segment with { GroupIndex = replacement.Key };
             }
 
         Segments = updated;

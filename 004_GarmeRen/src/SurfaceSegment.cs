@@ -1,7 +1,11 @@
 namespace GarmeRen;
 
-/// <summary>One segment of a surface group, stored in SurfaceManager.Segments.</summary>
-public class SurfaceSegment
+/// <summary>
+/// One segment of a surface group, stored in SurfaceManager.Segments. A value type: callers copy a segment,
+/// change the copy and add it as a new one (013 clipping and benched surfaces, 007 cleanup), and set the
+/// members of a segment declared as Nothing (013's RecMin reader).
+/// </summary>
+public struct SurfaceSegment
 {
     public Point3D StartPoint { get; set; }
     public Point3D EndPoint { get; set; }

@@ -23,6 +23,26 @@ public class GarmeRenManagerTests
     }
 
     [Fact]
+    public void SurfaceManagerRegroupsInterleavedSegments()
+    {
+        var manager = new SurfaceManager();
+        int a = manager.AddGroup("a"), b = manager.AddGroup("b");
+        manager.AddSegmentToGroup(a, new SurfaceSegment { Id = 1 });
+        manager.AddSegmentToGroup(b, new SurfaceSegment { Id = 2 });
+        manager.AddSegmentToGroup(a, new SurfaceSegment { Id = 3 });
+        // a's range [0, 2) holds b's segment; reads fall back to a scan by group index.
+        Assert.Equal(new[] { 1, 3 }, manager.GetSegmentsOfGroup(a).Select(s => s.Id));
+
+        manager.NormalizeSegmentGroups();
+        Assert.Equal(new[] { 1, 3, 2 }, manager.Segments.Select(s => s.Id));
+        Assert.Equal((2, 1), (manager.Groups[b].StartIndex, manager.Groups[b].Count));
+
+        manager.ReplaceSegmentGroups(new Dictionary<int, SurfaceSegment[]> { [a] = new[] { new SurfaceSegment { Id = 4, GroupIndex = 9 } } });
+        Assert.Equal(new[] { (4, a), (2, b) }, manager.Segments.Select(s => (s.Id, s.GroupIndex)));
+        Assert.Equal(1, manager.Groups[b].StartIndex);
+    }
+
+    [Fact]
     public void LineManagerReplaceRebuildsContiguousGroups()
     {
         var manager = new LineManager();
