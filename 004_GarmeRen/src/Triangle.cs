@@ -24,6 +24,13 @@ public struct Triangle
 /// <summary>A vertex shared by the triangles of TriangleManager.</summary>
 public struct TriVertex
 {
+    public TriVertex(Point3D position, int colorArgb, float dataValue)
+    {
+        Position = position;
+        ColorArgb = colorArgb;
+        DataValue = dataValue;
+    }
+
     public Point3D Position { get; set; }
     public int ColorArgb { get; set; }
     public float DataValue { get; set; }
