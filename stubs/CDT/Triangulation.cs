@@ -54,17 +54,24 @@ namespace CDT
             SetTriangle(0, 0, 1, 2, -1, -1, -1);
             points.AddRange(input);
             for (int i = 0; i < input.Count; i++) vertexTriangle.Add(-1);
-            // Auto order: columns of points, alternately up and down, so that each search walks a short way.
-            int columns = Math.Max(1, (int)Math.Sqrt(input.Count / 4.0));
-            double width = Math.Max(maxX - minX, double.Epsilon);
-            var order = Enumerable.Range(0, input.Count)
-                .Select(i => (Index: i, Column: Math.Min(columns - 1, (int)((input[i].X - minX) / width * columns))))
-                .OrderBy(p => p.Column).ThenBy(p => p.Column % 2 == 0 ? input[p.Index].Y : -input[p.Index].Y)
-                .Select(p => p.Index + Super);
-            foreach (int vertex in order)
+            // Auto order: the medians of a k-d tree, level by level, each search starting at its parent's
+            // triangle, so that the walks stay short and no long front of points builds up.
+            var order = Enumerable.Range(0, input.Count).ToArray();
+            var ranges = new Queue<(int From, int To, int Parent)>();
+            ranges.Enqueue((0, input.Count, -1));
+            while (ranges.Count > 0)
             {
+                var (from, to, parent) = ranges.Dequeue();
+                if (from >= to) continue;
+                var range = new ArraySegment<int>(order, from, to - from);
+                bool wide = range.Max(i => input[i].X) - range.Min(i => input[i].X) >= range.Max(i => input[i].Y) - range.Min(i => input[i].Y);
+                Array.Sort(order, from, to - from, Comparer<int>.Create((i, j) => wide ? input[i].X.CompareTo(input[j].X) : input[i].Y.CompareTo(input[j].Y)));
+                int middle = (from + to) / 2, vertex = order[middle] + Super;
+                if (parent >= 0) last = vertexTriangle[parent];
                 var (triangle, edge) = Locate(points[vertex]);
                 AddVertex(vertex, triangle, edge);
+                ranges.Enqueue((from, middle, vertex));
+                ranges.Enqueue((middle + 1, to, vertex));
             }
         }
 
@@ -280,6 +287,8 @@ namespace CDT
         // A triangle with edge a-b and the index of that edge in it, or -1.
         private (int Triangle, int Edge) FindEdge(int a, int b)
         {
+            // The super triangle's corners have many triangles around them.
+            if (a < Super) (a, b) = (b, a);
             foreach (int t in Around(a))
             {
                 int i = IndexOf(t, a);
@@ -307,32 +316,34 @@ namespace CDT
                     if (o2 == 0 && Ahead(a, b, v2)) { next = v2; break; }
                     if (o1 < 0 && o2 > 0) { t = s; p = v1; q = v2; break; }
                 }
-                if (next < 0)
+                if (next >= 0)
                 {
-                    if (t < 0) throw new InvalidOperationException("No triangle at the edge's start.");
-                    // Walks along the segment and gathers the edges it crosses, up to b or a vertex on it.
-                    var crossed = new List<(int, int)>();
-                    while (next < 0)
-                    {
-                        if (fixedEdges.Contains(new Edge(p, q)))
-                        {
-                            next = Snap(t, p, q, a, b);
-                            InsertEdge(a, next, from);
-                            crossed = null;
-                            break;
-                        }
-                        crossed.Add((p, q));
-                        int u = neighbours[3 * t + IndexOf(t, p)];
-                        int r = Corner(u, IndexOf(u, p) + 1);
-                        int o = r == b ? 0 : Orient(a, b, r);
-                        if (o == 0) next = r;
-                        else if (o < 0) p = r;
-                        else q = r;
-                        t = u;
-                    }
-                    if (crossed != null) FlipAway(a, next, crossed, from);
+                    Fix(a, next, from);
+                    a = next;
+                    continue;
                 }
-                Fix(a, next, from);
+                if (t < 0) throw new InvalidOperationException("No triangle at the edge's start.");
+                // Walks along the segment and gathers the edges it crosses, up to b or a vertex on it.
+                var crossed = new List<(int, int)>();
+                while (next < 0)
+                {
+                    if (fixedEdges.Contains(new Edge(p, q)))
+                    {
+                        next = Snap(t, p, q, a, b);
+                        InsertEdge(a, next, from);
+                        crossed = null;
+                        break;
+                    }
+                    crossed.Add((p, q));
+                    int u = neighbours[3 * t + IndexOf(t, p)];
+                    int r = Corner(u, IndexOf(u, p) + 1);
+                    int o = r == b ? 0 : Orient(a, b, r);
+                    if (o == 0) next = r;
+                    else if (o < 0) p = r;
+                    else q = r;
+                    t = u;
+                }
+                if (crossed != null) FlipAway(a, next, crossed, from);
                 a = next;
             }
         }
@@ -393,7 +404,7 @@ namespace CDT
     }
 
     /// <summary>The set type of FixedEdges.</summary>
-    public sealed class EdgeSet : HashSet<Edge>, IReadOnlySet<Edge>
+    internal sealed class EdgeSet : HashSet<Edge>, IReadOnlySet<Edge>
     {
     }
 }
