@@ -1,9 +1,10 @@
 namespace GarmeRen;
 
-// One member per kind of project entity, in the order of the managers' ordinals: 013 ProjectDocumentFiles
-// casts 4..8 for the kinds the .tot scene drops (notes, blocks, capas, drillholes, images), and
-// EntityTransformParameters' default mask 511 covers ordinals 0 to 8. Callers that use other spellings are
-// pointed at these members: Line/Lines/Lineas/iLinea/LINEA/PoliLinea/Polilinea/PolyLine/Polylines/Poligono -> Linea;
+// One member per kind of project entity. The values are those of 015 EntityTransformDialog, whose labels are
+// indexed by them (Lines, Surfaces, Points, Triangles, Blocks, Drillholes, Rasters, Notes, Layers); 013
+// ProjectDocumentFiles casts 4..8 for the kinds the .tot scene drops, and EntityTransformParameters' default mask
+// 511 covers 0 to 8. Callers that use other spellings are pointed at these members:
+// Line/Lines/Lineas/iLinea/PoliLinea/Polilinea/PolyLine/Polylines/Poligono -> Linea;
 // Surface/Surfaces/Superficies/iSuperficie/Superficie_Rapida/TramoDeSuperficie/Arista/Frontera -> Superficie;
 // Point/Points/Puntos/iPunto/TPuntos/TipoPunto/PointGroup/PuntoVacioCategoria/PC -> Punto;
 // Triangle/Triangles/Triangulos/Triangulacion/Triangulation/TriangleGroup/Mesh/Mesh3d/TriangleMesh/Triangulo3D/
@@ -17,9 +18,9 @@ public enum TipoEntidad
     Superficie = 1,
     Punto = 2,
     Triangulo = 3,
-    Nota = 4,
-    Bloque = 5,
-    Capa = 6,
-    Sondeo = 7,
-    Imagen = 8,
+    Bloque = 4,
+    Sondeo = 5,
+    Imagen = 6,
+    Nota = 7,
+    Capa = 8,
 }

@@ -138,7 +138,7 @@ public class GarmeRenGeometryTests
         Near(new Point3D(11, 5, 7), transform.Apply(new Point3D(1, 0, 7)));
         Near(new Point3D(11, 3, 0), transform.Apply(new Point3D(2, 0, 0)));
         Assert.False(transform.IsIdentity);
-        Assert.Equal(new[] { TipoEntidad.Linea, TipoEntidad.Bloque }, (transform with { EntityMask = 1 | 1 << 5 }).Types());
+        Assert.Equal(new[] { TipoEntidad.Linea, TipoEntidad.Bloque }, (transform with { EntityMask = 1 | 1 << 4 }).Types());
         Assert.Throws<ArgumentException>(() => (transform with { Factor = 0 }).Validate());
     }
 
