@@ -71,9 +71,10 @@ public enum GenerationSide
     Right = 1,
 }
 
-// LineGroup.FillMode: the VB6 fill styles (default 1, transparent) plus 8 for the group's bitmap.
-// Callers that use other spellings are pointed at these members: AllBlack -> Solid; BackwardDiagonal -> DiagonalUp;
-// ForwardDiagonal -> DiagonalDown; HorizontalVertical -> Cross.
+// LineGroup.FillMode codes, as 015's fill-style choices number them (0 Solid, 1 Transparent, 2 Horizontal,
+// 3 Vertical, 4 Upward diagonal, 5 Downward diagonal, 6 Cross, 7 Diagonal cross), plus 8 for the group's bitmap.
+// Callers that use other spellings are pointed at these members: LineFillMode -> LineFillStyle; AllBlack -> Solid;
+// BackwardDiagonal -> DiagonalUp; ForwardDiagonal -> DiagonalDown; HorizontalVertical -> Cross.
 public enum LineFillStyle
 {
     Solid = 0,
