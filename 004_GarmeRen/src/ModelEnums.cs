@@ -56,10 +56,13 @@ public enum NoteOutline
     Rounded,
 }
 
-/// <summary>Which result of a CAPA calculation a group holds; the values come from the calculation.</summary>
+// Which result of a CAPA calculation a group holds: the "RR{n}-{name}" result tables that 012 CapaDataReader lists
+// (n = 1 to 3), the interval categories of 007 PentahedralCalculation (1 geological, 2 minimum-mining, 3 diluted).
 public enum CapaVariant
 {
-    Default = 0,
+    Geological = 1,
+    MinimumMining = 2,
+    Diluted = 3,
 }
 
 // Which side of a polyline benched surfaces and roads are generated on; BenchedSurfaceContinuationState stores
