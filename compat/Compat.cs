@@ -5,3 +5,71 @@ namespace System;
 static class RecMinCompat
 {
 }
+
+// 012 RMFreeCore
+static class RMFreeCoreCompat
+{
+    extension(double)
+    {
+        public static bool IsFinite(double d) => !double.IsNaN(d) && !double.IsInfinity(d);
+    }
+    extension(float)
+    {
+        public static bool IsFinite(float f) => !float.IsNaN(f) && !float.IsInfinity(f);
+    }
+    extension(ArgumentNullException)
+    {
+        public static void ThrowIfNull([Diagnostics.CodeAnalysis.NotNull] object? argument,
+            [Runtime.CompilerServices.CallerArgumentExpression(nameof(argument))] string? paramName = null)
+        {
+            if (argument is null) throw new ArgumentNullException(paramName);
+        }
+    }
+    extension(ObjectDisposedException)
+    {
+        public static void ThrowIf([Diagnostics.CodeAnalysis.DoesNotReturnIf(true)] bool condition, object instance)
+        {
+            if (condition) throw new ObjectDisposedException(instance?.GetType().FullName);
+        }
+    }
+    extension(Environment)
+    {
+        public static long TickCount64 => Diagnostics.Stopwatch.GetTimestamp() / (Diagnostics.Stopwatch.Frequency / 1000);
+    }
+    extension(IO.Path)
+    {
+        public static bool IsPathFullyQualified(string path) =>
+            path.Length >= 3 && path[1] == ':' && (path[2] == '\\' || path[2] == '/') ||
+            path.StartsWith(@"\\", StringComparison.Ordinal) || path.StartsWith("/", StringComparison.Ordinal);
+
+        public static string GetFullPath(string path, string basePath) =>
+            IO.Path.GetFullPath(IO.Path.IsPathRooted(path) ? path : IO.Path.Combine(basePath, path));
+    }
+    extension(string)
+    {
+        public static string Create(IFormatProvider? provider, FormattableString text) => text.ToString(provider);
+    }
+    extension(string text)
+    {
+        public string Replace(string oldValue, string? newValue, StringComparison comparison)
+        {
+            Text.StringBuilder result = new();
+            int start = 0, found;
+            while ((found = text.IndexOf(oldValue, start, comparison)) >= 0)
+            {
+                result.Append(text, start, found - start).Append(newValue);
+                start = found + oldValue.Length;
+            }
+            return result.Append(text, start, text.Length - start).ToString();
+        }
+    }
+    extension(Threading.ThreadPool)
+    {
+        public static int ThreadCount => Diagnostics.Process.GetCurrentProcess().Threads.Count;
+        public static long PendingWorkItemCount => -1; // unknown on net48
+        public static long CompletedWorkItemCount => -1; // unknown on net48
+    }
+}
+
+/// <summary>012: net48 providers return no DateOnly values; the type lets `typeof(DateOnly)` tests compile.</summary>
+readonly struct DateOnly;

@@ -24,7 +24,7 @@ public sealed class InterfaceSettings
     public int View3DBackgroundArgb { get; set; } = Color.FromArgb(230, 235, 240).ToArgb();
     public bool ShowActiveInTree { get; set; }
     public RasterTextureSourceAction RasterTextureAction { get; set; }
-        = RasterTextureSourceAction.HideRaster;
+        = RasterTextureSourceAction.Hide;
     public double DefaultNonGeoreferencedPixelSize { get; set; } = 1;
     public string CultureName { get; set; } = "es-ES";
 

@@ -1,5 +1,6 @@
 using System;
 using RMFreeCore.Data.Abstractions;
+using RMFreeCore.Data.Blocks.Access;
 using RMFreeCore.Data.Blocks.MySql;
 using RMFreeCore.Data.Blocks.PostgreSql;
 using RMFreeCore.Models;

@@ -154,7 +154,7 @@ public static class DatabaseNumericFormula
     public static bool IsNumeric(DbColumnInfo field)
     {
         DatabaseFieldKind kind = DatabaseFieldValue.Kind(field);
-        return kind is DatabaseFieldKind.Integer or DatabaseFieldKind.Decimal;
+        return kind is DatabaseFieldKind.Integer or DatabaseFieldKind.Number;
     }
 
     /// <summary>Engine-specific identifier quoting for normalized expressions.</summary>

@@ -12,7 +12,7 @@ public static class BlockReportIntegrationPolicy
     {
         // A valid licence is needed first, and a blank customer name is always refused.
         if (information is null || string.IsNullOrWhiteSpace(information.CustomerName) ||
-            PreviewLicensePolicy.Evaluate(information) != LicenseStatus.Valid)
+            PreviewLicensePolicy.Evaluate(information) != PreviewLicenseDecision.Allowed)
             return false;
         System.Text.StringBuilder normalized = new();
         // FormD decomposition followed by dropping nonspacing marks removes accents, so "Jané Doe"

@@ -277,7 +277,7 @@ public sealed class QuavaRexLicenseService
                 .ConfigureAwait(false);
             if (response.StatusCode is HttpStatusCode.MovedPermanently or
                 HttpStatusCode.Found or HttpStatusCode.SeeOther or
-                HttpStatusCode.TemporaryRedirect or HttpStatusCode.PermanentRedirect)
+                HttpStatusCode.TemporaryRedirect or (HttpStatusCode)308)
             {
                 Uri location = response.Headers.Location
                     ?? throw new HttpRequestException();
@@ -291,7 +291,7 @@ public sealed class QuavaRexLicenseService
             response.EnsureSuccessStatusCode();
             if (response.Content.Headers.ContentLength > 131_072)
                 throw new InvalidDataException();
-            await using Stream raw = await response.Content.ReadAsStreamAsync(cancellation)
+            using Stream raw = await response.Content.ReadAsStreamAsync(cancellation)
                 .ConfigureAwait(false);
             using MemoryStream content = new();
             byte[] buffer = new byte[4096];

@@ -38,3 +38,12 @@ public class TriangulationResult
     /// </summary>
     public List<(int A, int B, int C)> Triangles { get; set; } = new();
 }
+
+/// <summary>How the points and segments are meshed; only SurfaceConstrained keeps segments as edges.</summary>
+public enum TriangulationMode { PointCloud, SurfaceConstrained }
+
+/// <summary>A segment to triangulate (a break line of a surface).</summary>
+public readonly record struct TriSegment(TriPoint P0, TriPoint P1);
+
+/// <summary>Progress of a triangulation: stage name and items done of total (0 when unknown).</summary>
+public sealed record TriangulationProgress(string Stage, int Processed, int Total);

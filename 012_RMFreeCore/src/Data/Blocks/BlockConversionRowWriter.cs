@@ -41,7 +41,7 @@ internal sealed class BlockConversionRowWriter : IDisposable
         transaction = existingTransaction;
         ownsTransaction = existingTransaction == null;
         this.preserveStorageTypes = preserveStorageTypes;
-        var sqlite = kind is BlockDatabaseType.SQLite or BlockDatabaseType.SQLiteLegacy;
+        var sqlite = kind is BlockDatabaseType.SQLite;
         // A commit is a transaction boundary and must not wait for an
         // unrelated full-width parameter batch to become due.
         transactionSize = sqlite ? 1000 : 8192;
@@ -131,7 +131,7 @@ internal sealed class BlockConversionRowWriter : IDisposable
     private string Sql(int rows) => prefix + String.Join(",",
         Enumerable.Range(0, rows).Select(row => "(" + String.Join(",",
             Enumerable.Range(0, types.Length).Select(col =>
-                kind is BlockDatabaseType.SQLite or BlockDatabaseType.SQLiteLegacy
+                kind is BlockDatabaseType.SQLite
                     ? "?" : "@p" + (row * types.Length + col))) + ")"));
     private object Normalize(object value, int col)
     {

@@ -43,7 +43,7 @@ public sealed class BlockDatabaseConverter
         command is null || command is OleDbCommand ? default : cancellation.Register(() => { try { command.Cancel(); } catch { } });
     private static long CopyRows(IDataReader reader, DatabaseEngineBase output, DbBlkInfo info, DbColumnInfo[] columns, DbColumnInfo[] keys, long total, CancellationToken cancellation, IProgress<BlockDatabaseConversionProgress>? progress, HashSet<BlockDatabaseKey>? selected, FreeIndexPlan plan, long sourceTotal)
     {
-        bool free = info.TipoDb == BlockDatabaseType.MDBFREE; string[] output_names = [.. columns.Select(output.EscapeIdentifier), .. free ? ["[id]"] : Array.Empty<string>()];
+        bool free = info.TipoDb == BlockDatabaseType.MDBFREE; string[] output_names = [.. columns.Select(c => output.EscapeIdentifier(c.Name)), .. free ? new[] { "[id]" } : Array.Empty<string>()];
         int[] ordinals = [.. keys.Select(c => Array.IndexOf(columns, c))]; HashSet<BlockDatabaseKey>? remaining = selected is null ? null : new HashSet<BlockDatabaseKey>(selected);
         if (selected is not null && selected.Count == 0) return 0; long copied = 0, expected = 0; object[] values = new object[output_names.Length]; Stopwatch timer = Stopwatch.StartNew();
         using BlockConversionRowWriter transaction = new(output.WriteConnection, info.TipoDb, output.EscapeIdentifier(info.NombreTablaBlks), output_names, columns, [.. Enumerable.Range(0, output_names.Length).Select(i => free && ordinals.Contains(i) ? DbType.Int32 : i == columns.Length ? DbType.String : ParameterType(columns[i].DataType, info.TipoDb))], cancellation);

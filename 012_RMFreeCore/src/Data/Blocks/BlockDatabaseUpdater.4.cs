@@ -5,9 +5,7 @@ using System.Data.OleDb;
 using RMFreeCore.Data.Infrastructure;
 using RMFreeCore.Data.Infrastructure.Access;
 using RMFreeCore.Data.Infrastructure.MySql;
-using RMFreeCore.Data.Infrastructure.Oracle;
 using RMFreeCore.Data.Infrastructure.PostgreSql;
-using RMFreeCore.Data.Infrastructure.TinyTds;
 using RMFreeCore.Models;
 namespace RMFreeCore.Data.Blocks;
 
@@ -68,15 +66,15 @@ public sealed partial class BlockDatabaseUpdater
         DbColumnInfo[] keys = [Field("idx"), Field("idy"), Field("idz")];
         if (keys.Any(c => c.IsReadOnly || c.IsAutoIncrement || (
             DatabaseFieldValue.Kind(c) != DatabaseFieldKind.Integer
-            && DatabaseFieldValue.Kind(c) != DatabaseFieldKind.Decimal))) throw new ArgumentException("InvalidKeyFields");
+            && DatabaseFieldValue.Kind(c) != DatabaseFieldKind.Number))) throw new ArgumentException("InvalidKeyFields");
         DbColumnInfo[] selected = selectedFields.Select(Editable).ToArray();
         DbColumnInfo? id = legacy
             ? schema.SingleOrDefault(c => c.Name.Equals("id", StringComparison.OrdinalIgnoreCase))
             : null;
         if (legacy && (id == null || id.IsReadOnly || id.IsAutoIncrement || (
             DatabaseFieldValue.Kind(id) != DatabaseFieldKind.Integer
-            && DatabaseFieldValue.Kind(id) != DatabaseFieldKind.Decimal
-            && DatabaseFieldValue.Kind(id) != DatabaseFieldKind.String)))
+            && DatabaseFieldValue.Kind(id) != DatabaseFieldKind.Number
+            && DatabaseFieldValue.Kind(id) != DatabaseFieldKind.Text)))
             throw new ArgumentException("InvalidLegacyId");
         // When present, the legacy id always comes first among the data columns. The id check
         // below reads it as fieldValues[0].

@@ -1,14 +1,8 @@
 using System.Data;
 using System.Data.Common;
-using RMFreeCore.Data.Infrastructure.Export;
-using RMFreeCore.Data.Geology;
 using RMFreeCore.Data.Infrastructure;
-using RMFreeCore.Data.Reports;
 using RMFreeCore.Models;
-using GarmeRen.Mesh;
 using DalleTo;
-using DalleTo.Builders.TIN;
-using DalleTo.Models.TriangleModel;
 
 namespace RMFreeCore.Data.Blocks;
 
@@ -176,7 +170,7 @@ public sealed partial class BlockDatabaseUpdater
         if (IsRecMinFree(context)) foreach (var item in assignments) if (!snapshot.Rows.ContainsKey(item.Key)) RecMinFreeId(item.Key);
         switch (context.DatabaseInfo.TipoDb)
         {
-            case BlockDatabaseType.DBase: case BlockDatabaseType.Access:
+            case BlockDatabaseType.DBase: case BlockDatabaseType.MDB: case BlockDatabaseType.MDBFREE:
                 if (ajq is null)
                 {
                     BlockMiningWriteResult result = null;

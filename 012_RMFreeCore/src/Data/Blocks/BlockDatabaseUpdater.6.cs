@@ -5,11 +5,8 @@ using System.IO;
 using System.Text;
 using System.Text.RegularExpressions;
 using RMFreeCore.Data.Infrastructure;
-using RMFreeCore.Data.Infrastructure.Excel;
 using RMFreeCore.Data.Infrastructure.MySql;
-using RMFreeCore.Data.Infrastructure.Oracle;
 using RMFreeCore.Data.Infrastructure.PostgreSql;
-using RMFreeCore.Data.Infrastructure.Sqlite;
 using RMFreeCore.Models;
 
 namespace RMFreeCore.Data.Blocks;
@@ -303,7 +300,7 @@ public sealed partial class BlockDatabaseUpdater
 
         // Access databases with expected rows are written through a calculation copy, which is
         // supported only on Windows.
-        if (expectedRows != null && context.DatabaseInfo.TipoDb is BlockDatabaseType.AccessBackup or BlockDatabaseType.AccessCalculation)
+        if (expectedRows != null && context.DatabaseInfo.TipoDb is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE)
         {
             if (!OperatingSystem.IsWindows()) throw new PlatformNotSupportedException("Access calculation saving requires Windows.");
             return WriteAccessCalculationCopy(context, rows, field, expectedRows, cancellation, progress);
@@ -459,7 +456,7 @@ public sealed partial class BlockDatabaseUpdater
         }
         // Expressions are allowed only for number and logical fields; text and date fields can
         // only take a fixed value.
-        if (DatabaseFieldValue.Kind(field) is not DatabaseFieldKind.Number and not DatabaseFieldKind.Logical)
+        if (DatabaseFieldValue.Kind(field) is not DatabaseFieldKind.Number and not DatabaseFieldKind.Boolean)
         {
             throw new ArgumentException("InvalidFieldValue");
         }

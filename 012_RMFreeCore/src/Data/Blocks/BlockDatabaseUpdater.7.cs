@@ -215,7 +215,7 @@ namespace RMFreeCore.Data.Blocks
                 return false;
             return info.TipoDb switch
             {
-                BlockDatabaseType.Access => !string.IsNullOrWhiteSpace(info.NombreDbBlks),
+                BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE => !string.IsNullOrWhiteSpace(info.NombreDbBlks),
                 BlockDatabaseType.MySql or BlockDatabaseType.PostgreSql =>
                     !string.IsNullOrWhiteSpace(info.GeodataDb) &&
                     !string.IsNullOrWhiteSpace(info.Conexion?.Host),

@@ -19,7 +19,6 @@ using Npgsql;
 using NpgsqlTypes;
 using System.Threading;
 using System.Security.Cryptography;
-using MIConvexHull;
 using MySqlConnector;
 using System.Linq.Expressions;
 

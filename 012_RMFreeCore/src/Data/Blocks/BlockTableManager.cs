@@ -163,7 +163,7 @@ public sealed class BlockTableManager
         else result = BlockDatabaseConverter.CreateEmpty(plan, destination, token);
         return result!;
     }
-    internal static bool Access(BlockDatabaseType t) => t is BlockDatabaseType.MDBOLE or BlockDatabaseType.ACCDB;
+    internal static bool Access(BlockDatabaseType t) => t is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE;
     internal static bool Pg(BlockDatabaseType t) => t == BlockDatabaseType.PostgreSql;
     private static string Catalog(DbBlkInfo info) => info.TipoDb == BlockDatabaseType.MDBFREE ? "indice" : "_blks_index";
     private static string CatalogKey(DbBlkInfo info) => info.TipoDb == BlockDatabaseType.MDBFREE ? "id" : "name_table";
@@ -172,7 +172,7 @@ public sealed class BlockTableManager
     /// in case or accents matches no catalog row.
     /// </summary>
     internal static string Match(IDatabaseEngine e, BlockDatabaseType type, string column, string parameter) => (type is BlockDatabaseType.MySql or BlockDatabaseType.MariaDb ? "BINARY " : "") + e.EscapeIdentifier(column) + "=" + (type is BlockDatabaseType.MySql or BlockDatabaseType.MariaDb ? "BINARY " : "") + e.ParameterPlaceholder(parameter);
-    private static DataTable MetadataRows(IDatabaseEngine engine, DbBlkInfo info) => engine.ExecuteQuery("SELECT * FROM " + engine.EscapeIdentifier(Catalog(info)) + " WHERE " + Match(engine, info.TipoDb, CatalogKey(info), "@table"), [engine.CreateParameter("@table", info.NombreTablaBlks)]);
+    internal static DataTable MetadataRows(IDatabaseEngine engine, DbBlkInfo info) => engine.ExecuteQuery("SELECT * FROM " + engine.EscapeIdentifier(Catalog(info)) + " WHERE " + Match(engine, info.TipoDb, CatalogKey(info), "@table"), [engine.CreateParameter("@table", info.NombreTablaBlks)]);
     public BlockTableSnapshot Read(DbBlkInfo info, CancellationToken token = default)
     {
         token.ThrowIfCancellationRequested(); BlockTableSnapshot? result = null;

@@ -31,7 +31,7 @@ namespace RMFreeCore.Data.Blocks
             // Only real and integer columns can be compared, because Verify compares values as
             // doubles.
             if (Fields.Any(f => DatabaseFieldValue.Kind(f) is not
-                (DatabaseFieldKind.Real or DatabaseFieldKind.Integer)))
+                (DatabaseFieldKind.Number or DatabaseFieldKind.Integer)))
             {
                 throw new ArgumentException("InvalidFieldValue");
             }

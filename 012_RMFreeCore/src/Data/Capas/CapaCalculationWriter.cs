@@ -31,7 +31,7 @@ public static class CapaCalculationWriter
         return name;
     }
 
-    private static bool IsAccess(BlockDatabaseType t) => t is BlockDatabaseType.Access2007 or BlockDatabaseType.Access97;
+    private static bool IsAccess(BlockDatabaseType t) => t is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE;
 
     public static Saved Save(IDatabaseEngine engine, BlockDatabaseType type, string name,
         Func<int, int, Payload> build, CancellationToken token = default)

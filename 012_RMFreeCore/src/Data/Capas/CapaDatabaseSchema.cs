@@ -24,9 +24,9 @@ public static class CapaDatabaseSchema
         new("IDCALCULOS", [new("ID","identity",0,false,true),new("IDNOMBRE","short"),new("NOMBRE","text",50),new("CORTE","single"),new("POTMIN","single"),new("SOBRE","single"),new("ZONA","text",50),new("PLANO","text",50),new("DENSIDAD","single"),new("ESTERIL","single"),new("NUMCORTE","short"),new("DILUCION","single"),new("DIST_CAT1","single"),new("DIST_CAT2","single"),new("DIST_CAT3","single"),new("DIST_CAT4","single"),new("ORIGEN_X","single"),new("ORIGEN_Y","single")], ["ID","NOMBRE"])
     ];
 
-    private static bool Access(BlockDatabaseType type) => type is BlockDatabaseType.MDB or BlockDatabaseType.ACCDB;
+    private static bool Access(BlockDatabaseType type) => type is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE;
     private static void ValidateType(BlockDatabaseType type)
-    { if (!Access(type) && type is not (BlockDatabaseType.MySQL or BlockDatabaseType.MariaDB or BlockDatabaseType.PostgreSql)) throw new ArgumentException("NpsUnsupportedEngine"); }
+    { if (!Access(type) && type is not (BlockDatabaseType.MySql or BlockDatabaseType.MariaDb or BlockDatabaseType.PostgreSql)) throw new ArgumentException("NpsUnsupportedEngine"); }
     /// <summary>
     /// Server engines get lower-case identifiers, so a quoted name matches what an unquoted name
     /// would resolve to. Access keeps the declared case.

@@ -1,8 +1,4 @@
 using System.Data.Common;
-using RMFreeCore.Data.Factory.Dtos;
-using RMFreeCore.Data.File;
-using RMFreeCore.Data.Models;
-using RMFreeCore.Data.PlainData;
 
 namespace RMFreeCore.Data.Factory;
 

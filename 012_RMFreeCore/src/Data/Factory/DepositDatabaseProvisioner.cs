@@ -429,10 +429,10 @@ public static class DepositDatabaseProvisioner
                 Username = c.User, Password = c.Password, Database = string.IsNullOrWhiteSpace(c.Database) ? "postgres" : c.Database, Timeout = 10, Pooling = false }.ConnectionString)
             : new MySqlConnector.MySqlConnection(new MySqlConnector.MySqlConnectionStringBuilder { Server = c.Host, Port = string.IsNullOrWhiteSpace(c.Port) ? 3306u : uint.Parse(c.Port, System.Globalization.CultureInfo.InvariantCulture),
                 UserID = c.User, Password = c.Password, ConnectionTimeout = 10, Pooling = false }.ConnectionString);
-        await using (admin)
+        using (admin)
         {
             admin.OpenAsync(token).GetAwaiter().GetResult();
-            await using var cmd = admin.CreateCommand();
+            using var cmd = admin.CreateCommand();
             cmd.CommandTimeout = 60;
             cmd.CommandText = p.TipoBd == BlockDatabaseType.PostgreSql ? "SELECT COUNT(*) FROM pg_database WHERE datname=@name" : "SELECT COUNT(*) FROM information_schema.SCHEMATA WHERE SCHEMA_NAME=@name";
             var param = cmd.CreateParameter(); param.ParameterName = "@name"; param.Value = p.BdGeodata; cmd.Parameters.Add(param);

@@ -133,7 +133,7 @@ public static class GradeControlService
                 Bind(query.Section) + " AND " + SColumn("seleccion") + " = " + Bind(query.Selection) + ")");
         }
 
-        bool access = kind is BlockDatabaseType.OleDbAccess or BlockDatabaseType.AceOleDb;
+        bool access = kind is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE;
         if (!string.IsNullOrWhiteSpace(query.Search))
         {
             string value = Bind(query.Search.Trim());

@@ -46,7 +46,7 @@ public static class SondeoCatalogService
         if (kind == SondeoCatalogKind.Elements) { editable = new[] { definition.Name, "descripcion", "unidad", "colores" }; }
         // The key is always kept. Other columns are kept only if they are in the editable list,
         // writable and of a supported kind.
-        snapshot.Fields = schema.Where(c => c.Name.Equals(snapshot.Key, StringComparison.OrdinalIgnoreCase) || (editable.Contains(c.Name, StringComparer.OrdinalIgnoreCase) && !c.IsAutoIncrement && !c.IsReadOnly && DatabaseFieldValue.Kind(c) != DatabaseFieldValue.DbFieldKind.Unsupported)).ToList();
+        snapshot.Fields = schema.Where(c => c.Name.Equals(snapshot.Key, StringComparison.OrdinalIgnoreCase) || (editable.Contains(c.Name, StringComparer.OrdinalIgnoreCase) && !c.IsAutoIncrement && !c.IsReadOnly && DatabaseFieldValue.Kind(c) != DatabaseFieldKind.Unsupported)).ToList();
         if (!snapshot.Fields.Any(f => f.Name == snapshot.Name)) { throw new ArgumentException("ReadOnly"); }
         snapshot.Original = engine.ExecuteQuery("SELECT * FROM " + engine.EscapeIdentifier(table) + " ORDER BY " + engine.EscapeIdentifier(snapshot.Key));
         // The draft loses constraints, read-only flags, auto-increment and non-null rules so the

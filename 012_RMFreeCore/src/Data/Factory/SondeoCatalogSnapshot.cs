@@ -20,9 +20,9 @@ public sealed class SondeoCatalogSnapshot
     public Dictionary<int, bool> NumericElements { get; internal set; } = new();
     public List<DbColumnInfo> Fields { get; internal set; } = new();
     internal DataTable Original = new();
-    internal List<(string Table, DbColumnInfo Key)> References = new();
-    internal List<(string Name, DbColumnInfo Type)> SampleColumns = new();
-    internal List<(string Name, List<DbColumnInfo> Columns)> Profiles = new();
+    internal List<(string Table, DbColumnInfo Column)> References = new();
+    internal List<(string Table, DbColumnInfo Column)> SampleColumns = new();
+    internal List<(string Table, List<DbColumnInfo> Columns)> Profiles = new();
     internal HashSet<string> PreparedColumns = new(StringComparer.OrdinalIgnoreCase);
     internal int NextId;
 

@@ -1,5 +1,4 @@
 using RMFreeCore.Data.Infrastructure;
-using RMFreeCore.Data.Security;
 using RMFreeCore.Models;
 using System.Data;
 using System.Text.RegularExpressions;
@@ -128,7 +127,7 @@ public static class SondeoSampleControlService
             if(expected==null&&!prepared||!Same(expected,Read(engine,table)))throw new ArgumentException("Changed");
         }
         Check(s.BaseTable,s.BaseOriginal,s.PreparedBase);Check(s.ProfileTable,s.ProfileOriginal,s.PreparedProfile);
-        string num=type is BlockDatabaseType.Access or BlockDatabaseType.AccessLegacy?"LONG":"INTEGER",bit=type is BlockDatabaseType.Access or BlockDatabaseType.AccessLegacy?"YESNO":"BOOLEAN",text=type is BlockDatabaseType.Access or BlockDatabaseType.AccessLegacy?"TEXT(255)":"VARCHAR(255)";
+        string num=type is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE?"LONG":"INTEGER",bit=type is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE?"YESNO":"BOOLEAN",text=type is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE?"TEXT(255)":"VARCHAR(255)";
         var suffix=type is BlockDatabaseType.MySql or BlockDatabaseType.MariaDb?" ENGINE=InnoDB":"";
         string id(string name)=>engine.EscapeIdentifier(name);
         var attrs=$"{id("tabla")} {bit}, {id("calculo")} {bit}, {id("orden")} {num}, {id("decimales")} {num}, {id("colores")} {text}";

@@ -5,7 +5,6 @@ using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 using RMFreeCore.Common;
 using RMFreeCore.Data.Infrastructure;
-using RMFreeCore.Data.Infrastructure.Extensions;
 using RMFreeCore.IO.Xml;
 using RMFreeCore.Models;
 

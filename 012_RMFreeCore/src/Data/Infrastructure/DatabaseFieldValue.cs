@@ -1,4 +1,5 @@
 using System.Data;
+using System.Globalization;
 
 namespace RMFreeCore.Data.Infrastructure;
 
@@ -97,4 +98,43 @@ public static class DatabaseFieldValue
                         column.DataType == typeof(DateTimeOffset) ? DbType.DateTimeOffset :
                             throw new ArgumentException("UnsupportedField")
         };
+
+    /// <summary>
+    /// Reads text typed by the user as a value of the column's type and checks it with Validate;
+    /// isNull gives null. Text that does not parse throws ArgumentException("InvalidFieldValue").
+    /// </summary>
+    public static object? Parse(DbColumnInfo column, string text, bool isNull, CultureInfo culture)
+    {
+        object? value;
+        try
+        {
+            Type type = Nullable.GetUnderlyingType(column.DataType) ?? column.DataType;
+            value = isNull ? null : Kind(column) switch
+            {
+                DatabaseFieldKind.Integer or DatabaseFieldKind.Number => Number(text, type, culture),
+                DatabaseFieldKind.Text => type == typeof(char) ? char.Parse(text) : text,
+                DatabaseFieldKind.Boolean => text.Trim() switch { "1" => true, "0" => false, var t => bool.Parse(t) },
+                DatabaseFieldKind.DateTime => type == typeof(DateTimeOffset)
+                    ? DateTimeOffset.Parse(text, culture) : DateTime.Parse(text, culture),
+                DatabaseFieldKind.Unique => Guid.Parse(text.Trim()),
+                DatabaseFieldKind.Duration => TimeSpan.Parse(text.Trim(), culture),
+                _ => throw new ArgumentException("UnsupportedField")
+            };
+        }
+        catch (Exception ex) when (ex is FormatException or OverflowException or InvalidCastException)
+        {
+            throw new ArgumentException("InvalidFieldValue", ex);
+        }
+        Validate(column, value);
+        return value;
+    }
+
+    private static object Number(string text, Type type, CultureInfo culture)
+    {
+        if (type == typeof(double) || type == typeof(float))
+            return Convert.ChangeType(double.Parse(text.Trim(), NumberStyles.Float | NumberStyles.AllowThousands, culture), type, culture);
+        decimal number = decimal.Parse(text.Trim(), NumberStyles.Number | NumberStyles.AllowExponent, culture);
+        if (type != typeof(decimal) && number != decimal.Truncate(number)) throw new FormatException();
+        return Convert.ChangeType(number, type, culture);
+    }
 }

@@ -23,26 +23,19 @@ public interface IDatabaseEngine : IDisposable
     /// <summary>
     /// Default number of keys per batched statement.
     /// </summary>
-    int KeyBatchSize => 512;
+    int KeyBatchSize { get; }
     /// <summary>
     /// Default leaves the parameter name unchanged as the placeholder in SQL text.
     /// </summary>
-    string ParameterPlaceholder(string name) => name;
+    string ParameterPlaceholder(string name);
     /// <summary>
     /// Engines without transactional writes throw instead.
     /// </summary>
-    DatabaseWriteTransaction BeginWriteTransaction(string tableName) =>
-        throw new NotSupportedException(
-            "Transactional writes are not supported by this engine.");
+    DatabaseWriteTransaction BeginWriteTransaction(string tableName);
 
     /// <summary>
     /// Sets DbType from the column type; providers override for date and time columns.
     /// </summary>
     IDataParameter CreateFieldParameter(string name, DbColumnInfo column,
-        object? value)
-    {
-        var parameter = CreateParameter(name, value);
-        parameter.DbType = DatabaseFieldValue.ParameterType(column);
-        return parameter;
-    }
+        object? value);
 }

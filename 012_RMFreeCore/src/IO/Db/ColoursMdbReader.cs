@@ -1,5 +1,6 @@
 using System.Data.OleDb;
 using System.Drawing;
+using RMFreeCore.IO.Xml;
 
 namespace RMFreeCore.IO.Db;
 

@@ -93,7 +93,7 @@ public sealed class DatabaseConnectionsCatalog
  {
   Validate(c);
   // Pooling is off so every test opens a fresh physical connection.
-  await using var connection=c.Tipo.Equals("PostgreSQL",StringComparison.OrdinalIgnoreCase)
+  using var connection=c.Tipo.Equals("PostgreSQL",StringComparison.OrdinalIgnoreCase)
    ? (DbConnection)new NpgsqlConnection(new NpgsqlConnectionStringBuilder{Host=c.Host,Port=int.Parse(c.Port),Username=c.User,Password=c.Password,Database=string.IsNullOrWhiteSpace(c.Database)?"postgres":c.Database,Timeout=8,Pooling=false}.ConnectionString)
    : new MySqlConnection(new MySqlConnectionStringBuilder{Server=c.Host,Port=uint.Parse(c.Port),UserID=c.User,Password=c.Password,Database=c.Database,ConnectionTimeout=8,Pooling=false}.ConnectionString);
   await connection.OpenAsync(cancellation).ConfigureAwait(false);

@@ -194,3 +194,6 @@ public sealed class RecMinProCatalog
         return catalog;
     }
 }
+
+/// <summary>How a project of another catalogue stands against the destination catalogue.</summary>
+public enum ProDepositState { Pending, Rename, AlreadyPresent, MissingConnection, InvalidEntry }

@@ -88,6 +88,16 @@ public static class MinetrackJson
             ? (int)number : null;
     }
 
+    /// <summary>
+    /// Fills a lookup table (machines, unload points, materials, operators, statuses) from the rows
+    /// of a catalogue answer; rows without a whole id are skipped and a later row wins.
+    /// </summary>
+    public static void ApplyNames(Dictionary<int, string> target, JsonElement element)
+    {
+        foreach (var row in Rows(element))
+            if (Integer(row, "id") is { } id) target[id] = Text(row, "name", "nombre", "description");
+    }
+
     public static IEnumerable<JsonElement> Rows(JsonElement element)
     {
         if (element.ValueKind == JsonValueKind.Array) return element.EnumerateArray().ToArray();

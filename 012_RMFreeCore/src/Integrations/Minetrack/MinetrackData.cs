@@ -31,6 +31,15 @@ namespace RMFreeCore.Integrations.Minetrack
 
     public sealed class MinetrackCatalog
     {
+        /// <summary>The catalogue LoadCatalogAsync returns: machines by name, unload points as areas, materials.</summary>
+        public MinetrackCatalog(IEnumerable<KeyValuePair<int, string>> machines,
+            IEnumerable<KeyValuePair<int, string>> unloadPoints, IEnumerable<KeyValuePair<int, string>> materials)
+        {
+            foreach (var machine in machines) Machines[machine.Key] = new MinetrackMachine(machine.Key, machine.Value, machine.Value, 0, "");
+            foreach (var point in unloadPoints) Areas[point.Key] = point.Value;
+            foreach (var material in materials) Materials[material.Key] = material.Value;
+        }
+
         public Dictionary<int, MinetrackMachine> Machines { get; } = new Dictionary<int, MinetrackMachine>();
         public Dictionary<int, string> Types { get; } = new Dictionary<int, string>();
         public Dictionary<int, string> Areas { get; } = new Dictionary<int, string>();
@@ -47,6 +56,12 @@ namespace RMFreeCore.Integrations.Minetrack
         private readonly object gate = new object();
         private readonly Dictionary<int, MinetrackPosition> positions = new Dictionary<int, MinetrackPosition>();
         private readonly Dictionary<int, List<MinetrackPosition>> trails = new Dictionary<int, List<MinetrackPosition>>();
+        /// <summary>Lookup tables by id, filled by MinetrackClient.LoadCatalogAsync.</summary>
+        public Dictionary<int, string> Names { get; } = new();
+        public Dictionary<int, string> UnloadPoints { get; } = new();
+        public Dictionary<int, string> Materials { get; } = new();
+        public Dictionary<int, string> Operators { get; } = new();
+        public Dictionary<int, string> MachineryStatuses { get; } = new();
 
         public void Clear()
         {

@@ -1,0 +1,10 @@
+namespace RMFreeCore.Data.Factory;
+
+/// <summary>Kind of a drill-hole table set: samples (assays), lithology, or an element profile.</summary>
+public enum SondeoTableSetKind { Samples, Lithology, Profile }
+
+/// <summary>Drill-hole catalogue tables (SondeoCatalogService.Definition).</summary>
+public enum SondeoCatalogKind { Sectors, Groups, Zones, Lithologies, Elements }
+
+/// <summary>Sort axes of a grade-control read: its first two letters (East, North, Z).</summary>
+public enum GradeControlOrder { EN, EZ, NE, NZ, ZE, ZN }
