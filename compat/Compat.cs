@@ -46,32 +46,9 @@ static class GarmeRenCompat
     }
 }
 
-// 012 RMFreeCore
+// 012 RMFreeCore (double/float.IsFinite: see 004 above)
 static class RMFreeCoreCompat
 {
-    extension(double)
-    {
-        public static bool IsFinite(double d) => !double.IsNaN(d) && !double.IsInfinity(d);
-    }
-    extension(float)
-    {
-        public static bool IsFinite(float f) => !float.IsNaN(f) && !float.IsInfinity(f);
-    }
-    extension(ArgumentNullException)
-    {
-        public static void ThrowIfNull([Diagnostics.CodeAnalysis.NotNull] object? argument,
-            [Runtime.CompilerServices.CallerArgumentExpression(nameof(argument))] string? paramName = null)
-        {
-            if (argument is null) throw new ArgumentNullException(paramName);
-        }
-    }
-    extension(ObjectDisposedException)
-    {
-        public static void ThrowIf([Diagnostics.CodeAnalysis.DoesNotReturnIf(true)] bool condition, object instance)
-        {
-            if (condition) throw new ObjectDisposedException(instance?.GetType().FullName);
-        }
-    }
     extension(Environment)
     {
         public static long TickCount64 => Diagnostics.Stopwatch.GetTimestamp() / (Diagnostics.Stopwatch.Frequency / 1000);
