@@ -20,7 +20,7 @@ public sealed record BlockDatabaseSqlResult(long Matched, int Affected);
 public sealed record BlockMiningBounds(BlockDatabaseKey Minimum, BlockDatabaseKey Maximum);
 
 /// <summary>The rows of a key range with every column, as read before mining.</summary>
-public sealed record BlockMiningSnapshot(BlockDataSourceContext Context, DbColumnInfo[] Columns,
+public sealed record BlockMiningSnapshot(BlockDataSourceContext Context, DbColumnInfo[] Fields,
     Dictionary<BlockDatabaseKey, Dictionary<string, object?>> Rows);
 
 /// <summary>Stope number, grade and tonnes to write to one block.</summary>

@@ -37,8 +37,8 @@ public sealed class BlockMiningNodePlan
     public Point3D Center(BlockDatabaseKey k) => new(OriginX + k.X * SizeX, OriginY + k.Y * SizeY, OriginZ + k.Z * SizeZ);
 
     public static BlockFieldType FieldType(Type t) => t == typeof(string) || t == typeof(char) || t == typeof(byte[]) || t == typeof(Guid)
-        ? BlockFieldType.Text : t == typeof(bool) ? BlockFieldType.Bool : t == typeof(DateTime) ? BlockFieldType.DateTime :
-        t == typeof(float) ? BlockFieldType.Float : t == typeof(double) || t == typeof(decimal) ? BlockFieldType.Double : BlockFieldType.Int;
+        ? BlockFieldType.String : t == typeof(bool) ? BlockFieldType.Boolean : t == typeof(DateTime) ? BlockFieldType.Date :
+        t == typeof(float) ? BlockFieldType.Single : t == typeof(double) || t == typeof(decimal) ? BlockFieldType.Double : BlockFieldType.Integer;
 
     public static BlockMiningNodePlan Create(BlockGroup source, IReadOnlyList<BlockEntity> blocks, BlockMiningSnapshot? database = null)
     {
@@ -200,11 +200,11 @@ public sealed class BlockMiningNodePlan
             {
                 // A new destination field defaults to Int and takes the next free index, which is
                 // why the length is recomputed after this step.
-                target = new() { Index = fields.Max(f => f.Index) + 1, Name = destination, DataType = BlockFieldType.Int };
+                target = new() { Index = fields.Max(f => f.Index) + 1, Name = destination, DataType = BlockFieldType.Integer };
                 fields.Add(target);
             }
             // Only text or numeric fields can hold a box number; bool and date fields are refused.
-            if (target.DataType is not (BlockFieldType.Text or BlockFieldType.Int or BlockFieldType.Float or BlockFieldType.Double)) throw new ArgumentException("MiningInvalidField");
+            if (target.DataType is not (BlockFieldType.String or BlockFieldType.Integer or BlockFieldType.Single or BlockFieldType.Double)) throw new ArgumentException("MiningInvalidField");
         }
         int length = fields.Max(f => f.Index) + 1;
         var available = Available.ToDictionary(Key);
@@ -243,7 +243,7 @@ public sealed class BlockMiningNodePlan
                 if (f.Name.Equals("idz", StringComparison.OrdinalIgnoreCase)) ((object[])block.Values)[f.Index] = key.Z;
             }
             block.Active = true;
-            if (target != null) ((object[])block.Values)[target.Index] = target.DataType == BlockFieldType.Text ? number.ToString(CultureInfo.InvariantCulture) : number;
+            if (target != null) ((object[])block.Values)[target.Index] = target.DataType == BlockFieldType.String ? number.ToString(CultureInfo.InvariantCulture) : number;
             RefreshGrade(ref block, Metadata);
             Output.Add(block);
             // Only boxes numbered above zero produce assignments; grouped blocks are output
