@@ -33,6 +33,36 @@ public static class CoreTestDatabases
         return new() { TipoDb = type, Conexion = connection, GeodataDb = connection.Database, NombreTablaBlks = table };
     }
 
+    /// <summary>
+    /// A new empty database on the test server, for jobs whose tables have fixed names; the
+    /// returned deposit points at it, and disposing the scope drops it.
+    /// </summary>
+    public sealed class Scratch : IDisposable
+    {
+        public Scratch(BlockDatabaseType type)
+        {
+            Type = type;
+            Connection = CoreTestDatabases.Connection(type);
+            string name = NewTable("recmin_t");
+            using (IDatabaseEngine server = DatabaseEngineFactory.Create(Blocks(type, "")))
+                server.ExecuteNonQuery("CREATE DATABASE " + name);
+            Connection.Database = name;
+        }
+
+        public BlockDatabaseType Type { get; }
+        public ConnectionInfo Connection { get; }
+        public DbBlkInfo Info => new() { TipoDb = Type, Conexion = Connection, GeodataDb = Connection.Database };
+        public IDatabaseEngine Open() => DatabaseEngineFactory.Create(Info);
+
+        public void Dispose()
+        {
+            if (Type == BlockDatabaseType.PostgreSql) Npgsql.NpgsqlConnection.ClearAllPools();
+            else MySqlConnection.ClearAllPools();
+            using IDatabaseEngine server = DatabaseEngineFactory.Create(Blocks(Type, ""));
+            server.ExecuteNonQuery("DROP DATABASE IF EXISTS " + Connection.Database);
+        }
+    }
+
     /// <summary>A fresh lower-case table name, dropped by the returned scope.</summary>
     public static string NewTable(string prefix) => prefix + "_" + Guid.NewGuid().ToString("N").Substring(0, 10);
 
