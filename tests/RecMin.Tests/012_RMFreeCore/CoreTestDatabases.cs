@@ -54,6 +54,19 @@ public static class CoreTestDatabases
         public DbBlkInfo Info => new() { TipoDb = Type, Conexion = Connection, GeodataDb = Connection.Database };
         public IDatabaseEngine Open() => DatabaseEngineFactory.Create(Info);
 
+        /// <summary>A deposit on this database, with its connection saved in a new catalogue folder.</summary>
+        public DepositInfo Deposit(out string appDataPath)
+        {
+            var storage = new RMFreeCore.Common.RecMinUserStorage(Path.Combine(Path.GetTempPath(), "recmin-tests", Guid.NewGuid().ToString("N")), new());
+            var catalog = new RMFreeCore.IO.Xml.DatabaseConnectionsCatalog(storage);
+            System.Data.DataRow row = catalog.Add();
+            row["NOMBRE"] = "test"; row["HOST"] = Connection.Host; row["PORT"] = Connection.Port; row["USER"] = Connection.User;
+            row["TIPO"] = Connection.Tipo; row[RMFreeCore.IO.Xml.DatabaseConnectionsCatalog.PasswordColumn] = Connection.Password;
+            catalog.Save();
+            appDataPath = catalog.DirectoryPath;
+            return new DepositInfo { Nombre = "Mina", TipoBd = Type, IdConnection = Convert.ToInt32(row["CODIGO"]), BdGeodata = Connection.Database };
+        }
+
         public void Dispose()
         {
             if (Type == BlockDatabaseType.PostgreSql) Npgsql.NpgsqlConnection.ClearAllPools();
