@@ -45,3 +45,48 @@ static class GarmeRenCompat
         }
     }
 }
+
+// 012 RMFreeCore (double/float.IsFinite: see 004 above)
+static class RMFreeCoreCompat
+{
+    extension(Environment)
+    {
+        public static long TickCount64 => Diagnostics.Stopwatch.GetTimestamp() / (Diagnostics.Stopwatch.Frequency / 1000);
+    }
+    extension(IO.Path)
+    {
+        public static bool IsPathFullyQualified(string path) =>
+            path.Length >= 3 && path[1] == ':' && (path[2] == '\\' || path[2] == '/') ||
+            path.StartsWith(@"\\", StringComparison.Ordinal) || path.StartsWith("/", StringComparison.Ordinal);
+
+        public static string GetFullPath(string path, string basePath) =>
+            IO.Path.GetFullPath(IO.Path.IsPathRooted(path) ? path : IO.Path.Combine(basePath, path));
+    }
+    extension(string)
+    {
+        public static string Create(IFormatProvider? provider, FormattableString text) => text.ToString(provider);
+    }
+    extension(string text)
+    {
+        public string Replace(string oldValue, string? newValue, StringComparison comparison)
+        {
+            Text.StringBuilder result = new();
+            int start = 0, found;
+            while ((found = text.IndexOf(oldValue, start, comparison)) >= 0)
+            {
+                result.Append(text, start, found - start).Append(newValue);
+                start = found + oldValue.Length;
+            }
+            return result.Append(text, start, text.Length - start).ToString();
+        }
+    }
+    extension(Threading.ThreadPool)
+    {
+        public static int ThreadCount => Diagnostics.Process.GetCurrentProcess().Threads.Count;
+        public static long PendingWorkItemCount => -1; // unknown on net48
+        public static long CompletedWorkItemCount => -1; // unknown on net48
+    }
+}
+
+/// <summary>012: net48 providers return no DateOnly values; the type lets `typeof(DateOnly)` tests compile.</summary>
+readonly struct DateOnly;
