@@ -72,3 +72,36 @@ public class GalvaRoLineTests
         Assert.Equal(new Point3D(10, 5, 0), path.Sample(0.25, true).Position);
     }
 }
+
+public class GalvaRoLinearWorkTests
+{
+    [Fact]
+    public void LinearGeometry_builds_a_descending_square_gallery_along_a_straight_leg()
+    {
+        var p = new LinearGeometryParameters { Section = LinearSectionKind.Square, Width = 4, Height = 4 };
+        var leg = LinearAlignmentSession.Extend(new AlignmentStation(new Point3D(0, 0, 100), 1, 0, 0), new Point3D(100, 0, 0), p);
+        var end = leg.Stations[^1].Point;
+        Assert.Equal(100, end.X, 6);
+        // 15 % down over 100 m.
+        Assert.Equal(85, end.Z, 6);
+        var result = LinearGeometryGenerator.Generate(leg.Stations, p);
+        Assert.Equal(-2, result.Vertices.Min(v => v.Y), 6);
+        Assert.Equal(2, result.Vertices.Max(v => v.Y), 6);
+        Assert.NotEmpty(result.Triangles);
+        Assert.NotEmpty(result.Axis);
+    }
+
+    [Fact]
+    public void LinearSectionFile_reads_a_lin_profile()
+    {
+        string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".lin");
+        File.WriteAllText(path, "RecMin,LIN,2,4,2,6\n0,0,0,FALSE\n0,0,0,0\n-2,0,0,0,3,0\n0,3,0,2,0,0\n");
+        try
+        {
+            var (points, closed) = LinearSectionFile.Read(path);
+            Assert.False(closed);
+            Assert.Equal([new SectionPoint(-2, 0), new SectionPoint(0, 3), new SectionPoint(2, 0)], points);
+        }
+        finally { File.Delete(path); }
+    }
+}
