@@ -62,3 +62,27 @@ public class GalvaRoDrillGridTests
         Assert.All(holes, h => Assert.Equal(-90, h.Inclination));
     }
 }
+
+public class GalvaRoPentahedralTests
+{
+    static BlockImportTable Table(string[] headers, params string[][] rows) => new() { Source = "test", Headers = headers, Rows = rows.ToList() };
+
+    [Fact]
+    public void PentahedralPreparation_triangulates_the_zone_midpoints_of_four_vertical_holes()
+    {
+        var names = new[] { "A", "B", "C", "D" };
+        var xy = new[] { (0, 0), (100, 0), (100, 100), (0, 100) };
+        var files = new List<SondeoImportFile>
+        {
+            SondeoTableImport.Analyze(SondeoImportKind.Collar, Table(["holeid", "x", "y", "z", "length"], names.Select((n, i) => new[] { n, xy[i].Item1.ToString(), xy[i].Item2.ToString(), "100", "50" }).ToArray())),
+            SondeoTableImport.Analyze(SondeoImportKind.Survey, Table(["holeid", "depth", "azimuth", "dip"], names.Select(n => new[] { n, "0", "0", "90" }).ToArray())),
+            SondeoTableImport.Analyze(SondeoImportKind.Zones, Table(["holeid", "from", "to", "zone"], names.Select(n => new[] { n, "10", "20", "Coal" }).ToArray())),
+        };
+        var holes = SondeoTableImport.Build(files, new SondeoImportSettings { DipConvention = SondeoDipConvention.PositiveDown }).Holes;
+        var surface = PentahedralPreparation.Generate(holes, "Coal", 0);
+        Assert.Equal(4, surface.MidpointCount);
+        Assert.Equal(2, surface.Faces.Length);
+        // The zone midpoints sit 15 m down the holes.
+        Assert.All(surface.Vertices, v => Assert.Equal(85, v.Z, 6));
+    }
+}
