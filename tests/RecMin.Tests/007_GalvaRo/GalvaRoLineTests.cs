@@ -105,3 +105,23 @@ public class GalvaRoLinearWorkTests
         finally { File.Delete(path); }
     }
 }
+
+public class GalvaRoSectionLoftTests
+{
+    static LoftSection Square(string name, double x) => new(name, Enumerable.Range(0, 4).Select(i =>
+    {
+        Point3D P(int k) => new(x, (k & 2) == 0 ? ((k & 1) == 0 ? 0 : 4) : ((k & 1) == 0 ? 4 : 0), (k & 2) == 0 ? 0 : 4);
+        return new LineSegment { StartPoint = P(i), EndPoint = P((i + 1) % 4) };
+    }).ToList());
+
+    [Fact]
+    public void SectionLoft_between_two_equal_square_sections_is_a_prism()
+    {
+        var sections = new[] { Square("S1", 0), Square("S2", 10) };
+        var profiles = SectionLoft.Inspect(sections);
+        Assert.All(profiles, p => Assert.True(p.Closed));
+        var result = SectionLoft.Generate(sections, new SectionLoftParameters());
+        Assert.Equal(160, result.Volume, 6);
+        Assert.Equal(["S1", "S2"], result.SectionNames);
+    }
+}
