@@ -16,9 +16,9 @@ internal static class VariableElevationOffsetEngine
         GenerationSide side,
         CancellationToken token)
     {
-        // +1 shifts to the right of the travel direction, -1 to the left; the same sign is passed
+        // +1 shifts to the left of the travel direction, -1 to the right; the same sign is passed
         // to Normal.
-        double direction = side == GenerationSide.Right ? 1 : -1;
+        double direction = side == GenerationSide.Left ? 1 : -1;
         var outerFlat = AccessRoadGeometry.Flatten(fans, input.IsClosed);
         var edges = new Edge[input.EdgeCount];
         for (int i = 0; i < edges.Length; ++i)
@@ -81,7 +81,7 @@ internal static class VariableElevationOffsetEngine
         CancellationToken token)
     {
         double vertical = parameters.VerticalDirection == VerticalDirection.Up ? 1 : -1;
-        double direction = side == GenerationSide.Right ? 1 : -1;
+        double direction = side == GenerationSide.Left ? 1 : -1;
         var flat = AccessRoadGeometry.Flatten(inner, input.IsClosed);
         var flatPoints = flat.Polyline.Vertices.ToList();
         var corners = flat.Corners;
@@ -326,7 +326,7 @@ internal static class VariableElevationOffsetEngine
         // side of it.
         var split = Split(input, elevation, token);
         double verticalDirection = vertical == VerticalDirection.Up ? 1 : -1;
-        double horizontalDirection = side == GenerationSide.Right ? 1 : -1;
+        double horizontalDirection = side == GenerationSide.Left ? 1 : -1;
         double faceSlope = Math.Tan(faceSlopeDegrees * Math.PI / 180);
         var edges = new Edge[split.EdgeCount];
         for (int i = 0; i < edges.Length; ++i)
