@@ -77,6 +77,7 @@ public class GalvaRoPentahedralTests
             SondeoTableImport.Analyze(SondeoImportKind.Collar, Table(["holeid", "x", "y", "z", "length"], names.Select((n, i) => new[] { n, xy[i].Item1.ToString(), xy[i].Item2.ToString(), "100", "50" }).ToArray())),
             SondeoTableImport.Analyze(SondeoImportKind.Survey, Table(["holeid", "depth", "azimuth", "dip"], names.Select(n => new[] { n, "0", "0", "90" }).ToArray())),
             SondeoTableImport.Analyze(SondeoImportKind.Zones, Table(["holeid", "from", "to", "zone"], names.Select(n => new[] { n, "10", "20", "Coal" }).ToArray())),
+            SondeoTableImport.Analyze(SondeoImportKind.Assays, Table(["holeid", "from", "to", "cu"], names.Select(n => new[] { n, "0", "50", "2" }).ToArray())),
         };
         var holes = SondeoTableImport.Build(files, new SondeoImportSettings { DipConvention = SondeoDipConvention.PositiveDown }).Holes;
         var surface = PentahedralPreparation.Generate(holes, "Coal", 0);
@@ -84,5 +85,11 @@ public class GalvaRoPentahedralTests
         Assert.Equal(2, surface.Faces.Length);
         // The zone midpoints sit 15 m down the holes.
         Assert.All(surface.Vertices, v => Assert.Equal(85, v.Z, 6));
+        var settings = new PentahedralCalculation.Parameters(1, 0, 0, 0, 2.5, 200, 2, 2, [new PentahedralCalculation.Category(200)]);
+        var prepared = PentahedralCalculation.Prepare(surface, holes, "Coal", [new PentahedralCalculation.GradeField("cu", 0)], settings);
+        Assert.Equal(4, prepared.Intersections.Length);
+        var result = PentahedralCalculation.Interpolate(prepared);
+        var vertices = result.Variants[0].Vertices;
+        Assert.All(vertices, v => { Assert.True(v.Calculated); Assert.Equal(10, v.Thickness, 6); Assert.Equal(2, v.Grades[0], 6); });
     }
 }
