@@ -34,6 +34,24 @@ public class GalvaRoBlockModelTests
     }
 
     [Fact]
+    public void BlockTableImport_takes_model_name_sizes_and_field_types_from_a_json_metadata_file()
+    {
+        string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".json");
+        File.WriteAllText(path, "{\"database\": {\"name\": \"Pit A\"}, \"SizeX\": 5, \"fields\": [{\"name\": \"code\", \"type\": \"string\", \"unit\": \"-\"}]}");
+        try
+        {
+            var table = BlockImportFile.FromRows("model.csv", [["x", "y", "z", "code"], ["1", "1", "1", "7"], ["6", "1", "1", "8"]]);
+            var analysis = BlockTableImport.Analyze(table, BlockImportMetadata.Json(path));
+            Assert.Equal("Pit A", analysis.Settings.Name);
+            Assert.Equal(5, analysis.Settings.Size[0]);
+            var code = analysis.Columns.Single(c => c.Name == "code");
+            Assert.Equal(BlockFieldType.String, code.Type);
+            Assert.Equal("-", code.Unit);
+        }
+        finally { File.Delete(path); }
+    }
+
+    [Fact]
     public void BlockImportFile_reads_an_xlsx_sheet_with_shared_strings()
     {
         string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".xlsx");
