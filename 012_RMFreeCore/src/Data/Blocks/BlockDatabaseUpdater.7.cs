@@ -201,7 +201,7 @@ namespace RMFreeCore.Data.Blocks
 
         public BlockDatabaseUpdater(Func<DbBlkInfo, IDatabaseEngine> engineFactory = null)
         {
-            ajq = engineFactory;
+            _connectionGuard = engineFactory;
         }
 
         /// <summary>
@@ -223,11 +223,11 @@ namespace RMFreeCore.Data.Blocks
             };
         }
 
-        private IDatabaseEngine Open(BlockDataSourceContext context)
+        private DatabaseEngineBase Open(BlockDataSourceContext context)
         {
             if (!HasSource(context)) throw new ArgumentException("NoDatabaseSource");
             // Without an injected factory, engines come from the default factory for each call.
-            return (ajq ?? (info => DatabaseEngineFactory.Create(info)))(context.DatabaseInfo);
+            return (DatabaseEngineBase)(_connectionGuard ?? (info => DatabaseEngineFactory.Create(info)))(context.DatabaseInfo);
         }
 
         public List<DbColumnInfo> ReadFields(BlockDataSourceContext context, CancellationToken cancellation = default)
