@@ -171,7 +171,7 @@ public sealed partial class BlockDatabaseUpdater
         switch (context.DatabaseInfo.TipoDb)
         {
             case BlockDatabaseType.DBase: case BlockDatabaseType.MDB: case BlockDatabaseType.MDBFREE:
-                if (ajq is null)
+                if (_connectionGuard is null)
                 {
                     BlockMiningWriteResult result = null;
                     BlockTableManager.AtomicAccess(context.DatabaseInfo, shadow => { var shadowContext = BlockTableDefinition.Copy(context); shadowContext.DatabaseInfo = shadow; result = SaveMiningCore(snapshot with { Context = shadowContext }, assignments, targetName, gradeName, weightName, token, progress); }, token);
