@@ -48,4 +48,25 @@ public class DrillholeTests
         Assert.Equal("GC-3", Assert.Single(last).Name);
         Assert.Throws<ArgumentException>(() => GradeControlService.Read(engine, type, new GradeControlQuery { LastCount = 0 }));
     }
+
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void NamedHoleSelectionsAreSavedRenamedAndChecked(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        using IDatabaseEngine engine = db.Open();
+        Holes(engine, (1, "S-1", 0, 0, 0, false, 0, 1), (2, "S-2", 0, 0, 0, false, 0, 1));
+        engine.ExecuteNonQuery($"CREATE TABLE {engine.EscapeIdentifier("secciones")} ({engine.EscapeIdentifier("seccion")} VARCHAR(20), {engine.EscapeIdentifier("idsondeo")} INTEGER, {engine.EscapeIdentifier("seleccion")} BOOLEAN)");
+        var source = new SondeoDataSourceContext();
+        Assert.Equal(2, SondeoNamedSelectionService.Save(engine, source, " Norte ", [1, 2, 2]));
+        Assert.Throws<ArgumentException>(() => SondeoNamedSelectionService.Save(engine, source, "NORTE", [1]));
+        Assert.Throws<ArgumentException>(() => SondeoNamedSelectionService.Save(engine, source, "Sur", [9]));
+        SondeoNamedSelectionService.Rename(engine, "norte", "Fase 1");
+        var entry = Assert.Single(SondeoNamedSelectionService.List(engine));
+        Assert.Equal(("Fase 1", 2), (entry.Name, entry.Count));
+
+        DepositInfo deposit = db.Deposit(out string appData);
+        SondeoSelectionsService.EnsureTableAndCleanup(deposit, appData);
+        Assert.True(engine.TableExists("SONDEO_SELECTIONS"));
+    }
 }
