@@ -15,7 +15,7 @@ namespace RMFreeCore.Data.Blocks;
 /// <param name="Expression">
 /// Expresión opcional a asignar al campo.
 /// </param>
-public sealed record BlockDatabaseFieldUpdate(DbColumnInfo Column, object? Value, string? Expression = null) { } // BlockDatabaseFieldUpdate
+public sealed record BlockDatabaseFieldUpdate(DbColumnInfo Column, object? Value, string? Expression = null) { public object? OldValue { get; init; } } // BlockDatabaseFieldUpdate
 
 /// <summary>
 /// Proporciona las claves (idx, idy, idz) de un bloque de BlockDatabase.

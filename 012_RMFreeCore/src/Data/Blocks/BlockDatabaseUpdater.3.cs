@@ -22,6 +22,11 @@ public sealed partial class BlockDatabaseUpdater
         bool legacy = legacyId != null;
         Stopwatch reportTimer = Stopwatch.StartNew();
         int current = 0, inserted = 0, updated = 0;
+        void Report(string stage, int processed, int percent)
+        {
+            detailed?.Report(new BlockDatabaseInsertProgress(stage, processed, rows.Count, inserted, updated));
+            progress?.Report(percent);
+        }
         if (legacy)
         {
             Report("CheckingIds", 0, 0);
@@ -70,6 +75,14 @@ public sealed partial class BlockDatabaseUpdater
         string quotedStaging = Quote(stagingTable); string s = "[rm_s]";
         string from = $"{quotedStaging} AS {s} INNER JOIN {destinationTable} ON {Join()}";
         string flag = s + "." + Quote(action); string cb = s + "." + Quote(batch);
+        // Staged rows pair with destination rows by the legacy id when there is one, else by X, Y, Z.
+        string PairSql(DbColumnInfo key) => Column(destinationTable, key) + " = " + Column(s, key);
+        string Join() => legacy ? PairSql(legacyId!) : string.Join(" AND ", keys.Select(PairSql));
+        string Sel(DbColumnInfo column) => Column(s, column);
+        string SelSql(DbColumnInfo column) => Column(s, column);
+        string SetSql(DbColumnInfo column) => Column(destinationTable, column) + " = " + Column(s, column);
+        string DataEqualSql(DbColumnInfo column) => "(" + Column(destinationTable, column) + " = " + Column(s, column) +
+            " OR (" + Column(destinationTable, column) + " IS NULL AND " + Column(s, column) + " IS NULL))";
         OleDbConnection? local = null;
         try
         {
@@ -154,6 +167,10 @@ public sealed partial class BlockDatabaseUpdater
             target.Begin(); bool committing = false;
             try
             {
+                int Execute(string sql) => target.Execute(sql, cancellation);
+                int Count(string where) => Convert.ToInt32(target.First($"SELECT COUNT(*) FROM {quotedStaging} AS {s} WHERE {where}", cancellation)![0], CultureInfo.InvariantCulture);
+                // Marks staged rows that have a destination row (and meet the condition) with an action.
+                void Classify(int value, string? where) => Execute($"UPDATE {from} SET {flag} = {value}" + (where is null ? "" : " WHERE " + where));
                 // This is ceiling division. For example, 12001 rows make 3 packages.
                 int totalPackages = (rows.Count + 5000 - 1) / 5000;
                 Report("Comparing", current, 70);

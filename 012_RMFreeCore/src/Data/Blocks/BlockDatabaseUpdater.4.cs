@@ -58,6 +58,15 @@ public sealed partial class BlockDatabaseUpdater
 
         using DatabaseEngineBase engine = Open(context);
         IReadOnlyList<DbColumnInfo> schema = engine.GetTableSchema(context.DatabaseInfo.NombreTablaBlks);
+        DbColumnInfo Field(string name) => schema.GetColumn(name) ?? throw new ArgumentException("InvalidKeyFields");
+        // A selected field must still exist with the same definition and be insertable.
+        DbColumnInfo Editable(DbColumnInfo selected)
+        {
+            DbColumnInfo current = schema.GetColumn(selected.Name) ?? throw new ArgumentException("FieldChanged");
+            if (!SameField(current, selected)) throw new ArgumentException("FieldChanged");
+            if (!CanInsertField(context, current)) throw new ArgumentException("ReadOnlyField");
+            return current;
+        }
         string scope = PostgreSqlSqlNames.Prepare(
             engine,
             context.DatabaseInfo.NombreTablaBlks,
@@ -84,6 +93,18 @@ public sealed partial class BlockDatabaseUpdater
         DbColumnInfo[] columns = keys.Concat(dataColumns).ToArray();
         string table = engine.EscapeIdentifier(context.DatabaseInfo.NombreTablaBlks);
         string[] keyNames = keys.Select(c => c.Name).ToArray();
+        // Parameters for the columns in order: key columns are @k0..@k2, the others @p0, @p1, ...
+        void Command(DatabaseWriteCommand command, DbColumnInfo[] bound)
+        {
+            int data = 0;
+            foreach (DbColumnInfo column in bound)
+            {
+                int key = Array.IndexOf(keys, column);
+                command.Parameters.Add(engine.CreateFieldParameter(key >= 0 ? "@k" + key : "@p" + data++, column, null));
+            }
+        }
+        string Parameters(DatabaseWriteCommand command) =>
+            string.Join(", ", command.Parameters.Cast<IDataParameter>().Select(p => engine.ParameterPlaceholder(p.ParameterName)));
 
         // Large Access imports try the staged path first. A null result falls through to the
         // generic paths below.
@@ -99,7 +120,7 @@ public sealed partial class BlockDatabaseUpdater
             return InsertServerStaged(engine, context, values, rows.Count - values.Count, keys, dataColumns,
                 overwrite, scope, cancellation, progress, detailedProgress);
 
-        using DatabaseWrite transaction = engine.BeginWriteTransaction(context.DatabaseInfo.NombreTablaBlks);
+        using DatabaseWriteTransaction transaction = engine.BeginWriteTransaction(context.DatabaseInfo.NombreTablaBlks);
         bool committing = false;
         try
         {
@@ -112,9 +133,9 @@ public sealed partial class BlockDatabaseUpdater
             // the WHERE clause. Bind is called in this same order below.
             Command(update, dataColumns.Concat(keys).ToArray());
             IEnumerable<string> setClauses = dataColumns.Select((c, i) =>
-                $"{engine.EscapeIdentifier(c.Name)} = {engine.FormatParameterName("p" + i)}");
+                $"{engine.EscapeIdentifier(c.Name)} = {engine.ParameterPlaceholder("@p" + i)}");
             string where = string.Join(" AND ", keyNames.Select((n, i) =>
-                $"{engine.EscapeIdentifier(n)} = {engine.FormatParameterName($"k{i}")}"));
+                $"{engine.EscapeIdentifier(n)} = {engine.ParameterPlaceholder($"@k{i}")}"));
             if (!string.IsNullOrWhiteSpace(scope)) where += " AND (" + scope + ")";
             update.CommandText = $"UPDATE {table} SET {string.Join(", ", setClauses)} WHERE {where}";
 

@@ -11,7 +11,7 @@ public sealed partial class BlockDatabaseUpdater
     private static BlockDatabaseInsertResult InsertServerStaged(DatabaseEngineBase engine, BlockDataSourceContext context, Dictionary<BlockDatabaseKey, BlockDatabaseInsertRow> rows, int repeated,
         DbColumnInfo[] keyFields, DbColumnInfo[] fields, bool overwrite, string filter, CancellationToken token, IProgress<int> progress, IProgress<BlockDatabaseInsertProgress> detailed)
     {
-        object[] ValuesOf(BlockDatabaseKey key) => rows[key].Values.ToArray();
+        object?[] ValuesOf(BlockDatabaseKey key) => fields.Select(f => ConvertFor(f, Value(rows[key], f.Name), key)).ToArray();
 
         using var stage = new ServerWriteStage(engine, context, fields);
         stage.LoadKeys(rows.Keys, token, value => detailed?.Report(new BlockDatabaseInsertProgress("StagingTargets", value, 0, 0)));
@@ -61,7 +61,7 @@ public sealed partial class BlockDatabaseUpdater
                 token.ThrowIfCancellationRequested();
                 var values = new[] { key.X, key.Y, key.Z };
                 for (var i = 0; i < 3; i++)
-                    if (Convert.ToDecimal(BlockDatabaseRow.Number(keyFields[i], values[i])) != values[i])
+                    if (Convert.ToDecimal(ConvertFor(keyFields[i], values[i], key)) != values[i])
                         throw new ArgumentException("InvalidKeyFields");
             }
             var inserted = 0;
@@ -72,7 +72,7 @@ public sealed partial class BlockDatabaseUpdater
                 using (var action = transaction.CreateCommand(token))
                 {
                     action.CommandTimeout = 300;
-                    var insertColumns = string.Join(",", keyFields.Concat(fields).Select(c => engine.QuoteIdentifier(c.Name)));
+                    var insertColumns = string.Join(",", keyFields.Concat(fields).Select(c => engine.EscapeIdentifier(c.Name)));
                     var selectValues = string.Join(",", stage.Axes.Concat(stage.Values).Select(stage.Q));
                     action.CommandText = $"INSERT INTO {stage.Table} ({insertColumns}) SELECT {selectValues} FROM {stage.Actions}";
                     inserted = action.ExecuteNonQuery();
@@ -85,7 +85,7 @@ public sealed partial class BlockDatabaseUpdater
             {
                 using var action = transaction.CreateCommand(token);
                 action.CommandTimeout = 300;
-                var assignments = string.Join(",", fields.Select((f, i) => $"s.{engine.QuoteIdentifier(f.Name)}=a.{engine.QuoteIdentifier("c" + i)}"));
+                var assignments = string.Join(",", fields.Select((f, i) => $"{(stage.Pg ? "" : stage.Table + ".")}{engine.EscapeIdentifier(f.Name)}={stage.Actions}.{stage.Q(stage.Values[i])}"));
                 var join = stage.TargetJoin(stage.Actions);
                 var extra = string.IsNullOrWhiteSpace(filter) ? "" : $" AND ({filter})";
                 action.CommandText = stage.Pg

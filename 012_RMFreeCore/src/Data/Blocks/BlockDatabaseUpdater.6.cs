@@ -114,7 +114,7 @@ public sealed partial class BlockDatabaseUpdater
             foreach (var batch in assignments.Chunk(Math.Max(1, engine.KeyBatchSize)))
             {
                 token.ThrowIfCancellationRequested();
-                var batchRows = LoadRowsByKeys(engine, context, batch.Select(item => item.Key).ToArray(), true);
+                var batchRows = LoadRowsByKeys(engine, transaction, context, batch.Select(item => item.Key).ToArray(), true);
                 foreach (var assignment in batch)
                 {
                     token.ThrowIfCancellationRequested();
@@ -196,7 +196,7 @@ public sealed partial class BlockDatabaseUpdater
                 }
                 // The batch is reread after writing so the result holds the stored values,
                 // including database defaults and conversions, not only what was sent.
-                foreach (var key in LoadRowsByKeys(engine, context, batch.Select(item => item.Key).ToArray(), false)) current[key.Key] = key.Value;
+                foreach (var key in LoadRowsByKeys(engine, transaction, context, batch.Select(item => item.Key).ToArray(), false)) current[key.Key] = key.Value;
                 processed += batch.Length;
                 // Multiplied as long, so processed * 100 cannot overflow for large assignment
                 // lists.

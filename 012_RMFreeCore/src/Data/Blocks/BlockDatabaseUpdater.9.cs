@@ -28,6 +28,10 @@ public sealed partial class BlockDatabaseUpdater {
       string joinSource = targetField != null ? $"{packageTable} INNER JOIN {table} ON {table}.{Quote(targetField.Name)} = {packageTable}.[rm_target_id]" : fullJoin;
       string scope = string.IsNullOrWhiteSpace(context.WhereClause) ? "" : " AND (" + context.WhereClause + ")";
       int staged = 0, deleted = 0;
+      void Report(string name, int processed, int percent) { detailed?.Report(new BlockDatabaseDeleteProgress(name, processed, keys.Count, deleted)); progress?.Report(percent); }
+      int Count(string where, ref AccessBulkWriteSession? session) => Convert.ToInt32(session!.First($"SELECT COUNT(*) FROM {stage} WHERE {where}", cancellation)![0], CultureInfo.InvariantCulture);
+      // The SET list that copies each edit's new value from the staged (or package) table.
+      string Apply(string source) => string.Join(",", edits.Select((edit, i) => $"{table}.{Quote(edit.Column.Name)}={source}.[{IndexField(i)}]"));
       bool valueMode = rowValues != null;
       var timer = Stopwatch.StartNew();
       OleDbConnection? loadConnection = null;

@@ -207,7 +207,7 @@ public sealed class BlockMiningNodePlan
             if (target.DataType is not (BlockFieldType.String or BlockFieldType.Integer or BlockFieldType.Single or BlockFieldType.Double)) throw new ArgumentException("MiningInvalidField");
         }
         int length = fields.Max(f => f.Index) + 1;
-        var available = Available.ToDictionary(Key);
+        var available = Available.ToDictionary(b => Key(b.Center));
         var emitted = new HashSet<BlockDatabaseKey>();
         void Emit(BlockDatabaseKey key, int number)
         {

@@ -107,4 +107,26 @@ public sealed class PostgreSqlDatabaseEngine : Server.ServerDatabaseEngineBase
 
         return base.CreateFieldParameter(name, column, value);
     }
+
+    /// <summary>
+    /// The value, converted to the column's type, as an Access SQL literal; the Access calculation
+    /// copy in BlockDatabaseUpdater writes its UPDATE statements with these.
+    /// </summary>
+    public static string AccessLiteral(DbColumnInfo column, object? value)
+    {
+        if (value is IConvertible && value is not string && column.DataType != typeof(object) && value.GetType() != column.DataType)
+            value = Convert.ChangeType(value, Nullable.GetUnderlyingType(column.DataType) ?? column.DataType, System.Globalization.CultureInfo.InvariantCulture);
+        return value switch
+        {
+            null or DBNull => "NULL",
+            string text => "'" + text.Replace("'", "''") + "'",
+            char character => "'" + (character == '\'' ? "''" : character.ToString()) + "'",
+            bool flag => flag ? "True" : "False",
+            DateTime date => "#" + date.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "#",
+            Guid guid => "{guid {" + guid.ToString("D") + "}}",
+            double or float => ((IFormattable)value).ToString("R", System.Globalization.CultureInfo.InvariantCulture),
+            IFormattable number => number.ToString(null, System.Globalization.CultureInfo.InvariantCulture),
+            _ => throw new ArgumentException("UnsupportedField")
+        };
+    }
 }
