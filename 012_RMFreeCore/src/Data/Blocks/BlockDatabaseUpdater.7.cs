@@ -216,7 +216,7 @@ namespace RMFreeCore.Data.Blocks
             return info.TipoDb switch
             {
                 BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE => !string.IsNullOrWhiteSpace(info.NombreDbBlks),
-                BlockDatabaseType.MySql or BlockDatabaseType.PostgreSql =>
+                BlockDatabaseType.MySql or BlockDatabaseType.MariaDb or BlockDatabaseType.PostgreSql =>
                     !string.IsNullOrWhiteSpace(info.GeodataDb) &&
                     !string.IsNullOrWhiteSpace(info.Conexion?.Host),
                 _ => false
