@@ -8,7 +8,7 @@ namespace RecMin.Tests;
 public class BlockConversionTests
 {
     /// <summary>Writes the source model's catalogue row (_blks_index) with its geometry.</summary>
-    static void Catalogue(DbBlkInfo info)
+    internal static void Catalogue(DbBlkInfo info)
     {
         using IDatabaseEngine e = DatabaseEngineFactory.Create(info);
         string q(string n) => e.EscapeIdentifier(n);
@@ -42,5 +42,38 @@ public class BlockConversionTests
         Assert.Equal(2, RMFreeCore.Data.BlockDataSourceFactory.Create(to).CountBlocks(result.Destination));
         BlockInfo copied = BlkTablesService.ReadBlockInformation(result.Destination, true);
         Assert.Equal((1000f, 5f, 10f, 30, "N", "ley"), (copied.OrigenX, copied.SizeX, copied.SizeZ, copied.ZonaUtm, copied.Hemi, copied.FieldWeight));
+    }
+
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void BlockTableDesignIsChangedThenDeleted(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        DbBlkInfo info = db.Info;
+        info.NombreTablaBlks = "blk_model";
+        using (IDatabaseEngine e = db.Open())
+        {
+            string q(string n) => e.EscapeIdentifier(n);
+            e.ExecuteNonQuery($"CREATE TABLE {q("blk_model")} ({q("idx")} INTEGER NOT NULL, {q("idy")} INTEGER NOT NULL, {q("idz")} INTEGER NOT NULL, {q("ley")} DOUBLE PRECISION, {q("lito")} VARCHAR(20), PRIMARY KEY ({q("idx")}, {q("idy")}, {q("idz")}))");
+            e.ExecuteNonQuery($"INSERT INTO {q("blk_model")} VALUES (1, 1, 1, 0.5, 'A')");
+        }
+        Catalogue(info);
+        var manager = new BlockTableManager();
+        BlockTableSnapshot before = manager.Read(info);
+        Assert.Equal(1, before.Rows);
+        var fields = BlockTableDefinition.Fields(before);
+        fields.Single(f => f.Name == "lito").Indexed = true;
+        fields.Add(new BlockTableField { Name = "densidad", Type = "Double" });
+        manager.Apply(new BlockTablePlan(before, before.Metadata, fields));
+
+        BlockTableSnapshot after = manager.Read(info);
+        Assert.Contains(after.Columns, c => c.Name == "densidad" && c.DataType == typeof(double));
+        Assert.Contains(after.Indexes, i => i.Columns.SequenceEqual(["lito"]));
+        Assert.Equal(1, after.Rows);
+
+        manager.Delete(after);
+        using IDatabaseEngine check = db.Open();
+        Assert.False(check.TableExists("blk_model"));
+        Assert.Equal(0L, Convert.ToInt64(check.ExecuteScalar("SELECT COUNT(*) FROM " + check.EscapeIdentifier("_blks_index"))));
     }
 }
