@@ -1,0 +1,37 @@
+using RMFreeCore.Data.Factory;
+using RMFreeCore.Data.Infrastructure;
+using RMFreeCore.Models;
+
+namespace RecMin.Tests;
+
+public class DepositProvisionTests
+{
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public async Task NewDepositDatabaseIsCreatedWithTheDrillholeTables(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        DepositInfo deposit = db.Deposit(out string appData);
+        deposit.BdGeodata = CoreTestDatabases.NewTable("recmin_p");
+        deposit.Directorio = Path.Combine(appData, "Mina");
+        try
+        {
+            var created = await DepositDatabaseProvisioner.EnsureAsync(deposit, appData);
+            Assert.True(created.Created);
+            using (IDatabaseEngine engine = DatabaseEngineFactory.Create(deposit, appData))
+            {
+                DepositDatabaseProvisioner.CheckCompatible(engine);
+                Assert.Contains("sondeos", engine.ListTableNames());
+            }
+            // A second run finds the database and leaves it as it is.
+            Assert.False((await DepositDatabaseProvisioner.EnsureAsync(deposit, appData)).Created);
+            Assert.Empty(SondeoTablesService.ReadSondeos(deposit, appData));
+        }
+        finally
+        {
+            Npgsql.NpgsqlConnection.ClearAllPools(); MySqlConnector.MySqlConnection.ClearAllPools();
+            using IDatabaseEngine server = db.Open();
+            server.ExecuteNonQuery("DROP DATABASE IF EXISTS " + deposit.BdGeodata);
+        }
+    }
+}
