@@ -7,3 +7,71 @@ Friend Module RecMinCompat
     End Function
 
 End Module
+
+' 013 MelviLor: the newer .NET members its files call.
+Friend Module MelviLorCompat
+
+    Friend Function Clamp(value As Double, min As Double, max As Double) As Double
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Friend Function Clamp(value As Single, min As Single, max As Single) As Single
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Friend Function Clamp(value As Integer, min As Integer, max As Integer) As Integer
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Friend Function Clamp(value As Long, min As Long, max As Long) As Long
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Friend Sub Fill(Of T)(array As T(), value As T)
+        For i = 0 To array.Length - 1
+            array(i) = value
+        Next
+    End Sub
+
+    Friend Function TickCount64() As Long
+        Return CLng(System.Diagnostics.Stopwatch.GetTimestamp() * (1000.0 / System.Diagnostics.Stopwatch.Frequency))
+    End Function
+
+    Friend Function ToHexString(bytes As Byte()) As String
+        Return BitConverter.ToString(bytes).Replace("-", "")
+    End Function
+
+    <System.Runtime.CompilerServices.Extension>
+    Friend Function TryAdd(Of TKey, TValue)(dictionary As Dictionary(Of TKey, TValue), key As TKey, value As TValue) As Boolean
+        If dictionary.ContainsKey(key) Then Return False
+        dictionary.Add(key, value)
+        Return True
+    End Function
+
+    <System.Runtime.CompilerServices.Extension>
+    Friend Function GetValueOrDefault(Of TKey, TValue)(dictionary As Dictionary(Of TKey, TValue), key As TKey) As TValue
+        Dim value As TValue = Nothing
+        dictionary.TryGetValue(key, value)
+        Return value
+    End Function
+
+    <System.Runtime.CompilerServices.Extension>
+    Friend Sub EnsureCapacity(Of T)(list As List(Of T), capacity As Integer)
+        If list.Capacity < capacity Then list.Capacity = capacity
+    End Sub
+
+    <System.Runtime.CompilerServices.Extension>
+    Friend Function MinBy(Of T, TKey)(source As IEnumerable(Of T), key As Func(Of T, TKey)) As T
+        Return source.OrderBy(key).FirstOrDefault()
+    End Function
+
+    <System.Runtime.CompilerServices.Extension>
+    Friend Function MaxBy(Of T, TKey)(source As IEnumerable(Of T), key As Func(Of T, TKey)) As T
+        Return source.OrderByDescending(key).FirstOrDefault()
+    End Function
+
+End Module

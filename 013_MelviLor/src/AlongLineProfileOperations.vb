@@ -116,9 +116,9 @@ Public NotInheritable Class AlongLineProfileOperations
             ' One NaN or infinite coordinate would spoil Min, Max and the radius, so such
             ' points are dropped first.
             points = points.Where(
-                Function(p) Double.IsFinite(p.X) AndAlso
-                            Double.IsFinite(p.Y) AndAlso
-                            Double.IsFinite(p.Z)).ToList
+                Function(p) IsFinite(p.X) AndAlso
+                            IsFinite(p.Y) AndAlso
+                            IsFinite(p.Z)).ToList
             ' Also reached when sources exist but every point was non-finite or out of range.
             If points.Count < 1 Then
                 Throw New ArgumentException("NoSources")

@@ -179,8 +179,8 @@ Public NotInheritable Class BlockDatabaseOperations
 
         ' Sizes must be finite and positive. Origins must fit in Single because BlockInfo stores
         ' them as Single below.
-        If sizes.Any(Function(s) Not Double.IsFinite(s) OrElse s <= 0R) OrElse
-           origin.Any(Function(o) Not Double.IsFinite(o) OrElse Math.Abs(o) > Single.MaxValue) Then
+        If sizes.Any(Function(s) Not IsFinite(s) OrElse s <= 0R) OrElse
+           origin.Any(Function(o) Not IsFinite(o) OrElse Math.Abs(o) > Single.MaxValue) Then
             Throw New ArgumentException("MemoryGeometry")
         End If
 
@@ -283,7 +283,7 @@ Public NotInheritable Class BlockDatabaseOperations
         ' Size must match within a relative 1e-6, with a 1e-6 floor. The centre must sit within a
         ' relative 1e-4 of origin + index * size, with a 1e-4 floor. For size 10 the tolerances
         ' are 0.00001 and 0.001.
-        Return Double.IsFinite(coordinate) AndAlso Double.IsFinite(actualSize) AndAlso
+        Return IsFinite(coordinate) AndAlso IsFinite(actualSize) AndAlso
                Math.Abs(actualSize - size) <= Math.Max(0.000001, size * 0.000001) AndAlso
                Math.Abs(coordinate - origin - index * size) <= Math.Max(0.0001, size * 0.0001)
     End Function

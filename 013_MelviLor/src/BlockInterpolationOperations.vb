@@ -81,7 +81,7 @@ Public NotInheritable Class BlockInterpolationOperations
             Dim json = CType(value, Text.Json.JsonElement)
             If json.ValueKind = Text.Json.JsonValueKind.Number Then
                 Dim d As Double
-                Return If(json.TryGetDouble(d) AndAlso Double.IsFinite(d), d, CType(Nothing, Double?))
+                Return If(json.TryGetDouble(d) AndAlso IsFinite(d), d, CType(Nothing, Double?))
             End If
             ' Only JSON numbers and strings can carry a value; objects, arrays, booleans and null
             ' give none.
@@ -95,7 +95,7 @@ Public NotInheritable Class BlockInterpolationOperations
         ' with a comma decimal separator. NaN and infinities parse but are rejected.
         If (Double.TryParse(invariant, NumberStyles.Float, CultureInfo.InvariantCulture, number) _
             OrElse Double.TryParse(invariant, NumberStyles.Float, CultureInfo.CurrentCulture, number)) _
-            AndAlso Double.IsFinite(number) Then Return number
+            AndAlso IsFinite(number) Then Return number
         Return Nothing
     End Function
 
@@ -359,10 +359,10 @@ Public NotInheritable Class BlockInterpolationOperations
         If samples Is Nothing OrElse samples.Count = 0 OrElse
            samples.Any(Function(s) s Is Nothing OrElse s.Values Is Nothing OrElse
                             s.Values.Length <> source.SourceFields.Length OrElse
-                            Not Double.IsFinite(s.From) OrElse Not Double.IsFinite(s.To) OrElse s.From < 0 OrElse
-                            s.To <= s.From OrElse Not Double.IsFinite(s.Point.X) OrElse
-                            Not Double.IsFinite(s.Point.Y) OrElse Not Double.IsFinite(s.Point.Z) OrElse
-                            s.Values.Any(Function(v) v.HasValue AndAlso Not Double.IsFinite(v.Value))) Then
+                            Not IsFinite(s.From) OrElse Not IsFinite(s.To) OrElse s.From < 0 OrElse
+                            s.To <= s.From OrElse Not IsFinite(s.Point.X) OrElse
+                            Not IsFinite(s.Point.Y) OrElse Not IsFinite(s.Point.Z) OrElse
+                            s.Values.Any(Function(v) v.HasValue AndAlso Not IsFinite(v.Value))) Then
             Throw New ArgumentException("InvalidComposite")
         End If
         ' The group name joins the localized label and the hole group name, made unique among
@@ -505,11 +505,11 @@ Public NotInheritable Class BlockInterpolationOperations
         If samples Is Nothing OrElse options Is Nothing OrElse samples.Count = 0 Then Throw New ArgumentException("InvalidComposite")
         options.Validate(source.SourceFields.Length)
         If samples.Any(Function(s) s Is Nothing OrElse s.Values.Length <> source.SourceFields.Length OrElse
-                           Not Double.IsFinite(s.Point.X) OrElse Not Double.IsFinite(s.Point.Y) OrElse
-                           Not Double.IsFinite(s.Point.Z) OrElse
-                           s.Values.Any(Function(v) v.HasValue AndAlso Not Double.IsFinite(v.Value)) OrElse
-                           Not Double.IsFinite(If(s.Radius, options.Radius)) OrElse If(s.Radius, options.Radius) <= 0 OrElse
-                           Not Double.IsFinite(If(s.Power, options.Power)) OrElse If(s.Power, options.Power) <= 0) Then _
+                           Not IsFinite(s.Point.X) OrElse Not IsFinite(s.Point.Y) OrElse
+                           Not IsFinite(s.Point.Z) OrElse
+                           s.Values.Any(Function(v) v.HasValue AndAlso Not IsFinite(v.Value)) OrElse
+                           Not IsFinite(If(s.Radius, options.Radius)) OrElse If(s.Radius, options.Radius) <= 0 OrElse
+                           Not IsFinite(If(s.Power, options.Power)) OrElse If(s.Power, options.Power) <= 0) Then _
             Throw New ArgumentException("InvalidComposite")
         ' The ellipsoid is centred on the first evaluated block centre. Without anisotropy all
         ' factors are 1, so every radius equals the category distance.
@@ -566,7 +566,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 ' factor of 0 yields an infinite radius and a distance of 0 a zero radius; both
                 ' abort with InvalidIdwOptions.
                 Dim radii = factors.Select(Function(f) rule.Distance / f).ToArray()
-                If radii.Any(Function(radius) Not Double.IsFinite(radius) OrElse radius <= 0) _
+                If radii.Any(Function(radius) Not IsFinite(radius) OrElse radius <= 0) _
                     Then Throw New ArgumentException("InvalidIdwOptions")
                 ' vertexOffset is read before this ellipsoid's vertices are added, so the shared
                 ' triangle table is mapped onto them by adding it.
@@ -596,9 +596,9 @@ Public NotInheritable Class BlockInterpolationOperations
                             center.X + papers(0).X * dx + papers(1).X * dy + papers(2).X * dz,
                             center.Y + papers(0).Y * dx + papers(1).Y * dy + papers(2).Y * dz,
                             center.Z + papers(0).Z * dx + papers(1).Z * dy + papers(2).Z * dz)
-                    If Not Double.IsFinite(point.X) OrElse
-                       Not Double.IsFinite(point.Y) OrElse
-                       Not Double.IsFinite(point.Z) Then _
+                    If Not IsFinite(point.X) OrElse
+                       Not IsFinite(point.Y) OrElse
+                       Not IsFinite(point.Z) Then _
                         Throw New ArgumentException("InvalidIdwOptions")
                     triangleManager.AddVertex(point, 0, 0.0F)
                 Next
@@ -679,7 +679,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 Throw New ArgumentException("NonNumericTarget: " & target)
             End If
         Next
-        If mappings.Any(Function(m) Not Double.IsFinite(m.Multiplier) OrElse Not Double.IsFinite(m.Offset)) Then _
+        If mappings.Any(Function(m) Not IsFinite(m.Multiplier) OrElse Not IsFinite(m.Offset)) Then _
             Throw New ArgumentException("InvalidOperation")
     End Sub
 

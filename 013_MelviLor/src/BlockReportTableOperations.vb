@@ -281,7 +281,7 @@ Public NotInheritable Class BlockReportTableOperations
                         value = BlockSolid.Volume(block)
                         assigned = True
 
-                        If Not Double.IsFinite(CDbl(value)) OrElse CDbl(value) <= 0 Then _
+                        If Not IsFinite(CDbl(value)) OrElse CDbl(value) <= 0 Then _
                             Throw New ArgumentException("InvalidBlockSize")
                     End If
 

@@ -30,7 +30,7 @@ Public NotInheritable Class BlockSectionHitTest
             Dim grupo As BlockGroup = project.Bloques.Groups(groupIndex)
             If grupo.Deleted OrElse Not grupo.Visible OrElse grupo.Opacity <= 0 OrElse grupo.Count <= 0 Then Continue For
             ' A DrawSizePercent of 250 gives a scale of 1.0, and 0 gives 0.01.
-            Dim scale As Single = CSng(Math.Clamp(grupo.DrawSizePercent, 1.0, 100.0) / 100.0)
+            Dim scale As Single = CSng(Clamp(grupo.DrawSizePercent, 1.0, 100.0) / 100.0)
             Dim visibility As BlockRenderVisibility = project.GetBlockRenderVisibility(groupIndex)
             For Each blockIndex As Integer In Candidates(project, groupIndex, visibility, axis, fromPositive)
                 Dim bloque As BlockEntity = project.Bloques.Blocks(blockIndex)
@@ -48,12 +48,12 @@ Public NotInheritable Class BlockSectionHitTest
                     Dim punto As PointF = projection(BlockSolid.Corner(bloque, If(cornerCount = 2, corner * 7, corner), scale))
                     ' Corners that project to non-finite points are ignored. If none is finite,
                     ' left stays infinite and the block is skipped below.
-                    If Single.IsFinite(punto.X) AndAlso Single.IsFinite(punto.Y) Then
+                    If IsFinite(punto.X) AndAlso IsFinite(punto.Y) Then
                         left = Math.Min(left, punto.X) : right = Math.Max(right, punto.X)
                         top = Math.Min(top, punto.Y) : bottom = Math.Max(bottom, punto.Y)
                     End If
                 Next
-                If Single.IsFinite(left) Then
+                If IsFinite(left) Then
                     ' This is the distance from the mouse to the box, and it is zero inside it.
                     ' For left 100, right 120 and mouse X 90, dx is 10.
                     Dim dx As Single = Math.Max(0, Math.Max(left - mouse.X, mouse.X - right))
@@ -80,7 +80,7 @@ Public NotInheritable Class BlockSectionHitTest
         For groupIndex As Integer = 0 To project.Bloques.Groups.Count - 1
             Dim grupo As BlockGroup = project.Bloques.Groups(groupIndex)
             If grupo.Deleted OrElse Not grupo.Visible OrElse grupo.Opacity <= 0 OrElse grupo.Count <= 0 Then Continue For
-            Dim scale As Single = CSng(Math.Clamp(grupo.DrawSizePercent, 1.0, 100.0) / 100.0)
+            Dim scale As Single = CSng(Clamp(grupo.DrawSizePercent, 1.0, 100.0) / 100.0)
             Dim visibility As BlockRenderVisibility = project.GetBlockRenderVisibility(groupIndex)
             For Each blockIndex As Integer In Candidates(project, groupIndex, visibility, Nothing, True)
                 Dim bloque As BlockEntity = project.Bloques.Blocks(blockIndex)
@@ -110,7 +110,7 @@ Public NotInheritable Class BlockSectionHitTest
     ''' the face or faces of the latest entry.
     ''' </summary>
     Private Shared Function Slab(origin As Double, direction As Double, center As Double, half As Double, negative As BlockFaces, positive As BlockFaces, ByRef entry As Double, ByRef leave As Double, ByRef faces As BlockFaces) As Boolean
-        If Not Double.IsFinite(origin) OrElse Not Double.IsFinite(direction) OrElse Not Double.IsFinite(center) OrElse Not Double.IsFinite(half) OrElse half <= 0 Then Return False
+        If Not IsFinite(origin) OrElse Not IsFinite(direction) OrElse Not IsFinite(center) OrElse Not IsFinite(half) OrElse half <= 0 Then Return False
         ' For a ray parallel to the slab, it hits only if the origin lies between the planes.
         ' Entry, leave and faces are left unchanged.
         If Math.Abs(direction) < 0.000000000000001 Then Return origin >= center - half AndAlso origin <= center + half

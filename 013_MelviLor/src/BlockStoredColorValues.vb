@@ -54,7 +54,7 @@ Public NotInheritable Class BlockStoredColorValues
             ' infinity are rejected.
             If (Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, number) OrElse
                 Double.TryParse(text, NumberStyles.Float, CultureInfo.CurrentCulture, number)) AndAlso
-               Double.IsFinite(number) Then
+               IsFinite(number) Then
                 block.ColorNumericValue = number
                 block.HasColorValue = True
             End If

@@ -80,7 +80,7 @@ Public NotInheritable Class BlockT3Operations
                 ' One entry per group block. A null entry means no value, otherwise it must be
                 ' finite and within 0 to 1.
                 If fractions.Length <> snapshot.Blocks.Length OrElse fractions.Any(Function(v) v.HasValue AndAlso
-                   (Not Double.IsFinite(v.Value) OrElse v.Value < 0.0# OrElse v.Value > 1.0#)) Then Throw New ArgumentException("InvalidFractions")
+                   (Not IsFinite(v.Value) OrElse v.Value < 0.0# OrElse v.Value > 1.0#)) Then Throw New ArgumentException("InvalidFractions")
                 fieldName = fieldName.Trim()
                 ' The name starts with a letter and has at most 63 characters.
                 If Not Regex.IsMatch(fieldName, "^[A-Za-z][A-Za-z0-9_]{0,62}$") Then Throw New ArgumentException("InvalidFieldName")

@@ -110,17 +110,17 @@ Public NotInheritable Class ClosedLineClipOperations
         Dim cells As New Dictionary(Of (X As Long, Y As Long), List(Of Integer))()
         Const tolerance As Double = 0.000001
         Dim indexOf As Func(Of Point3D, Integer) = Function(p)
-                                                       If Not Double.IsFinite(p.X) OrElse
-                                                          Not Double.IsFinite(p.Y) OrElse
-                                                          Not Double.IsFinite(p.Z) Then
+                                                       If Not IsFinite(p.X) OrElse
+                                                          Not IsFinite(p.Y) OrElse
+                                                          Not IsFinite(p.Z) Then
                                                            Throw New ArgumentException("InvalidContour")
                                                        End If
                                                        Dim x = Math.Floor((p.X - origin.X) / tolerance)
                                                        Dim y = Math.Floor((p.Y - origin.Y) / tolerance)
                                                        ' This bound keeps CLng from overflowing and leaves
                                                        ' room for the ±1 neighbour offsets.
-                                                       If Not Double.IsFinite(x) OrElse
-                                                          Not Double.IsFinite(y) OrElse
+                                                       If Not IsFinite(x) OrElse
+                                                          Not IsFinite(y) OrElse
                                                           Math.Abs(x) > 9.223372036854772E+18 OrElse
                                                           Math.Abs(y) > 9.223372036854772E+18 Then
                                                            Throw New ArgumentException("InvalidContour")

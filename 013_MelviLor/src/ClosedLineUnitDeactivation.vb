@@ -32,7 +32,7 @@ Public NotInheritable Class ClosedLineUnitDeactivation
         ' boundary point counts as inside, so with deactivateInside False it is not taken as
         ' outside.
         Dim inside As Func(Of Point3D, Boolean) = Function(p)
-                                                      Return Double.IsFinite(p.X) AndAlso Double.IsFinite(p.Y) AndAlso Double.IsFinite(p.Z) AndAlso
+                                                      Return IsFinite(p.X) AndAlso IsFinite(p.Y) AndAlso IsFinite(p.Z) AndAlso
                                                           ContainsIncludingBoundary(volume, p) = deactivateInside
                                                   End Function
         If kind = TipoEntidad.Points Then
@@ -104,7 +104,7 @@ Public NotInheritable Class ClosedLineUnitDeactivation
             ' distance to a.
             Dim a = poly(i), b = poly((i + 1) Mod poly.Count)
             Dim dx = b.X - a.X, dy = b.Y - a.Y, l2 = dx * dx + dy * dy
-            Dim t = If(l2 > 0, Math.Clamp(((u - a.X) * dx + (v - a.Y) * dy) / l2, 0.0, 1.0), 0.0)
+            Dim t = If(l2 > 0, Clamp(((u - a.X) * dx + (v - a.Y) * dy) / l2, 0.0, 1.0), 0.0)
             Dim ex = u - (a.X + t * dx), ey = v - (a.Y + t * dy)
             If ex * ex + ey * ey <= 0.000000000001 Then Return True
         Next

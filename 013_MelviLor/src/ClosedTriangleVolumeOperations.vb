@@ -103,7 +103,7 @@ Public NotInheritable Class ClosedTriangleVolumeOperations
     End Function
 
     Private Shared Function Finite(p As Point3D) As Boolean
-        Return Double.IsFinite(p.X) AndAlso Double.IsFinite(p.Y) AndAlso Double.IsFinite(p.Z)
+        Return IsFinite(p.X) AndAlso IsFinite(p.Y) AndAlso IsFinite(p.Z)
     End Function
 
 End Class

@@ -7,7 +7,7 @@ Imports GarmeRen
 
 Public NotInheritable Class CursorCoordinateReadout
     Public Shared Function IsFinite(point As Point3D) As Boolean
-        Return Double.IsFinite(point.X) AndAlso Double.IsFinite(point.Y) AndAlso Double.IsFinite(point.Z)
+        Return RecMinCompat.IsFinite(point.X) AndAlso RecMinCompat.IsFinite(point.Y) AndAlso RecMinCompat.IsFinite(point.Z)
     End Function
     Public Shared Function Format(x As Double, y As Double, z As Double, view As TipoVista,
                                snapped As Boolean,

@@ -72,7 +72,7 @@ Public NotInheritable Class DimensionOperations
         Dim nx As Double = startScreen.Y - endScreen.Y
         Dim ny As Double = endScreen.X - startScreen.X
         Dim normalLength = Math.Sqrt(nx * nx + ny * ny)
-        If Double.IsFinite(normalLength) AndAlso normalLength > 0.000001 Then
+        If IsFinite(normalLength) AndAlso normalLength > 0.000001 Then
             ' Flip the normal so it points to the side the label is already on. A label exactly on
             ' the line keeps the unflipped normal.
             If nx * dx + ny * dy < 0 Then
@@ -85,7 +85,7 @@ Public NotInheritable Class DimensionOperations
         End If
         ' If both the normal and the label direction are unusable, the label is pushed straight up
         ' on screen, since screen Y grows downward.
-        If length < 0.000001 OrElse Not Double.IsFinite(length) Then
+        If length < 0.000001 OrElse Not IsFinite(length) Then
             dx = 0
             dy = -1
             length = 1
@@ -124,7 +124,7 @@ Public NotInheritable Class DimensionOperations
         Dim determinant = hx * vy - hy * vx
         ' A near-zero determinant means the label plane is seen edge-on, so no placement can be
         ' solved and the dimension is returned unchanged.
-        If Not Double.IsFinite(determinant) OrElse Math.Abs(determinant) < 0.00000001 Then
+        If Not IsFinite(determinant) OrElse Math.Abs(determinant) < 0.00000001 Then
             Return geometry
         End If
 

@@ -1,7 +1,6 @@
 #Region "Imports"
 Imports System.Numerics
 Imports System.Windows
-Imports ACadSharp
 Imports RMFreeCore
 Imports GarmeRen
 Imports Vector3D = System.Windows.Media.Media3D.Vector3D
@@ -59,7 +58,7 @@ Public Class DrawPolylineTool
         End If
 
         ' Non-finite points are dropped so that no marker gets a NaN or infinite position.
-        _snapMarkers = pts.Where(Function(v) Double.IsFinite(v.X) AndAlso Double.IsFinite(v.Y) AndAlso Double.IsFinite(v.Z)).ToArray()
+        _snapMarkers = pts.Where(Function(v) IsFinite(v.X) AndAlso IsFinite(v.Y) AndAlso IsFinite(v.Z)).ToArray()
         _snapMarkerKey = key
 
         Return _snapMarkers
@@ -201,7 +200,7 @@ Public Class DrawPolylineTool
     Public Sub ResolveMissingCoordinate(value As Double)
         Dim axis As String = Nothing
         Dim vistaValue As Double
-        If Not Double.IsFinite(value) Then Exit Sub
+        If Not IsFinite(value) Then Exit Sub
         If Not TryGetMissingCoordinate(axis, vistaValue) Then Exit Sub
 
         For Each v In _vertices
@@ -925,9 +924,9 @@ Public Class DrawPolylineTool
 
         puntoFinal = DrawingCoordinateGrid.RoundPoint(puntoFinal, step_)
 
-        If Not Double.IsFinite(puntoFinal.X) OrElse
-       Not Double.IsFinite(puntoFinal.Y) OrElse
-       Not Double.IsFinite(puntoFinal.Z) Then
+        If Not IsFinite(puntoFinal.X) OrElse
+       Not IsFinite(puntoFinal.Y) OrElse
+       Not IsFinite(puntoFinal.Z) Then
             Return False
         End If
 

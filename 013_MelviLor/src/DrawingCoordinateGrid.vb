@@ -39,6 +39,6 @@ Public NotInheritable Class DrawingCoordinateGrid
             Return 0
         End If
         ' Non-finite results keep the input value.
-        Return If(Double.IsFinite(rounded), rounded, value)
+        Return If(IsFinite(rounded), rounded, value)
     End Function
 End Class

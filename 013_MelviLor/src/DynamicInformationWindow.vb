@@ -202,7 +202,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
         ' The last position of the mouse is preserved and valued at the most at 13 FPS.
         _mouse = mouse
         _project = project
-        Dim currentTick = Environment.TickCount64
+        Dim currentTick = TickCount64()
         ' 75 ms between evaluations gives at most about 13 per second (1000 / 75 ≈ 13.3); a
         ' skipped position is evaluated later by the timer tick.
         If currentTick - _lastUpdate < 75 Then
@@ -360,7 +360,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
             Dim currentBlock = result.Block.Value
             ' Block.Value is always present here, because a lookup is only created for results
             ' that have a block.
-            If lastBlock.Idx = currentBlock.Idx AndAlso lastBlock.Idy = currentBlock.Idy AndAlso lastBlock.Idz = currentBlock.Idz AndAlso (_blockStatus <> "DatabaseFallback" OrElse Environment.TickCount64 - _lastLookupFinished < 5000) Then
+            If lastBlock.Idx = currentBlock.Idx AndAlso lastBlock.Idy = currentBlock.Idy AndAlso lastBlock.Idz = currentBlock.Idz AndAlso (_blockStatus <> "DatabaseFallback" OrElse TickCount64() - _lastLookupFinished < 5000) Then
                 ' Keeps the database fields already obtained while the mouse stays over the same block;
                 ' after a failed read, the block is queried again once 5 seconds have passed.
                 _currentLookup.Result = result
@@ -501,7 +501,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
         For i = 0 To 2
             ' Float parsing also accepts NaN and infinity symbols, so non-finite results are
             ' rejected separately.
-            If Not Double.TryParse(_coordinates(i).Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, values(i)) OrElse Not Double.IsFinite(values(i)) Then
+            If Not Double.TryParse(_coordinates(i).Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, values(i)) OrElse Not IsFinite(values(i)) Then
                 _status.Text = T("InvalidCoordinates")
                 _coordinates(i).Focus()
                 _coordinates(i).SelectAll()
@@ -695,7 +695,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
                 ' Results for a lookup that has since been replaced or reset are dropped, so a
                 ' slow read never overwrites the fields of a newer block.
                 If _currentLookup Is lookup Then
-                    _lastLookupFinished = Environment.TickCount64
+                    _lastLookupFinished = TickCount64()
                     _databaseRow = row
                     If row IsNot Nothing Then
                         ' The field names and their context are cached together so that loading

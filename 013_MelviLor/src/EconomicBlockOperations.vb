@@ -132,7 +132,7 @@ Public NotInheritable Class EconomicBlockOperations
                     Throw New ArgumentException("MissingGrade")
                 End Try
             End If
-            If Not Double.IsFinite(grade) Then Throw New ArgumentException("MissingGrade")
+            If Not IsFinite(grade) Then Throw New ArgumentException("MissingGrade")
 
             ' Se materializan en Values la ley y el peso usados.
             Dim values = If(block.Values, Array.Empty(Of Object)())
@@ -172,7 +172,7 @@ Public NotInheritable Class EconomicBlockOperations
         End Try
         ' Zero, negative, NaN and infinite weights are all rejected, so every returned weight is
         ' finite and above zero.
-        If Not Double.IsFinite(result) OrElse result <= 0 Then Throw New ArgumentException("InvalidWeight")
+        If Not IsFinite(result) OrElse result <= 0 Then Throw New ArgumentException("InvalidWeight")
         Return result
     End Function
 

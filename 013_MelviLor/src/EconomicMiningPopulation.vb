@@ -46,7 +46,7 @@ Public NotInheritable Class EconomicMiningPopulation
 			Dim steps = maximumSize(axis) / blockSize(axis)
 			Dim roundedSteps = Math.Round(steps)
 			' The maximum must be a whole number of blocks within 1e-6.
-			If Not Double.IsFinite(steps) OrElse roundedSteps < 1 OrElse roundedSteps > 1000000 OrElse Math.Abs(steps - roundedSteps) > 0.000001 Then
+			If Not IsFinite(steps) OrElse roundedSteps < 1 OrElse roundedSteps > 1000000 OrElse Math.Abs(steps - roundedSteps) > 0.000001 Then
 				Throw New ArgumentException("MiningInvalidSize")
 			End If
 			Dim count = CLng(roundedSteps) + offset(axis) - 2

@@ -14,9 +14,9 @@ Public Module EntitiesSaveHelper
 
         ' All coordinates are checked before the group is created, so a NaN or infinite point
         ' leaves the project unchanged.
-        If pts.Any(Function(p) Not Double.IsFinite(p.X) OrElse
-                                Not Double.IsFinite(p.Y) OrElse
-                                Not Double.IsFinite(p.Z)) Then
+        If pts.Any(Function(p) Not IsFinite(p.X) OrElse
+                                Not IsFinite(p.Y) OrElse
+                                Not IsFinite(p.Z)) Then
             Throw New ArgumentException("InvalidGeometry")
         End If
 

@@ -112,8 +112,8 @@ Public NotInheritable Class EntityFileExporter
                ((argb And 255) << 16)
     End Function
     Private Shared Function Coordinates(point As Point3D) As Object()
-        If Not Double.IsFinite(point.X) OrElse Not Double.IsFinite(point.Y) OrElse
-           Not Double.IsFinite(point.Z) Then
+        If Not IsFinite(point.X) OrElse Not IsFinite(point.Y) OrElse
+           Not IsFinite(point.Z) Then
             Throw New ArgumentException("InvalidGeometry")
         End If
         Return {point.X, point.Y, point.Z}
@@ -160,7 +160,7 @@ Public NotInheritable Class EntityFileExporter
         End Try
     End Sub
     Private Shared Function Number(value As Double) As String
-        If Not Double.IsFinite(value) Then
+        If Not IsFinite(value) Then
             Throw New ArgumentException("InvalidGeometry")
         End If
 
@@ -281,7 +281,7 @@ Public NotInheritable Class EntityFileExporter
                     Dim values(columnFields.Count - 1) As String
                     ' Columns a group lacks, and values missing on a point, stay "NaN" in DAT and
                     ' empty in CSV.
-                    Array.Fill(values, If(dat, "NaN", ""))
+                    Fill(values, If(dat, "NaN", ""))
                     For Each mapping In fieldMaps(_ref.GroupIndex)
                         Dim value = PointDisplay.Value(point, mapping.FieldIndex)
                         If value.HasValue Then

@@ -257,7 +257,7 @@ Public NotInheritable Class EntitySelectionController
             Dim points = shape.Points.Select(projector).ToArray()
             ' One non-finite projected coordinate drops the whole shape. This also keeps
             ' shape.Points non-empty for the Average below.
-            If points.Length = 0 OrElse points.Any(Function(point1) Not Single.IsFinite(point1.X) OrElse Not Single.IsFinite(point1.Y)) Then Continue For
+            If points.Length = 0 OrElse points.Any(Function(point1) Not IsFinite(point1.X) OrElse Not IsFinite(point1.Y)) Then Continue For
 
             Dim pointDistance = If(shape.Closed AndAlso GeometrySelectionRegion.Contains(points, point), 0.0, Double.PositiveInfinity)
             If points.Length = 1 Then pointDistance = Distance(point, points(0), points(0))
@@ -341,7 +341,7 @@ Public NotInheritable Class EntitySelectionController
         Dim dx = CDbl(b.X) - a.X
         Dim dy = CDbl(b.Y) - a.Y
         Dim length2 = dx * dx + dy * dy
-        Dim t = If(length2 = 0, 0.0, Math.Clamp(((point.X - a.X) * dx + (point.Y - a.Y) * dy) / length2, 0.0, 1.0))
+        Dim t = If(length2 = 0, 0.0, Clamp(((point.X - a.X) * dx + (point.Y - a.Y) * dy) / length2, 0.0, 1.0))
         Return Math.Sqrt((point.X - a.X - t * dx) ^ 2 + (point.Y - a.Y - t * dy) ^ 2)
     End Function
 

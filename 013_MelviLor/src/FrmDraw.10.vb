@@ -156,16 +156,4 @@ Partial Public Class FrmDraw
     Public Delegate Sub ViewportInteractionEventHandler()
 
 #End Region
-
-    ''' <summary>
-    ''' Explicit values keep stored or compared integers meaningful if the members are reordered.
-    ''' </summary>
-    Private Enum SectionStep As Integer
-        Off = 0
-        AxisReady = 1
-        AxisDrag = 2
-        WidthReady = 3
-        WidthDrag = 4
-    End Enum
-
 End Class

@@ -50,8 +50,8 @@ Partial Public Class FrmDraw
         End If
         If e.Button <> MouseButtons.Left Then Return False
         pnlCanvas.Focus()
-        ' In Pick mode the choice waits for mouse up, so a click can be told apart from a drag.
-        If selection.Mode = EntitySelectionMode.Pick Then
+        ' In Pointer mode the choice waits for mouse up, so a click can be told apart from a drag.
+        If selection.Mode = GeometrySelectionMode.Pointer Then
             _entityPointerStart = e.Location
         Else
             selection.Down(e.Location, AddressOf EditProjectPoint, Me,

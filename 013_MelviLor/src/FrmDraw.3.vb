@@ -249,8 +249,8 @@ Partial Public Class FrmDraw
             marker As LiveMachineMarker, ByRef point As PointF) As Boolean
         Try
             point = EditProjectPoint(marker.Position)
-            Return Single.IsFinite(point.X) AndAlso
-                   Single.IsFinite(point.Y)
+            Return IsFinite(point.X) AndAlso
+                   IsFinite(point.Y)
         Catch e As OverflowException
             Return False
         End Try
@@ -291,8 +291,8 @@ Partial Public Class FrmDraw
             ' adjacent.
             Dim history = marker.Trail.
                 Select(Function(p) EditProjectPoint(p)).
-                Where(Function(p) Single.IsFinite(p.X) AndAlso
-                                  Single.IsFinite(p.Y)).ToArray()
+                Where(Function(p) IsFinite(p.X) AndAlso
+                                  IsFinite(p.Y)).ToArray()
             For i = 1 To history.Length - 1
                 Using pen = New Pen(
                     Color.FromArgb(CInt(40 + 150 * i / history.Length),

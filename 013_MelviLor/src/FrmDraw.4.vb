@@ -177,8 +177,8 @@ Partial Public Class FrmDraw
                                                              ' above 0 when the canvas is smaller than the panel,
                                                              ' where Math.Clamp would throw.
                                                              _measurementResults.Location = New Point(
-                                                                 Math.Clamp(_measurementResults.Left + delta.X, 0, Math.Max(0, pnlCanvas.Width - _measurementResults.Width)),
-                                                                 Math.Clamp(_measurementResults.Top + delta.Y, 0, Math.Max(0, pnlCanvas.Height - _measurementResults.Height)))
+                                                                 Clamp(_measurementResults.Left + delta.X, 0, Math.Max(0, pnlCanvas.Width - _measurementResults.Width)),
+                                                                 Clamp(_measurementResults.Top + delta.Y, 0, Math.Max(0, pnlCanvas.Height - _measurementResults.Height)))
                                                          End If
                                                      End Sub
             AddHandler _measurementHeader.MouseUp, Sub() _measurementDrag = Nothing
@@ -414,7 +414,7 @@ Partial Public Class FrmDraw
         ' Bounds are the last pixel index, so a canvas 1 pixel wide or less yields no rays.
         Dim maxWidth = pnlCanvas.ClientSize.Width - 1R
         Dim maxHeight = pnlCanvas.ClientSize.Height - 1R
-        If maxWidth <= 0R OrElse maxHeight <= 0R OrElse Not Double.IsFinite(vista.Zoom) OrElse vista.Zoom <= 0R Then Return rays.ToArray()
+        If maxWidth <= 0R OrElse maxHeight <= 0R OrElse Not IsFinite(vista.Zoom) OrElse vista.Zoom <= 0R Then Return rays.ToArray()
 
         Dim offsetX = If(vista.Lado = LadoVista.Inferior, -1R, 1R)
         Dim factorMetrosPorPixel = vista.Zoom
@@ -423,7 +423,7 @@ Partial Public Class FrmDraw
         ' side.
         Dim originX = (_rosetteGuide.OriginX - vista.OrigenX) * factorMetrosPorPixel * offsetX + vista.OffsetX
         Dim originY = -(_rosetteGuide.OriginY - vista.OrigenY) * factorMetrosPorPixel + vista.OffsetY
-        If Not (Double.IsFinite(originX) AndAlso Double.IsFinite(originY)) Then Return rays.ToArray()
+        If Not (IsFinite(originX) AndAlso IsFinite(originY)) Then Return rays.ToArray()
 
         For Each sector In _rosetteGuide.Sectors
             Dim azimuthRad = sector.StartAzimuth * Math.PI / 180.0

@@ -71,8 +71,8 @@ Partial Public Class FrmDraw
                                 ' Math.Max(1, ...) keeps the upper bound at or above the lower one
                                 ' when the label is wider or taller than the panel, because
                                 ' Math.Clamp throws when min exceeds max.
-                                Dim labelBounds = New RectangleF(CSng(Math.Clamp(centerX - labelSize.Width / 2, 1, Math.Max(1, pnlCanvas.ClientSize.Width - labelSize.Width - 2))),
-                                                                 CSng(Math.Clamp(centerY - labelSize.Height / 2, 1, Math.Max(1, pnlCanvas.ClientSize.Height - labelSize.Height - 2))),
+                                Dim labelBounds = New RectangleF(CSng(Clamp(centerX - labelSize.Width / 2, 1, Math.Max(1, pnlCanvas.ClientSize.Width - labelSize.Width - 2))),
+                                                                 CSng(Clamp(centerY - labelSize.Height / 2, 1, Math.Max(1, pnlCanvas.ClientSize.Height - labelSize.Height - 2))),
                                                                  labelSize.Width + 2, labelSize.Height)
                                 ' The first label placed wins, and any later label that overlaps
                                 ' it is dropped.

@@ -10,9 +10,7 @@ Imports GarmeRen
 Partial Public Class FrmDraw
     Inherits Form
 
-    Public Property Proyecto As ProyectoGeom
     Public Property IndependentView As ViewState
-    Public Property IsActiveViewport As Boolean
     ''' <summary>
     ''' When an independent view exists and this viewport is not active, reads return that view;
     ''' otherwise they return the project view. Writes update the independent view if there is one,
@@ -113,7 +111,7 @@ Partial Public Class FrmDraw
                             Dim points As PointF() = path.Select(Function(point) EditProjectPoint(point)).ToArray()
                             ' If any point fails to project to finite screen coordinates, the
                             ' whole path is skipped, including its endpoint marks.
-                            If Not points.Any(Function(point) Not Single.IsFinite(point.X) OrElse Not Single.IsFinite(point.Y)) Then
+                            If Not points.Any(Function(point) Not IsFinite(point.X) OrElse Not IsFinite(point.Y)) Then
                                 If points.Length > 1 Then
                                     g.DrawLines(outline, points)
                                     g.DrawLines(fill, points)

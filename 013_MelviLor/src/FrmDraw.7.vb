@@ -1,4 +1,3 @@
-Imports ACadSharp.Entities
 Imports QuavaRex.Display
 Imports QuavaRex.Labels
 Imports Microsoft.VisualBasic.Logging
@@ -35,7 +34,6 @@ Partial Public Class FrmDraw
     ' El canvas del dibujo no pertenece a la vista
     ' Cada módulo DibujoXY, DibujoYZ... es responsable de cómo se dibuja
     Public Property IsActiveViewport As Boolean = True   ' sólo de 2D
-    Public Property ViewportState As ViewState 'de 2D y de cada panel 3D.
 
     'Chequear ver todo
     Private _bloqueandoCheck As Boolean = False

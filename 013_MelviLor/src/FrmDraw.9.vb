@@ -149,9 +149,9 @@ Partial Public Class FrmDraw
                 If previewData.CurrentSnap Is Nothing OrElse Not previewData.CurrentSnap.IsValid Then
                     ' Non-finite cursor coordinates are not drawn, since they cannot be mapped to
                     ' the screen.
-                    If Double.IsFinite(previewData.LastWorld.X) AndAlso
-                       Double.IsFinite(previewData.LastWorld.Y) AndAlso
-                       Double.IsFinite(previewData.LastWorld.Z) Then
+                    If IsFinite(previewData.LastWorld.X) AndAlso
+                       IsFinite(previewData.LastWorld.Y) AndAlso
+                       IsFinite(previewData.LastWorld.Z) Then
                         Dim p = WorldToScreen(previewData.LastWorld)
                         g.FillEllipse(Brushes.DodgerBlue, p.X - 3, p.Y - 3, 6, 6)
                     End If

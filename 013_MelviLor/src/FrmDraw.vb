@@ -1,4 +1,3 @@
-Imports ACadSharp
 Imports System.Text.Encoding
 Imports System.Text.Json
 Imports RMFreePhreatic.Wells
@@ -30,8 +29,8 @@ Partial Public Class FrmDraw
                 For Each edge As LineSegment In Proyecto.CleanupDiagnosticEdges
                     Dim p1 = EditProjectPoint(edge.StartPoint)
                     Dim p2 = EditProjectPoint(edge.EndPoint)
-                    If Single.IsFinite(p1.X) AndAlso Single.IsFinite(p1.Y) AndAlso
-                           Single.IsFinite(p2.X) AndAlso Single.IsFinite(p2.Y) Then
+                    If IsFinite(p1.X) AndAlso IsFinite(p1.Y) AndAlso
+                           IsFinite(p2.X) AndAlso IsFinite(p2.Y) Then
                         g.DrawLine(normalPen, p1, p2)
                         g.DrawLine(debugPen, p1, p2)
                     End If
@@ -39,7 +38,7 @@ Partial Public Class FrmDraw
 
                 For Each point As Point3D In Proyecto.CleanupDiagnosticPoints
                     Dim p = EditProjectPoint(point)
-                    If Single.IsFinite(p.X) AndAlso Single.IsFinite(p.Y) Then
+                    If IsFinite(p.X) AndAlso IsFinite(p.Y) Then
                         g.DrawEllipse(normalPen, p.X - 5, p.Y - 5, 10, 10)
                         g.DrawEllipse(debugPen, p.X - 5, p.Y - 5, 10, 10)
                     End If
@@ -78,7 +77,7 @@ Partial Public Class FrmDraw
         If Not marker.HasValue Then Return
 
         Dim p As PointF = EditProjectPoint(marker.Value)
-        If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Return
+        If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Return
 
         ' Black outline under yellow, drawn in that order, so the marker shows on light and dark
         ' backgrounds.
@@ -403,7 +402,7 @@ Partial Public Class FrmDraw
 
         Dim anchor As PointF = EditProjectPoint(measurement.Position)
         ' Nothing is drawn when the anchor falls outside the visible canvas.
-        If Not Single.IsFinite(anchor.X) OrElse Not Single.IsFinite(anchor.Y) OrElse
+        If Not IsFinite(anchor.X) OrElse Not IsFinite(anchor.Y) OrElse
            anchor.X < 0 OrElse anchor.Y < 0 OrElse
            anchor.X > pnlCanvas.Width OrElse anchor.Y > pnlCanvas.Height Then Return
 
@@ -418,8 +417,8 @@ Partial Public Class FrmDraw
         ' Math.Max keeps the upper bound at least 2 when the box is wider than the canvas, since
         ' Math.Clamp throws if min > max. Example: width 300, box 150, anchor 250 gives 266,
         ' clamped to 148.
-        Dim boxX As Single = Math.Clamp(anchor.X + 16.0F, 2.0F, Math.Max(2.0F, pnlCanvas.Width - boxWidth - 2.0F))
-        Dim boxY As Single = Math.Clamp(anchor.Y + 16.0F, 2.0F, Math.Max(2.0F, pnlCanvas.Height - boxHeight - 2.0F))
+        Dim boxX As Single = Clamp(anchor.X + 16.0F, 2.0F, Math.Max(2.0F, pnlCanvas.Width - boxWidth - 2.0F))
+        Dim boxY As Single = Clamp(anchor.Y + 16.0F, 2.0F, Math.Max(2.0F, pnlCanvas.Height - boxHeight - 2.0F))
 
         Using backBrush As New SolidBrush(If(_darkMode, Color.FromArgb(235, 30, 35, 40), Color.FromArgb(245, 255, 255, 255)))
             Using textBrush As New SolidBrush(If(_darkMode, Color.WhiteSmoke, Color.Black))

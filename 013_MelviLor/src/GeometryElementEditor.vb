@@ -55,7 +55,7 @@ Public NotInheritable Class GeometryElementEditor
             errorMessage = DynamicInformationWindow.T("EditUnavailable")
             Return False
         End If
-        If Not Double.IsFinite(target.X) OrElse Not Double.IsFinite(target.Y) OrElse Not Double.IsFinite(target.Z) Then
+        If Not IsFinite(target.X) OrElse Not IsFinite(target.Y) OrElse Not IsFinite(target.Z) Then
             errorMessage = DynamicInformationWindow.T("InvalidCoordinates")
             Return False
         End If
@@ -70,7 +70,7 @@ Public NotInheritable Class GeometryElementEditor
         Dim delta = New Point3D(target.X - hit.Position.X,
                                 target.Y - hit.Position.Y,
                                 target.Z - hit.Position.Z)
-        If Not Double.IsFinite(delta.X) OrElse Not Double.IsFinite(delta.Y) OrElse Not Double.IsFinite(delta.Z) Then
+        If Not IsFinite(delta.X) OrElse Not IsFinite(delta.Y) OrElse Not IsFinite(delta.Z) Then
             errorMessage = DynamicInformationWindow.T("InvalidCoordinates")
             Return False
         End If
@@ -232,15 +232,15 @@ Public NotInheritable Class GeometryElementEditor
             Sub(index As Integer, start As Point3D, finish As Point3D)
                 Dim a = project(start)
                 Dim b = project(finish)
-                If Not Single.IsFinite(a.X) OrElse Not Single.IsFinite(a.Y) OrElse
-                    Not Single.IsFinite(b.X) OrElse Not Single.IsFinite(b.Y) Then Return
+                If Not IsFinite(a.X) OrElse Not IsFinite(a.Y) OrElse
+                    Not IsFinite(b.X) OrElse Not IsFinite(b.Y) Then Return
                 Dim dx = CDbl(b.X) - a.X
                 Dim dy = CDbl(b.Y) - a.Y
                 Dim lengthSquared = dx * dx + dy * dy
                 ' Segments that project to almost nothing on screen are skipped. This avoids
                 ' dividing by a near-zero length.
                 If lengthSquared <= 0.000000000001 Then Return
-                Dim t = Math.Clamp(((mouse.X - a.X) * dx + (mouse.Y - a.Y) * dy) / lengthSquared,
+                Dim t = Clamp(((mouse.X - a.X) * dx + (mouse.Y - a.Y) * dy) / lengthSquared,
                                    0.0, 1.0)
                 ' Projections that land on an endpoint are refused. Inserting there would create a
                 ' vertex on top of an existing one.
@@ -337,8 +337,8 @@ Public NotInheritable Class GeometryElementEditor
 
     Private Sub CommitInsertion(hit As GeometryInsertionHit)
         Dim target = If(_dragSnapTarget.HasValue, _dragSnapTarget.Value, Shift(hit.Point, _delta))
-        If Not Double.IsFinite(target.X) OrElse Not Double.IsFinite(target.Y) OrElse
-            Not Double.IsFinite(target.Z) OrElse
+        If Not IsFinite(target.X) OrElse Not IsFinite(target.Y) OrElse
+            Not IsFinite(target.Z) OrElse
             target.Equals(hit.StartPoint) OrElse target.Equals(hit.EndPoint) Then
             RejectMove()
             Return
@@ -475,7 +475,7 @@ Public NotInheritable Class GeometryElementEditor
             ' The clamp keeps rounding from pushing the cosine outside [-1,1], where Acos would
             ' return NaN. For a vertex at the origin with neighbours (1,0,0) and (0,2,0), the
             ' cosine is 0 and the angle is 90.
-            result.AngleDegrees = Math.Acos(Math.Clamp(cosine, -1.0, 1.0)) * 180.0 / Math.PI
+            result.AngleDegrees = Math.Acos(Clamp(cosine, -1.0, 1.0)) * 180.0 / Math.PI
         End If
         Return result
     End Function
@@ -770,7 +770,7 @@ Public NotInheritable Class GeometryElementEditor
         For Each moving In _movingVertices
             Dim moved = Shift(moving, _delta)
             Dim screen = project(moved)
-            If Not Single.IsFinite(screen.X) OrElse Not Single.IsFinite(screen.Y) Then Continue For
+            If Not IsFinite(screen.X) OrElse Not IsFinite(screen.Y) Then Continue For
             Dim distance = (CDbl(screen.X) - mouse.X) ^ 2 +
                          (CDbl(screen.Y) - mouse.Y) ^ 2
             If distance < bestDistance Then
@@ -1108,8 +1108,8 @@ Public NotInheritable Class GeometryElementEditor
             Dim screenPoints = _elements(i).Points.Select(project).ToArray()
             ' Elements with any point that does not project to a finite screen position are
             ' skipped entirely.
-            If screenPoints.Any(Function(p) Not Single.IsFinite(p.X) OrElse
-                                       Not Single.IsFinite(p.Y)) Then
+            If screenPoints.Any(Function(p) Not IsFinite(p.X) OrElse
+                                       Not IsFinite(p.Y)) Then
                 Continue For
             End If
 
@@ -1274,7 +1274,7 @@ Public NotInheritable Class GeometryElementEditor
     Private Shared Function SegmentDistance(p As PointF, a As PointF, b As PointF) As Double
         Dim dx = CDbl(b.X) - a.X, dy = CDbl(b.Y) - a.Y
         Dim length = dx * dx + dy * dy
-        Dim t = If(length = 0, 0.0, Math.Clamp(((p.X - a.X) * dx + (p.Y - a.Y) * dy) / length, 0.0, 1.0))
+        Dim t = If(length = 0, 0.0, Clamp(((p.X - a.X) * dx + (p.Y - a.Y) * dy) / length, 0.0, 1.0))
         Return Math.Sqrt((p.X - a.X - t * dx) ^ 2 + (p.Y - a.Y - t * dy) ^ 2)
     End Function
     Private Sub RebuildElements()
@@ -1500,9 +1500,9 @@ Public NotInheritable Class GeometryElementEditor
         End If
         ' Nothing happens without a selection or with a non-finite delta.
         If Not IsActive OrElse _selected.Count = 0 OrElse
-       Not Double.IsFinite(delta.X) OrElse
-       Not Double.IsFinite(delta.Y) OrElse
-       Not Double.IsFinite(delta.Z) Then Return
+       Not IsFinite(delta.X) OrElse
+       Not IsFinite(delta.Y) OrElse
+       Not IsFinite(delta.Z) Then Return
         Dim vertexGroup = _scope.Value.GroupIndex
         Dim selectedItems = SelectedElements.ToArray()
         Dim selectedIndices = _selected.ToArray()
@@ -1760,7 +1760,7 @@ Public NotInheritable Class GeometryElementEditor
                      End Function
         Dim oldNormal = normal(before(old.V0).Position, before(old.V1).Position, before(old.V2).Position)
         Dim newNormal = normal(after(changed.V0).Position, after(changed.V1).Position, after(changed.V2).Position)
-        Return Double.IsFinite(newNormal.X) AndAlso Double.IsFinite(newNormal.Y) AndAlso Double.IsFinite(newNormal.Z) AndAlso
+        Return IsFinite(newNormal.X) AndAlso IsFinite(newNormal.Y) AndAlso IsFinite(newNormal.Z) AndAlso
            newNormal.X * newNormal.X + newNormal.Y * newNormal.Y + newNormal.Z * newNormal.Z > 1.0E-20 AndAlso
            oldNormal.X * newNormal.X + oldNormal.Y * newNormal.Y + oldNormal.Z * newNormal.Z > 0.0
     End Function

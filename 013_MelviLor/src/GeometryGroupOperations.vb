@@ -157,7 +157,7 @@ Public NotInheritable Class GeometryGroupOperations
         If Not CanEdit(project, refs, GeometryEditAction.Move) Then Return Nothing
         ' Delta is checked only after CanEdit, so an uneditable selection returns Nothing even
         ' when the delta is invalid.
-        If Not Double.IsFinite(delta.X) OrElse Not Double.IsFinite(delta.Y) OrElse Not Double.IsFinite(delta.Z) OrElse
+        If Not IsFinite(delta.X) OrElse Not IsFinite(delta.Y) OrElse Not IsFinite(delta.Z) OrElse
            (delta.Z <> 0 AndAlso refs.Any(Function(key) key.Tipo = TipoEntidad.Imagen)) Then
             Throw New ArgumentException("Edit.InvalidMove")
         End If
@@ -188,9 +188,9 @@ Public NotInheritable Class GeometryGroupOperations
                                                                     Dim after As Point3D = targetPoint(before)
                                                                     ' Finite inputs can still overflow. For example,
                                                                     ' 1e308 + 1e308 gives infinity and is rejected here.
-                                                                    If Not Double.IsFinite(after.X) OrElse
-                                                                       Not Double.IsFinite(after.Y) OrElse
-                                                                       Not Double.IsFinite(after.Z) Then
+                                                                    If Not IsFinite(after.X) OrElse
+                                                                       Not IsFinite(after.Y) OrElse
+                                                                       Not IsFinite(after.Z) Then
                                                                         Throw New ArgumentException("Edit.InvalidMove")
                                                                     End If
                                                                     changes.Add((write, before, after))
@@ -292,7 +292,7 @@ Public NotInheritable Class GeometryGroupOperations
             Dim after As New Point3D(old.X + delta.X, old.Y + delta.Y, old.Z + delta.Z)
             ' Origins are stored as Single, so the check runs after narrowing. A Double sum such
             ' as 3e38 + 1e38 = 4e38 is finite but becomes infinity as Single.
-            If Not Single.IsFinite(CSng(after.X)) OrElse Not Single.IsFinite(CSng(after.Y)) OrElse Not Single.IsFinite(CSng(after.Z)) Then
+            If Not IsFinite(CSng(after.X)) OrElse Not IsFinite(CSng(after.Y)) OrElse Not IsFinite(CSng(after.Z)) Then
                 Throw New ArgumentException("Edit.InvalidMove")
             End If
             ' Group origins bypass collect, so anchor snapping never applies to them. They always

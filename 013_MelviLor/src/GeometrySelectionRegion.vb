@@ -21,8 +21,8 @@ Friend NotInheritable Class GeometrySelectionRegion
     ''' </summary>
     Friend Shared Function Valid(polygon As PointF()) As Boolean
         ' Any non-finite coordinate makes the region invalid.
-        If polygon.Length >= 3 AndAlso Not polygon.Any(Function(p) Not Single.IsFinite(p.X) OrElse
-                                                                     Not Single.IsFinite(p.Y)) Then
+        If polygon.Length >= 3 AndAlso Not polygon.Any(Function(p) Not IsFinite(p.X) OrElse
+                                                                     Not IsFinite(p.Y)) Then
             Dim area = 0.0
             ' The fan from vertex 0 sums twice the signed area. For example, the unit square
             ' (0,0),(1,0),(1,1),(0,1) gives 1 + 1 = 2, and the threshold is compared against this
@@ -79,7 +79,7 @@ Friend NotInheritable Class GeometrySelectionRegion
     ''' crosses a region edge, or — for faces — a region vertex lies inside the face.
     ''' </summary>
     Friend Shared Function Matches(region As PointF(), points As PointF(), face As Boolean) As Boolean
-        If points.Length = 0 OrElse points.Any(Function(p) Single.IsFinite(p.X) = False OrElse Single.IsFinite(p.Y) = False) Then Return False
+        If points.Length = 0 OrElse points.Any(Function(p) IsFinite(p.X) = False OrElse IsFinite(p.Y) = False) Then Return False
         Dim inPoints = points.Select(Function(p) Contains(region, p)).ToArray()
         If inPoints.Any(Function(value) value) Then Return True
         ' Faces include the closing edge from the last point back to the first. Lines do not.

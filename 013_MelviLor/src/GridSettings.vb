@@ -97,7 +97,7 @@ Public Class GridSettings
         ' copies its Step as it is.
         For Each axis In sources
             If Not axis.AutoStep Then
-                If Not Double.IsFinite(axis.Step) OrElse axis.Step <= 0 Then
+                If Not IsFinite(axis.Step) OrElse axis.Step <= 0 Then
                     Throw New ArgumentException("La separación debe ser un número positivo y finito.")
                 End If
             End If
@@ -117,7 +117,7 @@ Public Class GridSettings
     Public Shared Iterator Function LineCoordinates(first As Double, last As Double, spacing As Double) As IEnumerable(Of Double)
 
         ' Invalid input gives an empty sequence instead of an exception.
-        If Double.IsFinite(first) = False OrElse Double.IsFinite(last) = False OrElse Double.IsFinite(spacing) = False OrElse spacing <= 0 Then
+        If IsFinite(first) = False OrElse IsFinite(last) = False OrElse IsFinite(spacing) = False OrElse spacing <= 0 Then
 
             Return
         End If
@@ -129,7 +129,7 @@ Public Class GridSettings
         ' A reversed range or more than 2000 steps also yields nothing. Because the count is
         ' capped before CInt, that conversion cannot overflow. Up to 2001 values, for n = 0 to
         ' 2000, can be returned.
-        If Double.IsFinite(line_count) = False OrElse line_count < 0 OrElse line_count > MAXIMUM_LINE_COUNT Then Return
+        If IsFinite(line_count) = False OrElse line_count < 0 OrElse line_count > MAXIMUM_LINE_COUNT Then Return
         ' Para el último se utiliza un valor ligeramente
         ' mayor para recuperar líneas que deben
         ' incluirse pero cuya separación se ve afectada

@@ -37,7 +37,7 @@ Public NotInheritable Class LineDatabaseOperations
                         polylineIndex += 1
                         ' Width is forced to at least 1 and the line type is clamped to 0..6.
                         Dim header = item.Header, color = Argb(header.Color), width = Math.Max(1, header.Width),
-                        lineType = Math.Clamp(header.LineType, 0, 6)
+                        lineType = Clamp(header.LineType, 0, 6)
                         Dim groupIndex As Integer
                         If asSurfaces Then
                             If sharedTargetIndex < 0 Then
@@ -67,7 +67,7 @@ Public NotInheritable Class LineDatabaseOperations
                                 [end] As New GarmeRen.Point3D(segment.X2, segment.Y2, segment.Z2)
                             ' A single non-finite coordinate aborts the entire import, and
                             ' everything added so far is rolled back.
-                            If {segment.X1, segment.Y1, segment.Z1, segment.X2, segment.Y2, segment.Z2}.Any(Function(v) Not Double.IsFinite(v)) Then Throw New ArgumentException("InvalidCoordinates")
+                            If {segment.X1, segment.Y1, segment.Z1, segment.X2, segment.Y2, segment.Z2}.Any(Function(v) Not IsFinite(v)) Then Throw New ArgumentException("InvalidCoordinates")
                             If asSurfaces Then project.Superficies.AddSegmentToGroup(groupIndex, New GarmeRen.SurfaceSegment() With {.StartPoint = start, .EndPoint = [end], .ColorArgb = color, .LineType = lineType, .LineWidth = width}) _
                             Else project.Lineas.AddSegmentToGroup(groupIndex, New GarmeRen.LineSegment() With {.StartPoint = start, .EndPoint = [end], .ColorArgb = color, .LineType = lineType, .LineWidth = width})
                         Next
@@ -114,7 +114,7 @@ Public NotInheritable Class LineDatabaseSaveOperations
                 Dim segments = project.Lineas.GetSegmentsSnapshot(index)
                 Dim databaseSegments = segments.Select(Function(s) New RMFreeCore.Data.Factory.DatabaseLineSegment(
                                                            s.StartPoint.X, s.StartPoint.Y, s.StartPoint.Z, s.EndPoint.X, s.EndPoint.Y, s.EndPoint.Z)).ToArray()
-                If databaseSegments.Any(Function(s) {s.X1, s.Y1, s.Z1, s.X2, s.Y2, s.Z2}.Any(Function(v) Not Double.IsFinite(v))) Then Throw New ArgumentException("InvalidCoordinates")
+                If databaseSegments.Any(Function(s) {s.X1, s.Y1, s.Z1, s.X2, s.Y2, s.Z2}.Any(Function(v) Not IsFinite(v))) Then Throw New ArgumentException("InvalidCoordinates")
                 ' Colours are converted back to OLE form, which is the reverse of Argb used on
                 ' import.
                 Dim header = New RMFreeCore.Data.Factory.DatabaseLineHeader(

@@ -26,7 +26,7 @@ Public NotInheritable Class LineOffsetOperations
         If Not Available(project, index) Then Throw New ArgumentException("InvalidSource")
         ' A closed result needs at least 3 vertices and an open one at least 2. Any NaN or
         ' infinite coordinate rejects the whole result.
-        If result Is Nothing OrElse result.Count < If(result.IsClosed, 3, 2) OrElse result.Vertices.Any(Function(p) Not Double.IsFinite(p.X) OrElse Not Double.IsFinite(p.Y) OrElse Not Double.IsFinite(p.Z)) Then Throw New ArgumentException("InvalidGeometry")
+        If result Is Nothing OrElse result.Count < If(result.IsClosed, 3, 2) OrElse result.Vertices.Any(Function(p) Not IsFinite(p.X) OrElse Not IsFinite(p.Y) OrElse Not IsFinite(p.Z)) Then Throw New ArgumentException("InvalidGeometry")
         Dim segments = Enumerable.Range(0, result.EdgeCount).
             Select(Function(i) New GarmeRen.LineSegment With {.StartPoint = result.Vertices(i), .EndPoint = result.Vertices((i + 1) Mod result.Count)}).ToArray()
         Dim group = LineToolbarOperations.AddParallel(project, index, segments, name, description)

@@ -44,7 +44,7 @@ Public NotInheritable Class LineSurfaceElevationCommand
 
         Dim deltaZ = value - _before
         ' The difference is checked too, because two finite values can still subtract to infinity.
-        If Not Double.IsFinite(value) OrElse Not Double.IsFinite(_before) OrElse Not Double.IsFinite(deltaZ) Then
+        If Not IsFinite(value) OrElse Not IsFinite(_before) OrElse Not IsFinite(deltaZ) Then
             Throw New ArgumentException(NameOf(value))
         End If
 
@@ -52,7 +52,7 @@ Public NotInheritable Class LineSurfaceElevationCommand
                                                                    Dim translatedZ As Double = p.Z + deltaZ
                                                                    ' Any failure throws from the constructor, so no
                                                                    ' command exists with half-translated segments.
-                                                                   If Not Double.IsFinite(translatedZ) Then Throw New ArgumentException(NameOf(value))
+                                                                   If Not IsFinite(translatedZ) Then Throw New ArgumentException(NameOf(value))
                                                                    Return New Point3D(p.X, p.Y, translatedZ)
                                                                End Function
         If kind = TipoEntidad.Linea Then
@@ -80,7 +80,7 @@ Public NotInheritable Class LineSurfaceElevationCommand
             Dim translatedCota As Double = _cotaBefore + deltaZ
             ' The range check runs before narrowing to Single, so the stored cota is always
             ' finite.
-            If Not Double.IsFinite(translatedCota) OrElse Math.Abs(translatedCota) > Single.MaxValue Then Throw New ArgumentException(NameOf(value))
+            If Not IsFinite(translatedCota) OrElse Math.Abs(translatedCota) > Single.MaxValue Then Throw New ArgumentException(NameOf(value))
             _cotaAfter = CSng(translatedCota)
         End If
         For i = 0 To project.Superficies.Segments.Count - 1

@@ -23,7 +23,7 @@ Public NotInheritable Class LineVertexExportOperations
     End Function
 
     Private Shared Sub Validate(point As Point3D)
-        If Not Double.IsFinite(point.X) OrElse Not Double.IsFinite(point.Y) OrElse Not Double.IsFinite(point.Z) Then Throw New ArgumentException("InvalidGeometry")
+        If Not IsFinite(point.X) OrElse Not IsFinite(point.Y) OrElse Not IsFinite(point.Z) Then Throw New ArgumentException("InvalidGeometry")
     End Sub
 
     Public Shared Sub Save(vertices As IReadOnlyList(Of Vertex), path As String, headers As String(), Optional cancellation As Threading.CancellationToken = Nothing)

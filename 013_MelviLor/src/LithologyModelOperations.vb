@@ -62,7 +62,7 @@ Public NotInheritable Class LithologyModelOperations
                 Dim AddSegment As Action(Of Point3D, Point3D) = Sub(a As Point3D, b As Point3D)
                                                                     ' Segments with non-finite coordinates or zero
                                                                     ' length are dropped.
-                                                                    If Double.IsFinite(a.X) AndAlso Double.IsFinite(a.Y) AndAlso Double.IsFinite(a.Z) AndAlso Double.IsFinite(b.X) AndAlso Double.IsFinite(b.Y) AndAlso Double.IsFinite(b.Z) AndAlso Not a.Equals(b) Then
+                                                                    If IsFinite(a.X) AndAlso IsFinite(a.Y) AndAlso IsFinite(a.Z) AndAlso IsFinite(b.X) AndAlso IsFinite(b.Y) AndAlso IsFinite(b.Z) AndAlso Not a.Equals(b) Then
                                                                         res.Add(New LineSegment() With {.StartPoint = a, .EndPoint = b, .ColorArgb = defaultColor, .GroupIndex = hole.GroupIndex})
                                                                     End If
                                                                 End Sub

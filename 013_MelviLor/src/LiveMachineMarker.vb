@@ -17,7 +17,7 @@ Public NotInheritable Class LiveMachineMarker
         Set(value As Integer)
             ' Out-of-range sizes are clamped rather than rejected, e.g. 120 becomes 96 and 5
             ' becomes 16.
-            _symbolSize = Math.Clamp(value, MinimumSymbolSize, MaximumSymbolSize)
+            _symbolSize = Clamp(value, MinimumSymbolSize, MaximumSymbolSize)
         End Set
     End Property
 

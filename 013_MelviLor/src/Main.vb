@@ -1,4 +1,3 @@
-Imports ACadSharp
 Imports QuavaRex.Labels
 Imports GalvaRo
 Imports GarmeRen

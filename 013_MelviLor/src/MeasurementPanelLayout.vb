@@ -16,7 +16,7 @@ Public NotInheritable Class MeasurementPanelLayout
         Dim my = Math.Max(8, area.Height - h - 8)
         Dim candidates As New List(Of Rectangle)
         ' Placed first so that, on equal scores, the panel stays where it is.
-        If current IsNot Nothing Then candidates.Add(New Rectangle(Math.Clamp(current.Value.X, 8, mx), Math.Clamp(current.Value.Y, 8, my), w, h))
+        If current IsNot Nothing Then candidates.Add(New Rectangle(Clamp(current.Value.X, 8, mx), Clamp(current.Value.Y, 8, my), w, h))
 
         For Each x In {8, mx}
             For Each y In {8, my}
@@ -38,7 +38,7 @@ Public NotInheritable Class MeasurementPanelLayout
             Dim n As Double = If(avoid.Contains(Point.Round(mouse)), 100000.0, 0.0)
 
             ' Segment sampling is skipped when any endpoint is not finite.
-            If Single.IsFinite(a.X) AndAlso Single.IsFinite(a.Y) AndAlso Single.IsFinite(b.X) AndAlso Single.IsFinite(b.Y) Then
+            If IsFinite(a.X) AndAlso IsFinite(a.Y) AndAlso IsFinite(b.X) AndAlso IsFinite(b.Y) Then
                 For [step] = 0 To 40
                     Dim t = [step] / 40.0
                     If reserve.Contains(CSng(a.X + (CDbl(b.X) - CDbl(a.X)) * t), CSng(a.Y + (CDbl(b.Y) - CDbl(a.Y)) * t)) Then n += 1000.0

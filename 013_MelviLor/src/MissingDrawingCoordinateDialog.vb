@@ -80,7 +80,7 @@ Partial Public NotInheritable Class MissingDrawingCoordinateDialog
         ' NumberStyles.Float rejects group separators, and TryParse can still accept NaN or
         ' infinity symbols, so IsFinite is needed to keep the returned coordinate a real number.
         If Not Double.TryParse(_value.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse
-           Not Double.IsFinite(value) Then
+           Not IsFinite(value) Then
             _error.Text = T("Finish.InvalidCoordinate")
             _value.Focus()
             Return

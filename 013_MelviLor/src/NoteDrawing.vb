@@ -15,7 +15,7 @@ Public NotInheritable Class NoteDrawing
         If note.Bold Then style = style Or FontStyle.Bold
         If note.Italic Then style = style Or FontStyle.Italic
         Return New Font(If(String.IsNullOrWhiteSpace(note.FontFamily), "Arial", note.FontFamily),
-                        CSng(Math.Clamp(note.FontSize, 1.0, 512.0)), style, GraphicsUnit.Pixel)
+                        CSng(Clamp(note.FontSize, 1.0, 512.0)), style, GraphicsUnit.Pixel)
     End Function
 
     ''' <summary>

@@ -115,8 +115,8 @@ Public NotInheritable Class NoteOperations
     ' Validates the note
     Private Shared Sub Validate(note As NoteEntity)
         If String.IsNullOrWhiteSpace(note.Text) OrElse
-            Not Double.IsFinite(note.FontSize) OrElse note.FontSize < 1 OrElse note.FontSize > 512 OrElse
-            Not Double.IsFinite(note.Position.X) OrElse Not Double.IsFinite(note.Position.Y) OrElse Not Double.IsFinite(note.Position.Z) OrElse
+            Not IsFinite(note.FontSize) OrElse note.FontSize < 1 OrElse note.FontSize > 512 OrElse
+            Not IsFinite(note.Position.X) OrElse Not IsFinite(note.Position.Y) OrElse Not IsFinite(note.Position.Z) OrElse
             Not [Enum].IsDefined(GetType(NoteOutline), note.Outline) Then
             ' Font size must lie between 1 and 512 inclusive. NaN and infinite values in the size
             ' or position, and text that is empty or only whitespace, are rejected.

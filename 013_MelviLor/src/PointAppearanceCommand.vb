@@ -67,7 +67,7 @@ Public NotInheritable Class PointAppearanceCommand
 			point.HasData = value.HasValue
 			' Clamping keeps the value finite in Single, e.g. 1e40 becomes Single.MaxValue. A
 			' missing value stores 0 with HasData False.
-			point.DataValue = CSng(Math.Clamp(value.GetValueOrDefault(), Single.MinValue, Single.MaxValue))
+			point.DataValue = CSng(Clamp(value.GetValueOrDefault(), Single.MinValue, Single.MaxValue))
 			_afterPoints.Add(point)
 		Next
 		' Statistics come from the recomputed points, so this must stay after the loop.

@@ -57,7 +57,7 @@ Public NotInheritable Class PointFieldFilterOperations
                                      threshold As Double,
                                      Optional cancellation As CancellationToken = Nothing) As BlockFieldFilterResult
         ' Undefined comparisons and NaN or infinite thresholds are rejected before any work.
-        If Not [Enum].IsDefined(comparison) OrElse Not Double.IsFinite(threshold) Then Throw New ArgumentException("InvalidParameters")
+        If Not [Enum].IsDefined(comparison) OrElse Not IsFinite(threshold) Then Throw New ArgumentException("InvalidParameters")
         Dim keep(source.Values.Length - 1) As Boolean, kept = 0, discarded = 0
         Dim minimum = CType(Nothing, Double?), maximum = CType(Nothing, Double?)
         For i = 0 To keep.Length - 1
@@ -65,7 +65,7 @@ Public NotInheritable Class PointFieldFilterOperations
             ' A missing value is compared as 0. Only NaN and infinite values are discarded.
             Dim value = source.Values(i).GetValueOrDefault()
             ' Discarded entries stay False in keep and do not count toward the minimum or maximum.
-            If Not Double.IsFinite(value) Then discarded += 1 : Continue For
+            If Not IsFinite(value) Then discarded += 1 : Continue For
             ' Minimum and maximum cover finite values only and stay Nothing when there are none.
             minimum = If(minimum Is Nothing, value, Math.Min(CDbl(minimum), value))
             maximum = If(maximum Is Nothing, value, Math.Max(CDbl(maximum), value))

@@ -75,7 +75,7 @@ Public NotInheritable Class PolylineDrawingInformation
             current = data.Points(index)
             Dim length = PolylineDrawingInformation.Distance(previous, current)
 
-            If Not Double.IsFinite(length) Then
+            If Not IsFinite(length) Then
 
                 Return Nothing
 
@@ -99,7 +99,7 @@ Public NotInheritable Class PolylineDrawingInformation
             PolylineDrawingInformation.Distance(data.Points.Last,
                                                 cursorPoint)
 
-            If Double.IsFinite(provisionalLength) AndAlso
+            If IsFinite(provisionalLength) AndAlso
                provisionalLength > 0.00000001 Then
 
                 previous = data.Points.Last

@@ -27,7 +27,7 @@ Public NotInheritable Class PrintTitleBlock
     ''' </summary>
     Public Function Bounds(ByVal area As RectangleF) As RectangleF
         Dim sizes As Double()() = New Double()() {New Double() {100, 140, 180}, New Double() {20, 28, 36}}
-        Dim index As Integer = Math.Clamp(SizeIndex, 0, 2)
+        Dim index As Integer = Clamp(SizeIndex, 0, 2)
         Dim width As Double = sizes(0)(index) * 3.7795275590551185
         Dim height As Double = sizes(1)(index) * 3.7795275590551185
         Dim fit As Double = Math.Min(1.0, Math.Min(area.Width / width, area.Height / height))

@@ -216,7 +216,7 @@ Public NotInheritable Class ProjectDocumentFiles
         Dim values = {point.X, point.Y, point.Z}
         ' A NaN or infinite coordinate aborts the export. The destination is left untouched and
         ' the temporary file is deleted.
-        If values.Any(Function(value) Not Double.IsFinite(value)) Then Throw New ArgumentException("InvalidGeometry")
+        If values.Any(Function(value) Not IsFinite(value)) Then Throw New ArgumentException("InvalidGeometry")
         ' The "R" format with invariant culture round-trips each value and always uses "." as the
         ' decimal separator.
         Return String.Join(",", values.Select(Function(value) value.ToString("R", CultureInfo.InvariantCulture)))

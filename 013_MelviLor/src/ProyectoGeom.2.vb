@@ -198,7 +198,7 @@ Partial Public Class ProyectoGeom
 
                 ' The survey path is used only when every station has finite distance, direction
                 ' and inclination. Otherwise the hole collapses to its collar point.
-                If surveyStations.Count > 0 AndAlso surveyStations.All(Function(station) Double.IsFinite(station.Distance) AndAlso Double.IsFinite(station.Direction) AndAlso Double.IsFinite(station.Inclination)) Then
+                If surveyStations.Count > 0 AndAlso surveyStations.All(Function(station) IsFinite(station.Distance) AndAlso IsFinite(station.Direction) AndAlso IsFinite(station.Inclination)) Then
                     Dim snapshot = SondeoInformationWindow.LocalSurveySnapshot(holeId, New RMFreeCore.Data.Factory.SondeoCollarPosition(hole.X0, hole.Y0, hole.Z0), surveyStations)
                     UpdateSondeoSurveyGeometry(hole, snapshot)
                 Else

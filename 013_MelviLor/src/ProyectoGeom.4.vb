@@ -16,7 +16,7 @@ Partial Public Class ProyectoGeom
     Public Property DefaultDeposit As RecMinDepositReference
 
 
-    Public ReadOnly Property FileDialogDirectories As Dictionary(Of String, String)
+    Public ReadOnly Property FileDialogDirectories As New Dictionary(Of String, String)(StringComparer.Ordinal)
 
     Public Sub RememberDeposit(deposit As DepositInfo)
         ' Calls after disposal, or with Nothing, are ignored silently.
@@ -103,7 +103,7 @@ Partial Public Class ProyectoGeom
     Public ReadOnly Property Sesion As String
 
     ' CommandManager que controla deshacer/rehacer globalmente para el documento
-    Public ReadOnly Property CommandManager As CommandManager
+    Public ReadOnly Property CommandManager As New CommandManager
 
     Private _benchedDiagnostic As BenchedSurfaceDiagnosticDisplay
     Public ReadOnly Property BenchedDiagnostic As BenchedSurfaceDiagnosticDisplay
@@ -125,7 +125,7 @@ Partial Public Class ProyectoGeom
 
     ''' <summary>Active legend overlays.</summary>
     <XmlIgnore>
-    Public ReadOnly Property LegendOverlays As ObservableCollection(Of LegendOverlayState)
+    Public ReadOnly Property LegendOverlays As New ObservableCollection(Of LegendOverlayState)
 
     ''' <summary>
     ''' Returns all currently selected entities.

@@ -1,5 +1,4 @@
 Imports System.Collections.ObjectModel
-Imports ACadSharp
 Imports GarmeRen
 Imports MelviLor.ModeloGeometria
 Partial Public Class ProyectoGeom
@@ -8,8 +7,6 @@ Partial Public Class ProyectoGeom
     Private _DrawingGrid As New DrawingCoordinateGrid
     Private _blockRenderRevision As Long = -1L
 
-    Private _CleanupDiagnosticEdges As IReadOnlyList(Of LineSegment) = Array.Empty(Of LineSegment)()
-    Private _CleanupDiagnosticPoints As IReadOnlyList(Of Point3D) = Array.Empty(Of Point3D)()
 
     Private _liveMachines As IReadOnlyList(Of LiveMachineMarker) = Array.Empty(Of LiveMachineMarker)()
 
@@ -23,7 +20,6 @@ Partial Public Class ProyectoGeom
     Private ReadOnly _gridPlanningWindows As New Dictionary(Of SondeoGroup, SondeoGridPlanningWindow)()
 
     ' Directorio por defecto por tipo de dialogo (Abrir/Guardar/Exportar/...).
-    Private _FileDialogDirectories As New Dictionary(Of String, String)(StringComparer.Ordinal)
 
     Private ReadOnly _drawItems As New List(Of DrawItem)
 
@@ -32,8 +28,6 @@ Partial Public Class ProyectoGeom
     Private ReadOnly _selectedEntities As New HashSet(Of EntityRef)   ' Lista de entidades seleccionadas.
     Private ReadOnly _groupBoundsCacheLock As New Object
     Private ReadOnly _groupBoundsCache As New Dictionary(Of EntityRef, (Min As Point3D, Max As Point3D, Valido As Boolean))
-    Private _CommandManager As New CommandManager
-    Private _LegendOverlays As New ObservableCollection(Of LegendOverlayState)
 
     Public Sub New()
         _Sesion = GenerarSesion()
@@ -261,7 +255,7 @@ Partial Public Class ProyectoGeom
 
     Private Sub ActualizarBounds3D(ByRef b As Bounds3D, p As Point3D)
         ' NaN or infinite coordinates are ignored so they cannot spread into every min and max.
-        If Not Double.IsFinite(p.X) OrElse Not Double.IsFinite(p.Y) OrElse Not Double.IsFinite(p.Z) Then Return
+        If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) OrElse Not IsFinite(p.Z) Then Return
 
         ' The first valid point sets both min and max. Without this, the default values would
         ' remain part of the box.

@@ -42,7 +42,6 @@ Partial Public Class ProyectoGeom
     Public Delegate Sub ProyectoModificadoEventHandler()
     Public Delegate Sub SelectionChangedEventHandler(sender As Object, e As SelectionChangedEventArgs)
     Public Delegate Sub SondeoIntervalMarkChangedEventHandler()
-    Public Delegate Sub SondeoSurveyChangedEventHandler()
     Public Delegate Sub SondeoZonesChangedEventHandler()
     Public Delegate Sub TriangulacionModificadaEventHandler(groupIndex As Integer)
 
@@ -90,7 +89,7 @@ Public NotInheritable Class DynamicInformationHitTest
                                                                                  Dim p = project(point)
                                                                                  ' Projections that yield NaN or infinity cannot be
                                                                                  ' compared and are skipped.
-                                                                                 If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Exit Sub
+                                                                                 If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Exit Sub
                                                                                  Dim dx = CDbl(p.X) - mouse.X, dy = CDbl(p.Y) - mouse.Y
                                                                                  Dim distance = dx * dx + dy * dy
                                                                                  ' Squared distances keep the same order as real
@@ -113,7 +112,7 @@ Public NotInheritable Class DynamicInformationHitTest
                         ' give (1,1,0).
                         Dim centroid As New Point3D((p0.X + p1.X + p2.X) / 3.0, (p0.Y + p1.Y + p2.Y) / 3.0, (p0.Z + p1.Z + p2.Z) / 3.0)
                         Dim p = project(centroid)
-                        If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Continue For
+                        If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Continue For
                         Dim d = (CDbl(p.X) - mouse.X) ^ 2 + (CDbl(p.Y) - mouse.Y) ^ 2
                         If d < bestDistance Then
                             bestDistance = d
@@ -127,7 +126,7 @@ Public NotInheritable Class DynamicInformationHitTest
                     Dim group = TryCast(proyecto.GetGroup(kind, sample.GroupIndex), PointGroup)
                     If group Is Nothing OrElse group.Deleted OrElse Not group.Visible Then Continue For
                     Dim p = project(sample.Position)
-                    If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Continue For
+                    If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Continue For
                     Dim d = (CDbl(p.X) - mouse.X) ^ 2 + (CDbl(p.Y) - mouse.Y) ^ 2
                     If d < bestDistance Then
                         bestDistance = d
@@ -175,7 +174,7 @@ Public NotInheritable Class DynamicInformationHitTest
                     Dim group = TryCast(proyecto.GetGroup(kind, block.GroupIndex), BlockGroup)
                     If group Is Nothing OrElse group.Deleted OrElse Not group.Visible OrElse Not block.Active OrElse Not group.IsBlockDisplayed(block) Then Continue For
                     Dim p = project(block.Center)
-                    If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Continue For
+                    If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Continue For
                     Dim d = (CDbl(p.X) - mouse.X) ^ 2 + (CDbl(p.Y) - mouse.Y) ^ 2
                     If d < bestDistance Then
                         bestDistance = d

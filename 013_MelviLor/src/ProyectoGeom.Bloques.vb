@@ -52,7 +52,7 @@ Public NotInheritable Class BlockSliceSession
 
             Dim values As New List(Of Double)
             For Each coordinate In shown.Select(Function(b) BlockDisplaySlice.Position(b.Center, direction)).
-                    Where(Function(v) Double.IsFinite(v)).Distinct.OrderBy(Function(v) v)
+                    Where(Function(v) IsFinite(v)).Distinct.OrderBy(Function(v) v)
                 ' Each center is compared with the last kept row, so a run of near-equal centers
                 ' collapses to its lowest value.
                 If values.Count = 0 OrElse coordinate - values(values.Count - 1) > [step] Then values.Add(coordinate)
@@ -87,7 +87,7 @@ Public NotInheritable Class BlockSliceSession
 
     Public Sub Move(offset As Int32)
         ' Adding in Int64 keeps a huge offset from overflowing before the clamp.
-        Dim value = CInt(Math.Clamp(CLng(RowIndex) + offset, 0L, CLng(Count - 1)))
+        Dim value = CInt(Clamp(CLng(RowIndex) + offset, 0L, CLng(Count - 1)))
         If value = RowIndex Then Return
         _RowIndex = value
         ' Moves the anchor onto the new row so a later axis switch starts from here.

@@ -40,8 +40,8 @@ Partial Public Class ProyectoGeom
             ' Deleted, hidden, inactive or empty groups, a draw size of 70% or less, and opacity
             ' below 1.0 all return Nothing without touching the cache.
             If group.Deleted OrElse Not group.Visible OrElse Not group.Active OrElse group.Count <= 0 OrElse
-               Not Double.IsFinite(group.DrawSizePercent) OrElse group.DrawSizePercent <= 70.0 OrElse
-               Not Double.IsFinite(group.Opacity) OrElse group.Opacity < 1.0 Then
+               Not IsFinite(group.DrawSizePercent) OrElse group.DrawSizePercent <= 70.0 OrElse
+               Not IsFinite(group.Opacity) OrElse group.Opacity < 1.0 Then
                 Return Nothing
             End If
 
@@ -74,7 +74,7 @@ Partial Public Class ProyectoGeom
         End SyncLock
     End Function
 
-    Public Event BlockSliceChanged()
+    Public Event BlockSliceChanged As BlockSliceChangedEventHandler
 
     Friend Sub NotifyBlockSliceChanged()
         If IsDisposed Then Return
@@ -98,10 +98,10 @@ Partial Public Class ProyectoGeom
         End If
     End Sub
 
-    Public ReadOnly Property CleanupDiagnosticEdges As IReadOnlyList(Of GarmeRen.LineSegment)
-    Public ReadOnly Property CleanupDiagnosticPoints As IReadOnlyList(Of GarmeRen.Point3D)
+    Public ReadOnly Property CleanupDiagnosticEdges As IReadOnlyList(Of GarmeRen.LineSegment) = Array.Empty(Of GarmeRen.LineSegment)()
+    Public ReadOnly Property CleanupDiagnosticPoints As IReadOnlyList(Of GarmeRen.Point3D) = Array.Empty(Of GarmeRen.Point3D)()
     Private _cleanupOwner As Object
-    Public Event CleanupDiagnosticsChanged()
+    Public Event CleanupDiagnosticsChanged As CleanupDiagnosticsChangedEventHandler
     Public Sub ShowCleanupDiagnostics(ByVal owner As Object, ByVal edges As GarmeRen.LineSegment(),
                                       ByVal points As GarmeRen.Point3D())
         If IsDisposed Then Return
@@ -129,7 +129,7 @@ Partial Public Class ProyectoGeom
     Private _documentRevision As Long
     Private _savedDocumentRevision As Long
 
-    Public Event DocumentStateChanged()
+    Public Event DocumentStateChanged As DocumentStateChangedEventHandler
 
     Public ReadOnly Property DocumentPath As String
         Get
@@ -189,7 +189,7 @@ Partial Public Class ProyectoGeom
 
     Private _dynamicInformation As DynamicInformationWindow
     Private _dynamicInformationPoint As Point3D?
-    Public Event DynamicInformationPointChanged()
+    Public Event DynamicInformationPointChanged As DynamicInformationPointChangedEventHandler
 
     Public ReadOnly Property DynamicInformationPoint As Point3D?
         Get
@@ -269,7 +269,7 @@ Partial Public Class ProyectoGeom
             Return _entitySelection
         End Get
     End Property
-    Public Event LiveMachinesChanged()
+    Public Event LiveMachinesChanged As LiveMachinesChangedEventHandler
     <XmlIgnore>
     Public ReadOnly Property LiveMachines As IReadOnlyList(Of LiveMachineMarker)
         Get

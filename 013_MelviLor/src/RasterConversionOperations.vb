@@ -83,7 +83,7 @@ Partial Public NotInheritable Class RasterConversionOperations
                             ' This is the determinant of the pixel-to-map matrix, and zero means
                             ' the pixels collapse. For example, GT1=10, GT5=-10 and GT2=GT4=0
                             ' gives -100, which is accepted.
-                            If transform.Any(Function(v) Not Double.IsFinite(v)) OrElse transform(1) * transform(5) - transform(2) * transform(4) = 0 Then
+                            If transform.Any(Function(v) Not IsFinite(v)) OrElse transform(1) * transform(5) - transform(2) * transform(4) = 0 Then
                                 Throw New ArgumentException("NoGeoreference")
                             End If
                             If copy.SetGeoTransform(transform) <> CPLErr.CE_None Then Throw New IO.IOException(Gdal.GetLastErrorMsg())
@@ -149,7 +149,7 @@ Partial Public NotInheritable Class RasterConversionOperations
                         ' inside it. Other formats get world and .prj files instead.
                         Using output = Gdal.Open(temporary, If(format.Driver = "GTiff", Access.GA_Update, Access.GA_ReadOnly))
                             If transformValues IsNot Nothing Then
-                                If transformValues.Any(Function(v) Not Double.IsFinite(v)) OrElse transformValues(1) * transformValues(5) - transformValues(2) * transformValues(4) = 0 Then
+                                If transformValues.Any(Function(v) Not IsFinite(v)) OrElse transformValues(1) * transformValues(5) - transformValues(2) * transformValues(4) = 0 Then
                                     Throw New ArgumentException("NoGeoreference")
                                 End If
                                 If output.SetGeoTransform(transformValues) <> CPLErr.CE_None Then Throw New IO.IOException(Gdal.GetLastErrorMsg())

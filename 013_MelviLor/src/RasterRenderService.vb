@@ -184,7 +184,7 @@ Public NotInheritable Class RasterRenderService
         Dim blue(pixelCount - 1) As Byte
         Dim alpha(pixelCount - 1) As Byte
         ' Pixels start opaque; only an alpha band, palette or mask can lower them.
-        Array.Fill(alpha, CByte(255))
+        Fill(alpha, CByte(255))
 
         ' Three or more bands are taken as RGB in bands 1-3. Otherwise band 1 is gray and
         ' copied to all channels; a palette band is recoloured later in ReadTransparency.
@@ -279,7 +279,7 @@ Public NotInheritable Class RasterRenderService
                         For i = 0 To count - 1
                             ' NaN or infinity becomes fully transparent instead of failing the
                             ' CByte conversion.
-                            alpha(i) = CByte(Math.Round(Math.Clamp(If(Double.IsFinite(alphaValues(i)), alphaValues(i) * 255 / maxV, 0.0), 0.0, 255.0)))
+                            alpha(i) = CByte(Math.Round(Clamp(If(IsFinite(alphaValues(i)), alphaValues(i) * 255 / maxV, 0.0), 0.0, 255.0)))
                         Next
                     End If
                     Continue For
@@ -303,10 +303,10 @@ Public NotInheritable Class RasterRenderService
 
                         For i = 0 To colorTable.GetCount() - 1
                             Using colorEntry = colorTable.GetColorEntry(i)
-                                palette(i * 4) = CByte(Math.Clamp(CInt(colorEntry.c1), 0, 255))
-                                palette(i * 4 + 1) = CByte(Math.Clamp(CInt(colorEntry.c2), 0, 255))
-                                palette(i * 4 + 2) = CByte(Math.Clamp(CInt(colorEntry.c3), 0, 255))
-                                palette(i * 4 + 3) = CByte(Math.Clamp(CInt(colorEntry.c4), 0, 255))
+                                palette(i * 4) = CByte(Clamp(CInt(colorEntry.c1), 0, 255))
+                                palette(i * 4 + 1) = CByte(Clamp(CInt(colorEntry.c2), 0, 255))
+                                palette(i * 4 + 2) = CByte(Clamp(CInt(colorEntry.c3), 0, 255))
+                                palette(i * 4 + 3) = CByte(Clamp(CInt(colorEntry.c4), 0, 255))
                             End Using
                         Next
 
@@ -351,7 +351,7 @@ Public NotInheritable Class RasterRenderService
                 If (maskFlags And 1) <> 0 Then
                     ' Filling 255 means the Max merge below can never make these pixels
                     ' transparent.
-                    Array.Fill(combinedMask, CByte(255))
+                    Fill(combinedMask, CByte(255))
                     Continue For
                 End If
 
@@ -505,8 +505,8 @@ Public NotInheritable Class RasterRenderService
                             ' The output pixel centre is mapped to a source pixel, then to a
                             ' mask cell. With sx=100, sw=400, width=200, x=0, a 10000-pixel
                             ' raster and a 2048 mask, that gives source 101 and cell 20.
-                            Dim mx = Math.Clamp(CInt(Math.Floor((sx + (x + 0.5) * sw / width) * border.Width / ds.RasterXSize)), 0, border.Width - 1)
-                            Dim my = Math.Clamp(CInt(Math.Floor((sy + (y + 0.5) * sh / height) * border.Height / ds.RasterYSize)), 0, border.Height - 1)
+                            Dim mx = Clamp(CInt(Math.Floor((sx + (x + 0.5) * sw / width) * border.Width / ds.RasterXSize)), 0, border.Width - 1)
+                            Dim my = Clamp(CInt(Math.Floor((sy + (y + 0.5) * sh / height) * border.Height / ds.RasterYSize)), 0, border.Height - 1)
 
                             ' Black pixels not connected to the border stay visible.
                             If border.Pixels(my * border.Width + mx) = 0 Then

@@ -72,7 +72,7 @@ Partial Public Class RecMinImporter
             point.HasData = value IsNot Nothing
             point.DataValue = If(value Is Nothing,
                 0,
-                CSng(Math.Clamp(value.GetValueOrDefault(),
+                CSng(Clamp(value.GetValueOrDefault(),
                     Single.MinValue,
                     Single.MaxValue)))
             project.Puntos.AddPointToGroup(groupId, point)
@@ -250,7 +250,7 @@ Partial Public Class RecMinImporter
                     stream.Flush(True)
                     ' Uppercase hex of the 32-byte SHA-256, always 64 characters. It is only
                     ' reached when the whole document was written without a checkpoint throwing.
-                    Return Convert.ToHexString(hashing.Hash)
+                    Return ToHexString(hashing.Hash)
                 End Using
             End Using
         End Using

@@ -48,8 +48,8 @@ Partial Public Class RecMinImporter
             If Boolean.TryParse(meshDisp.Attribute("fill")?.Value, bv) Then g.FillEnabled = bv
             If Boolean.TryParse(meshDisp.Attribute("edgeSameAsFill")?.Value, bv) Then g.EdgeSameAsFill = bv
             If Integer.TryParse(meshDisp.Attribute("edgeColour")?.Value, NumberStyles.Integer, CultureInfo.InvariantCulture, iv) Then g.EdgeColorArgb = iv
-            If Single.TryParse(meshDisp.Attribute("edgeWidth")?.Value, NumberStyles.Float, CultureInfo.InvariantCulture, fv) AndAlso Single.IsFinite(fv) AndAlso fv >= 0.0F Then g.EdgeWidth = fv
-            If Double.TryParse(meshDisp.Attribute("opacity")?.Value, NumberStyles.Float, CultureInfo.InvariantCulture, dv) AndAlso Double.IsFinite(dv) AndAlso dv >= 0.0 AndAlso dv <= 1.0 Then g.Opacity = dv
+            If Single.TryParse(meshDisp.Attribute("edgeWidth")?.Value, NumberStyles.Float, CultureInfo.InvariantCulture, fv) AndAlso IsFinite(fv) AndAlso fv >= 0.0F Then g.EdgeWidth = fv
+            If Double.TryParse(meshDisp.Attribute("opacity")?.Value, NumberStyles.Float, CultureInfo.InvariantCulture, dv) AndAlso IsFinite(dv) AndAlso dv >= 0.0 AndAlso dv <= 1.0 Then g.Opacity = dv
             If Boolean.TryParse(meshDisp.Attribute("showBackFaces")?.Value, bv) Then g.ShowBackFaces = bv
         End If
 

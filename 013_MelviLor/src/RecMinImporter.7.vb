@@ -3,10 +3,6 @@ Imports GarmeRen
 Imports osgeo
 
 Imports System.Globalization
-Imports ACadSharp
-Imports ACadSharp.Entities
-Imports ACadSharp.Tables
-Imports ACadSharp.Blocks
 
 Partial Public Class RecMinImporter
 

@@ -1,7 +1,3 @@
-Imports ACadSharp
-Imports ACadSharp.Entities
-Imports ACadSharp.IO
-Imports ACadSharp.Tables
 Imports MelviLor.basGlobal
 Imports QuavaRex.Display
 Imports QuavaRex.Labels
@@ -280,7 +276,7 @@ Partial Public Class RecMinImporter
     Private Shared Function ReadLineSurfaceZIncrement(node As XElement) As Double
         Dim value As Double
         ' Parsing uses the invariant culture, and NaN or infinity falls back to zero.
-        If Double.TryParse(node.Element(EntityState + "zIncrement")?.Value, NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso Double.IsFinite(value) Then
+        If Double.TryParse(node.Element(EntityState + "zIncrement")?.Value, NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso IsFinite(value) Then
             Return value
         Else
             Return 0.0

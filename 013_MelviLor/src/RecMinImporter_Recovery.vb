@@ -225,7 +225,7 @@ Partial Public Class RecMinImporter
             sourceLayers = New List(Of TriangleTextureLayer)()
             If Not String.IsNullOrWhiteSpace(group.TextureRasterPath) Then
                 ' Opacity is clamped, so a stored 1.4 is saved as 1.0.
-                sourceLayers.Add(New TriangleTextureLayer() With {.RasterPath = group.TextureRasterPath, .Visible = True, .Opacity = Math.Clamp(group.TextureOpacity, 0.0R, 1.0R), .Order = 0})
+                sourceLayers.Add(New TriangleTextureLayer() With {.RasterPath = group.TextureRasterPath, .Visible = True, .Opacity = Clamp(group.TextureOpacity, 0.0R, 1.0R), .Order = 0})
             End If
         End If
         If sourceLayers.Count = 0 Then Return

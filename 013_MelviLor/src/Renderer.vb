@@ -67,7 +67,7 @@ Public Class Renderer
             Dim baseColor = Color.FromArgb(CapaDisplayGeometry.ColorArgb(capaGroup, displayFace))
             Dim faceColor = ApplyAlphaFactor(
                 baseColor,
-                Math.Clamp(capaGroup.Opacity, 0.0, 1.0))
+                Clamp(capaGroup.Opacity, 0.0, 1.0))
             Dim points = New PointF() {
                 WorldToScreen(face.A),
                 WorldToScreen(face.B),
@@ -177,7 +177,7 @@ Public Class Renderer
         ' texture coordinates are collinear, no affine map exists, and the triangle keeps only its
         ' solid fill.
         Dim denominator = du1 * dv2 - du2 * dv1
-        If Not Double.IsFinite(denominator) OrElse Math.Abs(denominator) < 1.0E-20 Then
+        If Not IsFinite(denominator) OrElse Math.Abs(denominator) < 1.0E-20 Then
             Return
         End If
 
@@ -800,7 +800,7 @@ Public Class Renderer
         g.SmoothingMode = If(highQuality AndAlso group.Suavizado, Drawing2D.SmoothingMode.AntiAlias, Drawing2D.SmoothingMode.None)
 
         Dim activeAlpha = If(group.Active, 1.0, 0.3)
-        Dim effectiveAlpha = activeAlpha * Math.Clamp(group.Opacity, 0R, 1R)
+        Dim effectiveAlpha = activeAlpha * Clamp(group.Opacity, 0R, 1R)
         ' Edges are skipped when they would repeat the fill colour over a filled triangle.
         Dim drawEdges = group.EdgeWidth > 0 AndAlso (Not group.EdgeSameAsFill OrElse Not group.FillEnabled)
 
@@ -1292,7 +1292,7 @@ Public Class Renderer
                 Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.ForwardDiagonal, resolvedFillColor, Color.Transparent)
             Case LineFillStyle.BackwardDiagonal
                 Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.BackwardDiagonal, resolvedFillColor, Color.Transparent)
-            Case LineFillStyle.HorizontalVertical
+            Case LineFillStyle.Cross
                 Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.Cross, resolvedFillColor, Color.Transparent)
             Case LineFillStyle.DiagonalCross
                 Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.DiagonalCross, resolvedFillColor, Color.Transparent)
@@ -1481,7 +1481,7 @@ Public Class Renderer
         ' 8.5070586659632215E+37 is 2^126. Capping the radius there keeps the diameter, and the
         ' rectangle built from it, finite once cast to Single. An inner radius at or above the
         ' outer one would give an empty or inverted ring.
-        If Not Double.IsFinite(rOuter) OrElse rOuter <= 0 OrElse rOuter > 8.5070586659632215E+37 OrElse rInner >= rOuter Then Return
+        If Not IsFinite(rOuter) OrElse rOuter <= 0 OrElse rOuter > 8.5070586659632215E+37 OrElse rInner >= rOuter Then Return
         Dim center = WorldToScreen(point)
         Using brush As New SolidBrush(color)
             If side = 0 Then
@@ -1580,7 +1580,7 @@ Public Class Renderer
         Dim brushes As New Dictionary(Of Integer, SolidBrush)
         Dim labelFont As Font = Nothing
         If group.LabelMode <> PointLabelMode.None Then
-            labelFont = New Font("Arial", CSng(Math.Clamp(group.LabelFontSize, 6.0, 48.0)), FontStyle.Regular, GraphicsUnit.Pixel)
+            labelFont = New Font("Arial", CSng(Clamp(group.LabelFontSize, 6.0, 48.0)), FontStyle.Regular, GraphicsUnit.Pixel)
         End If
 
         Try
@@ -1592,8 +1592,8 @@ Public Class Renderer
                 ' group, not on-screen order.
                 pointCounter += 1
 
-                If Not Single.IsFinite(scr.X) OrElse
-                        Not Single.IsFinite(scr.Y) Then Continue For
+                If Not IsFinite(scr.X) OrElse
+                        Not IsFinite(scr.Y) Then Continue For
 
                 ' The culling below keeps off-screen points that have a label, since their text
                 ' can still reach into view.

@@ -213,7 +213,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
         ' AndAlso binds tighter than OrElse, so this fails when both the current-culture and
         ' invariant parses fail, or when the parsed value is NaN or infinite. The message is a
         ' localization key that ErrorText turns into readable text.
-        If Not Double.TryParse(_fields(key).Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) AndAlso Not Double.TryParse(_fields(key).Text, NumberStyles.Float, CultureInfo.InvariantCulture, value) OrElse Not Double.IsFinite(value) Then Throw New ArgumentException("InvalidNumbers")
+        If Not Double.TryParse(_fields(key).Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) AndAlso Not Double.TryParse(_fields(key).Text, NumberStyles.Float, CultureInfo.InvariantCulture, value) OrElse Not IsFinite(value) Then Throw New ArgumentException("InvalidNumbers")
         Return value
     End Function
     Private Function Whole(key As String) As Integer

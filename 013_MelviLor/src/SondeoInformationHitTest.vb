@@ -34,7 +34,7 @@ Public NotInheritable Class SondeoInformationHitTest
                 For Each candidate In New GarmeRen.Point3D() {tipPoint, endPoint}
                     Dim p = project(candidate)
                     ' NaN or infinite projected points are skipped instead of compared.
-                    If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Continue For
+                    If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Continue For
 
                     Dim dx As Double = CDbl(p.X) - CDbl(mouse.X)
                     Dim dy As Double = CDbl(p.Y) - CDbl(mouse.Y)

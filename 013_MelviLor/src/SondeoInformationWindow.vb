@@ -667,7 +667,7 @@ Partial Public Class SondeoInformationWindow
         Dim depthFrom = Convert.ToDouble(row("DepthFrom"))
         Dim depthTo = Convert.ToDouble(row("DepthTo"))
         Dim zoneId = Convert.ToInt32(row("ZoneId"))
-        If zoneId <= 0 OrElse Not Double.IsFinite(depthFrom) OrElse Not Double.IsFinite(depthTo) OrElse depthFrom < 0 OrElse depthTo <= depthFrom Then Return Nothing
+        If zoneId <= 0 OrElse Not IsFinite(depthFrom) OrElse Not IsFinite(depthTo) OrElse depthFrom < 0 OrElse depthTo <= depthFrom Then Return Nothing
         Dim intersectionId As Long? = Nothing
         If row.Table.Columns.Contains("ZoneIntersectionId") AndAlso Not row.IsNull("ZoneIntersectionId") Then
             intersectionId = Convert.ToInt64(row("ZoneIntersectionId"))
@@ -699,13 +699,13 @@ Partial Public Class SondeoInformationWindow
             If row IsNot Nothing AndAlso row.Table.Columns.Contains("DepthFrom") AndAlso row.Table.Columns.Contains("DepthTo") AndAlso Not row.IsNull("DepthFrom") AndAlso Not row.IsNull("DepthTo") Then
                 Dim depthFrom = Convert.ToDouble(row("DepthFrom"))
                 Dim depthTo = Convert.ToDouble(row("DepthTo"))
-                If Double.IsFinite(depthFrom) AndAlso Double.IsFinite(depthTo) AndAlso Not (depthFrom < 0) AndAlso Not (depthTo <= depthFrom) Then
+                If IsFinite(depthFrom) AndAlso IsFinite(depthTo) AndAlso Not (depthFrom < 0) AndAlso Not (depthTo <= depthFrom) Then
                     first = Math.Min(first, depthFrom)
                     last = Math.Max(last, depthTo)
                 End If
             End If
         Next
-        Return Double.IsFinite(first) AndAlso Double.IsFinite(last) AndAlso last > first
+        Return IsFinite(first) AndAlso IsFinite(last) AndAlso last > first
     End Function
 
     Private Sub DefineZoneIntersection(sender As Object, e As EventArgs)

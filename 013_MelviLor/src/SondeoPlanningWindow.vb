@@ -181,7 +181,7 @@ Public NotInheritable Class SondeoPlanningWindow
         ' where the decimal separator is a comma.
         If (Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, value) OrElse
             Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value)) AndAlso
-           Double.IsFinite(value) Then
+           IsFinite(value) Then
             ' Rounds to one decimal, matching the "F1" display, so a reformatted value parses back
             ' unchanged. For example, 2.25 becomes 2.3.
             Return Math.Round(value, 1, MidpointRounding.AwayFromZero)

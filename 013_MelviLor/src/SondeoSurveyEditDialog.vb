@@ -13,9 +13,9 @@ Public Class SondeoSurveyEditDialog : Inherits LocalizedToolForm
 
         ' Current culture is tried first, then commas become dots under the invariant culture, so
         ' "12,5" reads as 12.5 in any culture. NaN and infinities are rejected.
-        Return (Double.TryParse(text, NumberStyles.Float, CultureInfo.CurrentCulture, value) AndAlso Double.IsFinite(value)) _
+        Return (Double.TryParse(text, NumberStyles.Float, CultureInfo.CurrentCulture, value) AndAlso IsFinite(value)) _
             OrElse (Double.TryParse(text.Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) _
-                    AndAlso Double.IsFinite(value))
+                    AndAlso IsFinite(value))
 
     End Function
 

@@ -291,7 +291,7 @@ Public Class SondeoZoneIntersectionDialog
         ' and infinity, which TryParse accepts.
         Return (Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, value) OrElse
                 Double.TryParse(text.Replace(",", "."), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value)) AndAlso
-               Double.IsFinite(value)
+               IsFinite(value)
     End Function
 
     Private Sub ShowError(ex As Exception)

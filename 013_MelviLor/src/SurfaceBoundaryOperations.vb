@@ -41,9 +41,9 @@ Public NotInheritable Class SurfaceBoundaryOperations
         ' to the first, e.g. a triangle A,B,C,A.
         If loops.Count = 0 OrElse loops.Any(Function(p) p.Length < 2 OrElse
                                             Not (allowOpen OrElse (p.Length >= 4 AndAlso p(0).Equals(p(p.Length - 1)))) OrElse
-                                            p.Any(Function(point) Not Double.IsFinite(point.X) OrElse
-                                                  Not Double.IsFinite(point.Y) OrElse
-                                                  Not Double.IsFinite(point.Z))) Then Throw New ArgumentException("NoBoundary")
+                                            p.Any(Function(point) Not IsFinite(point.X) OrElse
+                                                  Not IsFinite(point.Y) OrElse
+                                                  Not IsFinite(point.Z))) Then Throw New ArgumentException("NoBoundary")
 
         Dim lineas = project.Lineas
         Dim fuente = project.GetGroup(source.Tipo, source.GroupIndex)

@@ -106,7 +106,7 @@ Public NotInheritable Class SurfaceEnvelopeOperations
                If (processed And 8191) = 0 Then progress?.Report(New TriangulationProgress("Bounds", processed, workSegments.Count))
                processed += 1
                For Each p In {seg.P0, seg.P1}
-                 If Not Double.IsFinite(p.X) OrElse Not Double.IsFinite(p.Y) OrElse Not Double.IsFinite(p.Z) Then Throw New ArgumentException("InvalidGeometry")
+                 If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) OrElse Not IsFinite(p.Z) Then Throw New ArgumentException("InvalidGeometry")
                  ' Endpoints are merged on X and Y rounded to 8 decimals, so (1.000000001, 2) and
                  ' (1.0, 2) share one key. The key stores the min/max Z seen there.
                  Dim key = (Math.Round(p.X, 8), Math.Round(p.Y, 8))

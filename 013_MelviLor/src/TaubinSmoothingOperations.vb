@@ -98,7 +98,7 @@ Public NotInheritable Class TaubinSmoothingOperations
             Throw New ArgumentException("SourceChanged")
         End If
         ' Empty or non-finite output is rejected before any list is touched.
-        If outputFaces.Length = 0 OrElse outputVertices.Any(Function(v) Not Double.IsFinite(v.Position.X) OrElse Not Double.IsFinite(v.Position.Y) OrElse Not Double.IsFinite(v.Position.Z)) Then
+        If outputFaces.Length = 0 OrElse outputVertices.Any(Function(v) Not IsFinite(v.Position.X) OrElse Not IsFinite(v.Position.Y) OrElse Not IsFinite(v.Position.Z)) Then
             Throw New ArgumentException("InvalidGeometry")
         End If
         Dim triangles = project.Triangulos

@@ -44,7 +44,7 @@ Public NotInheritable Class TechnicalPrintPage
         _panels = panels.ToArray()
         _layoutSize = layoutSize
         ' Needs at least one panel and a finite, positive layout size.
-        If _panels.Length = 0 OrElse Not Single.IsFinite(layoutSize.Width) OrElse Not Single.IsFinite(layoutSize.Height) _
+        If _panels.Length = 0 OrElse Not IsFinite(layoutSize.Width) OrElse Not IsFinite(layoutSize.Height) _
                 OrElse layoutSize.Width <= 0 OrElse layoutSize.Height <= 0 Then
             Throw New ArgumentException("Layout")
         End If
@@ -53,8 +53,8 @@ Public NotInheritable Class TechnicalPrintPage
             Dim bounds = panel.Bounds
             ' Every panel must lie inside the layout. A 1-unit tolerance absorbs rounding at
             ' the right and bottom edges.
-            If Not Single.IsFinite(bounds.X) OrElse Not Single.IsFinite(bounds.Y) OrElse Not Single.IsFinite(bounds.Width) OrElse
-                    Not Single.IsFinite(bounds.Height) OrElse bounds.Width <= 0 OrElse bounds.Height <= 0 OrElse
+            If Not IsFinite(bounds.X) OrElse Not IsFinite(bounds.Y) OrElse Not IsFinite(bounds.Width) OrElse
+                    Not IsFinite(bounds.Height) OrElse bounds.Width <= 0 OrElse bounds.Height <= 0 OrElse
                     bounds.Left < 0 OrElse bounds.Top < 0 OrElse bounds.Right > layoutSize.Width + 1 OrElse bounds.Bottom > layoutSize.Height + 1 Then
                 Throw New ArgumentException("Layout")
             End If
@@ -125,7 +125,7 @@ Public NotInheritable Class TechnicalPrintPage
         ' el programa sigue funcionando con su cámara original
         _view = If(view, project.Vista).Clonar()
         ' 3D views are rejected. Zoom is pixels per metre and must be finite and positive.
-        If _view.TipoVista = TipoVista.D3 OrElse Not Double.IsFinite(_view.Zoom) OrElse _view.Zoom <= 0 Then
+        If _view.TipoVista = TipoVista.D3 OrElse Not IsFinite(_view.Zoom) OrElse _view.Zoom <= 0 Then
             Throw New ArgumentException("View2D")
         End If
 
@@ -169,7 +169,7 @@ Public NotInheritable Class TechnicalPrintPage
         Dim footer = If(titleBlock, 0, 12)
 
         ' The margins and footer must leave a positive drawing area.
-        If Not Double.IsFinite(widthMm) OrElse Not Double.IsFinite(heightMm) OrElse Not Double.IsFinite(marginMm) OrElse
+        If Not IsFinite(widthMm) OrElse Not IsFinite(heightMm) OrElse Not IsFinite(marginMm) OrElse
                 marginMm < 0 OrElse widthMm <= 2 * marginMm OrElse heightMm <= 2 * marginMm + footer Then
             Throw New ArgumentException("Paper")
         End If
@@ -201,8 +201,8 @@ Public NotInheritable Class TechnicalPrintPage
         ' Only single pages have one camera to derive a view from.
         If _panels IsNot Nothing Then Throw New InvalidOperationException("MultipleViews")
 
-        If Not Double.IsFinite(scale) OrElse scale <= 0 Then Throw New ArgumentException("Scale")
-        If Not Double.IsFinite(offsetXmm) OrElse Not Double.IsFinite(offsetYmm) Then Throw New ArgumentException("Offset")
+        If Not IsFinite(scale) OrElse scale <= 0 Then Throw New ArgumentException("Scale")
+        If Not IsFinite(offsetXmm) OrElse Not IsFinite(offsetYmm) Then Throw New ArgumentException("Offset")
 
         Dim page = _view.Clonar()
         page.OrigenX = _centerU
@@ -239,8 +239,8 @@ Public NotInheritable Class TechnicalPrintPage
         Dim withTitleBlock = titleBlock IsNot Nothing AndAlso titleBlock.Enabled
         Dim area = DrawingArea(widthMm, heightMm, marginMm, withTitleBlock)
 
-        If Not Double.IsFinite(scale) OrElse scale <= 0 Then Throw New ArgumentException("Scale")
-        If Not Double.IsFinite(offsetXmm) OrElse Not Double.IsFinite(offsetYmm) Then Throw New ArgumentException("Offset")
+        If Not IsFinite(scale) OrElse scale <= 0 Then Throw New ArgumentException("Scale")
+        If Not IsFinite(offsetXmm) OrElse Not IsFinite(offsetYmm) Then Throw New ArgumentException("Offset")
 
         ' Fills the whole sheet white, so printed or exported pages have no transparent
         ' background.
@@ -278,7 +278,7 @@ Public NotInheritable Class TechnicalPrintPage
 
         ' Zero means automatic and a negative step is rejected. This check runs even when the
         ' grid is off.
-        If Not Double.IsFinite(gridStep) OrElse gridStep < 0 Then Throw New ArgumentException("Grid")
+        If Not IsFinite(gridStep) OrElse gridStep < 0 Then Throw New ArgumentException("Grid")
         If gridStep = 0 Then gridStep = AutoGridStep(scale)
 
         Dim worldWidth = area.Width / view.Zoom

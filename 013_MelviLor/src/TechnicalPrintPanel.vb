@@ -38,7 +38,7 @@ Public NotInheritable Class TechnicalPrintPanel
     Public Sub New(bounds As RectangleF, image As Bitmap, worldWidth As Double, perspective As Boolean)
         ' The world width must be finite and positive. The height follows the image aspect, so
         ' a 2000x1000 image with worldWidth 10 gives VisibleHeight 5.
-        If Not Double.IsFinite(worldWidth) OrElse worldWidth <= 0 Then Throw New ArgumentException("Scale")
+        If Not IsFinite(worldWidth) OrElse worldWidth <= 0 Then Throw New ArgumentException("Scale")
 
         Me.Bounds = bounds
         _image = image

@@ -58,7 +58,7 @@ Public NotInheritable Class TriangleElevationCommand
         ' valor introducido: un incremento enorme puede desbordar Z mediante el alias
         ' elevado aunque el operando supere el filtro de finitud del código de llamada
         Dim shift As Double = value - _before
-        If Not Double.IsFinite(value) OrElse Not Double.IsFinite(shift) Then
+        If Not IsFinite(value) OrElse Not IsFinite(shift) Then
             Throw New ArgumentException("value")
         End If
 
@@ -89,7 +89,7 @@ Public NotInheritable Class TriangleElevationCommand
             Dim newZ As Double = before.Position.Z + shift
             ' Every check runs in the constructor, which only records data, so a throw here
             ' leaves the project untouched.
-            If Not Double.IsFinite(newZ) Then Throw New ArgumentException("value")
+            If Not IsFinite(newZ) Then Throw New ArgumentException("value")
             after.Position = New Point3D(before.Position.X, before.Position.Y, newZ)
             If other.Contains(idx) Then
                 ' Aliases take consecutive indices after the current end. With 100 vertices,

@@ -172,7 +172,7 @@ Friend NotInheritable Class WholeGeometryMoveCommand
                                                          ' 1). A non-finite result throws here, before
                                                          ' anything is recorded.
                                                          Dim q = If(anchor.HasValue AndAlso target.HasValue AndAlso p.Equals(anchor.Value), target.Value, New Point3D(p.X + delta.X, p.Y + delta.Y, p.Z + delta.Z))
-                                                         If Not Double.IsFinite(q.X) OrElse Not Double.IsFinite(q.Y) OrElse Not Double.IsFinite(q.Z) Then Throw New ArgumentException("Edit.InvalidMove")
+                                                         If Not IsFinite(q.X) OrElse Not IsFinite(q.Y) OrElse Not IsFinite(q.Z) Then Throw New ArgumentException("Edit.InvalidMove")
                                                          Return q
                                                      End Function
         If surfaceGroups.Count > 0 Then

@@ -62,7 +62,7 @@ internal static class DataOpeningLayout
  {
   // Pixel sizes are scaled by the form's DPI helper, which is why AutoScaleMode is switched off
   // just after this.
-  int P(int value)=>MelviLor.QuavaRexDpiLayout.Pixels(form,value);
+  int P(int value)=>MelviLor.RecMinDpiLayout.Pixels(form,value);
   form.SuspendLayout();
   form.AutoScaleMode=AutoScaleMode.None;
   // Any existing controls are removed, so the shell always becomes the form's only child.
@@ -100,7 +100,7 @@ internal static class DataOpeningLayout
   if(parent is TableLayoutPanel table&&table.RowStyles.Count==0&&table.Controls.Count>0&&table.Controls.Cast<Control>().All(control=>table.GetRow(control)<=0))
    {table.RowCount=1;table.RowStyles.Add(new RowStyle(SizeType.Percent,100));}
  }
- internal static void CompleteDpi(Form form)=>MelviLor.QuavaRexDpiLayout.Complete(form);
+ internal static void CompleteDpi(Form form)=>MelviLor.RecMinDpiLayout.Complete(form);
  internal static void Theme(Form form,bool dark,Button primary)
  {
   var back=dark?Color.FromArgb(31,31,31):Color.FromArgb(245,243,239);
@@ -130,7 +130,7 @@ internal static class DataOpeningLayout
        palette=new();StyledTabs.Add(tabs,palette);
        // A width of 0 in ItemSize leaves the tab width to the control, and only the 32 pixel
        // height is fixed.
-       tabs.DrawMode=TabDrawMode.OwnerDrawFixed;tabs.ItemSize=new Size(0,MelviLor.QuavaRexDpiLayout.Pixels(form,32));tabs.Padding=new Point(MelviLor.QuavaRexDpiLayout.Pixels(form,14),MelviLor.QuavaRexDpiLayout.Pixels(form,6));
+       tabs.DrawMode=TabDrawMode.OwnerDrawFixed;tabs.ItemSize=new Size(0,MelviLor.RecMinDpiLayout.Pixels(form,32));tabs.Padding=new Point(MelviLor.RecMinDpiLayout.Pixels(form,14),MelviLor.RecMinDpiLayout.Pixels(form,6));
        tabs.DrawItem+=(_,e)=>
         {
          bool selected=e.Index==tabs.SelectedIndex;
