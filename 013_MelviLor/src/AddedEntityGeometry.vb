@@ -23,7 +23,7 @@ Friend NotInheritable Class AddedEntityGeometry
                 Case TypeOf group Is SondeoGroup
                     Me.Retain(Of Sondeo, SondeoGroup)(_project.Sondeos.Groups, DirectCast(group, SondeoGroup), Function() _project.Sondeos.Sondeos, Sub(value) _project.Sondeos.Sondeos = value, Function(item) item.GroupIndex, TipoEntidad.Sondeo)
                 Case TypeOf group Is RasterImageGroup
-                    Me.Retain(Of RasterImageEntity, RasterImageGroup)(_project.Rasters.Groups, DirectCast(group, RasterImageGroup), Function() _project.Rasters.Images, Sub(value) _project.Rasters.Images = value, Function(item) item.GroupIndex, TipoEntidad.Raster)
+                    Me.Retain(Of RasterImageEntity, RasterImageGroup)(_project.Rasters.Groups, DirectCast(group, RasterImageGroup), Function() _project.Rasters.Images, Sub(value) _project.Rasters.Images = value, Function(item) item.GroupIndex, TipoEntidad.Imagen)
                 Case TypeOf group Is TriangleGroup
                     RetainTriangles(DirectCast(group, TriangleGroup))
                 Case TypeOf group Is CapaGroup

@@ -64,7 +64,7 @@ Public NotInheritable Class BenchedSurfaceDiagnosticDisplay
             _project.Puntos.Groups(groupIndex).StartIndex = If(indices.Length = 0, 0, indices.First())
         Next
         ' Undoes the Deleted flag that Clear set when the group is reused.
-        _points.Name = pointsName : _points.ColorArgb = MissingColor : _points.PointSize = 7 : _points.Deleted = False : _points.Visible = True : _points.Active = True : _project.EnsureDrawItem(TipoEntidad.Puntos, pointGroup)
+        _points.Name = pointsName : _points.ColorArgb = MissingColor : _points.PointSize = 7 : _points.Deleted = False : _points.Visible = True : _points.Active = True : _project.EnsureDrawItem(TipoEntidad.Punto, pointGroup)
         SetLines(_problem, problemName, diagnostic.ProblemSegments, MissingColor)
         ' If the source lines are not drawn, the source group stays deleted from Clear.
         If diagnostic.SourceIsApproximate AndAlso Not diagnostic.ProblemSegments.SequenceEqual(diagnostic.SourceSegments) Then SetLines(_source, sourceName, diagnostic.SourceSegments, SourceColor)
@@ -79,6 +79,6 @@ Public NotInheritable Class BenchedSurfaceDiagnosticDisplay
         Dim visibleSegments = segments.ToArray()
         ' Connected pieces whose ends meet form a closed polyline.
         group.Closed = visibleSegments.Length > 1 AndAlso visibleSegments(0).StartPoint.Equals(visibleSegments.Last().EndPoint) AndAlso Enumerable.Range(0, visibleSegments.Length - 1).All(Function(i) visibleSegments(i).EndPoint.Equals(visibleSegments(i + 1).StartPoint))
-        group.Name = name : group.ColorArgb = color : group.LineWidth = 3 : group.Deleted = False : group.Visible = True : group.Active = True : _project.Lineas.ReplaceSegmentsOfGroup(lineIndex, visibleSegments.Select(Function(s) New LineSegment With {.StartPoint = s.StartPoint, .EndPoint = s.EndPoint, .GroupIndex = lineIndex, .ColorArgb = color, .LineWidth = 3})) : _project.EnsureDrawItem(TipoEntidad.Lineas, lineIndex)
+        group.Name = name : group.ColorArgb = color : group.LineWidth = 3 : group.Deleted = False : group.Visible = True : group.Active = True : _project.Lineas.ReplaceSegmentsOfGroup(lineIndex, visibleSegments.Select(Function(s) New LineSegment With {.StartPoint = s.StartPoint, .EndPoint = s.EndPoint, .GroupIndex = lineIndex, .ColorArgb = color, .LineWidth = 3})) : _project.EnsureDrawItem(TipoEntidad.Linea, lineIndex)
     End Sub
 End Class

@@ -341,7 +341,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 Throw
             End Try
             ' Selection moves to the new point group only after the command has run.
-            project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.PointGroup, .GroupIndex = node}})
+            project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Punto, .GroupIndex = node}})
             Return node
         End SyncLock
     End Function
@@ -401,7 +401,7 @@ Public NotInheritable Class BlockInterpolationOperations
         ' The first field, the first assay column, drives the point colour.
         group.ColorFieldName = group.Fields(0).Name
         PointDisplay.Statistics(group, points.GetPointsOfGroup(node))
-        project.EnsureDrawItem(TipoEntidad.PointGroup, node)
+        project.EnsureDrawItem(TipoEntidad.Punto, node)
         Return node
     End Function
 
@@ -452,7 +452,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 If block.Values IsNot Nothing Then block.Values = CType(block.Values.Clone(), Object())
                 blocks.AddBlockToGroup(node, block)
             Next
-            project.EnsureDrawItem(TipoEntidad.BlockGroup, node)
+            project.EnsureDrawItem(TipoEntidad.Bloque, node)
             Dim command As IEditCommand = New AddEntitiesCommand(project, New IEntityGroup() {group}, description)
             If samples IsNot Nothing OrElse options IsNot Nothing Then
                 ' This reduced snapshot is enough for the artifacts: ellipsoid names use the new
@@ -471,7 +471,7 @@ Public NotInheritable Class BlockInterpolationOperations
             project.RemoveDrawItemsFrom(drawItemCount)
             Throw
         End Try
-        project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.BlockGroup, .GroupIndex = node}})
+        project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Bloque, .GroupIndex = node}})
         Return node
     End Function
 
@@ -610,7 +610,7 @@ Public NotInheritable Class BlockInterpolationOperations
                         solid.ColorArgb, -1L, Nothing, 0)
                 Next
                 ellipses.Add(solid)
-                project.EnsureDrawItem(TipoEntidad.TriangleGroup, solidIndex)
+                project.EnsureDrawItem(TipoEntidad.Triangulo, solidIndex)
             Next
             ' One composite command carries the block edit and the added points and ellipsoids, so
             ' a single undo removes all of them.

@@ -30,20 +30,20 @@ Public NotInheritable Class BlockT3Operations
         If project Is Nothing OrElse project.IsDisposed Then Return New List(Of Integer)()
         Return Enumerable.Range(0, project.GetGroups(kind).Count) _
             .Where(Function(i) project.GetGroup(kind, i).Visible AndAlso Not project.GetGroup(kind, i).Deleted AndAlso
-                   If(kind = TipoEntidad.Block, project.Bloques.Groups(i).Count, project.Triangulos.Groups(i).Count) > 0) _
+                   If(kind = TipoEntidad.Bloque, project.Bloques.Groups(i).Count, project.Triangulos.Groups(i).Count) > 0) _
             .ToList()
     End Function
 
     Public Shared Function Capture(ByVal project As ProyectoGeom, ByVal blocks As Integer, ByVal mesh As Integer) As SnapshotData
         SyncLock project.SyncGeom
             ' Throws "InvalidSource" unless both indices are current sources.
-            If Not Sources(project, TipoEntidad.Block).Contains(blocks) OrElse
-               Not Sources(project, TipoEntidad.Mesh).Contains(mesh) Then Throw New ArgumentException("InvalidSource")
+            If Not Sources(project, TipoEntidad.Bloque).Contains(blocks) OrElse
+               Not Sources(project, TipoEntidad.Triangulo).Contains(mesh) Then Throw New ArgumentException("InvalidSource")
             Dim snapshot = New SnapshotData With {
             .BlockIndex = blocks, .MeshIndex = mesh, .BlockGroup = project.Bloques.Groups(blocks),
             .MeshGroup = project.Triangulos.Groups(mesh), .Before = project.Bloques.Blocks.ToArray(),
             .Blocks = project.Bloques.GetBlocksOfGroup(blocks).ToArray()}
-            snapshot.Mesh = ClosedTriangleVolumeOperations.Capture(project, New EntityRef With {.Tipo = TipoEntidad.Mesh, .GroupIndex = mesh})
+            snapshot.Mesh = ClosedTriangleVolumeOperations.Capture(project, New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = mesh})
             ' Fields are kept as JSON so Apply can compare them by content and later build
             ' working copies that are separate from the live definitions.
             snapshot.FieldsJson = JsonSerializer.Serialize(project.Bloques.Groups(blocks).Fields)
@@ -62,12 +62,12 @@ Public NotInheritable Class BlockT3Operations
                                  Optional ByVal subdivisions As Integer = 10,
                                  Optional ByVal asPercentage As Boolean = False) As Integer
         SyncLock project.SyncGeom
-            If Not Sources(project, TipoEntidad.Block).Contains(snapshot.BlockIndex) OrElse
-               Not Sources(project, TipoEntidad.Mesh).Contains(snapshot.MeshIndex) OrElse
+            If Not Sources(project, TipoEntidad.Bloque).Contains(snapshot.BlockIndex) OrElse
+               Not Sources(project, TipoEntidad.Triangulo).Contains(snapshot.MeshIndex) OrElse
                Not ReferenceEquals(project.Bloques.Groups(snapshot.BlockIndex), snapshot.BlockGroup) OrElse
                Not ReferenceEquals(project.Triangulos.Groups(snapshot.MeshIndex), snapshot.MeshGroup) OrElse
                Not project.Bloques.Blocks.SequenceEqual(snapshot.Before) Then Throw New ArgumentException("ChangedSource")
-            If Not ClosedTriangleVolumeOperations.Capture(project, New EntityRef With {.Tipo = TipoEntidad.Mesh, .GroupIndex = snapshot.MeshIndex}).SequenceEqual(snapshot.Mesh) OrElse
+            If Not ClosedTriangleVolumeOperations.Capture(project, New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = snapshot.MeshIndex}).SequenceEqual(snapshot.Mesh) OrElse
                result.Remove.Length <> snapshot.Blocks.Length Then Throw New ArgumentException("ChangedSource")
             If snapshot.FieldsJson <> JsonSerializer.Serialize(snapshot.BlockGroup.Fields) OrElse
                project.Bloques.GetBlocksOfGroup(snapshot.BlockIndex).Where(Function(block, i) Not If(block.Values, Array.Empty(Of Object)()).SequenceEqual(If(snapshot.Values(i), Array.Empty(Of Object)()))).Any() Then Throw New ArgumentException("ChangedSource")

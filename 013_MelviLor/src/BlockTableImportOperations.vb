@@ -62,9 +62,9 @@ Public NotInheritable Class BlockTableImportOperations
                         manager.AddBlockToGroup(index, block)
                     Next
                 End If
-                project.EnsureDrawItem(TipoEntidad.Block, index)
+                project.EnsureDrawItem(TipoEntidad.Bloque, index)
                 project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, New IEntityGroup() {entity}, description))
-                project.SetSelection(New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.Block, .GroupIndex = index}})
+                project.SetSelection(New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.Bloque, .GroupIndex = index}})
                 project.RecalcularLimites3D() : project.NotifyProyectoModificado()
                 Return index
             Catch

@@ -38,7 +38,7 @@ Friend NotInheritable Class CleanGeometryCommand
       Dim result As CleanupResult = Nothing
       resultBySourceIndex.TryGetValue(group, result)
       Select Case before.Kind
-        Case TipoEntidad.Poligono
+        Case TipoEntidad.Linea
           Dim start = _lines.Count
           _lines.AddRange(If(result Is Nothing, before.Lines.Where(Function(s) s.GroupIndex = group), result.Lines))
           ' Ranges are (start, count) in build order. Groups of 3 and 2 lines give (0,3) and
@@ -103,7 +103,7 @@ Friend NotInheritable Class CleanGeometryCommand
     ' Lists and ranges change under one lock, so readers never see new lists with old ranges.
     SyncLock _project.SyncGeom
       Select Case _before.Kind
-        Case TipoEntidad.Poligono
+        Case TipoEntidad.Linea
           _project.Lineas.Segments = If(undo, _before.Lines.ToList(), _lines.ToList())
           For Each n In _before.Nodes
             CType(n.Group, GarmeRen.LineGroup).Closed = If(undo, n.Closed, _closed(n.Index))

@@ -212,7 +212,7 @@ Public NotInheritable Class ClosedLineTriangulationOperations
                     Next
                 Next
                 project.UpdateTriangleSunShading(index)
-                project.EnsureDrawItem(TipoEntidad.Triangles, index)
+                project.EnsureDrawItem(TipoEntidad.Triangulo, index)
                 indices.Add(index)
                 groups.Add(group)
             Next
@@ -230,7 +230,7 @@ Public NotInheritable Class ClosedLineTriangulationOperations
         End Try
         ' Selection and notification run outside the Try, so they happen only after a successful
         ' commit.
-        project.SetSelection(indices.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Triangles, .GroupIndex = i}))
+        project.SetSelection(indices.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = i}))
         project.NotifyProyectoModificado()
         Return indices.ToArray()
     End Function

@@ -21,7 +21,7 @@ Public NotInheritable Class ClosedLineUnitDeactivation
             deactivateInside As Boolean, Optional activate As Boolean = False) As UnitDeactivationCommand
         If project Is Nothing OrElse project.IsDisposed Then Throw New ArgumentException(NameOf(project))
         If volume Is Nothing OrElse Not volume.IsValid Then Throw New ArgumentException("InvalidContour")
-        If kind <> TipoEntidad.Blocks AndAlso kind <> TipoEntidad.Holes AndAlso kind <> TipoEntidad.Units AndAlso kind <> TipoEntidad.Points Then Throw New ArgumentException(NameOf(kind))
+        If kind <> TipoEntidad.Bloque AndAlso kind <> TipoEntidad.Sondeo AndAlso kind <> TipoEntidad.Capa AndAlso kind <> TipoEntidad.Punto Then Throw New ArgumentException(NameOf(kind))
 
         Dim points As New List(Of Integer)()
         Dim blocks As New List(Of Integer)()
@@ -35,7 +35,7 @@ Public NotInheritable Class ClosedLineUnitDeactivation
                                                       Return IsFinite(p.X) AndAlso IsFinite(p.Y) AndAlso IsFinite(p.Z) AndAlso
                                                           ContainsIncludingBoundary(volume, p) = deactivateInside
                                                   End Function
-        If kind = TipoEntidad.Points Then
+        If kind = TipoEntidad.Punto Then
             For i = 0 To project.Puntos.Points.Count - 1
                 Dim p = project.Puntos.Points(i)
                 ' Only items whose state would actually change are collected. This lets Undo apply
@@ -45,7 +45,7 @@ Public NotInheritable Class ClosedLineUnitDeactivation
                         p.Active <> activate AndAlso
                         inside(p.Position) Then points.Add(i)
             Next
-        ElseIf kind = TipoEntidad.Blocks Then
+        ElseIf kind = TipoEntidad.Bloque Then
             Dim groups = project.Bloques.Groups
             For i = 0 To project.Bloques.Blocks.Count - 1
                 Dim b = project.Bloques.Blocks(i)
@@ -54,7 +54,7 @@ Public NotInheritable Class ClosedLineUnitDeactivation
                         b.Active <> activate AndAlso
                         inside(b.Center) Then blocks.Add(i)
             Next
-        ElseIf kind = TipoEntidad.Holes Then
+        ElseIf kind = TipoEntidad.Sondeo Then
             Dim groups = project.Sondeos.Groups
             For Each sondeo In project.Sondeos.Sondeos
                 If sondeo IsNot Nothing AndAlso sondeo.Active <> activate AndAlso

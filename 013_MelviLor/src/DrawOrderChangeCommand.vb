@@ -30,7 +30,7 @@ Public Class DrawOrderChangeCommand
 
         ' Only line keys are filtered out. Keys of every other entity type are always kept.
         Dim filterKey As Func(Of EntityKey, Boolean) =
-            Function(key) key.Tipo <> TipoEntidad.Lineas OrElse Not removedIndices.Contains(key.GroupIndex)
+            Function(key) key.Tipo <> TipoEntidad.Linea OrElse Not removedIndices.Contains(key.GroupIndex)
 
         ' Unlike the other commands, this never returns Nothing, even when both filtered lists end
         ' up empty.

@@ -12,7 +12,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
     ' Geometric project from which information is obtained.
     Private ReadOnly _proyecto As ProyectoGeom
     ' Graphical sequence of geometric groups supported in the window.
-    Private ReadOnly _kinds() As TipoEntidad = {TipoEntidad.Line, TipoEntidad.Surface, TipoEntidad.Triangle, TipoEntidad.Block, TipoEntidad.Point, TipoEntidad.Capa}
+    Private ReadOnly _kinds() As TipoEntidad = {TipoEntidad.Linea, TipoEntidad.Superficie, TipoEntidad.Triangulo, TipoEntidad.Bloque, TipoEntidad.Punto, TipoEntidad.Capa}
     ' Last information refresh time, which hinders an excessive update of the window.
     Private _lastUpdate As Long
     ' Last position of the mouse that must be processed.
@@ -139,7 +139,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
 
     ' Allows external menu "Blocks / Datos de bloque / Information" to select this sequence.
     Public Sub SelectBlocks()
-        _selector.SelectedIndex = Array.IndexOf(_kinds, TipoEntidad.Block)
+        _selector.SelectedIndex = Array.IndexOf(_kinds, TipoEntidad.Bloque)
     End Sub
 
     ''' <summary>
@@ -452,11 +452,11 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
     Private Function VertexNumber(hit As DynamicInformationHitTest.Result) As Integer
         Dim vertices As IEnumerable(Of Point3D) = Enumerable.Empty(Of Point3D)()
         Select Case hit.Kind
-            Case TipoEntidad.Line
+            Case TipoEntidad.Linea
                 vertices = _proyecto.Lineas.Segments.Where(Function(s) _proyecto.GetGroup(hit.Kind, s.GroupIndex) Is hit.Group).SelectMany(Function(s) {s.StartPoint, s.EndPoint})
-            Case TipoEntidad.Surface
+            Case TipoEntidad.Superficie
                 vertices = _proyecto.Superficies.Segments.Where(Function(s) _proyecto.GetGroup(hit.Kind, s.GroupIndex) Is hit.Group).SelectMany(Function(s) {s.StartPoint, s.EndPoint})
-            Case TipoEntidad.Triangle
+            Case TipoEntidad.Triangulo
                 ' Triangles number distinct vertex indices in order of first appearance within the
                 ' group; a vertex not found gives 0.
                 Return _proyecto.Triangulos.Triangles.Where(Function(tri) _proyecto.GetGroup(hit.Kind, tri.GroupIndex) Is hit.Group).SelectMany(Function(tri) {tri.V0, tri.V1, tri.V2}).Distinct().ToList().IndexOf(hit.VertexIndex) + 1

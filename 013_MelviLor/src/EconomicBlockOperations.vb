@@ -257,7 +257,7 @@ Public NotInheritable Class EconomicBlockOperations
                     End If
                     manager.AddBlockToGroup(newGroupIndex, block)
                 Next
-                project.EnsureDrawItem(TipoEntidad.Bloques, newGroupIndex)
+                project.EnsureDrawItem(TipoEntidad.Bloque, newGroupIndex)
 
                 ' Ambas adiciones van en una sola entrada de historial.
                 Dim addedGroups As New List(Of IEntityGroup) From {target}
@@ -266,7 +266,7 @@ Public NotInheritable Class EconomicBlockOperations
                 If mining IsNot Nothing Then addedGroups.AddRange(EconomicMiningBoxOperations.Append(project, source, mining))
                 ' A single command for all added groups makes the whole addition undo in one step.
                 project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, addedGroups, description))
-                project.SetSelection({New EntityRef() With {.Tipo = TipoEntidad.Bloques, .GroupIndex = newGroupIndex}})
+                project.SetSelection({New EntityRef() With {.Tipo = TipoEntidad.Bloque, .GroupIndex = newGroupIndex}})
                 project.NotifyProyectoModificado()
                 Return newGroupIndex
             Catch

@@ -87,7 +87,7 @@ Public NotInheritable Class EconomicMiningBoxOperations
 				Next
 			Next
 			project.UpdateTriangleSunShading(groupIndex)
-			project.EnsureDrawItem(TipoEntidad.Triangulos, groupIndex)
+			project.EnsureDrawItem(TipoEntidad.Triangulo, groupIndex)
 			created.Add(group)
 		Next
 		Return created

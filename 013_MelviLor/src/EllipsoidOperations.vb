@@ -49,7 +49,7 @@ Public NotInheritable Class EllipsoidOperations
                     tm.Triangles.Add(face)
                 Next
                 group.Count = mesh.Item2.Count
-                project.EnsureDrawItem(TipoEntidad.Volumen, index)
+                project.EnsureDrawItem(TipoEntidad.Triangulo, index)
                 Dim command As ModeloGeometria.IEditCommand = New AddEntitiesCommand(project, New IEntityGroup() {group}, name)
                 If companion IsNot Nothing Then command = New CompositeCommand({command, companion}, name)
                 project.EjecutarComando(command)

@@ -62,7 +62,7 @@ Public Module EntitiesSaveHelper
             })
         Next
 
-        proj.EnsureDrawItem(TipoEntidad.Point, groupIdx)
+        proj.EnsureDrawItem(TipoEntidad.Punto, groupIdx)
 
         Return groupIdx
 
@@ -122,7 +122,7 @@ Public Module EntitiesSaveHelper
             g.Count += 1
         End If
 
-        proj.EnsureDrawItem(TipoEntidad.Line, groupIdx)
+        proj.EnsureDrawItem(TipoEntidad.Linea, groupIdx)
 
         Return groupIdx
 
@@ -159,7 +159,7 @@ Public Module EntitiesSaveHelper
             g.Count += 1
         End If
 
-        proj.EnsureDrawItem(TipoEntidad.Surface, idx)
+        proj.EnsureDrawItem(TipoEntidad.Superficie, idx)
         Return idx
     End Function
 
@@ -186,7 +186,7 @@ Public Module EntitiesSaveHelper
             g.Count += 1
         Next
 
-        proj.EnsureDrawItem(TipoEntidad.Triangulation, idx)
+        proj.EnsureDrawItem(TipoEntidad.Triangulo, idx)
         Return idx
     End Function
 

@@ -13,13 +13,13 @@ Public NotInheritable Class EntityFileExporter
     Public Shared Function Visible(project As ProyectoGeom,
                                    kind As TipoEntidad) As List(Of EntityRef)
         Select Case kind
-            Case TipoEntidad.Point
+            Case TipoEntidad.Punto
                 Return PointToolbarOperations.VisiblePoints(project)
-            Case TipoEntidad.Line
+            Case TipoEntidad.Linea
                 Return LineToolbarOperations.VisibleLines(project)
-            Case TipoEntidad.Surface
+            Case TipoEntidad.Superficie
                 Return SurfaceToolbarOperations.VisibleSurfaces(project)
-            Case TipoEntidad.Triangulation
+            Case TipoEntidad.Triangulo
                 Return TriangulationToolbarOperations.VisibleTriangulations(project)
             Case Else
                 Throw New ArgumentOutOfRangeException(NameOf(kind))
@@ -56,10 +56,10 @@ Public NotInheritable Class EntityFileExporter
 
         ' Allowed extensions are .csv or .dat for points, .su or .sup for surfaces, .lin for lines
         ' and .t3 for triangulations; expected is only consulted for lines and triangulations.
-        Dim expected = If(kind = TipoEntidad.Surface, ".sup",
-            If(kind = TipoEntidad.Line, ".lin", ".t3"))
-        If Not If(kind = TipoEntidad.Point, extension = ".csv" OrElse extension = ".dat",
-            If(kind = TipoEntidad.Surface, extension = ".su" OrElse extension = ".sup",
+        Dim expected = If(kind = TipoEntidad.Superficie, ".sup",
+            If(kind = TipoEntidad.Linea, ".lin", ".t3"))
+        If Not If(kind = TipoEntidad.Punto, extension = ".csv" OrElse extension = ".dat",
+            If(kind = TipoEntidad.Superficie, extension = ".su" OrElse extension = ".sup",
                extension = expected)) Then
             Throw New ArgumentException("InvalidFormat")
         End If
@@ -81,13 +81,13 @@ Public NotInheritable Class EntityFileExporter
                        _ref.GroupIndex >= groups.Count OrElse
                        groups(_ref.GroupIndex).Deleted Then Throw New ArgumentException("Empty")
                 Next
-                If kind = TipoEntidad.Triangulation Then
+                If kind = TipoEntidad.Triangulo Then
                     T3RecMinWriter.Write(project.Triangulos, refs.Select(Function(r) r.GroupIndex).ToArray(),
                                          temporaryFile, cancellation, progress)
-                ElseIf kind = TipoEntidad.Surface Then
+                ElseIf kind = TipoEntidad.Superficie Then
                     SurfaceRecMinWriter.Write(project.Superficies, refs.Select(Function(r) r.GroupIndex).ToArray(),
                                                        temporaryFile, cancellation, surfaceProgress)
-                ElseIf kind = TipoEntidad.Point Then
+                ElseIf kind = TipoEntidad.Punto Then
                     WritePoints(project, refs, temporaryFile, extension = ".dat", cancellation)
                 Else
                     WriteLegacy(project, kind, refs, temporaryFile, cancellation)
@@ -136,7 +136,7 @@ Public NotInheritable Class EntityFileExporter
                 Dim gr = _ref.GroupIndex
                 ' Only lines are written here; any other kind leaves an empty file.
                 Select Case kind
-                    Case TipoEntidad.Line
+                    Case TipoEntidad.Linea
                         Dim g = project.Lineas.Groups(gr)
                         Dim segs = project.Lineas.GetSegmentsOfGroup(gr)
                         ' The header carries the segment count, and one coordinate row follows per

@@ -8,7 +8,7 @@ Public NotInheritable Class EntityNodeToolbarOperations
 
     Public Shared Function Nodes(project As ProyectoGeom, kind As TipoEntidad) As List(Of EntityRef)
         ' Only line and point entities are accepted.
-        If kind <> TipoEntidad.Linea AndAlso kind <> TipoEntidad.PC Then Throw New ArgumentOutOfRangeException(NameOf(kind))
+        If kind <> TipoEntidad.Linea AndAlso kind <> TipoEntidad.Punto Then Throw New ArgumentOutOfRangeException(NameOf(kind))
         If project Is Nothing OrElse project.IsDisposed Then Return New List(Of EntityRef)
         Dim groups = project.GetGroups(kind)
         ' Deleted groups are skipped, but indices stay positions in the full group list.

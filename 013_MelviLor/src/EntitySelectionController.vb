@@ -370,15 +370,15 @@ Public NotInheritable Class EntitySelectionController
                                 Yield (key, face.Select(Function(value) corners(value)).ToArray(), True)
                             Next
                         Next
-                    Case TipoEntidad.LíneaSegmento
+                    Case TipoEntidad.Linea
                         For Each segment In _project.Lineas.GetSegmentsOfGroup(groupIndex)
                             Yield (key, {segment.StartPoint, segment.EndPoint}, False)
                         Next
-                    Case TipoEntidad.TramoDeSuperficie
+                    Case TipoEntidad.Superficie
                         For Each segment In _project.Superficies.GetSegmentsOfGroup(groupIndex)
                             Yield (key, {segment.StartPoint, segment.EndPoint}, False)
                         Next
-                    Case TipoEntidad.TrianguloSuperficie
+                    Case TipoEntidad.Triangulo
                         For Each triangle In _project.Triangulos.GetTrianglesOfGroup(groupIndex)
                             Yield (key, {_project.Triangulos.Vertices(triangle.V0).Position,
                                          _project.Triangulos.Vertices(triangle.V1).Position,
@@ -398,11 +398,11 @@ Public NotInheritable Class EntitySelectionController
                             ' A drillhole without a 3D path is still hit at its X0, Y0, Z0 point.
                             Yield (key, If(sondeo.Puntos3D.Count > 0, sondeo.Puntos3D.ToArray(), {New Point3D(sondeo.X0, sondeo.Y0, sondeo.Z0)}), False)
                         Next
-                    Case TipoEntidad.ImagenRaster
+                    Case TipoEntidad.Imagen
                         For Each raster In _project.Rasters.Images.Where(Function(raster1) raster1.GroupIndex = groupIndex)
                             Yield (key, raster.GetWorldCorners(), True)
                         Next
-                    Case TipoEntidad.GrupoCapas
+                    Case TipoEntidad.Capa
                         For Each layer In _project.Capas.Groups(groupIndex).Units
                             For Each face In GalvaRo.Capas.CapaGeometry.Faces(_project.Capas.Groups(groupIndex), layer)
                                 Yield (key, {face.A, face.B, face.C}, True)

@@ -256,7 +256,7 @@ Partial Public Class FrmDraw
         If drawCommand IsNot Nothing Then Proyecto.RegistrarComandoEjecutado(drawCommand)
 
         If idx >= 0 Then
-            RaiseEvent EntidadCreada(TipoEntidad.Puntos, idx)
+            RaiseEvent EntidadCreada(TipoEntidad.Punto, idx)
         End If
 
         _polyTool.CancelAll()
@@ -265,7 +265,7 @@ Partial Public Class FrmDraw
         ' nothing was created.
         If idx >= 0 Then
             Proyecto.SetSelection(New EntityRef() {
-            New EntityRef With {.Tipo = TipoEntidad.Puntos, .GroupIndex = idx}
+            New EntityRef With {.Tipo = TipoEntidad.Punto, .GroupIndex = idx}
         })
             Proyecto.NotifyProyectoModificado()
         End If
@@ -301,7 +301,7 @@ Partial Public Class FrmDraw
         If drawCommand IsNot Nothing Then Proyecto.RegistrarComandoEjecutado(drawCommand)
 
         If idx >= 0 Then
-            RaiseEvent EntidadCreada(TipoEntidad.Triangulacion, idx)
+            RaiseEvent EntidadCreada(TipoEntidad.Triangulo, idx)
         End If
 
         ' 4) Limpiar el estado de dibujo SIEMPRE,

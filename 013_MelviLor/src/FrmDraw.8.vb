@@ -506,8 +506,8 @@ Partial Public Class FrmDraw
             If isClosed Then
                 menu.Items.Add(Translate("Finish.SaveAsTriangulation"), Nothing, Sub() GuardarComoTriangulacion())
                 menu.Items.Add(New ToolStripSeparator())
-                menu.Items.Add(Translate("Clip.Inside"), Nothing, Sub() ProbarRecortePoligono(ClipKeepMode.InsidePolygon))
-                menu.Items.Add(Translate("Clip.Outside"), Nothing, Sub() ProbarRecortePoligono(ClipKeepMode.OutsidePolygon))
+                menu.Items.Add(Translate("Clip.Inside"), Nothing, Sub() ProbarRecortePoligono(ClipKeepMode.Inside))
+                menu.Items.Add(Translate("Clip.Outside"), Nothing, Sub() ProbarRecortePoligono(ClipKeepMode.Outside))
                 AddUnitDeactivationFinishMenus(menu)
 
             End If
@@ -638,7 +638,7 @@ Partial Public Class FrmDraw
 
         If commands.Count > 0 Then
             Dim label As String
-            If mode = ClipKeepMode.InsidePolygon Then
+            If mode = ClipKeepMode.Inside Then
                 label = Translate("Clip.Inside")
             Else
                 label = Translate("Clip.Outside")

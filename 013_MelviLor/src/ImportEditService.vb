@@ -18,21 +18,21 @@ Public Class ImportEditService
 
     Private Shared Function GetEntityTypeName(entityType As TipoEntidad) As String
         Select Case entityType
-            Case TipoEntidad.PolvoNotas
+            Case TipoEntidad.Nota
                 Return LocalizationService.T("Notes", "Title")
-            Case TipoEntidad.Lineas
+            Case TipoEntidad.Linea
                 Return TranslateImport("Entity.Lines")
-            Case TipoEntidad.Superficies
+            Case TipoEntidad.Superficie
                 Return TranslateImport("Entity.Surfaces")
-            Case TipoEntidad.Puntos
+            Case TipoEntidad.Punto
                 Return TranslateImport("Entity.Points")
-            Case TipoEntidad.Triangulos
+            Case TipoEntidad.Triangulo
                 Return TranslateImport("Entity.Triangles")
-            Case TipoEntidad.Bloques
+            Case TipoEntidad.Bloque
                 Return TranslateImport("Entity.Blocks")
-            Case TipoEntidad.Drillholes
+            Case TipoEntidad.Sondeo
                 Return TranslateImport("Entity.Drillholes")
-            Case TipoEntidad.Raster
+            Case TipoEntidad.Imagen
                 Return TranslateImport("Entity.Rasters")
             Case Else
                 ' Types without a dedicated label fall back to the enum name.

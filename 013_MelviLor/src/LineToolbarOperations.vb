@@ -27,7 +27,7 @@ Public NotInheritable Class LineToolbarOperations
         ' triangulation as the target.
         Return selected.Length = 2 _
             AndAlso selected.Count(Function(r) r.Tipo = TipoEntidad.Linea) = 1 _
-            AndAlso selected.Count(Function(r) r.Tipo = TipoEntidad.Superficie OrElse r.Tipo = TipoEntidad.Triangulacion) = 1 _
+            AndAlso selected.Count(Function(r) r.Tipo = TipoEntidad.Superficie OrElse r.Tipo = TipoEntidad.Triangulo) = 1 _
             AndAlso selected.All(Function(r) Available(project, r))
     End Function
 
@@ -40,7 +40,7 @@ Public NotInheritable Class LineToolbarOperations
         Select Case reference.Tipo
             Case TipoEntidad.Linea : Return project.Lineas.Groups(reference.GroupIndex).Count > 0
             Case TipoEntidad.Superficie : Return project.Superficies.Groups(reference.GroupIndex).Count > 0
-            Case TipoEntidad.Triangulacion : Return project.Triangulos.Groups(reference.GroupIndex).Count > 0
+            Case TipoEntidad.Triangulo : Return project.Triangulos.Groups(reference.GroupIndex).Count > 0
             Case Else : Return False
         End Select
     End Function
@@ -86,7 +86,7 @@ Public NotInheritable Class LineToolbarOperations
     ''' without cancellation.
     ''' </summary>
     Public Shared Function CaptureProjectionTarget(project As ProyectoGeom, target As EntityRef) As Func(Of ProjectionFace())
-        If target.Tipo = TipoEntidad.Triangulacion Then
+        If target.Tipo = TipoEntidad.Triangulo Then
             Dim vertices = project.Triangulos.Vertices.ToArray()
             Dim faces = project.Triangulos.GetTrianglesOfGroup(target.GroupIndex).Select(Function(t) New ProjectionFace(vertices(t.V0).Position, vertices(t.V1).Position, vertices(t.V2).Position)).ToArray()
             Return Function() faces

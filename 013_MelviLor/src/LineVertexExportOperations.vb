@@ -80,14 +80,14 @@ Public NotInheritable Class LineVertexExportOperations
             For Each vertex In vertices
                 Dim item = style : item.Text = vertex.Name : item.Position = vertex.Position : item.Outline = NoteOutline.None : manager.AddNoteToGroup(group, item)
             Next
-            project.EnsureDrawItem(TipoEntidad.Texto, group)
+            project.EnsureDrawItem(TipoEntidad.Nota, group)
         Catch
             ' Everything added since the counts were taken is trimmed away before rethrowing,
             ' leaving groups, notes and draw items as they were.
             manager.Groups.RemoveRange(sourceGroups, manager.Groups.Count - sourceGroups) : manager.Notes.RemoveRange(sourceNotes, manager.Notes.Count - sourceNotes) : project.RemoveDrawItemsFrom(sourceItems) : Throw
         End Try
         ' Registers the new group as one undoable command.
-        project.RecalcularLimites3D() : project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, New IEntityGroup() {manager.Groups(group)}, description)) : project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Texto, .GroupIndex = group}}) : project.NotifyProyectoModificado()
+        project.RecalcularLimites3D() : project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, New IEntityGroup() {manager.Groups(group)}, description)) : project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Nota, .GroupIndex = group}}) : project.NotifyProyectoModificado()
         Return group
     End Function
 

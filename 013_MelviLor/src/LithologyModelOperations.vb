@@ -34,7 +34,7 @@ Public NotInheritable Class LithologyModelOperations
                 Dim res As New UpperLimitSnapshot() With {
                     .Reference = reference, .Group = project.GetGroup(reference.Tipo, reference.GroupIndex),
                     .Prepare = SurfaceEnvelopeOperations.Capture(project, reference, False, Nothing, cancellation, Nothing)}
-                If reference.Tipo = TipoEntidad.VOLUMEN_TRIANGULOS Then
+                If reference.Tipo = TipoEntidad.Triangulo Then
                     res.Faces = ClosedTriangleVolumeOperations.Capture(project, reference)
                 Else
                     res.Edges = project.Superficies.GetSegmentsOfGroup(reference.GroupIndex).Select(
@@ -241,11 +241,11 @@ Public NotInheritable Class LithologyModelOperations
                 blocks.EnsureBlockCapacity(result.Blocks.Count)
                 For Each b In result.Blocks : b.GroupIndex = groupIndex : blocks.Blocks.Add(b) : Next
                 ' The blocks just appended form the contiguous range starting at b0.
-                g.StartIndex = b0 : g.Count = result.Blocks.Count : project.EnsureDrawItem(TipoEntidad.MALLA_BLOQUES, groupIndex)
+                g.StartIndex = b0 : g.Count = result.Blocks.Count : project.EnsureDrawItem(TipoEntidad.Bloque, groupIndex)
                 ' The command is registered only after the group is complete, so undo covers the
                 ' whole group.
                 project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, New IEntityGroup() {g}, description))
-                project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.MALLA_BLOQUES, .GroupIndex = groupIndex}})
+                project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.Bloque, .GroupIndex = groupIndex}})
                 project.NotifyProyectoModificado()
                 Return groupIndex
             Catch

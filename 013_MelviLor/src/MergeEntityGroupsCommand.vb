@@ -49,7 +49,7 @@ Public NotInheritable Class MergeEntityGroupsCommand
         End If
 
         Select Case tipo
-            Case GarmeRen.TipoEntidad.Line, GarmeRen.TipoEntidad.Surface, GarmeRen.TipoEntidad.Note, GarmeRen.TipoEntidad.Point, GarmeRen.TipoEntidad.Triangle
+            Case GarmeRen.TipoEntidad.Linea, GarmeRen.TipoEntidad.Superficie, GarmeRen.TipoEntidad.Nota, GarmeRen.TipoEntidad.Punto, GarmeRen.TipoEntidad.Triangulo
             Case Else
                 Throw New ArgumentException("Este tipo de entidad no se puede fusionar.", NameOf(tipo))
         End Select
@@ -109,15 +109,15 @@ Public NotInheritable Class MergeEntityGroupsCommand
     ''' </summary>
     Public Sub Execute() Implements ModeloGeometria.IEditCommand.Execute
         Select Case _tipo
-            Case GarmeRen.TipoEntidad.Line
+            Case GarmeRen.TipoEntidad.Linea
                 ApplyLinesMerged()
-            Case GarmeRen.TipoEntidad.Surface
+            Case GarmeRen.TipoEntidad.Superficie
                 ApplySurfacesMerged()
-            Case GarmeRen.TipoEntidad.Note
+            Case GarmeRen.TipoEntidad.Nota
                 ApplyNotesMerged()
-            Case GarmeRen.TipoEntidad.Point
+            Case GarmeRen.TipoEntidad.Punto
                 ApplyPointsMerged()
-            Case GarmeRen.TipoEntidad.Triangle
+            Case GarmeRen.TipoEntidad.Triangulo
                 ApplyTrianglesMerged()
         End Select
 
@@ -131,16 +131,16 @@ Public NotInheritable Class MergeEntityGroupsCommand
     ''' </summary>
     Public Sub Undo() Implements ModeloGeometria.IEditCommand.Undo
         Select Case _tipo
-            Case GarmeRen.TipoEntidad.Line
+            Case GarmeRen.TipoEntidad.Linea
                 RebuildLines(_oldLines)
                 ' Only the destination's Closed flag is captured and restored; ApplyLinesMerged is
                 ' the only place that changes it.
                 _project.Lineas.Groups(_destinationIndex).Closed = _oldLineClosed
-            Case GarmeRen.TipoEntidad.Surface
+            Case GarmeRen.TipoEntidad.Superficie
                 RebuildSurfaces(_oldSurfaces)
-            Case GarmeRen.TipoEntidad.Note
+            Case GarmeRen.TipoEntidad.Nota
                 RebuildNotes(_oldNotes)
-            Case GarmeRen.TipoEntidad.Point
+            Case GarmeRen.TipoEntidad.Punto
                 RebuildPoints(_oldPoints)
                 Dim pg = _project.Puntos.Groups(_destinationIndex)
                 ' Fields are restored as fresh copies, so edits to the group's list cannot change
@@ -155,7 +155,7 @@ Public NotInheritable Class MergeEntityGroupsCommand
                 For Each gidx In _affectedIndices
                     GarmeRen.PointDisplay.Statistics(_project.Puntos.Groups(gidx), _project.Puntos.GetPointsOfGroup(gidx))
                 Next
-            Case GarmeRen.TipoEntidad.Triangle
+            Case GarmeRen.TipoEntidad.Triangulo
                 RebuildTriangles(_oldTriangles)
         End Select
 
@@ -172,24 +172,24 @@ Public NotInheritable Class MergeEntityGroupsCommand
     ''' </summary>
     Private Sub CaptureOriginalGeometry()
         Select Case _tipo
-            Case GarmeRen.TipoEntidad.Line
+            Case GarmeRen.TipoEntidad.Linea
                 _oldLineClosed = _project.Lineas.Groups(_destinationIndex).Closed
                 For Each groupIndex As Integer In _affectedIndices
                     _oldLines(groupIndex) = _project.Lineas.GetSegmentsSnapshot(groupIndex)
                 Next
-            Case GarmeRen.TipoEntidad.Surface
+            Case GarmeRen.TipoEntidad.Superficie
                 For Each groupIndex As Integer In _affectedIndices
                     _oldSurfaces(groupIndex) = _project.Superficies.GetSegmentsOfGroup(groupIndex).ToList()
                 Next
-            Case GarmeRen.TipoEntidad.Note
+            Case GarmeRen.TipoEntidad.Nota
                 For Each groupIndex As Integer In _affectedIndices
                     _oldNotes(groupIndex) = _project.Notas.GetNotesOfGroup(groupIndex).ToList()
                 Next
-            Case GarmeRen.TipoEntidad.Point
+            Case GarmeRen.TipoEntidad.Punto
                 For Each groupIndex As Integer In _affectedIndices
                     _oldPoints(groupIndex) = _project.Puntos.GetPointsOfGroup(groupIndex).ToList()
                 Next
-            Case GarmeRen.TipoEntidad.Triangle
+            Case GarmeRen.TipoEntidad.Triangulo
                 For Each groupIndex As Integer In _affectedIndices
                     _oldTriangles(groupIndex) = _project.Triangulos.GetTrianglesOfGroup(groupIndex).ToList()
                 Next
@@ -469,7 +469,7 @@ Public NotInheritable Class MergeEntityGroupsCommand
     ''' </summary>
     Private Sub BuildMergedGeometry()
         Select Case _tipo
-            Case GarmeRen.TipoEntidad.Line
+            Case GarmeRen.TipoEntidad.Linea
                 Dim dstGroup = _project.Lineas.Groups(_destinationIndex)
 
                 _mergedLines = New List(Of GarmeRen.LineSegment)
@@ -485,7 +485,7 @@ Public NotInheritable Class MergeEntityGroupsCommand
                     Next
                 Next
 
-            Case GarmeRen.TipoEntidad.Surface
+            Case GarmeRen.TipoEntidad.Superficie
                 Dim dstGroup = _project.Superficies.Groups(_destinationIndex)
                 _mergedSurfaces = New List(Of GarmeRen.SurfaceSegment)
 
@@ -499,7 +499,7 @@ Public NotInheritable Class MergeEntityGroupsCommand
                     Next
                 Next
 
-            Case GarmeRen.TipoEntidad.Note
+            Case GarmeRen.TipoEntidad.Nota
                 Dim dstGroup = _project.Notas.Groups(_destinationIndex)
                 _mergedNotes = New List(Of GarmeRen.NoteEntity)
 
@@ -511,7 +511,7 @@ Public NotInheritable Class MergeEntityGroupsCommand
                     Next
                 Next
 
-            Case GarmeRen.TipoEntidad.Point
+            Case GarmeRen.TipoEntidad.Punto
                 Dim dstGroup = _project.Puntos.Groups(_destinationIndex)
 
                 ' 1️⃣ Guardamos los Fields antiguos para reconstruir los newData correctamente.
@@ -584,7 +584,7 @@ Public NotInheritable Class MergeEntityGroupsCommand
                     Next
                 Next
 
-            Case GarmeRen.TipoEntidad.Triangle
+            Case GarmeRen.TipoEntidad.Triangulo
                 Dim dstGroup = _project.Triangulos.Groups(_destinationIndex)
                 _mergedTriangles = New List(Of GarmeRen.Triangle)
 

@@ -55,7 +55,7 @@ Public NotInheritable Class PentahedralOperations
                     End If
                 Next
                 project.UpdateTriangleSunShading(groupIndex)
-                project.EnsureDrawItem(TipoEntidad.Triangulos, groupIndex)
+                project.EnsureDrawItem(TipoEntidad.Triangulo, groupIndex)
             Next
 
             ' The whole batch is undone as one command, named after the first entry of names
@@ -73,7 +73,7 @@ Public NotInheritable Class PentahedralOperations
             Throw
         End Try
         ' Selection is set outside the Try, so a failed call never selects partial groups.
-        project.SetSelection(indices.Select(Function(i) New EntityRef() With {.Tipo = TipoEntidad.Triangulos, .GroupIndex = i}))
+        project.SetSelection(indices.Select(Function(i) New EntityRef() With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = i}))
         project.NotifyProyectoModificado()
         Return indices.ToArray()
     End Function
@@ -135,8 +135,8 @@ Public NotInheritable Class PentahedralOperations
                 triangles.AddTriangleToGroup(meshIndex, vertexCount + face.A, vertexCount + face.B, vertexCount + face.C, mesh.ColorArgb, -1L, Nothing, 0)
             Next
             project.UpdateTriangleSunShading(meshIndex)
-            project.EnsureDrawItem(TipoEntidad.Puntos, pointIndex)
-            project.EnsureDrawItem(TipoEntidad.Triangulos, meshIndex)
+            project.EnsureDrawItem(TipoEntidad.Punto, pointIndex)
+            project.EnsureDrawItem(TipoEntidad.Triangulo, meshIndex)
 
             Dim command = New AddEntitiesCommand(project, New IEntityGroup() {pointGroup, mesh}, pointName)
             command.Execute()
@@ -153,7 +153,7 @@ Public NotInheritable Class PentahedralOperations
 
         ' Only the point group is selected and returned, although the mesh group is added in the
         ' same command.
-        project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.Puntos, .GroupIndex = pointIndex}})
+        project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.Punto, .GroupIndex = pointIndex}})
         project.NotifyProyectoModificado()
         Return pointIndex
     End Function
@@ -166,7 +166,7 @@ Public NotInheritable Class PentahedralOperations
            project.GetGroup(reference.Tipo, reference.GroupIndex).Active = False Then
             Throw New ArgumentException("EmptySource")
         End If
-        If reference.Tipo = TipoEntidad.Triangulos Then
+        If reference.Tipo = TipoEntidad.Triangulo Then
             Return SurfaceEnvelopeOperations.Capture(project, reference, False, Nothing, Nothing, Nothing)
         End If
         ' The segments are read now, so later edits to the source do not change the boundary. The
@@ -201,12 +201,12 @@ Public NotInheritable Class PentahedralOperations
         Dim candidate = project.GetGroup(source.Tipo, source.GroupIndex)
         If candidate Is Nothing OrElse candidate.Deleted OrElse candidate.Active = False Then
             Return False
-        ElseIf source.Tipo = TipoEntidad.Sondeos Then
+        ElseIf source.Tipo = TipoEntidad.Sondeo Then
             Return SondeoZoneDisplay.Available(project.Sondeos.GetSondeosOfGroup(source.GroupIndex)).Length > 0
         Else
             ' Any type other than boreholes or triangles is reported as unavailable. A triangle
             ' group must have at least one triangle.
-            Return source.Tipo = TipoEntidad.Triangulos AndAlso CType(candidate, TriangleGroup).Count > 0
+            Return source.Tipo = TipoEntidad.Triangulo AndAlso CType(candidate, TriangleGroup).Count > 0
         End If
     End Function
 
@@ -250,12 +250,12 @@ Public NotInheritable Class PentahedralOperations
 
         Dim equals As Func(Of Boolean)
         Select Case reference.Tipo
-            Case TipoEntidad.Sondeos
+            Case TipoEntidad.Sondeo
                 Dim signature = SondeoSnapshotCodec.Write(CType(candidate, SondeoGroup), project.Sondeos.GetSondeosOfGroup(reference.GroupIndex))
                 ' The signature is written at capture and rewritten on each check. Any change in
                 ' the serialized group or its boreholes shows as a mismatch.
                 equals = Function() signature = SondeoSnapshotCodec.Write(CType(candidate, SondeoGroup), project.Sondeos.GetSondeosOfGroup(reference.GroupIndex))
-            Case TipoEntidad.Triangulos
+            Case TipoEntidad.Triangulo
                 Dim surface = CaptureSurface(project, reference.GroupIndex)
                 equals = Function()
                              Dim current = CaptureSurface(project, reference.GroupIndex)
@@ -264,7 +264,7 @@ Public NotInheritable Class PentahedralOperations
                              Return surface.Vertices.SequenceEqual(current.Vertices) AndAlso
                                     surface.Faces.SequenceEqual(current.Faces)
                          End Function
-            Case TipoEntidad.Superficies
+            Case TipoEntidad.Superficie
                 Dim capture As Func(Of (Point3D, Point3D)()) =
                     Function() project.Superficies.GetSegmentsOfGroup(reference.GroupIndex).Select(Function(s) (s.StartPoint, s.EndPoint)).ToArray()
                 Dim segments = capture()
@@ -318,7 +318,7 @@ Public NotInheritable Class PentahedralOperations
                 triangles.AddTriangleToGroup(groupIndex, vertexCount + face.A, vertexCount + face.B, vertexCount + face.C, group.ColorArgb, -1L, Nothing, 0)
             Next
             project.UpdateTriangleSunShading(groupIndex)
-            project.EnsureDrawItem(TipoEntidad.Triangulos, groupIndex)
+            project.EnsureDrawItem(TipoEntidad.Triangulo, groupIndex)
 
             Dim command = New AddEntitiesCommand(project, New IEntityGroup() {group}, name)
             command.Execute()
@@ -330,7 +330,7 @@ Public NotInheritable Class PentahedralOperations
             project.RemoveDrawItemsFrom(drawCount)
             Throw
         End Try
-        project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.Triangulos, .GroupIndex = groupIndex}})
+        project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = groupIndex}})
         project.NotifyProyectoModificado()
         Return groupIndex
     End Function
@@ -360,7 +360,7 @@ Public NotInheritable Class PentahedralOperations
                     .Number = i + 1
                 })
             Next
-            project.EnsureDrawItem(TipoEntidad.Puntos, groupIndex)
+            project.EnsureDrawItem(TipoEntidad.Punto, groupIndex)
 
             Dim command = New AddEntitiesCommand(project, New IEntityGroup() {group}, name)
             command.Execute()
@@ -371,7 +371,7 @@ Public NotInheritable Class PentahedralOperations
             project.RemoveDrawItemsFrom(drawCount)
             Throw
         End Try
-        project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.Puntos, .GroupIndex = groupIndex}})
+        project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.Punto, .GroupIndex = groupIndex}})
         project.NotifyProyectoModificado()
         Return groupIndex
     End Function

@@ -15,10 +15,10 @@ Public NotInheritable Class PointToolbarOperations
         Return selection IsNot Nothing AndAlso
                selection.Length = 2 AndAlso
                selection.Count(Function(r)
-                                   Return r.Tipo = TipoEntidad.Puntos
+                                   Return r.Tipo = TipoEntidad.Punto
                                End Function) = 1 AndAlso
                selection.Count(Function(r)
-                                   Return r.Tipo = TipoEntidad.Triangulos
+                                   Return r.Tipo = TipoEntidad.Triangulo
                                End Function) = 1 AndAlso
                selection.All(Function(r)
                                  Return PointToolbarOperations.Available(project, r)
@@ -30,7 +30,7 @@ Public NotInheritable Class PointToolbarOperations
         Return project IsNot Nothing AndAlso
             project.SelectedEntities.Any AndAlso
             project.SelectedEntities.All(Function(r)
-                                             Return r.Tipo = TipoEntidad.Puntos AndAlso
+                                             Return r.Tipo = TipoEntidad.Punto AndAlso
                                              PointToolbarOperations.Available(project, r)
                                          End Function)
 
@@ -47,10 +47,10 @@ Public NotInheritable Class PointToolbarOperations
         End If
         Select Case r.Tipo
 
-            Case TipoEntidad.Puntos
+            Case TipoEntidad.Punto
                 Return project.Puntos.Groups(r.GroupIndex).Count > 0
 
-            Case TipoEntidad.Triangulos
+            Case TipoEntidad.Triangulo
                 Return project.Triangulos.Groups(r.GroupIndex).Count > 0
 
             Case Else
@@ -76,7 +76,7 @@ Public NotInheritable Class PointToolbarOperations
                Select(Function(i)
                           Return New EntityRef With
                           {
-                            .Tipo = TipoEntidad.Puntos,
+                            .Tipo = TipoEntidad.Punto,
                             .GroupIndex = i
                           }
 
@@ -91,7 +91,7 @@ Public NotInheritable Class PointToolbarOperations
         ' Already deleted groups are left out, so the single command touches only groups it
         ' actually changes.
         Dim groups As IList(Of IEntityGroup) =
-            project.GetGroups(TipoEntidad.Puntos)
+            project.GetGroups(TipoEntidad.Punto)
         Dim indices As List(Of Integer) =
             Enumerable.Range(0, groups.Count).
             Where(Function(i)
@@ -130,13 +130,13 @@ Public NotInheritable Class PointToolbarOperations
         Dim pointGroup As Integer =
             project.SelectedEntities.
             Single(Function(r)
-                       Return r.Tipo = TipoEntidad.Puntos
+                       Return r.Tipo = TipoEntidad.Punto
                    End Function).GroupIndex
 
         Dim triangleGroup As Integer =
             project.SelectedEntities.
             Single(Function(r)
-                       Return r.Tipo = TipoEntidad.Triangulos
+                       Return r.Tipo = TipoEntidad.Triangulo
                    End Function).GroupIndex
         ' Triangles refer to the shared vertex list, so all vertices are passed, not just those of
         ' this group.

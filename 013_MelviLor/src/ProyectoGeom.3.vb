@@ -82,7 +82,7 @@ Partial Public Class ProyectoGeom
             group.Count += 1
         End If
 
-        EnsureDrawItem(TipoEntidad.cSondeo, groupIndex)
+        EnsureDrawItem(TipoEntidad.Sondeo, groupIndex)
         NotifyProyectoModificado()
     End Sub
 
@@ -178,7 +178,7 @@ Partial Public Class ProyectoGeom
 
         Sondeos.Sondeos.InsertRange(insertIndex, planned)
         targetGroup.Count += planned.Count
-        EnsureDrawItem(TipoEntidad.cSondeo, groupIndex)
+        EnsureDrawItem(TipoEntidad.Sondeo, groupIndex)
         NotifyProyectoModificado()
     End Sub
 

@@ -327,7 +327,7 @@ Partial Public Class ProyectoGeom
                     xUpdateBox(segPunto.Position)
                 Next
 
-            Case TipoEntidad.Triangle
+            Case TipoEntidad.Triangulo
                 If groupIndex < 0 OrElse groupIndex >= Triangulos.Groups.Count Then GoTo Invalid
 
                 For Each tri In Triangulos.GetTrianglesOfGroup(groupIndex)

@@ -102,7 +102,7 @@ Public NotInheritable Class DynamicInformationHitTest
                                                                              End Sub
 
         Select Case kind
-            Case TipoEntidad.CAPAS
+            Case TipoEntidad.Capa
                 For Each group In proyecto.Capas.Groups
                     If group.Deleted OrElse Not group.Visible Then Continue For
                     For Each unit In group.Units
@@ -120,7 +120,7 @@ Public NotInheritable Class DynamicInformationHitTest
                         End If
                     Next
                 Next
-            Case TipoEntidad.PUNTOS
+            Case TipoEntidad.Punto
                 For i = 0 To proyecto.Puntos.Points.Count - 1
                     Dim sample = proyecto.Puntos.Points(i)
                     Dim group = TryCast(proyecto.GetGroup(kind, sample.GroupIndex), PointGroup)
@@ -135,7 +135,7 @@ Public NotInheritable Class DynamicInformationHitTest
                         best = New Result With {.Group = group, .Position = sample.Position, .Point = sample, .Kind = kind, .SourceIndex = i, .PointNumber = If(sample.Number > 0, sample.Number, i - group.StartIndex + 1)}
                     End If
                 Next
-            Case TipoEntidad.LINEAS
+            Case TipoEntidad.Linea
                 For i = 0 To proyecto.Lineas.Segments.Count - 1
                     Dim s = proyecto.Lineas.Segments(i)
                     Dim g = proyecto.GetGroup(kind, s.GroupIndex)
@@ -144,14 +144,14 @@ Public NotInheritable Class DynamicInformationHitTest
                     consider(g, s.StartPoint, i, -1)
                     consider(g, s.EndPoint, i, -1)
                 Next
-            Case TipoEntidad.SUPERFICIES
+            Case TipoEntidad.Superficie
                 For i = 0 To proyecto.Superficies.Segments.Count - 1
                     Dim s = proyecto.Superficies.Segments(i)
                     Dim g = proyecto.GetGroup(kind, s.GroupIndex)
                     consider(g, s.StartPoint, i, -1)
                     consider(g, s.EndPoint, i, -1)
                 Next
-            Case TipoEntidad.TRIANGULOS
+            Case TipoEntidad.Triangulo
                 ' Los triángulos resuelven su vértice más cercano en pantalla; cada vértice se testa
                 ' una sola vez por grupo para que un vértice compartido no duplique el candidato.
                 Dim seen As New HashSet(Of ValueTuple(Of Integer, Integer))
@@ -169,7 +169,7 @@ Public NotInheritable Class DynamicInformationHitTest
                         End If
                     Next
                 Next
-            Case TipoEntidad.BLOQUES
+            Case TipoEntidad.Bloque
                 For Each block In proyecto.Bloques.Blocks
                     Dim group = TryCast(proyecto.GetGroup(kind, block.GroupIndex), BlockGroup)
                     If group Is Nothing OrElse group.Deleted OrElse Not group.Visible OrElse Not block.Active OrElse Not group.IsBlockDisplayed(block) Then Continue For

@@ -76,10 +76,10 @@ Public NotInheritable Class BlockSurfaceConeOperations
                 manager.AddBlockToGroup(index, block)
             Next
 
-            project.EnsureDrawItem(TipoEntidad.blocks, index)
+            project.EnsureDrawItem(TipoEntidad.Bloque, index)
             ' Registered after all blocks are in, so undo covers the complete group.
             project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, New IEntityGroup() {group}, description))
-            project.SetSelection(New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.blocks, .GroupIndex = index}})
+            project.SetSelection(New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.Bloque, .GroupIndex = index}})
             project.NotifyProyectoModificado()
             Return index
         Catch

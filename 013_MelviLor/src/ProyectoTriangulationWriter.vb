@@ -30,7 +30,7 @@ Public Class ProyectoTriangulationWriter
         Next
 
         ' Draw item and shading are set up only after every triangle has been added.
-        proy.EnsureDrawItem(TipoEntidad.Triangulacion, groupIndex)
+        proy.EnsureDrawItem(TipoEntidad.Triangulo, groupIndex)
         proy.UpdateTriangleSunShading(groupIndex)
         Return groupIndex
     End Function

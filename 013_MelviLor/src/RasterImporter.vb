@@ -173,7 +173,7 @@ Public Class RasterImporter
         Dim idxGrupo As Integer = proy.Rasters.AddGroup(key)
 
         ' Makes sure a draw item exists for the raster group.
-        proy.EnsureDrawItem(GarmeRen.TipoEntidad.Raster, idxGrupo)
+        proy.EnsureDrawItem(GarmeRen.TipoEntidad.Imagen, idxGrupo)
 
         Return idxGrupo
     End Function

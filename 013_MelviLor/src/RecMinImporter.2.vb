@@ -79,7 +79,7 @@ Partial Public Class RecMinImporter
         Next
 
         PointDisplay.Statistics(targetGroup, project.Puntos.GetPointsOfGroup(groupId))
-        project.EnsureDrawItem(TipoEntidad.TPuntos, groupId)
+        project.EnsureDrawItem(TipoEntidad.Punto, groupId)
         project.RecalcularLimites3D()
         Return groupId
     End Function
@@ -122,7 +122,7 @@ Partial Public Class RecMinImporter
         Next
 
         PointDisplay.Statistics(group, project.Puntos.GetPointsOfGroup(groupId))
-        project.EnsureDrawItem(TipoEntidad.TPuntos, groupId)
+        project.EnsureDrawItem(TipoEntidad.Punto, groupId)
         Return True
     End Function
 

@@ -195,7 +195,7 @@ Partial Public Class RecMinImporter
         gf.LineWidth = CInt(width)
         gf.ZIncrement = ReadLineSurfaceZIncrement(node)
         ReadBenchedLine(node, gf)
-        proj.EnsureDrawItem(TipoEntidad.Line, groupIndex)
+        proj.EnsureDrawItem(TipoEntidad.Linea, groupIndex)
         Dim segmentos = node.Descendants(ns + "lineGeometry").
                          Descendants(ns + "lines").
                          Descendants(ns + "l")
@@ -264,7 +264,7 @@ Partial Public Class RecMinImporter
         gf.LineWidth = CInt(width)
         gf.ZIncrement = ReadLineSurfaceZIncrement(node)
         ReadBenchedLine(node, gf)
-        proj.EnsureDrawItem(TipoEntidad.Line, groupIndex)
+        proj.EnsureDrawItem(TipoEntidad.Linea, groupIndex)
 
         Dim polylineThickness = node.Descendants(ns + "surfaceGeometry").Descendants(ns + "polylineThickness").FirstOrDefault()
         If polylineThickness IsNot Nothing Then
@@ -344,7 +344,7 @@ Partial Public Class RecMinImporter
         gf.LineWidth = CLng(width)
         gf.ZIncrement = ReadLineSurfaceZIncrement(node)
         gf.BenchedSurfaceId = ReadBenchedFamily(node)
-        proj.EnsureDrawItem(TipoEntidad.Surface, groupIndex)
+        proj.EnsureDrawItem(TipoEntidad.Superficie, groupIndex)
 
         Dim polylineThickness = node.Descendants(ns + "surfaceGeometry").Descendants(ns + "polylineThickness").FirstOrDefault()
         If polylineThickness IsNot Nothing Then
@@ -480,7 +480,7 @@ Partial Public Class RecMinImporter
         gf.Visible = visible
         gf.Active = True
         gf.ColorArgb = colorArgb
-        proj.EnsureDrawItem(TipoEntidad.Point, groupIndex)
+        proj.EnsureDrawItem(TipoEntidad.Punto, groupIndex)
 
         Dim geometry = node.Element(ns + "pointCloudGeometry")
 

@@ -35,7 +35,7 @@ Partial Public Class RecMinImporter
         g.Visible = visible
         g.Active = If(hasRecoveryState, ParseBool(node.Element(ns + "active")?.Value, True), True)
         g.ColorArgb = defaultColorArgb
-        proj.EnsureDrawItem(TipoEntidad.Triangulos, gi)
+        proj.EnsureDrawItem(TipoEntidad.Triangulo, gi)
 
         ' ── Fill / EdgeSameAsFill / EdgeColour / EdgeWidth / Opacity / ShowBackFaces
         '    surface display attributes ─────────────────────────────────────────────

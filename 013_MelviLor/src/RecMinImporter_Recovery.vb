@@ -63,7 +63,7 @@ Partial Public Class RecMinImporter
                     image.GT3 += dy
                     project.Rasters.AddImageToGroup(idx, image)
                 Next
-                project.EnsureDrawItem(TipoEntidad.Raster, idx)
+                project.EnsureDrawItem(TipoEntidad.Imagen, idx)
         End Select
     End Sub
 

@@ -460,7 +460,7 @@ Public Class Renderer
             ' Inactive layers, rasters and any other type are skipped.
             If Not item.Active Then
                 Select Case item.Key.Tipo
-                    Case TipoEntidad.Line, TipoEntidad.Surface, TipoEntidad.Point, TipoEntidad.Note, TipoEntidad.Triangle, TipoEntidad.Sondeo, TipoEntidad.Block
+                    Case TipoEntidad.Linea, TipoEntidad.Superficie, TipoEntidad.Punto, TipoEntidad.Nota, TipoEntidad.Triangulo, TipoEntidad.Sondeo, TipoEntidad.Bloque
                     Case Else
                         Continue For
                 End Select
@@ -469,21 +469,21 @@ Public Class Renderer
             Select Case item.Key.Tipo
                 Case TipoEntidad.Capa
                     DrawCapaGroup(g, item.Key.GroupIndex)
-                Case TipoEntidad.Note
+                Case TipoEntidad.Nota
                     DrawNoteGroup(g, item.Key.GroupIndex)
-                Case TipoEntidad.Triangle
+                Case TipoEntidad.Triangulo
                     DrawTriangleGroup(g, tri, item.Key.GroupIndex, highQuality)
-                Case TipoEntidad.Line
+                Case TipoEntidad.Linea
                     DrawLineGroup(g, ln, item.Key.GroupIndex)
-                Case TipoEntidad.Point
+                Case TipoEntidad.Punto
                     DrawPointGroup(g, pt, item.Key.GroupIndex)
-                Case TipoEntidad.Surface
+                Case TipoEntidad.Superficie
                     DrawSurfaceGroup(g, sf, item.Key.GroupIndex)
-                Case TipoEntidad.Block
+                Case TipoEntidad.Bloque
                     DrawBlockGroup(g, _proyecto.Bloques, item.Key.GroupIndex, highQuality)
                 Case TipoEntidad.Sondeo
                     DrawSondeoGroup(g, _proyecto.Sondeos, item.Key.GroupIndex)
-                Case TipoEntidad.Raster
+                Case TipoEntidad.Imagen
                     DrawRasterGroup(g, _proyecto.Rasters, item.Key.GroupIndex)
             End Select
         Next

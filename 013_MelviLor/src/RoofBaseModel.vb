@@ -154,7 +154,7 @@ Public NotInheritable Class RoofBaseModelOperations
                         m.AddTriangleToGroup(groupIndex, vertexStart + tri.A, vertexStart + tri.B, vertexStart + tri.C, tri.ColorArgb, -1, Nothing, 0)
                     Next
                     project.UpdateTriangleSunShading(groupIndex)
-                    project.EnsureDrawItem(TipoEntidad.Triangle, groupIndex)
+                    project.EnsureDrawItem(TipoEntidad.Triangulo, groupIndex)
                     groups.Add(grp)
                     indexes.Add(groupIndex)
                 Next
@@ -169,7 +169,7 @@ Public NotInheritable Class RoofBaseModelOperations
                 Throw
             End Try
             ' Selection and notification happen only after the command is registered.
-            project.SetSelection(indexes.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Triangle, .GroupIndex = i}))
+            project.SetSelection(indexes.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = i}))
             project.RecalcularLimites3D()
             project.NotifyProyectoModificado()
             Return indexes.ToArray()

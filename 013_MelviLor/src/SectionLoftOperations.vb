@@ -19,7 +19,7 @@ Public NotInheritable Class SectionLoftOperations
         Return selected.Length >= 2 AndAlso selected.Length <= 100 AndAlso
                selected.All(
                    Function(source)
-                       Return source.Tipo = TipoEntidad.Line AndAlso source.GroupIndex >= 0 AndAlso
+                       Return source.Tipo = TipoEntidad.Linea AndAlso source.GroupIndex >= 0 AndAlso
                               source.GroupIndex < project.Lineas.Groups.Count AndAlso
                               Not project.Lineas.Groups(source.GroupIndex).Deleted AndAlso
                               project.Lineas.Groups(source.GroupIndex).Count > 0
@@ -90,7 +90,7 @@ Public NotInheritable Class SectionLoftOperations
             Next
 
             project.UpdateTriangleSunShading(groupIndex)
-            project.EnsureDrawItem(TipoEntidad.Triangle, groupIndex)
+            project.EnsureDrawItem(TipoEntidad.Triangulo, groupIndex)
 
             ' The command is registered for undo only once the geometry is complete.
             Dim command As New AddEntitiesCommand(project, New IEntityGroup() {trianglegroup}, description)
@@ -105,7 +105,7 @@ Public NotInheritable Class SectionLoftOperations
         End Try
 
         ' Selection and the change notice happen only after success.
-        project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Triangle, .GroupIndex = groupIndex}})
+        project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = groupIndex}})
         project.NotifyProyectoModificado()
         Return groupIndex
     End Function

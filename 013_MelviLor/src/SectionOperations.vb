@@ -185,7 +185,7 @@ Public NotInheritable Class SectionCommand
             segment.ColorArgb = argb
             _after.Lines.Add(segment)
         Next
-        _selection.Add(New EntityRef With {.Tipo = TipoEntidad.Line, .GroupIndex = groupIndex})
+        _selection.Add(New EntityRef With {.Tipo = TipoEntidad.Linea, .GroupIndex = groupIndex})
     End Sub
 
     Public Sub Execute() Implements IEditCommand.Execute

@@ -421,54 +421,54 @@ Public Class SnapEngine
         If allGeometry OrElse _proj.Snap.SnapLines Then
             ' The jump goes to the label at the end of this If block, skipping the whole scan
             ' for this kind.
-            If Not HasSnapTargetGroup(TipoEntidad.iLinea, excludedGroups) Then GoTo endStep1
+            If Not HasSnapTargetGroup(TipoEntidad.Linea, excludedGroups) Then GoTo endStep1
             Dim lineMgr = _proj.Lineas
             For Each seg In lineMgr.Segments
                 Dim gr = lineMgr.Groups(seg.GroupIndex)
                 If Not gr.Visible OrElse gr.Deleted OrElse Not gr.Active Then Continue For
-                CheckPoint3D(seg.StartPoint, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.iLinea, seg.GroupIndex)
-                CheckPoint3D(seg.EndPoint, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.iLinea, seg.GroupIndex)
+                CheckPoint3D(seg.StartPoint, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.Linea, seg.GroupIndex)
+                CheckPoint3D(seg.EndPoint, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.Linea, seg.GroupIndex)
             Next
 endStep1:
         End If
 
         ' --- Surface segments ---
         If allGeometry OrElse _proj.Snap.SnapSurfaces Then
-            If Not HasSnapTargetGroup(TipoEntidad.iSuperficie, excludedGroups) Then GoTo endStep2
+            If Not HasSnapTargetGroup(TipoEntidad.Superficie, excludedGroups) Then GoTo endStep2
             Dim surfMgr = _proj.Superficies
             For Each seg In surfMgr.Segments
                 Dim gr = surfMgr.Groups(seg.GroupIndex)
                 If Not gr.Visible OrElse gr.Deleted OrElse Not gr.Active Then Continue For
-                CheckPoint3D(seg.StartPoint, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.iSuperficie, seg.GroupIndex)
-                CheckPoint3D(seg.EndPoint, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.iSuperficie, seg.GroupIndex)
+                CheckPoint3D(seg.StartPoint, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.Superficie, seg.GroupIndex)
+                CheckPoint3D(seg.EndPoint, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.Superficie, seg.GroupIndex)
             Next
 endStep2:
         End If
 
         ' --- Triangle vertices ---
         If allGeometry OrElse _proj.Snap.SnapTriangles Then
-            If Not HasSnapTargetGroup(TipoEntidad.iTriangulacion, excludedGroups) Then GoTo endStep3
+            If Not HasSnapTargetGroup(TipoEntidad.Triangulo, excludedGroups) Then GoTo endStep3
             Dim triMgr = _proj.Triangulos
             For Each t In triMgr.Triangles
                 Dim gr = triMgr.Groups(t.GroupIndex)
                 If Not gr.Visible OrElse gr.Deleted OrElse Not gr.Active Then Continue For
-                CheckPoint3D(triMgr.Vertices(t.V0).Position, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.iTriangulacion, t.GroupIndex)
-                CheckPoint3D(triMgr.Vertices(t.V1).Position, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.iTriangulacion, t.GroupIndex)
-                CheckPoint3D(triMgr.Vertices(t.V2).Position, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.iTriangulacion, t.GroupIndex)
+                CheckPoint3D(triMgr.Vertices(t.V0).Position, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.Triangulo, t.GroupIndex)
+                CheckPoint3D(triMgr.Vertices(t.V1).Position, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.Triangulo, t.GroupIndex)
+                CheckPoint3D(triMgr.Vertices(t.V2).Position, mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.Triangulo, t.GroupIndex)
             Next
 endStep3:
         End If
 
         ' --- Individual points ---
         If allGeometry OrElse _proj.Snap.SnapPoints Then
-            If Not HasSnapTargetGroup(TipoEntidad.iPunto, excludedGroups) Then GoTo endStep4
+            If Not HasSnapTargetGroup(TipoEntidad.Punto, excludedGroups) Then GoTo endStep4
 
             For Each pt In _proj.Puntos.Points
                 If Not pt.Active Then Continue For
                 Dim gr = _proj.Puntos.Groups(pt.GroupIndex)
                 If Not gr.Visible OrElse gr.Deleted OrElse Not gr.Active Then Continue For
                 Dim pp = pt.Position
-                CheckPoint3D(New Point3D(pp.X, pp.Y, pp.Z), mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.iPunto, pt.GroupIndex)
+                CheckPoint3D(New Point3D(pp.X, pp.Y, pp.Z), mouseScreen, worldToScreen, best, bestDist, accept, TipoEntidad.Punto, pt.GroupIndex)
             Next
 endStep4:
         End If
@@ -481,8 +481,8 @@ endStep4:
                 If sd Is Nothing OrElse sd.Puntos3D Is Nothing OrElse sd.Puntos3D.Count = 0 Then Continue For
                 ' Borehole points pass no accept filter, so neither accept nor excludedGroups
                 ' can remove them. They are tagged as iLinea with group -1.
-                CheckPoint3D(sd.Puntos3D(0), mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.iLinea, -1)
-                If sd.Puntos3D.Count > 1 Then CheckPoint3D(sd.Puntos3D(sd.Puntos3D.Count - 1), mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.iLinea, -1)
+                CheckPoint3D(sd.Puntos3D(0), mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.Linea, -1)
+                If sd.Puntos3D.Count > 1 Then CheckPoint3D(sd.Puntos3D(sd.Puntos3D.Count - 1), mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.Linea, -1)
             Next
         Next
 
@@ -496,8 +496,8 @@ endStep4:
                     If sd Is Nothing OrElse sd.Lithologias Is Nothing Then Continue For
                     For Each iv In sd.Lithologias
                         If iv Is Nothing Then Continue For
-                        CheckPoint3D(iv.PuntoInicio, mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.iLinea, -1)
-                        CheckPoint3D(iv.PuntoFin, mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.iLinea, -1)
+                        CheckPoint3D(iv.PuntoInicio, mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.Linea, -1)
+                        CheckPoint3D(iv.PuntoFin, mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.Linea, -1)
                     Next
                 Next
             Next
@@ -513,8 +513,8 @@ endStep4:
                     If sd Is Nothing OrElse sd.Assays Is Nothing Then Continue For
                     For Each asy In sd.Assays
                         If asy Is Nothing Then Continue For
-                        CheckPoint3D(asy.PuntoInicio, mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.iLinea, -1)
-                        CheckPoint3D(asy.PuntoFin, mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.iLinea, -1)
+                        CheckPoint3D(asy.PuntoInicio, mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.Linea, -1)
+                        CheckPoint3D(asy.PuntoFin, mouseScreen, worldToScreen, best, bestDist, Nothing, TipoEntidad.Linea, -1)
                     Next
                 Next
             Next
@@ -583,7 +583,7 @@ endStep4:
                               ByRef best As SnapResult,
                               ByRef bestDist As Double,
                               Optional accept As Func(Of TipoEntidad, Integer, Point3D, Boolean) = Nothing,
-                              Optional entityType As TipoEntidad = TipoEntidad.iLinea,
+                              Optional entityType As TipoEntidad = TipoEntidad.Linea,
                               Optional groupIndex As Integer = -1)
         ' accept runs before the projection, so rejected points cost no call to worldToScreen.
         If accept IsNot Nothing AndAlso Not accept(entityType, groupIndex, pWorld) Then Return

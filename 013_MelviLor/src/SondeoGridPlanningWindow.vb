@@ -116,7 +116,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
         ' Entry 0 means collar elevations come from the fields. Entries from 1 onward follow
         ' _targets in order.
         _surface.Items.Add(T("EnteredElevations")) : _surface.SelectedIndex = 0
-        For Each tipo In {TipoEntidad.Superficie, TipoEntidad.Triangulacion}
+        For Each tipo In {TipoEntidad.Superficie, TipoEntidad.Triangulo}
             For index = 0 To project.GetGroups(tipo).Count - 1
                 Dim group = project.GetGroup(tipo, index), count = If(tipo = TipoEntidad.Superficie, project.Superficies.Groups(index).Count, project.Triangulos.Groups(index).Count)
                 ' Deleted groups and empty groups are not offered as collar surfaces.

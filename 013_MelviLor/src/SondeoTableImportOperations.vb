@@ -81,9 +81,9 @@ Public NotInheritable Class SondeoTableImportOperations
                     manager.AddSondeoToGroup(groupIndex, hole)
                 Next
 
-                project.EnsureDrawItem(TipoEntidad.tesondeo, groupIndex)
+                project.EnsureDrawItem(TipoEntidad.Sondeo, groupIndex)
                 project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, {group}, description))
-                project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.tesondeo, .GroupIndex = groupIndex}})
+                project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Sondeo, .GroupIndex = groupIndex}})
                 project.RecalcularLimites3D()
                 project.NotifyProyectoModificado()
                 Add = groupIndex

@@ -17,7 +17,7 @@ Public NotInheritable Class SondeoToolbarOperations
         If project Is Nothing OrElse project.IsDisposed Then Return New List(Of EntityRef)()
         Return Enumerable.Range(0, project.Sondeos.Groups.Count).
             Where(Function(i) Not project.Sondeos.Groups(i).Deleted).
-            Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.tesondeo, .GroupIndex = i}).
+            Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Sondeo, .GroupIndex = i}).
             ToList()
     End Function
 
@@ -36,7 +36,7 @@ Public NotInheritable Class SondeoToolbarOperations
         ' Groups are only flagged Deleted and stay in the list, so indexes stay stable and undo
         ' clears the flag.
         project.EjecutarComando(New GroupPropertyChangeCommand(Of Boolean)(
-            project, project.GetGroups(TipoEntidad.tesondeo),
+            project, project.GetGroups(TipoEntidad.Sondeo),
             refs.Select(Function(r) r.GroupIndex),
             Function(g) g.Deleted,
             Sub(g, value) g.Deleted = value,

@@ -13,7 +13,7 @@ Public NotInheritable Class SurfaceBoundaryOperations
             Optional progress As IProgress(Of BoundaryProgress) = Nothing) As Func(Of List(Of Point3D()))
         If Not SurfaceEnvelopeOperations.Available(project, source) Then Throw New ArgumentException("EmptySource")
 
-        If source.Tipo = TipoEntidad.Superficie_Rapida Then
+        If source.Tipo = TipoEntidad.Superficie Then
             Dim segmentos() As SurfaceSegment
             SyncLock project.SyncGeom
                 segmentos = project.Superficies.GetSegmentsOfGroup(source.GroupIndex).ToArray()
@@ -83,7 +83,7 @@ Public NotInheritable Class SurfaceBoundaryOperations
                         New LineSegment() With {.StartPoint = points(j), .EndPoint = points(j + 1),
                                                .ColorArgb = available.ColorArgb, .LineWidth = 1})
                 Next
-                project.EnsureDrawItem(TipoEntidad.Polilinea, index)
+                project.EnsureDrawItem(TipoEntidad.Linea, index)
                 indices.Add(index)
             Next
             ' Registered as already executed, because the groups were added above; the
@@ -97,7 +97,7 @@ Public NotInheritable Class SurfaceBoundaryOperations
             Throw
         End Try
 
-        project.SetSelection(indices.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Polilinea, .GroupIndex = i}))
+        project.SetSelection(indices.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Linea, .GroupIndex = i}))
         project.NotifyProyectoModificado()
         Return indices
     End Function

@@ -18,7 +18,7 @@ Public NotInheritable Class SurfaceEnvelopeOperations
   ''' <summary>Lists visible surface/triangulation groups valid for envelope calculation.</summary>
   Public Shared Function Sources(project As ProyectoGeom) As List(Of EntityRef)
     Dim result As New List(Of EntityRef)()
-    For Each kind In {TipoEntidad.Superficie, TipoEntidad.Triangulacion}
+    For Each kind In {TipoEntidad.Superficie, TipoEntidad.Triangulo}
       For idx As Integer = 0 To project.GetGroups(kind).Count - 1
         Dim ref = New EntityRef() With {.Tipo = kind, .GroupIndex = idx}
         ' Available ignores visibility, so hidden groups are filtered out here.
@@ -31,7 +31,7 @@ Public NotInheritable Class SurfaceEnvelopeOperations
   ''' <summary>Validates a source reference without changing the project.</summary>
   Public Shared Function Available(project As ProyectoGeom, reference As EntityRef) As Boolean
     ' Only non-deleted Superficie or Triangulacion groups with at least one element qualify.
-    If reference.Tipo <> TipoEntidad.Superficie AndAlso reference.Tipo <> TipoEntidad.Triangulacion Then Return False
+    If reference.Tipo <> TipoEntidad.Superficie AndAlso reference.Tipo <> TipoEntidad.Triangulo Then Return False
     If project.GetGroup(reference.Tipo, reference.GroupIndex) Is Nothing OrElse project.GetGroup(reference.Tipo, reference.GroupIndex).Deleted Then Return False
     If reference.Tipo = TipoEntidad.Superficie Then Return project.Superficies.Groups(reference.GroupIndex).Count > 0
     Return project.Triangulos.Groups(reference.GroupIndex).Count > 0
@@ -43,7 +43,7 @@ Public NotInheritable Class SurfaceEnvelopeOperations
                                  Optional cancellation As Threading.CancellationToken = Nothing,
                                  Optional progress As IProgress(Of TriangulationProgress) = Nothing) As Func(Of ProjectionFace())
     If Not Available(project, reference) Then Throw New ArgumentException("EmptySource")
-    If reference.Tipo = TipoEntidad.Triangulacion Then
+    If reference.Tipo = TipoEntidad.Triangulo Then
       Dim faces As New List(Of ProjectionFace)()
       Dim invalidFaces As Integer = 0
       SyncLock project.SyncGeom
@@ -208,7 +208,7 @@ Public NotInheritable Class SurfaceEnvelopeOperations
         If triangles.Length = 0 Then Continue For
         ' For example, name "Env" and source "Topo" give "Env — Topo", made unique below.
         Dim groupName = name & " — " & sources(source).Name
-        Dim triIdx = tri.AddGroup(UniqueName(project.GetGroups(TipoEntidad.Triangulacion), groupName))
+        Dim triIdx = tri.AddGroup(UniqueName(project.GetGroups(TipoEntidad.Triangulo), groupName))
         If firstResultGroup < 0 Then firstResultGroup = triIdx
         Dim g = tri.Groups(triIdx)
         g.ColorArgb = If(modelColorArgb.HasValue, modelColorArgb.GetValueOrDefault(), TriangulationColors.ForGroup(triIdx))
@@ -223,8 +223,8 @@ Public NotInheritable Class SurfaceEnvelopeOperations
           tri.AddTriangleToGroup(triIdx, vertices(tr.A), vertices(tr.B), vertices(tr.C), g.ColorArgb, -1L, Nothing, 0)
         Next
         project.UpdateTriangleSunShading(triIdx)
-        project.EnsureDrawItem(TipoEntidad.Triangulacion, triIdx)
-        groups.Add(g) : added.Add(New EntityRef() With {.Tipo = TipoEntidad.Triangulacion, .GroupIndex = triIdx})
+        project.EnsureDrawItem(TipoEntidad.Triangulo, triIdx)
+        groups.Add(g) : added.Add(New EntityRef() With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = triIdx})
         If originals(source).Tipo = TipoEntidad.Superficie Then
           Dim clipped As List(Of SurfaceSegment) = Nothing
           ' If the deferred clip did not run for this source, the clip is done here from the live

@@ -41,7 +41,7 @@ Public NotInheritable Class TriangleElevationCommand
     ''' <param name="description">Descripción para el histórico de modificaciones</param>
     Public Sub New(project As ProyectoGeom, index As Integer, value As Double, description As String)
         If project Is Nothing OrElse project.IsDisposed Then Throw New ArgumentException("project")
-        Dim group As IEntityGroup = project.GetGroup(TipoEntidad.TriangleGroup, index)
+        Dim group As IEntityGroup = project.GetGroup(TipoEntidad.Triangulo, index)
         If group Is Nothing OrElse group.Deleted OrElse Not group.Active Then
             Throw New ArgumentException("index")
         End If

@@ -67,7 +67,7 @@ Public NotInheritable Class TriangleLineClipOperations
                         ' Primera ejecución: el grupo aún no existe en el proyecto
                         _project.Triangulos.Groups.Add(_added)
                         addedGroup = True
-                        _project.EnsureDrawItem(TipoEntidad.TriangleGroup, _index)
+                        _project.EnsureDrawItem(TipoEntidad.Triangulo, _index)
                     ElseIf _index >= _project.Triangulos.Groups.Count OrElse
                            Not ReferenceEquals(_project.Triangulos.Groups(_index), _added) Then
                         Throw New ArgumentException("SourceChanged")
@@ -293,9 +293,9 @@ Public NotInheritable Class TriangleLineClipOperations
         End If
 
         Dim selection As EntityRef() = If(outsideGroup Is Nothing,
-            New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.TriangleGroup, .GroupIndex = index}},
-            New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.TriangleGroup, .GroupIndex = index},
-                             New EntityRef With {.Tipo = TipoEntidad.TriangleGroup, .GroupIndex = outsideIndex}})
+            New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = index}},
+            New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = index},
+                             New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = outsideIndex}})
 
         project.EjecutarComando(New TriangleLineClipCommand(project, result.Vertices, newTris, outsideGroup, outsideIndex, description, selection))
         Return If(outsideGroup Is Nothing, index, outsideIndex)

@@ -24,7 +24,7 @@ Public NotInheritable Class TriangulationToolbarOperations
                 Function(i) project.Triangulos.Groups(i).Visible AndAlso
                             Not project.Triangulos.Groups(i).Deleted AndAlso
                             project.Triangulos.Groups(i).Count > 0)
-        Return indexes.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.TriangleGroup, .GroupIndex = i}).ToList()
+        Return indexes.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = i}).ToList()
     End Function
 
     ''' <summary>
@@ -36,7 +36,7 @@ Public NotInheritable Class TriangulationToolbarOperations
         If project Is Nothing Then Return False
 
         ' Conjunto de índices tomado al inicio y ascendente
-        Dim groups As IList(Of IEntityGroup) = project.GetGroups(TipoEntidad.TriangleGroup)
+        Dim groups As IList(Of IEntityGroup) = project.GetGroups(TipoEntidad.Triangulo)
         ' Hidden and empty groups are included, unlike in VisibleTriangulations. Groups
         ' already deleted are left out, so the command only touches groups that are live now.
         Dim indexes As List(Of Integer) =

@@ -18,7 +18,7 @@ Public NotInheritable Class UnitActivityOperations
 
     Public Shared Function BuildCommand(project As ProyectoGeom, kind As TipoEntidad, invert As Boolean, description As String) As UnitActivityCommand
         ' An unsupported kind throws even when the project is missing.
-        If kind <> TipoEntidad.TipoBloque AndAlso kind <> TipoEntidad.TipoSondeo AndAlso kind <> TipoEntidad.TipoCapa AndAlso kind <> TipoEntidad.TipoPunto Then
+        If kind <> TipoEntidad.Bloque AndAlso kind <> TipoEntidad.Sondeo AndAlso kind <> TipoEntidad.Capa AndAlso kind <> TipoEntidad.Punto Then
             Throw New ArgumentOutOfRangeException(NameOf(kind))
         End If
 
@@ -29,7 +29,7 @@ Public NotInheritable Class UnitActivityOperations
         Dim unitChanges As New List(Of (CapaEntity, Boolean))()
 
         SyncLock project.SyncGeom
-            If kind = TipoEntidad.TipoPunto Then
+            If kind = TipoEntidad.Punto Then
                 For i As Integer = 0 To project.Puntos.Points.Count - 1
                     Dim point = project.Puntos.Points(i)
                     ' Without invert, only inactive entries are collected, so execute switches
@@ -38,14 +38,14 @@ Public NotInheritable Class UnitActivityOperations
                         pointChanges.Add((i, point.Active))
                     End If
                 Next
-            ElseIf kind = TipoEntidad.TipoBloque Then
+            ElseIf kind = TipoEntidad.Bloque Then
                 For i As Integer = 0 To project.Bloques.Blocks.Count - 1
                     Dim block = project.Bloques.Blocks(i)
                     If block.GroupIndex >= 0 AndAlso block.GroupIndex < project.Bloques.Groups.Count AndAlso Not project.Bloques.Groups(block.GroupIndex).Deleted AndAlso (invert OrElse Not block.Active) Then
                         blockChanges.Add((i, block.Active))
                     End If
                 Next
-            ElseIf kind = TipoEntidad.TipoSondeo Then
+            ElseIf kind = TipoEntidad.Sondeo Then
                 For Each hole In project.Sondeos.Sondeos
                     If hole Is Nothing Then Continue For
                     If hole.GroupIndex >= 0 AndAlso hole.GroupIndex < project.Sondeos.Groups.Count AndAlso Not project.Sondeos.Groups(hole.GroupIndex).Deleted AndAlso (invert OrElse Not hole.Active) Then
@@ -163,8 +163,8 @@ Friend NotInheritable Class WholeGeometryMoveCommand
     Public Sub New(project As ProyectoGeom, selection As IEnumerable(Of EntityRef), delta As Point3D, anchor As Point3D?, target As Point3D?, description As String)
         _project = project : Me._Description = description
         Dim selected = selection.ToArray()
-        _groups = selected.Where(Function(k) k.Tipo = TipoEntidad.TipoTriangulacion).Select(Function(k) k.GroupIndex).ToHashSet()
-        Dim surfaceGroups = selected.Where(Function(k) k.Tipo = TipoEntidad.TipoSuperficie).Select(Function(k) k.GroupIndex).ToHashSet()
+        _groups = selected.Where(Function(k) k.Tipo = TipoEntidad.Triangulo).Select(Function(k) k.GroupIndex).ToHashSet()
+        Dim surfaceGroups = selected.Where(Function(k) k.Tipo = TipoEntidad.Superficie).Select(Function(k) k.GroupIndex).ToHashSet()
         Dim Transform As Func(Of Point3D, Point3D) = Function(p)
                                                          ' A point equal to the anchor lands exactly on the
                                                          ' target. Every other point is shifted by delta:

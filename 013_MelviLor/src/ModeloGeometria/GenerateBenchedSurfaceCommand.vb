@@ -267,7 +267,7 @@ Namespace ModeloGeometria
 
                 _project.EnsureDrawItem(TipoEntidad.Superficie, SurfaceGroupIndex)
                 _project.EnsureDrawItem(TipoEntidad.Linea, FinalLineGroupIndex)
-                If triangleGroup IsNot Nothing Then _project.EnsureDrawItem(TipoEntidad.TrianguloGrupo, TriangleGroupIndex)
+                If triangleGroup IsNot Nothing Then _project.EnsureDrawItem(TipoEntidad.Triangulo, TriangleGroupIndex)
 
                 ' These are stored only once everything above has succeeded. Undo and redo rely on
                 ' them being Nothing after a failure.

@@ -56,7 +56,7 @@ Public Class GeometryClipService
                     p0.Y + (p1.Y - p0.Y + (p2.Y - p0.Y)) / 3.0,
                     p0.Z + (p1.Z - p0.Z + (p2.Z - p0.Z)) / 3.0)
                 Dim inside As Boolean = volume.Contains(center)
-                Dim keepUnit As Boolean = If(mode = ClipKeepMode.KeepInside, inside, Not inside)
+                Dim keepUnit As Boolean = If(mode = ClipKeepMode.Inside, inside, Not inside)
                 If keepUnit Then keptUnits.Add(unit)
             Next
             ' Nothing was removed, so this group needs no result entry.
@@ -109,7 +109,7 @@ Public Class GeometryClipService
                 End If
                 ' Si el punto está activo, se recorta
                 Dim inside As Boolean = volume.Contains(point.Position)
-                Dim removePoint As Boolean = If(mode = ClipKeepMode.KeepInside, Not inside, inside)
+                Dim removePoint As Boolean = If(mode = ClipKeepMode.Inside, Not inside, inside)
                 ' Y se conserva o no segun el recorte
                 If Not removePoint Then result.Add(point)
                 ' Queda asi: result contiene solamente los puntos conservados
@@ -147,7 +147,7 @@ Public Class GeometryClipService
                 End If
                 ' Si el bloque está activo, se recorta
                 Dim inside As Boolean = volume.Contains(block.Center)
-                Dim removeBlock As Boolean = If(mode = ClipKeepMode.KeepInside, Not inside, inside)
+                Dim removeBlock As Boolean = If(mode = ClipKeepMode.Inside, Not inside, inside)
                 ' Y se conserva o no segun el resultado del recorte
                 If Not removeBlock Then result.Add(block)
             Next
@@ -332,7 +332,7 @@ Public Class GeometryClipService
                     Dim removeSondeo As Boolean
                     ' KeepInside needs both ends inside; KeepOutside drops the borehole if either
                     ' end is inside, so one crossing the boundary is dropped in both modes.
-                    If mode = ClipKeepMode.KeepInside Then
+                    If mode = ClipKeepMode.Inside Then
                         removeSondeo = Not firstInside OrElse Not lastInside
                     Else
                         removeSondeo = firstInside OrElse lastInside
