@@ -81,17 +81,17 @@ Public NotInheritable Class BlockCsvExportOperations
     ''' other type falls back to String.
     ''' </summary>
     Private Shared Function CsvType(type As Type) As BlockFieldType
-        If type Is GetType(Boolean) Then Return BlockFieldType.Bool
+        If type Is GetType(Boolean) Then Return BlockFieldType.Boolean
         If type Is GetType(Date) OrElse type Is GetType(DateTimeOffset) Then
-            Return BlockFieldType.DateTime
+            Return BlockFieldType.Date
         End If
-        If type Is GetType(Single) Then Return BlockFieldType.Float
+        If type Is GetType(Single) Then Return BlockFieldType.Single
         If type Is GetType(Double) OrElse type Is GetType(Decimal) OrElse
            type Is GetType(Int64) OrElse type Is GetType(UInt64) OrElse
            type Is GetType(UInt32) Then Return BlockFieldType.Double
         If type Is GetType(Int32) OrElse type Is GetType(Int16) OrElse
            type Is GetType(UInt16) OrElse type Is GetType(Byte) OrElse
-           type Is GetType(SByte) Then Return BlockFieldType.Int
+           type Is GetType(SByte) Then Return BlockFieldType.Integer
         Return BlockFieldType.String
     End Function
 

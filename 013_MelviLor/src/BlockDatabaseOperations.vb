@@ -237,7 +237,7 @@ Public NotInheritable Class BlockDatabaseOperations
                     dataType = GetType(Double)
                 Case BlockFieldType.[Boolean]
                     dataType = GetType(Boolean)
-                Case BlockFieldType.DateTime
+                Case BlockFieldType.Date
                     dataType = GetType(Date)
                 Case Else
                     dataType = GetType(String)

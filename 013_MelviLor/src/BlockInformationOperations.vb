@@ -10,12 +10,12 @@ Imports MelviLor.ModeloGeometria.Clipping
 Public NotInheritable Class BlockInformationOperations
     Public Shared Function Column([field] As BlockFieldDef) As DbColumnInfo
         Dim types = New Dictionary(Of BlockFieldType, Type) From {
-            {BlockFieldType.Entero64, GetType(Long)},
+            {BlockFieldType.Integer, GetType(Long)},
             {BlockFieldType.Single, GetType(Single)},
             {BlockFieldType.Double, GetType(Double)},
-            {BlockFieldType.Texto, GetType(String)},
+            {BlockFieldType.String, GetType(String)},
             {BlockFieldType.Boolean, GetType(Boolean)},
-            {BlockFieldType.Fecha, GetType(Date)}
+            {BlockFieldType.Date, GetType(Date)}
         }
         Dim item = New DbColumnInfo With {
             .Name = [field].Name,

@@ -121,7 +121,7 @@ Public NotInheritable Class BlockInterpolationOperations
             ' dropped.
             Return project.Sondeos.Sondeos _
                 .Where(Function(h) h.GroupIndex = groupIndex) _
-                .SelectMany(Function(h) If(filter = CompositeFilter.Zone,
+                .SelectMany(Function(h) If(filter = CompositeFilter.Zones,
                     LithologyModelOperations.ZoneIntervals(project, h), h.Lithologias.ToArray())) _
                 .Select(Function(d) DomainName(d)) _
                 .Where(Function(n) n <> "") _
@@ -138,7 +138,7 @@ Public NotInheritable Class BlockInterpolationOperations
             groupIndex As Integer,
             fields As Integer(),
             onlyActive As Boolean,
-            Optional filter As CompositeFilter = CompositeFilter.Unit
+            Optional filter As CompositeFilter = CompositeFilter.All
         ) As CompositeHole()
         ' Every caller holds project.SyncGeom while this runs.
         Dim output = New List(Of CompositeHole)
@@ -194,7 +194,7 @@ Public NotInheritable Class BlockInterpolationOperations
             ' Zones are computed only under the zone filter; the unit filter gets an empty list.
             output.Add(New CompositeHole(If(String.IsNullOrWhiteSpace(h.Id), "@" & kept, h.Id),
                 h.Nombre, cumulative, points, intervals, domains) With {
-                .Zones = If(filter <> CompositeFilter.Zone, Array.Empty(Of CompositeDomain)(),
+                .Zones = If(filter <> CompositeFilter.Zones, Array.Empty(Of CompositeDomain)(),
                     LithologyModelOperations.ZoneIntervals(project, h).Select(
                     Function(d) New CompositeDomain(d.Desde, d.Hasta, DomainName(d))).ToArray())})
         Next
@@ -210,7 +210,7 @@ Public NotInheritable Class BlockInterpolationOperations
             blocks As Integer,
             fields As Integer(),
             onlyActive As Boolean,
-            Optional filter As CompositeFilter = CompositeFilter.Unit
+            Optional filter As CompositeFilter = CompositeFilter.All
         ) As Snapshot
         SyncLock project.SyncGeom
             If Not Available(project, holes, blocks) Then
@@ -281,7 +281,7 @@ Public NotInheritable Class BlockInterpolationOperations
             holes As Integer,
             fields As Integer(),
             onlyActive As Boolean,
-            Optional filter As CompositeFilter = CompositeFilter.Unit
+            Optional filter As CompositeFilter = CompositeFilter.All
         ) As Snapshot
         SyncLock project.SyncGeom
             If Not CompositesAvailable(project, holes) Then Throw New ArgumentException("InvalidSource")
@@ -675,7 +675,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 Then Throw New ArgumentException("InvalidFieldName")
             Dim field = group.Fields.FirstOrDefault(Function(f) f.Name.Equals(target, StringComparison.OrdinalIgnoreCase))
             ' An existing column can be targeted only if it is numeric: Auto, Numerico or Real.
-            If field IsNot Nothing AndAlso Not (New BlockFieldType() {BlockFieldType.Auto, BlockFieldType.Numerico, BlockFieldType.Real}).Contains(field.DataType) Then
+            If field IsNot Nothing AndAlso Not (New BlockFieldType() {BlockFieldType.Unknown, BlockFieldType.Double, BlockFieldType.Double}).Contains(field.DataType) Then
                 Throw New ArgumentException("NonNumericTarget: " & target)
             End If
         Next
@@ -785,7 +785,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 End If
                 ' Existing targets are retyped as well: category and count become Auto, every
                 ' other target Real, whatever numeric type they had before.
-                field.DataType = If(target = category OrElse target = count, BlockFieldType.Auto, BlockFieldType.Real)
+                field.DataType = If(target = category OrElse target = count, BlockFieldType.Unknown, BlockFieldType.Double)
                 field.IsLey = mappings.Any(Function(m) m.Target.Equals(target, StringComparison.OrdinalIgnoreCase))
                 field.CalculationSource = source.HoleGroup.Name
                 field.CalculationMethod = "IDW"

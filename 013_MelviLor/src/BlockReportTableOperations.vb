@@ -179,7 +179,7 @@ Public NotInheritable Class BlockReportTableOperations
 
             ' CObj types the If result as Object, so a numeric colour value is not converted
             ' to text.
-            Return If(field.DataType = BlockFieldType.Texto,
+            Return If(field.DataType = BlockFieldType.String,
                 CObj(block.ColorTextValue),
                 block.ColorNumericValue)
 

@@ -44,9 +44,9 @@ Public NotInheritable Class BlockStoredColorValues
         block.ColorNumericValue = Nothing
         block.ColorTextValue = Nothing
         If value Is Nothing OrElse value Is DBNull.Value Then Return block
-        If field.DataType = GarmeRen.BlockFieldType.Decimal OrElse
+        If field.DataType = GarmeRen.BlockFieldType.Double OrElse
            field.DataType = GarmeRen.BlockFieldType.Integer OrElse
-           field.DataType = GarmeRen.BlockFieldType.Real Then
+           field.DataType = GarmeRen.BlockFieldType.Double Then
             Dim text As String = Convert.ToString(value, CultureInfo.InvariantCulture)
             Dim number As Double
             ' Invariant parsing is tried first, then the current culture. For example, "1,5" fails

@@ -87,14 +87,14 @@ Public NotInheritable Class BlockT3Operations
                 field = fields.FirstOrDefault(Function(f) String.Equals(f.Name, fieldName, StringComparison.OrdinalIgnoreCase))
                 ' A field with the same name, ignoring case, is reused only if it is Real and
                 ' was written by this method.
-                If field IsNot Nothing AndAlso (field.CalculationMethod <> "T3ColumnQuadrature" OrElse field.DataType <> BlockFieldType.Real) Then Throw New ArgumentException("FieldExists")
+                If field IsNot Nothing AndAlso (field.CalculationMethod <> "T3ColumnQuadrature" OrElse field.DataType <> BlockFieldType.Double) Then Throw New ArgumentException("FieldExists")
                 If field Is Nothing Then
                     ' Placed past both the highest field index and the longest value array, so
                     ' no existing slot is overwritten. With fields 0 to 3 and blocks holding 6
                     ' values, the index is 6.
                     Dim index = Math.Max(fields.Select(Function(f) f.Index + 1).DefaultIfEmpty(0).Max(),
                                          snapshot.Blocks.Select(Function(b) If(b.Values Is Nothing, 0, b.Values.Length)).DefaultIfEmpty(0).Max())
-                    field = New BlockFieldDef With {.Index = index, .Name = fieldName, .DataType = BlockFieldType.Real}
+                    field = New BlockFieldDef With {.Index = index, .Name = fieldName, .DataType = BlockFieldType.Double}
                     fields.Add(field)
                 End If
                 field.CalculationSource = snapshot.MeshGroup.Name

@@ -50,8 +50,8 @@ Public NotInheritable Class CapaColourCommand
         If legend IsNot Nothing AndAlso fieldIndex >= 0 Then
             ' A numeric field is always looked up numerically, even with a text legend. Only a
             ' numeric legend on a text field throws.
-            Dim numeric As Boolean = group.Fields(fieldIndex).DataType = BlockFieldType.Int32 OrElse
-                                     group.Fields(fieldIndex).DataType = BlockFieldType.Int64 OrElse
+            Dim numeric As Boolean = group.Fields(fieldIndex).DataType = BlockFieldType.Integer OrElse
+                                     group.Fields(fieldIndex).DataType = BlockFieldType.Integer OrElse
                                      group.Fields(fieldIndex).DataType = BlockFieldType.[Double]
             If legend.IsNumeric AndAlso Not numeric Then
                 Throw New ArgumentException("Numeric legend requires a numeric field.")

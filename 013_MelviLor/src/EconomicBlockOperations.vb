@@ -148,9 +148,9 @@ Public NotInheritable Class EconomicBlockOperations
 
     Private Shared Function IsNumericField(field As BlockFieldDef) As Boolean
         Return field IsNot Nothing AndAlso field.Index >= 0 AndAlso
-               (field.DataType = BlockFieldType.Entero OrElse
-                field.DataType = BlockFieldType.Doble OrElse
-                field.DataType = BlockFieldType.Booleano)
+               (field.DataType = BlockFieldType.Integer OrElse
+                field.DataType = BlockFieldType.Double OrElse
+                field.DataType = BlockFieldType.Boolean)
     End Function
 
     Private Shared Function ValueAt(block As BlockEntity, index As Integer) As Object

@@ -326,7 +326,7 @@ Partial Public Class FrmDraw
             Return False
         End If
         ' Linear drawing only continues in the plain XY plan view.
-        If ViewportState.TipoVista <> TipoVista.XY OrElse ViewportState.Lado <> LadoVista.Ninguno Then
+        If ViewportState.TipoVista <> TipoVista.XY OrElse ViewportState.Lado <> LadoVista.Superior Then
             EndLinearGeometry()
             Return False
         End If

@@ -360,9 +360,9 @@ Partial Public Class FrmDraw
         CancelPan()
         ' Si habia seccion abierta en construccion, se pierde al cambiar de vista.
         CancelSectionDrawing()
-        ' Only the File/File combination keeps an open linear geometry and the benched-surface
-        ' vertex selection.
-        If tipo <> TipoVista.File OrElse lado <> LadoVista.File Then
+        ' Only the plan view (XY seen from above) keeps an open linear geometry and the
+        ' benched-surface vertex selection.
+        If tipo <> TipoVista.XY OrElse lado <> LadoVista.Superior Then
             EndLinearGeometry(True)
             CancelBenchedSurfaceVertexSelection(True)
         End If

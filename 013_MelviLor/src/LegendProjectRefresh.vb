@@ -57,9 +57,9 @@ Public NotInheritable Class LegendProjectRefresh
             ' Without a colour field, the legend decides whether the group is numeric; otherwise
             ' the field type decides.
             If If(field Is Nothing, definition.IsNumeric,
-                  field.DataType = GarmeRen.BlockFieldType.Real OrElse
+                  field.DataType = GarmeRen.BlockFieldType.Double OrElse
                   field.DataType = GarmeRen.BlockFieldType.Integer OrElse
-                  field.DataType = GarmeRen.BlockFieldType.Decimal) Then
+                  field.DataType = GarmeRen.BlockFieldType.Double) Then
                 numericGroups.Add(g)
             End If
         Next

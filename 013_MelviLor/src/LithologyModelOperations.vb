@@ -226,15 +226,15 @@ Public NotInheritable Class LithologyModelOperations
                 g.ColorArgb = result.Blocks(0).ColorArgb : g.DrawSizePercent = 100.0R : g.ColorFieldName = "Lithology"
                 Dim optionsJson As String = System.Text.Json.JsonSerializer.Serialize(options, CType(Nothing, System.Text.Json.JsonSerializerOptions))
                 g.Fields = New List(Of BlockFieldDef) From {
-                    New BlockFieldDef() With {.Index = 0, .Name = "Lithology", .DataType = BlockFieldType.Text,
+                    New BlockFieldDef() With {.Index = 0, .Name = "Lithology", .DataType = BlockFieldType.String,
                         .CalculationMethod = If(options.Method = LithologyModelMethod.Weighted, "WeightedLithologyVote", "NearestLithologyInterval"),
                         .CalculationRegion = optionsJson},
-                    New BlockFieldDef() With {.Index = 1, .Name = "Distance", .DataType = BlockFieldType.Number},
-                    New BlockFieldDef() With {.Index = 2, .Name = "Borehole", .DataType = BlockFieldType.Text}}
+                    New BlockFieldDef() With {.Index = 1, .Name = "Distance", .DataType = BlockFieldType.Double},
+                    New BlockFieldDef() With {.Index = 2, .Name = "Borehole", .DataType = BlockFieldType.String}}
                 ' Fields 0 to 2 are fixed. Weighted models add 3 and 4, so the weight field gets
                 ' index 5 there and 3 otherwise.
                 If options.Method = LithologyModelMethod.Weighted Then
-                    g.Fields.Add(New BlockFieldDef() With {.Index = 3, .Name = "VoteSupport", .DataType = BlockFieldType.Number})
+                    g.Fields.Add(New BlockFieldDef() With {.Index = 3, .Name = "VoteSupport", .DataType = BlockFieldType.Double})
                     g.Fields.Add(New BlockFieldDef() With {.Index = 4, .Name = "VoteBoreholes", .DataType = BlockFieldType.Integer})
                 End If
                 g.Fields.Add(BlockMass.WeightField(g.Fields.Count, options.AverageDensity))

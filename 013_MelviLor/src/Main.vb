@@ -262,7 +262,7 @@ Public Class LocalizedToolForm
         If IsDisposed OrElse Disposing Then Return
 
         If InvokeRequired Then
-            BeginInvoke(AddressOf RefreshToolTheme)
+            BeginInvoke(New MethodInvoker(AddressOf RefreshToolTheme))
             Return
         End If
 

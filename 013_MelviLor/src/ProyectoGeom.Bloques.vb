@@ -12,7 +12,7 @@ Public NotInheritable Class BlockSliceSession
 
     Public Sub New(blocks As IEnumerable(Of BlockEntity), anchor As BlockEntity)
         _anchor = anchor.Center
-        _Axis = BlockSliceAxis.Level
+        _Axis = BlockSliceAxis.Z
         ' Refresh returns False when no active block has a finite center, so a session never
         ' starts empty.
         If Not Refresh(blocks) Then Throw New ArgumentException("EmptyBlocks")
@@ -41,9 +41,9 @@ Public NotInheritable Class BlockSliceSession
 
         Dim rows = New Dictionary(Of BlockSliceAxis, Double())
         Dim tolerances As New Dictionary(Of BlockSliceAxis, Double)
-        For Each direction In {BlockSliceAxis.West, BlockSliceAxis.South, BlockSliceAxis.Level}
-            Dim thick = shown.Select(Function(b) If(direction = BlockSliceAxis.West, b.SizeX,
-                                                If(direction = BlockSliceAxis.South, b.SizeY, b.SizeZ))).
+        For Each direction In {BlockSliceAxis.X, BlockSliceAxis.Y, BlockSliceAxis.Z}
+            Dim thick = shown.Select(Function(b) If(direction = BlockSliceAxis.X, b.SizeX,
+                                                If(direction = BlockSliceAxis.Y, b.SizeY, b.SizeZ))).
                                Where(Function(v) v > 0).DefaultIfEmpty(1).Min
             ' The merge tolerance is a millionth of the thinnest positive block size, and never
             ' below 1e-7. A thinnest size of 10 gives 0.00001; with no positive size it is 1e-6.
@@ -92,11 +92,11 @@ Public NotInheritable Class BlockSliceSession
         _RowIndex = value
         ' Moves the anchor onto the new row so a later axis switch starts from here.
         Select Case Axis
-            Case BlockSliceAxis.West
+            Case BlockSliceAxis.X
                 _anchor.X = Filter.Coordinate
-            Case BlockSliceAxis.South
+            Case BlockSliceAxis.Y
                 _anchor.Y = Filter.Coordinate
-            Case BlockSliceAxis.Level
+            Case BlockSliceAxis.Z
                 _anchor.Z = Filter.Coordinate
         End Select
         RaiseEvent Changed()
