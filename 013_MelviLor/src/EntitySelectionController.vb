@@ -257,7 +257,7 @@ Public NotInheritable Class EntitySelectionController
             Dim points = shape.Points.Select(projector).ToArray()
             ' One non-finite projected coordinate drops the whole shape. This also keeps
             ' shape.Points non-empty for the Average below.
-            If points.Length = 0 OrElse points.Any(Function(point1) Not Single.IsFinite(point1.X) OrElse Not Single.IsFinite(point1.Y)) Then Continue For
+            If points.Length = 0 OrElse points.Any(Function(point1) Not IsFinite(point1.X) OrElse Not IsFinite(point1.Y)) Then Continue For
 
             Dim pointDistance = If(shape.Closed AndAlso GeometrySelectionRegion.Contains(points, point), 0.0, Double.PositiveInfinity)
             If points.Length = 1 Then pointDistance = Distance(point, points(0), points(0))
@@ -341,7 +341,7 @@ Public NotInheritable Class EntitySelectionController
         Dim dx = CDbl(b.X) - a.X
         Dim dy = CDbl(b.Y) - a.Y
         Dim length2 = dx * dx + dy * dy
-        Dim t = If(length2 = 0, 0.0, Math.Clamp(((point.X - a.X) * dx + (point.Y - a.Y) * dy) / length2, 0.0, 1.0))
+        Dim t = If(length2 = 0, 0.0, Clamp(((point.X - a.X) * dx + (point.Y - a.Y) * dy) / length2, 0.0, 1.0))
         Return Math.Sqrt((point.X - a.X - t * dx) ^ 2 + (point.Y - a.Y - t * dy) ^ 2)
     End Function
 
@@ -370,15 +370,15 @@ Public NotInheritable Class EntitySelectionController
                                 Yield (key, face.Select(Function(value) corners(value)).ToArray(), True)
                             Next
                         Next
-                    Case TipoEntidad.LíneaSegmento
+                    Case TipoEntidad.Linea
                         For Each segment In _project.Lineas.GetSegmentsOfGroup(groupIndex)
                             Yield (key, {segment.StartPoint, segment.EndPoint}, False)
                         Next
-                    Case TipoEntidad.TramoDeSuperficie
+                    Case TipoEntidad.Superficie
                         For Each segment In _project.Superficies.GetSegmentsOfGroup(groupIndex)
                             Yield (key, {segment.StartPoint, segment.EndPoint}, False)
                         Next
-                    Case TipoEntidad.TrianguloSuperficie
+                    Case TipoEntidad.Triangulo
                         For Each triangle In _project.Triangulos.GetTrianglesOfGroup(groupIndex)
                             Yield (key, {_project.Triangulos.Vertices(triangle.V0).Position,
                                          _project.Triangulos.Vertices(triangle.V1).Position,
@@ -398,11 +398,11 @@ Public NotInheritable Class EntitySelectionController
                             ' A drillhole without a 3D path is still hit at its X0, Y0, Z0 point.
                             Yield (key, If(sondeo.Puntos3D.Count > 0, sondeo.Puntos3D.ToArray(), {New Point3D(sondeo.X0, sondeo.Y0, sondeo.Z0)}), False)
                         Next
-                    Case TipoEntidad.ImagenRaster
+                    Case TipoEntidad.Imagen
                         For Each raster In _project.Rasters.Images.Where(Function(raster1) raster1.GroupIndex = groupIndex)
                             Yield (key, raster.GetWorldCorners(), True)
                         Next
-                    Case TipoEntidad.GrupoCapas
+                    Case TipoEntidad.Capa
                         For Each layer In _project.Capas.Groups(groupIndex).Units
                             For Each face In GalvaRo.Capas.CapaGeometry.Faces(_project.Capas.Groups(groupIndex), layer)
                                 Yield (key, {face.A, face.B, face.C}, True)

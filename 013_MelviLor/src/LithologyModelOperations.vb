@@ -34,7 +34,7 @@ Public NotInheritable Class LithologyModelOperations
                 Dim res As New UpperLimitSnapshot() With {
                     .Reference = reference, .Group = project.GetGroup(reference.Tipo, reference.GroupIndex),
                     .Prepare = SurfaceEnvelopeOperations.Capture(project, reference, False, Nothing, cancellation, Nothing)}
-                If reference.Tipo = TipoEntidad.VOLUMEN_TRIANGULOS Then
+                If reference.Tipo = TipoEntidad.Triangulo Then
                     res.Faces = ClosedTriangleVolumeOperations.Capture(project, reference)
                 Else
                     res.Edges = project.Superficies.GetSegmentsOfGroup(reference.GroupIndex).Select(
@@ -62,7 +62,7 @@ Public NotInheritable Class LithologyModelOperations
                 Dim AddSegment As Action(Of Point3D, Point3D) = Sub(a As Point3D, b As Point3D)
                                                                     ' Segments with non-finite coordinates or zero
                                                                     ' length are dropped.
-                                                                    If Double.IsFinite(a.X) AndAlso Double.IsFinite(a.Y) AndAlso Double.IsFinite(a.Z) AndAlso Double.IsFinite(b.X) AndAlso Double.IsFinite(b.Y) AndAlso Double.IsFinite(b.Z) AndAlso Not a.Equals(b) Then
+                                                                    If IsFinite(a.X) AndAlso IsFinite(a.Y) AndAlso IsFinite(a.Z) AndAlso IsFinite(b.X) AndAlso IsFinite(b.Y) AndAlso IsFinite(b.Z) AndAlso Not a.Equals(b) Then
                                                                         res.Add(New LineSegment() With {.StartPoint = a, .EndPoint = b, .ColorArgb = defaultColor, .GroupIndex = hole.GroupIndex})
                                                                     End If
                                                                 End Sub
@@ -226,26 +226,26 @@ Public NotInheritable Class LithologyModelOperations
                 g.ColorArgb = result.Blocks(0).ColorArgb : g.DrawSizePercent = 100.0R : g.ColorFieldName = "Lithology"
                 Dim optionsJson As String = System.Text.Json.JsonSerializer.Serialize(options, CType(Nothing, System.Text.Json.JsonSerializerOptions))
                 g.Fields = New List(Of BlockFieldDef) From {
-                    New BlockFieldDef() With {.Index = 0, .Name = "Lithology", .DataType = BlockFieldType.Text,
+                    New BlockFieldDef() With {.Index = 0, .Name = "Lithology", .DataType = BlockFieldType.String,
                         .CalculationMethod = If(options.Method = LithologyModelMethod.Weighted, "WeightedLithologyVote", "NearestLithologyInterval"),
                         .CalculationRegion = optionsJson},
-                    New BlockFieldDef() With {.Index = 1, .Name = "Distance", .DataType = BlockFieldType.Number},
-                    New BlockFieldDef() With {.Index = 2, .Name = "Borehole", .DataType = BlockFieldType.Text}}
+                    New BlockFieldDef() With {.Index = 1, .Name = "Distance", .DataType = BlockFieldType.Double},
+                    New BlockFieldDef() With {.Index = 2, .Name = "Borehole", .DataType = BlockFieldType.String}}
                 ' Fields 0 to 2 are fixed. Weighted models add 3 and 4, so the weight field gets
                 ' index 5 there and 3 otherwise.
                 If options.Method = LithologyModelMethod.Weighted Then
-                    g.Fields.Add(New BlockFieldDef() With {.Index = 3, .Name = "VoteSupport", .DataType = BlockFieldType.Number})
+                    g.Fields.Add(New BlockFieldDef() With {.Index = 3, .Name = "VoteSupport", .DataType = BlockFieldType.Double})
                     g.Fields.Add(New BlockFieldDef() With {.Index = 4, .Name = "VoteBoreholes", .DataType = BlockFieldType.Integer})
                 End If
                 g.Fields.Add(BlockMass.WeightField(g.Fields.Count, options.AverageDensity))
                 blocks.EnsureBlockCapacity(result.Blocks.Count)
                 For Each b In result.Blocks : b.GroupIndex = groupIndex : blocks.Blocks.Add(b) : Next
                 ' The blocks just appended form the contiguous range starting at b0.
-                g.StartIndex = b0 : g.Count = result.Blocks.Count : project.EnsureDrawItem(TipoEntidad.MALLA_BLOQUES, groupIndex)
+                g.StartIndex = b0 : g.Count = result.Blocks.Count : project.EnsureDrawItem(TipoEntidad.Bloque, groupIndex)
                 ' The command is registered only after the group is complete, so undo covers the
                 ' whole group.
                 project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, New IEntityGroup() {g}, description))
-                project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.MALLA_BLOQUES, .GroupIndex = groupIndex}})
+                project.SetSelection(New EntityRef() {New EntityRef() With {.Tipo = TipoEntidad.Bloque, .GroupIndex = groupIndex}})
                 project.NotifyProyectoModificado()
                 Return groupIndex
             Catch

@@ -72,14 +72,14 @@ Partial Public Class RecMinImporter
             point.HasData = value IsNot Nothing
             point.DataValue = If(value Is Nothing,
                 0,
-                CSng(Math.Clamp(value.GetValueOrDefault(),
+                CSng(Clamp(value.GetValueOrDefault(),
                     Single.MinValue,
                     Single.MaxValue)))
             project.Puntos.AddPointToGroup(groupId, point)
         Next
 
         PointDisplay.Statistics(targetGroup, project.Puntos.GetPointsOfGroup(groupId))
-        project.EnsureDrawItem(TipoEntidad.TPuntos, groupId)
+        project.EnsureDrawItem(TipoEntidad.Punto, groupId)
         project.RecalcularLimites3D()
         Return groupId
     End Function
@@ -122,7 +122,7 @@ Partial Public Class RecMinImporter
         Next
 
         PointDisplay.Statistics(group, project.Puntos.GetPointsOfGroup(groupId))
-        project.EnsureDrawItem(TipoEntidad.TPuntos, groupId)
+        project.EnsureDrawItem(TipoEntidad.Punto, groupId)
         Return True
     End Function
 
@@ -250,7 +250,7 @@ Partial Public Class RecMinImporter
                     stream.Flush(True)
                     ' Uppercase hex of the 32-byte SHA-256, always 64 characters. It is only
                     ' reached when the whole document was written without a checkpoint throwing.
-                    Return Convert.ToHexString(hashing.Hash)
+                    Return ToHexString(hashing.Hash)
                 End Using
             End Using
         End Using
