@@ -968,7 +968,8 @@ namespace OreControl
                     list.Add(row.Col3);
 
 
-                list.AddRange(row.Laws);
+                // Only the grade fields that got a column above give a cell.
+                list.AddRange(row.Laws.Where((_, i) => AppData.ZoneFieldByName.ContainsKey(_currentGradeFields[i])));
 
                 int idx  = dataGridView1.Rows.Add(list.ToArray());
                 var dgvRow = dataGridView1.Rows[idx];

@@ -27,7 +27,7 @@ namespace OreControl.Services
         /// </summary>
         public async Task<AppConnection> ConnectAsync(AppUser user)
         {
-            transport = new MinetrackClient(new MinetrackCredentials(user.Email, user.Password));
+            transport = new MinetrackClient(new MinetrackCredentials(user.Email, user.Password), serviceUri: new Uri(ApiConstants.ServiceUrl));
             var works = await transport.ConnectAsync(lifetime.Token);
             // La sesión puede renovarse sola; usa siempre los datos locales vigentes.
             transport.CredentialProvider = () => ApiIdentity.Current is { } saved ? new MinetrackCredentials(saved.Email, saved.Password) : new MinetrackCredentials(user.Email, user.Password);
