@@ -187,7 +187,7 @@ public sealed class LabelPagination
     }
 
     /// <summary>Slots of a zero-based page in reading order; skip slots yield no label.</summary>
-    public IEnumerable<(int LabelIndex, RectangleF Rectangle)> Slots(int page, int count)
+    public IEnumerable<(int Index, RectangleF Area)> Slots(int page, int count)
     {
         if (page < 0 || page >= Pages) throw new ArgumentOutOfRangeException(nameof(page));
         for (int slot = 0; slot < Capacity; slot++)

@@ -83,7 +83,8 @@ public sealed class LabelPrintDocument:PrintDocument
                 lastBitmap?.Dispose();lastBitmap=LabelRenderer.Render(record,job.Options,g.DpiX);
                 lastRecord=record;lastDpi=g.DpiX;
             }
-            g.DrawImage(lastBitmap!,slot.Area,new(0,0,lastBitmap!.Width,lastBitmap.Height),GraphicsUnit.Pixel);
+            // The whole bitmap goes into the slot; Mono's GDI+ ignores the millimetre page unit when a source rectangle is given.
+            g.DrawImage(lastBitmap!,slot.Area);
             PreparedLabels++;
         }
         // Printing continues through the last requested page.

@@ -615,8 +615,9 @@ public sealed class LabelPrintingDialog : Form
             LabelPagination pagination = new(current.Options, current.Count);
             // The label copied is the first slot on the current page, mapped back to its index in
             // the source list; skipped slots are not part of the source.
-            int source = pagination.Slots((int)page.Value - 1, current.Count).First().IndexInSource;
-            using Bitmap image = LabelRenderer.Render(current[source], current.Options, current.Options.Dpi);
+            int source = pagination.Slots((int)page.Value - 1, current.Count).First().Index;
+            // The clipboard keeps the image itself (Mono hands it over only when it is pasted), so it is not disposed here.
+            Bitmap image = LabelRenderer.Render(current[source], current.Options, current.Options.Dpi);
             Clipboard.SetImage(image); status.Text = T("Copied");
         }
         catch (Exception exception) { status.Text = T("Failed", T(exception.Message)); }

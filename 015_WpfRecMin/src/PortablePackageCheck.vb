@@ -53,7 +53,7 @@ Friend NotInheritable Class PortablePackageCheck
             Next
             checks.Add("Four localization files")
 
-            Dim labelOptions = LabelPrintingDialog.Defaults(LabelSourceKind.AppItem)
+            Dim labelOptions = LabelPrintingDialog.Defaults(LabelSourceKind.Free)
             ' 203 is passed as the render resolution, and any image narrower than 100 pixels
             ' counts as a failed render. The accented text exercises non-ASCII content.
             Using labelImage = LabelRenderer.Render(New LabelRecord("RecMin-étiqueta", "RecMin", ""), labelOptions, 203)
@@ -61,7 +61,7 @@ Friend NotInheritable Class PortablePackageCheck
             End Using
             ' The same options are reused, so the second render differs from the first only in the
             ' symbol kind.
-            labelOptions.Symbol = LabelSymbol.Barcode
+            labelOptions.Symbol = LabelSymbol.Code128
             Using labelImage = LabelRenderer.Render(New LabelRecord("DH-001", "DH-001", ""), labelOptions, 203)
                 If labelImage.Width < 100 Then Throw New InvalidDataException("Label barcode rendering")
             End Using

@@ -1430,7 +1430,7 @@ namespace RMFreeForms {
             // database.
             if (_batchActions.SelectedIndex == 6) {
                 using var labels = new LabelPrintingDialog(
-                    LabelSourceKind.Drillhole,
+                    LabelSourceKind.Drillholes,
                     lista.Items.Cast<SondeoTablesService.SondeoListItem>()
                         .Select(h => new LabelSource(h.Nombre, null, null, "", "")),
                     _darkMode);
