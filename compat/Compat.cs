@@ -4,14 +4,15 @@ namespace System;
 
 static class RecMinCompat
 {
-    // 002 QuavaRex.Labels
-    extension(double)
+    // 011 QuavaRex.Pseudoflow
+    extension(Array)
     {
-        public static bool IsFinite(double d) => !double.IsNaN(d) && !double.IsInfinity(d);
-    }
-    extension(float)
-    {
-        public static bool IsFinite(float f) => !float.IsNaN(f) && !float.IsInfinity(f);
+        public static int MaxLength => 0x7FFFFFC7;
+
+        public static void Fill<T>(T[] array, T value)
+        {
+            for (int i = 0; i < array.Length; i++) array[i] = value;
+        }
     }
 #if WINFORMS
     // 002 QuavaRex.Labels (projects that define WINFORMS): the cue text is kept with the box; net48 draws none.
@@ -25,4 +26,34 @@ static class RecMinCompat
         }
     }
 #endif
+}
+
+// 004 GarmeRen (double.IsFinite also 001 DalleTo)
+static class GarmeRenCompat
+{
+    extension(double)
+    {
+        public static bool IsFinite(double d) => !double.IsNaN(d) && !double.IsInfinity(d);
+    }
+    extension(float)
+    {
+        public static bool IsFinite(float f) => !float.IsNaN(f) && !float.IsInfinity(f);
+    }
+    extension(Math)
+    {
+        public static (double Sin, double Cos) SinCos(double x) => (Math.Sin(x), Math.Cos(x));
+    }
+    extension(Array)
+    {
+        public static void Clear(Array array) => Array.Clear(array, 0, array.Length);
+    }
+    extension(System.Numerics.BitOperations)
+    {
+        public static int PopCount(uint value)
+        {
+            int count = 0;
+            for (; value != 0; value &= value - 1) count++;
+            return count;
+        }
+    }
 }
