@@ -14,6 +14,18 @@ static class RecMinCompat
             for (int i = 0; i < array.Length; i++) array[i] = value;
         }
     }
+#if WINFORMS
+    // 002 QuavaRex.Labels (projects that define WINFORMS): the cue text is kept with the box; net48 draws none.
+    static readonly Runtime.CompilerServices.ConditionalWeakTable<Windows.Forms.TextBox, string> placeholders = new();
+    extension(Windows.Forms.TextBox box)
+    {
+        public string PlaceholderText
+        {
+            get => placeholders.TryGetValue(box, out var text) ? text : "";
+            set { placeholders.Remove(box); placeholders.Add(box, value); }
+        }
+    }
+#endif
 }
 
 // 004 GarmeRen (double.IsFinite also 001 DalleTo)
