@@ -9,10 +9,10 @@ Imports LocalizationService = RMFreeCore.Localization.LocalizationService
 Partial Public Class AboutDialog
     Inherits ParameterWindow
 
-    Private ReadOnly _licenseService As RecMinLicenseService
+    Private ReadOnly _licenseService As QuavaRexLicenseService
     Private _closed As Boolean
 
-    Public Sub New(Optional licenseService As RecMinLicenseService = Nothing)
+    Public Sub New(Optional licenseService As QuavaRexLicenseService = Nothing)
         InitializeComponent()
         PreserveControlColors(LogoBand)
         PreserveControlColors(HeroBand)

@@ -24,7 +24,6 @@ Imports WinForms = System.Windows.Forms
 
 Partial Public Class DrawViewWinForms
     Inherits System.Windows.Controls.UserControl
-    Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
 
     Private _calculationSubscribed As Boolean
     Private _closedLineTriangulationRunning As Boolean

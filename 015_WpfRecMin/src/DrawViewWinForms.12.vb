@@ -7,7 +7,6 @@ Imports MelviLor
 
 Partial Public Class DrawViewWinForms
     Inherits UserControl
-    Implements IComponentConnector, IStyleConnector
 
     Private Iterator Function EnumerarTreeItems(parent As ItemsControl) As IEnumerable(Of TreeViewItem)
         For Each item As Object In parent.Items

@@ -21,7 +21,7 @@ Imports System.Windows
 Partial Public Class DrawViewWinForms
     Inherits UserControl
 
-    Public ReadOnly Property RootNodes As ObservableCollection(Of NodeVM)
+    Public ReadOnly Property RootNodes As New ObservableCollection(Of NodeVM)
 
     Public Property UpdateCoords As Action(Of Double, Double, Double, TipoVista, Boolean)
 

@@ -19,7 +19,6 @@ Imports GarmeRen
 
 Partial Public Class DrawViewWinForms
     Inherits System.Windows.Controls.UserControl
-    Implements IComponentConnector, IStyleConnector
 
     ''' <summary>
     ''' Returns the count text shown beside a tree node. It returns an empty string when there is no

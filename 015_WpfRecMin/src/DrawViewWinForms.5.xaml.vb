@@ -64,7 +64,6 @@ Partial Public Class DrawViewWinForms
 #End Region
 
 #Region "Árbol de entidades"
-    Private _RootNodes As New ObservableCollection(Of NodeVM)
 
 
 Private _lastClickTime As DateTime = DateTime.MinValue

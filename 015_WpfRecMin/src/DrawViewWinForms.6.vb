@@ -5,7 +5,6 @@ Imports GarmeRen
 Partial Public Class DrawViewWinForms
     Inherits System.Windows.Controls.UserControl
 
-    Public ReadOnly Property RootNodes As ObservableCollection(Of NodeVM)
 
 
 #Region "Properties (Caracteristicas) "

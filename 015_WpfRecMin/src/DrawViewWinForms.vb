@@ -22,10 +22,7 @@ Partial Public Class DrawViewWinForms
     Private _frm As FrmDraw
     Private _proyecto As ProyectoGeom
 
-   Friend WithEvents calculationTracking As Border
-   Friend WithEvents calculationRows As StackPanel
 
-   Public ReadOnly Property SelectedNodes As IEnumerable(Of NodeVM)
 
    Private Sub CtxAlongLineProfiles_Click(sender As Object, e As RoutedEventArgs)
       e.Handled = True

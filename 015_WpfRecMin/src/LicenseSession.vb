@@ -6,7 +6,7 @@ Friend NotInheritable Class LicenseSession
     ''' <summary>
     ''' The process-wide license service.
     ''' </summary>
-    Public Shared ReadOnly Service As New RecMinLicenseService(Nothing, Nothing, Nothing)
+    Public Shared ReadOnly Service As New QuavaRexLicenseService(Nothing, Nothing, Nothing)
 
     ''' <summary>
     ''' One source for the whole process. After Stop cancels it, every later CheckAsync gets a token

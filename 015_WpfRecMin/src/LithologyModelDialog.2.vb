@@ -12,40 +12,6 @@ Imports GarmeRen
 Partial Public Class LithologyModelDialog
     Inherits ParameterWindow
 
-    ''' <summary>Controles implícitos interactivos definidos por el usuario.</summary>
-    Private ReadOnly _manualControls As List(Of ImplicitControl)
-    Private _observations() As ImplicitControl
-    ''' <summary>Cajas de coordenadas del diálogo, en orden X, Y, Z.</summary>
-    Private ReadOnly _controlCoordinates() As TextBox
-    ''' <summary>Lista de controles manuales.</summary>
-    Private ReadOnly _controlList As ListBox
-    ''' <summary>Acción que se creará con el siguiente punto seleccionado.</summary>
-    Private ReadOnly _controlAction As ComboBox
-    Private ReadOnly _showContacts As CheckBox
-    Private _linkMemory As ImplicitLinkMemory
-    Private ReadOnly _viewport As Viewport3D
-    ''' <summary>Capa de etiquetas 2D sobrepuesta a la ventana 3D.</summary>
-    Private ReadOnly _overlay As Canvas
-    ''' <summary>Cámara ortográfica de la vista modelo.</summary>
-    Private ReadOnly _camera As Media3D.OrthographicCamera
-    ''' <summary>Eje fijado por los mandos del diálogo.</summary>
-    Private ReadOnly _cut As ComboBox
-    ''' <summary>Posición normalizada del plano dentro del rango del eje activo.</summary>
-    Private ReadOnly _position As Slider
-    ''' <summary>Centro lógico del volumen usado para mapear coordenadas de escena.</summary>
-    Private _center As Point3D
-    ''' <summary>Escala del volumen lógico actual hacia la escena.</summary>
-    Private _scale As Double
-    Private ReadOnly _project As MelviLor.ProyectoGeom
-    Private ReadOnly _preferences As LithologyModelPreferences
-    Private ReadOnly _implicitMode As Boolean
-    ''' <summary>Resultado implícito más reciente del dominio geológico.</summary>
-    Private _implicitResult As ImplicitLithologyResult
-    Private ReadOnly _categories As StackPanel
-    ''' <summary>Estado actual del cálculo.</summary>
-    Private ReadOnly _status As TextBlock
-    Private _updating As Boolean
-
     ''' <summary>Busca sobre el corte el punto del nuevo control en pantalla.</summary>
     Private Function ControlPlanePoint(mouse As Point) As Point3D?
         If _viewport.ActualWidth <= 0 OrElse _viewport.ActualHeight <= 0 Then Return Nothing

@@ -325,7 +325,7 @@ Partial Public Class MainWindow
         Dim drawView = CrearProyectoNuevoVacio(untitledTitle)
         drawView.Proyecto.InitializeUntitledDocument()
     End Sub
-    Private Sub btnPrint_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnPrint_Click(sender As Object, e As RoutedEventArgs) Handles btnPrint.Click
 
 
         Dim vistaWin = GetActiveWinFormsView()

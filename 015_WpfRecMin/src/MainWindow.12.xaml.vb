@@ -105,12 +105,6 @@ Partial Public Class MainWindow
         _gpuWindow = Nothing
     End Sub
 
-    Private Sub btnPrint_Click(sender As Object, e As RoutedEventArgs) Handles btnPrint.Click
-        ' The native handle of this WPF window becomes the owner of the label dialog. It is zero
-        ' until the window's source exists.
-        QuavaRex.Labels.LabelPrintingDialog.ShowFree(New WindowInteropHelper(Me).Handle, _darkMode)
-    End Sub
-
     Private Sub LegendEditor_Closed(sender As Object, e As System.Windows.Forms.FormClosedEventArgs)
         _legendEditor = Nothing
     End Sub
@@ -121,10 +115,6 @@ Partial Public Class MainWindow
 
     Private Sub MemoryMonitor_Closed(sender As Object, e As EventArgs)
         _memoryWindow = Nothing
-    End Sub
-
-    Private Sub MainWindow_Closed(sender As Object, e As EventArgs)
-        UpdateMinetrackDisplay()
     End Sub
 
     Private Sub DetachBackgroundCalculation()
@@ -146,14 +136,6 @@ Partial Public Class MainWindow
         ' Stopping first makes each start of the timer clear the status exactly once.
         _statusClearTimer.Stop()
         lblStatus.Text = TranslateMainWindow("Status.Ready")
-    End Sub
-
-    Private Sub MemoryStatus_Click(sender As Object, e As RoutedEventArgs) Handles memoryStatusButton.Click
-        ShowMemoryMonitor()
-    End Sub
-
-    Private Sub GpuStatus_Click(sender As Object, e As RoutedEventArgs) Handles gpuStatusButton.Click
-        ShowGpuMonitor()
     End Sub
 
     Private Sub QuickStartHelp_Click(sender As Object, e As RoutedEventArgs)

@@ -137,7 +137,7 @@ Partial Public Class MainWindow
         dialog.Show()
     End Sub
 
-    Private Sub GpuStatus_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub GpuStatus_Click(sender As Object, e As RoutedEventArgs) Handles gpuStatusButton.Click
         ShowGpuMonitor()
     End Sub
 

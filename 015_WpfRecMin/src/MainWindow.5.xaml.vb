@@ -95,7 +95,7 @@ Partial Public Class MainWindow
         End If
     End Sub
 
-    Private Sub MemoryStatus_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub MemoryStatus_Click(sender As Object, e As RoutedEventArgs) Handles memoryStatusButton.Click
         ShowMemoryMonitor()
     End Sub
 

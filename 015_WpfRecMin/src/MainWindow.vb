@@ -106,63 +106,6 @@ Partial Public Class MainWindow
     Private _panelT3 As Border
     Private _gridT3 As UniformGrid
 
-    Friend WithEvents mainMenu As Menu
-    Friend WithEvents traySuperior As ToolBarTray
-    Friend WithEvents tbVistas As ToolBar
-    Friend WithEvents btnEditDeposits As Button
-    Friend WithEvents btnPrint As Button
-    Friend WithEvents btnInterfaceSettings As Button
-    Friend WithEvents _btnUndoProyecto As Button
-    Friend WithEvents _btnRedoProyecto As Button
-    Friend WithEvents btnVerTodo As Button
-    Friend WithEvents btnZoomWin As Button
-    Friend WithEvents btnZoomIn As Button
-    Friend WithEvents btnZoomOut As Button
-    Friend WithEvents btnPan As ToggleButton
-    Friend WithEvents btnVistaPrev As Button
-    Friend WithEvents btnVistaSig As Button
-    Friend WithEvents btnGridSpacing As Button
-    Friend WithEvents btnFourViews As ToggleButton
-    Friend WithEvents btnTwoViews As ToggleButton
-    Friend WithEvents btnStackedViews As ToggleButton
-    Friend WithEvents btnVista3DConico As RadioButton
-    Friend WithEvents btnVista3DOrtogonal As RadioButton
-    Friend WithEvents btnAutoOrbit As ToggleButton
-    Friend WithEvents btnVistaSuperior As RadioButton
-    Friend WithEvents btnVistaSur As RadioButton
-    Friend WithEvents btnVistaEste As RadioButton
-    Friend WithEvents btnVistaInferior As RadioButton
-    Friend WithEvents btnVistaNorte As RadioButton
-    Friend WithEvents btnVistaOeste As RadioButton
-    Friend WithEvents btnVerArbol As ToggleButton
-    Friend WithEvents btnLegendEditor As Button
-    Friend WithEvents legendEditorIcon As Viewbox
-    Friend WithEvents btnDraw As ToggleButton
-    Friend WithEvents btnDrawPoints As ToggleButton
-    Friend WithEvents btnDrawingGrid As ToggleButton
-    Friend WithEvents btnSection As ToggleButton
-    Friend WithEvents sectionToolIcon As Viewbox
-    Friend WithEvents btnUndoSection As Button
-    Friend WithEvents btnMeasure As ToggleButton
-    Friend WithEvents btnOreControl As ToggleButton
-    Friend WithEvents miOreSymbolSize As MenuItem
-    Friend WithEvents miOreApiAccount As MenuItem
-    Friend WithEvents btnMinetrack As ToggleButton
-    Friend WithEvents miMinetrackSymbolSize As MenuItem
-    Friend WithEvents miMinetrackApiAccount As MenuItem
-    Friend WithEvents panelizq As Border
-    Friend WithEvents svLeft As ScrollViewer
-    Friend WithEvents spLeftToolbars As StackPanel
-    Friend WithEvents pbStatus As ProgressBar
-    Friend WithEvents lblStatus As TextBlock
-    Friend WithEvents recoveryStatusText As TextBlock
-    Friend WithEvents memoryStatusButton As Button
-    Friend WithEvents gpuStatusButton As Button
-    Friend WithEvents gpuStatusText As TextBlock
-    Friend WithEvents lblCoords As TextBlock
-    Friend WithEvents tabProyectos As TabControl
-    Friend WithEvents popupAbrir As Popup
-    Friend WithEvents gridAbrirPopup As UniformGrid
 
     ''' <summary>
     ''' This defaults to False until a project becomes active.

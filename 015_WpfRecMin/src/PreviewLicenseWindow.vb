@@ -11,7 +11,7 @@ Partial Public Class PreviewLicenseWindow
         Return LocalizationService.T("PreviewLicense", key)
     End Function
 
-    Private ReadOnly _service As RecMinLicenseService
+    Private ReadOnly _service As QuavaRexLicenseService
     Private ReadOnly _message As New TextBlock With {
         .TextWrapping = TextWrapping.Wrap,
         .Margin = New Thickness(0, 12, 0, 18),
@@ -27,7 +27,7 @@ Partial Public Class PreviewLicenseWindow
     Private _closed As Boolean, _checking As Boolean
     Private ReadOnly _lifetime As New CancellationTokenSource()
 
-    Public Sub New(service As RecMinLicenseService)
+    Public Sub New(service As QuavaRexLicenseService)
         MyBase.New()
         _service = service
         Title = "RecMin X — " & T("Title")

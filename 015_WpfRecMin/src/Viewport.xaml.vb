@@ -20,9 +20,6 @@ Imports Vector = System.Windows.Vector
 Partial Public Class Viewport3DView
     Inherits System.Windows.Controls.UserControl
 
-    Friend WithEvents renderHost3D As Global.System.Windows.Controls.Grid
-    Friend WithEvents viewport As Global.HelixToolkit.Wpf.SharpDX.Viewport3DX
-    Friend WithEvents sectionOverlay3D As Global.System.Windows.Controls.Canvas
 
     Private _proyecto As ProyectoGeom
     Private _center As Vector3

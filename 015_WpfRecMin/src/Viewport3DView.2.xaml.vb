@@ -283,13 +283,13 @@ Partial Public Class Viewport3DView
     End Function
 
 
-    Public Property LineThickness3DFactor As Double
+    Public Property LineThickness3DFactor As Double = 0.5
     ''' <summary>
     ''' controla si el modelo activo debe recibir smoothing
     ''' </summary>
-    Public Property SuavizadoActivo As Boolean
-    Public Property FillEnabled As Boolean
-    Public Property EdgeSameAsFill As Boolean
+    Public Property SuavizadoActivo As Boolean = True
+    Public Property FillEnabled As Boolean = True
+    Public Property EdgeSameAsFill As Boolean = True
 
     ''' <summary>
     ''' An empty result (HasData False) means a null manager, an index out of range or a group

@@ -249,7 +249,7 @@ Partial Public Class Viewport3DView
 
 #Region "Dimension measurement"
 
-    Private WithEvents _measurement As PointMeasurementTool
+    Private WithEvents _measurement As New PointMeasurementTool
 
     Public ReadOnly Property ActiveDimensionMode As DimensionMode?
         Get

@@ -291,7 +291,6 @@ Partial Public Class Viewport3DView
 
     Public Property IndependentView As ViewState
 
-    Public Property IsActiveViewport As Boolean
 
     Private ReadOnly Property ViewportState As ViewState
         Get

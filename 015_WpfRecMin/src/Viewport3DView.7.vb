@@ -24,7 +24,6 @@ Partial Public Class Viewport3DView
     Private _elementHover3D As Integer = -1
     Private ReadOnly _groupMovePreview3D As New Dictionary(Of Element3D, (Media3D.Transform3D, Media3D.TranslateTransform3D))
     Private ReadOnly _liveMachineVisuals As New Dictionary(Of Integer, LiveMachineVisual)
-    Private ReadOnly _measurement As New PointMeasurementTool
 
     Public Property IsActiveViewport As Boolean = True
     Private _materials As New List(Of PhongMaterial)
@@ -46,13 +45,9 @@ Partial Public Class Viewport3DView
     Private _localizationSubscribed As Boolean = False
 
     Private snapPx As Double = 8
-    Public LineThickness3DFactor As Double = 0.5
 
     Private _isAdjustingCamera As Boolean = False
 
-    Public SuavizadoActivo As Boolean = True
-    Public FillEnabled As Boolean = True
-    Public EdgeSameAsFill As Boolean = True
 
     Private _disposed As Boolean = False
 

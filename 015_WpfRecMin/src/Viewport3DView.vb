@@ -425,33 +425,6 @@ Private _liveMachineCameraInitialized As Boolean
 #End Region
 
 #Region " Pre-cargar texturas al entrar en renderHost3D"
-    ''' <summary>
-    ''' The raster texture cache is limited to 536870912 bytes, which is 512 MiB.
-    ''' </summary>
-    Private Const MaxRasterTextureCacheBytes As Long = 536870912L
 #End Region
 
-    Friend WithEvents colRender As ColumnDefinition
-    Friend WithEvents colLuces As ColumnDefinition
-    Friend WithEvents graphicsErrorPanel As Border
-    Friend WithEvents graphicsErrorText As TextBlock
-    Friend WithEvents benchedSurfaceOverlay As Canvas
-    Friend WithEvents elementEditingOverlay As Canvas
-    Friend WithEvents dynamicInformationOverlay As Canvas
-    Friend WithEvents liveMachinesOverlay As Canvas
-    Friend WithEvents sondeoIntervalOverlay As Canvas
-    Friend WithEvents navigationOverlay As Canvas
-    Friend WithEvents measurementOverlay As Canvas
-    Friend WithEvents cleanupDiagnosticsOverlay As Canvas
-    Friend WithEvents measurementResultsOverlay As Canvas
-    Friend WithEvents polylineInformationPanel As Border
-    Friend WithEvents polylineInformationText As TextBlock
-    Friend WithEvents legendOverlayCanvas As Canvas
-    Friend WithEvents panelLuces As StackPanel
-    Friend WithEvents txtAmbientLight As TextBlock
-    Friend WithEvents sldAmbient As Slider
-    Friend WithEvents txtDiffuseLight As TextBlock
-    Friend WithEvents sldDiffuse As Slider
-    Friend WithEvents txtSpecular As TextBlock
-    Friend WithEvents sldSpecular As Slider
 End Class

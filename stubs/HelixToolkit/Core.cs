@@ -1,0 +1,115 @@
+// A plain stand-in for the 3D renderer library (HelixToolkit.SharpDX core), which can't be had here: the
+// geometry, texture, text and effects types 015 WpfRecMin uses. They hold what they are given; nothing is drawn.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Numerics;
+using HelixToolkit.Maths;
+
+namespace HelixToolkit.SharpDX
+{
+    /// <summary>Base of the geometries: positions and, for meshes and lines, indices.</summary>
+    public abstract class Geometry3D
+    {
+        public Vector3Collection Positions { get; set; }
+        public IntCollection Indices { get; set; }
+        public Color4Collection Colors { get; set; }
+        public object Tag { get; set; }
+    }
+
+    public class MeshGeometry3D : Geometry3D
+    {
+        public Vector3Collection Normals { get; set; }
+        public Vector2Collection TextureCoordinates { get; set; }
+    }
+
+    public class LineGeometry3D : Geometry3D { }
+
+    public class PointGeometry3D : Geometry3D { }
+
+    /// <summary>A texture held as its encoded image bytes.</summary>
+    public class TextureModel
+    {
+        public Stream CompressedStream { get; private set; }
+
+        public static TextureModel Create(Stream stream) => new TextureModel { CompressedStream = stream };
+    }
+
+    public enum BillboardHorizontalAlignment { Left, Center, Right }
+
+    public enum BillboardVerticalAlignment { Top, Center, Bottom }
+
+    public enum CameraRotationMode { Turntable, Turnball, Trackball }
+
+    public enum CameraMode { Inspect, WalkAround, FixedPosition }
+
+    /// <summary>One text placed at a 3D origin.</summary>
+    public class TextInfo
+    {
+        public TextInfo() { }
+        public TextInfo(string text, Vector3 origin) { Text = text; Origin = origin; }
+        public string Text { get; set; }
+        public Vector3 Origin { get; set; }
+        public Color4 Foreground { get; set; } = Color4.Black;
+        public Color4 Background { get; set; }
+        public float Scale { get; set; } = 1f;
+        public float Angle { get; set; }
+        public BillboardHorizontalAlignment HorizontalAlignment { get; set; } = BillboardHorizontalAlignment.Center;
+        public BillboardVerticalAlignment VerticalAlignment { get; set; } = BillboardVerticalAlignment.Center;
+    }
+
+    public class TextInfoExt : TextInfo
+    {
+        public float Size { get; set; }
+    }
+
+    public abstract class BillboardBase : Geometry3D { }
+
+    /// <summary>Many texts in one billboard geometry.</summary>
+    public class BillboardText3D : BillboardBase
+    {
+        public List<TextInfo> TextInfo { get; } = new List<TextInfo>();
+    }
+
+    /// <summary>One text in one billboard geometry.</summary>
+    public class BillboardSingleText3D : BillboardBase
+    {
+        public TextInfo TextInfo { get; set; } = new TextInfo();
+    }
+
+    /// <summary>Per-instance parameters of an instanced mesh.</summary>
+    public struct InstanceParameter
+    {
+        public Color4 DiffuseColor { get; set; }
+        public Color4 EmissiveColor { get; set; }
+        public Vector2 TexCoordOffset { get; set; }
+    }
+
+    /// <summary>The renderer's device and effects: the stand-in keeps the adapter index it is given.</summary>
+    public class EffectsManager : IDisposable
+    {
+        public int AdapterIndex { get; protected set; }
+        public virtual void Dispose() { }
+    }
+
+    public class DefaultEffectsManager : EffectsManager
+    {
+        public DefaultEffectsManager() { }
+        public DefaultEffectsManager(int adapterIndex) { AdapterIndex = adapterIndex; }
+    }
+
+    public static class Converter
+    {
+        public static MeshGeometry3D ToMeshGeometry3D(HelixToolkit.Geometry.MeshBuilder builder) => builder.ToMesh();
+    }
+}
+
+namespace HelixToolkit.SharpDX.Utilities
+{
+    public class RelayExceptionEventArgs : EventArgs
+    {
+        public RelayExceptionEventArgs(Exception exception) { Exception = exception; }
+        public Exception Exception { get; }
+        public bool Handled { get; set; }
+    }
+}

@@ -1,0 +1,166 @@
+// A plain stand-in for the 3D renderer library (HelixToolkit.Wpf.SharpDX), which can't be had here: the WPF
+// viewport, scene elements, cameras, lights and materials 015 WpfRecMin uses. The viewport is an empty control:
+// it keeps its items, camera and settings, and draws nothing.
+using System;
+using System.Collections.Generic;
+using System.Numerics;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Media;
+using System.Windows.Media.Media3D;
+using HelixToolkit.Maths;
+using HelixToolkit.SharpDX;
+using HelixToolkit.SharpDX.Utilities;
+using CullMode = global::SharpDX.Direct3D11.CullMode;
+using FillMode = global::SharpDX.Direct3D11.FillMode;
+using Geometry3D = HelixToolkit.SharpDX.Geometry3D;
+
+namespace HelixToolkit.Wpf.SharpDX
+{
+    public abstract class Camera { }
+
+    public abstract class ProjectionCamera : Camera
+    {
+        public Point3D Position { get; set; }
+        public Vector3D LookDirection { get; set; }
+        public Vector3D UpDirection { get; set; } = new Vector3D(0, 0, 1);
+        public double NearPlaneDistance { get; set; } = 0.001;
+        public double FarPlaneDistance { get; set; } = double.PositiveInfinity;
+    }
+
+    public class PerspectiveCamera : ProjectionCamera
+    {
+        public double FieldOfView { get; set; } = 45;
+    }
+
+    public class OrthographicCamera : ProjectionCamera
+    {
+        public double Width { get; set; } = 10;
+    }
+
+    public abstract class Material { }
+
+    public class PhongMaterial : Material
+    {
+        public Color4 DiffuseColor { get; set; } = Color4.White;
+        public Color4 AmbientColor { get; set; }
+        public Color4 SpecularColor { get; set; }
+        public Color4 EmissiveColor { get; set; }
+        public float SpecularShininess { get; set; } = 1f;
+        public TextureModel DiffuseMap { get; set; }
+        public global::SharpDX.Direct3D11.SamplerStateDescription DiffuseMapSampler { get; set; }
+        public float VertexColorBlendingFactor { get; set; }
+    }
+
+    public class DiffuseMaterial : Material
+    {
+        public Color4 DiffuseColor { get; set; } = Color4.White;
+        public TextureModel DiffuseMap { get; set; }
+        public float VertexColorBlendingFactor { get; set; }
+    }
+
+    /// <summary>Base of everything placed in the viewport.</summary>
+    public abstract class Element3D : FrameworkContentElement
+    {
+        public Visibility Visibility { get; set; } = Visibility.Visible;
+        public bool IsHitTestVisible { get; set; } = true;
+        public bool IsRendering { get; set; } = true;
+        public Transform3D Transform { get; set; }
+    }
+
+    public abstract class GeometryModel3D : Element3D
+    {
+        public Geometry3D Geometry { get; set; }
+        public CullMode CullMode { get; set; } = CullMode.None;
+        public FillMode FillMode { get; set; } = FillMode.Solid;
+        public int DepthBias { get; set; }
+        public bool IsTransparent { get; set; }
+    }
+
+    public class MeshGeometryModel3D : GeometryModel3D
+    {
+        public Material Material { get; set; }
+    }
+
+    public class InstancingMeshGeometryModel3D : MeshGeometryModel3D
+    {
+        public IList<Matrix4x4> Instances { get; set; }
+        public IList<InstanceParameter> InstanceParamArray { get; set; }
+    }
+
+    public class LineGeometryModel3D : GeometryModel3D
+    {
+        public Color Color { get; set; } = Colors.Black;
+        public double Thickness { get; set; } = 1;
+        public double Smoothness { get; set; }
+    }
+
+    public enum PointFigure { Rect, Ellipse, Cross }
+
+    public class PointGeometryModel3D : GeometryModel3D
+    {
+        public Color Color { get; set; } = Colors.Black;
+        public Size Size { get; set; } = new Size(1, 1);
+        public PointFigure Figure { get; set; }
+    }
+
+    public class BillboardTextModel3D : GeometryModel3D
+    {
+        public bool FixedSize { get; set; } = true;
+    }
+
+    public abstract class Light3D : Element3D
+    {
+        public Color Color { get; set; } = Colors.White;
+    }
+
+    public class AmbientLight3D : Light3D { }
+
+    public class DirectionalLight3D : Light3D
+    {
+        public Vector3D Direction { get; set; } = new Vector3D(0, 0, -1);
+    }
+
+    /// <summary>Mouse event on a scene element, with the element hit.</summary>
+    public class Mouse3DEventArgs : RoutedEventArgs
+    {
+        public Mouse3DEventArgs(object hitTestResult, Point position, Viewport3DX viewport = null)
+        {
+            HitTestResult = hitTestResult; Position = position; Viewport = viewport;
+        }
+        public object HitTestResult { get; }
+        public Point Position { get; }
+        public Viewport3DX Viewport { get; }
+    }
+
+    /// <summary>The viewport control: keeps items, camera and options; renders nothing.</summary>
+    public class Viewport3DX : ItemsControl, IDisposable
+    {
+        public Camera Camera { get; set; } = new PerspectiveCamera();
+        public EffectsManager EffectsManager { get; set; }
+        public Color BackgroundColor { get; set; } = Colors.White;
+        public Vector3D ModelUpDirection { get; set; } = new Vector3D(0, 1, 0);
+        public bool ShowCoordinateSystem { get; set; }
+        public bool ShowFrameRate { get; set; }
+        public bool ShowViewCube { get; set; } = true;
+        public bool IsZoomEnabled { get; set; } = true;
+        public bool ZoomAroundMouseDownPoint { get; set; }
+        public double ZoomSensitivity { get; set; } = 1;
+        public double ZoomDistanceLimitNear { get; set; } = 0.001;
+        public double ZoomDistanceLimitFar { get; set; } = double.PositiveInfinity;
+        public bool EnableRenderFrustum { get; set; } = true;
+        public CameraMode CameraMode { get; set; }
+        public CameraRotationMode CameraRotationMode { get; set; }
+        public string CoordinateSystemLabelX { get; set; } = "X";
+        public string CoordinateSystemLabelY { get; set; } = "Y";
+        public string CoordinateSystemLabelZ { get; set; } = "Z";
+
+        public event EventHandler<RelayExceptionEventArgs> RenderExceptionOccurred;
+        public event RoutedEventHandler CameraChanged;
+
+        public void InvalidateRender() { }
+        public void StopSpin() { }
+
+        public void Dispose() { }
+    }
+}
