@@ -1,4 +1,5 @@
 using System.Text.Json.Serialization;
+using GarmeRen;
 
 namespace GalvaRo.Earthworks.BenchedSurface;
 
@@ -215,7 +216,9 @@ public enum BenchedSurfaceStepType
     CleanVertices,
     ImproveCorners,
     GenerateBench,
-    FinalPolyline
+    FinalPolyline,
+    Slope,
+    ContourAdjustment
 }
 
 public sealed class BenchedSurfaceStep
