@@ -128,7 +128,7 @@ Public Class AlongLineProfilesDialog
         If _widthMode.SelectedIndex = 0 Then Return Nothing
         Dim value As Double
         ' Zero, negative, NaN and infinite widths are rejected.
-        If Not Double.TryParse(_width.Text.Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) OrElse Not Double.IsFinite(value) OrElse value <= 0.0000002 Then Throw New ArgumentException("InvalidWidth")
+        If Not Double.TryParse(_width.Text.Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) OrElse Not IsFinite(value) OrElse value <= 0.0000002 Then Throw New ArgumentException("InvalidWidth")
         Return value
     End Function
 

@@ -16,12 +16,12 @@ Partial Public Class Application
     Public Shared UnexpectedShutdown As Boolean
 
     Protected Overrides Sub OnStartup(ByVal e As StartupEventArgs)
-        Dim processPath As String = Environment.ProcessPath
+        Dim processPath As String = Process.GetCurrentProcess().MainModule.FileName
         ' Under the dotnet host the process path is dotnet itself, so the base directory is left
         ' alone. Otherwise it points at the executable's folder, which the localization path below
         ' depends on.
         If Not String.IsNullOrWhiteSpace(processPath) AndAlso Not String.Equals(IO.Path.GetFileNameWithoutExtension(processPath), "dotnet", StringComparison.OrdinalIgnoreCase) Then
-            AppContext.SetData("APP_CONTEXT_BASE_DIRECTORY", IO.Path.GetDirectoryName(processPath) & IO.Path.DirectorySeparatorChar)
+            AppDomain.CurrentDomain.SetData("APP_CONTEXT_BASE_DIRECTORY", IO.Path.GetDirectoryName(processPath) & IO.Path.DirectorySeparatorChar)
         End If
         ' Check mode exits with the check's result before localization, user data, licence or UI
         ' are touched.

@@ -232,9 +232,9 @@ Public Class BenchedSurfaceDialog
         ' window was compact.
         Width = Math.Min(_fullBounds.Width, SystemParameters.WorkArea.Width - 36)
         Height = Math.Min(_fullBounds.Height, SystemParameters.WorkArea.Height - 36)
-        Left = Math.Clamp(_fullBounds.Left, SystemParameters.WorkArea.Left,
+        Left = Clamp(_fullBounds.Left, SystemParameters.WorkArea.Left,
             SystemParameters.WorkArea.Right - Width)
-        Top = Math.Clamp(_fullBounds.Top, SystemParameters.WorkArea.Top,
+        Top = Clamp(_fullBounds.Top, SystemParameters.WorkArea.Top,
             SystemParameters.WorkArea.Bottom - Height)
         ResizeMode = ResizeMode.CanResize
     End Sub
@@ -265,9 +265,9 @@ Public Class BenchedSurfaceDialog
         ' inside the work area.
         Width = Math.Min(660, SystemParameters.WorkArea.Width - 36)
         Height = 126
-        Left = Math.Clamp(Left, SystemParameters.WorkArea.Left,
+        Left = Clamp(Left, SystemParameters.WorkArea.Left,
             SystemParameters.WorkArea.Right - Width)
-        Top = Math.Clamp(Top, SystemParameters.WorkArea.Top,
+        Top = Clamp(Top, SystemParameters.WorkArea.Top,
             SystemParameters.WorkArea.Bottom - 130)
     End Sub
 
@@ -814,7 +814,7 @@ Public Class BenchedSurfaceDialog
         Return If(Double.TryParse(input.Text.Trim().Replace(",", "."),
                   NumberStyles.Float,
                   CultureInfo.InvariantCulture,
-                  value) AndAlso Double.IsFinite(value) AndAlso value > 0,
+                  value) AndAlso IsFinite(value) AndAlso value > 0,
                   value, fallback)
     End Function
 
@@ -871,25 +871,25 @@ Public Class BenchedSurfaceDialog
             parameters.MeanSlopeDegrees = parameters.Rosette.Sectors(0).MeanSlopeDegrees
             parameters.BenchWidth = parameters.Rosette.Sectors(0).BenchWidth
         End If
-        If Not Double.IsFinite(parameters.VertexCleanupDistance) OrElse
+        If Not IsFinite(parameters.VertexCleanupDistance) OrElse
            parameters.VertexCleanupDistance <= 0 Then _
             Throw New ArgumentException(Text("Error.Positive", Text("Cleanup.Distance")))
-        If Not Double.IsFinite(parameters.VertexCleanupAngleDegrees) OrElse
+        If Not IsFinite(parameters.VertexCleanupAngleDegrees) OrElse
            parameters.VertexCleanupAngleDegrees < 0 OrElse
            parameters.VertexCleanupAngleDegrees >= 90 Then _
             Throw New ArgumentException(Text("Error.CleanupAngle"))
-        If Not Double.IsFinite(parameters.MeanSlopeDegrees) OrElse
+        If Not IsFinite(parameters.MeanSlopeDegrees) OrElse
            parameters.MeanSlopeDegrees <= 0 OrElse parameters.MeanSlopeDegrees >= 90 Then _
             Throw New ArgumentException(Text("Error.MeanSlope"))
-        If Not Double.IsFinite(parameters.BenchHeight) OrElse parameters.BenchHeight <= 0 Then _
+        If Not IsFinite(parameters.BenchHeight) OrElse parameters.BenchHeight <= 0 Then _
             Throw New ArgumentException(Text("Error.BenchHeight"))
-        If Not Double.IsFinite(parameters.BenchWidth) OrElse parameters.BenchWidth < 0 Then _
+        If Not IsFinite(parameters.BenchWidth) OrElse parameters.BenchWidth < 0 Then _
             Throw New ArgumentException(Text("Error.BenchWidth"))
         If parameters.IncludeAccessRoad Then
-            If Not Double.IsFinite(parameters.AccessRoadWidth) OrElse
+            If Not IsFinite(parameters.AccessRoadWidth) OrElse
                parameters.AccessRoadWidth <= 0 Then _
                 Throw New ArgumentException(Text("Error.Positive", Text("Road.Width")))
-            If Not Double.IsFinite(parameters.AccessRoadGradePercent) OrElse
+            If Not IsFinite(parameters.AccessRoadGradePercent) OrElse
                parameters.AccessRoadGradePercent <= 0 Then _
                 Throw New ArgumentException(Text("Error.Positive", Text("Road.Grade")))
         End If
@@ -901,7 +901,7 @@ Public Class BenchedSurfaceDialog
         ' base-slope fallback, because the mean slope is not applied then.
         Dim slopeAt90 = parameters.BenchHeight /
             Math.Tan(parameters.MeanSlopeDegrees * Math.PI / 180)
-        If Not Double.IsFinite(slopeAt90) OrElse
+        If Not IsFinite(slopeAt90) OrElse
            ((Not parameters.UseBlockSlopes OrElse parameters.BlockSlopeUseFallback) AndAlso
             slopeAt90 - parameters.BenchWidth <= Math.Max(slopeAt90, parameters.BenchWidth) * 1.0E-12) Then _
             Throw New ArgumentException(Text("Error.FaceSpace"))

@@ -45,7 +45,7 @@ Partial Public Class BlockFieldFilterDialog
             Dim isText = _textField
             ' Text fields are always valid. A number must also be finite, so NaN or infinity
             ' counts as invalid.
-            valid = isText OrElse valid AndAlso Double.IsFinite(number)
+            valid = isText OrElse valid AndAlso IsFinite(number)
             Dim text = _value.Text
             Dim comparison = _comparison.SelectedIndex
             Await Task.Delay(150, cancellation.Token)

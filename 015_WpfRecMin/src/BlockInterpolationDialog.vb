@@ -552,7 +552,7 @@ Public Class BlockInterpolationDialog
         ' lets "2.5" work under a comma-decimal culture.
         If Not Double.TryParse(text, NumberStyles.Float, CultureInfo.CurrentCulture, value) _
             AndAlso Not Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, value) _
-            OrElse Not Double.IsFinite(value) Then Throw New ArgumentException("InvalidNumber: " & text)
+            OrElse Not IsFinite(value) Then Throw New ArgumentException("InvalidNumber: " & text)
         Return value
     End Function
 
@@ -1059,7 +1059,7 @@ Public Class BlockInterpolationDialog
                         ' Each value is checked after scaling (value × Multiplier + Offset)
                         ' because that is what gets written. A finite grade can still overflow,
                         ' for example 1e300 × 1e10.
-                        If value.HasValue AndAlso Not Double.IsFinite(value.Value * _mappings(target).Multiplier + _mappings(target).Offset) Then Throw New ArgumentException("InvalidOperation")
+                        If value.HasValue AndAlso Not IsFinite(value.Value * _mappings(target).Multiplier + _mappings(target).Offset) Then Throw New ArgumentException("InvalidOperation")
                     Next
                 Next
                 _result = result : ResultColumns()

@@ -421,7 +421,7 @@ Public Class BlockReportDialog
             ' The threshold is tried in the current culture first and then the invariant one, so
             ' in a culture with a decimal comma both "1,5" and "1.5" give 1.5. NaN and infinity
             ' are rejected. With the cutoff off, the field stays Nothing and the cutoff 0.
-            If cutoffOn AndAlso (field Is Nothing OrElse (Not Double.TryParse(_threshold.Text, NumberStyles.Float, CultureInfo.CurrentCulture, cutoff) AndAlso Not Double.TryParse(_threshold.Text, NumberStyles.Float, CultureInfo.InvariantCulture, cutoff)) OrElse Not Double.IsFinite(cutoff)) Then
+            If cutoffOn AndAlso (field Is Nothing OrElse (Not Double.TryParse(_threshold.Text, NumberStyles.Float, CultureInfo.CurrentCulture, cutoff) AndAlso Not Double.TryParse(_threshold.Text, NumberStyles.Float, CultureInfo.InvariantCulture, cutoff)) OrElse Not IsFinite(cutoff)) Then
                 _status.Text = Bl("InvalidCutoff")
                 Return
             End If

@@ -83,7 +83,7 @@ Public NotInheritable Class BlockReportPreferences
         ' The parameters are hashed as a JSON array so field boundaries stay distinct ("ab","c"
         ' differs from "a","bc"). ToHexString yields 64 uppercase hex characters, the form
         ' FilePath accepts.
-        Return Convert.ToHexString(Security.Cryptography.SHA256.HashData(Text.Encoding.UTF8.GetBytes(Text.Json.JsonSerializer.Serialize(parameters))))
+        Return ToHexString(Sha256HashData(Text.Encoding.UTF8.GetBytes(Text.Json.JsonSerializer.Serialize(parameters))))
     End Function
 
     Private Function FilePath(key As String) As String

@@ -211,7 +211,7 @@ End Function
         ' The angle is parsed in the current culture, which matches how it was written into the
         ' box. Only angles strictly between 0 and 90 degrees are accepted.
         If Not Double.TryParse(_angle.Text, NumberStyles.Float, CultureInfo.CurrentCulture, angle) OrElse
-            Not Double.IsFinite(angle) OrElse angle <= 0 OrElse angle >= 90 Then
+            Not IsFinite(angle) OrElse angle <= 0 OrElse angle >= 90 Then
             Localize(_status, TextBlock.TextProperty, "BlockSurfaceCone", "InvalidAngle")
             Return
         End If

@@ -13,7 +13,7 @@ Public NotInheritable Class BlockSurfaceConePreferences
     ''' </summary>
     Private Shared Function ValidAngle(value As Double) As Boolean
         ' Both bounds are exclusive, and NaN or infinity is rejected.
-        Return Double.IsFinite(value) AndAlso value > 0.0 AndAlso value < 90.0
+        Return IsFinite(value) AndAlso value > 0.0 AndAlso value < 90.0
     End Function
 
     ''' <summary>

@@ -558,8 +558,8 @@ Partial Public Class BlockTableImportDialog
         For i = 0 To 2
             ' Non-finite values mean the analysis could not infer them. They are shown blank
             ' so the user must enter them.
-            _origin(i).Text = If(Double.IsFinite(importSettings.Origin(i)), importSettings.Origin(i).ToString("G12", CultureInfo.CurrentCulture), "")
-            _size(i).Text = If(Double.IsFinite(importSettings.Size(i)), importSettings.Size(i).ToString("G12", CultureInfo.CurrentCulture), "")
+            _origin(i).Text = If(IsFinite(importSettings.Origin(i)), importSettings.Origin(i).ToString("G12", CultureInfo.CurrentCulture), "")
+            _size(i).Text = If(IsFinite(importSettings.Size(i)), importSettings.Size(i).ToString("G12", CultureInfo.CurrentCulture), "")
         Next
     End Sub
 

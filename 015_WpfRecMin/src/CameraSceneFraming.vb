@@ -16,7 +16,7 @@ Public NotInheritable Class CameraSceneFraming
         Dim perspective = TryCast(camera, PerspectiveCamera)
         If perspective IsNot Nothing Then
             Dim fov = perspective.FieldOfView
-            If Not Double.IsFinite(fov) OrElse fov <= 0.0 OrElse fov >= 179.0 Then
+            If Not IsFinite(fov) OrElse fov <= 0.0 OrElse fov >= 179.0 Then
                 fov = 45.0
                 perspective.FieldOfView = fov
             End If
@@ -47,7 +47,7 @@ Public NotInheritable Class CameraSceneFraming
     Public Shared Sub UpdateClipping(camera As ProjectionCamera, target As Point3D, radius As Double)
         Dim lookDirection = camera.LookDirection
         Dim directionLength = lookDirection.Length
-        If Not Double.IsFinite(directionLength) OrElse directionLength <= 0.0 OrElse Not Double.IsFinite(radius) Then
+        If Not IsFinite(directionLength) OrElse directionLength <= 0.0 OrElse Not IsFinite(radius) Then
             Return
         End If
         radius = Math.Max(0.001, radius)
@@ -58,7 +58,7 @@ Public NotInheritable Class CameraSceneFraming
         ' and r 10 give near 0.175 and far 70.
         Dim near = Math.Max(0.001, Math.Max(0.0, targetDepth - radius * 1.25) * 0.01)
         Dim far = Math.Max(near + 1.0, toTarget.Length + radius * 4.0)
-        If Not Double.IsFinite(near) OrElse Not Double.IsFinite(far) Then
+        If Not IsFinite(near) OrElse Not IsFinite(far) Then
             Return
         End If
 

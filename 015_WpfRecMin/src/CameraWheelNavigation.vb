@@ -12,18 +12,18 @@ Public NotInheritable Class CameraWheelNavigation
         ' Invalid input returns False and leaves the camera untouched. Every check runs before the
         ' single write.
         If camera Is Nothing OrElse size.Width <= 0.0 OrElse size.Height <= 0.0 OrElse
-           Not Double.IsFinite(size.Width) OrElse Not Double.IsFinite(size.Height) OrElse
-           Not Double.IsFinite(delta.X) OrElse Not Double.IsFinite(delta.Y) OrElse Not Finite(camera.Position) Then
+           Not IsFinite(size.Width) OrElse Not IsFinite(size.Height) OrElse
+           Not IsFinite(delta.X) OrElse Not IsFinite(delta.Y) OrElse Not Finite(camera.Position) Then
             Return False
         End If
 
         Dim cameraDirection = camera.LookDirection
         Dim distance = cameraDirection.Length
-        If Not Double.IsFinite(distance) OrElse distance <= 0.0 Then Return False
+        If Not IsFinite(distance) OrElse distance <= 0.0 Then Return False
         Dim forward = cameraDirection / distance
         Dim rightDirection = Vector3D.CrossProduct(forward, camera.UpDirection)
         ' An up direction parallel to the view leaves no usable right axis.
-        If Not Double.IsFinite(rightDirection.Length) OrElse rightDirection.Length < 0.000000000001 Then Return False
+        If Not IsFinite(rightDirection.Length) OrElse rightDirection.Length < 0.000000000001 Then Return False
         rightDirection.Normalize()
         If camera.CreateLeftHandSystem Then rightDirection = -rightDirection
         ' Forward and right are orthonormal, so this up is unit length and perpendicular to the
@@ -39,12 +39,12 @@ Public NotInheritable Class CameraWheelNavigation
             viewHeight = DirectCast(camera, OrthographicCamera).Width * size.Height / size.Width
         ElseIf TypeOf camera Is PerspectiveCamera Then
             Dim fov = DirectCast(camera, PerspectiveCamera).FieldOfView
-            If Not Double.IsFinite(fov) OrElse fov <= 0.0 OrElse fov >= 179.0 Then Return False
+            If Not IsFinite(fov) OrElse fov <= 0.0 OrElse fov >= 179.0 Then Return False
             viewHeight = 2.0 * distance * Math.Tan(fov * Math.PI / 360.0)
         Else
             Return False
         End If
-        If Not Double.IsFinite(viewHeight) OrElse viewHeight <= 0.0 Then Return False
+        If Not IsFinite(viewHeight) OrElse viewHeight <= 0.0 Then Return False
 
         ' Movement is viewHeight/size.Height world units per pixel: a height of 10 over 500 px
         ' moves 1 unit for 50 px. LookDirection is unchanged, so the look point shifts with the
@@ -63,10 +63,10 @@ Public NotInheritable Class CameraWheelNavigation
                                    Optional sensitivity As Double = 1.0,
                                    Optional minimumDistance As Double = 0.001,
                                    Optional maximumDistance As Double = Double.PositiveInfinity) As Boolean
-        If delta = 0 OrElse Not Double.IsFinite(sensitivity) OrElse sensitivity < 0.0 Then Return False
+        If delta = 0 OrElse Not IsFinite(sensitivity) OrElse sensitivity < 0.0 Then Return False
         ' A negative wheel delta means zoom out. Keep that convention in one
         ' raw-delta place.
-        Dim factor = Math.Exp(Math.Clamp(-delta * 0.001 * Math.Log(2.5) * sensitivity, -4.0, 4.0))
+        Dim factor = Math.Exp(Clamp(-delta * 0.001 * Math.Log(2.5) * sensitivity, -4.0, 4.0))
         ' The factor above is 2.5^(-delta·sensitivity/1000), clamped to e^±4 (0.018 to 54.6). A
         ' delta of 120 gives about 0.90, moving roughly 10% closer.
         Return TryScale(camera, size, cursor, factor, minimumDistance, maximumDistance)
@@ -89,9 +89,9 @@ Public NotInheritable Class CameraWheelNavigation
                                              rectangle As Rect,
                                              Optional minimumDistance As Double = 0.001,
                                              Optional maximumDistance As Double = Double.PositiveInfinity) As Boolean
-        If rectangle.IsEmpty OrElse Not Double.IsFinite(rectangle.X) OrElse Not Double.IsFinite(rectangle.Y) OrElse
-           Not Double.IsFinite(rectangle.Width) OrElse Not Double.IsFinite(rectangle.Height) OrElse
-           Not Double.IsFinite(size.Width) OrElse Not Double.IsFinite(size.Height) OrElse
+        If rectangle.IsEmpty OrElse Not IsFinite(rectangle.X) OrElse Not IsFinite(rectangle.Y) OrElse
+           Not IsFinite(rectangle.Width) OrElse Not IsFinite(rectangle.Height) OrElse
+           Not IsFinite(size.Width) OrElse Not IsFinite(size.Height) OrElse
            size.Width <= 0.0 OrElse size.Height <= 0.0 Then Return False
         rectangle.Intersect(New Rect(0.0, 0.0, size.Width, size.Height))
         ' After clipping to the viewport, anything under 4×4 pixels, such as a plain click, is
@@ -115,17 +115,17 @@ Public NotInheritable Class CameraWheelNavigation
                                        recenter As Boolean,
                                        minimumDistance As Double,
                                        maximumDistance As Double) As Boolean
-        If camera Is Nothing OrElse Not Double.IsFinite(factor) OrElse factor <= 0.0 OrElse
-           Not Double.IsFinite(size.Width) OrElse Not Double.IsFinite(size.Height) OrElse
+        If camera Is Nothing OrElse Not IsFinite(factor) OrElse factor <= 0.0 OrElse
+           Not IsFinite(size.Width) OrElse Not IsFinite(size.Height) OrElse
            size.Width <= 0.0 OrElse size.Height <= 0.0 OrElse
-           Not Double.IsFinite(cursor.X) OrElse Not Double.IsFinite(cursor.Y) Then Return False
+           Not IsFinite(cursor.X) OrElse Not IsFinite(cursor.Y) Then Return False
 
         Dim cameraDirection = camera.LookDirection
         Dim distance = cameraDirection.Length
-        If Not Double.IsFinite(distance) OrElse distance <= 0.0 OrElse Not Finite(camera.Position) Then Return False
+        If Not IsFinite(distance) OrElse distance <= 0.0 OrElse Not Finite(camera.Position) Then Return False
         Dim forward = cameraDirection / distance
         Dim rightDirection = Vector3D.CrossProduct(forward, camera.UpDirection)
-        If Not Double.IsFinite(rightDirection.Length) OrElse rightDirection.Length < 0.000000000001 Then Return False
+        If Not IsFinite(rightDirection.Length) OrElse rightDirection.Length < 0.000000000001 Then Return False
         rightDirection.Normalize()
         If camera.CreateLeftHandSystem Then rightDirection = -rightDirection
         Dim upDirection = If(camera.CreateLeftHandSystem,
@@ -137,11 +137,11 @@ Public NotInheritable Class CameraWheelNavigation
         Dim perspective = TryCast(camera, PerspectiveCamera)
         Dim orthographic = TryCast(camera, OrthographicCamera)
         If perspective IsNot Nothing Then
-            If Not Double.IsFinite(perspective.FieldOfView) OrElse perspective.FieldOfView <= 0.0 OrElse
+            If Not IsFinite(perspective.FieldOfView) OrElse perspective.FieldOfView <= 0.0 OrElse
                    perspective.FieldOfView >= 179.0 Then Return False
             verticalHalf = distance * Math.Tan(perspective.FieldOfView * Math.PI / 360.0)
         ElseIf orthographic IsNot Nothing Then
-            If Not Double.IsFinite(orthographic.Width) OrElse orthographic.Width <= 0.0 Then Return False
+            If Not IsFinite(orthographic.Width) OrElse orthographic.Width <= 0.0 Then Return False
             verticalHalf = orthographic.Width / (2.0 * aspect)
         Else
             Return False
@@ -149,13 +149,13 @@ Public NotInheritable Class CameraWheelNavigation
 
         ' An invalid minimum falls back to 0.001. A NaN maximum, or one below the minimum, means
         ' no upper limit.
-        Dim minimum = If(Double.IsFinite(minimumDistance) AndAlso minimumDistance > 0.0,
+        Dim minimum = If(IsFinite(minimumDistance) AndAlso minimumDistance > 0.0,
                          minimumDistance, 0.001)
         Dim maximum = If(Not Double.IsNaN(maximumDistance) AndAlso maximumDistance >= minimum,
                          maximumDistance, Double.PositiveInfinity)
         ' Clamps the resulting distance, then recovers the factor: distance 10, factor 0.05 and
         ' minimum 1 give a factor of 0.1.
-        factor = Math.Clamp(distance * factor, minimum, maximum) / distance
+        factor = Clamp(distance * factor, minimum, maximum) / distance
         ' This is the point under the cursor on the plane through the look point. Screen Y grows
         ' downward, so it is flipped.
         Dim target = camera.Position + cameraDirection +
@@ -164,14 +164,14 @@ Public NotInheritable Class CameraWheelNavigation
         Dim viewOffset = cameraDirection * factor
         Dim newPosition = If(recenter, target - viewOffset,
                              target + (camera.Position - target) * factor)
-        If Not Finite(newPosition) OrElse Not Double.IsFinite(viewOffset.LengthSquared) OrElse
+        If Not Finite(newPosition) OrElse Not IsFinite(viewOffset.LengthSquared) OrElse
            viewOffset.LengthSquared <= 0.0 Then Return False
 
         ' Moving an orthographic camera does not change its scale, so Width shrinks by the same
         ' factor.
         If orthographic IsNot Nothing Then
             Dim width = orthographic.Width * factor
-            If Not Double.IsFinite(width) OrElse width <= 0.0 Then Return False
+            If Not IsFinite(width) OrElse width <= 0.0 Then Return False
             orthographic.Width = width
         End If
         camera.Position = newPosition
@@ -182,7 +182,7 @@ Public NotInheritable Class CameraWheelNavigation
     End Function
 
     Private Shared Function Finite(point As Point3D) As Boolean
-        Return Double.IsFinite(point.X) AndAlso Double.IsFinite(point.Y) AndAlso Double.IsFinite(point.Z)
+        Return IsFinite(point.X) AndAlso IsFinite(point.Y) AndAlso IsFinite(point.Z)
     End Function
 #End Region
 End Class

@@ -315,7 +315,7 @@ Public Class CapaDialog
             Double.TryParse(_drawSize.Text, NumberStyles.Float, CultureInfo.InvariantCulture, size)
         ' IsFinite rejects "NaN" and "Infinity", which TryParse accepts. Valid sizes run from 1 to
         ' 100 inclusive.
-        If Not validSize OrElse Not Double.IsFinite(size) OrElse size < 1 OrElse size > 100 Then
+        If Not validSize OrElse Not IsFinite(size) OrElse size < 1 OrElse size > 100 Then
             If _exterior.IsChecked <> True Then
                 _status.Text = T("InvalidSize")
                 Return False

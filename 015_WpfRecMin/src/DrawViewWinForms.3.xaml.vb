@@ -264,7 +264,7 @@ Partial Public Class DrawViewWinForms
     Private Sub ApplySondeoCollarRadius(index As Integer, value As Double)
         If _proyecto Is Nothing OrElse index < 0 OrElse index >= _proyecto.Sondeos.Groups.Count Then Return
         ' Rejected values trigger a refresh so the editor shows the model value again.
-        If Not Double.IsFinite(value) OrElse value <= 0 Then RefreshProjectInterface() : Return
+        If Not IsFinite(value) OrElse value <= 0 Then RefreshProjectInterface() : Return
         ' The preference is saved for every accepted value, even when it equals the group's
         ' current radius.
         _sondeoAppearancePreferences.SaveCollarRadius(value)
@@ -284,7 +284,7 @@ Partial Public Class DrawViewWinForms
         If _proyecto Is Nothing OrElse index < 0 OrElse index >= _proyecto.Sondeos.Groups.Count Then Return
         ' Validation only applies when a radius is supplied. A toggle of the fixed flag passes
         ' Nothing.
-        If radius.HasValue AndAlso (Not Double.IsFinite(radius.Value) OrElse radius.Value <= 0) Then RefreshProjectInterface() : Return
+        If radius.HasValue AndAlso (Not IsFinite(radius.Value) OrElse radius.Value <= 0) Then RefreshProjectInterface() : Return
         Dim group = _proyecto.Sondeos.Groups(index)
         ' Display settings must exist before the right or left settings are read.
         group.EnsureAssayDisplaySettings()

@@ -163,8 +163,8 @@ Public Class EconomicBlockDialog
                 If memory IsNot Nothing Then
                     _generateMining.IsChecked = memory.Enabled
                     ' Stored mode indexes are clamped to the three entries in the lists.
-                    _miningXMode.SelectedIndex = Math.Clamp(memory.ModeX, 0, 2)
-                    _miningYMode.SelectedIndex = Math.Clamp(memory.ModeY, 0, 2)
+                    _miningXMode.SelectedIndex = Clamp(memory.ModeX, 0, 2)
+                    _miningYMode.SelectedIndex = Clamp(memory.ModeY, 0, 2)
                     _miningMinX.Text = memory.MinimumX
                     _miningMaxX.Text = memory.MaximumX
                     _miningMinY.Text = memory.MinimumY
@@ -263,7 +263,7 @@ Public Class EconomicBlockDialog
               End If
               ' NaN, infinities, zero and negative sizes are rejected, so every returned size is
               ' positive and finite.
-              If Not Double.IsFinite(value) OrElse value <= 0 Then Throw New ArgumentException("MiningInvalidSize")
+              If Not IsFinite(value) OrElse value <= 0 Then Throw New ArgumentException("MiningInvalidSize")
               Return value
           End Function
         Dim minimumX = size(_miningMinX), minimumY = size(_miningMinY)
@@ -623,7 +623,7 @@ Public Class EconomicBlockDialog
         Dim cutoff As Double, waste As Integer
         Dim minimumX As Integer, minimumY As Integer, minimumZ As Integer
         If Not Double.TryParse(_cutoff.Text, NumberStyles.Float, CultureInfo.CurrentCulture, cutoff) OrElse
-           Not Double.IsFinite(cutoff) OrElse Not Integer.TryParse(_waste.Text, waste) OrElse waste < 0 Then
+           Not IsFinite(cutoff) OrElse Not Integer.TryParse(_waste.Text, waste) OrElse waste < 0 Then
             Localize(_status, TextBlock.TextProperty, "EconomicBlocks", "InvalidParameters")
             Exit Sub
         End If

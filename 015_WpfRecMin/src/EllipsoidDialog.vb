@@ -72,7 +72,7 @@ Public Class EllipsoidDialog
             Dim processed = 0
             For Each entity In points.GetPointsOfGroup(group)
                 Dim p = entity.Position
-                If Not entity.Active OrElse Not Double.IsFinite(p.X) OrElse Not Double.IsFinite(p.Y) OrElse Not Double.IsFinite(p.Z) Then
+                If Not entity.Active OrElse Not IsFinite(p.X) OrElse Not IsFinite(p.Y) OrElse Not IsFinite(p.Z) Then
                     Continue For
                 End If
                 ' The counter only advances for active, finite points, so skipped entities don't
@@ -89,7 +89,7 @@ Public Class EllipsoidDialog
                 Dim value = PointDisplay.Value(entity, field)
                 Dim radius = PointDisplay.Size(groupDef, value)
                 ' Display radius is clamped to 3..24, and a non-finite size falls back to 3.
-                _referencePoints.Add((p, displayColor, If(Double.IsFinite(radius), Math.Clamp(radius, 3, 24), 3)))
+                _referencePoints.Add((p, displayColor, If(IsFinite(radius), Clamp(radius, 3, 24), 3)))
             Next
         Next
     End Sub
@@ -134,7 +134,7 @@ Public Class EllipsoidDialog
                     Dim zIncrement = If(TypeOf groups(i) Is TriangleGroup, CType(groups(i), TriangleGroup).ZIncrement, If(TypeOf groups(i) Is LineGroup, CType(groups(i), LineGroup).ZIncrement, If(TypeOf groups(i) Is SurfaceGroup, CType(groups(i), SurfaceGroup).ZIncrement, 0D)))
                     Dim min = New Point3D(box.Item1.X, box.Item1.Y, box.Item1.Z + zIncrement)
                     Dim max = New Point3D(box.Item2.X, box.Item2.Y, box.Item2.Z + zIncrement)
-                    If Not {min.X, min.Y, min.Z, max.X, max.Y, max.Z}.All(Function(value) Double.IsFinite(value)) Then Continue For
+                    If Not {min.X, min.Y, min.Z, max.X, max.Y, max.Z}.All(Function(value) IsFinite(value)) Then Continue For
                     If Not _hasPlacementBounds Then
                         _placementMin = min
                         _placementMax = max
@@ -157,7 +157,7 @@ Public Class EllipsoidDialog
     Private Sub AddReference(a As Point3D, b As Point3D, c As Point3D, color As Integer, Optional opacity As Byte = 60)
         ' Triangles with any non-finite corner are dropped without notice. Stored colours already
         ' include the opacity factor; with the default 60, an opaque colour gets alpha 60.
-        If {a.X, a.Y, a.Z, b.X, b.Y, b.Z, c.X, c.Y, c.Z}.All(Function(value) Double.IsFinite(value)) Then
+        If {a.X, a.Y, a.Z, b.X, b.Y, b.Z, c.X, c.Y, c.Z}.All(Function(value) IsFinite(value)) Then
             Dim col = System.Drawing.Color.FromArgb(SondeoIntervalColor.ToArgb(color))
             _reference.Add((a, b, c, System.Drawing.Color.FromArgb(CInt(CDbl(col.A) * CDbl(opacity) / 255.0), col.R, col.G, col.B).ToArgb()))
         End If
@@ -166,7 +166,7 @@ Public Class EllipsoidDialog
     Private Sub AddReferenceRod(a As Point3D, b As Point3D, color As Integer, Optional opacity As Byte = 60, Optional fixedWidth As Double = 0)
         Dim dx = b.X - a.X, dy = b.Y - a.Y, dz = b.Z - a.Z
         Dim segmentLength = Math.Sqrt(dx * dx + dy * dy + dz * dz)
-        If segmentLength < 0.0000001 OrElse Not Double.IsFinite(segmentLength) Then Return
+        If segmentLength < 0.0000001 OrElse Not IsFinite(segmentLength) Then Return
         Dim boundsLength = If(_hasPlacementBounds, Math.Max(_placementMax.X - _placementMin.X, Math.Max(_placementMax.Y - _placementMin.Y, _placementMax.Z - _placementMin.Z)), segmentLength)
         ' Width is at least 0.01 and at least 0.4% of the segment. Otherwise it is the smaller of
         ' 0.05% of the scene extent and 3% of the segment. For example, a 100 m segment in a 10000
@@ -259,9 +259,9 @@ Public Class EllipsoidDialog
     End Sub
 
     Private Sub AddReferenceTube(a As Point3D, b As Point3D, radius As Double, color As Integer, Optional half As Integer = 0)
-        If Not Double.IsFinite(radius) OrElse radius <= 0 Then Return
+        If Not IsFinite(radius) OrElse radius <= 0 Then Return
         Dim axis = New Vector3D(b.X - a.X, b.Y - a.Y, b.Z - a.Z)
-        If Not Double.IsFinite(axis.Length) OrElse axis.Length < 0.0000001 Then Return
+        If Not IsFinite(axis.Length) OrElse axis.Length < 0.0000001 Then Return
         axis.Normalize()
         ' The side frame is built against +Z, or +Y when the axis is nearly vertical, so the cross
         ' product never collapses.
@@ -336,7 +336,7 @@ Public Class EllipsoidDialog
                     If sondeo.Puntos3D.Count > 0 Then
                         Dim center = sondeo.Puntos3D(0)
                         ' A missing or non-positive collar radius falls back to 1.5.
-                        Dim radius = If(Double.IsFinite(group.CollarRadius) AndAlso group.CollarRadius > 0, group.CollarRadius, 1.5)
+                        Dim radius = If(IsFinite(group.CollarRadius) AndAlso group.CollarRadius > 0, group.CollarRadius, 1.5)
                         ' Four horizontal points plus an apex above and below form the collar
                         ' marker.
                         Dim collar = {New Point3D(center.X + radius, center.Y, center.Z), New Point3D(center.X, center.Y + radius, center.Z), New Point3D(center.X - radius, center.Y, center.Z), New Point3D(center.X, center.Y - radius, center.Z)}
@@ -355,7 +355,7 @@ Public Class EllipsoidDialog
 
                 ' The lithology tube radius is half the lithology width, or 2.5 when the width is
                 ' unusable.
-                Dim assayRadiusFactor = If(Double.IsFinite(group.LithologyWidth) AndAlso group.LithologyWidth > 0, group.LithologyWidth / 2, 2.5)
+                Dim assayRadiusFactor = If(IsFinite(group.LithologyWidth) AndAlso group.LithologyWidth > 0, group.LithologyWidth / 2, 2.5)
                 If group.DrawLithology Then
                     For Each interval In datum.LithologyIntervals()
                         AddReferenceTube(interval.PuntoInicio, interval.PuntoFin, assayRadiusFactor, SondeoZoneDisplay.DisplayColor(SondeoIntervalColor.ToArgb(interval.ColorArgb), interval), 0)
@@ -370,7 +370,7 @@ Public Class EllipsoidDialog
                             Dim value As Double
                             ' Assay values are parsed in the invariant culture. Null, DBNull,
                             ' unparsable or non-finite values draw nothing.
-                            If assay?.Value Is Nothing OrElse Convert.IsDBNull(assay.Value) OrElse Not Double.TryParse(Convert.ToString(assay.Value, CultureInfo.InvariantCulture), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, value) OrElse Not Double.IsFinite(value) Then Continue For
+                            If assay?.Value Is Nothing OrElse Convert.IsDBNull(assay.Value) OrElse Not Double.TryParse(Convert.ToString(assay.Value, CultureInfo.InvariantCulture), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, value) OrElse Not IsFinite(value) Then Continue For
                             Dim width = assayDisplays(fieldIndex).CalculateDisplayWidth(value)
                             Dim assayColor = SondeoAssayColorResolver.ResolveColor(assay.Value, legends(fieldIndex), assay.ColorArgb)
                             AddReferenceTube(interval.PuntoInicio, interval.PuntoFin, width, SondeoZoneDisplay.DisplayColor(assayColor, interval), If(canPair, If(fieldIndex = 0, 1, -1), 0))
@@ -460,9 +460,9 @@ Public Class EllipsoidDialog
             Dim group = _project.Rasters.Groups(image.GroupIndex)
             If Not image.Visible OrElse Not IsReference(group) OrElse image.Opacity <= 0 OrElse group.Opacity <= 0 Then Continue For
             Dim points = image.GetWorldCorners()
-            If points.All(Function(point) Double.IsFinite(point.X) AndAlso Double.IsFinite(point.Y) AndAlso Double.IsFinite(point.Z)) Then
+            If points.All(Function(point) IsFinite(point.X) AndAlso IsFinite(point.Y) AndAlso IsFinite(point.Z)) Then
                 ' Raster opacity is capped at 0.24. For example, image 1.0 × group 0.5 gives 0.12.
-                _referenceRasters.Add((points, image.FilePath, Math.Clamp(image.Opacity * group.Opacity * 0.24, 0.0, 0.24)))
+                _referenceRasters.Add((points, image.FilePath, Clamp(image.Opacity * group.Opacity * 0.24, 0.0, 0.24)))
                 ' The quad is also added as plain reference triangles, so FitScene includes its
                 ' extent and a faint tint remains even if the file cannot be loaded.
                 AddReference(points(0), points(1), points(2), group.ColorArgb)
@@ -570,7 +570,7 @@ Public Class EllipsoidDialog
                                 If direction.LengthSquared < 0.001 Then Continue For
                                 ' The click point is projected onto each ring segment and clamped
                                 ' to its ends.
-                                Dim p = a + Math.Clamp(Vector.Multiply(_start - a, direction) / direction.LengthSquared, 0, 1) * direction
+                                Dim p = a + Clamp(Vector.Multiply(_start - a, direction) / direction.LengthSquared, 0, 1) * direction
                                 Dim distance = (_start - p).LengthSquared
                                 If distance < bestDistance Then bestDistance = distance : _dragAxis = axis
                             Next
@@ -624,7 +624,7 @@ Public Class EllipsoidDialog
             Dim value As Double
             ' Any unparsable or non-finite box makes the whole definition Nothing. This disables
             ' Apply and blocks drawing and dragging.
-            If Not Double.TryParse(item.Value.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Not Double.IsFinite(value) Then Return Nothing
+            If Not Double.TryParse(item.Value.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Not IsFinite(value) Then Return Nothing
             ' Input keys must match EllipsoidDefinition property names exactly. Otherwise
             ' GetProperty returns Nothing and SetValue throws.
             GetType(EllipsoidDefinition).GetProperty(item.Key).SetValue(d, value)
@@ -809,7 +809,7 @@ Public Class EllipsoidDialog
             ' Resize multiplies the picked radius by current distance over start distance from the
             ' projected center, clamped to 0.001..1000. For example, a grab 50 px from the center
             ' dragged out to 75 px gives ×1.5.
-            GetType(EllipsoidDefinition).GetProperty(radius).SetValue(d, CDbl(GetType(EllipsoidDefinition).GetProperty(radius).GetValue(d)) * Math.Clamp((mouse - projected.Value).Length / startDistance, 0.001, 1000))
+            GetType(EllipsoidDefinition).GetProperty(radius).SetValue(d, CDbl(GetType(EllipsoidDefinition).GetProperty(radius).GetValue(d)) * Clamp((mouse - projected.Value).Length / startDistance, 0.001, 1000))
         Else
             Dim axes = d.Axes(), axis = New Vector3D(axes(_dragAxis).X, axes(_dragAxis).Y, axes(_dragAxis).Z)
             Dim startVector = PlaneVector(_start, center, axis), endVector = PlaneVector(mouse, center, axis)
@@ -822,7 +822,7 @@ Public Class EllipsoidDialog
             ' The rotated first axis is turned back into angles. Dip is −asin(z) and azimuth is
             ' atan2(x, y), measured clockwise from +Y. For example, axis (1,0,0) gives azimuth 90
             ' and dip 0.
-            Dim dip = -Math.Asin(Math.Clamp(newAxis0.Z, -1, 1)), azimuth = Math.Atan2(newAxis0.X, newAxis0.Y)
+            Dim dip = -Math.Asin(Clamp(newAxis0.Z, -1, 1)), azimuth = Math.Atan2(newAxis0.X, newAxis0.Y)
             ' With the first axis vertical, azimuth is undefined, so the previous azimuth is kept
             ' and roll takes up the rotation.
             If Math.Abs(Math.Cos(dip)) < 0.00000001 Then azimuth = d.Azimuth * Math.PI / 180

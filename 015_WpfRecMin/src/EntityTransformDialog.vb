@@ -149,7 +149,7 @@ Public NotInheritable Class EntityTransformDialog : Inherits ParameterWindow
         For Each pair In _inputs
             ' Parsing uses the current culture. NaN and infinities are rejected along with
             ' unparsable text. The message is a localization key resolved by Message.
-            Dim value As Double : If Not Double.TryParse(pair.Value.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Not Double.IsFinite(value) Then Throw New ArgumentException("InvalidParameters")
+            Dim value As Double : If Not Double.TryParse(pair.Value.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Not IsFinite(value) Then Throw New ArgumentException("InvalidParameters")
             values(pair.Key) = value
         Next
         Dim result = New EntityTransformParameters With {.OldX = values("OldX"), .OldY = values("OldY"), .OldZ = values("OldZ"), .NewX = values("NewX"), .NewY = values("NewY"), .NewZ = values("NewZ"), .TurnZ = values("TurnZ"), .TurnNorth = values("TurnNorth"), .TurnEast = values("TurnEast"), .Factor = values("Factor")}

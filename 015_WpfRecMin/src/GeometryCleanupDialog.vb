@@ -232,8 +232,8 @@ Public Class GeometryCleanupDialog
         Dim distance As Double, angleDegrees As Double
         ' Values are parsed in the current culture, as the presets are written. Distance must be
         ' finite and ≥ 0. The angle must be between 0 and 15 degrees.
-        If Not Double.TryParse(_distance.Text, NumberStyles.Float, CultureInfo.CurrentCulture, distance) OrElse Not Double.IsFinite(distance) OrElse distance < 0 OrElse
-           Not Double.TryParse(_angle.Text, NumberStyles.Float, CultureInfo.CurrentCulture, angleDegrees) OrElse Not Double.IsFinite(angleDegrees) OrElse angleDegrees < 0 OrElse angleDegrees > 15 Then
+        If Not Double.TryParse(_distance.Text, NumberStyles.Float, CultureInfo.CurrentCulture, distance) OrElse Not IsFinite(distance) OrElse distance < 0 OrElse
+           Not Double.TryParse(_angle.Text, NumberStyles.Float, CultureInfo.CurrentCulture, angleDegrees) OrElse Not IsFinite(angleDegrees) OrElse angleDegrees < 0 OrElse angleDegrees > 15 Then
             Localize(_status, TextBlock.TextProperty, "GeometryCleanup", "InvalidParameters") : Return
         End If
         Dim apply = Not Object.ReferenceEquals(sender, _analyze)

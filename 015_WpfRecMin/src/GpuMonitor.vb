@@ -161,7 +161,7 @@ Public NotInheritable Class GpuMonitorSampler
                 ' Entries without a parsable pid are ignored.
                 If Not pidMatch.Success OrElse Not Integer.TryParse(pidMatch.Groups(1).Value, pid) Then Continue For
                 If Not processes.ContainsKey(pid) Then
-                    processes.Add(pid, New GpuProcessReading With {.Pid = pid, .Name = ProcessName(pid), .IsCurrent = pid = Environment.ProcessId})
+                    processes.Add(pid, New GpuProcessReading With {.Pid = pid, .Name = ProcessName(pid), .IsCurrent = pid = Process.GetCurrentProcess().Id})
                 End If
                 Dim processReading = processes(pid)
                 If metric = "ProcessDedicated" Then
@@ -185,10 +185,10 @@ Public NotInheritable Class GpuMonitorSampler
         If adapter.Engines.Count > 0 Then
             ' Utilization is the busiest engine, not a sum. Clamping matters because summed values
             ' can pass 100, e.g. 60 plus 60 gives 100.
-            adapter.Utilization = Math.Clamp(adapter.Engines.Values.Max(), 0R, 100R)
+            adapter.Utilization = Clamp(adapter.Engines.Values.Max(), 0R, 100R)
         End If
         For Each processEngine In engines
-            processes(processEngine.Key).Utilization = Math.Clamp(processEngine.Value.Values.Max(), 0R, 100R)
+            processes(processEngine.Key).Utilization = Clamp(processEngine.Value.Values.Max(), 0R, 100R)
         Next
         ' Missing values sort as 0, so the largest dedicated memory comes first, then the highest
         ' utilization.

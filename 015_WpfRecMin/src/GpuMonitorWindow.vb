@@ -186,7 +186,7 @@ Public Class GpuMonitorWindow
         _usage.Value = adapter.Utilization.GetValueOrDefault()
         _memory.IsEnabled = adapter.DedicatedUsed IsNot Nothing AndAlso adapter.DedicatedTotal > 0
         ' For example, 6 GiB used of 8 GiB gives 75. The result is clamped to 0–100.
-        _memory.Value = If(_memory.IsEnabled, Math.Clamp(adapter.DedicatedUsed.GetValueOrDefault() / Math.Max(1, adapter.DedicatedTotal) * 100, 0, 100), 0)
+        _memory.Value = If(_memory.IsEnabled, Clamp(adapter.DedicatedUsed.GetValueOrDefault() / Math.Max(1, adapter.DedicatedTotal) * 100, 0, 100), 0)
         ' Pressure means load of at least 90 %, dedicated memory of at least 90 %, or process
         ' usage of at least 90 % of a nonzero budget.
         If (adapter.Utilization.GetValueOrDefault() >= 90 OrElse _memory.Value >= 90 OrElse (adapter.ProcessBudget.GetValueOrDefault() > 0 AndAlso adapter.ProcessUsage.GetValueOrDefault() >= adapter.ProcessBudget.Value * 0.9)) Then _status.Text &= " · " & T("Pressure")

@@ -146,7 +146,7 @@ Friend NotInheritable Class GpuPerformanceCounters
                     Dim item = Marshal.PtrToStructure(Of CounterItem)(IntPtr.Add(buffer, i * itemSize))
                     ' Statuses 0 and 1 are accepted. A higher status or a NaN or infinite value
                     ' drops the instance, and the last such status is kept for the message.
-                    If item.Value.Status > 1 OrElse Not Double.IsFinite(item.Value.Number) Then
+                    If item.Value.Status > 1 OrElse Not IsFinite(item.Value.Number) Then
                         issue = item.Value.Status
                         Continue For
                     End If

@@ -100,7 +100,7 @@ Public Class GradeTonnageChart
         Dim gradeMinimum = grade.Minimum
         Dim gradeMaximum = grade.Maximum
         ' Out-of-range palette numbers fall back to the nearest of the four palettes.
-        Dim paletteIndex = Math.Clamp(_palette, 0, 3)
+        Dim paletteIndex = Clamp(_palette, 0, 3)
         Dim palettes = New Color()() {
             New Color() {Color.FromRgb(37, 99, 190), Color.FromRgb(221, 111, 20)},
             New Color() {Color.FromRgb(0, 135, 150), Color.FromRgb(199, 65, 100)},
@@ -294,8 +294,8 @@ Public Class GradeTonnageChart
         Dim text As New FormattedText(value, CultureInfo.CurrentCulture, FlowDirection.LeftToRight,
             New Typeface("Segoe UI Semibold"), 11, brush, VisualTreeHelper.GetDpi(Me).PixelsPerDip)
         Dim labelRect As New Rect(
-            Math.Clamp(point.X - text.Width / 2.0 - 3.0, plot.Left, Math.Max(plot.Left, plot.Right - text.Width - 6.0)),
-            Math.Clamp(point.Y + If(below, 7.0, -text.Height - 9.0), plot.Top + 2.0, Math.Max(plot.Top + 2.0, plot.Bottom - text.Height - 6.0)),
+            Clamp(point.X - text.Width / 2.0 - 3.0, plot.Left, Math.Max(plot.Left, plot.Right - text.Width - 6.0)),
+            Clamp(point.Y + If(below, 7.0, -text.Height - 9.0), plot.Top + 2.0, Math.Max(plot.Top + 2.0, plot.Bottom - text.Height - 6.0)),
             text.Width + 6.0, text.Height + 4.0)
         ' Labels are placed first come, first served; an overlapping label is dropped, not moved,
         ' so each point's tonnage label wins over its grade label.
@@ -325,7 +325,7 @@ Public Class GradeTonnageChart
             Return
         End If
         Dim plot = PlotRect()
-        Dim fraction = Math.Clamp((e.GetPosition(Me).X - plot.Left) / plot.Width, 0,
+        Dim fraction = Clamp((e.GetPosition(Me).X - plot.Left) / plot.Width, 0,
                                   1)
         Dim minCutoff = _result.Points(0).Cutoff
         Dim maxCutoff = _result.Points(_result.Points.Count - 1).Cutoff

@@ -322,7 +322,7 @@ Public Class GradeTonnageDialog
         ' accepted where the decimal separator is a comma. NaN and infinities are rejected.
         Return (Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, value) OrElse
                 Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value)) AndAlso
-               Double.IsFinite(value)
+               IsFinite(value)
     End Function
 
     Private Shared Function ErrorText(ex As Exception) As String
@@ -452,7 +452,7 @@ Public Class GradeTonnageDialog
             If resetRange Then
                 ' The check is made after scaling because a finite value times 100 can still
                 ' overflow to infinity.
-                If Not Double.IsFinite(_curve.Minimum * scale) OrElse Not Double.IsFinite(_curve.Maximum * scale) Then _
+                If Not IsFinite(_curve.Minimum * scale) OrElse Not IsFinite(_curve.Maximum * scale) Then _
                     Throw New ArgumentException("InvalidParameters")
                 ' Floor and ceiling to two decimals keep the whole grade range inside the cutoffs.
                 ' For example, a minimum of 0.1234 becomes 0.12, and a maximum of 0.005671 shown

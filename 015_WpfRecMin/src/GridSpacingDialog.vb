@@ -71,7 +71,7 @@ Public Class GridSpacingDialog
             Dim [fixed] As CheckBox = Me._fixed(i)
             ' A step that is NaN, infinite, zero or negative is shown as 25, e.g. a step of 0
             ' appears as "25". The value is formatted in the current culture.
-            value.Text = (If(Double.IsFinite(axes(i).Step) AndAlso axes(i).Step > 0, axes(i).Step, 25.0)).ToString("G", CultureInfo.CurrentCulture)
+            value.Text = (If(IsFinite(axes(i).Step) AndAlso axes(i).Step > 0, axes(i).Step, 25.0)).ToString("G", CultureInfo.CurrentCulture)
             value.Margin = New Thickness(0, 4, 10, 4)
             value.MinHeight = 26
             value.HorizontalContentAlignment = HorizontalAlignment.Right
@@ -165,7 +165,7 @@ Public Class GridSpacingDialog
         Dim styles As NumberStyles = NumberStyles.Float
         If (Not Double.TryParse(text, styles, CultureInfo.CurrentCulture, value) AndAlso
             Not Double.TryParse(text, styles, CultureInfo.InvariantCulture, value)) OrElse
-           Not Double.IsFinite(value) Then
+           Not IsFinite(value) Then
             Return False
         End If
         Return value > 0

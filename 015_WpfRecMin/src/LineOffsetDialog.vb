@@ -216,7 +216,7 @@ Public Class LineOffsetDialog
         ' Comma and dot are both accepted as the decimal separator, so "2,5" and "2.5" both read
         ' as 2.5. Zero, negative, NaN and infinite values are rejected.
         Return Double.TryParse(_distance.Text.Trim.Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso
-               Double.IsFinite(value) AndAlso value > 0
+               IsFinite(value) AndAlso value > 0
     End Function
 
     ''' <summary>

@@ -325,7 +325,7 @@ Partial Public Class LithologyModelDialog
         ' rejected.
         _invalidLinkRange = Not Double.TryParse(_linkRange.Text,
             NumberStyles.Float, CultureInfo.CurrentCulture, range) OrElse
-            Not Double.IsFinite(range) OrElse range <= 0
+            Not IsFinite(range) OrElse range <= 0
         If Not _invalidLinkRange Then
             Try
                 Dim link = _intervalLinks(selected).WithLocalRange(range)

@@ -60,7 +60,7 @@ Partial Public Class LithologyModelDialog
             If _cancellation IsNot Nothing Then Return True
             ' Each 120-unit wheel notch scales the range by 1.1: delta 240 gives ×1.21, and delta
             ' -120 gives ÷1.1. Clamping to ±40 notches caps one event at about ×45.
-            Dim range = EffectiveLinkRange(_intervalLinks(selected)) * Math.Exp(Math.Clamp(delta / 120.0, -40.0, 40.0) * Math.Log(1.1))
+            Dim range = EffectiveLinkRange(_intervalLinks(selected)) * Math.Exp(Clamp(delta / 120.0, -40.0, 40.0) * Math.Log(1.1))
             ' FromLink runs on the updated link before it replaces the old one, so a range it
             ' rejects throws here and leaves the list unchanged.
             Dim updated = _intervalLinks(selected).WithLocalRange(range) : ImplicitLocalEllipsoids.FromLink(updated, modelParameters, "") : _linksEdited = True : _intervalLinks(selected) = updated : RefreshImplicitLinks(selected) : ParametersChanged()
@@ -88,7 +88,7 @@ Partial Public Class LithologyModelDialog
             If length < 0.000001 Then Continue For
             ' The fraction is clamped to 2–98 % so a link point never sits exactly on an
             ' interval's contact.
-            Dim fraction = Math.Clamp(Vector.Multiply(mouse - a.Value, direction) / length, 0.02, 0.98), distance = (mouse - (a.Value + fraction * direction)).LengthSquared
+            Dim fraction = Clamp(Vector.Multiply(mouse - a.Value, direction) / length, 0.02, 0.98), distance = (mouse - (a.Value + fraction * direction)).LengthSquared
             Dim depth = Vector3D.DotProduct(ToScene(ImplicitIntervalLinks.At(segment.A, segment.B, fraction)) - _camera.Position, _camera.LookDirection)
             ' A candidate must be closer on screen by more than 0.01 px². Near-ties go to the one
             ' nearer the camera along the look direction.

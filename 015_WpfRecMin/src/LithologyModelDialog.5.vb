@@ -233,7 +233,7 @@ Partial Public Class LithologyModelDialog
         ' 1000 moves 1.0 with no modifier, 10 with Shift and 0.1 with Ctrl.
         Dim ratio = If((modifiers And ModifierKeys.Control) <> 0, 0.0001,
                        If((modifiers And ModifierKeys.Shift) <> 0, 0.01, 0.001))
-        _position.Value = Math.Clamp(_position.Value + delta / 120.0 * ratio *
+        _position.Value = Clamp(_position.Value + delta / 120.0 * ratio *
                                      (_position.Maximum - _position.Minimum),
                                      _position.Minimum, _position.Maximum)
         Return True
@@ -255,7 +255,7 @@ Partial Public Class LithologyModelDialog
                 If segment.LengthSquared < 0.000001 Then Continue For
                 ' The mouse is projected onto the screen segment and clamped to its ends. The same
                 ' factor then interpolates the 3D position along the ring.
-                Dim factor = Math.Clamp(Vector.Multiply(mouse - first.Screen, segment) /
+                Dim factor = Clamp(Vector.Multiply(mouse - first.Screen, segment) /
                                         segment.LengthSquared, 0.0, 1.0)
                 Dim distance = (mouse - (first.Screen + factor * segment)).LengthSquared
                 If distance < best Then

@@ -372,7 +372,7 @@ Partial Public Class LithologyModelDialog
                     Globalization.CultureInfo.CurrentCulture,
                     value
                 ) AndAlso
-                    Double.IsFinite(value) AndAlso
+                    IsFinite(value) AndAlso
                     value > 0
                 ' Property names are resolved by reflection and must match
                 ' LithologyModelParameters exactly.

@@ -283,7 +283,7 @@ Partial Public Class LithologyModelDialog
         _settings.Children.Add(autoBoundsButton)
         ' A stored regularization is taken only if finite and within 1e-9 to 0.1. Anything else
         ' leaves the default 0.00001 in place.
-        If _implicitMode AndAlso Double.IsFinite(defaults.RbfRegularization) AndAlso
+        If _implicitMode AndAlso IsFinite(defaults.RbfRegularization) AndAlso
            defaults.RbfRegularization >= 0.000000001R AndAlso defaults.RbfRegularization <= 0.1R Then
             _regularization.Text = defaults.RbfRegularization.ToString("G", CultureInfo.CurrentCulture)
         End If

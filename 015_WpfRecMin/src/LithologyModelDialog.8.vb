@@ -199,7 +199,7 @@ Partial Public Class LithologyModelDialog
             Dim minimum = values.Min(), maximum = values.Max()
             Dim defaultSize = If(axis = "X", _project.Bloques.DefaultSizeX, If(axis = "Y", _project.Bloques.DefaultSizeY, _project.Bloques.DefaultSizeZ))
             ' A block size that is not a positive finite number falls back to 10.
-            If Not Double.IsFinite(defaultSize) OrElse defaultSize <= 0 Then
+            If Not IsFinite(defaultSize) OrElse defaultSize <= 0 Then
                 defaultSize = 10
             End If
             ' The padding is 10% of the span, but never less than one block. For example, X

@@ -37,7 +37,7 @@ Partial Public Class LithologyModelDialog
                     ' still becomes 2.7 when the current culture uses a dot.
                     parsed = Double.TryParse(item.Value.Text.Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value)
                 End If
-                If Not parsed OrElse Not Double.IsFinite(value) Then
+                If Not parsed OrElse Not IsFinite(value) Then
                     Throw New ArgumentException(If(item.Key = "AverageDensity", "InvalidDensity", "InvalidParameters"))
                 End If
                 ' Every key in _inputs must be the exact name of a property of

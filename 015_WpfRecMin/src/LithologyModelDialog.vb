@@ -99,7 +99,7 @@ Partial Public Class LithologyModelDialog
     Private Function ReadAdvancedSpacing() As Double
         Dim r As Double
         If Not Double.TryParse(_advancedSpacing.Text, NumberStyles.Float, CultureInfo.CurrentCulture, r) OrElse
-           Not Double.IsFinite(r) OrElse r < 0 Then
+           Not IsFinite(r) OrElse r < 0 Then
             Throw New ArgumentException("InvalidParameters")
         End If
         Return r
@@ -111,7 +111,7 @@ Partial Public Class LithologyModelDialog
     Private Function ReadAdvancedContactTolerance() As Double
         Dim r As Double
         If Not Double.TryParse(_advancedContactTolerance.Text, NumberStyles.Float, CultureInfo.CurrentCulture, r) OrElse
-           Not Double.IsFinite(r) OrElse r < 0 Then
+           Not IsFinite(r) OrElse r < 0 Then
             Throw New ArgumentException("InvalidParameters")
         End If
         Return r
@@ -247,7 +247,7 @@ Partial Public Class LithologyModelDialog
     Private Shared Function ReadControlNumber(text As String) As Double
         Dim r As Double
         If Not Double.TryParse(text, NumberStyles.Float, CultureInfo.CurrentCulture, r) OrElse
-           Not Double.IsFinite(r) Then
+           Not IsFinite(r) Then
             Throw New ArgumentException("InvalidImplicitControl")
         End If
         Return r

@@ -116,7 +116,7 @@ Public NotInheritable Class LithologyModelPreferences
             Dim [end] = link.End
             Dim values = New Double() {start.X, start.Y, start.Z, [end].X, [end].Y, [end].Z}
             ' Rejects NaN or infinite endpoints; one such coordinate drops the whole link.
-            Return values.All(Function(value) Double.IsFinite(value))
+            Return values.All(Function(value) IsFinite(value))
         Catch e As ArgumentException
             Return False
         End Try

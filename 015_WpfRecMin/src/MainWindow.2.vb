@@ -480,11 +480,10 @@ Partial Public Class MainWindow
             Return
         End If
         Dim title = LocalizationService.T("ShapeExport", "Title")
-        Dim folderDialog As New OpenFolderDialog() With {
-            .Title = LocalizationService.T("ShapeExport", "Folder"),
-            .Multiselect = False
+        Dim folderDialog As New System.Windows.Forms.FolderBrowserDialog() With {
+            .Description = LocalizationService.T("ShapeExport", "Folder")
         }
-        If Not folderDialog.ShowDialog(Me) Then Return
+        If folderDialog.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Return
         Dim projectName = If(String.IsNullOrWhiteSpace(proyecto.Nombre), "RecMin", proyecto.Nombre)
         For Each invalid In IO.Path.GetInvalidFileNameChars()
             projectName = projectName.Replace(invalid, "_"c)
@@ -494,7 +493,7 @@ Partial Public Class MainWindow
         projectName = projectName.Trim().TrimEnd("."c)
         If projectName.Length > 80 Then projectName = projectName.Substring(0, 80)
         If projectName.Length = 0 Then projectName = "RecMin"
-        Dim baseOutputRoot = IO.Path.Combine(folderDialog.FolderName, projectName & "_SHP")
+        Dim baseOutputRoot = IO.Path.Combine(folderDialog.SelectedPath, projectName & "_SHP")
         Dim outputRoot = baseOutputRoot
         Dim suffix = 2
         ' This picks the first free name in the order base, base_2, base_3 and so on. Both folders

@@ -173,7 +173,7 @@ Partial Public Class MainWindow
                                 "InitialGpuWarning",
                                 GpuRenderingSelection.Current.Name,
                                 GpuRenderingSelection.Preferred.Name,
-                                Environment.ProcessPath),
+                                Process.GetCurrentProcess().MainModule.FileName),
                             GpuMonitorWindow.T("Title"),
                             MessageBoxButton.OK,
                             MessageBoxImage.Warning)

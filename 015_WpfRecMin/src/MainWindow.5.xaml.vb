@@ -392,7 +392,7 @@ Partial Public Class MainWindow
         End If
         If position.Speed.HasValue Then
             ' A non-finite speed is left out rather than printed.
-            If Double.IsFinite(position.Speed.Value) Then
+            If IsFinite(position.Speed.Value) Then
                 lines.Add(MinetrackText("Speed", position.Speed.Value))
             End If
         End If
@@ -425,7 +425,7 @@ Partial Public Class MainWindow
 
     Private Shared Function MinetrackNumber(value As Double?) As String
         ' Missing values, NaN and infinities all print as a dash.
-        If Not value.HasValue OrElse Not Double.IsFinite(value.Value) Then
+        If Not value.HasValue OrElse Not IsFinite(value.Value) Then
             Return "—"
         End If
         Return value.Value.ToString("G", CultureInfo.CurrentCulture)

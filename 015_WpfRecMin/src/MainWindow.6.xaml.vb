@@ -33,7 +33,7 @@ Partial Public Class MainWindow
         menu.Items.Clear()
 
         ' A stored size inside 16..96 that is not in the list, such as 16, leaves no item checked.
-        Dim current = Math.Clamp(My.Settings.LiveMachineSymbolSize, 16, 96)
+        Dim current = Clamp(My.Settings.LiveMachineSymbolSize, 16, 96)
         For Each size As Integer In New Integer() {20, 28, 40, 56, 72, 96}
             Dim item As New MenuItem()
             ' The header shows the size relative to 40, which reads as 100 %. Integer division

@@ -514,7 +514,7 @@ Partial Public Class MainWindow
 
     Public Sub InitGdal()
         ' Runtime paths are set before the drivers are registered.
-        GisRuntimePaths.Configure(AppContext.BaseDirectory)
+        GisRuntimePaths.Configure(System.AppContext.BaseDirectory)
         Gdal.AllRegister()
         Ogr.RegisterAll()
     End Sub

@@ -134,7 +134,7 @@ Public Class SurfaceBoundaryDialog
     Private Function ReadMaximum(ByRef value As Double) As Boolean
         ' A comma is read as a decimal point, so "2,5" gives 2.5. Group separators are not
         ' accepted: "1,234.5" fails. Zero, negative and infinite values are rejected.
-        Return Double.TryParse(_maximum.Text.Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso Double.IsFinite(value) AndAlso value > 0
+        Return Double.TryParse(_maximum.Text.Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso IsFinite(value) AndAlso value > 0
     End Function
 
     Private Sub UpdateButtons()

@@ -272,9 +272,9 @@ Partial Public Class MeshRemeshingDialog
         ' Length must be above 0, while deviation and volume may be 0. The angle must be in (0,
         ' 180] only when features are preserved.
         _start.IsEnabled = Not working AndAlso _source.SelectedItem IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(_name.Text) AndAlso
-                           Double.IsFinite(Number(_length)) AndAlso Number(_length) > 0 AndAlso
-                           Double.IsFinite(Number(_deviation)) AndAlso Number(_deviation) >= 0 AndAlso
-                           Double.IsFinite(Number(_volume)) AndAlso Number(_volume) >= 0 AndAlso (
+                           IsFinite(Number(_length)) AndAlso Number(_length) > 0 AndAlso
+                           IsFinite(Number(_deviation)) AndAlso Number(_deviation) >= 0 AndAlso
+                           IsFinite(Number(_volume)) AndAlso Number(_volume) >= 0 AndAlso (
                                _features.IsChecked <> True OrElse (Number(_angle) > 0 AndAlso Number(_angle) <= 180))
         _close.Content = T(If(working, "Cancel", "Close"))
         _progress.Visibility = If(working, Visibility.Visible, Visibility.Collapsed)

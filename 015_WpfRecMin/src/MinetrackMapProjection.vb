@@ -49,7 +49,7 @@ Public NotInheritable Class MinetrackMapProjection
         _transform.TransformPoint(xyz, position.Longitude, position.Latitude,
             position.Altitude.GetValueOrDefault())
         ' Infinite or NaN results are rejected so they never reach model geometry.
-        If xyz.Any(Function(value) Not Double.IsFinite(value)) Then Throw New ArgumentException("Coordinates")
+        If xyz.Any(Function(value) Not IsFinite(value)) Then Throw New ArgumentException("Coordinates")
         Return New Point3D(xyz(0), xyz(1), xyz(2))
     End Function
 
@@ -94,7 +94,7 @@ Public NotInheritable Class MinetrackMapProjection
         If first.Latitude < -80.0R OrElse first.Latitude > 84.0R Then Return 4326
         ' Example: longitude -3.7 gives floor(176.3 / 6) + 1 = 30. The clamp keeps longitude
         ' 180, which would give 61, in zone 60.
-        Return UtmEpsg(Math.Clamp(CInt(Math.Floor((first.Longitude + 180.0R) / 6.0R)) + 1, 1, 60),
+        Return UtmEpsg(Clamp(CInt(Math.Floor((first.Longitude + 180.0R) / 6.0R)) + 1, 1, 60),
             first.Latitude < 0)
     End Function
 

@@ -38,7 +38,7 @@ Public NotInheritable Class ModelPreviewNavigation
         yaw -= dx * sensitivity
         ' Pitch stays below ±π/2 (about 1.571). That keeps LookDirection from becoming parallel to
         ' the fixed Z up vector.
-        pitch = Math.Clamp(pitch + dy * sensitivity, -1.5, 1.5)
+        pitch = Clamp(pitch + dy * sensitivity, -1.5, 1.5)
     End Sub
 
     ' Proyecta un punto del modelo a coordenadas de pantalla de la vista.
@@ -112,7 +112,7 @@ Public NotInheritable Class ModelPreviewNavigation
         VisualTreeHelper.HitTest(viewport, Nothing, handler, New PointHitTestParameters(mouse))
         ' One notch (delta 120) gives exp(-0.1) ≈ 0.905, about 9.5% closer. The exponent is
         ' clamped to ±4 and the distance to [0.0001, 100].
-        Dim next_distance = Math.Clamp(distance * Math.Exp(-Math.Clamp(delta / 1200.0, -4.0, 4.0)), 0.0001, 100.0)
+        Dim next_distance = Clamp(distance * Math.Exp(-Clamp(delta / 1200.0, -4.0, 4.0)), 0.0001, 100.0)
         Dim ratio = next_distance / distance
         ' The target moves toward the anchor by the same ratio, so the anchored point stays under
         ' the cursor. Callers must call UpdateCamera afterward.

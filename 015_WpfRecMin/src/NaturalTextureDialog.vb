@@ -170,7 +170,7 @@ Partial Public Class NaturalTextureDialog
     Public Shared Function TryScale(text As String, ByRef value As Double) As Boolean
         ' Parsing uses the current locale. Non-finite values are rejected, along with values
         ' outside [0.01, 1e9].
-        Return Double.TryParse(text, NumberStyles.Float, CultureInfo.CurrentCulture, value) AndAlso Double.IsFinite(value) AndAlso value >= 0.01 AndAlso value <= 1000000000.0
+        Return Double.TryParse(text, NumberStyles.Float, CultureInfo.CurrentCulture, value) AndAlso IsFinite(value) AndAlso value >= 0.01 AndAlso value <= 1000000000.0
     End Function
 
     ' Dibuja el relleno repetido segun la escala, angulo e intensidad actuales.

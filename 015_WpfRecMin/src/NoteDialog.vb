@@ -328,7 +328,7 @@ Public Class NoteDialog 'Add Note dialog
             End If
             ' Parse already rejects non-finite input, so this catches an original NaN or
             ' infinite position whose text was left untouched.
-            If Not Double.IsFinite(c(i)) Then
+            If Not IsFinite(c(i)) Then
                 _error.Text = T("Invalid")
                 Return False
             End If
@@ -347,7 +347,7 @@ Public Class NoteDialog 'Add Note dialog
 
         ' Commas become dots and parsing uses the invariant culture, so both "1,5" and "1.5"
         ' give 1.5. A grouped value such as "1,234.5" turns into "1.234.5" and fails.
-        Return Double.TryParse(text.Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso Double.IsFinite(value)
+        Return Double.TryParse(text.Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso IsFinite(value)
 
     End Function
 

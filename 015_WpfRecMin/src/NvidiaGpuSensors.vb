@@ -31,7 +31,7 @@ Friend NotInheritable Class NvidiaGpuSensors
         Dim parsed As Double
         ' Text that is not a finite, non-negative number gives Nothing, leaving that reading
         ' empty.
-        Return If(Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, parsed) AndAlso Double.IsFinite(parsed) AndAlso parsed >= 0, New Double?(parsed), Nothing)
+        Return If(Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, parsed) AndAlso IsFinite(parsed) AndAlso parsed >= 0, New Double?(parsed), Nothing)
     End Function
 
     Private Shared Function ReadRows() As List(Of String())

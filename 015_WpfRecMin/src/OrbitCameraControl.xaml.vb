@@ -15,10 +15,10 @@ Public NotInheritable Class OrbitCameraMath
         Dim lookDirection As Vector3D = look
         lookDirection.Normalize()
         ' Elevation of the view; a look of (1,0,1) gives 45 degrees.
-        Dim pitch As Double = Math.Asin(Math.Clamp(lookDirection.Z, -1, 1)) * 180 / Math.PI
+        Dim pitch As Double = Math.Asin(Clamp(lookDirection.Z, -1, 1)) * 180 / Math.PI
         If pitchDegrees <> 0 Then
             ' Pitch is held within ±85 degrees; at 80, a +10 request turns only 5.
-            Dim pitchChange = Math.Clamp(pitch + pitchDegrees, -85, 85) - pitch
+            Dim pitchChange = Clamp(pitch + pitchDegrees, -85, 85) - pitch
             Dim pitchAxis = Vector3D.CrossProduct(lookDirection, New Vector3D(0, 0, 1))
             ' Looking straight up or down, the axis comes from look and up; if that is also zero,
             ' pitch is skipped.
@@ -35,6 +35,6 @@ Public NotInheritable Class OrbitCameraMath
 
     Public Shared Function AdjustSpeed(speed As Double, horizontalPixels As Double) As Double
         ' Each pixel adds 0.25, so 100 pixels add 25.
-        Return Math.Clamp(speed + horizontalPixels * 0.25, -120, 120)
+        Return Clamp(speed + horizontalPixels * 0.25, -120, 120)
     End Function
 End Class

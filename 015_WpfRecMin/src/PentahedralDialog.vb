@@ -796,7 +796,7 @@ Public Class PentahedralDialog
         Dim result As Double
         ' Commas become dots before parsing with the invariant culture, so "2,5" reads as 2.5.
         ' "1,000" becomes "1.000" and reads as 1. NaN and infinities are rejected.
-        If Not Double.TryParse(box.Text.Trim.Replace(","c, "."c), NumberStyles.Float, CultureInfo.InvariantCulture, result) OrElse Not Double.IsFinite(result) Then Throw New ArgumentException(T("InvalidNumber"))
+        If Not Double.TryParse(box.Text.Trim.Replace(","c, "."c), NumberStyles.Float, CultureInfo.InvariantCulture, result) OrElse Not IsFinite(result) Then Throw New ArgumentException(T("InvalidNumber"))
         Return result
     End Function
 

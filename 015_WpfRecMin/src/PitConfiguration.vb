@@ -149,7 +149,7 @@ Public Class PitConfiguration
         ' Duplicates are checked after conversion to Single, so two doubles that round to the same
         ' Single are rejected. Doubles too large for Single become infinity and fail the finite
         ' test.
-        If result.Length = 0 OrElse result.Length > 1000 OrElse result.Distinct().Count() <> result.Length OrElse result.Any(Function(p) Not Single.IsFinite(p) OrElse p <= 0) Then _
+        If result.Length = 0 OrElse result.Length > 1000 OrElse result.Distinct().Count() <> result.Length OrElse result.Any(Function(p) Not IsFinite(p) OrElse p <= 0) Then _
             Throw New ArgumentException(PitText.T("PriceRange"))
         Return result
     End Function
@@ -160,7 +160,7 @@ Public Class PitConfiguration
         ' is replaced.
         If text IsNot Nothing AndAlso
            Double.TryParse(text.Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, number) AndAlso
-           Double.IsFinite(number) Then Return number
+           IsFinite(number) Then Return number
         Throw New FormatException(PitText.T("ValidNumber"))
     End Function
     ''' <summary>Suggested market price: median of the current ore-price set.</summary>
@@ -208,7 +208,7 @@ Public Class PitConfiguration
                                   .ToHashSet(StringComparer.OrdinalIgnoreCase)
         For Each value In Parameters
             ' NaN, infinities and negative values are all rejected.
-            If Not Double.IsFinite(value.Value) OrElse value.Value < 0 Then _
+            If Not IsFinite(value.Value) OrElse value.Value < 0 Then _
                 Throw New ArgumentException(PitText.T("InvalidValue") & value.DisplayName)
             If value.Field <> "" AndAlso Not numericFields.Contains(value.Field) _
                 Then Throw New ArgumentException(PitText.T("MissingTemplateField") & value.Field)

@@ -231,7 +231,7 @@ Public NotInheritable Class PitModelData
 
                                                             ' Negative, NaN and infinite values are rejected
                                                             ' with the parameter name and block key.
-                                                            If Not Double.IsFinite(converted) OrElse converted < 0 Then Throw New ArgumentException($"{PitText.T("InvalidBlockValue")}{definition.DisplayName}{PitText.T("InBlock")}{key.ToString()}")
+                                                            If Not IsFinite(converted) OrElse converted < 0 Then Throw New ArgumentException($"{PitText.T("InvalidBlockValue")}{definition.DisplayName}{PitText.T("InBlock")}{key.ToString()}")
 
                                                             Return converted
                                                         End Function
@@ -286,7 +286,7 @@ Public NotInheritable Class PitModelData
 
             ' The fingerprint is the upper-case hex SHA-256 of the hashed bytes.
             Return New PitSnapshot With {.Blocks = result, .Keys = resultKeys.ToArray(), .Geometry = resultGeometry.ToArray(),
-                                         .Fingerprint = Convert.ToHexString(Security.Cryptography.SHA256.HashData(buffer.ToArray())), .OutputColumn = outputColumn,
+                                         .Fingerprint = ToHexString(Sha256HashData(buffer.ToArray())), .OutputColumn = outputColumn,
                                          .SizeX = first.SizeX, .SizeY = first.SizeY, .SizeZ = first.SizeZ, .AllOutput = allOutput, .ExpectedRows = expectedRows}
         End Using
     End Function
@@ -307,7 +307,7 @@ Public NotInheritable Class PitModelData
 
         ' Names over 180 characters become "PIT " plus the first 16 hex characters of the name's
         ' SHA-256, 20 characters in all.
-        If name.Length > 180 Then name = "PIT " & Convert.ToHexString(Security.Cryptography.SHA256.HashData(Text.Encoding.UTF8.GetBytes(name))).Substring(0, 16)
+        If name.Length > 180 Then name = "PIT " & ToHexString(Sha256HashData(Text.Encoding.UTF8.GetBytes(name))).Substring(0, 16)
 
         Dim folder As String = If(legendDirectory, RecMinPaths.AppDrawPath), legend As LegendDefinition = LegendsXmlReader.LoadLegendDefinition(folder, name)
 

@@ -56,7 +56,7 @@ Public Class PitOptimizationDialog
     ' hashed with SHA-256 into a name that is safe as a file name. Renaming any of the three
     ' points to a different file, so earlier settings are no longer found.
     Dim source As String = view.Proyecto.Nombre & "|" & PitModelData.SourceKey(_group) & "|" & _group.Name
-    Dim hash As String = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(source)))
+    Dim hash As String = ToHexString(Sha256HashData(Encoding.UTF8.GetBytes(source)))
     _lastPath = System.IO.Path.Combine(PitConfiguration.Folder, "Last", hash & ".json")
     _templates = LoadTemplates()
     _config = New PitConfiguration()

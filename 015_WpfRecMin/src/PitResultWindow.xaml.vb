@@ -230,7 +230,7 @@ Public Class PitResultWindow : Inherits ParameterWindow
         Dim market As Double
         ' Rejects text that is not a number, infinities, NaN, zero and negative prices. The
         ' previous rows and chart are kept.
-        If Not Double.TryParse(_market.Text, NumberStyles.Float, CultureInfo.CurrentCulture, market) OrElse Not Double.IsFinite(market) OrElse market <= 0 Then
+        If Not Double.TryParse(_market.Text, NumberStyles.Float, CultureInfo.CurrentCulture, market) OrElse Not IsFinite(market) OrElse market <= 0 Then
             _status.Text = PitText.T("PositiveMarket")
             Return
         End If

@@ -100,7 +100,7 @@ Public Class PointFieldFilterDialog
             Dim value As Double, comparison As BlockFieldComparison
             ' The current culture is tried first, then the invariant culture. NaN and infinity are
             ' rejected.
-            If Not (Double.TryParse(_value.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Double.TryParse(_value.Text, NumberStyles.Float, CultureInfo.InvariantCulture, value)) OrElse Not Double.IsFinite(value) Then
+            If Not (Double.TryParse(_value.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Double.TryParse(_value.Text, NumberStyles.Float, CultureInfo.InvariantCulture, value)) OrElse Not IsFinite(value) Then
                 _status.Text = T("InvalidValue") : Return
             End If
             comparison = CType(_comparison.SelectedIndex, BlockFieldComparison)

@@ -33,7 +33,7 @@ Friend NotInheritable Class PortablePackageCheck
         Dim failure As String = Nothing
         Try
             If Not Environment.Is64BitProcess Then Throw New InvalidOperationException("Expected a 64-bit process.")
-            Dim root = AppContext.BaseDirectory
+            Dim root = System.AppContext.BaseDirectory
             ' Both sides go through GetFullPath so relative segments are resolved before
             ' comparing.
             If Path.GetFullPath(RecMinPaths.AppInstallPath) <> Path.GetFullPath(root) Then

@@ -48,7 +48,7 @@ Public NotInheritable Class ProjectFileFolderPreferences
             ' slashes in database names cannot merge two deposits. A nonzero Codigo alone
             ' identifies the deposit. Otherwise the connection fields do, with FileAccess
             ' upper-cased so case-only path differences share a key.
-            depositKey = Convert.ToHexString(SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(
+            depositKey = ToHexString(Sha256HashData(System.Text.Encoding.UTF8.GetBytes(
                 JsonSerializer.Serialize(parts))))
         End If
         Return $"{depositKey}/{Category(format)}"

@@ -22,8 +22,8 @@ Public NotInheritable Class RoofBaseCalculationPreferences
             If data Is Nothing OrElse data.Version <> 1 OrElse
                Not {"@lithology", "@zones"}.Contains(data.Field) OrElse
                String.IsNullOrWhiteSpace(data.Category) OrElse
-               Not Double.IsFinite(data.StepSize) OrElse data.StepSize <= 0R OrElse
-               Not Double.IsFinite(data.Extension) OrElse data.Extension < 0R OrElse
+               Not IsFinite(data.StepSize) OrElse data.StepSize <= 0R OrElse
+               Not IsFinite(data.Extension) OrElse data.Extension < 0R OrElse
                data.OutputMode < 0 OrElse data.OutputMode > 2 OrElse
                data.Holes Is Nothing OrElse data.Intervals Is Nothing OrElse data.Guides Is Nothing Then
                 Return Nothing

@@ -33,8 +33,8 @@ Public Class RoofBaseModelDialog
     ''' so the remembered item is no longer found.
     ''' </summary>
     Private Shared Function Identity(value As Object) As String
-        Return Convert.ToHexString(
-            SHA256.HashData(Encoding.UTF8.GetBytes(JsonSerializer.Serialize(value))))
+        Return ToHexString(
+            Sha256HashData(Encoding.UTF8.GetBytes(JsonSerializer.Serialize(value))))
     End Function
 
     ''' <summary>

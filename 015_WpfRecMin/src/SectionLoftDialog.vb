@@ -596,7 +596,7 @@ Partial Public Class SectionLoftDialog
         parameters.Guides = Me._guides.ToList()
         Dim readLength = Function(box As TextBox) As Double
                              Dim value As Double
-                             If Not Double.TryParse(box.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Not Double.IsFinite(value) Then Throw New ArgumentException("InvalidParameters")
+                             If Not Double.TryParse(box.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Not IsFinite(value) Then Throw New ArgumentException("InvalidParameters")
                              Return value
                          End Function
         parameters.First.Curved = Me._first.SelectedIndex = 1
@@ -606,8 +606,8 @@ Partial Public Class SectionLoftDialog
         Dim previous As Double
         ' These lenient reads keep valid values even for ends that are not curved, so switching an
         ' end back to curved restores them; invalid text is simply ignored here.
-        If Double.TryParse(Me._firstLength.Text, NumberStyles.Float, CultureInfo.CurrentCulture, previous) AndAlso Double.IsFinite(previous) AndAlso previous > 0 Then parameters.First.Length = previous
-        If Double.TryParse(Me._lastLength.Text, NumberStyles.Float, CultureInfo.CurrentCulture, previous) AndAlso Double.IsFinite(previous) AndAlso previous > 0 Then parameters.Last.Length = previous
+        If Double.TryParse(Me._firstLength.Text, NumberStyles.Float, CultureInfo.CurrentCulture, previous) AndAlso IsFinite(previous) AndAlso previous > 0 Then parameters.First.Length = previous
+        If Double.TryParse(Me._lastLength.Text, NumberStyles.Float, CultureInfo.CurrentCulture, previous) AndAlso IsFinite(previous) AndAlso previous > 0 Then parameters.Last.Length = previous
         If Double.TryParse(Me._firstRound.Text, NumberStyles.Float, CultureInfo.CurrentCulture, previous) AndAlso previous >= 0.25 AndAlso previous <= 4 Then parameters.First.Roundness = previous
         If Double.TryParse(Me._lastRound.Text, NumberStyles.Float, CultureInfo.CurrentCulture, previous) AndAlso previous >= 0.25 AndAlso previous <= 4 Then parameters.Last.Roundness = previous
         ' The step count must be a whole number from 2 to 32: "8" is taken, "8.5" and "40" are

@@ -236,7 +236,7 @@ Public NotInheritable Class SlopeRosetteDialog
 			Dim editor = TryCast(_grid.CurrentColumn?.GetCellContent(sector), TextBox)
 			If editor IsNot Nothing Then
 				Dim value As Double
-				If Not Double.TryParse(editor.Text, NumberStyles.Float, culture, value) OrElse Not Double.IsFinite(value) Then Throw New ArgumentException("Rosette.Values")
+				If Not Double.TryParse(editor.Text, NumberStyles.Float, culture, value) OrElse Not IsFinite(value) Then Throw New ArgumentException("Rosette.Values")
 				Select Case _grid.CurrentColumn.SortMemberPath
 					Case NameOf(SlopeRosetteSector.EndAzimuth)
 						endAzimuth = value
@@ -248,7 +248,7 @@ Public NotInheritable Class SlopeRosetteDialog
 			End If
 			_intervalTitle.Text = T("PreviewRange", startAzimuth, endAzimuth)
 			' A sector must satisfy 0 <= start < end <= 360.
-			If Not Double.IsFinite(startAzimuth) OrElse Not Double.IsFinite(endAzimuth) OrElse startAzimuth < 0 OrElse endAzimuth <= startAzimuth OrElse endAzimuth > 360 Then Throw New ArgumentException("Rosette.Coverage")
+			If Not IsFinite(startAzimuth) OrElse Not IsFinite(endAzimuth) OrElse startAzimuth < 0 OrElse endAzimuth <= startAzimuth OrElse endAzimuth > 360 Then Throw New ArgumentException("Rosette.Coverage")
 
 			' The preview works on new sector objects built from the rows, so rechaining and
 			' overriding here never change _rows.
@@ -333,7 +333,7 @@ Public NotInheritable Class SlopeRosetteDialog
 		' A typed value only counts if it parses in the current culture and lies within 0 to 360.
 		' Otherwise the committed end is used.
 		Dim hasParsedEndAzimuth = editedEndAzimuth IsNot Nothing AndAlso
-			Double.TryParse(editedEndAzimuth.Text, NumberStyles.Float, culture, parsedEndAzimuth) AndAlso Double.IsFinite(parsedEndAzimuth) AndAlso
+			Double.TryParse(editedEndAzimuth.Text, NumberStyles.Float, culture, parsedEndAzimuth) AndAlso IsFinite(parsedEndAzimuth) AndAlso
 			parsedEndAzimuth >= 0 AndAlso parsedEndAzimuth <= 360
 		Dim start = 0.0
 		For Each range In _rows

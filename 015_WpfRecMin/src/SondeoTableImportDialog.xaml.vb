@@ -19,7 +19,7 @@ Partial Public Class SondeoTableImportDialog
                                                               CStr(r("Action")) = "Create" AndAlso {"X", "Y", "Z"}.Any(Function(n)
                                                                                                                            ' IsNull is tested first so Convert never sees
                                                                                                                            ' DBNull.
-                                                                                                                           Return r.IsNull(n) OrElse Not Double.IsFinite(Convert.ToDouble(r(n)))
+                                                                                                                           Return r.IsNull(n) OrElse Not IsFinite(Convert.ToDouble(r(n)))
                                                                                                                        End Function)
                                                     End Function).Any Then
                 _MissingInvalid.Text = RT("MissingInvalid")

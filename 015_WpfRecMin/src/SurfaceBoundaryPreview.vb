@@ -34,7 +34,7 @@ Public Class SurfaceBoundaryPreview : Inherits FrameworkElement
                                    Dim previous = _zoom, cursor = e.GetPosition(Me)
                                    ' Each wheel notch changes zoom by 1.3 times, kept between 0.1
                                    ' and 1000.
-                                   _zoom = Math.Clamp(_zoom * If(e.Delta > 0, 1.3, 1 / 1.3), 0.1, 1000.0)
+                                   _zoom = Clamp(_zoom * If(e.Delta > 0, 1.3, 1 / 1.3), 0.1, 1000.0)
                                    Dim center = New Point(ActualWidth / 2.0, ActualHeight / 2.0)
                                    ' Keeps the model point under the cursor fixed. Example: cursor
                                    ' 100 px right of centre, pan 0, zoom 1 to 1.3 gives pan -30,

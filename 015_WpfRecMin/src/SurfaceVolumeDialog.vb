@@ -134,7 +134,7 @@ Public Class SurfaceVolumeDialog
     Private Shared Function ReadNumber(text As String, ByRef value As Double) As Boolean
         ' Both comma and dot are read as the decimal mark, so "2,5" gives 2.5 and "1,000" gives 1.
         ' NaN and infinities are rejected.
-        Return Double.TryParse(text.Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso Double.IsFinite(value)
+        Return Double.TryParse(text.Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso IsFinite(value)
     End Function
 
     ''' <summary>

@@ -211,7 +211,7 @@ Public Class TriangleContoursDialog
     ''' </summary>
     Private Shared Function ReadNumber(text As String, ByRef value As Double) As Boolean
         Return Double.TryParse(text.Trim().Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, value) _
-            AndAlso Double.IsFinite(value)
+            AndAlso IsFinite(value)
     End Function
 
     Private Sub SetContourColor(argb As Integer)

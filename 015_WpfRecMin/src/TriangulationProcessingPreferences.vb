@@ -89,7 +89,7 @@ Public NotInheritable Class TriangulationProcessingPreferences
     ''' False.
     ''' </summary>
     Public Shared Function ValidNumber(value As Double, minimum As Double, Optional strictlyGreater As Boolean = False) As Boolean
-        If Not Double.IsFinite(value) Then
+        If Not IsFinite(value) Then
             Return False
         End If
 
@@ -157,7 +157,7 @@ Public NotInheritable Class TriangulationProcessingPreferences
                     End If
 
                     Dim position As Point3D = project.Triangulos.Vertices.Item(vertex).Position
-                    If Not (Double.IsFinite(position.X) AndAlso Double.IsFinite(position.Y) AndAlso Double.IsFinite(position.Z)) Then
+                    If Not (IsFinite(position.X) AndAlso IsFinite(position.Y) AndAlso IsFinite(position.Z)) Then
                         Return Nothing
                     End If
 
@@ -171,7 +171,7 @@ Public NotInheritable Class TriangulationProcessingPreferences
             Next
 
             ' 64 uppercase hex characters.
-            Return Convert.ToHexString(algorithm.GetHashAndReset())
+            Return ToHexString(algorithm.GetHashAndReset())
         End Using
     End Function
 End Class

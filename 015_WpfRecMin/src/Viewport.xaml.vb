@@ -61,9 +61,9 @@ Partial Public Class Viewport3DView
 
         ' Before layout, this falls back to the explicit size, then to 600 px.
         Dim viewportWidth = If(viewport.ActualWidth > 0, viewport.ActualWidth,
-                               If(Double.IsFinite(viewport.Width) AndAlso viewport.Width > 0, viewport.Width, 600))
+                               If(IsFinite(viewport.Width) AndAlso viewport.Width > 0, viewport.Width, 600))
         Dim viewportHeight = If(viewport.ActualHeight > 0, viewport.ActualHeight,
-                                If(Double.IsFinite(viewport.Height) AndAlso viewport.Height > 0, viewport.Height, 600))
+                                If(IsFinite(viewport.Height) AndAlso viewport.Height > 0, viewport.Height, 600))
         Dim orthographicCamera = TryCast(camera, OrthographicCamera)
         Dim perspectiveCamera = TryCast(camera, PerspectiveCamera)
         Dim look = camera.LookDirection
@@ -350,7 +350,7 @@ Partial Public Class Viewport3DView
         Dim u = ((_section3DOrigin.X - _center.X - originX) * normal.X +
                  (_section3DOrigin.Y - _center.Y - originY) * normal.Y +
                  (_section3DOrigin.Z - _center.Z - originZ) * normal.Z) / denominator
-        If Not Double.IsFinite(u) OrElse u < 0.0 Then Return Nothing
+        If Not IsFinite(u) OrElse u < 0.0 Then Return Nothing
         Return New Point3D(_center.X + originX + u * directionX,
                            _center.Y + originY + u * directionY,
                            _center.Z + originZ + u * directionZ)
@@ -436,7 +436,7 @@ Partial Public Class Viewport3DView
                 Dim projectedRight = SectionProjection3D(rectangle(3))
                 ' Rectangle corners 0 and 3 must project at least 4 px apart. A width too thin to
                 ' see on screen sends the tool back to WidthReady.
-                hasWidth = Double.IsFinite(projectedLeft.X) AndAlso Double.IsFinite(projectedRight.X) AndAlso
+                hasWidth = IsFinite(projectedLeft.X) AndAlso IsFinite(projectedRight.X) AndAlso
                            (projectedLeft - projectedRight).Length >= 4.0
             End If
 

@@ -409,7 +409,7 @@ Partial Public Class Viewport3DView
         Dim lookDirection = camera.LookDirection
         ' A zero-length or non-finite look direction falls back to (0,1,-1) before it is
         ' normalized.
-        If Not Double.IsFinite(lookDirection.LengthSquared) OrElse lookDirection.LengthSquared <= 0.000000000001 Then
+        If Not IsFinite(lookDirection.LengthSquared) OrElse lookDirection.LengthSquared <= 0.000000000001 Then
             lookDirection = New Media3D.Vector3D(0, 1, -1)
         End If
         lookDirection.Normalize()

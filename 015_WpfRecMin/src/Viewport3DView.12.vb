@@ -207,7 +207,7 @@ Partial Public Class Viewport3DView
                     ' gives 128, size 16 gives 32, size 32 gives 8, and size 4 gives 512, clamped
                     ' to 128. SondeoNameFontSize must be positive; zero makes the ratio infinite
                     ' and CInt overflows.
-                    Dim slize = Math.Clamp(CInt(128 * (8.0 / drillNameStyle.SondeoNameFontSize) ^ 2), 8, 128)
+                    Dim slize = Clamp(CInt(128 * (8.0 / drillNameStyle.SondeoNameFontSize) ^ 2), 8, 128)
                     For Each slice In Labels.Chunk(slize)
                         Dim sourceImage = slice.ToBillboardImage3D(viewport.EffectsManager)
                         Dim label = New HelixToolkit.Wpf.SharpDX.BillboardTextModel3D() With {

@@ -78,7 +78,7 @@ Partial Public Class Viewport3DView
             proj.LookDirection.X, proj.LookDirection.Y, proj.LookDirection.Z)
         ' A zero, NaN or infinite look direction cannot be normalized, so the whole move is
         ' ignored. The limit of 1e-12 on the squared length means a length of 1e-6.
-        If Not Double.IsFinite(viewDir3D.LengthSquared) OrElse viewDir3D.LengthSquared <= 0.000000000001 Then Return
+        If Not IsFinite(viewDir3D.LengthSquared) OrElse viewDir3D.LengthSquared <= 0.000000000001 Then Return
         viewDir3D.Normalize()
         _polyTool.UpdateCurrent3DViewDirection(viewDir3D)
 

@@ -34,7 +34,7 @@ Partial Public Class Viewport3DView
         Dim normals As New Vector3Collection
 
         ' Opacidad de la capa multiplicando la alfa que ya aporta cada vértice.
-        Dim opacity As Single = CSng(Math.Clamp(group.Opacity, 0.0, 1.0))
+        Dim opacity As Single = CSng(Clamp(group.Opacity, 0.0, 1.0))
 
         For Each d In faces.Where(Function(fc) fc.Face IsNot Nothing)
             Dim color = ArgbToColor4(CapaDisplayGeometry.ColorArgb(group, d))
@@ -104,8 +104,8 @@ Partial Public Class Viewport3DView
             Dim p1 = SectionProjection3D(segment.StartPoint)
             Dim p2 = SectionProjection3D(segment.EndPoint)
             ' A segment is skipped if either end fails to project.
-            If Double.IsFinite(p1.X) AndAlso Double.IsFinite(p1.Y) AndAlso
-               Double.IsFinite(p2.X) AndAlso Double.IsFinite(p2.Y) Then
+            If IsFinite(p1.X) AndAlso IsFinite(p1.Y) AndAlso
+               IsFinite(p2.X) AndAlso IsFinite(p2.Y) Then
                 cleanupDiagnosticsOverlay.Children.Add(New Line() With {
                     .X1 = p1.X, .Y1 = p1.Y, .X2 = p2.X, .Y2 = p2.Y,
                     .Stroke = brush, .StrokeThickness = 3})
@@ -114,7 +114,7 @@ Partial Public Class Viewport3DView
 
         For Each point In _proyecto.CleanupDiagnosticPoints
             Dim projected = SectionProjection3D(point)
-            If Not Double.IsFinite(projected.X) OrElse Not Double.IsFinite(projected.Y) Then Continue For
+            If Not IsFinite(projected.X) OrElse Not IsFinite(projected.Y) Then Continue For
             Dim marker As New Ellipse() With {
                 .Width = 12, .Height = 12, .Stroke = brush, .StrokeThickness = 3}
             ' The 12-pixel marker is offset by half its size to centre it on the point.
@@ -185,7 +185,7 @@ Partial Public Class Viewport3DView
         If _proyecto.DynamicInformationPoint.HasValue Then
             Dim worldPoint = _proyecto.DynamicInformationPoint.Value
             Dim point = ProjectSondeoInformationEndpoint(worldPoint)
-            If Single.IsFinite(point.X) AndAlso Single.IsFinite(point.Y) Then
+            If IsFinite(point.X) AndAlso IsFinite(point.Y) Then
                 ' Black is drawn first with a thicker stroke and yellow on top, giving a yellow
                 ' ring with a dark outline on any background.
                 For Each color In {Brushes.Black, Brushes.Yellow}

@@ -61,7 +61,7 @@ Partial Public Class Viewport3DView
                             numericValue.Value)
                         ' With assays on, the radius grows to the widest assay bar, so the zone
                         ' label placed at 1.2 × radius clears the bars.
-                        If Double.IsFinite(displayWidth) AndAlso displayWidth > 0 Then
+                        If IsFinite(displayWidth) AndAlso displayWidth > 0 Then
                             tubeRadius = Math.Max(tubeRadius, displayWidth)
                         End If
                     Next
@@ -157,7 +157,7 @@ Partial Public Class Viewport3DView
         ' labels, 16 gives 32, and 32 gives 8 after the clamp.
         Dim scaleFactor = Math.Pow((8 / config.SondeoNameFontSize), 2)
         Dim expectedSize = CInt(baseSize * scaleFactor)
-        Dim labelChunkSize = Math.Clamp(expectedSize, 8, 128)
+        Dim labelChunkSize = Clamp(expectedSize, 8, 128)
         Dim counter = 0
 
         For Each chunk In labels.Chunk(labelChunkSize)
@@ -200,7 +200,7 @@ Partial Public Class Viewport3DView
         ' the interior angle at a in radians. A right-angled corner gives length pi/2. A
         ' degenerate triangle gives zero and adds nothing.
         Dim areaX2Length = Math.Sqrt(areaX2X * areaX2X + areaX2Y * areaX2Y + areaX2Z * areaX2Z)
-        If areaX2Length <= 0.0 OrElse Not Double.IsFinite(areaX2Length) Then Return Vector3.Zero
+        If areaX2Length <= 0.0 OrElse Not IsFinite(areaX2Length) Then Return Vector3.Zero
 
         Dim dot = abX * acX + abY * acY + abZ * acZ
         ' Atan2 of the cross length and the dot gives an angle from 0 to pi and stays accurate

@@ -34,7 +34,7 @@ Partial Public Class Viewport3DView
                                                          ' A point that projects to a non-finite position,
                                                          ' for example behind the camera, is skipped rather
                                                          ' than drawn at NaN.
-                                                         If Not Double.IsFinite(screen.X) OrElse Not Double.IsFinite(screen.Y) Then Return
+                                                         If Not IsFinite(screen.X) OrElse Not IsFinite(screen.Y) Then Return
                                                          Dim marker As New WpfShapes.Ellipse With {
                                                              .Width = 8,
                                                              .Height = 8,
@@ -70,8 +70,8 @@ Partial Public Class Viewport3DView
             If _measurement.PreviewPoint.HasValue AndAlso Not _dimensionMode.HasValue Then
                 Dim startScreen = SectionProjection3D(_measurement.FirstPoint.Value)
                 Dim endScreen = SectionProjection3D(_measurement.PreviewPoint.Value)
-                If Double.IsFinite(startScreen.X) AndAlso Double.IsFinite(startScreen.Y) AndAlso
-               Double.IsFinite(endScreen.X) AndAlso Double.IsFinite(endScreen.Y) Then
+                If IsFinite(startScreen.X) AndAlso IsFinite(startScreen.Y) AndAlso
+               IsFinite(endScreen.X) AndAlso IsFinite(endScreen.Y) Then
                     ' La previsualización de medición se proyecta con la misma matriz de
                     ' sección y los mismos photo bounds que las entidades dibujadas; así no
                     ' desaparece al pasar la cámara sobre un raster ni al cambiar el fondo.
@@ -96,8 +96,8 @@ Partial Public Class Viewport3DView
                     For Each segment In preview.Segments
                         Dim startScreen = SectionProjection3D(segment.StartPoint)
                         Dim endScreen = SectionProjection3D(segment.EndPoint)
-                        If Double.IsFinite(startScreen.X) AndAlso Double.IsFinite(startScreen.Y) AndAlso
-                           Double.IsFinite(endScreen.X) AndAlso Double.IsFinite(endScreen.Y) Then
+                        If IsFinite(startScreen.X) AndAlso IsFinite(startScreen.Y) AndAlso
+                           IsFinite(endScreen.X) AndAlso IsFinite(endScreen.Y) Then
                             measurementOverlay.Children.Add(New WpfShapes.Line With {
                                 .X1 = startScreen.X, .Y1 = startScreen.Y,
                                 .X2 = endScreen.X, .Y2 = endScreen.Y,
@@ -106,7 +106,7 @@ Partial Public Class Viewport3DView
                         End If
                     Next
                     Dim labelScreen = SectionProjection3D(preview.LabelPosition)
-                    If Double.IsFinite(labelScreen.X) AndAlso Double.IsFinite(labelScreen.Y) Then
+                    If IsFinite(labelScreen.X) AndAlso IsFinite(labelScreen.Y) Then
                         Dim labelText As New TextBlock With {
                         .Text = DimensionOperations.NoteFor(preview).Text,
                         .Foreground = stroke,
@@ -173,7 +173,7 @@ Partial Public Class Viewport3DView
         Dim distance = ((base.X - _center.X - ox) * forward.X + (base.Y - _center.Y - oy) * forward.Y + (base.Z - _center.Z - oz) * forward.Z) / denominator
         ' A negative distance puts the point behind the near point, so it is rejected like a
         ' non-finite one.
-        If Not Double.IsFinite(distance) OrElse distance < 0 Then Return Nothing
+        If Not IsFinite(distance) OrElse distance < 0 Then Return Nothing
         ' Adds _center back so the result is in scene coordinates, like the anchor.
         Return New Point3D(_center.X + ox + distance * dx, _center.Y + oy + distance * dy, _center.Z + oz + distance * dz)
     End Function
@@ -225,9 +225,9 @@ Partial Public Class Viewport3DView
                                                              ' ...) keeps the upper bound at or above the lower
                                                              ' one when the panel is larger than the overlay,
                                                              ' because Math.Clamp throws if min exceeds max.
-                                                             Canvas.SetLeft(_measurementResults, Math.Clamp(position.X - _measurementDrag.Value.X, 0,
+                                                             Canvas.SetLeft(_measurementResults, Clamp(position.X - _measurementDrag.Value.X, 0,
                                                                                                             Math.Max(0, measurementResultsOverlay.ActualWidth - _measurementResults.Width)))
-                                                             Canvas.SetTop(_measurementResults, Math.Clamp(position.Y - _measurementDrag.Value.Y, 0,
+                                                             Canvas.SetTop(_measurementResults, Clamp(position.Y - _measurementDrag.Value.Y, 0,
                                                                                                            Math.Max(0, measurementResultsOverlay.ActualHeight - _measurementResults.Height)))
                                                              e.Handled = True
                                                          End If
@@ -262,7 +262,7 @@ Partial Public Class Viewport3DView
         Dim occupied As Drawing.Rectangle? = Nothing
         ' Canvas.GetLeft is NaN until the panel has been positioned once. In that case no occupied
         ' rectangle is passed.
-        If _measurementResults.Visibility = Visibility.Visible AndAlso Double.IsFinite(Canvas.GetLeft(_measurementResults)) Then
+        If _measurementResults.Visibility = Visibility.Visible AndAlso IsFinite(Canvas.GetLeft(_measurementResults)) Then
             occupied = New Drawing.Rectangle(CInt(Canvas.GetLeft(_measurementResults)), CInt(Canvas.GetTop(_measurementResults)),
                                  CInt(_measurementResults.Width), CInt(_measurementResults.Height))
         End If
@@ -462,7 +462,7 @@ Partial Public Class Viewport3DView
 
     Private Function NavigationPoint(position As WpfPoint) As WpfPoint
         ' Clamps to the viewport, so dragging outside still yields a rectangle within the view.
-        Return New WpfPoint(Math.Clamp(position.X, 0, viewport.ActualWidth), Math.Clamp(position.Y, 0, viewport.ActualHeight))
+        Return New WpfPoint(Clamp(position.X, 0, viewport.ActualWidth), Clamp(position.Y, 0, viewport.ActualHeight))
     End Function
 
     ''' <summary>

@@ -206,7 +206,7 @@ Partial Public Class Viewport3DView
                 Dim billboard As New BillboardSingleText3D With {
                     .TextInfo = New TextInfo(nota.Text, ToVec3(nota.Position)) With {.Foreground = color, .Scale = 1.0F},
                     .FontFamily = nota.FontFamily,
-                    .FontSize = CInt(Math.Clamp(nota.FontSize, 1.0, 512.0)),
+                    .FontSize = CInt(Clamp(nota.FontSize, 1.0, 512.0)),
                     .FontColor = color,
                     .FontWeight = If(nota.Bold, SharpDX.DirectWrite.FontWeight.Bold, SharpDX.DirectWrite.FontWeight.Regular),
                     .FontStyle = If(nota.Italic, SharpDX.DirectWrite.FontStyle.Italic, SharpDX.DirectWrite.FontStyle.Normal),
@@ -385,8 +385,8 @@ Partial Public Class Viewport3DView
             Else
                 Dim fieldValue = PointDisplay.Value(punto, field)
                 Dim pointSize As Double = PointDisplay.Size(group, fieldValue)
-                Dim minSize As Double = Math.Clamp(group.MinimumPointSize, 1.0, 128.0)
-                Dim maxSize As Double = Math.Clamp(group.MaximumPointSize, minSize, 128.0)
+                Dim minSize As Double = Clamp(group.MinimumPointSize, 1.0, 128.0)
+                Dim maxSize As Double = Clamp(group.MaximumPointSize, minSize, 128.0)
                 ' Scaled sizes snap to 16 steps. With min 2, max 10 and size 6, bucket =
                 ' CInt(4/8*15) = CInt(7.5) = 8, and the size becomes 2 + 8*8/15 ≈ 6.27.
                 Dim bucket As Integer = If(group.ScaleSizeByValue AndAlso maxSize > minSize,
@@ -425,7 +425,7 @@ Partial Public Class Viewport3DView
                 If label.Length > 0 Then
                     labels.TextInfo.Add(New TextInfo(label, position) With {
                         .Foreground = pointColor,
-                        .Scale = CSng(Math.Clamp(group.LabelFontSize, 6.0, 48.0) / 12.0),
+                        .Scale = CSng(Clamp(group.LabelFontSize, 6.0, 48.0) / 12.0),
                         .Offset = New Numerics.Vector2(CSng(pointSize / 2.0 + 3.0), 0.0F),
                         .HorizontalAlignment = BillboardHorizontalAlignment.Right})
                 End If

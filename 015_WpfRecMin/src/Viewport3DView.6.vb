@@ -25,13 +25,13 @@ Partial Public Class Viewport3DView
             Dim endScreen = SectionProjection3D(_section3DEnd)
             ' A non-finite projection means the axis cannot be placed on screen, so nothing from
             ' the axis is drawn.
-            If Not Double.IsFinite(startScreen.X) OrElse Not Double.IsFinite(endScreen.X) Then Return
+            If Not IsFinite(startScreen.X) OrElse Not IsFinite(endScreen.X) Then Return
             ' The band is drawn only once the width step is reached and the width is not
             ' effectively zero, which would give a degenerate polygon.
             If _section3DStep >= SectionStep3D.Width AndAlso _section3DWidth > 0.0000001 Then
                 Dim corners = SectionFrame3D(-1).Rectangle.Select(
                     Function(p) SectionProjection3D(p)).ToArray()
-                If corners.All(Function(p) Double.IsFinite(p.X) AndAlso Double.IsFinite(p.Y)) Then
+                If corners.All(Function(p) IsFinite(p.X) AndAlso IsFinite(p.Y)) Then
                     sectionOverlay3D.Children.Add(New Polygon With {
                         .Points = New PointCollection(corners),
                         .Stroke = ink,
@@ -54,7 +54,7 @@ Partial Public Class Viewport3DView
         End If
         If _section3DSnap IsNot Nothing AndAlso _section3DSnap.IsValid Then
             Dim snapScreen = SectionProjection3D(_section3DSnap.WorldPoint)
-            If Double.IsFinite(snapScreen.X) Then
+            If IsFinite(snapScreen.X) Then
                 Dim marker = New Ellipse With {.Width = 14, .Height = 14,
                                                .Stroke = Brushes.Orange, .StrokeThickness = 2}
                 ' The marker is offset by half its 14 px size so it is centred on the snap point.

@@ -288,7 +288,7 @@ Partial Public Class Viewport3DView
     End Function
 
     Private Shared Function IsFiniteVector(value As Vector3) As Boolean
-        Return Single.IsFinite(value.X) AndAlso Single.IsFinite(value.Y) AndAlso Single.IsFinite(value.Z)
+        Return IsFinite(value.X) AndAlso IsFinite(value.Y) AndAlso IsFinite(value.Z)
     End Function
 
     Private Shared Function TryIntersectDrawingPlane(ray As SharpDXRay, origin As Vector3, normal As Vector3, ByRef intersection As Vector3) As Boolean
@@ -301,7 +301,7 @@ Partial Public Class Viewport3DView
 
         Dim rayLength As Double = ray.Direction.Length()
         Dim normalLength As Double = normal.Length()
-        If Not Double.IsFinite(rayLength) OrElse Not Double.IsFinite(normalLength) OrElse
+        If Not IsFinite(rayLength) OrElse Not IsFinite(normalLength) OrElse
            rayLength <= 0.000000000001 OrElse normalLength <= 0.000000000001 Then
             Return False
         End If
@@ -326,7 +326,7 @@ Partial Public Class Viewport3DView
                  (CDbl(origin.Z) - CDbl(ray.Position.Z)) * CDbl(normal.Z)) / denominator
 
         ' A negative t means the plane lies behind the ray start, and that hit is rejected.
-        If Not Double.IsFinite(t) OrElse t < 0.0 Then
+        If Not IsFinite(t) OrElse t < 0.0 Then
             Return False
         End If
 

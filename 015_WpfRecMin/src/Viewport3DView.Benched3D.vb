@@ -91,12 +91,12 @@ Partial Public Class Viewport3DView
                                      camera.CreateViewMatrix() * camera.CreateProjectionMatrix(width / height))
         ' This rejects points behind the camera and points outside the depth range, where Z must
         ' stay between 0 (near plane) and W (far plane).
-        If Not Single.IsFinite(clip.W) OrElse clip.W <= 0 OrElse clip.Z < 0 OrElse clip.Z > clip.W Then Return False
+        If Not IsFinite(clip.W) OrElse clip.W <= 0 OrElse clip.Z < 0 OrElse clip.Z > clip.W Then Return False
 
         ' Screen Y grows downward, so NDC Y is flipped. For example, NDC (0, 0) maps to (width/2,
         ' height/2).
         screen = New Point((clip.X / clip.W + 1) * width / 2, (1 - clip.Y / clip.W) * height / 2)
-        Return Double.IsFinite(screen.X) AndAlso Double.IsFinite(screen.Y)
+        Return IsFinite(screen.X) AndAlso IsFinite(screen.Y)
     End Function
 
     ''' <summary>
@@ -282,7 +282,7 @@ Partial Public Class Viewport3DView
             ' FieldOfView is treated as horizontal and divided by aspect to get the vertical
             ' half-angle. The clamp keeps tan finite and non-zero. Example: 45° at aspect 2 gives
             ' atan(0.414/2) ≈ 11.7°, so distance ≈ radius × 6.9.
-            Dim halfVertical = Math.Atan(Math.Tan(Math.Clamp(perspective.FieldOfView, 1, 179) * Math.PI / 360) / Math.Max(1, aspect))
+            Dim halfVertical = Math.Atan(Math.Tan(Clamp(perspective.FieldOfView, 1, 179) * Math.PI / 360) / Math.Max(1, aspect))
             distance = radius * 1.4 / Math.Sin(halfVertical)
         End If
         Dim ortho = TryCast(camera, OrthographicCamera)

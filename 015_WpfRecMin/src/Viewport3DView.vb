@@ -172,7 +172,7 @@ Partial Public Class Viewport3DView
         ' or a hidden window cannot make the camera jump when ticks resume. At the start speed of
         ' 15 per second, a normal 33 ms tick turns about 0.5, and a tick after a long pause turns
         ' at most 1.5.
-        Dim dt As Double = Math.Clamp(currentTime - _autoOrbitLastTime, 0.0, 0.1)
+        Dim dt As Double = Clamp(currentTime - _autoOrbitLastTime, 0.0, 0.1)
         _autoOrbitLastTime = currentTime
 
         ' Automatic motion is yaw only. Tilt changes come only from a vertical drag.

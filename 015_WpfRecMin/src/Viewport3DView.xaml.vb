@@ -271,8 +271,8 @@ Partial Public Class Viewport3DView
                 ' held at 2 or more for tips wider than the view. Example: width 300 and tip 120
                 ' give a maximum of 178, so a vertex at X 250 (250 + 16 = 266) puts the tip at
                 ' 178.
-                Canvas.SetLeft(measurementTip, Math.Clamp(measurementScreen.X + 16.0, 2.0, Math.Max(2.0, viewport.ActualWidth - measurementTip.DesiredSize.Width - 2.0)))
-                Canvas.SetTop(measurementTip, Math.Clamp(measurementScreen.Y + 16.0, 2.0, Math.Max(2.0, viewport.ActualHeight - measurementTip.DesiredSize.Height - 2.0)))
+                Canvas.SetLeft(measurementTip, Clamp(measurementScreen.X + 16.0, 2.0, Math.Max(2.0, viewport.ActualWidth - measurementTip.DesiredSize.Width - 2.0)))
+                Canvas.SetTop(measurementTip, Clamp(measurementScreen.Y + 16.0, 2.0, Math.Max(2.0, viewport.ActualHeight - measurementTip.DesiredSize.Height - 2.0)))
                 elementEditingOverlay.Children.Add(measurementTip)
             End If
         End If

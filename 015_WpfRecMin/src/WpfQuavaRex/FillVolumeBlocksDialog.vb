@@ -175,9 +175,9 @@ Partial Public Class FillVolumeBlocksDialog
           If entry.Value.Groups(i).Deleted Then Continue For
           Dim bounds = project.GetGroupBoundingBox(entry.Key, i)
           If bounds.Item3 Then
-            If Double.IsFinite(bounds.Item1.X) Then min.X = Math.Min(min.X, bounds.Item1.X)
-            If Double.IsFinite(bounds.Item1.Y) Then min.Y = Math.Min(min.Y, bounds.Item1.Y)
-            If Double.IsFinite(bounds.Item1.Z) Then min.Z = Math.Min(min.Z, bounds.Item1.Z)
+            If IsFinite(bounds.Item1.X) Then min.X = Math.Min(min.X, bounds.Item1.X)
+            If IsFinite(bounds.Item1.Y) Then min.Y = Math.Min(min.Y, bounds.Item1.Y)
+            If IsFinite(bounds.Item1.Z) Then min.Z = Math.Min(min.Z, bounds.Item1.Z)
           End If
         Next
       Next
@@ -190,7 +190,7 @@ Partial Public Class FillVolumeBlocksDialog
   ''' bound stays at infinity and becomes 0.
   ''' </summary>
   Private Shared Function RoundOrigin(value As Double) As Double
-    If Not Double.IsFinite(value) Then Return 0
+    If Not IsFinite(value) Then Return 0
     Return Math.Floor(value / 100.0) * 100.0
   End Function
 

@@ -18,7 +18,7 @@ Public NotInheritable Class SurfaceVolumePreferences
     Private _sizes As SurfaceVolumeGridSizes
 
     Private Shared Function Valid(x As Double, y As Double) As Boolean
-        Return Double.IsFinite(x) AndAlso Double.IsFinite(y) AndAlso x > 0 AndAlso y > 0
+        Return IsFinite(x) AndAlso IsFinite(y) AndAlso x > 0 AndAlso y > 0
     End Function
 
     Public Function GetSizes() As SurfaceVolumeGridSizes
@@ -32,7 +32,7 @@ Public NotInheritable Class SurfaceVolumePreferences
 
     Public Sub SaveOptions(x As Double, y As Double, minimumHeight As Double, meshSide As Surfaces.SurfaceVolumeMeshSide)
         If Not Valid(x, y) Then Throw New ArgumentException("InvalidGrid")
-        If Not Double.IsFinite(minimumHeight) OrElse minimumHeight < 0 OrElse Not [Enum].IsDefined(meshSide) Then Throw New ArgumentException("InvalidTolerance")
+        If Not IsFinite(minimumHeight) OrElse minimumHeight < 0 OrElse Not [Enum].IsDefined(meshSide) Then Throw New ArgumentException("InvalidTolerance")
         ' Unchanged values return before any file is touched.
         If x = _sizes.SizeX AndAlso y = _sizes.SizeY AndAlso minimumHeight = _sizes.MinimumHeight AndAlso meshSide = _sizes.MeshSide Then Return
         Dim sizes = New SurfaceVolumeGridSizes() With {.SizeX = x, .SizeY = y, .MinimumHeight = minimumHeight, .MeshSide = meshSide}
