@@ -6,32 +6,14 @@ Friend Module RecMinCompat
         Return Not Double.IsNaN(value) AndAlso Not Double.IsInfinity(value)
     End Function
 
-    ' 015 WpfRecMin: Math.Clamp (net48 lacks it); NaN passes through as in Math.Clamp.
-    Friend Function Clamp(value As Double, min As Double, max As Double) As Double
-        If min > max Then Throw New ArgumentException("min > max")
-        Return If(value < min, min, If(value > max, max, value))
-    End Function
-
-    Friend Function Clamp(value As Integer, min As Integer, max As Integer) As Integer
-        If min > max Then Throw New ArgumentException("min > max")
-        Return If(value < min, min, If(value > max, max, value))
-    End Function
-
-    ' 015 WpfRecMin: Convert.ToHexString and SHA256.HashData (net48 lacks both).
-    Friend Function ToHexString(bytes As Byte()) As String
-        Return BitConverter.ToString(bytes).Replace("-", "")
-    End Function
-
+    ' 015 WpfRecMin: SHA256.HashData (net48 lacks it); Math.Clamp and Convert.ToHexString are below.
     Friend Function Sha256HashData(data As Byte()) As Byte()
         Using sha = System.Security.Cryptography.SHA256.Create()
             Return sha.ComputeHash(data)
         End Using
     End Function
 
-End Module
-
-' 013 MelviLor: the newer .NET members its files call.
-Friend Module MelviLorCompat
+    ' 013 MelviLor (also 015): the newer .NET members its files call.
 
     Friend Function Clamp(value As Double, min As Double, max As Double) As Double
         If min > max Then Throw New ArgumentException("min > max")
