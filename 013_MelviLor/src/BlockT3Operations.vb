@@ -30,20 +30,20 @@ Public NotInheritable Class BlockT3Operations
         If project Is Nothing OrElse project.IsDisposed Then Return New List(Of Integer)()
         Return Enumerable.Range(0, project.GetGroups(kind).Count) _
             .Where(Function(i) project.GetGroup(kind, i).Visible AndAlso Not project.GetGroup(kind, i).Deleted AndAlso
-                   If(kind = TipoEntidad.Block, project.Bloques.Groups(i).Count, project.Triangulos.Groups(i).Count) > 0) _
+                   If(kind = TipoEntidad.Bloque, project.Bloques.Groups(i).Count, project.Triangulos.Groups(i).Count) > 0) _
             .ToList()
     End Function
 
     Public Shared Function Capture(ByVal project As ProyectoGeom, ByVal blocks As Integer, ByVal mesh As Integer) As SnapshotData
         SyncLock project.SyncGeom
             ' Throws "InvalidSource" unless both indices are current sources.
-            If Not Sources(project, TipoEntidad.Block).Contains(blocks) OrElse
-               Not Sources(project, TipoEntidad.Mesh).Contains(mesh) Then Throw New ArgumentException("InvalidSource")
+            If Not Sources(project, TipoEntidad.Bloque).Contains(blocks) OrElse
+               Not Sources(project, TipoEntidad.Triangulo).Contains(mesh) Then Throw New ArgumentException("InvalidSource")
             Dim snapshot = New SnapshotData With {
             .BlockIndex = blocks, .MeshIndex = mesh, .BlockGroup = project.Bloques.Groups(blocks),
             .MeshGroup = project.Triangulos.Groups(mesh), .Before = project.Bloques.Blocks.ToArray(),
             .Blocks = project.Bloques.GetBlocksOfGroup(blocks).ToArray()}
-            snapshot.Mesh = ClosedTriangleVolumeOperations.Capture(project, New EntityRef With {.Tipo = TipoEntidad.Mesh, .GroupIndex = mesh})
+            snapshot.Mesh = ClosedTriangleVolumeOperations.Capture(project, New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = mesh})
             ' Fields are kept as JSON so Apply can compare them by content and later build
             ' working copies that are separate from the live definitions.
             snapshot.FieldsJson = JsonSerializer.Serialize(project.Bloques.Groups(blocks).Fields)
@@ -62,12 +62,12 @@ Public NotInheritable Class BlockT3Operations
                                  Optional ByVal subdivisions As Integer = 10,
                                  Optional ByVal asPercentage As Boolean = False) As Integer
         SyncLock project.SyncGeom
-            If Not Sources(project, TipoEntidad.Block).Contains(snapshot.BlockIndex) OrElse
-               Not Sources(project, TipoEntidad.Mesh).Contains(snapshot.MeshIndex) OrElse
+            If Not Sources(project, TipoEntidad.Bloque).Contains(snapshot.BlockIndex) OrElse
+               Not Sources(project, TipoEntidad.Triangulo).Contains(snapshot.MeshIndex) OrElse
                Not ReferenceEquals(project.Bloques.Groups(snapshot.BlockIndex), snapshot.BlockGroup) OrElse
                Not ReferenceEquals(project.Triangulos.Groups(snapshot.MeshIndex), snapshot.MeshGroup) OrElse
                Not project.Bloques.Blocks.SequenceEqual(snapshot.Before) Then Throw New ArgumentException("ChangedSource")
-            If Not ClosedTriangleVolumeOperations.Capture(project, New EntityRef With {.Tipo = TipoEntidad.Mesh, .GroupIndex = snapshot.MeshIndex}).SequenceEqual(snapshot.Mesh) OrElse
+            If Not ClosedTriangleVolumeOperations.Capture(project, New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = snapshot.MeshIndex}).SequenceEqual(snapshot.Mesh) OrElse
                result.Remove.Length <> snapshot.Blocks.Length Then Throw New ArgumentException("ChangedSource")
             If snapshot.FieldsJson <> JsonSerializer.Serialize(snapshot.BlockGroup.Fields) OrElse
                project.Bloques.GetBlocksOfGroup(snapshot.BlockIndex).Where(Function(block, i) Not If(block.Values, Array.Empty(Of Object)()).SequenceEqual(If(snapshot.Values(i), Array.Empty(Of Object)()))).Any() Then Throw New ArgumentException("ChangedSource")
@@ -80,21 +80,21 @@ Public NotInheritable Class BlockT3Operations
                 ' One entry per group block. A null entry means no value, otherwise it must be
                 ' finite and within 0 to 1.
                 If fractions.Length <> snapshot.Blocks.Length OrElse fractions.Any(Function(v) v.HasValue AndAlso
-                   (Not Double.IsFinite(v.Value) OrElse v.Value < 0.0# OrElse v.Value > 1.0#)) Then Throw New ArgumentException("InvalidFractions")
+                   (Not IsFinite(v.Value) OrElse v.Value < 0.0# OrElse v.Value > 1.0#)) Then Throw New ArgumentException("InvalidFractions")
                 fieldName = fieldName.Trim()
                 ' The name starts with a letter and has at most 63 characters.
                 If Not Regex.IsMatch(fieldName, "^[A-Za-z][A-Za-z0-9_]{0,62}$") Then Throw New ArgumentException("InvalidFieldName")
                 field = fields.FirstOrDefault(Function(f) String.Equals(f.Name, fieldName, StringComparison.OrdinalIgnoreCase))
                 ' A field with the same name, ignoring case, is reused only if it is Real and
                 ' was written by this method.
-                If field IsNot Nothing AndAlso (field.CalculationMethod <> "T3ColumnQuadrature" OrElse field.DataType <> BlockFieldType.Real) Then Throw New ArgumentException("FieldExists")
+                If field IsNot Nothing AndAlso (field.CalculationMethod <> "T3ColumnQuadrature" OrElse field.DataType <> BlockFieldType.Double) Then Throw New ArgumentException("FieldExists")
                 If field Is Nothing Then
                     ' Placed past both the highest field index and the longest value array, so
                     ' no existing slot is overwritten. With fields 0 to 3 and blocks holding 6
                     ' values, the index is 6.
                     Dim index = Math.Max(fields.Select(Function(f) f.Index + 1).DefaultIfEmpty(0).Max(),
                                          snapshot.Blocks.Select(Function(b) If(b.Values Is Nothing, 0, b.Values.Length)).DefaultIfEmpty(0).Max())
-                    field = New BlockFieldDef With {.Index = index, .Name = fieldName, .DataType = BlockFieldType.Real}
+                    field = New BlockFieldDef With {.Index = index, .Name = fieldName, .DataType = BlockFieldType.Double}
                     fields.Add(field)
                 End If
                 field.CalculationSource = snapshot.MeshGroup.Name

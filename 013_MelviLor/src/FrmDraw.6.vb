@@ -10,9 +10,7 @@ Imports GarmeRen
 Partial Public Class FrmDraw
     Inherits Form
 
-    Public Property Proyecto As ProyectoGeom
     Public Property IndependentView As ViewState
-    Public Property IsActiveViewport As Boolean
     ''' <summary>
     ''' When an independent view exists and this viewport is not active, reads return that view;
     ''' otherwise they return the project view. Writes update the independent view if there is one,
@@ -113,7 +111,7 @@ Partial Public Class FrmDraw
                             Dim points As PointF() = path.Select(Function(point) EditProjectPoint(point)).ToArray()
                             ' If any point fails to project to finite screen coordinates, the
                             ' whole path is skipped, including its endpoint marks.
-                            If Not points.Any(Function(point) Not Single.IsFinite(point.X) OrElse Not Single.IsFinite(point.Y)) Then
+                            If Not points.Any(Function(point) Not IsFinite(point.X) OrElse Not IsFinite(point.Y)) Then
                                 If points.Length > 1 Then
                                     g.DrawLines(outline, points)
                                     g.DrawLines(fill, points)
@@ -236,7 +234,7 @@ Partial Public Class FrmDraw
         For Each activate As Boolean In New Boolean() {False, True}
             For Each inside As Boolean In New Boolean() {True, False}
                 Dim item As New ToolStripMenuItem(ClosedLineUnitDeactivation.T(If(activate, "Activate", "") & If(inside, "Inside", "Outside")))
-                For Each kind As TipoEntidad In New TipoEntidad() {TipoEntidad.Triangulacion, TipoEntidad.Sondeo, TipoEntidad.Bloque, TipoEntidad.Punto}
+                For Each kind As TipoEntidad In New TipoEntidad() {TipoEntidad.Triangulo, TipoEntidad.Sondeo, TipoEntidad.Bloque, TipoEntidad.Punto}
                     ' Each entity kind is localized by its enum name.
                     item.DropDownItems.Add(ClosedLineUnitDeactivation.T(kind.ToString()), Nothing, Sub(sender, args) DeactivateDrawingUnits(kind, inside, activate))
                 Next

@@ -42,7 +42,6 @@ Partial Public Class ProyectoGeom
     Public Delegate Sub ProyectoModificadoEventHandler()
     Public Delegate Sub SelectionChangedEventHandler(sender As Object, e As SelectionChangedEventArgs)
     Public Delegate Sub SondeoIntervalMarkChangedEventHandler()
-    Public Delegate Sub SondeoSurveyChangedEventHandler()
     Public Delegate Sub SondeoZonesChangedEventHandler()
     Public Delegate Sub TriangulacionModificadaEventHandler(groupIndex As Integer)
 
@@ -90,7 +89,7 @@ Public NotInheritable Class DynamicInformationHitTest
                                                                                  Dim p = project(point)
                                                                                  ' Projections that yield NaN or infinity cannot be
                                                                                  ' compared and are skipped.
-                                                                                 If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Exit Sub
+                                                                                 If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Exit Sub
                                                                                  Dim dx = CDbl(p.X) - mouse.X, dy = CDbl(p.Y) - mouse.Y
                                                                                  Dim distance = dx * dx + dy * dy
                                                                                  ' Squared distances keep the same order as real
@@ -103,7 +102,7 @@ Public NotInheritable Class DynamicInformationHitTest
                                                                              End Sub
 
         Select Case kind
-            Case TipoEntidad.CAPAS
+            Case TipoEntidad.Capa
                 For Each group In proyecto.Capas.Groups
                     If group.Deleted OrElse Not group.Visible Then Continue For
                     For Each unit In group.Units
@@ -113,7 +112,7 @@ Public NotInheritable Class DynamicInformationHitTest
                         ' give (1,1,0).
                         Dim centroid As New Point3D((p0.X + p1.X + p2.X) / 3.0, (p0.Y + p1.Y + p2.Y) / 3.0, (p0.Z + p1.Z + p2.Z) / 3.0)
                         Dim p = project(centroid)
-                        If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Continue For
+                        If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Continue For
                         Dim d = (CDbl(p.X) - mouse.X) ^ 2 + (CDbl(p.Y) - mouse.Y) ^ 2
                         If d < bestDistance Then
                             bestDistance = d
@@ -121,13 +120,13 @@ Public NotInheritable Class DynamicInformationHitTest
                         End If
                     Next
                 Next
-            Case TipoEntidad.PUNTOS
+            Case TipoEntidad.Punto
                 For i = 0 To proyecto.Puntos.Points.Count - 1
                     Dim sample = proyecto.Puntos.Points(i)
                     Dim group = TryCast(proyecto.GetGroup(kind, sample.GroupIndex), PointGroup)
                     If group Is Nothing OrElse group.Deleted OrElse Not group.Visible Then Continue For
                     Dim p = project(sample.Position)
-                    If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Continue For
+                    If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Continue For
                     Dim d = (CDbl(p.X) - mouse.X) ^ 2 + (CDbl(p.Y) - mouse.Y) ^ 2
                     If d < bestDistance Then
                         bestDistance = d
@@ -136,7 +135,7 @@ Public NotInheritable Class DynamicInformationHitTest
                         best = New Result With {.Group = group, .Position = sample.Position, .Point = sample, .Kind = kind, .SourceIndex = i, .PointNumber = If(sample.Number > 0, sample.Number, i - group.StartIndex + 1)}
                     End If
                 Next
-            Case TipoEntidad.LINEAS
+            Case TipoEntidad.Linea
                 For i = 0 To proyecto.Lineas.Segments.Count - 1
                     Dim s = proyecto.Lineas.Segments(i)
                     Dim g = proyecto.GetGroup(kind, s.GroupIndex)
@@ -145,14 +144,14 @@ Public NotInheritable Class DynamicInformationHitTest
                     consider(g, s.StartPoint, i, -1)
                     consider(g, s.EndPoint, i, -1)
                 Next
-            Case TipoEntidad.SUPERFICIES
+            Case TipoEntidad.Superficie
                 For i = 0 To proyecto.Superficies.Segments.Count - 1
                     Dim s = proyecto.Superficies.Segments(i)
                     Dim g = proyecto.GetGroup(kind, s.GroupIndex)
                     consider(g, s.StartPoint, i, -1)
                     consider(g, s.EndPoint, i, -1)
                 Next
-            Case TipoEntidad.TRIANGULOS
+            Case TipoEntidad.Triangulo
                 ' Los triángulos resuelven su vértice más cercano en pantalla; cada vértice se testa
                 ' una sola vez por grupo para que un vértice compartido no duplique el candidato.
                 Dim seen As New HashSet(Of ValueTuple(Of Integer, Integer))
@@ -170,12 +169,12 @@ Public NotInheritable Class DynamicInformationHitTest
                         End If
                     Next
                 Next
-            Case TipoEntidad.BLOQUES
+            Case TipoEntidad.Bloque
                 For Each block In proyecto.Bloques.Blocks
                     Dim group = TryCast(proyecto.GetGroup(kind, block.GroupIndex), BlockGroup)
                     If group Is Nothing OrElse group.Deleted OrElse Not group.Visible OrElse Not block.Active OrElse Not group.IsBlockDisplayed(block) Then Continue For
                     Dim p = project(block.Center)
-                    If Not Single.IsFinite(p.X) OrElse Not Single.IsFinite(p.Y) Then Continue For
+                    If Not IsFinite(p.X) OrElse Not IsFinite(p.Y) Then Continue For
                     Dim d = (CDbl(p.X) - mouse.X) ^ 2 + (CDbl(p.Y) - mouse.Y) ^ 2
                     If d < bestDistance Then
                         bestDistance = d
