@@ -118,7 +118,7 @@ namespace OreControl
         {
             // Only trips with a zone whose material counts as mineral are kept. The report type
             // then narrows them by unload point name.
-            bool m = t.zone_id.HasValue && MinetrackProduction.Material(t.material, t.unload_point_name) == MinetrackMaterialState.Mineral;
+            bool m = t.zone_id.HasValue && MinetrackProduction.Material(t.material, t.unload_point_name) == MinetrackMaterialState.Ore;
             if (!m)
                 return false;
 
