@@ -109,7 +109,8 @@ public class LabelPrintingTests
     public void SheetPagesSkipUsedSlotsAndRefuseLabelsOffThePaper()
     {
         var sheet = new LabelOptions { Roll = false, Width = 63.5f, Height = 38.1f, Skip = 3, CodeTemplate = "{Texto}" };
-        var job = new LabelJob(Enumerable.Range(1, 20).Select(i => new LabelSource(Text: "L" + i)), sheet);
+        var labels = Enumerable.Range(1, 20).Select(i => new LabelSource(Text: "L" + i)).ToArray();
+        var job = new LabelJob(labels, sheet);
         var pages = new LabelPagination(sheet, job.Count);
 
         Assert.Equal((3, 7, 2), (pages.Columns, pages.Rows, pages.Pages));
@@ -119,7 +120,7 @@ public class LabelPrintingTests
         Assert.Equal(2, pages.Slots(1, job.Count).Count());
         LabelRenderer.Validate(job);
         sheet.OffsetX = 20;
-        Assert.Equal("InvalidOffsets", Assert.Throws<ArgumentException>(() => LabelRenderer.Validate(new LabelJob(job.Unique().Select(r => new LabelSource(Text: r.Text)), sheet))).Message);
+        Assert.Equal("InvalidOffsets", Assert.Throws<ArgumentException>(() => LabelRenderer.Validate(new LabelJob(labels, sheet))).Message);
     }
 
     sealed class MemoryPrintController : PrintController
