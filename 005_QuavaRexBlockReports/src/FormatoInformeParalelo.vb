@@ -108,28 +108,28 @@ Public NotInheritable Class FormatoInformeParalelo
     End Sub
 
     Private Shared Function Estilo(ns As XNamespace, alineacion As String, fondo As String, Optional cabecera As Boolean = False) As XElement
-        Return New XElement(ns & "Style",
-            New XElement(ns & "FontFamily", "Arial"),
-            New XElement(ns & "FontSize", "9pt"),
-            New XElement(ns & "TextAlign", alineacion),
-            New XElement(ns & "VerticalAlign", "Middle"),
-            New XElement(ns & "Color", If(cabecera, "White", "Black")),
-            New XElement(ns & "BackgroundColor", fondo),
-            New XElement(ns & "BorderStyle", New XElement(ns & "Default", "Solid")),
-            New XElement(ns & "BorderColor", New XElement(ns & "Default", "Black")),
-            New XElement(ns & "BorderWidth", New XElement(ns & "Default", "0.4pt")),
-            New XElement(ns & "PaddingLeft", "2pt"),
-            New XElement(ns & "PaddingRight", "2pt"),
-            New XElement(ns & "PaddingTop", "1pt"),
-            New XElement(ns & "PaddingBottom", "1pt")
+        Return New XElement(ns + "Style",
+            New XElement(ns + "FontFamily", "Arial"),
+            New XElement(ns + "FontSize", "9pt"),
+            New XElement(ns + "TextAlign", alineacion),
+            New XElement(ns + "VerticalAlign", "Middle"),
+            New XElement(ns + "Color", If(cabecera, "White", "Black")),
+            New XElement(ns + "BackgroundColor", fondo),
+            New XElement(ns + "BorderStyle", New XElement(ns + "Default", "Solid")),
+            New XElement(ns + "BorderColor", New XElement(ns + "Default", "Black")),
+            New XElement(ns + "BorderWidth", New XElement(ns + "Default", "0.4pt")),
+            New XElement(ns + "PaddingLeft", "2pt"),
+            New XElement(ns + "PaddingRight", "2pt"),
+            New XElement(ns + "PaddingTop", "1pt"),
+            New XElement(ns + "PaddingBottom", "1pt")
         )
     End Function
 
     Private Shared Function Celda(ns As XNamespace, nombre As String, valor As String, estilo As XElement, Optional columnas As Integer = 1) As XElement
-        Dim resultado As New XElement(ns & "TableCell", New XElement(ns & "ReportItems",
-            New XElement(ns & "Textbox", New XAttribute("Name", nombre), New XElement(ns & "CanGrow", True), New XElement(ns & "Value", valor), estilo)
+        Dim resultado As New XElement(ns + "TableCell", New XElement(ns + "ReportItems",
+            New XElement(ns + "Textbox", New XAttribute("Name", nombre), New XElement(ns + "CanGrow", True), New XElement(ns + "Value", valor), estilo)
         ))
-        If columnas > 1 Then resultado.Add(New XElement(ns & "ColSpan", columnas))
+        If columnas > 1 Then resultado.Add(New XElement(ns + "ColSpan", columnas))
         Return resultado
     End Function
 
@@ -181,8 +181,8 @@ Public NotInheritable Class FormatoInformeParalelo
     Public Shared Function Definicion(datos As DataTable, config As ConfiguracionInformeNuevo) As String
         Dim ns As XNamespace = "http://schemas.microsoft.com/sqlserver/reporting/2005/01/reportdefinition"
         Dim rdl = XDocument.Parse(SalidaInformeNuevo.Definicion(datos, config))
-        Dim body = rdl.Root.Element(ns & "Body")
-        Dim items = body.Element(ns & "ReportItems")
+        Dim body = rdl.Root.Element(ns + "Body")
+        Dim items = body.Element(ns + "ReportItems")
         ' The base definition supplies the page setup and dataset. Only its body items are
         ' replaced.
         items.RemoveNodes()
@@ -213,10 +213,10 @@ Public NotInheritable Class FormatoInformeParalelo
             ' Report item names must be unique across the whole report, so every textbox name
             ' carries its page prefix.
             Dim prefijo = "P" & pagina.ToString(CultureInfo.InvariantCulture) & "_"
-            Dim columnasXml As New XElement(ns & "TableColumns")
-            Dim cabecera As New XElement(ns & "TableCells")
-            Dim titulos As New XElement(ns & "TableCells")
-            Dim detalle As New XElement(ns & "TableCells")
+            Dim columnasXml As New XElement(ns + "TableColumns")
+            Dim cabecera As New XElement(ns + "TableCells")
+            Dim titulos As New XElement(ns + "TableCells")
+            Dim detalle As New XElement(ns + "TableCells")
 
             Dim proporcion = columnas.Select(Function(c) If(grupos.Contains(c), If(c = grupos.First(), 0.9D, 1.5D), If(c = "Peso" OrElse c = "Volumen", 1.4D, 1.1D))).ToArray()
             Dim sumaProporcion = proporcion.Sum()
@@ -224,7 +224,7 @@ Public NotInheritable Class FormatoInformeParalelo
             ' keeps the totals row the same width as the column list.
             For indice = 0 To grupos.Count - 2
                 Dim fondo = Estilo(ns, "Left", "White", False)
-                fondo.Element(ns & "BorderStyle").Element(ns & "Default").Value = "None"
+                fondo.Element(ns + "BorderStyle").Element(ns + "Default").Value = "None"
                 cabecera.Add(Celda(ns, prefijo & "TotalVacio" & indice.ToString(), Literal(""), fondo))
             Next
             If grupos.Count > 0 Then cabecera.Add(Celda(ns, prefijo & "TotalEtiqueta", Literal("Total ="), Estilo(ns, "Right", "SteelBlue", True)))
@@ -234,7 +234,7 @@ Public NotInheritable Class FormatoInformeParalelo
                 Dim esGrupo = grupos.Contains(col.ColumnName)
                 ' Widths are floored to 0.001 cm so that together they never exceed the usable
                 ' width.
-                columnasXml.Add(New XElement(ns & "TableColumn", New XElement(ns & "Width", cm(Math.Floor(anchoUtil * proporcion(c) / sumaProporcion * 1000D) / 1000D))))
+                columnasXml.Add(New XElement(ns + "TableColumn", New XElement(ns + "Width", cm(Math.Floor(anchoUtil * proporcion(c) / sumaProporcion * 1000D) / 1000D))))
                 titulos.Add(Celda(ns, prefijo & "H" & c.ToString(), Literal(IdiomaInformes.TituloMedida(config, col.ColumnName, col.Caption)), Estilo(ns, If(esGrupo, "Left", "Right"), "SteelBlue", True)))
 
                 Dim estiloDato = Estilo(ns, If(esGrupo, "Left", "Right"), "=" & expresionFondo, False)
@@ -242,24 +242,24 @@ Public NotInheritable Class FormatoInformeParalelo
                 ' spanning the rows beneath it.
                 If esGrupo AndAlso config.Subtotales Then
                     Dim nivelColumna = (grupos.IndexOf(col.ColumnName) + 1).ToString(CultureInfo.InvariantCulture)
-                    estiloDato.Element(ns & "BackgroundColor").Value = "=IIF(" & expresionNivel & " > " & nivelColumna & ", ""White"", " & expresionFondo & ")"
-                    Dim borderStyle = estiloDato.Element(ns & "BorderStyle")
-                    borderStyle.Element(ns & "Default").Value = "None"
+                    estiloDato.Element(ns + "BackgroundColor").Value = "=IIF(" & expresionNivel & " > " & nivelColumna & ", ""White"", " & expresionFondo & ")"
+                    Dim borderStyle = estiloDato.Element(ns + "BorderStyle")
+                    borderStyle.Element(ns + "Default").Value = "None"
                     Dim marcoLateral = "=IIF(" & expresionNivel & " > " & nivelColumna & ", ""None"", ""Solid"")"
-                    borderStyle.Add(New XElement(ns & "Top", marcoLateral), New XElement(ns & "Bottom", marcoLateral),
-                                   New XElement(ns & "Left", "=IIF(" & expresionNivel & " = " & nivelColumna & ", ""Solid"", ""None"")"),
-                                   New XElement(ns & "Right", If(grupos.IndexOf(col.ColumnName) = grupos.Count - 1, "Solid", "None")))
+                    borderStyle.Add(New XElement(ns + "Top", marcoLateral), New XElement(ns + "Bottom", marcoLateral),
+                                   New XElement(ns + "Left", "=IIF(" & expresionNivel & " = " & nivelColumna & ", ""Solid"", ""None"")"),
+                                   New XElement(ns + "Right", If(grupos.IndexOf(col.ColumnName) = grupos.Count - 1, "Solid", "None")))
                 End If
                 If MotorInformeNuevo.EsNumerico(col.DataType) Then
                     ' Group numbers show up to 15 decimals without separators. Other columns use
                     ' their Decimales property, or 2 when it is unset.
-                    estiloDato.Add(New XElement(ns & "Format", If(esGrupo, "0.###############", "N" & Convert.ToString(If(col.ExtendedProperties("Decimales"), 2), CultureInfo.InvariantCulture))))
+                    estiloDato.Add(New XElement(ns + "Format", If(esGrupo, "0.###############", "N" & Convert.ToString(If(col.ExtendedProperties("Decimales"), 2), CultureInfo.InvariantCulture))))
                 End If
                 detalle.Add(Celda(ns, prefijo & "D" & c.ToString(), "=Fields!" & col.ColumnName & ".Value", estiloDato))
 
                 If Not esGrupo Then
                     Dim totalColumna = Estilo(ns, "Right", "WhiteSmoke", False)
-                    totalColumna.Add(New XElement(ns & "Format", "N" & Convert.ToString(If(col.ExtendedProperties("Decimales"), 2), CultureInfo.InvariantCulture)))
+                    totalColumna.Add(New XElement(ns + "Format", "N" & Convert.ToString(If(col.ExtendedProperties("Decimales"), 2), CultureInfo.InvariantCulture)))
                     ' Total rows are filtered out of the details, so each total is read back with
                     ' a dataset-scoped Max. Only the Total row yields a non-Nothing value.
                     cabecera.Add(Celda(ns, prefijo & "T" & c.ToString(), "=Max(IIF(Fields!TipoFila.Value = ""Total"", Fields!" & col.ColumnName & ".Value, Nothing), ""Informe"")", totalColumna))
@@ -268,45 +268,45 @@ Public NotInheritable Class FormatoInformeParalelo
 
             ' With several pages, "Leyes 10-18 / 20" names the grade range on that page.
             Dim tituloPagina = config.Titulo & If(paginasHorizontales > 1, " · " & IdiomaInformes.Texto(config, "Leyes", "Grades") & " " & (pagina * leyesPorPagina + 1).ToString() & "-" & Math.Min(leyes.Count, (pagina + 1) * leyesPorPagina).ToString() & " / " & leyes.Count.ToString(), "")
-            Dim estiloTitulo = New XElement(ns & "Style",
-                            New XElement(ns & "FontFamily", "Arial"), New XElement(ns & "FontSize", "14pt"), New XElement(ns & "FontWeight", "Bold"), New XElement(ns & "Color", "SteelBlue"), New XElement(ns & "VerticalAlign", "Middle"),
-                            New XElement(ns & "BorderStyle", New XElement(ns & "Bottom", "Solid")))
-            Dim filaTitulo As New XElement(ns & "TableCells")
+            Dim estiloTitulo = New XElement(ns + "Style",
+                            New XElement(ns + "FontFamily", "Arial"), New XElement(ns + "FontSize", "14pt"), New XElement(ns + "FontWeight", "Bold"), New XElement(ns + "Color", "SteelBlue"), New XElement(ns + "VerticalAlign", "Middle"),
+                            New XElement(ns + "BorderStyle", New XElement(ns + "Bottom", "Solid")))
+            Dim filaTitulo As New XElement(ns + "TableCells")
             ' The last column is reserved for the mark. A single-column table has only the title.
             If columnas.Length > 1 Then
                 filaTitulo.Add(Celda(ns, prefijo & "Titulo", Literal(tituloPagina), estiloTitulo, columnas.Length - 1))
 
-                Dim estiloMarca = New XElement(ns & "Style",
-                    New XElement(ns & "FontFamily", "Arial"), New XElement(ns & "FontSize", "6pt"),
-                    New XElement(ns & "FontStyle", "Italic"), New XElement(ns & "Color", "Navy"),
-                    New XElement(ns & "TextAlign", "Right"), New XElement(ns & "VerticalAlign", "Bottom"),
-                    New XElement(ns & "PaddingRight", "2pt"), New XElement(ns & "PaddingBottom", "2pt"),
-                    New XElement(ns & "BorderStyle", New XElement(ns & "Bottom", "Solid")))
+                Dim estiloMarca = New XElement(ns + "Style",
+                    New XElement(ns + "FontFamily", "Arial"), New XElement(ns + "FontSize", "6pt"),
+                    New XElement(ns + "FontStyle", "Italic"), New XElement(ns + "Color", "Navy"),
+                    New XElement(ns + "TextAlign", "Right"), New XElement(ns + "VerticalAlign", "Bottom"),
+                    New XElement(ns + "PaddingRight", "2pt"), New XElement(ns + "PaddingBottom", "2pt"),
+                    New XElement(ns + "BorderStyle", New XElement(ns + "Bottom", "Solid")))
                 filaTitulo.Add(Celda(ns, prefijo & "MarcaQuavaRex", Literal("QuavaRex"), estiloMarca, 1))
             Else
                 filaTitulo.Add(Celda(ns, prefijo & "Titulo", Literal(tituloPagina), estiloTitulo, 1))
             End If
-            Dim table As New XElement(ns & "Table", New XAttribute("Name", prefijo & "Tabla"),
-                New XElement(ns & "DataSetName", "Informe"),
-                New XElement(ns & "Top", cm(pagina * 3D)), New XElement(ns & "Left", "0cm"),
+            Dim table As New XElement(ns + "Table", New XAttribute("Name", prefijo & "Tabla"),
+                New XElement(ns + "DataSetName", "Informe"),
+                New XElement(ns + "Top", cm(pagina * 3D)), New XElement(ns + "Left", "0cm"),
                 columnasXml,
-                New XElement(ns & "Header", New XElement(ns & "TableRows",
-                    New XElement(ns & "TableRow", filaTitulo, New XElement(ns & "Height", "0.8cm")),
-                    New XElement(ns & "TableRow", cabecera, New XElement(ns & "Height", "0.5cm")),
-                    New XElement(ns & "TableRow", titulos, New XElement(ns & "Height", "0.5cm"))),
-                    New XElement(ns & "RepeatOnNewPage", True)),
-                New XElement(ns & "Details", New XElement(ns & "TableRows", New XElement(ns & "TableRow", detalle, New XElement(ns & "Height", "0.5cm")))),
-                New XElement(ns & "Filters", New XElement(ns & "Filter",
-                    New XElement(ns & "FilterExpression", "=Fields!TipoFila.Value"),
-                    New XElement(ns & "Operator", "NotEqual"),
-                    New XElement(ns & "FilterValues", New XElement(ns & "FilterValue", "Total")))))
+                New XElement(ns + "Header", New XElement(ns + "TableRows",
+                    New XElement(ns + "TableRow", filaTitulo, New XElement(ns + "Height", "0.8cm")),
+                    New XElement(ns + "TableRow", cabecera, New XElement(ns + "Height", "0.5cm")),
+                    New XElement(ns + "TableRow", titulos, New XElement(ns + "Height", "0.5cm"))),
+                    New XElement(ns + "RepeatOnNewPage", True)),
+                New XElement(ns + "Details", New XElement(ns + "TableRows", New XElement(ns + "TableRow", detalle, New XElement(ns + "Height", "0.5cm")))),
+                New XElement(ns + "Filters", New XElement(ns + "Filter",
+                    New XElement(ns + "FilterExpression", "=Fields!TipoFila.Value"),
+                    New XElement(ns + "Operator", "NotEqual"),
+                    New XElement(ns + "FilterValues", New XElement(ns + "FilterValue", "Total")))))
             ' Tables are stacked 3 cm apart in the body, and each one after the first starts a new
             ' page.
-            If pagina > 0 Then table.Add(New XElement(ns & "PageBreakAtStart", True))
+            If pagina > 0 Then table.Add(New XElement(ns + "PageBreakAtStart", True))
             items.Add(table)
         Next
 
-        body.Element(ns & "Height").Value = cm(paginasHorizontales * 3D)
+        body.Element(ns + "Height").Value = cm(paginasHorizontales * 3D)
         Return rdl.ToString()
     End Function
 End Class

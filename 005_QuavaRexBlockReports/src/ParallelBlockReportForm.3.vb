@@ -49,9 +49,9 @@ Partial Public Class ParallelBlockReportForm
         _apiButton = Secondary(TextOf("Enviar a… ▾", "Send to… ▾"))
         _apiButton.Name = "apiMenu"
         Dim apiMenu As New ContextMenuStrip(components)
-        apiMenu.Items.Add("Atalaya · CALCULADO", Nothing, Sub() SendJson("CALCULADO"))
-        apiMenu.Items.Add("Atalaya · EXPLOTADO", Nothing, Sub() SendJson("EXPLOTADO"))
-        apiMenu.Items.Add("MINETRACK", Nothing, Sub() SendMineTrack())
+        apiMenu.Items.Add("Atalaya · CALCULADO", Nothing, Sub() OpenExchange(0))
+        apiMenu.Items.Add("Atalaya · EXPLOTADO", Nothing, Sub() OpenExchange(1))
+        apiMenu.Items.Add("MINETRACK", Nothing, Sub() OpenExchange(2))
         ' The menu opens below the button, aligned to its left edge.
         AddHandler _apiButton.Click, Sub() apiMenu.Show(_apiButton, New Point(0, _apiButton.Height))
         tfl.Controls.Add(_apiButton)
@@ -91,7 +91,7 @@ Partial Public Class ParallelBlockReportForm
         factorWrap.Controls.Add(usofactor) : _factor.Width = 190 : _factor.Margin = New Padding(0) : factorWrap.Controls.Add(_factor)
         calcBody.Controls.Add(factorWrap)
         campovol.AutoSize = True : campovol.Text = TextOf("Imprimir volumen", "Print volume") : campovol.Margin = New Padding(0, 22, 0, 0) : calcBody.Controls.Add(campovol)
-        AddHandler usofactor.CheckedChanged, Sub() UsofactorCheckedChanged()
+        AddHandler usofactor.CheckedChanged, Sub() usofactor_CheckedChanged()
         _factor.Enabled = False : calc.Body.Controls.Add(calcBody)
         root.Controls.Add(calc, 0, 1) : root.SetColumnSpan(calc, 2)
 
@@ -207,9 +207,9 @@ Partial Public Class ParallelBlockReportForm
         info.Controls.Add(_customPaper)
         paperLayout.Controls.Add(info, 0, 0) : _paperPicture.Dock = DockStyle.Fill : paperLayout.Controls.Add(_paperPicture, 1, 0)
         card.Body.Controls.Add(paperLayout)
-        AddHandler _paperPreset.SelectedIndexChanged, Sub() PaperPresetChanged()
-        AddHandler _portrait.CheckedChanged, Sub() PaperOrientationChanged()
-        AddHandler _landscape.CheckedChanged, Sub() PaperOrientationChanged()
+        AddHandler _paperPreset.SelectedIndexChanged, Sub() SetPaperPreset()
+        AddHandler _portrait.CheckedChanged, Sub() vertical_Click()
+        AddHandler _landscape.CheckedChanged, Sub() horizontal_Click()
         AddHandler _paperWidth.ValueChanged, Sub() PaperSizeChanged()
         AddHandler _paperHeight.ValueChanged, Sub() PaperSizeChanged()
         ' This is set after the handlers are attached so that selecting the first preset raises

@@ -326,12 +326,12 @@ Partial Public Class ParallelBlockReportForm
         ' ResizeElements instead.
         RegisterChanges(Me)
         AddHandler cuantosele.ValueChanged, Sub() ResizeElements()
-        AddHandler Button4.Click, Sub() SelectAllElements()
-        AddHandler Button5.Click, Sub() DeselectElements()
-        AddHandler gjson.Click, Sub() SelectPipeField(1)
-        AddHandler gjson1.Click, Sub() SelectPipeField(2)
-        AddHandler envia_csv.Click, Sub() EnviaCsvAsync()
-        AddHandler _timer.Tick, Sub() BeginGenerateAsync()
+        AddHandler Button4.Click, Sub() CloseClick()
+        AddHandler Button5.Click, Async Sub() Await RunAsync(AddressOf _visualizarClick)
+        AddHandler gjson.Click, Sub() gjson_Click()
+        AddHandler gjson1.Click, Sub() gjson1_Click()
+        AddHandler envia_csv.Click, Sub() envia_csv_Click()
+        AddHandler _timer.Tick, Sub() UpdateApiButtons()
         AddHandler FormClosing, Sub(sender As Object, e As FormClosingEventArgs)
                                     ' While a generation is running, closing only requests
                                     ' cancellation and keeps the form open. The user must close
@@ -343,9 +343,10 @@ Partial Public Class ParallelBlockReportForm
                                 End Sub
         ' A report left stale at close forgets the active template name.
         AddHandler FormClosed, Sub() If Not _current Then _activeTemplateName = Nothing
+        AddHandler FormClosed, Sub() ParallelBlockReportForm_Closed()
         RefreshTemplates()
         _updating = False
-        ' Each 700 ms tick calls BeginGenerateAsync; _updating is already False by then.
+        ' Each 700 ms tick re-reads the licence for the send buttons; _updating is already False by then.
         _timer.Start()
         UpdateApiButtons()
     End Sub

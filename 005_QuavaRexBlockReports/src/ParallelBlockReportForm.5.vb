@@ -224,7 +224,7 @@ Partial Public Class ParallelBlockReportForm
         ' dispose.
         Dim blocks = Await _source.Read.Invoke(fields, _cancel.Token)
         Try
-            Dim result = Await Task.Run(Function() MotorInformeNuevo.Generar(blocks, config), _cancel.Token)
+            Dim result = Await Task.Run(Function() MotorInformeNuevo.Calcular(blocks, config), _cancel.Token)
             ' The old block table and result are disposed only after the new report is generated.
             ' A failed or cancelled run keeps the previous report and leaves _current unchanged.
             _data?.Dispose()

@@ -94,5 +94,6 @@ Partial Public Class ParallelBlockReportForm
     Private _current As Boolean
     Private _data As DataTable
     Private _configuration As ConfiguracionInformeNuevo
+    Private _lastGroupTitle, _lastElementTitle As String
 
 End Class

@@ -17,6 +17,13 @@ Public NotInheritable Class ReportDocument
     Private ReadOnly _brand As New XFont("Arial", 6, XFontStyleEx.Italic)
     Private Const Cm As Double = 72 / 2.54
     Private Const Leading As Double = 9 * 1.25
+
+    Shared Sub New()
+        ' PDFsharp's core build resolves no font by itself: it takes the Windows fonts on Windows,
+        ' and the fonts that PDFsharp ships where a font can't be found.
+        PdfSharp.Fonts.GlobalFontSettings.UseWindowsFontsUnderWindows = True
+        If PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver Is Nothing Then PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver = New PdfSharp.Snippets.Font.FailsafeFontResolver()
+    End Sub
     Public ReadOnly Property Width As Double
         Get
             Return CDbl(Config.AnchoPagina) * Cm
@@ -159,7 +166,7 @@ Public NotInheritable Class ReportDocument
         ' Subtotal labels give their level from the trailing number, for example "... 2" gives 2,
         ' clamped to the group count. Every other row, including unparsable labels, counts as the
         ' deepest level.
-        Return If(Convert.ToString(row("TipoFila"), CultureInfo.InvariantCulture) = "Subtotal" AndAlso Integer.TryParse(Convert.ToString(row("Etiqueta"), CultureInfo.InvariantCulture).Split(" "c).Last, n), Math.Clamp(n, 1, Math.Max(1, Groups.Length)), Groups.Length)
+        Return If(Convert.ToString(row("TipoFila"), CultureInfo.InvariantCulture) = "Subtotal" AndAlso Integer.TryParse(Convert.ToString(row("Etiqueta"), CultureInfo.InvariantCulture).Split(" "c).Last, n), Clamp(n, 1, Math.Max(1, Groups.Length)), Groups.Length)
     End Function
 
     Friend Function Background(row As DataRow, field As String) As String
@@ -170,7 +177,7 @@ Public NotInheritable Class ReportDocument
         Return If(Config.Subtotales AndAlso (index < 0 OrElse rowLevel <= index + 1) AndAlso rowLevel < Groups.Length AndAlso rowLevel >= 1, New String() {"#6E9ECA", "#C0C0C0", "#DCE6F1", "#E6E0EC"}(Math.Min(rowLevel - 1, 3)), "#FFFFFF")
     End Function
 
-    Private Shared Function Wrap(g As XGraphics, value As String, font As XFont, width As Double) As String()
+    Private Shared Function Wrap(g As Object, value As String, font As XFont, width As Double) As String()
         Dim lines As New List(Of String)
         For Each paragraph In If(value, "").Replace(vbCr, "").Split(ChrW(10))
             If paragraph.Length = 0 Then
@@ -204,10 +211,10 @@ Public NotInheritable Class ReportDocument
     End Function
 
     Private Shared Function Ink(hex As String) As XColor
-        Return XColor.FromArgb(System.Drawing.ColorTranslator.FromHtml(hex))
+        Return XColor.FromArgb(System.Drawing.ColorTranslator.FromHtml(hex).ToArgb())
     End Function
 
-    Private Sub Cell(g As XGraphics, bounds As XRect, lines As IEnumerable(Of String), font As XFont, backColor As String, right As Boolean, Optional white As Boolean = False, Optional top As Boolean = True, Optional bottom As Boolean = True, Optional left As Boolean = True, Optional borderRight As Boolean = True)
+    Private Sub Cell(g As Object, bounds As XRect, lines As IEnumerable(Of String), font As XFont, backColor As String, right As Boolean, Optional white As Boolean = False, Optional top As Boolean = True, Optional bottom As Boolean = True, Optional left As Boolean = True, Optional borderRight As Boolean = True)
         g.DrawRectangle(New XSolidBrush(Ink(backColor)), bounds)
         Dim pen As New XPen(XColors.Black, 0.4)
         If top Then g.DrawLine(pen, bounds.Left, bounds.Top, bounds.Right, bounds.Top)
@@ -227,7 +234,7 @@ Public NotInheritable Class ReportDocument
         Next
     End Sub
 
-    Public Sub DrawPage(g As XGraphics, number As Integer)
+    Public Sub DrawPage(g As Object, number As Integer)
         Dim currentPage = Pages(number)
         Dim currentSection = currentPage.Section
         Dim widths = currentSection.Widths

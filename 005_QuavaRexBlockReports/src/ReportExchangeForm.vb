@@ -39,7 +39,7 @@ Public NotInheritable Class ReportExchangeForm
         layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 55))
 
         ' Order matters: index 2 means MINETRACK everywhere, and indexes 0 and 1 are cast to
-        ' AtalayaBlockReportTarget when sending.
+        ' ZalrirelBlockReportTarget when sending.
         _destination.Items.AddRange(New Object() {"Atalaya · Calculado", "Atalaya · Explotado", "MINETRACK"})
         Dim top As New FlowLayoutPanel With {.Dock = DockStyle.Fill}
         top.Controls.AddRange(New Control() {New Label With {.Text = "Destino:", .AutoSize = True}, _destination, New Label With {.Text = "Obra:", .AutoSize = True}, _works})
@@ -170,7 +170,7 @@ Public NotInheritable Class ReportExchangeForm
                             Else
                                 ' The combo index is used directly as the target value, so it must
                                 ' match the item order.
-                                Await _session.SendAtalayaAsync(CType(_destination.SelectedIndex, RMFreeCore.Integrations.Minetrack.AtalayaBlockReportTarget), _token.Text, _content.Text, _cancel.Token)
+                                Await _session.SendZalrirelAsync(CType(_destination.SelectedIndex, RMFreeCore.Integrations.Minetrack.ZalrirelBlockReportTarget), _token.Text, _content.Text, _cancel.Token)
                             End If
                             _status.Text = "Envío completado."
                         End Function)

@@ -35,7 +35,7 @@ Public Class ReportPageCanvas
         Set(ByVal value As Integer)
             ' Clamped to a valid index, so with no pages it stays 0. Changing page scrolls back to
             ' the top.
-            _page = Math.Clamp(value, 0, Math.Max(0, PageCount - 1))
+            _page = Clamp(value, 0, Math.Max(0, PageCount - 1))
             AutoScrollPosition = Point.Empty
             RefreshScale()
             RaiseEvent ViewChanged()
@@ -58,7 +58,7 @@ Public Class ReportPageCanvas
         Get
             ' Pixels per centimetre at the control's DPI. At 96 DPI this is about 37.8, so a 21 cm
             ' wide page is about 794 px at zoom 1.
-            Dim matsPorCm = DeviceDpi / 2.54!
+            Dim matsPorCm = DeviceDpiOf(Me) / 2.54!
             Return New SizeF(_pages.SizeCm.Width * matsPorCm, _pages.SizeCm.Height * matsPorCm)
         End Get
     End Property
@@ -95,7 +95,7 @@ Public Class ReportPageCanvas
         Dim relY = (anchor.Y - rect.Y) / Math.Max(1.0F, rect.Height)
         ' Any explicit zoom leaves fit mode.
         _fit = ReportPageFit.Manual
-        _zoom = Math.Clamp(value, 0.1, 5.0)
+        _zoom = Clamp(value, 0.1, 5.0)
         RefreshScale()
         Dim pageSize = PageSizeAt100
         ' The unscrolled page origin at the new zoom. The scroll is chosen to bring the anchored

@@ -4,13 +4,14 @@ Imports PdfSharp.Drawing
 Imports PdfSharp.Events
 
 ''' <summary>
-''' Renders every report page once into an in-memory EMF+ metafile. It owns both the metafiles and
+''' Renders every report page once into an in-memory EMF+ metafile (a bitmap where GDI+ records no
+''' metafile). It owns both the metafiles and
 ''' their backing streams, so after Dispose the Images list is empty.
 ''' </summary>
 Public NotInheritable Class ReportPages
     Implements IDisposable
 
-    Public ReadOnly Images As New List(Of Metafile)
+    Public ReadOnly Images As New List(Of Image)
     ''' <summary>
     ''' Each metafile records into its own stream. The streams stay alive until Dispose because the
     ''' metafiles depend on them.
@@ -39,7 +40,7 @@ Public NotInheritable Class ReportPages
                         ' The device context is only used to create the metafile. It is released
                         ' in Finally so it is freed even if creation throws.
                         Dim hdc = probeGraphics.GetHdc()
-                        Dim pageImage As Metafile = Nothing
+                        Dim pageImage As Image = Nothing
                         Try
                             pageImage = New Metafile(
                                 stream, hdc,
@@ -51,12 +52,21 @@ Public NotInheritable Class ReportPages
 
                         Try
                             Using cg = Graphics.FromImage(pageImage)
-                                Using xg = XGraphics.FromGraphics(
-                                    cg, New XSize(report.Width, report.Height),
-                                    XGraphicsUnit.Point, Nothing)
+                                Using xg = New ReportGdiGraphics(cg, New XSize(report.Width, report.Height))
                                     report.DrawPage(xg, pageIndex)
                                 End Using
                             End Using
+                            ' Mono's GDI+ records no metafile (its stream stays empty), so there the
+                            ' page is drawn on a 200 dpi bitmap instead.
+                            If stream.Length = 0 Then
+                                pageImage.Dispose()
+                                Dim pageBitmap As New Bitmap(CInt(report.Width * 200 / 72), CInt(report.Height * 200 / 72))
+                                pageImage = pageBitmap
+                                pageBitmap.SetResolution(200, 200)
+                                Using bg = Graphics.FromImage(pageBitmap), xg = New ReportGdiGraphics(bg, New XSize(report.Width, report.Height))
+                                    report.DrawPage(xg, pageIndex)
+                                End Using
+                            End If
                             ' A page is added only after it has drawn successfully. A page that
                             ' fails is disposed here; earlier pages and all streams are freed by
                             ' the outer Catch.

@@ -12,6 +12,19 @@ Public NotInheritable Class ReportTemplateStore
     Private _migrationChecked As Boolean
     Public Property MigrationWarning As String
     Public ReadOnly Property FilePath As String
+
+    ''' <summary>
+    ''' Blank arguments take the defaults: the catalog in the user data, the seed catalog beside the
+    ''' host, and the catalog of the legacy report folder. A catalog asked for inside the host's
+    ''' folder, or one that can't be written, goes to the user data instead.
+    ''' </summary>
+    Public Sub New(fileName As String, seedFile As String, legacyFile As String, hostDirectory As String, storage As RMFreeCore.Common.RecMinUserStorage)
+        storage = If(storage, RMFreeCore.Common.RecMinUserStorage.Default)
+        hostDirectory = If(hostDirectory, AppDomain.CurrentDomain.BaseDirectory)
+        _seed = If(seedFile, Path.Combine(hostDirectory, RelativeCatalog))
+        _legacy = If(legacyFile, If(storage.Sources.Reports Is Nothing, "", Path.Combine(storage.Sources.Reports, Path.GetFileName(RelativeCatalog))))
+        FilePath = If(String.IsNullOrWhiteSpace(fileName) OrElse Under(Path.GetDirectoryName(Path.GetFullPath(fileName)), hostDirectory) OrElse Not CanWriteCatalog(fileName), Path.Combine(storage.ReportDirectory, Path.GetFileName(RelativeCatalog)), Path.GetFullPath(fileName))
+    End Sub
     Private Shared Function Under(directory As String, root As String) As Boolean
         Return Not String.IsNullOrWhiteSpace(root) AndAlso (Path.GetFullPath(directory).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar).StartsWith(Path.GetFullPath(root).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
     End Function
@@ -192,7 +205,7 @@ Public NotInheritable Class ReportTemplateStore
         ' The mutex name uses a hash of the upper-cased full path, so different spellings or
         ' casings of the same file share one lock. The hash also keeps path separators out of
         ' the name. The Local\ prefix limits the lock to the current session.
-        Dim hash = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(Path.GetFullPath(FilePath).ToUpperInvariant())))
+        Dim hash = ToHexString(Sha256HashData(Encoding.UTF8.GetBytes(Path.GetFullPath(FilePath).ToUpperInvariant())))
         Using mutex As New Mutex(False, "Local\RecMinX.ReportTemplates." & hash)
             Dim locked = False
             Try

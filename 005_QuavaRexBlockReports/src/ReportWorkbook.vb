@@ -134,7 +134,7 @@ Friend NotInheritable Class ReportWorkbook
                                                      ' NaN and infinities cannot be stored as
                                                      ' SpreadsheetML values, so such cells stay empty but
                                                      ' keep their style.
-                                                     If Double.IsFinite(Convert.ToDouble(value, CultureInfo.InvariantCulture)) Then
+                                                     If IsFinite(Convert.ToDouble(value, CultureInfo.InvariantCulture)) Then
                                                          ' Invariant culture keeps the decimal point as "."
                                                          ' whatever the report culture is.
                                                          cell.Add(New XElement(S + "v", Convert.ToString(value, CultureInfo.InvariantCulture)))
@@ -190,7 +190,7 @@ Friend NotInheritable Class ReportWorkbook
                             ' A column without a Decimales property gets 2 decimals. Clamping
                             ' to 0..15 keeps 164 + decimales inside the defined ids 164 to
                             ' 179.
-                            Dim decimales = Math.Clamp(Convert.ToInt32(If(report.Data.Columns(name).ExtendedProperties("Decimales"), 2), CultureInfo.InvariantCulture), 0, 15)
+                            Dim decimales = Clamp(Convert.ToInt32(If(report.Data.Columns(name).ExtendedProperties("Decimales"), 2), CultureInfo.InvariantCulture), 0, 15)
                             rowFormats(fieldIndex) = format(If(total, "#4682B4", If(group >= 0, "#FFFFFF", "#F5F5F5")),
                                                         If(total, 1, 0), If(group < 0, 164 + decimales, 0), True, If(group >= 0 AndAlso Not total, 0, 15))
                         Next
@@ -216,7 +216,7 @@ Friend NotInheritable Class ReportWorkbook
                                     Dim group = Array.IndexOf(report.Groups, name)
                                     Dim number = MotorInformeNuevo.EsNumerico(report.Data.Columns(name).DataType)
                                     values(fieldIndex) = row(name)
-                                    Dim decimales = Math.Clamp(Convert.ToInt32(If(report.Data.Columns(name).ExtendedProperties("Decimales"), 2), CultureInfo.InvariantCulture), 0, 15)
+                                    Dim decimales = Clamp(Convert.ToInt32(If(report.Data.Columns(name).ExtendedProperties("Decimales"), 2), CultureInfo.InvariantCulture), 0, 15)
                                     Dim borders As Integer = 15
                                     If report.Config.Subtotales AndAlso group >= 0 Then
                                         Dim level As Integer = report.Level(row)
