@@ -6,23 +6,76 @@ Friend Module RecMinCompat
         Return Not Double.IsNaN(value) AndAlso Not Double.IsInfinity(value)
     End Function
 
-    ' 005 QuavaRex.BlockReports: Math.Clamp, Convert.ToHexString and SHA256.HashData.
-    Friend Function Clamp(value As Integer, min As Integer, max As Integer) As Integer
-        Return Math.Min(Math.Max(value, min), max)
+    ' 015 WpfRecMin: SHA256.HashData (net48 lacks it); Math.Clamp and Convert.ToHexString are below.
+    Friend Function Sha256HashData(data As Byte()) As Byte()
+        Using sha = System.Security.Cryptography.SHA256.Create()
+            Return sha.ComputeHash(data)
+        End Using
     End Function
 
+    ' 013 MelviLor (also 015): the newer .NET members its files call.
+
     Friend Function Clamp(value As Double, min As Double, max As Double) As Double
-        Return Math.Min(Math.Max(value, min), max)
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Friend Function Clamp(value As Single, min As Single, max As Single) As Single
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Friend Function Clamp(value As Integer, min As Integer, max As Integer) As Integer
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Friend Function Clamp(value As Long, min As Long, max As Long) As Long
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Friend Sub Fill(Of T)(array As T(), value As T)
+        For i = 0 To array.Length - 1
+            array(i) = value
+        Next
+    End Sub
+
+    Friend Function TickCount64() As Long
+        Return CLng(System.Diagnostics.Stopwatch.GetTimestamp() * (1000.0 / System.Diagnostics.Stopwatch.Frequency))
     End Function
 
     Friend Function ToHexString(bytes As Byte()) As String
         Return BitConverter.ToString(bytes).Replace("-", "")
     End Function
 
-    Friend Function Sha256HashData(source As Byte()) As Byte()
-        Using sha = Security.Cryptography.SHA256.Create()
-            Return sha.ComputeHash(source)
-        End Using
+    <System.Runtime.CompilerServices.Extension>
+    Friend Function TryAdd(Of TKey, TValue)(dictionary As Dictionary(Of TKey, TValue), key As TKey, value As TValue) As Boolean
+        If dictionary.ContainsKey(key) Then Return False
+        dictionary.Add(key, value)
+        Return True
+    End Function
+
+    <System.Runtime.CompilerServices.Extension>
+    Friend Function GetValueOrDefault(Of TKey, TValue)(dictionary As Dictionary(Of TKey, TValue), key As TKey) As TValue
+        Dim value As TValue = Nothing
+        dictionary.TryGetValue(key, value)
+        Return value
+    End Function
+
+    <System.Runtime.CompilerServices.Extension>
+    Friend Sub EnsureCapacity(Of T)(list As List(Of T), capacity As Integer)
+        If list.Capacity < capacity Then list.Capacity = capacity
+    End Sub
+
+    <System.Runtime.CompilerServices.Extension>
+    Friend Function MinBy(Of T, TKey)(source As IEnumerable(Of T), key As Func(Of T, TKey)) As T
+        Return source.OrderBy(key).FirstOrDefault()
+    End Function
+
+    <System.Runtime.CompilerServices.Extension>
+    Friend Function MaxBy(Of T, TKey)(source As IEnumerable(Of T), key As Func(Of T, TKey)) As T
+        Return source.OrderByDescending(key).FirstOrDefault()
     End Function
 
     ' 005 QuavaRex.BlockReports: Control.DeviceDpi, which Mono's WinForms lacks; there the DPI of the

@@ -179,7 +179,7 @@ Public NotInheritable Class BlockReportTableOperations
 
             ' CObj types the If result as Object, so a numeric colour value is not converted
             ' to text.
-            Return If(field.DataType = BlockFieldType.Texto,
+            Return If(field.DataType = BlockFieldType.String,
                 CObj(block.ColorTextValue),
                 block.ColorNumericValue)
 
@@ -281,7 +281,7 @@ Public NotInheritable Class BlockReportTableOperations
                         value = BlockSolid.Volume(block)
                         assigned = True
 
-                        If Not Double.IsFinite(CDbl(value)) OrElse CDbl(value) <= 0 Then _
+                        If Not IsFinite(CDbl(value)) OrElse CDbl(value) <= 0 Then _
                             Throw New ArgumentException("InvalidBlockSize")
                     End If
 

@@ -23,7 +23,7 @@ Public NotInheritable Class LineVertexExportOperations
     End Function
 
     Private Shared Sub Validate(point As Point3D)
-        If Not Double.IsFinite(point.X) OrElse Not Double.IsFinite(point.Y) OrElse Not Double.IsFinite(point.Z) Then Throw New ArgumentException("InvalidGeometry")
+        If Not IsFinite(point.X) OrElse Not IsFinite(point.Y) OrElse Not IsFinite(point.Z) Then Throw New ArgumentException("InvalidGeometry")
     End Sub
 
     Public Shared Sub Save(vertices As IReadOnlyList(Of Vertex), path As String, headers As String(), Optional cancellation As Threading.CancellationToken = Nothing)
@@ -80,14 +80,14 @@ Public NotInheritable Class LineVertexExportOperations
             For Each vertex In vertices
                 Dim item = style : item.Text = vertex.Name : item.Position = vertex.Position : item.Outline = NoteOutline.None : manager.AddNoteToGroup(group, item)
             Next
-            project.EnsureDrawItem(TipoEntidad.Texto, group)
+            project.EnsureDrawItem(TipoEntidad.Nota, group)
         Catch
             ' Everything added since the counts were taken is trimmed away before rethrowing,
             ' leaving groups, notes and draw items as they were.
             manager.Groups.RemoveRange(sourceGroups, manager.Groups.Count - sourceGroups) : manager.Notes.RemoveRange(sourceNotes, manager.Notes.Count - sourceNotes) : project.RemoveDrawItemsFrom(sourceItems) : Throw
         End Try
         ' Registers the new group as one undoable command.
-        project.RecalcularLimites3D() : project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, New IEntityGroup() {manager.Groups(group)}, description)) : project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Texto, .GroupIndex = group}}) : project.NotifyProyectoModificado()
+        project.RecalcularLimites3D() : project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, New IEntityGroup() {manager.Groups(group)}, description)) : project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Nota, .GroupIndex = group}}) : project.NotifyProyectoModificado()
         Return group
     End Function
 

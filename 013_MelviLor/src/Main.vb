@@ -1,4 +1,3 @@
-Imports ACadSharp
 Imports QuavaRex.Labels
 Imports GalvaRo
 Imports GarmeRen
@@ -263,7 +262,7 @@ Public Class LocalizedToolForm
         If IsDisposed OrElse Disposing Then Return
 
         If InvokeRequired Then
-            BeginInvoke(AddressOf RefreshToolTheme)
+            BeginInvoke(New MethodInvoker(AddressOf RefreshToolTheme))
             Return
         End If
 

@@ -13,7 +13,7 @@ Public NotInheritable Class SurfaceBoundaryOperations
             Optional progress As IProgress(Of BoundaryProgress) = Nothing) As Func(Of List(Of Point3D()))
         If Not SurfaceEnvelopeOperations.Available(project, source) Then Throw New ArgumentException("EmptySource")
 
-        If source.Tipo = TipoEntidad.Superficie_Rapida Then
+        If source.Tipo = TipoEntidad.Superficie Then
             Dim segmentos() As SurfaceSegment
             SyncLock project.SyncGeom
                 segmentos = project.Superficies.GetSegmentsOfGroup(source.GroupIndex).ToArray()
@@ -41,9 +41,9 @@ Public NotInheritable Class SurfaceBoundaryOperations
         ' to the first, e.g. a triangle A,B,C,A.
         If loops.Count = 0 OrElse loops.Any(Function(p) p.Length < 2 OrElse
                                             Not (allowOpen OrElse (p.Length >= 4 AndAlso p(0).Equals(p(p.Length - 1)))) OrElse
-                                            p.Any(Function(point) Not Double.IsFinite(point.X) OrElse
-                                                  Not Double.IsFinite(point.Y) OrElse
-                                                  Not Double.IsFinite(point.Z))) Then Throw New ArgumentException("NoBoundary")
+                                            p.Any(Function(point) Not IsFinite(point.X) OrElse
+                                                  Not IsFinite(point.Y) OrElse
+                                                  Not IsFinite(point.Z))) Then Throw New ArgumentException("NoBoundary")
 
         Dim lineas = project.Lineas
         Dim fuente = project.GetGroup(source.Tipo, source.GroupIndex)
@@ -83,7 +83,7 @@ Public NotInheritable Class SurfaceBoundaryOperations
                         New LineSegment() With {.StartPoint = points(j), .EndPoint = points(j + 1),
                                                .ColorArgb = available.ColorArgb, .LineWidth = 1})
                 Next
-                project.EnsureDrawItem(TipoEntidad.Polilinea, index)
+                project.EnsureDrawItem(TipoEntidad.Linea, index)
                 indices.Add(index)
             Next
             ' Registered as already executed, because the groups were added above; the
@@ -97,7 +97,7 @@ Public NotInheritable Class SurfaceBoundaryOperations
             Throw
         End Try
 
-        project.SetSelection(indices.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Polilinea, .GroupIndex = i}))
+        project.SetSelection(indices.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Linea, .GroupIndex = i}))
         project.NotifyProyectoModificado()
         Return indices
     End Function

@@ -21,7 +21,7 @@ static class AccessRoadFrontBuilder
     internal static Result Build(OrderedPolyline3D input, AccessRoadSection portal, BenchedSurfaceParameters p,
         GenerationSide localSide, CancellationToken token, double? height = null)
     {
-        var sign = p.VerticalDirection == JalviVexEarth.RadarFillVerticalDirection.Up ? 1.0 : -1.0;
+        var sign = p.VerticalDirection == VerticalDirection.Up ? 1.0 : -1.0;
         var side = localSide == GenerationSide.Left ? 1.0 : -1.0;
         var portalElevation = portal.Inner.Z;
         var level = portalElevation + sign * (height ?? p.BenchHeight);
@@ -29,7 +29,7 @@ static class AccessRoadFrontBuilder
         // Splitting at the target level guarantees a vertex where the terrain crosses it, so later
         // corner tests can compare against vertices directly.
         input = VariableElevationOffsetEngine.Split(input, level, token);
-        int? quality = p.SegmentIntersection == JalviVexEarth.BenchSegmentIntersection.Extend ? p.Quality : null;
+        int? quality = p.SegmentIntersection == SegmentIntersectionMode.Curved ? p.Quality : null;
         var innerIndex = Find(input, portal.Inner);
         var outerIndex = Find(input, portal.Outer);
         // The portal must span two consecutive vertices with the outer one first, wrapping past
@@ -278,14 +278,14 @@ static class AccessRoadFrontBuilder
             connector, level, portal.Inner.Z, p, localSide, token);
         var flattenedInner = Flatten(innerSource, input.IsClosed, null);
         var flattened = Flatten(outerSource, input.IsClosed, front);
-        var crest = VariableElevationOffsetEngine.Offset(flattened.Points, level, p.FaceSlopeDegrees, localSide,
+        var crest = VariableElevationOffsetEngine.Offset(flattened.Polyline, level, p.FaceSlopeDegrees, localSide,
             p.VerticalDirection, null, token, true, p, portal.Inner.Z);
         var crestResult = new OrderedPolyline3D(crest.Polyline.Vertices, input.IsClosed, front);
         // Both calls are for their throw: they confirm the new portal survived the crest offset as
         // vertices of the crest line.
         Find(crestResult, front.Outer); Find(crestResult, front.Inner);
-        return new(result, flattenedInner.Points, crestResult, flattenedInner.Corners, road, crest.Input, crest.Corners)
-        { CrestSource = flattened.Points, InnerDesignLimits = innerLimits, CrestDesignLimits = crest.DesignLimits };
+        return new(result, flattenedInner.Polyline, crestResult, flattenedInner.Corners, road, crest.Input, crest.Corners)
+        { CrestSource = flattened.Polyline, InnerDesignLimits = innerLimits, CrestDesignLimits = crest.DesignLimits };
     }
 
     internal static int Find(OrderedPolyline3D input, Point3D point)

@@ -88,8 +88,7 @@ namespace GalvaRo.Earthworks.BenchedSurface
                 && input.Vertices.Max(p => p.Z) - input.Vertices.Min(p => p.Z) > 1e-6;
 
             PolylineOffsetEngine.Validate(input, 1e-6,
-                cancellationToken, allowSlopeChanges: variable,
-                allowAccessRoadPreparation: parameters.IncludeAccessRoad);
+                cancellationToken, allowVariableElevation: variable);
 
             // This check is repeated because cleaning may have changed the count, and IndexOf
             // returns -1 when the start vertex is missing.
@@ -120,9 +119,9 @@ namespace GalvaRo.Earthworks.BenchedSurface
             };
             var mesh = new BenchedSurfaceMeshBuilder(result);
             AddContour(result, current);
-            double elevationSign = parameters.VerticalDirection == VerticalDirection.Ascending ? 1 : -1;
+            double elevationSign = parameters.VerticalDirection == VerticalDirection.Up ? 1 : -1;
             int intermediateSteps = checked(parameters.IntermediateLines + 1);
-            int? generatorQuality = parameters.SegmentIntersection == SegmentIntersectionMode.Minimum
+            int? generatorQuality = parameters.SegmentIntersection == SegmentIntersectionMode.Straight
                 ? null : parameters.Quality;
 
             for (int bench = 0; bench < parameters.BenchCount; bench++)
@@ -183,7 +182,7 @@ namespace GalvaRo.Earthworks.BenchedSurface
 
                     result.Steps.Add(new BenchedSurfaceStep
                     {
-                        Type = BenchedSurfaceStepType.Bench,
+                        Type = BenchedSurfaceStepType.GenerateBench,
                         Value = parameters.BenchWidth,
                         InputPolyline = current,
                         OutputPolyline = next
