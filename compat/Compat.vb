@@ -78,4 +78,17 @@ Friend Module RecMinCompat
         Return source.OrderByDescending(key).FirstOrDefault()
     End Function
 
+    ' 005 QuavaRex.BlockReports: Control.DeviceDpi, which Mono's WinForms lacks; there the DPI of the
+    ' control's graphics. Late bound, so a VB project without WinForms still compiles this module.
+    Friend Function DeviceDpiOf(control As Object) As Integer
+        Try
+            Return control.DeviceDpi
+        Catch ex As MissingMemberException
+            Dim graphics = control.CreateGraphics()
+            Dim dpi = CInt(graphics.DpiX)
+            graphics.Dispose()
+            Return dpi
+        End Try
+    End Function
+
 End Module
