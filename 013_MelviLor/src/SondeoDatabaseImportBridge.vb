@@ -27,10 +27,10 @@ Partial Public NotInheritable Class SondeoDatabaseImportBridge
         If settings.DatabaseRecordsOnly Then Return WithCollarReferences(files, source, settings, token)
         ' When both Trace and Poly tables were supplied there is nothing to fetch, and the same
         ' list instance is returned.
-        If files.Any(Function(f) f.Kind = SondeoImportKind.Trace) AndAlso files.Any(Function(f) f.Kind = SondeoImportKind.Poly) Then Return files
+        If files.Any(Function(f) f.Kind = SondeoImportKind.Collar) AndAlso files.Any(Function(f) f.Kind = SondeoImportKind.Survey) Then Return files
         Dim required As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each file In files
-            Dim idColumn = file.Columns.FirstOrDefault(Function(c) c.Role = SondeoImportRole.HoleId)
+            Dim idColumn = file.Columns.FirstOrDefault(Function(c) c.Role = SondeoImportRole.Hole)
             ' Every selected file must have a HoleId column, because its ids decide which holes
             ' are looked up.
             If idColumn Is Nothing Then Throw New ArgumentException("RequiredColumns")
@@ -67,15 +67,15 @@ Partial Public NotInheritable Class SondeoDatabaseImportBridge
                     ' becomes 60.
                     Select Case settings.DipConvention
                         Case SondeoDipConvention.PositiveDown : dip = -dip
-                        Case SondeoDipConvention.Inclination : dip += 90.0
-                        Case SondeoDipConvention.Declination : dip = 90.0 - dip
+                        Case SondeoDipConvention.FromDownwardVertical : dip += 90.0
+                        Case SondeoDipConvention.FromUpwardVertical : dip = 90.0 - dip
                     End Select
                     ' Units are converted after the convention step, so the 90 offsets above apply
                     ' in degrees. For example, 90 degrees becomes 100 gradians, and 180 degrees
                     ' becomes π radians.
-                    If settings.AngleUnit = SondeoAngleUnit.Gradianes Then
+                    If settings.AngleUnit = SondeoAngleUnit.Grads Then
                         az *= 400.0 / 360.0 : dip *= 400.0 / 360.0
-                    ElseIf settings.AngleUnit = SondeoAngleUnit.Radianes Then
+                    ElseIf settings.AngleUnit = SondeoAngleUnit.Radians Then
                         az *= Math.PI / 180.0 : dip *= Math.PI / 180.0
                     End If
                     ' Writing with "R" and the invariant culture lets Analyze parse back the exact
@@ -89,8 +89,8 @@ Partial Public NotInheritable Class SondeoDatabaseImportBridge
         ' The caller's list is copied and never changed. Only the missing kinds are added, so a
         ' table the user supplied always wins.
         Dim result As New List(Of SondeoImportFile)(files)
-        If Not result.Any(Function(f) f.Kind = SondeoImportKind.Trace) Then result.Add(SondeoTableImport.Analyze(SondeoImportKind.Trace, New BlockImportTable With {.Source = "Database collar", .Headers = {"HoleID", "Name", "X", "Y", "Z", "Length"}, .Rows = collarRows}, True, CancellationToken.None))
-        If Not result.Any(Function(f) f.Kind = SondeoImportKind.Poly) Then result.Add(SondeoTableImport.Analyze(SondeoImportKind.Poly, New BlockImportTable With {.Source = "Database survey", .Headers = {"HoleID", "Depth", "Azimuth", "Dip"}, .Rows = surveyRows}, True, CancellationToken.None))
+        If Not result.Any(Function(f) f.Kind = SondeoImportKind.Collar) Then result.Add(SondeoTableImport.Analyze(SondeoImportKind.Collar, New BlockImportTable With {.Source = "Database collar", .Headers = {"HoleID", "Name", "X", "Y", "Z", "Length"}, .Rows = collarRows}, True, CancellationToken.None))
+        If Not result.Any(Function(f) f.Kind = SondeoImportKind.Survey) Then result.Add(SondeoTableImport.Analyze(SondeoImportKind.Survey, New BlockImportTable With {.Source = "Database survey", .Headers = {"HoleID", "Depth", "Azimuth", "Dip"}, .Rows = surveyRows}, True, CancellationToken.None))
         Return result
     End Function
 
@@ -101,7 +101,7 @@ Partial Public NotInheritable Class SondeoDatabaseImportBridge
     ''' </summary>
     Public Shared Function Request(result As SondeoImportResult, files As IEnumerable(Of SondeoImportFile), replace As Boolean, allowNew As Boolean, Optional collars As Boolean = False, Optional upsert As Boolean = False) As SondeoDatabaseImportRequest
         ' Survey rows are written only in upsert mode and only when a Poly file was given.
-        Dim importRequest As New SondeoDatabaseImportRequest With {.UpsertRecords = upsert, .WriteSurvey = upsert AndAlso files.Any(Function(f) f.Kind = SondeoImportKind.Poly)}
+        Dim importRequest As New SondeoDatabaseImportRequest With {.UpsertRecords = upsert, .WriteSurvey = upsert AndAlso files.Any(Function(f) f.Kind = SondeoImportKind.Survey)}
         importRequest.WriteCollars = collars
         importRequest.ReplaceIntervals = replace : importRequest.AllowNewHoles = allowNew
         ' In upsert mode, assays are written only if some hole has assay rows. Otherwise, a
@@ -142,8 +142,8 @@ Partial Public NotInheritable Class SondeoDatabaseImportBridge
             Dim hole As New SondeoDatabaseImportHole With {.InputKey = sondeo.Id, .Name = sondeo.Nombre, .East = sondeo.X0, .North = sondeo.Y0, .Elevation = sondeo.Z0, .Planned = sondeo.IsPlanned, .GradeControl = sondeo.IsGC}
             ' HasCollar is true only when some Trace table, including one built from the database,
             ' has a row with this hole's id. The comparison is trimmed and ignores case.
-            hole.HasCollar = files.Where(Function(f) f.Kind = SondeoImportKind.Trace).Any(Function(f)
-                                                                                             Dim idColumn = f.Columns.FirstOrDefault(Function(c) c.Role = SondeoImportRole.HoleId)
+            hole.HasCollar = files.Where(Function(f) f.Kind = SondeoImportKind.Collar).Any(Function(f)
+                                                                                             Dim idColumn = f.Columns.FirstOrDefault(Function(c) c.Role = SondeoImportRole.Hole)
                                                                                              Return idColumn IsNot Nothing AndAlso f.Table.Rows.Any(Function(r) String.Equals(BlockTableImport.Cell(r, idColumn.Source).Trim(), sondeo.Id, StringComparison.OrdinalIgnoreCase))
                                                                                          End Function)
             hole.Survey.AddRange(sondeo.Desviaciones.Select(Function(s) New SondeoImportSurvey(s.Distancia, s.Azimut, s.Inclinacion)))

@@ -116,12 +116,12 @@ Public NotInheritable Class SondeoNodeDatabaseTransfer
             Next
             ' Collars and surveys always get a table; assay also appears when fields are defined
             ' but no hole has values.
-            Dim kinds As New List(Of SondeoImportKind) From {SondeoImportKind.Collars, SondeoImportKind.Surveys}
+            Dim kinds As New List(Of SondeoImportKind) From {SondeoImportKind.Collar, SondeoImportKind.Survey}
             If exported.Group.AssayFields.Count > 0 OrElse exported.Holes.Any(Function(hole) hole.Assays.Count > 0) Then
-                kinds.Add(SondeoImportKind.Assay)
+                kinds.Add(SondeoImportKind.Assays)
             End If
             If exported.Holes.Any(Function(hole) hole.Lithologias.Count > 0) Then kinds.Add(SondeoImportKind.Lithology)
-            If exported.Holes.Any(Function(hole) hole.Zonas.Count > 0) Then kinds.Add(SondeoImportKind.Zone)
+            If exported.Holes.Any(Function(hole) hole.Zonas.Count > 0) Then kinds.Add(SondeoImportKind.Zones)
 
             Return New Snapshot With {
                 .Index = index,
