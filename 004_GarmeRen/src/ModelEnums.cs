@@ -56,10 +56,13 @@ public enum NoteOutline
     Rounded,
 }
 
-/// <summary>Which result of a CAPA calculation a group holds; the values come from the calculation.</summary>
+// Which result of a CAPA calculation a group holds: the "RR{n}-{name}" result tables that 012 CapaDataReader lists
+// (n = 1 to 3), the interval categories of 007 PentahedralCalculation (1 geological, 2 minimum-mining, 3 diluted).
 public enum CapaVariant
 {
-    Default = 0,
+    Geological = 1,
+    MinimumMining = 2,
+    Diluted = 3,
 }
 
 // Which side of a polyline benched surfaces and roads are generated on; BenchedSurfaceContinuationState stores
@@ -71,9 +74,10 @@ public enum GenerationSide
     Right = 1,
 }
 
-// LineGroup.FillMode: the VB6 fill styles (default 1, transparent) plus 8 for the group's bitmap.
-// Callers that use other spellings are pointed at these members: AllBlack -> Solid; BackwardDiagonal -> DiagonalUp;
-// ForwardDiagonal -> DiagonalDown; HorizontalVertical -> Cross.
+// LineGroup.FillMode codes, as 015's fill-style choices number them (0 Solid, 1 Transparent, 2 Horizontal,
+// 3 Vertical, 4 Upward diagonal, 5 Downward diagonal, 6 Cross, 7 Diagonal cross), plus 8 for the group's bitmap.
+// Callers that use other spellings are pointed at these members: LineFillMode -> LineFillStyle; AllBlack -> Solid;
+// BackwardDiagonal -> DiagonalUp; ForwardDiagonal -> DiagonalDown; HorizontalVertical -> Cross.
 public enum LineFillStyle
 {
     Solid = 0,

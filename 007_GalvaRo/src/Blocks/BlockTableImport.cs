@@ -45,7 +45,7 @@ public static class BlockTableImport
         {
             if (type == BlockFieldType.Double) return x;
             if (type == BlockFieldType.Single && x is >= -3.4028234663852886E+38 and <= 3.4028234663852886E+38) return (float)x;
-            if (type == BlockFieldType.Int32 && x == Math.Truncate(x) && x is >= -2147483648 and <= 2147483647) return (int)x;
+            if (type == BlockFieldType.Integer && x == Math.Truncate(x) && x is >= -2147483648 and <= 2147483647) return (int)x;
         }
         // Reached also when a Boolean or Date cell does not parse, and when a number is out of
         // range for its type.
@@ -55,10 +55,10 @@ public static class BlockTableImport
     {
         string n = BlockImportMetadata.Key(name);
         string[][] aliases = { Array.Empty<string>(), new[] { "x", "posx", "xc", "east", "easting", "este", "coordx", "xcoord", "xcoordinate" }, new[] { "y", "posy", "yc", "north", "northing", "norte", "coordy", "ycoord", "ycoordinate" }, new[] { "z", "posz", "zc", "elevation", "elevacion", "cota", "rl", "coordz", "zcoord", "zcoordinate" }, new[] { "idx", "idxbloque", "ix", "i", "indexx", "blockx", "xindex" }, new[] { "idy", "iy", "j", "indexy", "blocky", "yindex" }, new[] { "idz", "iz", "k", "indexz", "blockz", "zindex" }, new[] { "sizex", "dx", "dimx", "tamx", "tamanox", "xsize", "xlength", "xinc" }, new[] { "sizey", "dy", "dimy", "tamy", "tamanoy", "ysize", "ylength", "yinc" }, new[] { "sizez", "dz", "dimz", "tamz", "tamanoz", "zsize", "zlength", "zinc" } };
-        // The index of each alias list matches the numeric value of its BlockImportRole; entry 0
-        // is unused.
-        for (int i = 1; i < aliases.Length; i++) if (aliases[i].Contains(n)) return (BlockImportRole)i;
-        return BlockImportRole.Attribute;
+        // The alias lists are X, Y, Z, then the three indices, then the three sizes; entry 0 is
+        // unused.
+        for (int i = 1; i < aliases.Length; i++) if (aliases[i].Contains(n)) return (i < 4 ? BlockImportRole.X - 1 : i < 7 ? BlockImportRole.IndexX - 4 : BlockImportRole.DX - 7) + i;
+        return BlockImportRole.ExplicitAttribute;
     }
     private static BlockFieldType Infer(IEnumerable<string> cells, CancellationToken token)
     {
@@ -84,10 +84,10 @@ public static class BlockTableImport
         }
         // The order of preference is Int32, Double, Boolean, Date, String. So a column of only "0"
         // and "1" becomes Int32, not Boolean.
-        return !any ? BlockFieldType.String : integer ? BlockFieldType.Int32 : numeric ? BlockFieldType.Double : boolean ? BlockFieldType.Boolean : date ? BlockFieldType.Date : BlockFieldType.String;
+        return !any ? BlockFieldType.String : integer ? BlockFieldType.Integer : numeric ? BlockFieldType.Double : boolean ? BlockFieldType.Boolean : date ? BlockFieldType.Date : BlockFieldType.String;
     }
     public static BlockFieldType InferType(IEnumerable<string> cells, CancellationToken token = default) => Infer(cells, token);
-    public static BlockFieldType? TypeName(string name) => BlockImportMetadata.Key(name) switch { "int" or "integer" or "entero" or "long" or "integertype" => BlockFieldType.Int32, "numeric" or "decimal" or "double" or "number" or "numero" or "real" or "doubletype" => BlockFieldType.Double, "single" or "singletype" or "float" => BlockFieldType.Single, "varchar" or "string" or "text" or "stringtype" or "texto" => BlockFieldType.String, "boolean" or "bool" or "booleantype" or "booleano" => BlockFieldType.Boolean, "date" or "fecha" or "datetime" or "datetype" => BlockFieldType.Date, _ => null };
+    public static BlockFieldType? TypeName(string name) => BlockImportMetadata.Key(name) switch { "int" or "integer" or "entero" or "long" or "integertype" => BlockFieldType.Integer, "numeric" or "decimal" or "double" or "number" or "numero" or "real" or "doubletype" => BlockFieldType.Double, "single" or "singletype" or "float" => BlockFieldType.Single, "varchar" or "string" or "text" or "stringtype" or "texto" => BlockFieldType.String, "boolean" or "bool" or "booleantype" or "booleano" => BlockFieldType.Boolean, "date" or "fecha" or "datetime" or "datetype" => BlockFieldType.Date, _ => null };
 
     public static BlockImportAnalysis Analyze(BlockImportTable table, BlockImportMetadata? metadata = null, CancellationToken token = default, IReadOnlyList<BlockImportColumn>? mapped = null)
     {
@@ -103,11 +103,11 @@ public static class BlockTableImport
             var role = m?.Role ?? Role(name);
             // Each role may belong to only one column; later columns claiming the same role fall
             // back to Attribute.
-            if (role != BlockImportRole.Attribute && !used.Add(role)) role = BlockImportRole.Attribute;
-            var column = new BlockImportColumn { Source = i, Original = name, Name = name, Role = role, Include = role == BlockImportRole.Attribute && BlockImportMetadata.Key(name) != "id", Type = Infer(table.Rows.Select(r => Cell(r, i)), token), Example = string.Join(" | ", table.Rows.Take(3).Select(r => Cell(r, i))) };
+            if (role != BlockImportRole.ExplicitAttribute && !used.Add(role)) role = BlockImportRole.ExplicitAttribute;
+            var column = new BlockImportColumn { Source = i, Original = name, Name = name, Role = role, Include = role == BlockImportRole.ExplicitAttribute && BlockImportMetadata.Key(name) != "id", Type = Infer(table.Rows.Select(r => Cell(r, i)), token), Example = string.Join(" | ", table.Rows.Take(3).Select(r => Cell(r, i))) };
             // A truncated sample may miss non-integer values further on, so attribute integers are
             // widened to Double.
-            if (table.IsTruncated && role == BlockImportRole.Attribute && column.Type == BlockFieldType.Int32) column.Type = BlockFieldType.Double;
+            if (table.IsTruncated && role == BlockImportRole.ExplicitAttribute && column.Type == BlockFieldType.Integer) column.Type = BlockFieldType.Double;
             if (metadata.Fields.TryGetValue(name, out var inner))
             {
                 if ((inner.TryGetValue("type", out var tn) || inner.TryGetValue("tipo", out tn) || inner.TryGetValue("datatype", out tn)) && TypeName(tn) is { } t) column.Type = t;
@@ -122,7 +122,7 @@ public static class BlockTableImport
         for (int a = 0; a < 3; a++)
         {
             string axis = "xyz"[a].ToString();
-            int size = columns.FirstOrDefault(c => c.Role == BlockImportRole.SizeX + a)?.Source ?? -1;
+            int size = columns.FirstOrDefault(c => c.Role == BlockImportRole.DX + a)?.Source ?? -1;
             int pos = columns.FirstOrDefault(c => c.Role == BlockImportRole.X + a)?.Source ?? -1;
             if (Number(metadata.Get("size" + axis, "tamano" + axis, "dim" + axis) ?? "", out double fixedSize) && fixedSize > 0) s.Size[a] = fixedSize;
             if (size >= 0)
@@ -188,7 +188,7 @@ public static class BlockTableImport
         var included = columns.Where(c => c.Include).ToArray();
         bool modelFields = settings.RequireModelFields || !string.IsNullOrEmpty(settings.WeightField) || !string.IsNullOrEmpty(settings.DensityField) || !string.IsNullOrEmpty(settings.LithologyField);
         int Field(string name) => Array.FindIndex(included, c => c.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
-        bool Num(int i) => i >= 0 && included[i].Type is BlockFieldType.Int32 or BlockFieldType.Single or BlockFieldType.Double;
+        bool Num(int i) => i >= 0 && included[i].Type is BlockFieldType.Integer or BlockFieldType.Single or BlockFieldType.Double;
         int ley = Field(settings.WeightField), lito = Field(settings.LithologyField), den = Field(settings.DensityField);
         bool calculate = modelFields && string.IsNullOrEmpty(settings.WeightField);
         // Lithology is always required. Weight must be numeric, or when it is computed, density
@@ -198,10 +198,10 @@ public static class BlockTableImport
         int generatedWeightSuffix = 2;
         while (included.Any(c => c.Name.Equals(generatedWeight, StringComparison.OrdinalIgnoreCase))) generatedWeight = "Peso_" + generatedWeightSuffix++;
         if (included.Any(c => string.IsNullOrWhiteSpace(c.Name) || c.Name.Trim() != c.Name || c.Name.Any(char.IsControl)) || included.Select(c => c.Name).Distinct(StringComparer.OrdinalIgnoreCase).Count() != included.Length) throw new ArgumentException("DuplicateFields");
-        if (columns.Any(c => c.Source < 0 || c.Source >= table.Headers.Length) || columns.Where(c => c.Role != BlockImportRole.Attribute).GroupBy(c => c.Role).Any(g => g.Count() > 1)) throw new ArgumentException("DuplicateRoles");
+        if (columns.Any(c => c.Source < 0 || c.Source >= table.Headers.Length) || columns.Where(c => c.Role != BlockImportRole.ExplicitAttribute).GroupBy(c => c.Role).Any(g => g.Count() > 1)) throw new ArgumentException("DuplicateRoles");
         int Role(BlockImportRole role) => columns.FirstOrDefault(c => c.Role == role)?.Source ?? -1;
         int[] position = Enumerable.Range(0, 3).Select(i => Role((settings.Position == BlockImportPosition.Centroid ? BlockImportRole.X : BlockImportRole.IndexX) + i)).ToArray();
-        int[] size = Enumerable.Range(0, 3).Select(i => Role(BlockImportRole.SizeX + i)).ToArray();
+        int[] size = Enumerable.Range(0, 3).Select(i => Role(BlockImportRole.DX + i)).ToArray();
         int posIndex = Array.FindIndex(table.Headers, n => n.Equals("block_pose", StringComparison.OrdinalIgnoreCase));
         if (position.Any(i => i < 0)) throw new ArgumentException("MissingPositionColumns");
         var problems = new List<BlockImportProblem>();
