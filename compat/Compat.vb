@@ -17,6 +17,17 @@ Friend Module RecMinCompat
         Return If(value < min, min, If(value > max, max, value))
     End Function
 
+    ' 013 MelviLor: the other Clamp overloads it calls (one module holds them all, or VB finds them ambiguous).
+    Friend Function Clamp(value As Single, min As Single, max As Single) As Single
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Friend Function Clamp(value As Long, min As Long, max As Long) As Long
+        If min > max Then Throw New ArgumentException("min > max")
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
     ' 015 WpfRecMin: Convert.ToHexString and SHA256.HashData (net48 lacks both).
     Friend Function ToHexString(bytes As Byte()) As String
         Return BitConverter.ToString(bytes).Replace("-", "")
@@ -33,26 +44,6 @@ End Module
 ' 013 MelviLor: the newer .NET members its files call.
 Friend Module MelviLorCompat
 
-    Friend Function Clamp(value As Double, min As Double, max As Double) As Double
-        If min > max Then Throw New ArgumentException("min > max")
-        Return If(value < min, min, If(value > max, max, value))
-    End Function
-
-    Friend Function Clamp(value As Single, min As Single, max As Single) As Single
-        If min > max Then Throw New ArgumentException("min > max")
-        Return If(value < min, min, If(value > max, max, value))
-    End Function
-
-    Friend Function Clamp(value As Integer, min As Integer, max As Integer) As Integer
-        If min > max Then Throw New ArgumentException("min > max")
-        Return If(value < min, min, If(value > max, max, value))
-    End Function
-
-    Friend Function Clamp(value As Long, min As Long, max As Long) As Long
-        If min > max Then Throw New ArgumentException("min > max")
-        Return If(value < min, min, If(value > max, max, value))
-    End Function
-
     Friend Sub Fill(Of T)(array As T(), value As T)
         For i = 0 To array.Length - 1
             array(i) = value
@@ -61,10 +52,6 @@ Friend Module MelviLorCompat
 
     Friend Function TickCount64() As Long
         Return CLng(System.Diagnostics.Stopwatch.GetTimestamp() * (1000.0 / System.Diagnostics.Stopwatch.Frequency))
-    End Function
-
-    Friend Function ToHexString(bytes As Byte()) As String
-        Return BitConverter.ToString(bytes).Replace("-", "")
     End Function
 
     <System.Runtime.CompilerServices.Extension>
