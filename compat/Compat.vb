@@ -50,6 +50,11 @@ Friend Module MelviLorCompat
         Next
     End Sub
 
+    Friend Sub MoveFile(source As String, destination As String, overwrite As Boolean)
+        If overwrite AndAlso System.IO.File.Exists(destination) Then System.IO.File.Delete(destination)
+        System.IO.File.Move(source, destination)
+    End Sub
+
     Friend Function TickCount64() As Long
         Return CLng(System.Diagnostics.Stopwatch.GetTimestamp() * (1000.0 / System.Diagnostics.Stopwatch.Frequency))
     End Function

@@ -65,7 +65,7 @@ Friend NotInheritable Class AddedEntityGeometry
                          ' The items are rebuilt only when the group's item count differs from the
                          ' snapshot. An equal count leaves the list untouched, so a second Restore
                          ' only refreshes the display item.
-                         If current.Count(Function(item) key(item) = index) <> added.Length Then
+                         If Enumerable.Count(current, Function(item) key(item) = index) <> added.Length Then
                              ' Sorting by group index makes every group contiguous, which Reindex
                              ' needs. The sort is stable, so items within a group keep their
                              ' order.
@@ -140,7 +140,7 @@ Friend NotInheritable Class AddedEntityGeometry
 
         _restore.Add(Sub()
                          EnsureGroup(manager.Groups, group, index)
-                         If manager.Triangles.Count(Function(item) item.GroupIndex = index) <> triangles.Length Then
+                         If Enumerable.Count(manager.Triangles, Function(item) item.GroupIndex = index) <> triangles.Length Then
                              Dim vertexFirst = manager.Vertices.Count
                              ' The snapshot vertices are always appended, and existing ones are
                              ' never reused. The count check above keeps a repeated Restore from

@@ -55,7 +55,7 @@ Public NotInheritable Class BlockEnvelopeOperations
             grp.Active = True
             grp.ColorArgb = result.Triangles(0).ColorArgb
             grp.Suavizado = False
-            grp.SmoothingMode = TriangleSmoothingMode.FlatByTriangle
+            grp.SmoothingMode = TriangleSmoothingMode.None
             For Each vt In result.Vertices
                 triangleManager.AddVertex(vt, 0, 0.0F)
             Next

@@ -66,7 +66,7 @@ Public NotInheritable Class ClosedTriangleVolumeOperations
             definition.Active = True
             definition.ColorArgb = Color.Crimson.ToArgb()
             definition.Suavizado = False
-            definition.SmoothingMode = TriangleSmoothingMode.FlatNormals
+            definition.SmoothingMode = TriangleSmoothingMode.None
 
             ' Vertices are shared by exact coordinate equality. For example, two faces with a
             ' common edge add 4 vertices, not 6.

@@ -66,7 +66,7 @@ Public NotInheritable Class EconomicMiningBoxOperations
 			Dim group As TriangleGroup = manager.Groups(groupIndex)
 			group.ColorArgb = LevelColor(created.Count)
 			group.Suavizado = False
-			group.SmoothingMode = TriangleSmoothingMode.Flat
+			group.SmoothingMode = TriangleSmoothingMode.None
 			group.EdgeSameAsFill = False
 			group.EdgeColorArgb = Color.DarkSlateGray.ToArgb()
 			group.ShowBackFaces = False

@@ -95,7 +95,7 @@ Public NotInheritable Class EntityFileExporter
             End SyncLock
             ' A cancel arriving after writing still leaves the existing target in place.
             cancellation.ThrowIfCancellationRequested()
-            File.Move(temporaryFile, path, True)
+            MoveFile(temporaryFile, path, True)
         Finally
             ' Runs on failure or cancellation; after a successful move the temporary file no
             ' longer exists.

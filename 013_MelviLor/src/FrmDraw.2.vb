@@ -208,7 +208,7 @@ Partial Public Class FrmDraw
             Return False
         End Try
         ' Fixed slope can only finish when the session reports a uniform fit.
-        If parameters.SlopeMode = LinearSlopeMode.Fixed AndAlso Not _linearSession.IsUniformFitted Then
+        If parameters.SlopeMode = LinearSlopeMode.Uniform AndAlso Not _linearSession.IsUniformFitted Then
             RaiseEvent LinearGeometryMessage(LocalizationService.T("LinearGeometry", "NeedSnappedEnds"))
             Return False
         End If
@@ -307,7 +307,7 @@ Partial Public Class FrmDraw
         _linearAnchorSnapped = False
         ' Only the first point, or any point in Fixed slope mode, is snapped. Later points in
         ' other modes use the raw cursor position.
-        If _linearSession.Stations.Count = 0 OrElse _linearParameters.SlopeMode = LinearSlopeMode.Fixed Then
+        If _linearSession.Stations.Count = 0 OrElse _linearParameters.SlopeMode = LinearSlopeMode.Uniform Then
             Dim result As SnapResult = _linearSnap.TrySnap(location, TipoVista.XY, Proyecto.Snap.SnapDistancePx, False)
             If result IsNot Nothing AndAlso result.IsValid Then
                 worldPoint = result.WorldPoint
@@ -342,7 +342,7 @@ Partial Public Class FrmDraw
         Try
             ' A full uniform preview needs Fixed mode, a snapped cursor and at least one committed
             ' station. Otherwise only the next segment is previewed.
-            _linearFullPreview = _linearParameters.SlopeMode = LinearSlopeMode.Fixed AndAlso _linearAnchorSnapped AndAlso
+            _linearFullPreview = _linearParameters.SlopeMode = LinearSlopeMode.Uniform AndAlso _linearAnchorSnapped AndAlso
                                  _linearSession.Stations.Count > 0
             _linearPreview = If(_linearFullPreview,
                                 _linearSession.PreviewUniform(point, _linearParameters, _linearExtraTurns),
@@ -362,7 +362,7 @@ Partial Public Class FrmDraw
         If e.Button = MouseButtons.Left Then
             Try
                 Dim point = LinearWorldPoint(e.Location)
-                If _linearParameters.SlopeMode = LinearSlopeMode.Fixed Then
+                If _linearParameters.SlopeMode = LinearSlopeMode.Uniform Then
                     ' In Fixed mode the first point must be snapped, or nothing is committed.
                     If _linearSession.Stations.Count = 0 AndAlso Not _linearAnchorSnapped Then
                         RaiseEvent LinearGeometryMessage(LocalizationService.T("LinearGeometry", "NeedSnappedEnds"))

@@ -9,7 +9,6 @@ Imports System.Drawing.Drawing2D
 Imports System.Globalization
 Imports RMFreeCore
 Imports RMFreeCore.Localization
-Imports DalleTo
 Imports MelviLor.ObjetosDibujo.Poligono
 
 Partial Public Class FrmDraw
@@ -184,7 +183,7 @@ Partial Public Class FrmDraw
             Using g = Graphics.FromImage(preview)
                 DrawSceneFrame(g)
             End Using
-            Using stream As New IO.MemoryStream()
+            Using stream As New System.IO.MemoryStream()
                 preview.Save(stream, Imaging.ImageFormat.Png)
                 Return stream.ToArray()
             End Using

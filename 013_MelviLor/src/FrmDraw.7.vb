@@ -2,7 +2,6 @@ Imports QuavaRex.Display
 Imports QuavaRex.Labels
 Imports Microsoft.VisualBasic.Logging
 Imports MelviLor.ModeloGeometria
-Imports DalleTo
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement.StartPanel
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Tab
 Imports MelviLor.Import

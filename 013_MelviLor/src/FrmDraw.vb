@@ -167,7 +167,7 @@ Partial Public Class FrmDraw
 
         ' Region modes (anything other than Pick) go to the region selection with an 8 px
         ' tolerance. Capture is held only while a rectangle is being dragged.
-        If editor.SelectionMode <> GeometrySelectionMode.Pick Then
+        If editor.SelectionMode <> GeometrySelectionMode.Pointer Then
             editor.RegionPointerDown(e.Location, AddressOf EditProjectPoint, Me,
                                      (Control.ModifierKeys And Keys.Shift) <> Keys.None,
                                      (Control.ModifierKeys And Keys.Control) <> Keys.None,
@@ -234,7 +234,7 @@ Partial Public Class FrmDraw
             editor.UpdateSelectionRegion(e.Location, Me)
         ElseIf editor.IsDragging Then
             editor.UpdateDragWithSnapping(ScreenToWorld(e.Location), e.Location, AddressOf EditProjectPoint, ViewportState.SnapTolerancePx)
-        ElseIf editor.SelectionMode = GeometrySelectionMode.Pick Then
+        ElseIf editor.SelectionMode = GeometrySelectionMode.Pointer Then
             _elementHover = editor.HitTest(e.Location, AddressOf EditProjectPoint, 10.0, Nothing, False)
             _elementInsertionHover = If(Control.ModifierKeys = Keys.None,
                                         editor.HitTestInsertion(e.Location, AddressOf EditProjectPoint, 8.0, Nothing, False),
@@ -305,7 +305,7 @@ Partial Public Class FrmDraw
                     ' Copied so that adding the hovered element does not change the editor's
                     ' selection.
                     Dim highlighted As List(Of GeometryEditElement) = editor.SelectedElements.ToList()
-                    If editor.SelectionMode = GeometrySelectionMode.Pick AndAlso Not editor.IsDragging AndAlso
+                    If editor.SelectionMode = GeometrySelectionMode.Pointer AndAlso Not editor.IsDragging AndAlso
                        _elementHover >= 0 AndAlso _elementHover < editor.Elements.Count Then
                         highlighted.Add(editor.Elements(_elementHover))
                     End If
@@ -397,7 +397,7 @@ Partial Public Class FrmDraw
     Private Sub DrawVertexMeasurement(graphics As Graphics)
         ' The hovered vertex is passed only in Pick mode; -1 otherwise.
         Dim measurement As GeometryVertexMeasurement = Proyecto.ElementEditor.GetVertexMeasurement(
-            If(Proyecto.ElementEditor.SelectionMode = GeometrySelectionMode.Pick, _elementHover, -1))
+            If(Proyecto.ElementEditor.SelectionMode = GeometrySelectionMode.Pointer, _elementHover, -1))
         If measurement Is Nothing Then Return
 
         Dim anchor As PointF = EditProjectPoint(measurement.Position)

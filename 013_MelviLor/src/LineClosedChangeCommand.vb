@@ -60,13 +60,13 @@ Public NotInheritable Class LineClosedChangeCommand
         ' A missing or null group is reported as InconsistentTopology rather than thrown. Only a
         ' null project throws.
         If groupIndex < 0 OrElse groupIndex >= project.Lineas.Groups.Count Then
-            validationError = LineGeometryValidationError.InconsistentTopology
+            validationError = LineGeometryValidationError.Discontinuous
             Return False
         End If
 
         Dim group = project.Lineas.Groups(groupIndex)
         If group Is Nothing Then
-            validationError = LineGeometryValidationError.InconsistentTopology
+            validationError = LineGeometryValidationError.Discontinuous
             Return False
         End If
 

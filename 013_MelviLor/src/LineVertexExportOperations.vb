@@ -50,7 +50,7 @@ Public NotInheritable Class LineVertexExportOperations
             cancellation.ThrowIfCancellationRequested()
             ' The move overwrites the target. The finally block deletes the temporary file after a
             ' failure or cancellation; after a successful move the file no longer exists there.
-            IO.File.Move(temporaryPath, path, True)
+            MoveFile(temporaryPath, path, True)
         Finally
             If IO.File.Exists(temporaryPath) Then IO.File.Delete(temporaryPath)
         End Try

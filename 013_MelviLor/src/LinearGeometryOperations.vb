@@ -55,7 +55,7 @@ Public NotInheritable Class LinearGeometryOperations
                 Dim triangleGroup = project.Triangulos.Groups(group)
                 triangleGroup.ColorArgb = result.TriangleColorArgb
                 triangleGroup.Suavizado = True
-                triangleGroup.SmoothingMode = TriangleSmoothingMode.DoublePrecision
+                triangleGroup.SmoothingMode = TriangleSmoothingMode.Vertex
                 triangleGroup.IsSection = False
                 ' Vertices go into the shared vertex list, so triangle indices are offset by the
                 ' count saved beforehand. With 120 existing vertices, local index 3 becomes 123.

@@ -227,13 +227,13 @@ Public NotInheritable Class LithologyModelOperations
                 Dim optionsJson As String = System.Text.Json.JsonSerializer.Serialize(options, CType(Nothing, System.Text.Json.JsonSerializerOptions))
                 g.Fields = New List(Of BlockFieldDef) From {
                     New BlockFieldDef() With {.Index = 0, .Name = "Lithology", .DataType = BlockFieldType.String,
-                        .CalculationMethod = If(options.Method = LithologyModelMethod.Weighted, "WeightedLithologyVote", "NearestLithologyInterval"),
+                        .CalculationMethod = If(options.Method = LithologyModelMethod.WeightedVote, "WeightedLithologyVote", "NearestLithologyInterval"),
                         .CalculationRegion = optionsJson},
                     New BlockFieldDef() With {.Index = 1, .Name = "Distance", .DataType = BlockFieldType.Double},
                     New BlockFieldDef() With {.Index = 2, .Name = "Borehole", .DataType = BlockFieldType.String}}
                 ' Fields 0 to 2 are fixed. Weighted models add 3 and 4, so the weight field gets
                 ' index 5 there and 3 otherwise.
-                If options.Method = LithologyModelMethod.Weighted Then
+                If options.Method = LithologyModelMethod.WeightedVote Then
                     g.Fields.Add(New BlockFieldDef() With {.Index = 3, .Name = "VoteSupport", .DataType = BlockFieldType.Double})
                     g.Fields.Add(New BlockFieldDef() With {.Index = 4, .Name = "VoteBoreholes", .DataType = BlockFieldType.Integer})
                 End If

@@ -40,7 +40,7 @@ Public NotInheritable Class PentahedralOperations
                 groups.Add(group)
                 group.IsSection = False
                 group.Suavizado = False
-                group.SmoothingMode = TriangleSmoothingMode.Facetado
+                group.SmoothingMode = TriangleSmoothingMode.None
                 group.ColorArgb = New Color() {Color.SteelBlue, Color.DarkOrange, Color.MediumSeaGreen}([variant].Category - 1).ToArgb()
                 group.EdgeColorArgb = Color.DarkSlateGray.ToArgb()
                 For Each vertex In [variant].Mesh.Vertices
@@ -123,7 +123,7 @@ Public NotInheritable Class PentahedralOperations
             mesh.IsSection = False
             mesh.ColorArgb = Color.SteelBlue.ToArgb()
             mesh.Suavizado = False
-            mesh.SmoothingMode = TriangleSmoothingMode.Facetado
+            mesh.SmoothingMode = TriangleSmoothingMode.None
             mesh.EdgeColorArgb = Color.DarkSlateGray.ToArgb()
             For Each vertex In result.Mesh.Vertices
                 triangles.AddVertex(vertex, 0, 0.0F)
@@ -183,7 +183,7 @@ Public NotInheritable Class PentahedralOperations
                                End Function
                    Dim result = New PointCloudTriangulator().TriangulateSurfaceConstrained(
                        segments.Select(Function(s) New TriSegment(toTri(s.StartPoint), toTri(s.EndPoint))).ToList(),
-                       New TriangulationOptions() With {.Mode = TriangulationMode.MaxRobust},
+                       New TriangulationOptions() With {.Mode = TriangulationMode.SurfaceConstrained},
                        Nothing,
                        Nothing)
                    Dim toWorld = Function(i As Integer)
@@ -306,7 +306,7 @@ Public NotInheritable Class PentahedralOperations
             Dim group = triangles.Groups(groupIndex)
             group.IsSection = False
             group.Suavizado = False
-            group.SmoothingMode = TriangleSmoothingMode.Facetado
+            group.SmoothingMode = TriangleSmoothingMode.None
             group.ColorArgb = Color.SteelBlue.ToArgb()
             group.EdgeColorArgb = Color.DarkSlateGray.ToArgb()
             For Each vertex In result.Vertices

@@ -57,7 +57,7 @@ Public NotInheritable Class PointFieldFilterOperations
                                      threshold As Double,
                                      Optional cancellation As CancellationToken = Nothing) As BlockFieldFilterResult
         ' Undefined comparisons and NaN or infinite thresholds are rejected before any work.
-        If Not [Enum].IsDefined(comparison) OrElse Not IsFinite(threshold) Then Throw New ArgumentException("InvalidParameters")
+        If Not [Enum].IsDefined(GetType(BlockFieldComparison), comparison) OrElse Not IsFinite(threshold) Then Throw New ArgumentException("InvalidParameters")
         Dim keep(source.Values.Length - 1) As Boolean, kept = 0, discarded = 0
         Dim minimum = CType(Nothing, Double?), maximum = CType(Nothing, Double?)
         For i = 0 To keep.Length - 1
@@ -71,8 +71,8 @@ Public NotInheritable Class PointFieldFilterOperations
             maximum = If(maximum Is Nothing, value, Math.Max(CDbl(maximum), value))
             Select Case comparison
                 Case BlockFieldComparison.GreaterOrEqual : keep(i) = value >= threshold
-                Case BlockFieldComparison.GreaterThan : keep(i) = value > threshold
-                Case BlockFieldComparison.LessThan : keep(i) = value < threshold
+                Case BlockFieldComparison.Greater : keep(i) = value > threshold
+                Case BlockFieldComparison.Less : keep(i) = value < threshold
                 Case BlockFieldComparison.LessOrEqual : keep(i) = value <= threshold
                 ' Exact floating-point equality, with no tolerance.
                 Case BlockFieldComparison.Equal : keep(i) = value = threshold

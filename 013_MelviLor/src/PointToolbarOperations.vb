@@ -174,8 +174,8 @@ Public NotInheritable Class PointToolbarOperations
 
             ' Border and Vertex points are neither Inside nor Outside, so they are counted here
             ' and kept in both modes.
-            If location = VolumeLocation.Border OrElse
-               location = VolumeLocation.Vertex Then
+            If location = VolumeLocation.Boundary OrElse
+               location = VolumeLocation.Uncertain Then
 
                 preservedBoundary += 1
 

@@ -52,8 +52,8 @@ Public NotInheritable Class PolylineDrawingInformation
             info._IsPointDrawing = True
             info._PointCount = data.Points.Count
             info._ResolvedPointCount =
-                    data.ResolvedFlags.
-                         Count(Function(resolved)
+                    Enumerable.Count(data.ResolvedFlags,
+                         Function(resolved)
                                    Return resolved
                                End Function)
             info._CursorPoint =

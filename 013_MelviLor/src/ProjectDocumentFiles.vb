@@ -62,18 +62,18 @@ Public NotInheritable Class ProjectDocumentFiles
                                       Optional cancellation As CancellationToken = Nothing)
         ' A full path keeps the temporary file in the destination's directory even for a bare file
         ' name, so the final move stays on one volume.
-        Dim destination = IO.Path.GetFullPath(path)
+        Dim destination = System.IO.Path.GetFullPath(path)
         ' For example "scene.tot" becomes ".scene.tot.<32 hex digits>.tmp" beside it. The GUID
         ' keeps concurrent writes from sharing a name.
-        Dim temporary = IO.Path.Combine(IO.Path.GetDirectoryName(destination),
-                                        "." & IO.Path.GetFileName(destination) & "." &
+        Dim temporary = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(destination),
+                                        "." & System.IO.Path.GetFileName(destination) & "." &
                                         Guid.NewGuid().ToString("N") & ".tmp")
         Try
             cancellation.ThrowIfCancellationRequested()
             write(temporary)
             ' Checked again after writing, so a cancelled export never replaces the existing file.
             cancellation.ThrowIfCancellationRequested()
-            File.Move(temporary, destination, True)
+            MoveFile(temporary, destination, True)
         Finally
             ' Removes a partial file after a failure or cancellation. After a successful move the
             ' temporary name no longer exists.
@@ -97,7 +97,7 @@ Public NotInheritable Class ProjectDocumentFiles
                                  path As String,
                                  Optional cancellation As CancellationToken = Nothing)
         ' Rejected before any file is created. The comparison ignores case, so ".TOT" passes.
-        If Not String.Equals(IO.Path.GetExtension(path), ".tot", StringComparison.OrdinalIgnoreCase) Then
+        If Not String.Equals(System.IO.Path.GetExtension(path), ".tot", StringComparison.OrdinalIgnoreCase) Then
             Throw New ArgumentException("InvalidDocumentFormat")
         End If
 

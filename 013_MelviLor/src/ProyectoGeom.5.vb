@@ -234,7 +234,7 @@ Partial Public Class ProyectoGeom
     Public Sub EnsureDrawItem(tipo As TipoEntidad, groupIndex As Integer)
         ' Only one draw item exists per type and group index. The text part of the key is not
         ' compared.
-        If _drawItems.Any(Function(x) x.Key.Tipo = tipo AndAlso x.Key.Index = groupIndex) Then Return
+        If _drawItems.Any(Function(x) x.Key.Tipo = tipo AndAlso x.Key.GroupIndex = groupIndex) Then Return
 
         ' Max + 1 places the new item last even if existing orders have gaps. An empty list starts
         ' at 1.
@@ -250,7 +250,7 @@ Partial Public Class ProyectoGeom
     End Sub
 
     Public Sub RemoveDrawItem(tipo As TipoEntidad, groupIndex As Integer)
-        _drawItems.RemoveAll(Function(x) x.Key.Tipo = tipo AndAlso x.Key.Index = groupIndex)
+        _drawItems.RemoveAll(Function(x) x.Key.Tipo = tipo AndAlso x.Key.GroupIndex = groupIndex)
     End Sub
 
     Private Sub ActualizarBounds3D(ByRef b As Bounds3D, p As Point3D)

@@ -165,8 +165,8 @@ Partial Public Class ProyectoGeom
     Public Sub MarkDocumentSaved(ByVal path As String, ByVal revision As Long)
         If IsDisposed Then Return
         ' An invalid path or a wrong extension throws before any state is changed.
-        Dim full = IO.Path.GetFullPath(path)
-        If Not String.Equals(IO.Path.GetExtension(full), ".rmrx", StringComparison.OrdinalIgnoreCase) Then _
+        Dim full = System.IO.Path.GetFullPath(path)
+        If Not String.Equals(System.IO.Path.GetExtension(full), ".rmrx", StringComparison.OrdinalIgnoreCase) Then _
             Throw New ArgumentException("InvalidDocumentFormat")
         _documentPath = full
         Threading.Interlocked.Exchange(_savedDocumentRevision, revision)

@@ -8,7 +8,6 @@ Imports RMFreeCore.Models
 Imports RMFreeCore.Render
 Imports GarmeRen
 Imports GarmeRen.Structures
-Imports DalleTo
 Imports System.Drawing
 Imports System.Globalization
 Imports System.IO

@@ -1542,7 +1542,7 @@ Public Class Renderer
             End If
         End If
 
-        If group.LineType = LineStrokeStyle.Invisible Then Return
+        If group.LineType = LineStrokeStyle.None Then Return
 
         Dim baseColor = Color.FromArgb(If(group.ColorArgb <> 0, group.ColorArgb, lineMgr.DefaultLineColor))
         If Not group.Active Then baseColor = Color.FromArgb(75, CInt(baseColor.R), CInt(baseColor.G), CInt(baseColor.B))
@@ -1651,7 +1651,7 @@ Public Class Renderer
 
         Dim group As SurfaceGroup = surfaceManager.Groups(groupIndex)
         ' Groups not flagged for rendering, or with invisible lines, draw nothing.
-        If group Is Nothing OrElse group.Deleted OrElse Not group.Visible OrElse Not group.RenderFlag OrElse group.Count <= 0 OrElse group.LineType = LineStrokeStyle.Invisible Then Return
+        If group Is Nothing OrElse group.Deleted OrElse Not group.Visible OrElse Not group.RenderFlag OrElse group.Count <= 0 OrElse group.LineType = LineStrokeStyle.None Then Return
 
         Dim baseColor As Color = Color.FromArgb(If(group.ColorArgb <> 0, group.ColorArgb, surfaceManager.DefaultColor))
         If Not group.Active Then

@@ -146,7 +146,7 @@ Public NotInheritable Class RoofBaseModelOperations
                     ' An envelope with no triangles throws here, and the Catch removes everything
                     ' added so far.
                     grp.Visible = mode <> 2 OrElse ReferenceEquals(item.Result, result.Solid) : grp.Active = True : grp.ColorArgb = item.Result.Triangles(0).ColorArgb
-                    grp.Suavizado = True : grp.SmoothingMode = TriangleSmoothingMode.Phong : grp.EdgeWidth = 0.0!
+                    grp.Suavizado = True : grp.SmoothingMode = TriangleSmoothingMode.Vertex : grp.EdgeWidth = 0.0!
                     For Each vertex In item.Result.Vertices
                         m.AddVertex(vertex, 0, 0.0!)
                     Next

@@ -76,7 +76,7 @@ Public NotInheritable Class SectionLoftOperations
             ' Loft meshes are generated model geometry, not cross-section profiles.
             trianglegroup.IsSection = False
             trianglegroup.Suavizado = True
-            trianglegroup.SmoothingMode = TriangleSmoothingMode.AngleWeighted
+            trianglegroup.SmoothingMode = TriangleSmoothingMode.Angle
 
             For Each point As Point3D In mesh.Vertices
                 project.Triangulos.AddVertex(point, 0, 0F)

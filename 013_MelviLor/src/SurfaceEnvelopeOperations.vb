@@ -133,7 +133,7 @@ Public NotInheritable Class SurfaceEnvelopeOperations
              ' including isolated and non-contiguous vertices. Constrain the projected point set
              ' to those segments so invalid long-gap triangles cannot cross vertex islands.
              Dim result As TriangulationResult = New PointCloudTriangulator().TriangulateSurfaceConstrained(
-             workSegments, New TriangulationOptions() With {.Mode = TriangulationMode.ConstrainedBoundary},
+             workSegments, New TriangulationOptions() With {.Mode = TriangulationMode.SurfaceConstrained},
              cancellation, progress)
              Dim toPoint As Func(Of TriPoint, Point3D) = Function(pt) New Point3D(pt.X, pt.Y, pt.Z)
              Dim faces As ProjectionFace() = result.Triangles _

@@ -34,7 +34,7 @@ Public NotInheritable Class SurfaceVolumeOperations
             group.ColorArgb = TriangulationColors.ForGroup(index)
             group.EdgeColorArgb = group.ColorArgb
             group.Suavizado = False
-            group.SmoothingMode = TriangleSmoothingMode.Facets
+            group.SmoothingMode = TriangleSmoothingMode.None
             group.IsSection = False
 
             For Each v In result.Vertices

@@ -342,7 +342,7 @@ Namespace ModeloGeometria
             If _existingTriangleIndex < 0 Then
                 triangleGroup.IsSection = False
                 triangleGroup.Suavizado = True
-                triangleGroup.SmoothingMode = GarmeRen.TriangleSmoothingMode.Volumetric
+                triangleGroup.SmoothingMode = GarmeRen.TriangleSmoothingMode.Vertex
             End If
 
             ' The old triangles are read even for a deleted group, so Undo can restore its full
