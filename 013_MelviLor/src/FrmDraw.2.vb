@@ -267,6 +267,11 @@ Partial Public Class FrmDraw
         If notify AndAlso wasActive Then RaiseEvent LinearGeometryEnded()
     End Sub
 
+    ''' <summary>Asks the host to finish the linear geometry (it validates and builds it).</summary>
+    Private Sub FinishLinearGeometry()
+        RaiseEvent LinearGeometryFinishRequested()
+    End Sub
+
     Public Sub ResetLinearGeometry()
         _linearSession?.Reset()
         _linearPreview = Nothing

@@ -20,7 +20,7 @@ Partial Public Class FrmDraw
             AddHandler linearMenu.Items.Add(T("LinearGeometry", "UndoPoint")).Click,
                 Sub() UndoLinearPoint()
             AddHandler linearMenu.Items.Add(T("LinearGeometry", "Restart")).Click,
-                Sub() RestartLinearGeometry()
+                Sub() ResetLinearGeometry()
             AddHandler linearMenu.Items.Add(
                 T("LinearGeometry", "AddSpiral", 0)).Click, Sub() ChangeLinearSpiral(1)
             AddHandler linearMenu.Items.Add(

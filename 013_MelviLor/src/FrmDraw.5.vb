@@ -208,6 +208,13 @@ Partial Public Class FrmDraw
         _wheelFrameTimer.Start()
     End Sub
 
+    Private Sub EndWheelFramePreview(sender As Object, e As EventArgs)
+        ' The wheel has been idle for the interval: the next paint draws the full frame again.
+        _wheelFrameTimer.Stop()
+        _wheelFramePreview = False
+        pnlCanvas.Invalidate()
+    End Sub
+
     Private Function SceneFrameKey() As String
         Dim grid = ViewportState.Grid
         ' Any change in revision, element counts or back colour gives a new key.

@@ -462,7 +462,7 @@ Partial Public Class FrmDraw
                 }
                 ' In VB a For Each variable is fresh on each pass, so each lambda toggles its own
                 ' legend.
-                AddHandler item.Click, Sub() ToggleLegendVisible2D(legendName)
+                AddHandler item.Click, Sub() SetLegendVisible2D(legendName, Not IsLegendVisible2D(legendName))
                 legendsItem.DropDownItems.Add(item)
             Next
 
@@ -472,7 +472,7 @@ Partial Public Class FrmDraw
                 .Text = Translate("Context.HideAllLegends"),
                 .Enabled = Proyecto.LegendOverlays.Any(Function(state) state IsNot Nothing AndAlso state.Visible2D)
             }
-            AddHandler hideAllItem.Click, Sub() HideAllLegends2D()
+            AddHandler hideAllItem.Click, Sub() HideAllLegendOverlays2D()
             legendsItem.DropDownItems.Add(hideAllItem)
         End If
 

@@ -388,7 +388,7 @@ Partial Public Class ProyectoGeom
             End If
             ' The stored element and legend tables must be the catalogs paired with the stored
             ' sample and geology tables. Otherwise nothing is restored.
-            If Not SondeoTableSetService.CatalogFor(selection.Samples, SondeoTableSetKind.Assay).Equals(selection.Elements, StringComparison.OrdinalIgnoreCase) OrElse
+            If Not SondeoTableSetService.CatalogFor(selection.Samples, SondeoTableSetKind.Samples).Equals(selection.Elements, StringComparison.OrdinalIgnoreCase) OrElse
                Not SondeoTableSetService.CatalogFor(selection.Geology, SondeoTableSetKind.Lithology).Equals(selection.Lithologies, StringComparison.OrdinalIgnoreCase) Then
                 Return
             End If
@@ -426,5 +426,10 @@ Partial Public Class ProyectoGeom
             End If
         End Set
     End Property
+
+    ''' <summary>The coordinate at relative position <paramref name="relative"/> from start (0) to final (1).</summary>
+    Private Shared Function CoordinateFromPosition(start As Double, final As Double, relative As Double) As Double
+        Return start + (final - start) * relative
+    End Function
 
 End Class

@@ -27,6 +27,15 @@ Partial Public NotInheritable Class RasterConversionOperations
         }
     }
 
+    ''' <summary>The output formats whose driver is at hand, for a raster that opens; none otherwise.</summary>
+    Public Shared Function Available(path As String) As RasterOutputFormat()
+        Gdal.AllRegister()
+        Using source = Gdal.Open(path, Access.GA_ReadOnly)
+            If source Is Nothing Then Return Array.Empty(Of RasterOutputFormat)()
+        End Using
+        Return Formats.Where(Function(f) Gdal.GetDriverByName(f.Driver) IsNot Nothing).ToArray()
+    End Function
+
     ''' <summary>
     ''' JPEG accepts only Byte bands, while PNG and JPEG 2000 also take UInt16. GeoTIFF keeps any
     ''' data type, so it never needs scaling.

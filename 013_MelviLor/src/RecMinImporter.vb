@@ -232,6 +232,26 @@ Partial Public Class RecMinImporter
         End If
     End Sub
 
+    ''' <summary>
+    ''' Puts the bytes on the open clipboard under the format. The moveable block passes to the
+    ''' system when SetClipboardData succeeds and is freed here when it fails.
+    ''' </summary>
+    Private Shared Sub SetClipboardBytes(format As Integer, bytes As Byte())
+        Dim handle = ClipboardWin32.GlobalAlloc(ClipboardWin32.GMEM_MOVEABLE, bytes.Length)
+        If handle = IntPtr.Zero Then Return
+        Dim target = ClipboardWin32.GlobalLock(handle)
+        If target = IntPtr.Zero Then
+            ClipboardWin32.GlobalFree(handle)
+            Return
+        End If
+        Try
+            System.Runtime.InteropServices.Marshal.Copy(bytes, 0, target, bytes.Length)
+        Finally
+            ClipboardWin32.GlobalUnlock(handle)
+        End Try
+        If ClipboardWin32.SetClipboardData(format, handle) = IntPtr.Zero Then ClipboardWin32.GlobalFree(handle)
+    End Sub
+
     Public Shared Function ObtenerRMRXDesdePortapapeles() As String
         ' The format name must match the writer's, since the same name yields the same format id.
         Dim format As Integer = ClipboardNative.RegisterClipboardFormat("RecMin clipboard data")
