@@ -28,4 +28,10 @@ Friend Module RecMinCompat
         End Using
     End Function
 
+    ' 015 WpfRecMin: File.Move(source, destination, overwrite) (net48 has no overwrite overload).
+    Friend Sub FileMove(source As String, destination As String, overwrite As Boolean)
+        If overwrite AndAlso System.IO.File.Exists(destination) Then System.IO.File.Delete(destination)
+        System.IO.File.Move(source, destination)
+    End Sub
+
 End Module

@@ -166,7 +166,7 @@ Public NotInheritable Class BenchedSurfacePreferences
         Dim tempPath = _path & "." & Guid.NewGuid().ToString("N") & ".tmp"
         Try
             File.WriteAllText(tempPath, json)
-            File.Move(tempPath, _path, True)
+            FileMove(tempPath, _path, True)
             _data = data
         Finally
             ' Removes the temp file only if the write or the move failed.

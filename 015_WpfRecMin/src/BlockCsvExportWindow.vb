@@ -10,7 +10,7 @@ Imports GarmeRen
 Public Class BlockCsvExportWindow
     Inherits ParameterWindow
 
-    Private ReadOnly _cancellation As New Threading.CancellationTokenSource()
+    Private ReadOnly _cancellation As New System.Threading.CancellationTokenSource()
     Private _running As Boolean = True
 
     Public Property Result As BlockCsvResult?

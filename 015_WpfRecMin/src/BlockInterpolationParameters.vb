@@ -187,7 +187,7 @@ Public NotInheritable Class BlockInterpolationPreferences
                 ' the fourth attempt propagate to the caller.
                 For attempt = 0 To 3
                     Try
-                        File.Move(temporaryPath, _path, True)
+                        FileMove(temporaryPath, _path, True)
                         Exit For
                     Catch ex As IO.IOException When attempt < 3
                         Thread.Sleep(25)

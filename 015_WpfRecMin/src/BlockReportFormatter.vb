@@ -125,7 +125,7 @@ Public NotInheritable Class BlockReportPreferences
             ' longer matches, so the error propagates.
             For attempt = 0 To 3
                 Try
-                    IO.File.Move(temp, path, True)
+                    FileMove(temp, path, True)
                     Exit Sub
                 Catch ex As Exception When (TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException) AndAlso attempt < 3
                     Threading.Thread.Sleep(25)

@@ -39,7 +39,7 @@ Public NotInheritable Class BlockSurfaceConePreferences
             ' caller.
             For attempt As Integer = 0 To 3
                 Try
-                    File.Move(temp, _path, True)
+                    FileMove(temp, _path, True)
                     Exit For
                 Catch ex As Exception When (TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException) AndAlso attempt < 3
                     System.Threading.Thread.Sleep(25)

@@ -8,7 +8,7 @@ Public NotInheritable Class CameraSceneFraming
     ''' Views the target from the -Y side, 45 degrees above with Z up, at a distance that fits a
     ''' sphere of the given radius.
     ''' </summary>
-    Public Shared Sub Fit(camera As ProjectionCamera, size As Size, target As Point3D, radius As Double)
+    Public Shared Sub Fit(camera As HelixToolkit.Wpf.SharpDX.ProjectionCamera, size As Size, target As Point3D, radius As Double)
         radius = Math.Max(0.001, radius)
         Dim aspect = If(size.Width > 0.0 AndAlso size.Height > 0.0, size.Width / size.Height, 1.0)
         Dim distance = radius * 3.0
@@ -44,7 +44,7 @@ Public NotInheritable Class CameraSceneFraming
         UpdateClipping(camera, target, radius)
     End Sub
 
-    Public Shared Sub UpdateClipping(camera As ProjectionCamera, target As Point3D, radius As Double)
+    Public Shared Sub UpdateClipping(camera As HelixToolkit.Wpf.SharpDX.ProjectionCamera, target As Point3D, radius As Double)
         Dim lookDirection = camera.LookDirection
         Dim directionLength = lookDirection.Length
         If Not IsFinite(directionLength) OrElse directionLength <= 0.0 OrElse Not IsFinite(radius) Then

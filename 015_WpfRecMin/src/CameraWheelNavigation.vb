@@ -8,7 +8,7 @@ Public NotInheritable Class CameraWheelNavigation
     ''' Moves the camera in the plane parallel to the screen without changing the look target. Positive
     ''' pixel coordinates increase right/up on screen and therefore mirror the camera translation.
     ''' </summary>
-    Public Shared Function TryPan(camera As ProjectionCamera, size As Size, delta As Vector) As Boolean
+    Public Shared Function TryPan(camera As HelixToolkit.Wpf.SharpDX.ProjectionCamera, size As Size, delta As Vector) As Boolean
         ' Invalid input returns False and leaves the camera untouched. Every check runs before the
         ' single write.
         If camera Is Nothing OrElse size.Width <= 0.0 OrElse size.Height <= 0.0 OrElse
@@ -56,7 +56,7 @@ Public NotInheritable Class CameraWheelNavigation
         Return True
     End Function
 
-    Public Shared Function TryZoom(camera As ProjectionCamera,
+    Public Shared Function TryZoom(camera As HelixToolkit.Wpf.SharpDX.ProjectionCamera,
                                    size As Size,
                                    cursor As Point,
                                    delta As Integer,
@@ -75,7 +75,7 @@ Public NotInheritable Class CameraWheelNavigation
     ''' <summary>
     ''' A factor below 1 moves closer, and the world point under the cursor stays under it.
     ''' </summary>
-    Public Shared Function TryScale(camera As ProjectionCamera,
+    Public Shared Function TryScale(camera As HelixToolkit.Wpf.SharpDX.ProjectionCamera,
                                     size As Size,
                                     cursor As Point,
                                     factor As Double,
@@ -84,7 +84,7 @@ Public NotInheritable Class CameraWheelNavigation
         Return ApplyScale(camera, size, cursor, factor, False, minimumDistance, maximumDistance)
     End Function
 
-    Public Shared Function TryFrameRectangle(camera As ProjectionCamera,
+    Public Shared Function TryFrameRectangle(camera As HelixToolkit.Wpf.SharpDX.ProjectionCamera,
                                              size As Size,
                                              rectangle As Rect,
                                              Optional minimumDistance As Double = 0.001,
@@ -108,7 +108,7 @@ Public NotInheritable Class CameraWheelNavigation
     ''' Scales the look distance by factor about the point under the cursor. With recenter, that
     ''' point becomes the new look point; otherwise it stays fixed on screen.
     ''' </summary>
-    Private Shared Function ApplyScale(camera As ProjectionCamera,
+    Private Shared Function ApplyScale(camera As HelixToolkit.Wpf.SharpDX.ProjectionCamera,
                                        size As Size,
                                        cursor As Point,
                                        factor As Double,

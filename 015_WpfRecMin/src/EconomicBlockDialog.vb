@@ -322,7 +322,7 @@ Public Class EconomicBlockDialog
             Dim temporary = reportPath & ".tmp"
             File.WriteAllText(temporary, JsonSerializer.Serialize(_lastMiningReport, MiningJson))
             ' Overwriting Move replaces any earlier report in one step.
-            File.Move(temporary, reportPath, True)
+            FileMove(temporary, reportPath, True)
         End If
     End Sub
 

@@ -23,7 +23,7 @@ Public NotInheritable Class LinearGeometryPreferences
         Try
             File.WriteAllText(tmpPath, JsonSerializer.Serialize(parameters))
             ' Replaces the stored file only after the whole write has succeeded.
-            File.Move(tmpPath, _path, overwrite:=True)
+            FileMove(tmpPath, _path, overwrite:=True)
             ' Updated only after saving, so a failed save keeps the old settings.
             _parameters = parameters
         Finally

@@ -97,7 +97,7 @@ Partial Public Class LithologyModelDialog
 
     Private Class RingPoint
         Public Screen As Point
-        Public Position As Point3D
+        Public Position As System.Windows.Media.Media3D.Point3D
     End Class
 
     Public Class UpperLimitChoice

@@ -143,7 +143,7 @@ Public NotInheritable Class LithologyModelPreferences
         For attempt = 0 To 3
             Try
                 ' Overwrite is true, so an existing target is replaced in one step.
-                File.Move(temporary, destination, True)
+                FileMove(temporary, destination, True)
                 Exit For
             Catch e As IOException When attempt < 3
                 ' Waits 25, 50 and 75 ms after the first three failures. On the fourth attempt

@@ -335,7 +335,7 @@ Partial Public Class MainWindow
         ' The project may have been disposed before the posted call runs.
         If project.IsDisposed Then Exit Sub
         UpdateProjectAvailability()
-        For Each tab In tabProyectos.Items.OfType(Of TabItem)()
+        For Each tab As TabItem In tabProyectos.Items.OfType(Of TabItem)()
             If TryCast(tab.Content, DrawViewWinForms)?.Proyecto Is project Then
                 Dim title = TryCast(tab.Header, StackPanel)?.Children.OfType(Of TextBlock)().FirstOrDefault()
                 ' A trailing " *" marks unsaved changes.

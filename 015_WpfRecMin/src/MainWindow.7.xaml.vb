@@ -506,6 +506,51 @@ Partial Public Class MainWindow
         MostrarConfiguracionInterfaz()
     End Sub
 
+    ''' <summary>
+    ''' Opens the interface settings (part 009's FrmInterfaceSettings) on the window's settings. While it
+    ''' is open each change is previewed; on Cancel the form previews the settings it started from. An
+    ''' accepted dialog has written the window's settings: they are applied and saved in My.Settings.
+    ''' </summary>
+    Private Sub MostrarConfiguracionInterfaz()
+        Using form As New RMFreeForms.FrmInterfaceSettings(_interfaceSettings, AddressOf AplicarConfiguracionInterfaz)
+            If form.ShowDialog(New WinFormsWindowOwner(New System.Windows.Interop.WindowInteropHelper(Me).Handle)) <> System.Windows.Forms.DialogResult.OK Then Return
+        End Using
+        AplicarConfiguracionInterfaz(_interfaceSettings)
+        My.Settings.SondeoNameFontFamily = _interfaceSettings.SondeoNameFontFamily
+        My.Settings.SondeoNameFontSize = _interfaceSettings.SondeoNameFontSize
+        My.Settings.SondeoNameBold = _interfaceSettings.SondeoNameBold
+        My.Settings.SondeoNameItalic = _interfaceSettings.SondeoNameItalic
+        My.Settings.ToolbarIconSize = _toolbarIconSize
+        My.Settings.DarkMode = _darkMode
+        My.Settings.ShowActiveInTree = _showActiveInTree
+        My.Settings.View2DBackgroundArgb = _view2DBackgroundArgb
+        My.Settings.View3DBackgroundArgb = _view3DBackgroundArgb
+        My.Settings.Cultura = referenciaCultural
+        My.Settings.RasterTextureSourceAction = CInt(_interfaceSettings.RasterTextureAction)
+        My.Settings.DefaultNonGeoreferencedPixelSize = _interfaceSettings.DefaultNonGeoreferencedPixelSize
+        My.Settings.Save()
+    End Sub
+
+    ''' <summary>Applies theme, view backgrounds, drill-hole names, tree, raster action, toolbar size and culture.</summary>
+    Private Sub AplicarConfiguracionInterfaz(settings As RMFreeCore.Configuration.InterfaceSettings)
+        AplicarTema(settings.DarkMode)
+        SetViewBackgroundColors(settings.View2DBackgroundArgb, settings.View3DBackgroundArgb)
+        RMFreeCore.Configuration.SondeoNameStyle.Apply(settings)
+        _showActiveInTree = settings.ShowActiveInTree
+        For Each view In tabProyectos.Items.OfType(Of TabItem)().Select(Function(t) TryCast(t.Content, DrawViewWinForms)).Where(Function(v) v IsNot Nothing)
+            view.SetShowActiveInTree(settings.ShowActiveInTree)
+            view.SetRasterTextureSourceAction(settings.RasterTextureAction)
+        Next
+        If _toolbarIconSize <> CInt(settings.ToolbarSize) Then
+            _toolbarIconSize = CInt(settings.ToolbarSize)
+            InitLeftToolbars()
+        End If
+        If Not String.Equals(referenciaCultural, settings.CultureName, StringComparison.OrdinalIgnoreCase) Then
+            referenciaCultural = settings.CultureName
+            InicializarCulture()
+        End If
+    End Sub
+
     Private Sub InicializarStatusTimer()
         ' Three seconds is only the timer's starting interval.
         _statusClearTimer = New DispatcherTimer With {.Interval = TimeSpan.FromSeconds(3)}

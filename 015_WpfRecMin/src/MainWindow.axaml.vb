@@ -48,7 +48,7 @@ Partial Public Class MainWindow
         ' ToArray takes a copy of the tabs, so a confirmation that changes the tab items cannot
         ' break the loop. Content that is not a DrawViewWinForms passes Nothing as the project.
         ' The first refusal cancels the whole close.
-        For Each tab In tabProyectos.Items.OfType(Of TabItem)().ToArray()
+        For Each tab As TabItem In tabProyectos.Items.OfType(Of TabItem)().ToArray()
             If Not ConfirmDocumentClose(TryCast(TryCast(tab.Content, DrawViewWinForms)?.Proyecto, ProyectoGeom)) Then
                 e.Cancel = True
                 Return

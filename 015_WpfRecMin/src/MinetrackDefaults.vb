@@ -22,7 +22,7 @@ Friend NotInheritable Class MinetrackDefaults
             ' Writing to a temporary file and then moving it with overwrite ensures a failed
             ' write never leaves a partial Identity.bin.
             IO.File.WriteAllBytes(IdentityPath & ".tmp", protectedBytes)
-            IO.File.Move(IdentityPath & ".tmp", IdentityPath, True)
+            FileMove(IdentityPath & ".tmp", IdentityPath, True)
         Finally
             ' The plaintext JSON bytes are wiped even when protection or writing fails.
             Array.Clear(plain, 0, plain.Length)

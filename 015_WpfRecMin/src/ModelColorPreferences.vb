@@ -80,7 +80,7 @@ Public NotInheritable Class ModelColorPreferences
                 ' false, so the error reaches the caller.
                 For attempt = 0 To 3
                     Try
-                        File.Move(temp, _path, True)
+                        FileMove(temp, _path, True)
                         Exit For
                     Catch ex As Exception When (TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException) AndAlso attempt < 3
                         Threading.Thread.Sleep(25)

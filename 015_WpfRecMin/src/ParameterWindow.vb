@@ -313,7 +313,7 @@ Public Class ParameterWindow
             TryCast(item.Parent, Panel)?.Children.Remove(item)
         Next
         tabs.SetResourceReference(BackgroundProperty, "DialogCanvasBrush")
-        For Each tab In tabs.Items.OfType(Of TabItem)()
+        For Each tab As TabItem In tabs.Items.OfType(Of TabItem)()
             tab.Padding = New Thickness(18, 10, 18, 10)
         Next
         Dim footer = New StackPanel With {.Margin = New Thickness(0, 14, 0, 0)}
@@ -341,7 +341,7 @@ Public Class ParameterWindow
         Next
     End Sub
     Private Shared Sub WrapImportCheckboxes(parent As DependencyObject)
-        If TypeOf parent Is CheckBox AndAlso CType(parent, CheckBox).Content Is String Then
+        If TypeOf parent Is CheckBox AndAlso TypeOf CType(parent, CheckBox).Content Is String Then
             Dim text = New FrameworkElementFactory(GetType(TextBlock))
             ' An empty Binding shows the checkbox content string itself, wrapped at 260.
             text.SetBinding(TextBlock.TextProperty, New Binding())

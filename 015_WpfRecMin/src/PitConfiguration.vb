@@ -89,7 +89,7 @@ Public Class PitConfiguration
             File.WriteAllText(temp, JsonSerializer.Serialize(value,
                 New JsonSerializerOptions With {.WriteIndented = True}))
             ' Overwrite is true, so an existing library is replaced in a single move.
-            File.Move(temp, path, True)
+            FileMove(temp, path, True)
         Finally
             ' After a successful move the temporary file no longer exists, so this only removes
             ' leftovers from a failed write or move.

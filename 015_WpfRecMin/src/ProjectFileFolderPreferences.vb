@@ -110,7 +110,7 @@ Public NotInheritable Class ProjectFileFolderPreferences
             ' target, so a failed write never leaves a half-written preferences file.
             tempFile = _path & "." & Guid.NewGuid().ToString("N") & ".tmp"
             File.WriteAllText(tempFile, JsonSerializer.Serialize(preferences))
-            File.Move(tempFile, _path, True)
+            FileMove(tempFile, _path, True)
         Catch ex As Exception When PreferenceError(ex)
         Finally
             ' This removes the temp file whenever the move did not happen.

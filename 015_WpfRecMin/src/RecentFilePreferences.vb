@@ -56,7 +56,7 @@ Public NotInheritable Class RecentFilePreferences
             ' the outer handler.
             For attempt = 0 To 3
                 Try
-                    File.Move(temporary, _path, True)
+                    FileMove(temporary, _path, True)
                     Exit For
                 Catch ex As Exception When attempt < 3 AndAlso (TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException)
                     Thread.Sleep(25 * (attempt + 1))

@@ -48,7 +48,7 @@ Public NotInheritable Class RoofBaseCalculationPreferences
         Try
             File.WriteAllText(temporaryPath, JsonSerializer.Serialize(data))
             ' Replacing the target in one move means a reader never sees a half-written file.
-            File.Move(temporaryPath, _path, overwrite:=True)
+            FileMove(temporaryPath, _path, overwrite:=True)
         Finally
             ' This removes the temporary file when the write or move fails. After a successful
             ' move it no longer exists.

@@ -42,7 +42,7 @@ Public NotInheritable Class SectionLoftPreferences
         Dim tempPath = _path & "." & Guid.NewGuid().ToString("N") & ".tmp"
         Try
             File.WriteAllText(tempPath, JsonSerializer.Serialize(options))
-            File.Move(tempPath, _path, overwrite:=True)
+            FileMove(tempPath, _path, overwrite:=True)
             Dim json = JsonSerializer.Serialize(Of SectionLoftOptions)(options)
             ' The cache changes only after the file is replaced, and holds a copy detached from
             ' the caller's object.

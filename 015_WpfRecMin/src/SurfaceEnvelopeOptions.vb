@@ -26,7 +26,7 @@ Public NotInheritable Class SurfaceEnvelopePreferences
             File.WriteAllText(tempPath, JsonSerializer.Serialize(opts))
             ' Replaces the target in one step, so the file holds either the old or the new
             ' complete JSON.
-            File.Move(tempPath, _path, True)
+            FileMove(tempPath, _path, True)
             ' Cached options change only after the file write succeeds.
             _options = opts
         Finally

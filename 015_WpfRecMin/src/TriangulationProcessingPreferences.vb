@@ -67,7 +67,7 @@ Public NotInheritable Class TriangulationProcessingPreferences
             ' means the target is only ever replaced by a complete file.
             temporary = _path & "." & Guid.NewGuid().ToString("N") & ".tmp"
             File.WriteAllText(temporary, JsonSerializer.Serialize(memory))
-            File.Move(temporary, _path, overwrite:=True)
+            FileMove(temporary, _path, overwrite:=True)
             Return True
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
             Trace.TraceWarning("Could not save triangulation parameters: " & ex.Message)

@@ -62,7 +62,7 @@ Public NotInheritable Class VolumeBlockPreferences
             Dim tempPath = _path & "." & Guid.NewGuid().ToString("N") & ".tmp"
             Try
                 File.WriteAllText(tempPath, JsonSerializer.Serialize(data))
-                File.Move(tempPath, _path, True)
+                FileMove(tempPath, _path, True)
                 ' Cached only after the move, so a failed save retries next time.
                 _sizes = CType(sizes.Clone(), Double())
                 _origin = origin
