@@ -34,4 +34,18 @@ Friend Module RecMinCompat
         System.IO.File.Move(source, destination)
     End Sub
 
+    ' 015 WpfRecMin: Path.IsPathFullyQualified and Enumerable.DistinctBy (net48 lacks both).
+    Friend Function IsPathFullyQualified(path As String) As Boolean
+        If path.Length >= 2 AndAlso path(0) = "\"c AndAlso path(1) = "\"c Then Return True
+        If path.Length >= 3 AndAlso path(1) = ":"c AndAlso (path(2) = "\"c OrElse path(2) = "/"c) Then Return True
+        Return System.IO.Path.DirectorySeparatorChar = "/"c AndAlso path.StartsWith("/")
+    End Function
+
+    Friend Iterator Function DistinctBy(Of T, TKey)(source As IEnumerable(Of T), keySelector As Func(Of T, TKey), Optional comparer As IEqualityComparer(Of TKey) = Nothing) As IEnumerable(Of T)
+        Dim seen As New HashSet(Of TKey)(comparer)
+        For Each item In source
+            If seen.Add(keySelector(item)) Then Yield item
+        Next
+    End Function
+
 End Module

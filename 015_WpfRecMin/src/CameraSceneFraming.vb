@@ -13,7 +13,7 @@ Public NotInheritable Class CameraSceneFraming
         Dim aspect = If(size.Width > 0.0 AndAlso size.Height > 0.0, size.Width / size.Height, 1.0)
         Dim distance = radius * 3.0
 
-        Dim perspective = TryCast(camera, PerspectiveCamera)
+        Dim perspective = TryCast(camera, HelixToolkit.Wpf.SharpDX.PerspectiveCamera)
         If perspective IsNot Nothing Then
             Dim fov = perspective.FieldOfView
             If Not IsFinite(fov) OrElse fov <= 0.0 OrElse fov >= 179.0 Then
@@ -25,10 +25,10 @@ Public NotInheritable Class CameraSceneFraming
             ' margin: at 45 degrees sin is 0.383, so the distance is about 3.0·r.
             Dim verticalSin = Math.Sin(Math.Atan(Math.Tan(fov * Math.PI / 360.0) * Math.Min(1.0, aspect)))
             distance = radius * 1.15 / verticalSin
-        ElseIf TypeOf camera Is OrthographicCamera Then
+        ElseIf TypeOf camera Is HelixToolkit.Wpf.SharpDX.OrthographicCamera Then
             ' Diameter plus 15%, widened on wide viewports so the visible height also covers
             ' 2.3·r.
-            DirectCast(camera, OrthographicCamera).Width = 2.3 * radius * Math.Max(1.0, aspect)
+            DirectCast(camera, HelixToolkit.Wpf.SharpDX.OrthographicCamera).Width = 2.3 * radius * Math.Max(1.0, aspect)
         End If
 
         Dim forward = New Vector3D(0.0, 1.0, -1.0)

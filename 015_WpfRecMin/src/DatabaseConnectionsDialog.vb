@@ -159,7 +159,7 @@ Public Class DatabaseConnectionsDialog : Inherits ParameterWindow
 		' neither edits the row nor resets the port.
 		_loading = True
 		_row = TryCast(_grid.SelectedItem, DataRowView)?.Row
-		For Each input In _inputs
+		For Each input As KeyValuePair(Of String, TextBox) In _inputs
 			input.Value.Text = If(_row Is Nothing, "", DatabaseConnectionsCatalog.Text(_row, input.Key))
 		Next
 		_type.SelectedItem = If(_row Is Nothing, Nothing, DatabaseConnectionsCatalog.Text(_row, "TIPO"))

@@ -44,7 +44,7 @@ Friend NotInheritable Class GoogleEarthLauncher
         }
         ' A relative path is resolved against this process's current directory before it is handed
         ' to Google Earth.
-        psi.ArgumentList.Add(IO.Path.GetFullPath(path))
+        psi.Arguments = """" & IO.Path.GetFullPath(path) & """"
         Process.Start(psi)
     End Sub
 

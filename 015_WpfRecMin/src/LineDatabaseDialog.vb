@@ -167,13 +167,13 @@ Public Class LineDatabaseDialog
             Case "Add", "AddAll"
                 ' The names are copied first so the loop does not depend on the lists being
                 ' refreshed.
-                For Each name In If(action = "AddAll", _available.Items.Cast(Of String)(), _available.SelectedItems.Cast(Of String)()).ToArray()
+                For Each name As String In If(action = "AddAll", _available.Items.Cast(Of String)(), _available.SelectedItems.Cast(Of String)()).ToArray()
                     If Not _selected.Items.Contains(name) Then _selected.Items.Add(name)
                 Next
             Case "Remove"
                 ' The selection is copied first, because removing items changes SelectedItems
                 ' while it is being enumerated.
-                For Each name In _selected.SelectedItems.Cast(Of String)().ToArray() : _selected.Items.Remove(name) : Next
+                For Each name As String In _selected.SelectedItems.Cast(Of String)().ToArray() : _selected.Items.Remove(name) : Next
             Case "RemoveAll" : _selected.Items.Clear()
         End Select
         RefreshNames(False)

@@ -20,7 +20,7 @@ Friend NotInheritable Class NvidiaGpuSensors
             Dim matches = _rows.Where(Function(candidate) String.Equals(candidate(0), adapter.Name, StringComparison.OrdinalIgnoreCase)).ToArray()
             ' Adapters are matched by name only; a name shared by two adapters leaves both without
             ' readings rather than risk swapping them.
-            If matches.Length <> 1 OrElse adapters.Count(Function(a) a.Name = adapter.Name) <> 1 Then Continue For
+            If matches.Length <> 1 OrElse Enumerable.Count(adapters, Function(a) a.Name = adapter.Name) <> 1 Then Continue For
             Dim row = matches(0)
             adapter.Temperature = Number(row(1)) : adapter.Power = Number(row(2))
             adapter.PowerLimit = Number(row(3)) : adapter.Driver = row(4)
@@ -41,8 +41,7 @@ Friend NotInheritable Class NvidiaGpuSensors
         If toolPath Is Nothing Then Return rows
         Try
             Dim startInfo As New ProcessStartInfo(toolPath) With {.UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
-            startInfo.ArgumentList.Add("--query-gpu=name,temperature.gpu,power.draw,power.limit,driver_version")
-            startInfo.ArgumentList.Add("--format=csv,noheader,nounits")
+            startInfo.Arguments = "--query-gpu=name,temperature.gpu,power.draw,power.limit,driver_version --format=csv,noheader,nounits"
             Using p As Process = Process.Start(startInfo)
                 Dim stdout = p.StandardOutput.ReadToEndAsync()
                 ' Both streams are drained asynchronously so a full pipe cannot stall the tool
@@ -50,7 +49,7 @@ Friend NotInheritable Class NvidiaGpuSensors
                 p.StandardError.ReadToEndAsync()
                 ' After three seconds the tool and its child processes are killed and no rows are
                 ' returned.
-                If Not p.WaitForExit(3000) Then p.Kill(True) : Return rows
+                If Not p.WaitForExit(3000) Then p.Kill() : Return rows
                 If p.ExitCode <> 0 Then Return rows
                 For Each line In stdout.GetAwaiter().GetResult().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
                     Dim values = line.Split(","c).Select(Function(field) field.Trim()).ToArray()

@@ -195,7 +195,7 @@ Public Class QuickStartDialog
         AddHeading(stack, "FormatsTitle")
         AddParagraph(stack, "FormatsIntro")
         Dim formatTiles As WrapPanel = TilePanel()
-        For Each format In New (Item1 As String, Item2 As String)() {
+        For Each format As (Item1 As String, Item2 As String) In New (Item1 As String, Item2 As String)() {
             ("Project", "open_rmrx"), ("Scene", "totopen"), ("Drillholes", "sonopen"),
             ("Blocks", "blkopen"), ("Layers", "capa"), ("Triangles", "t3open"),
             ("Surfaces", "supopen"), ("Lines", "linopen"), ("DatabaseLines", "openlinf"),

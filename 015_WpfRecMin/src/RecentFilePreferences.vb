@@ -15,7 +15,7 @@ Public NotInheritable Class RecentFilePreferences
         ' Format is compared case-sensitively against upper-case codes, so Remember upper-cases it
         ' first.
         Return entry IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(entry.FileName) AndAlso
-                IO.Path.IsPathFullyQualified(entry.FileName) AndAlso
+                IsPathFullyQualified(entry.FileName) AndAlso
                 {"LIN", "TOT", "SUP", "SU", "PTS", "T3", "RMRX", "DXF", "SHP", "RASTER"}.Contains(entry.Format)
     End Function
 
@@ -25,8 +25,8 @@ Public NotInheritable Class RecentFilePreferences
                 Dim values = JsonSerializer.Deserialize(Of Entry())(File.ReadAllText(_path))
                 ' Invalid entries are dropped. For duplicate paths, ignoring case, the earliest
                 ' entry is kept, and at most six are returned.
-                If values IsNot Nothing Then Return values.Where(AddressOf Valid) _
-                    .DistinctBy(Function(item) item.FileName, StringComparer.OrdinalIgnoreCase).Take(6).ToArray()
+                If values IsNot Nothing Then Return DistinctBy(values.Where(AddressOf Valid),
+                    Function(item) item.FileName, StringComparer.OrdinalIgnoreCase).Take(6).ToArray()
             End If
         Catch ex As Exception When PreferenceError(ex)
         End Try

@@ -23,7 +23,7 @@ Public NotInheritable Class ToolbarIconLoader
             candidates.Add(String.Format("/Images/{0}_dark_20.png", name))
         End If
         candidates.Add(String.Format("/Images/{0}_20.png", name))
-        Return candidates.FirstOrDefault(Function(path) Exists(path), String.Format("/Images/{0}_20.png", name))
+        Return If(candidates.FirstOrDefault(Function(path) Exists(path)), String.Format("/Images/{0}_20.png", name))
     End Function
 
     Public Shared Sub SetIconSize(content As Object, size As Integer)

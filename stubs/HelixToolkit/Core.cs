@@ -89,6 +89,8 @@ namespace HelixToolkit.SharpDX
     public class EffectsManager : IDisposable
     {
         public int AdapterIndex { get; protected set; }
+        /// <summary>The Direct3D 11 device; the stand-in creates none.</summary>
+        public global::SharpDX.Direct3D11.Device Device { get; protected set; }
         public virtual void Dispose() { }
     }
 

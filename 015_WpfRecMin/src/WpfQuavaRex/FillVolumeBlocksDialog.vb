@@ -298,7 +298,7 @@ Partial Public Class FillVolumeBlocksDialog
     RememberParameters()
     _source.IsEnabled = False : _modelColor.IsEnabled = False : _start.IsEnabled = False
     Localize(_cancel, ContentControl.ContentProperty, "FillVolumeBlocks", "Cancel")
-    For Each input In _inputs : input.IsEnabled = False : Next
+    For Each input As TextBox In _inputs : input.IsEnabled = False : Next
     Dim blocks = _project.Bloques
     Dim selectedEntities = _project.SelectedEntities.ToArray()
     Dim groupIndex As Integer = -1, startIndex As Integer = -1, count As Integer = 0
@@ -398,7 +398,7 @@ Partial Public Class FillVolumeBlocksDialog
       _start.IsEnabled = _projectActive AndAlso Not _project.IsDisposed AndAlso
         _source.Items.Count > 0
       _source.IsEnabled = _projectActive : _modelColor.IsEnabled = _projectActive
-      For Each input In _inputs : input.IsEnabled = _projectActive : Next
+      For Each input As TextBox In _inputs : input.IsEnabled = _projectActive : Next
       ' Completes a close that Closing deferred while the run was active.
       If _closeRequested Then Close()
     End Try

@@ -32,7 +32,7 @@ Public NotInheritable Class SurfaceVolumePreferences
 
     Public Sub SaveOptions(x As Double, y As Double, minimumHeight As Double, meshSide As Surfaces.SurfaceVolumeMeshSide)
         If Not Valid(x, y) Then Throw New ArgumentException("InvalidGrid")
-        If Not IsFinite(minimumHeight) OrElse minimumHeight < 0 OrElse Not [Enum].IsDefined(meshSide) Then Throw New ArgumentException("InvalidTolerance")
+        If Not IsFinite(minimumHeight) OrElse minimumHeight < 0 OrElse Not [Enum].IsDefined(GetType(Surfaces.SurfaceVolumeMeshSide), meshSide) Then Throw New ArgumentException("InvalidTolerance")
         ' Unchanged values return before any file is touched.
         If x = _sizes.SizeX AndAlso y = _sizes.SizeY AndAlso minimumHeight = _sizes.MinimumHeight AndAlso meshSide = _sizes.MeshSide Then Return
         Dim sizes = New SurfaceVolumeGridSizes() With {.SizeX = x, .SizeY = y, .MinimumHeight = minimumHeight, .MeshSide = meshSide}
@@ -41,7 +41,7 @@ Public NotInheritable Class SurfaceVolumePreferences
         Dim tempPath = $"{_path}.{Guid.NewGuid():N}.tmp"
         Try
             File.WriteAllText(tempPath, JsonSerializer.Serialize(sizes))
-            File.Move(tempPath, _path, True)
+            FileMove(tempPath, _path, True)
             ' Set only after the move succeeds, so a failed save leaves memory matching the file
             ' on disk.
             _sizes = sizes
