@@ -81,7 +81,7 @@ Public NotInheritable Class BlockInterpolationOperations
             Dim json = CType(value, Text.Json.JsonElement)
             If json.ValueKind = Text.Json.JsonValueKind.Number Then
                 Dim d As Double
-                Return If(json.TryGetDouble(d) AndAlso Double.IsFinite(d), d, CType(Nothing, Double?))
+                Return If(json.TryGetDouble(d) AndAlso IsFinite(d), d, CType(Nothing, Double?))
             End If
             ' Only JSON numbers and strings can carry a value; objects, arrays, booleans and null
             ' give none.
@@ -95,7 +95,7 @@ Public NotInheritable Class BlockInterpolationOperations
         ' with a comma decimal separator. NaN and infinities parse but are rejected.
         If (Double.TryParse(invariant, NumberStyles.Float, CultureInfo.InvariantCulture, number) _
             OrElse Double.TryParse(invariant, NumberStyles.Float, CultureInfo.CurrentCulture, number)) _
-            AndAlso Double.IsFinite(number) Then Return number
+            AndAlso IsFinite(number) Then Return number
         Return Nothing
     End Function
 
@@ -121,7 +121,7 @@ Public NotInheritable Class BlockInterpolationOperations
             ' dropped.
             Return project.Sondeos.Sondeos _
                 .Where(Function(h) h.GroupIndex = groupIndex) _
-                .SelectMany(Function(h) If(filter = CompositeFilter.Zone,
+                .SelectMany(Function(h) If(filter = CompositeFilter.Zones,
                     LithologyModelOperations.ZoneIntervals(project, h), h.Lithologias.ToArray())) _
                 .Select(Function(d) DomainName(d)) _
                 .Where(Function(n) n <> "") _
@@ -138,7 +138,7 @@ Public NotInheritable Class BlockInterpolationOperations
             groupIndex As Integer,
             fields As Integer(),
             onlyActive As Boolean,
-            Optional filter As CompositeFilter = CompositeFilter.Unit
+            Optional filter As CompositeFilter = CompositeFilter.All
         ) As CompositeHole()
         ' Every caller holds project.SyncGeom while this runs.
         Dim output = New List(Of CompositeHole)
@@ -194,7 +194,7 @@ Public NotInheritable Class BlockInterpolationOperations
             ' Zones are computed only under the zone filter; the unit filter gets an empty list.
             output.Add(New CompositeHole(If(String.IsNullOrWhiteSpace(h.Id), "@" & kept, h.Id),
                 h.Nombre, cumulative, points, intervals, domains) With {
-                .Zones = If(filter <> CompositeFilter.Zone, Array.Empty(Of CompositeDomain)(),
+                .Zones = If(filter <> CompositeFilter.Zones, Array.Empty(Of CompositeDomain)(),
                     LithologyModelOperations.ZoneIntervals(project, h).Select(
                     Function(d) New CompositeDomain(d.Desde, d.Hasta, DomainName(d))).ToArray())})
         Next
@@ -210,7 +210,7 @@ Public NotInheritable Class BlockInterpolationOperations
             blocks As Integer,
             fields As Integer(),
             onlyActive As Boolean,
-            Optional filter As CompositeFilter = CompositeFilter.Unit
+            Optional filter As CompositeFilter = CompositeFilter.All
         ) As Snapshot
         SyncLock project.SyncGeom
             If Not Available(project, holes, blocks) Then
@@ -281,7 +281,7 @@ Public NotInheritable Class BlockInterpolationOperations
             holes As Integer,
             fields As Integer(),
             onlyActive As Boolean,
-            Optional filter As CompositeFilter = CompositeFilter.Unit
+            Optional filter As CompositeFilter = CompositeFilter.All
         ) As Snapshot
         SyncLock project.SyncGeom
             If Not CompositesAvailable(project, holes) Then Throw New ArgumentException("InvalidSource")
@@ -341,7 +341,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 Throw
             End Try
             ' Selection moves to the new point group only after the command has run.
-            project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.PointGroup, .GroupIndex = node}})
+            project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Punto, .GroupIndex = node}})
             Return node
         End SyncLock
     End Function
@@ -359,10 +359,10 @@ Public NotInheritable Class BlockInterpolationOperations
         If samples Is Nothing OrElse samples.Count = 0 OrElse
            samples.Any(Function(s) s Is Nothing OrElse s.Values Is Nothing OrElse
                             s.Values.Length <> source.SourceFields.Length OrElse
-                            Not Double.IsFinite(s.From) OrElse Not Double.IsFinite(s.To) OrElse s.From < 0 OrElse
-                            s.To <= s.From OrElse Not Double.IsFinite(s.Point.X) OrElse
-                            Not Double.IsFinite(s.Point.Y) OrElse Not Double.IsFinite(s.Point.Z) OrElse
-                            s.Values.Any(Function(v) v.HasValue AndAlso Not Double.IsFinite(v.Value))) Then
+                            Not IsFinite(s.From) OrElse Not IsFinite(s.To) OrElse s.From < 0 OrElse
+                            s.To <= s.From OrElse Not IsFinite(s.Point.X) OrElse
+                            Not IsFinite(s.Point.Y) OrElse Not IsFinite(s.Point.Z) OrElse
+                            s.Values.Any(Function(v) v.HasValue AndAlso Not IsFinite(v.Value))) Then
             Throw New ArgumentException("InvalidComposite")
         End If
         ' The group name joins the localized label and the hole group name, made unique among
@@ -401,7 +401,7 @@ Public NotInheritable Class BlockInterpolationOperations
         ' The first field, the first assay column, drives the point colour.
         group.ColorFieldName = group.Fields(0).Name
         PointDisplay.Statistics(group, points.GetPointsOfGroup(node))
-        project.EnsureDrawItem(TipoEntidad.PointGroup, node)
+        project.EnsureDrawItem(TipoEntidad.Punto, node)
         Return node
     End Function
 
@@ -452,7 +452,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 If block.Values IsNot Nothing Then block.Values = CType(block.Values.Clone(), Object())
                 blocks.AddBlockToGroup(node, block)
             Next
-            project.EnsureDrawItem(TipoEntidad.BlockGroup, node)
+            project.EnsureDrawItem(TipoEntidad.Bloque, node)
             Dim command As IEditCommand = New AddEntitiesCommand(project, New IEntityGroup() {group}, description)
             If samples IsNot Nothing OrElse options IsNot Nothing Then
                 ' This reduced snapshot is enough for the artifacts: ellipsoid names use the new
@@ -471,7 +471,7 @@ Public NotInheritable Class BlockInterpolationOperations
             project.RemoveDrawItemsFrom(drawItemCount)
             Throw
         End Try
-        project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.BlockGroup, .GroupIndex = node}})
+        project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Bloque, .GroupIndex = node}})
         Return node
     End Function
 
@@ -505,11 +505,11 @@ Public NotInheritable Class BlockInterpolationOperations
         If samples Is Nothing OrElse options Is Nothing OrElse samples.Count = 0 Then Throw New ArgumentException("InvalidComposite")
         options.Validate(source.SourceFields.Length)
         If samples.Any(Function(s) s Is Nothing OrElse s.Values.Length <> source.SourceFields.Length OrElse
-                           Not Double.IsFinite(s.Point.X) OrElse Not Double.IsFinite(s.Point.Y) OrElse
-                           Not Double.IsFinite(s.Point.Z) OrElse
-                           s.Values.Any(Function(v) v.HasValue AndAlso Not Double.IsFinite(v.Value)) OrElse
-                           Not Double.IsFinite(If(s.Radius, options.Radius)) OrElse If(s.Radius, options.Radius) <= 0 OrElse
-                           Not Double.IsFinite(If(s.Power, options.Power)) OrElse If(s.Power, options.Power) <= 0) Then _
+                           Not IsFinite(s.Point.X) OrElse Not IsFinite(s.Point.Y) OrElse
+                           Not IsFinite(s.Point.Z) OrElse
+                           s.Values.Any(Function(v) v.HasValue AndAlso Not IsFinite(v.Value)) OrElse
+                           Not IsFinite(If(s.Radius, options.Radius)) OrElse If(s.Radius, options.Radius) <= 0 OrElse
+                           Not IsFinite(If(s.Power, options.Power)) OrElse If(s.Power, options.Power) <= 0) Then _
             Throw New ArgumentException("InvalidComposite")
         ' The ellipsoid is centred on the first evaluated block centre. Without anisotropy all
         ' factors are 1, so every radius equals the category distance.
@@ -566,7 +566,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 ' factor of 0 yields an infinite radius and a distance of 0 a zero radius; both
                 ' abort with InvalidIdwOptions.
                 Dim radii = factors.Select(Function(f) rule.Distance / f).ToArray()
-                If radii.Any(Function(radius) Not Double.IsFinite(radius) OrElse radius <= 0) _
+                If radii.Any(Function(radius) Not IsFinite(radius) OrElse radius <= 0) _
                     Then Throw New ArgumentException("InvalidIdwOptions")
                 ' vertexOffset is read before this ellipsoid's vertices are added, so the shared
                 ' triangle table is mapped onto them by adding it.
@@ -596,9 +596,9 @@ Public NotInheritable Class BlockInterpolationOperations
                             center.X + papers(0).X * dx + papers(1).X * dy + papers(2).X * dz,
                             center.Y + papers(0).Y * dx + papers(1).Y * dy + papers(2).Y * dz,
                             center.Z + papers(0).Z * dx + papers(1).Z * dy + papers(2).Z * dz)
-                    If Not Double.IsFinite(point.X) OrElse
-                       Not Double.IsFinite(point.Y) OrElse
-                       Not Double.IsFinite(point.Z) Then _
+                    If Not IsFinite(point.X) OrElse
+                       Not IsFinite(point.Y) OrElse
+                       Not IsFinite(point.Z) Then _
                         Throw New ArgumentException("InvalidIdwOptions")
                     triangleManager.AddVertex(point, 0, 0.0F)
                 Next
@@ -610,7 +610,7 @@ Public NotInheritable Class BlockInterpolationOperations
                         solid.ColorArgb, -1L, Nothing, 0)
                 Next
                 ellipses.Add(solid)
-                project.EnsureDrawItem(TipoEntidad.TriangleGroup, solidIndex)
+                project.EnsureDrawItem(TipoEntidad.Triangulo, solidIndex)
             Next
             ' One composite command carries the block edit and the added points and ellipsoids, so
             ' a single undo removes all of them.
@@ -675,11 +675,11 @@ Public NotInheritable Class BlockInterpolationOperations
                 Then Throw New ArgumentException("InvalidFieldName")
             Dim field = group.Fields.FirstOrDefault(Function(f) f.Name.Equals(target, StringComparison.OrdinalIgnoreCase))
             ' An existing column can be targeted only if it is numeric: Auto, Numerico or Real.
-            If field IsNot Nothing AndAlso Not (New BlockFieldType() {BlockFieldType.Auto, BlockFieldType.Numerico, BlockFieldType.Real}).Contains(field.DataType) Then
+            If field IsNot Nothing AndAlso Not (New BlockFieldType() {BlockFieldType.Unknown, BlockFieldType.Double, BlockFieldType.Double}).Contains(field.DataType) Then
                 Throw New ArgumentException("NonNumericTarget: " & target)
             End If
         Next
-        If mappings.Any(Function(m) Not Double.IsFinite(m.Multiplier) OrElse Not Double.IsFinite(m.Offset)) Then _
+        If mappings.Any(Function(m) Not IsFinite(m.Multiplier) OrElse Not IsFinite(m.Offset)) Then _
             Throw New ArgumentException("InvalidOperation")
     End Sub
 
@@ -785,7 +785,7 @@ Public NotInheritable Class BlockInterpolationOperations
                 End If
                 ' Existing targets are retyped as well: category and count become Auto, every
                 ' other target Real, whatever numeric type they had before.
-                field.DataType = If(target = category OrElse target = count, BlockFieldType.Auto, BlockFieldType.Real)
+                field.DataType = If(target = category OrElse target = count, BlockFieldType.Unknown, BlockFieldType.Double)
                 field.IsLey = mappings.Any(Function(m) m.Target.Equals(target, StringComparison.OrdinalIgnoreCase))
                 field.CalculationSource = source.HoleGroup.Name
                 field.CalculationMethod = "IDW"

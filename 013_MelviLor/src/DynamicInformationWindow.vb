@@ -12,7 +12,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
     ' Geometric project from which information is obtained.
     Private ReadOnly _proyecto As ProyectoGeom
     ' Graphical sequence of geometric groups supported in the window.
-    Private ReadOnly _kinds() As TipoEntidad = {TipoEntidad.Line, TipoEntidad.Surface, TipoEntidad.Triangle, TipoEntidad.Block, TipoEntidad.Point, TipoEntidad.Capa}
+    Private ReadOnly _kinds() As TipoEntidad = {TipoEntidad.Linea, TipoEntidad.Superficie, TipoEntidad.Triangulo, TipoEntidad.Bloque, TipoEntidad.Punto, TipoEntidad.Capa}
     ' Last information refresh time, which hinders an excessive update of the window.
     Private _lastUpdate As Long
     ' Last position of the mouse that must be processed.
@@ -139,7 +139,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
 
     ' Allows external menu "Blocks / Datos de bloque / Information" to select this sequence.
     Public Sub SelectBlocks()
-        _selector.SelectedIndex = Array.IndexOf(_kinds, TipoEntidad.Block)
+        _selector.SelectedIndex = Array.IndexOf(_kinds, TipoEntidad.Bloque)
     End Sub
 
     ''' <summary>
@@ -202,7 +202,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
         ' The last position of the mouse is preserved and valued at the most at 13 FPS.
         _mouse = mouse
         _project = project
-        Dim currentTick = Environment.TickCount64
+        Dim currentTick = TickCount64()
         ' 75 ms between evaluations gives at most about 13 per second (1000 / 75 ≈ 13.3); a
         ' skipped position is evaluated later by the timer tick.
         If currentTick - _lastUpdate < 75 Then
@@ -360,7 +360,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
             Dim currentBlock = result.Block.Value
             ' Block.Value is always present here, because a lookup is only created for results
             ' that have a block.
-            If lastBlock.Idx = currentBlock.Idx AndAlso lastBlock.Idy = currentBlock.Idy AndAlso lastBlock.Idz = currentBlock.Idz AndAlso (_blockStatus <> "DatabaseFallback" OrElse Environment.TickCount64 - _lastLookupFinished < 5000) Then
+            If lastBlock.Idx = currentBlock.Idx AndAlso lastBlock.Idy = currentBlock.Idy AndAlso lastBlock.Idz = currentBlock.Idz AndAlso (_blockStatus <> "DatabaseFallback" OrElse TickCount64() - _lastLookupFinished < 5000) Then
                 ' Keeps the database fields already obtained while the mouse stays over the same block;
                 ' after a failed read, the block is queried again once 5 seconds have passed.
                 _currentLookup.Result = result
@@ -452,11 +452,11 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
     Private Function VertexNumber(hit As DynamicInformationHitTest.Result) As Integer
         Dim vertices As IEnumerable(Of Point3D) = Enumerable.Empty(Of Point3D)()
         Select Case hit.Kind
-            Case TipoEntidad.Line
+            Case TipoEntidad.Linea
                 vertices = _proyecto.Lineas.Segments.Where(Function(s) _proyecto.GetGroup(hit.Kind, s.GroupIndex) Is hit.Group).SelectMany(Function(s) {s.StartPoint, s.EndPoint})
-            Case TipoEntidad.Surface
+            Case TipoEntidad.Superficie
                 vertices = _proyecto.Superficies.Segments.Where(Function(s) _proyecto.GetGroup(hit.Kind, s.GroupIndex) Is hit.Group).SelectMany(Function(s) {s.StartPoint, s.EndPoint})
-            Case TipoEntidad.Triangle
+            Case TipoEntidad.Triangulo
                 ' Triangles number distinct vertex indices in order of first appearance within the
                 ' group; a vertex not found gives 0.
                 Return _proyecto.Triangulos.Triangles.Where(Function(tri) _proyecto.GetGroup(hit.Kind, tri.GroupIndex) Is hit.Group).SelectMany(Function(tri) {tri.V0, tri.V1, tri.V2}).Distinct().ToList().IndexOf(hit.VertexIndex) + 1
@@ -501,7 +501,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
         For i = 0 To 2
             ' Float parsing also accepts NaN and infinity symbols, so non-finite results are
             ' rejected separately.
-            If Not Double.TryParse(_coordinates(i).Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, values(i)) OrElse Not Double.IsFinite(values(i)) Then
+            If Not Double.TryParse(_coordinates(i).Text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, values(i)) OrElse Not IsFinite(values(i)) Then
                 _status.Text = T("InvalidCoordinates")
                 _coordinates(i).Focus()
                 _coordinates(i).SelectAll()
@@ -695,7 +695,7 @@ Partial Public Class DynamicInformationWindow : Inherits LocalizedToolForm
                 ' Results for a lookup that has since been replaced or reset are dropped, so a
                 ' slow read never overwrites the fields of a newer block.
                 If _currentLookup Is lookup Then
-                    _lastLookupFinished = Environment.TickCount64
+                    _lastLookupFinished = TickCount64()
                     _databaseRow = row
                     If row IsNot Nothing Then
                         ' The field names and their context are cached together so that loading

@@ -132,7 +132,7 @@ Public NotInheritable Class EconomicBlockOperations
                     Throw New ArgumentException("MissingGrade")
                 End Try
             End If
-            If Not Double.IsFinite(grade) Then Throw New ArgumentException("MissingGrade")
+            If Not IsFinite(grade) Then Throw New ArgumentException("MissingGrade")
 
             ' Se materializan en Values la ley y el peso usados.
             Dim values = If(block.Values, Array.Empty(Of Object)())
@@ -148,9 +148,9 @@ Public NotInheritable Class EconomicBlockOperations
 
     Private Shared Function IsNumericField(field As BlockFieldDef) As Boolean
         Return field IsNot Nothing AndAlso field.Index >= 0 AndAlso
-               (field.DataType = BlockFieldType.Entero OrElse
-                field.DataType = BlockFieldType.Doble OrElse
-                field.DataType = BlockFieldType.Booleano)
+               (field.DataType = BlockFieldType.Integer OrElse
+                field.DataType = BlockFieldType.Double OrElse
+                field.DataType = BlockFieldType.Boolean)
     End Function
 
     Private Shared Function ValueAt(block As BlockEntity, index As Integer) As Object
@@ -172,7 +172,7 @@ Public NotInheritable Class EconomicBlockOperations
         End Try
         ' Zero, negative, NaN and infinite weights are all rejected, so every returned weight is
         ' finite and above zero.
-        If Not Double.IsFinite(result) OrElse result <= 0 Then Throw New ArgumentException("InvalidWeight")
+        If Not IsFinite(result) OrElse result <= 0 Then Throw New ArgumentException("InvalidWeight")
         Return result
     End Function
 
@@ -257,7 +257,7 @@ Public NotInheritable Class EconomicBlockOperations
                     End If
                     manager.AddBlockToGroup(newGroupIndex, block)
                 Next
-                project.EnsureDrawItem(TipoEntidad.Bloques, newGroupIndex)
+                project.EnsureDrawItem(TipoEntidad.Bloque, newGroupIndex)
 
                 ' Ambas adiciones van en una sola entrada de historial.
                 Dim addedGroups As New List(Of IEntityGroup) From {target}
@@ -266,7 +266,7 @@ Public NotInheritable Class EconomicBlockOperations
                 If mining IsNot Nothing Then addedGroups.AddRange(EconomicMiningBoxOperations.Append(project, source, mining))
                 ' A single command for all added groups makes the whole addition undo in one step.
                 project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, addedGroups, description))
-                project.SetSelection({New EntityRef() With {.Tipo = TipoEntidad.Bloques, .GroupIndex = newGroupIndex}})
+                project.SetSelection({New EntityRef() With {.Tipo = TipoEntidad.Bloque, .GroupIndex = newGroupIndex}})
                 project.NotifyProyectoModificado()
                 Return newGroupIndex
             Catch

@@ -1,4 +1,3 @@
-Imports ACadSharp.Entities
 Imports QuavaRex.Display
 Imports QuavaRex.Labels
 Imports Microsoft.VisualBasic.Logging
@@ -35,7 +34,6 @@ Partial Public Class FrmDraw
     ' El canvas del dibujo no pertenece a la vista
     ' Cada módulo DibujoXY, DibujoYZ... es responsable de cómo se dibuja
     Public Property IsActiveViewport As Boolean = True   ' sólo de 2D
-    Public Property ViewportState As ViewState 'de 2D y de cada panel 3D.
 
     'Chequear ver todo
     Private _bloqueandoCheck As Boolean = False
@@ -258,7 +256,7 @@ Partial Public Class FrmDraw
         If drawCommand IsNot Nothing Then Proyecto.RegistrarComandoEjecutado(drawCommand)
 
         If idx >= 0 Then
-            RaiseEvent EntidadCreada(TipoEntidad.Puntos, idx)
+            RaiseEvent EntidadCreada(TipoEntidad.Punto, idx)
         End If
 
         _polyTool.CancelAll()
@@ -267,7 +265,7 @@ Partial Public Class FrmDraw
         ' nothing was created.
         If idx >= 0 Then
             Proyecto.SetSelection(New EntityRef() {
-            New EntityRef With {.Tipo = TipoEntidad.Puntos, .GroupIndex = idx}
+            New EntityRef With {.Tipo = TipoEntidad.Punto, .GroupIndex = idx}
         })
             Proyecto.NotifyProyectoModificado()
         End If
@@ -303,7 +301,7 @@ Partial Public Class FrmDraw
         If drawCommand IsNot Nothing Then Proyecto.RegistrarComandoEjecutado(drawCommand)
 
         If idx >= 0 Then
-            RaiseEvent EntidadCreada(TipoEntidad.Triangulacion, idx)
+            RaiseEvent EntidadCreada(TipoEntidad.Triangulo, idx)
         End If
 
         ' 4) Limpiar el estado de dibujo SIEMPRE,

@@ -360,9 +360,9 @@ Partial Public Class FrmDraw
         CancelPan()
         ' Si habia seccion abierta en construccion, se pierde al cambiar de vista.
         CancelSectionDrawing()
-        ' Only the File/File combination keeps an open linear geometry and the benched-surface
-        ' vertex selection.
-        If tipo <> TipoVista.File OrElse lado <> LadoVista.File Then
+        ' Only the plan view (XY seen from above) keeps an open linear geometry and the
+        ' benched-surface vertex selection.
+        If tipo <> TipoVista.XY OrElse lado <> LadoVista.Superior Then
             EndLinearGeometry(True)
             CancelBenchedSurfaceVertexSelection(True)
         End If
@@ -506,8 +506,8 @@ Partial Public Class FrmDraw
             If isClosed Then
                 menu.Items.Add(Translate("Finish.SaveAsTriangulation"), Nothing, Sub() GuardarComoTriangulacion())
                 menu.Items.Add(New ToolStripSeparator())
-                menu.Items.Add(Translate("Clip.Inside"), Nothing, Sub() ProbarRecortePoligono(ClipKeepMode.InsidePolygon))
-                menu.Items.Add(Translate("Clip.Outside"), Nothing, Sub() ProbarRecortePoligono(ClipKeepMode.OutsidePolygon))
+                menu.Items.Add(Translate("Clip.Inside"), Nothing, Sub() ProbarRecortePoligono(ClipKeepMode.Inside))
+                menu.Items.Add(Translate("Clip.Outside"), Nothing, Sub() ProbarRecortePoligono(ClipKeepMode.Outside))
                 AddUnitDeactivationFinishMenus(menu)
 
             End If
@@ -638,7 +638,7 @@ Partial Public Class FrmDraw
 
         If commands.Count > 0 Then
             Dim label As String
-            If mode = ClipKeepMode.InsidePolygon Then
+            If mode = ClipKeepMode.Inside Then
                 label = Translate("Clip.Inside")
             Else
                 label = Translate("Clip.Outside")
