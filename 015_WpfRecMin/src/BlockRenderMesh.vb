@@ -76,12 +76,12 @@ Public NotInheritable Class BlockRenderMesh
                         Dim y1 = center.Y + height / 2
                         Dim z0 = center.Z - depth / 2
                         Dim z1 = center.Z + depth / 2
-                        If (faces And BlockFaces.MinX) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y0, z0), New System.Numerics.Vector3(x0, y0, z1), New System.Numerics.Vector3(x0, y1, z1), New System.Numerics.Vector3(x0, y1, z0))
-                        If (faces And BlockFaces.MaxX) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x1, y0, z0), New System.Numerics.Vector3(x1, y1, z0), New System.Numerics.Vector3(x1, y1, z1), New System.Numerics.Vector3(x1, y0, z1))
-                        If (faces And BlockFaces.MinY) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y0, z0), New System.Numerics.Vector3(x1, y0, z0), New System.Numerics.Vector3(x1, y0, z1), New System.Numerics.Vector3(x0, y0, z1))
-                        If (faces And BlockFaces.MaxY) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y1, z0), New System.Numerics.Vector3(x0, y1, z1), New System.Numerics.Vector3(x1, y1, z1), New System.Numerics.Vector3(x1, y1, z0))
-                        If (faces And BlockFaces.MinZ) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y0, z0), New System.Numerics.Vector3(x0, y1, z0), New System.Numerics.Vector3(x1, y1, z0), New System.Numerics.Vector3(x1, y0, z0))
-                        If (faces And BlockFaces.MaxZ) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y0, z1), New System.Numerics.Vector3(x1, y0, z1), New System.Numerics.Vector3(x1, y1, z1), New System.Numerics.Vector3(x0, y1, z1))
+                        If (faces And BlockFaces.NegativeX) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y0, z0), New System.Numerics.Vector3(x0, y0, z1), New System.Numerics.Vector3(x0, y1, z1), New System.Numerics.Vector3(x0, y1, z0))
+                        If (faces And BlockFaces.PositiveX) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x1, y0, z0), New System.Numerics.Vector3(x1, y1, z0), New System.Numerics.Vector3(x1, y1, z1), New System.Numerics.Vector3(x1, y0, z1))
+                        If (faces And BlockFaces.NegativeY) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y0, z0), New System.Numerics.Vector3(x1, y0, z0), New System.Numerics.Vector3(x1, y0, z1), New System.Numerics.Vector3(x0, y0, z1))
+                        If (faces And BlockFaces.PositiveY) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y1, z0), New System.Numerics.Vector3(x0, y1, z1), New System.Numerics.Vector3(x1, y1, z1), New System.Numerics.Vector3(x1, y1, z0))
+                        If (faces And BlockFaces.NegativeZ) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y0, z0), New System.Numerics.Vector3(x0, y1, z0), New System.Numerics.Vector3(x1, y1, z0), New System.Numerics.Vector3(x1, y0, z0))
+                        If (faces And BlockFaces.PositiveZ) <> 0 Then builder.AddQuad(New System.Numerics.Vector3(x0, y0, z1), New System.Numerics.Vector3(x1, y0, z1), New System.Numerics.Vector3(x1, y1, z1), New System.Numerics.Vector3(x0, y1, z1))
                     End If
                     Dim color = System.Drawing.Color.FromArgb(UnitActivityAppearance.Apply(block.ColorArgb, block.Active))
                     ' Alpha scales the block's own alpha. For example, A 255 with alpha 0.5 gives

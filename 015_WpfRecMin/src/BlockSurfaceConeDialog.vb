@@ -151,7 +151,7 @@ End Function
             Select(Function(r) New Choice With {
                   .Reference = r,
                   .Name = _project.GetGroup(r.Tipo, r.GroupIndex).Name & " — " &
-                  T(If(r.Tipo = TipoEntidad.Surface, "Surface", "Triangles"))}).ToList()
+                  T(If(r.Tipo = TipoEntidad.Superficie, "Surface", "Triangles"))}).ToList()
         _terrain.ItemsSource = references
         ' The terrain choice is kept by reference if it is still present. Otherwise the first
         ' selected entity is used, and failing that the first entry.

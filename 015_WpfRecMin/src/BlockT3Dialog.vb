@@ -213,8 +213,8 @@ Public Class BlockT3Dialog
     End Sub
 
     Private Sub RefreshSources(blockIndex As Integer, meshIndex As Integer)
-        For Each combo In {Tuple.Create(_blocks, TipoEntidad.blockGroups, blockIndex),
-                           Tuple.Create(_mesh, TipoEntidad.face3DGroups, meshIndex)}
+        For Each combo In {Tuple.Create(_blocks, TipoEntidad.Bloque, blockIndex),
+                           Tuple.Create(_mesh, TipoEntidad.Triangulo, meshIndex)}
             Dim choices = BlockT3Operations.Sources(_project, combo.Item2).Select(Function(i) New Choice With {.Index = i, .Name = _project.GetGroup(combo.Item2, i).Name}).ToList()
             combo.Item1.ItemsSource = choices
             ' Keeps the previous selection by Index, or falls back to the first source. An empty

@@ -151,21 +151,21 @@ Public NotInheritable Class CopyProjectEntitiesCommand
                 Select Case entidad.Tipo
                     Case TipoEntidad.Capa
                         nuevo = ProjectEntityTransferService.CopiarGrupoCapas(_origen, _destino, entidad.GroupIndex)
-                    Case TipoEntidad.Lineas
+                    Case TipoEntidad.Linea
                         nuevo = ProjectEntityTransferService.CopiarGrupoLineas(_origen, _destino, entidad.GroupIndex)
-                    Case TipoEntidad.Superficies
+                    Case TipoEntidad.Superficie
                         nuevo = ProjectEntityTransferService.CopiarGrupoSuperficies(_origen, _destino, entidad.GroupIndex)
                     Case TipoEntidad.Nota
                         nuevo = ProjectEntityTransferService.CopiarGrupoNotas(_origen, _destino, entidad.GroupIndex)
-                    Case TipoEntidad.Puntos
+                    Case TipoEntidad.Punto
                         nuevo = ProjectEntityTransferService.CopiarGrupoPuntos(_origen, _destino, entidad.GroupIndex)
-                    Case TipoEntidad.Triangulos
+                    Case TipoEntidad.Triangulo
                         nuevo = ProjectEntityTransferService.CopiarGrupoTriangulos(_origen, _destino, entidad.GroupIndex)
-                    Case TipoEntidad.Bloques
+                    Case TipoEntidad.Bloque
                         nuevo = ProjectEntityTransferService.CopiarGrupoBloques(_origen, _destino, entidad.GroupIndex)
                     Case TipoEntidad.Sondeo
                         nuevo = ProjectEntityTransferService.CopiarGrupoSondeos(_origen, _destino, entidad.GroupIndex)
-                    Case TipoEntidad.Raster
+                    Case TipoEntidad.Imagen
                         nuevo = ProjectEntityTransferService.CopiarGrupoRasters(_origen, _destino, entidad.GroupIndex)
                     Case Else
                         Throw New NotSupportedException($"Tipo de entidad no soportado: {entidad.Tipo}")
@@ -208,14 +208,14 @@ Public NotInheritable Class CopyProjectEntitiesCommand
 
         Select Case entidad.Tipo
             Case TipoEntidad.Capa : Return _destino.Capas.Groups(i)
-            Case TipoEntidad.Lineas : Return _destino.Lineas.Groups(i)
+            Case TipoEntidad.Linea : Return _destino.Lineas.Groups(i)
             Case TipoEntidad.Nota : Return _destino.Notas.Groups(i)
-            Case TipoEntidad.Superficies : Return _destino.Superficies.Groups(i)
-            Case TipoEntidad.Puntos : Return _destino.Puntos.Groups(i)
-            Case TipoEntidad.Triangulos : Return _destino.Triangulos.Groups(i)
-            Case TipoEntidad.Bloques : Return _destino.Bloques.Groups(i)
+            Case TipoEntidad.Superficie : Return _destino.Superficies.Groups(i)
+            Case TipoEntidad.Punto : Return _destino.Puntos.Groups(i)
+            Case TipoEntidad.Triangulo : Return _destino.Triangulos.Groups(i)
+            Case TipoEntidad.Bloque : Return _destino.Bloques.Groups(i)
             Case TipoEntidad.Sondeo : Return _destino.Sondeos.Groups(i)
-            Case TipoEntidad.Raster : Return _destino.Rasters.Groups(i)
+            Case TipoEntidad.Imagen : Return _destino.Rasters.Groups(i)
             ' Stored destination keys only carry types that Execute accepted, so this branch is
             ' not reached from Execute.
             Case Else : Return Nothing

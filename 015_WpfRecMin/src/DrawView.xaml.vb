@@ -219,7 +219,7 @@ Partial Public Class DrawViewWinForms
             Case "Triangulos" : tipo = TipoEntidad.Triangulo
             Case "Sondeos" : tipo = TipoEntidad.Sondeo
             Case "Bloques" : tipo = TipoEntidad.Bloque
-            Case "Rasters" : tipo = TipoEntidad.Raster
+            Case "Rasters" : tipo = TipoEntidad.Imagen
             Case Else : tipo = Nothing
         End Select
 

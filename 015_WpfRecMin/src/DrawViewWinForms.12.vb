@@ -36,7 +36,7 @@ Partial Public Class DrawViewWinForms
 
         ' The notice gets the current mode, because only the angle changes here.
         ShowTriangleAngleSmoothingNotice(grupo, grupo.SmoothingMode, grupo.Suavizado)
-        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangle)
+        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangulo)
         Dim command = New GroupPropertyChangeCommand(Of Double)(
             _proyecto,
             groups,
@@ -47,7 +47,7 @@ Partial Public Class DrawViewWinForms
             TranslateDrawView("Command.ChangeSmoothingAngle"))
         ' The change is applied through the command manager so it can be undone.
         _proyecto.CommandManager.Execute(command)
-        RefreshNodeProperties(TipoEntidad.Triangle, groupIndex)
+        RefreshNodeProperties(TipoEntidad.Triangulo, groupIndex)
 
         SetTriangleGroupUpdating(groupIndex, True)
         tvEntidades.UpdateLayout()
@@ -68,7 +68,7 @@ Partial Public Class DrawViewWinForms
         If grupo.SmoothingMode = smoothingMode Then Return
 
         ShowTriangleAngleSmoothingNotice(grupo, smoothingMode, grupo.Suavizado)
-        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangle)
+        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangulo)
         Dim command = New GroupPropertyChangeCommand(Of TriangleSmoothingMode)(
             _proyecto,
             groups,
@@ -78,11 +78,11 @@ Partial Public Class DrawViewWinForms
             smoothingMode,
             TranslateDrawView("Command.ChangeSmoothingMode"))
         _proyecto.CommandManager.Execute(command)
-        RefreshNodeProperties(TipoEntidad.Triangle, groupIndex)
+        RefreshNodeProperties(TipoEntidad.Triangulo, groupIndex)
 
         ' Only the two angular modes get the busy state and the yield; other modes refresh
         ' straight away.
-        Dim useAngleSmoothing = smoothingMode = TriangleSmoothingMode.Suavizado_Angular OrElse smoothingMode = TriangleSmoothingMode.Suavizado_Angular_ThreshDivs
+        Dim useAngleSmoothing = smoothingMode = TriangleSmoothingMode.Angle OrElse smoothingMode = TriangleSmoothingMode.Angle
         If useAngleSmoothing Then
             SetTriangleGroupUpdating(groupIndex, True)
             tvEntidades.UpdateLayout()
@@ -100,7 +100,7 @@ Partial Public Class DrawViewWinForms
         If _proyecto Is Nothing OrElse groupIndex < 0 OrElse groupIndex >= _proyecto.Triangulos.Groups.Count Then Return
         If _proyecto.Triangulos.Groups(groupIndex).SmoothingMode = smoothingMode Then Return
 
-        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangle)
+        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangulo)
         Dim command = New GroupPropertyChangeCommand(Of TriangleSmoothingMode)(
             _proyecto,
             groups,
@@ -110,10 +110,10 @@ Partial Public Class DrawViewWinForms
             smoothingMode,
             "Cambiar modo de suavizado")
         _proyecto.CommandManager.Execute(command)
-        RefreshNodeProperties(TipoEntidad.Triangle, groupIndex)
+        RefreshNodeProperties(TipoEntidad.Triangulo, groupIndex)
 
-        Dim triangleNode = FindTreeNode(TipoEntidad.Triangle, groupIndex)
-        Dim useAngleSmoothing = smoothingMode = TriangleSmoothingMode.Suavizado_Angular
+        Dim triangleNode = FindTreeNode(TipoEntidad.Triangulo, groupIndex)
+        Dim useAngleSmoothing = smoothingMode = TriangleSmoothingMode.Angle
         If useAngleSmoothing Then
             If triangleNode IsNot Nothing Then triangleNode.InfoText = "Trabajando..."
             tvEntidades.UpdateLayout()
@@ -123,7 +123,7 @@ Partial Public Class DrawViewWinForms
         Try
             If View3D IsNot Nothing Then View3D.RefrescarGrupoTriangulos3D(groupIndex)
         Finally
-            If triangleNode IsNot Nothing Then triangleNode.InfoText = GetNodeInfoText(TipoEntidad.Triangle, groupIndex)
+            If triangleNode IsNot Nothing Then triangleNode.InfoText = GetNodeInfoText(TipoEntidad.Triangulo, groupIndex)
         End Try
     End Sub
 

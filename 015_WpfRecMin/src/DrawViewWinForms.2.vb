@@ -62,7 +62,7 @@ Partial Public Class DrawViewWinForms
         If value < 2 Then
             ChangeSondeoZoneChoice(index, CType(value, SondeoZoneSelection), Enumerable.ToList(If(group.SelectedZones, New List(Of String)())))
         Else
-            ChangeSondeoZoneChoice(index, SondeoZoneSelection.Single, New List(Of String) From {names(value - 2)})
+            ChangeSondeoZoneChoice(index, SondeoZoneSelection.Selected, New List(Of String) From {names(value - 2)})
         End If
     End Sub
 
@@ -142,7 +142,7 @@ Partial Public Class DrawViewWinForms
     End Sub
 
     Private Sub CtxVolumenT3_Click(sender As Object, e As RoutedEventArgs)
-        Dim first = SelectedNodes.FirstOrDefault(Function(n) n.Tipo = TipoEntidad.TRIANGULO3)
+        Dim first = SelectedNodes.FirstOrDefault(Function(n) n.Tipo = TipoEntidad.Triangulo)
         If first Is Nothing Then Return
         Dim mainWindow = TryCast(Window.GetWindow(Me), MainWindow)
         mainWindow?.StartClosedTriangleVolume(Proyecto, first.GroupIndex)
@@ -359,7 +359,7 @@ Partial Public Class DrawViewWinForms
         Dim changed As Boolean = If(updating, _triangleGroupsUpdating.Add(groupIndex), _triangleGroupsUpdating.Remove(groupIndex))
 
         If changed Then
-            RefreshNodeProperties(TipoEntidad.TRIANGULO3, groupIndex)
+            RefreshNodeProperties(TipoEntidad.Triangulo, groupIndex)
         End If
     End Sub
 

@@ -31,7 +31,7 @@ Partial Public Class DrawViewWinForms
         Dim summary = BuildSelectionSummary()
         If summary Is Nothing OrElse Not summary.HasTriangulos Then Exit Sub
 
-        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangulos)
+        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangulo)
         ' Duplicate and out-of-range indexes are dropped, so each valid group is changed once.
         Dim indexes = summary.Triangulos.Select(Function(node) node.GroupIndex).Distinct().Where(Function(index) index >= 0 AndAlso index < groups.Count).ToList()
         If indexes.Count = 0 Then Exit Sub
@@ -91,7 +91,7 @@ Partial Public Class DrawViewWinForms
     End Sub
 
     Private Function GetRasterFilePath(node As NodeVM) As String
-        If node Is Nothing OrElse node.Tipo <> GarmeRen.TipoEntidad.Raster OrElse _proyecto Is Nothing Then Return Nothing
+        If node Is Nothing OrElse node.Tipo <> GarmeRen.TipoEntidad.Imagen OrElse _proyecto Is Nothing Then Return Nothing
         Dim raster = _proyecto.Rasters.GetRastersOfGroup(node.GroupIndex).FirstOrDefault()
         Return If(raster Is Nothing, Nothing, raster.FilePath)
     End Function
@@ -108,7 +108,7 @@ Partial Public Class DrawViewWinForms
         Dim rasterPath = GetRasterFilePath(rasterNode)
         If String.IsNullOrWhiteSpace(rasterPath) Then Exit Sub
 
-        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangulos)
+        Dim groups = _proyecto.GetGroups(TipoEntidad.Triangulo)
         Dim targetIndexes = summary.Triangulos.Select(Function(node) node.GroupIndex).Distinct().Where(Function(index) index >= 0 AndAlso index < groups.Count).ToList()
 
         If targetIndexes.Count = 0 Then Exit Sub
@@ -147,7 +147,7 @@ Partial Public Class DrawViewWinForms
         ' The index is checked against the project's raster groups before the same index is used
         ' in the list from GetGroups.
         If rasterGroupIndex >= 0 AndAlso rasterGroupIndex < _proyecto.Rasters.Groups.Count Then
-            Dim rasterGroups = _proyecto.GetGroups(TipoEntidad.Raster)
+            Dim rasterGroups = _proyecto.GetGroups(TipoEntidad.Imagen)
             Dim rasterIndexes As Integer() = {rasterGroupIndex}
 
             Select Case _rasterTextureSourceAction

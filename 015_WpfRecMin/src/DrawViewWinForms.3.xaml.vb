@@ -144,7 +144,7 @@ Partial Public Class DrawViewWinForms
     Private Sub CtxSondeoGridPlanning_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         If _proyecto Is Nothing Then Return
         Dim selection = SelectedNodes.ToList()
-        If selection.Count <> 1 OrElse selection(0).Tipo <> TipoEntidad.Sondeos Then Return
+        If selection.Count <> 1 OrElse selection(0).Tipo <> TipoEntidad.Sondeo Then Return
         Dim owner = Window.GetWindow(Me)
         ' IntPtr.Zero is passed when the control is not hosted in a window.
         Dim handle = If(owner Is Nothing, IntPtr.Zero, (New System.Windows.Interop.WindowInteropHelper(owner)).Handle)
@@ -178,7 +178,7 @@ Partial Public Class DrawViewWinForms
     Private Sub CtxSondeoSearch_Click(sender As Object, e As RoutedEventArgs)
         If _proyecto Is Nothing OrElse _proyecto.IsDisposed Then Return
         Dim selection = SelectedNodes.ToArray()
-        If selection.Length <> 1 OrElse selection(0).Tipo <> TipoEntidad.Sondeos Then Return
+        If selection.Length <> 1 OrElse selection(0).Tipo <> TipoEntidad.Sondeo Then Return
         Dim groupIndex = selection(0).GroupIndex
         If groupIndex < 0 OrElse groupIndex >= _proyecto.Sondeos.Groups.Count OrElse _proyecto.Sondeos.Groups(groupIndex).Deleted Then Return
 
@@ -269,7 +269,7 @@ Partial Public Class DrawViewWinForms
         ' current radius.
         _sondeoAppearancePreferences.SaveCollarRadius(value)
         ' The edit service is only called when the radius actually differs.
-        If _proyecto.Sondeos.Groups(index).CollarRadius <> value Then ProyectoGeom.GroupEditService.ChangeProperty(_proyecto, TipoEntidad.Sondeos, {index}, Function(g) DirectCast(g, SondeoGroup).CollarRadius, Sub(g, radius) DirectCast(g, SondeoGroup).CollarRadius = radius, value, SizingText("ChangeCollarRadius"))
+        If _proyecto.Sondeos.Groups(index).CollarRadius <> value Then ProyectoGeom.GroupEditService.ChangeProperty(_proyecto, TipoEntidad.Sondeo, {index}, Function(g) DirectCast(g, SondeoGroup).CollarRadius, Sub(g, radius) DirectCast(g, SondeoGroup).CollarRadius = radius, value, SizingText("ChangeCollarRadius"))
     End Sub
 
     Private Sub AddSondeoAssayRadiusProperties(properties As List(Of PropVM), index As Integer, settings As SondeoAssayDisplaySettings, right As Boolean)
@@ -296,7 +296,7 @@ Partial Public Class DrawViewWinForms
         If fixed.HasValue Then updated.UseFixedRadius = fixed.Value
         If radius.HasValue Then updated.FixedRadius = radius.Value
         If current.UseFixedRadius <> updated.UseFixedRadius OrElse current.FixedRadius <> updated.FixedRadius Then
-            ProyectoGeom.GroupEditService.ChangeProperty(_proyecto, TipoEntidad.Sondeos, {index},
+            ProyectoGeom.GroupEditService.ChangeProperty(_proyecto, TipoEntidad.Sondeo, {index},
                 Function(g) If(right, DirectCast(g, SondeoGroup).RightAssayDisplay, DirectCast(g, SondeoGroup).LeftAssayDisplay),
                 Sub(g, settings)
                     If right Then
@@ -327,7 +327,7 @@ Partial Public Class DrawViewWinForms
             p.Options.Add(New PropOptionVM With {.Value = i + 2, .DisplayName = zoneNames(i)})
             ' A Specific selection whose zone name is not available leaves the editor showing
             ' None.
-            If group.ZoneSelection = SondeoZoneSelection.Specific AndAlso configuredZone.Count = 1 AndAlso configuredZone.Contains(zoneNames(i)) Then intersection = i + 2
+            If group.ZoneSelection = SondeoZoneSelection.Selected AndAlso configuredZone.Count = 1 AndAlso configuredZone.Contains(zoneNames(i)) Then intersection = i + 2
         Next
         p.SelectedIntegerValue = intersection
         p.ApplyIntegerToModel = Sub(value)
@@ -350,13 +350,13 @@ Partial Public Class DrawViewWinForms
                                         selection = SondeoZoneSelection.All
                                         zoneIndex = 0
                                     Else
-                                        selection = SondeoZoneSelection.Specific
+                                        selection = SondeoZoneSelection.Selected
                                         zoneIndex = value - 2
                                     End If
 
                                     ' AndAlso binds tighter than OrElse, so the bracketed checks
                                     ' only apply when the requested selection is Specific.
-                                    If group.ZoneSelection <> selection OrElse selection = SondeoZoneSelection.Specific AndAlso
+                                    If group.ZoneSelection <> selection OrElse selection = SondeoZoneSelection.Selected AndAlso
                                    (zoneNames.Length = 0 OrElse zoneIndex >= zoneNames.Length OrElse
                                     group.SelectedZones.Count <> 1 OrElse
                                     Not group.SelectedZones(0).Equals(zoneNames(zoneIndex), StringComparison.OrdinalIgnoreCase)) Then

@@ -29,7 +29,7 @@ Partial Public Class DrawViewWinForms
         If _proyecto Is Nothing Then Exit Sub
 
         Dim triangleNodes = SelectedNodes _
-            .Where(Function(node) node IsNot Nothing AndAlso node.Tipo = TipoEntidad.Triangulos AndAlso IsNodeEditable(node)) _
+            .Where(Function(node) node IsNot Nothing AndAlso node.Tipo = TipoEntidad.Triangulo AndAlso IsNodeEditable(node)) _
             .ToList()
 
         If triangleNodes.Count = 0 Then Exit Sub
@@ -37,7 +37,7 @@ Partial Public Class DrawViewWinForms
         ' A mixed selection does nothing at all. If any selected node is not an editable triangle
         ' group, the whole action is dropped rather than applied to just the triangle groups. This
         ' matches the visibility rule for ctxInvertirCaras.
-        If SelectedNodes.Any(Function(node) node Is Nothing OrElse node.Tipo <> TipoEntidad.Triangulos OrElse Not IsNodeEditable(node)) Then
+        If SelectedNodes.Any(Function(node) node Is Nothing OrElse node.Tipo <> TipoEntidad.Triangulo OrElse Not IsNodeEditable(node)) Then
             Exit Sub
         End If
 
@@ -73,7 +73,7 @@ Partial Public Class DrawViewWinForms
         ' cast fails and the click does nothing.
         Dim root As NodeVM = SelectedNodes.FirstOrDefault()
 
-        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Puntos Then
+        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Punto Then
             Dim mainWin = TryCast(Window.GetWindow(Me), MainWindow)
             mainWin?.TriangularGrupoDePuntos(Me, root.GroupIndex)
         End If
@@ -84,7 +84,7 @@ Partial Public Class DrawViewWinForms
 
         Dim root As NodeVM = SelectedNodes.FirstOrDefault()
 
-        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficies Then
+        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficie Then
             Dim mainWin = TryCast(Window.GetWindow(Me), MainWindow)
             mainWin?.TriangularSuperficieRegular(Me, root.GroupIndex)
         End If
@@ -95,7 +95,7 @@ Partial Public Class DrawViewWinForms
 
         Dim root As NodeVM = SelectedNodes.FirstOrDefault()
 
-        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficies Then
+        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficie Then
             Dim mainWin = TryCast(Window.GetWindow(Me), MainWindow)
             mainWin?.TriangularSuperficieRegularConstrained(Me, root.GroupIndex)
         End If
@@ -106,7 +106,7 @@ Partial Public Class DrawViewWinForms
 
         Dim root As NodeVM = SelectedNodes.FirstOrDefault()
 
-        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficies Then
+        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficie Then
             Dim mainWin = TryCast(Window.GetWindow(Me), MainWindow)
             mainWin?.TriangularSuperficie(Me, root.GroupIndex)
         End If
@@ -117,7 +117,7 @@ Partial Public Class DrawViewWinForms
 
         Dim root As NodeVM = SelectedNodes.FirstOrDefault()
 
-        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficies Then
+        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficie Then
             Dim mainWin = TryCast(Window.GetWindow(Me), MainWindow)
             ' 0.0 is passed as the maximum segment length. The detailed variant below never sends
             ' this value because it rejects inputs that are not positive.
@@ -133,7 +133,7 @@ Partial Public Class DrawViewWinForms
     Private Sub ctxTriangularSuperficieConstrainedDetallada_Click(sender As Object, e As RoutedEventArgs)
         Dim root As NodeVM = SelectedNodes.FirstOrDefault()
 
-        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficies Then
+        If root IsNot Nothing AndAlso root.Tipo = TipoEntidad.Superficie Then
             Dim value = Microsoft.VisualBasic.Interaction.InputBox(
                 TranslateMainWindow("Triangulation.MaxSegmentLengthPrompt"),
                 TranslateMainWindow("Triangulation.DetailedConstrainedTitle"),
@@ -172,7 +172,7 @@ Partial Public Class DrawViewWinForms
         SetMenuItemVisible(ctxActivarDentro, CanClipSelectedClosedLine())
         SetMenuItemVisible(ctxActivarFuera, CanClipSelectedClosedLine())
         ctxPointFieldFilter.Header = PointFieldFilterDialog.T("Title")
-        SetMenuItemVisible(ctxPointFieldFilter, SelectedNodes.Count = 1 AndAlso SelectedNodes.Single().Tipo = TipoEntidad.Puntos AndAlso PointFieldFilterOperations.Available(_proyecto, SelectedNodes.Single().GroupIndex))
+        SetMenuItemVisible(ctxPointFieldFilter, SelectedNodes.Count = 1 AndAlso SelectedNodes.Single().Tipo = TipoEntidad.Punto AndAlso PointFieldFilterOperations.Available(_proyecto, SelectedNodes.Single().GroupIndex))
         SetMenuItemVisible(ctxDesactivarDentro, CanClipSelectedClosedLine())
         SetMenuItemVisible(ctxDesactivarFuera, CanClipSelectedClosedLine())
         ' Actions that work on a single group key off rootNode. It is set only when exactly one
@@ -180,15 +180,15 @@ Partial Public Class DrawViewWinForms
         Dim rootNode As NodeVM = If(selectionSummary.Count = 1, selectionSummary.SelectedNodes.First(), Nothing)
         ConfigureSondeoCatalogMenu()
         ctxSaveSondeoSelection.Header = RMFreeForms.SondeoNamedSelectionsDialog.T("SaveTitle")
-        SetMenuItemVisible(ctxSaveSondeoSelection, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeos)
+        SetMenuItemVisible(ctxSaveSondeoSelection, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeo)
         ctxSaveSondeoSelection.IsEnabled = CanEditSondeoCatalog()
         ctxSaveSondeoSelection.ToolTip = If(ctxSaveSondeoSelection.IsEnabled, Nothing, RMFreeForms.SondeoNamedSelectionsDialog.T("NoSource"))
         ctxSondeoSearch.Header = SondeoSearchWindow.T("Title")
-        SetMenuItemVisible(ctxSondeoSearch, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeos)
-        ctxSondeoSearch.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeos AndAlso Not _proyecto.Sondeos.Groups(rootNode.GroupIndex).Deleted AndAlso _proyecto.Sondeos.Groups(rootNode.GroupIndex).Count > 0
+        SetMenuItemVisible(ctxSondeoSearch, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeo)
+        ctxSondeoSearch.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeo AndAlso Not _proyecto.Sondeos.Groups(rootNode.GroupIndex).Deleted AndAlso _proyecto.Sondeos.Groups(rootNode.GroupIndex).Count > 0
         ctxSondeoGridPlanning.Header = SondeoGridPlanningWindow.T("Title")
-        SetMenuItemVisible(ctxSondeoGridPlanning, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeos)
-        Dim gridPlanningContext = If(rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeos,
+        SetMenuItemVisible(ctxSondeoGridPlanning, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeo)
+        Dim gridPlanningContext = If(rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeo,
                                      TryCast(_proyecto.Sondeos.Groups(rootNode.GroupIndex).DataSourceContext, SondeoDataSourceContext),
                                      Nothing)
         ' rootNode is dereferenced here only when gridPlanningContext is not Nothing. That can
@@ -199,7 +199,7 @@ Partial Public Class DrawViewWinForms
         ctxPentahedralInitial.Header = PentahedralDialog.T("InitialMenu")
         ctxPentahedralExtend.Header = PentahedralDialog.T("ExtendMenu")
         ctxPentahedralGrid.Header = PentahedralDialog.T("GridMenu")
-        SetMenuItemVisible(ctxPentahedralInitial, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeos)
+        SetMenuItemVisible(ctxPentahedralInitial, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeo)
         ' Extend and grid depend on any active, non-deleted, non-empty triangle group in the whole
         ' project, not on the selection.
         Dim hasExtendBoundaries = _proyecto IsNot Nothing AndAlso _proyecto.Triangulos.Groups.Any(Function(g) Not g.Deleted AndAlso g.Active AndAlso g.Count > 0)
@@ -207,44 +207,44 @@ Partial Public Class DrawViewWinForms
         ctxPentahedralGrid.IsEnabled = hasExtendBoundaries
         SetMenuItemVisible(ctxPentahedral, rootNode IsNot Nothing AndAlso PentahedralOperations.Available(_proyecto, New EntityRef With {.Tipo = rootNode.Tipo, .GroupIndex = rootNode.GroupIndex}))
 
-        Dim canGenerateFromSupLin As Boolean = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Lineas
+        Dim canGenerateFromSupLin As Boolean = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Linea
 
         SetMenuItemVisible(ctxGenerateSupFromLin, canGenerateFromSupLin)
         ctxGenerateSupFromLin.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.IsActive
         SetMenuItemVisible(ctxTriangulateClosedLines, CanTriangulateClosedLines)
 
         ' --- Numerar (con vertice-index ya asignado de antes)y exportar vértices de Línea---
-        SetMenuItemVisible(ctxNumberAndExportVertices, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Lineas)
+        SetMenuItemVisible(ctxNumberAndExportVertices, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Linea)
 
         '--- Modelo de cámara según las líneas. 
-        SetMenuItemVisible(ctxCameraLine, EstaEnVista3D AndAlso rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Lineas)
-        ctxCameraLine.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Lineas AndAlso _proyecto IsNot Nothing AndAlso _proyecto.GetGroup(rootNode.Tipo, rootNode.GroupIndex) IsNot Nothing AndAlso Not _proyecto.GetGroup(rootNode.Tipo, rootNode.GroupIndex).Deleted AndAlso _proyecto.Lineas.Groups(rootNode.GroupIndex).Count > 0
+        SetMenuItemVisible(ctxCameraLine, EstaEnVista3D AndAlso rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Linea)
+        ctxCameraLine.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Linea AndAlso _proyecto IsNot Nothing AndAlso _proyecto.GetGroup(rootNode.Tipo, rootNode.GroupIndex) IsNot Nothing AndAlso Not _proyecto.GetGroup(rootNode.Tipo, rootNode.GroupIndex).Deleted AndAlso _proyecto.Lineas.Groups(rootNode.GroupIndex).Count > 0
         ' This stays disabled while _numberingLine is set, so a second numbering cannot start
         ' before the current one ends.
-        ctxNumberAndExportVertices.IsEnabled = Not _numberingLine AndAlso rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Lineas AndAlso LineVertexExportOperations.Available(_proyecto, rootNode.GroupIndex)
+        ctxNumberAndExportVertices.IsEnabled = Not _numberingLine AndAlso rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Linea AndAlso LineVertexExportOperations.Available(_proyecto, rootNode.GroupIndex)
 
         ' --- Blocks / Pit optimization ---
-        SetMenuItemVisible(ctxPitOptimization, selectionSummary.Count = 1 AndAlso rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Blocks)
+        SetMenuItemVisible(ctxPitOptimization, selectionSummary.Count = 1 AndAlso rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Bloque)
         ' Pit optimization stays disabled while the project is locked by a pit job or while any
         ' pit job is running, so only one runs at a time.
         ctxPitOptimization.IsEnabled = CanOptimizePitNode(rootNode) AndAlso Not PitJob.Locks(_proyecto) AndAlso Not PitJob.HasRunning()
 
         ' --- Reporte de bloques incluido en la anotación del grupo ---
         '--- Tabla resumen por bloque de leyes del reporte de bloques incluido en la anotación del grupo ---
-        SetMenuItemVisible(ctxBlockReportNote, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Blocks)
-        SetMenuItemVisible(ctxBlockActiveReport, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Blocks)
-        ctxBlockActiveReport.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Blocks AndAlso BlockReportTableOperations.Available(_proyecto, rootNode.GroupIndex)
-        ctxBlockReportNote.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Blocks AndAlso BlockReportOperations.Available(_proyecto, rootNode.GroupIndex)
-        SetMenuItemVisible(ctxGradeTonnage, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Blocks)
-        ctxGradeTonnage.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Blocks AndAlso BlockReportOperations.Available(_proyecto, rootNode.GroupIndex)
-        SetMenuItemVisible(ctxConvertBlockDatabase, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Blocks)
-        ctxConvertBlockDatabase.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Blocks AndAlso BlockReportOperations.Available(_proyecto, rootNode.GroupIndex)
+        SetMenuItemVisible(ctxBlockReportNote, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Bloque)
+        SetMenuItemVisible(ctxBlockActiveReport, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Bloque)
+        ctxBlockActiveReport.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Bloque AndAlso BlockReportTableOperations.Available(_proyecto, rootNode.GroupIndex)
+        ctxBlockReportNote.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Bloque AndAlso BlockReportOperations.Available(_proyecto, rootNode.GroupIndex)
+        SetMenuItemVisible(ctxGradeTonnage, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Bloque)
+        ctxGradeTonnage.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Bloque AndAlso BlockReportOperations.Available(_proyecto, rootNode.GroupIndex)
+        SetMenuItemVisible(ctxConvertBlockDatabase, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Bloque)
+        ctxConvertBlockDatabase.IsEnabled = rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Bloque AndAlso BlockReportOperations.Available(_proyecto, rootNode.GroupIndex)
 
         ' Copy eligibility is checked once. The type of the root node then decides which of the
         ' two conversions is shown.
         Dim canCopyAsOther As Boolean = rootNode IsNot Nothing AndAlso LineSurfaceCopyOperations.CanCopy(_proyecto, New EntityRef With {.Tipo = rootNode.Tipo, .GroupIndex = rootNode.GroupIndex})
-        SetMenuItemVisible(ctxCopyAsSurface, canCopyAsOther AndAlso rootNode.Tipo = TipoEntidad.Lineas)
-        SetMenuItemVisible(ctxCopyAsLine, canCopyAsOther AndAlso rootNode.Tipo = TipoEntidad.Superficies)
+        SetMenuItemVisible(ctxCopyAsSurface, canCopyAsOther AndAlso rootNode.Tipo = TipoEntidad.Linea)
+        SetMenuItemVisible(ctxCopyAsLine, canCopyAsOther AndAlso rootNode.Tipo = TipoEntidad.Superficie)
         SetMenuItemVisible(ctxGenerarModelo3D, CanGenerateSelectedSectionLoft())
         SetMenuItemVisible(ctxSurfaceBoundary, CanGenerateSelectedBoundary())
         SetMenuItemVisible(ctxSaveDatabaseLines, CanSaveDatabaseLines())
@@ -253,17 +253,17 @@ Partial Public Class DrawViewWinForms
         ctxAlongLineProfiles.Header = AlongLineProfilesDialog.T("Menu")
         SetMenuItemVisible(ctxAlongLineProfiles, CanGenerateAlongLineProfiles())
 
-        SetMenuItemVisible(ctxLithologyModel, selectionSummary.Count > 0 AndAlso selectionSummary.SelectedNodes.All(Function(n) n.Tipo = TipoEntidad.Sondeos AndAlso n.IsActive))
+        SetMenuItemVisible(ctxLithologyModel, selectionSummary.Count > 0 AndAlso selectionSummary.SelectedNodes.All(Function(n) n.Tipo = TipoEntidad.Sondeo AndAlso n.IsActive))
         SetMenuItemVisible(ctxBlockInterpolation, CanInterpolateBlockNodes(selectionSummary.SelectedNodes))
         SetMenuItemVisible(ctxGenerateComposites, CanGenerateCompositeNodes(selectionSummary.SelectedNodes))
         ctxEditEllipsoid.Header = EllipsoidDialog.T("Edit")
-        SetMenuItemVisible(ctxEditEllipsoid, selectionSummary.Count = 1 AndAlso selectionSummary.SelectedNodes.Any(Function(n) n.Tipo = TipoEntidad.Triangulos AndAlso EllipsoidOperations.Available(_proyecto, n.GroupIndex)))
-        SetMenuItemVisible(ctxImplicitLithology, selectionSummary.Count > 0 AndAlso selectionSummary.SelectedNodes.All(Function(n) n.Tipo = TipoEntidad.Sondeos AndAlso n.IsActive))
+        SetMenuItemVisible(ctxEditEllipsoid, selectionSummary.Count = 1 AndAlso selectionSummary.SelectedNodes.Any(Function(n) n.Tipo = TipoEntidad.Triangulo AndAlso EllipsoidOperations.Available(_proyecto, n.GroupIndex)))
+        SetMenuItemVisible(ctxImplicitLithology, selectionSummary.Count > 0 AndAlso selectionSummary.SelectedNodes.All(Function(n) n.Tipo = TipoEntidad.Sondeo AndAlso n.IsActive))
         ' This item is always hidden, whatever the selection.
         SetMenuItemVisible(ctxAdvancedImplicitLithology, False)
-        SetMenuItemVisible(ctxRoofBaseModel, selectionSummary.Count > 0 AndAlso selectionSummary.SelectedNodes.All(Function(n) n.Tipo = TipoEntidad.Sondeos AndAlso n.IsActive))
+        SetMenuItemVisible(ctxRoofBaseModel, selectionSummary.Count > 0 AndAlso selectionSummary.SelectedNodes.All(Function(n) n.Tipo = TipoEntidad.Sondeo AndAlso n.IsActive))
         ctxEditarNota.Header = NoteDialog.T("Edit")
-        SetMenuItemVisible(ctxEditarNota, selectionSummary.Count = 1 AndAlso selectionSummary.SelectedNodes.Any(Function(n) n.Tipo = TipoEntidad.Notas))
+        SetMenuItemVisible(ctxEditarNota, selectionSummary.Count = 1 AndAlso selectionSummary.SelectedNodes.Any(Function(n) n.Tipo = TipoEntidad.Nota))
         ctxEditarNota.IsEnabled = selectionSummary.Count = 1 AndAlso selectionSummary.SelectedNodes.All(Function(n) n.IsActive)
 
         ' --- Exportar grupo(s) a KML ---
@@ -273,7 +273,7 @@ Partial Public Class DrawViewWinForms
 
         '--- Calculo de Volumen de la Topografia 3 ---
         SetMenuItemVisible(ctxVolumenT3, _proyecto IsNot Nothing AndAlso selectionSummary.Count = 1 AndAlso selectionSummary.SelectedNodes.Any(Function(node)
-                                                                                                                                                Return node.Tipo = TipoEntidad.Triangulos AndAlso
+                                                                                                                                                Return node.Tipo = TipoEntidad.Triangulo AndAlso
                                                                                                                                                     _proyecto.GetGroup(node.Tipo, node.GroupIndex) IsNot Nothing AndAlso
                                                                                                                                                     Not _proyecto.GetGroup(node.Tipo, node.GroupIndex).Deleted AndAlso
                                                                                                                                                     _proyecto.GetGroup(node.Tipo, node.GroupIndex).Visible
@@ -282,7 +282,7 @@ Partial Public Class DrawViewWinForms
         ' All() returns True on an empty selection, so the canExportKml guard, meaning "something
         ' is selected", is what stops an empty selection from counting as editable.
         Dim isEditable As Boolean = canExportKml AndAlso selectionSummary.SelectedNodes.All(Function(node) IsNodeEditable(node))
-        Dim canInvertFaces As Boolean = isEditable AndAlso selectionSummary.Count > 0 AndAlso selectionSummary.SelectedNodes.All(Function(node) node.Tipo = TipoEntidad.Triangulos)
+        Dim canInvertFaces As Boolean = isEditable AndAlso selectionSummary.Count > 0 AndAlso selectionSummary.SelectedNodes.All(Function(node) node.Tipo = TipoEntidad.Triangulo)
         Dim canMerge As Boolean = isEditable AndAlso CanMergeSelectedEntities(selectionSummary)
         Dim canTriangulatePts As Boolean = isEditable AndAlso CanTriangulatePoints(selectionSummary)
         Dim canTriangulateSurf As Boolean = isEditable AndAlso CanTriangulateSurface(selectionSummary)
@@ -338,21 +338,21 @@ Partial Public Class DrawViewWinForms
         Select Case entityType
             Case TipoEntidad.Capa
                 Return CapaDialog.T("Title")
-            Case TipoEntidad.Lineas
+            Case TipoEntidad.Linea
                 Return TranslateDrawView("Entity.Lines")
-            Case TipoEntidad.Superficies
+            Case TipoEntidad.Superficie
                 Return TranslateDrawView("Entity.Surfaces")
-            Case TipoEntidad.Notas
+            Case TipoEntidad.Nota
                 Return NoteDialog.T("Title")
-            Case TipoEntidad.Puntos
+            Case TipoEntidad.Punto
                 Return TranslateDrawView("Entity.Points")
-            Case TipoEntidad.Triangulos
+            Case TipoEntidad.Triangulo
                 Return TranslateDrawView("Entity.Triangles")
-            Case TipoEntidad.Blocks
+            Case TipoEntidad.Bloque
                 Return TranslateDrawView("Entity.Blocks")
-            Case TipoEntidad.Sondeos
+            Case TipoEntidad.Sondeo
                 Return TranslateDrawView("Entity.Drillholes")
-            Case TipoEntidad.Rasters
+            Case TipoEntidad.Imagen
                 Return TranslateDrawView("Entity.Rasters")
             Case Else
                 ' Types without a translation fall back to the enum name, so a new entity type

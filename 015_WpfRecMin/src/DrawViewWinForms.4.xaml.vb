@@ -182,7 +182,7 @@ Partial Public Class DrawViewWinForms
         summary.Puntos = selectedList.Where(Function(n) n.Tipo = TipoEntidad.Punto).ToList()
         summary.Superficies = selectedList.Where(Function(n) n.Tipo = TipoEntidad.Superficie).ToList()
         summary.Triangulos = selectedList.Where(Function(n) n.Tipo = TipoEntidad.Triangulo).ToList()
-        summary.Rasters = selectedList.Where(Function(n) n.Tipo = TipoEntidad.Raster).ToList()
+        summary.Rasters = selectedList.Where(Function(n) n.Tipo = TipoEntidad.Imagen).ToList()
 
         Return summary
     End Function

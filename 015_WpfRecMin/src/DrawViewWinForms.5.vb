@@ -29,36 +29,36 @@ Partial Public Class DrawViewWinForms
         If _proyecto Is Nothing Then Return ""
 
         Select Case tipo
-            Case TipoEntidad.Capas
+            Case TipoEntidad.Capa
                 Return CapaDialog.T("Count", _proyecto.Capas.Groups(groupIndex).Units.Count)
-            Case TipoEntidad.Etiquetas
+            Case TipoEntidad.Nota
                 Return NoteDialog.T("Count", _proyecto.Notas.Groups(groupIndex).Count)
-            Case TipoEntidad.Lineas
+            Case TipoEntidad.Linea
                 If groupIndex >= 0 AndAlso groupIndex < _proyecto.Lineas.Groups.Count Then
                     Return $"{LocalizationService.T("General", "Segments")}: {_proyecto.Lineas.Groups(groupIndex).Count:N0}"
                 End If
-            Case TipoEntidad.Polylines
+            Case TipoEntidad.Linea
                 If groupIndex >= 0 AndAlso groupIndex < _proyecto.Superficies.Groups.Count Then
                     Return $"{LocalizationService.T("General", "Segments")}: {_proyecto.Superficies.Groups(groupIndex).Count:N0}"
                 End If
-            Case TipoEntidad.Puntos
+            Case TipoEntidad.Punto
                 If groupIndex >= 0 AndAlso groupIndex < _proyecto.Puntos.Groups.Count Then
                     Return $"{LocalizationService.T("General", "Points")}: {_proyecto.Puntos.Groups(groupIndex).Count:N0}"
                 End If
-            Case TipoEntidad.Triangulos
+            Case TipoEntidad.Triangulo
                 If groupIndex >= 0 AndAlso groupIndex < _proyecto.Triangulos.Groups.Count Then
                     Dim grp = _proyecto.Triangulos.Groups(groupIndex)
                     Return $"{LocalizationService.T("General", "Triangles")}: {grp.Count:N0}"
                 End If
-            Case TipoEntidad.Bloques
+            Case TipoEntidad.Bloque
                 If groupIndex >= 0 AndAlso groupIndex < _proyecto.Bloques.Groups.Count Then
                     Return $"{LocalizationService.T("General", "Blocks")}: {_proyecto.Bloques.Groups(groupIndex).Count:N0}"
                 End If
-            Case TipoEntidad.Sondeos
+            Case TipoEntidad.Sondeo
                 If groupIndex >= 0 AndAlso groupIndex < _proyecto.Sondeos.Groups.Count Then
                     Return $"{LocalizationService.T("General", "Drillholes")}: {_proyecto.Sondeos.Groups(groupIndex).Count:N0}"
                 End If
-            Case TipoEntidad.Rasters
+            Case TipoEntidad.Imagen
                 If groupIndex >= 0 AndAlso groupIndex < _proyecto.Rasters.Groups.Count Then
                     Return $"{LocalizationService.T("General", "Images")}: {_proyecto.Rasters.Groups(groupIndex).Count:N0}"
                 End If
@@ -608,7 +608,7 @@ Partial Public Class DrawViewWinForms
             ' reference above.
             ProyectoGeom.GroupEditService.ChangeProperty(
                 _proyecto,
-                TipoEntidad.Sondeos,
+                TipoEntidad.Sondeo,
                 {groupIndex},
                 Function(entityGroup)
                     Dim typedGroup = DirectCast(entityGroup, SondeoGroup)
@@ -625,7 +625,7 @@ Partial Public Class DrawViewWinForms
         Else
             ProyectoGeom.GroupEditService.ChangeProperty(
                 _proyecto,
-                TipoEntidad.Sondeos,
+                TipoEntidad.Sondeo,
                 {groupIndex},
                 Function(entityGroup)
                     Dim typedGroup = DirectCast(entityGroup, SondeoGroup)

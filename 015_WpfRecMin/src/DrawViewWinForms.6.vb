@@ -53,7 +53,7 @@ Partial Public Class DrawViewWinForms
                                     Dim effectiveValue = If(String.Equals(value, noneText, StringComparison.Ordinal),
                                                             String.Empty,
                                                             value)
-                                    ApplyPropertyModification(TipoEntidad.SondeoGroup,
+                                    ApplyPropertyModification(TipoEntidad.Sondeo,
                                                               groupIndex,
                                                               If(useRightDisplay, PropertyID.SG_RightAssayField, PropertyID.SG_LeftAssayField),
                                                               effectiveValue)

@@ -71,29 +71,29 @@ Partial Public Class DrawViewWinForms
     ''' </summary>
     Private Function GetColorArgbForItem(it As DrawItem) As Integer
         Select Case it.Key.Tipo
-            Case TipoEntidad.Layers
+            Case TipoEntidad.Capa
                 Return _proyecto.Capas.Groups(it.Key.GroupIndex).ColorArgb
-            Case TipoEntidad.Notes
+            Case TipoEntidad.Nota
                 Return _proyecto.Notas.Groups(it.Key.GroupIndex).ColorArgb
-            Case TipoEntidad.Lines
+            Case TipoEntidad.Linea
                 Dim g = _proyecto.Lineas.Groups(it.Key.GroupIndex)
                 Return If(g.ColorArgb <> 0, g.ColorArgb, _proyecto.Lineas.DefaultLineColor)
-            Case TipoEntidad.Surfaces
+            Case TipoEntidad.Superficie
                 Dim g = _proyecto.Superficies.Groups(it.Key.GroupIndex)
                 Return If(g.ColorArgb <> 0, g.ColorArgb, _proyecto.Superficies.DefaultColor)
-            Case TipoEntidad.Points
+            Case TipoEntidad.Punto
                 Dim g = _proyecto.Puntos.Groups(it.Key.GroupIndex)
                 Return If(g.ColorArgb <> 0, g.ColorArgb, _proyecto.Puntos.DefaultColor)
-            Case TipoEntidad.Triangles
+            Case TipoEntidad.Triangulo
                 Dim g = _proyecto.Triangulos.Groups(it.Key.GroupIndex)
                 Return If(g.ColorArgb <> 0, g.ColorArgb, Drawing.Color.LightGreen.ToArgb())
-            Case TipoEntidad.Blocks
+            Case TipoEntidad.Bloque
                 Dim g = _proyecto.Bloques.Groups(it.Key.GroupIndex)
                 Return If(g.ColorArgb <> 0, g.ColorArgb, Drawing.Color.LightGreen.ToArgb())
-            Case TipoEntidad.Sondeos
+            Case TipoEntidad.Sondeo
                 Dim g = _proyecto.Sondeos.Groups(it.Key.GroupIndex)
                 Return If(g.ColorArgb <> 0, g.ColorArgb, Drawing.Color.LightBlue.ToArgb())
-            Case TipoEntidad.Rasters
+            Case TipoEntidad.Imagen
                 Dim g = _proyecto.Rasters.Groups(it.Key.GroupIndex)
                 Return If(g.ColorArgb <> 0, g.ColorArgb, Drawing.Color.LightBlue.ToArgb())
         End Select
@@ -148,7 +148,7 @@ Partial Public Class DrawViewWinForms
 
         ' The report only opens when exactly one node is selected and it is a block group.
         Dim selected = SelectedNodes.ToArray()
-        If selected.Length = 1 AndAlso selected(0).Tipo = TipoEntidad.Blocks Then
+        If selected.Length = 1 AndAlso selected(0).Tipo = TipoEntidad.Bloque Then
             TryCast(Window.GetWindow(Me), MainWindow)?.OpenActiveBlockReport(Me, selected(0).GroupIndex)
         End If
     End Sub
@@ -159,7 +159,7 @@ Partial Public Class DrawViewWinForms
         If _proyecto Is Nothing OrElse SelectedNodes.Count <> 1 Then Return Nothing
 
         Dim node = SelectedNodes.Single()
-        If node.Tipo <> TipoEntidad.Rasters OrElse
+        If node.Tipo <> TipoEntidad.Imagen OrElse
            node.GroupIndex < 0 OrElse
            node.GroupIndex >= _proyecto.Rasters.Groups.Count OrElse
            _proyecto.Rasters.Groups(node.GroupIndex).Deleted Then Return Nothing
@@ -192,7 +192,7 @@ Partial Public Class DrawViewWinForms
         Dim summary = BuildSelectionSummary()
         If Not CanRemoveTexture(summary) Then Return
 
-        Dim triangleGroups = _proyecto.GetGroups(TipoEntidad.Triangles)
+        Dim triangleGroups = _proyecto.GetGroups(TipoEntidad.Triangulo)
 
         ' Inicializar capas si no existen
         For Each node In summary.Triangulos

@@ -430,7 +430,7 @@ Partial Public Class DrawViewWinForms
 
                     ' The angle row appears only in AngularBreak mode. Its range is 0 to 180
                     ' degrees, in whole degrees.
-                    If g.SmoothingMode = TriangleSmoothingMode.AngularBreak Then
+                    If g.SmoothingMode = TriangleSmoothingMode.Angle Then
                         Dim smoothingAngleProp As New PropVM With {
                             .Name = TranslateDrawView("Property.SmoothingAngle"),
                             .IsNumericEditor = True,

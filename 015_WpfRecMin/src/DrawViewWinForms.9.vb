@@ -124,11 +124,11 @@ Partial Public Class DrawViewWinForms
         Dim messageKey As String
         ' Unrecognised error values fall back to the generic invalid-geometry message.
         Select Case validationError
-            Case LineGeometryValidationError.NotEnoughSegments
+            Case LineGeometryValidationError.NoSegments
                 messageKey = "Message.CloseLine.NoSegments"
             Case LineGeometryValidationError.ZeroLengthSegment
                 messageKey = "Message.CloseLine.ZeroLengthSegment"
-            Case LineGeometryValidationError.DiscontinuousSegment
+            Case LineGeometryValidationError.Discontinuous
                 messageKey = "Message.CloseLine.Discontinuous"
             Case LineGeometryValidationError.NotEnoughVertices
                 messageKey = "Message.CloseLine.NotEnoughVertices"
@@ -532,17 +532,17 @@ Partial Public Class DrawViewWinForms
                 uri = New Uri("pack://application:,,,/WpfRecMin;component/Images/lin_16.png")
             Case TipoEntidad.Superficie
                 uri = New Uri("pack://application:,,,/WpfRecMin;component/Images/sup_16.png")
-            Case TipoEntidad.NotaOpen
+            Case TipoEntidad.Nota
                 uri = New Uri("pack://application:,,,/WpfRecMin;component/Images/notaopen_16.png")
-            Case TipoEntidad.Point
+            Case TipoEntidad.Punto
                 uri = New Uri("pack://application:,,,/WpfRecMin;component/Images/pts_16.png")
-            Case TipoEntidad.Triedro
+            Case TipoEntidad.Triangulo
                 uri = New Uri("pack://application:,,,/WpfRecMin;component/Images/t3_16.png")
-            Case TipoEntidad.CAD
+            Case TipoEntidad.Bloque
                 uri = New Uri("pack://application:,,,/WpfRecMin;component/Images/blk_16.png")
-            Case TipoEntidad.Layers
+            Case TipoEntidad.Capa
                 uri = New Uri("pack://application:,,,/WpfRecMin;component/Images/capa_16.png")
-            Case TipoEntidad.Drillhole
+            Case TipoEntidad.Sondeo
                 uri = New Uri("pack://application:,,,/WpfRecMin;component/Images/son_16.png")
             Case TipoEntidad.Imagen
                 uri = New Uri("pack://application:,,,/WpfRecMin;component/Images/ima_16.png")

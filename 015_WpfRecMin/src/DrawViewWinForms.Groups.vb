@@ -11,7 +11,7 @@ Partial Public Class DrawViewWinForms
         e.Handled = True
 
         Dim selected As NodeVM() = SelectedNodes.ToArray()
-        If selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Blocks OrElse
+        If selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Bloque OrElse
            Not MelviLor.BlockReportOperations.Available(_proyecto, selected(0).GroupIndex) Then Return
 
         ' The group is read once here, so the placement builds from this group even if the
@@ -41,7 +41,7 @@ Partial Public Class DrawViewWinForms
         If Not EstaEnVista3D OrElse SelectedNodes.Count <> 1 Then Return
 
         Dim node As NodeVM = SelectedNodes.Single()
-        If node.Tipo <> TipoEntidad.Lineas OrElse _proyecto Is Nothing OrElse _proyecto.IsDisposed Then Return
+        If node.Tipo <> TipoEntidad.Linea OrElse _proyecto Is Nothing OrElse _proyecto.IsDisposed Then Return
         Dim group As IEntityGroup = _proyecto.GetGroup(node.Tipo, node.GroupIndex)
         If group Is Nothing OrElse group.Deleted Then Return
         Try
@@ -75,12 +75,12 @@ Partial Public Class DrawViewWinForms
                 ' were removed, so the captured index is checked again.
                 If _proyecto Is Nothing OrElse _proyecto.IsDisposed OrElse
                  index < 0 OrElse index >= _proyecto.Capas.Groups.Count Then Return
-                MelviLor.ProyectoGeom.GroupEditService.SetActive(_proyecto, TipoEntidad.Capas,
+                MelviLor.ProyectoGeom.GroupEditService.SetActive(_proyecto, TipoEntidad.Capa,
                                                         {index}, v,
                                                         TranslateDrawView("Property.Active"))
                 ' The other editors take their enabled state from Active, so the properties are
                 ' refreshed along with both views.
-                RefreshNodeProperties(TipoEntidad.Capas, index)
+                RefreshNodeProperties(TipoEntidad.Capa, index)
                 MarkView3DForRefresh()
                 _frm?.RefrescarDibujo()
             End Sub
@@ -194,12 +194,12 @@ Partial Public Class DrawViewWinForms
         If _proyecto Is Nothing OrElse _proyecto.IsDisposed OrElse
            index < 0 OrElse index >= _proyecto.Capas.Groups.Count Then Return
         ' The casts rely on the service passing only layer groups, as requested with
-        ' TipoEntidad.Capas.
-        MelviLor.ProyectoGeom.GroupEditService.ChangeProperty(Of T)(_proyecto, TipoEntidad.Capas, {index},
+        ' TipoEntidad.Capa.
+        MelviLor.ProyectoGeom.GroupEditService.ChangeProperty(Of T)(_proyecto, TipoEntidad.Capa, {index},
             Function(g) getter(DirectCast(g, CapaGroup)),
             Sub(g, v) setter(DirectCast(g, CapaGroup), v),
             value, name)
-        RefreshNodeProperties(TipoEntidad.Capas, index)
+        RefreshNodeProperties(TipoEntidad.Capa, index)
     End Sub
 
     Private Sub ChangeCapaColours(index As Integer, field As String, legendName As String)
@@ -212,7 +212,7 @@ Partial Public Class DrawViewWinForms
         ' no change.
         If Not String.IsNullOrEmpty(legendName) AndAlso legend Is Nothing Then Return
         _proyecto.EjecutarComando(New MelviLor.CapaColourCommand(capa, field, legend, CapaDialog.T("Colour")))
-        RefreshNodeProperties(TipoEntidad.Capas, index)
+        RefreshNodeProperties(TipoEntidad.Capa, index)
     End Sub
 
 #Region "Clipeo de una polilínea cerrada"
@@ -223,7 +223,7 @@ Partial Public Class DrawViewWinForms
     ''' </summary>
     Public Function CanClipSelectedClosedLine() As Boolean
         Dim selected = SelectedNodes.ToArray()
-        Return selected.Length = 1 AndAlso selected(0).Tipo = TipoEntidad.Lineas AndAlso
+        Return selected.Length = 1 AndAlso selected(0).Tipo = TipoEntidad.Linea AndAlso
                MelviLor.ClosedLineClipOperations.CanClip(_proyecto, selected(0).GroupIndex)
     End Function
 
@@ -279,7 +279,7 @@ Partial Public Class DrawViewWinForms
         ' passing. Every node must be a triangulable line, but one node with closed contours is
         ' enough.
         Return selected.Length > 0 AndAlso
-               selected.All(Function(n) n.Tipo = TipoEntidad.Lineas AndAlso
+               selected.All(Function(n) n.Tipo = TipoEntidad.Linea AndAlso
                             MelviLor.ClosedLineTriangulationOperations.Available(_proyecto, n.GroupIndex)) AndAlso
                selected.Any(Function(n) MelviLor.ClosedLineTriangulationOperations.HasClosedContours(_proyecto, n.GroupIndex))
     End Function
@@ -325,7 +325,7 @@ Partial Public Class DrawViewWinForms
     Private Sub CtxGradeTonnage_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
         Dim selected As NodeVM() = SelectedNodes.ToArray()
-        If selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Blocks OrElse
+        If selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Bloque OrElse
            Not MelviLor.BlockReportOperations.Available(_proyecto, selected(0).GroupIndex) Then Return
 
         Dim dialog As New GradeTonnageDialog(_proyecto, selected(0).GroupIndex) With {
@@ -459,7 +459,7 @@ Partial Public Class DrawViewWinForms
         ' Every selected node must be a line group within range, not deleted, and holding at least
         ' one item; an empty selection fails.
         Return selected.Length > 0 AndAlso
-               selected.All(Function(n) n.Tipo = TipoEntidad.Lineas AndAlso
+               selected.All(Function(n) n.Tipo = TipoEntidad.Linea AndAlso
                             n.GroupIndex >= 0 AndAlso n.GroupIndex < _proyecto.Lineas.Groups.Count AndAlso
                             Not _proyecto.Lineas.Groups(n.GroupIndex).Deleted AndAlso
                             _proyecto.Lineas.Groups(n.GroupIndex).Count > 0)

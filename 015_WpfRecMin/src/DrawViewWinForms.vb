@@ -51,7 +51,7 @@ Partial Public Class DrawViewWinForms
             Return
          End If
 
-         RebuildTreeFromProyecto(TipoEntidad.Composite, index)
+         RebuildTreeFromProyecto(TipoEntidad.Sondeo, index)
          MarkView3DForRefresh()
          _frm?.RefrescarDibujo()
          TryCast(Window.GetWindow(Me), MainWindow)?.RefreshAfterProjectChange(Me)
@@ -143,7 +143,7 @@ Partial Public Class DrawViewWinForms
       e.Handled = True
       Dim selected = SelectedNodes.ToArray()
       ' Only a single, active line node can start the benched-surface selection.
-      If _proyecto Is Nothing OrElse selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Lineas OrElse
+      If _proyecto Is Nothing OrElse selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Linea OrElse
          Not selected(0).IsActive Then Return
       TryCast(Window.GetWindow(Me), MainWindow)?.StartBenchedSurfaceSelection()
    End Sub
@@ -152,7 +152,7 @@ Partial Public Class DrawViewWinForms
    Private Sub CtxConvertBlockDatabase_Click(sender As Object, e As RoutedEventArgs)
       e.Handled = True
       Dim selected = SelectedNodes.ToArray()
-      If selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Block Then Return
+      If selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Bloque Then Return
       Dim index = selected(0).GroupIndex
       If Not BlockReportOperations.Available(_proyecto, index) Then Return
       Try
@@ -203,7 +203,7 @@ Partial Public Class DrawViewWinForms
    Public Shared Function CanExportBlocks(project As ProyectoGeom, references As IEnumerable(Of EntityRef)) As Boolean
       If project Is Nothing Then Return False
       Dim selected = references.ToArray()
-      If selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Block Then Return False
+      If selected.Length <> 1 OrElse selected(0).Tipo <> TipoEntidad.Bloque Then Return False
       Dim index = selected(0).GroupIndex
       ' A null project, an index out of range or a deleted group all disable export.
       Return index >= 0 AndAlso index < project.Bloques.Groups.Count AndAlso
@@ -249,7 +249,7 @@ Partial Public Class DrawViewWinForms
    Private Function CanGenerateCompositeNodes(nodes As IEnumerable(Of NodeVM)) As Boolean
       Dim selected = nodes.ToArray
       ' Exactly one composite node must be selected, and its composites must be available.
-      Return selected.Length = 1 AndAlso selected(0).Tipo = TipoEntidad.Composite AndAlso
+      Return selected.Length = 1 AndAlso selected(0).Tipo = TipoEntidad.Sondeo AndAlso
              BlockInterpolationOperations.CompositesAvailable(_proyecto, selected(0).GroupIndex)
    End Function
 
@@ -264,8 +264,8 @@ Partial Public Class DrawViewWinForms
                                                     Sub()
                                                        Dim affected = _proyecto.SelectedEntities.ToArray
                                                        If affected.Length = 1 AndAlso
-                                                          affected(0).Tipo = TipoEntidad.Puntos Then _
-                                                          RebuildTreeFromProyecto(TipoEntidad.Puntos, affected(0).GroupIndex)
+                                                          affected(0).Tipo = TipoEntidad.Punto Then _
+                                                          RebuildTreeFromProyecto(TipoEntidad.Punto, affected(0).GroupIndex)
                                                        RefreshProjectInterface()
                                                        Refresh2DAfterGeometryChange()
                                                        MarkView3DForRefresh()
@@ -285,7 +285,7 @@ Partial Public Class DrawViewWinForms
       ' Single below would throw on any other count.
       If SelectedNodes.Count <> 1 Then Return
       Dim selected = SelectedNodes.Single
-      If selected Is Nothing OrElse selected.Tipo <> TipoEntidad.Ellipsoid OrElse
+      If selected Is Nothing OrElse selected.Tipo <> TipoEntidad.Triangulo OrElse
          Not EllipsoidOperations.Available(_proyecto, selected.GroupIndex) Then Return
       TryCast(Window.GetWindow(Me), MainWindow)?.OpenEllipsoid(selected.GroupIndex)
    End Sub
@@ -297,13 +297,13 @@ Partial Public Class DrawViewWinForms
         ' one block, so with three nodes the set is exactly ellipsoid + composite + block.
         Return (selected.Length = 2 OrElse
                 selected.Length = 3 AndAlso
-                selected.Count(Function(n) n.Tipo = TipoEntidad.Ellipsoid AndAlso
+                selected.Count(Function(n) n.Tipo = TipoEntidad.Triangulo AndAlso
                                            EllipsoidOperations.Available(_proyecto, n.GroupIndex)) = 1) AndAlso
-                selected.Count(Function(n) n.Tipo = TipoEntidad.Composite) = 1 AndAlso
-                selected.Count(Function(n) n.Tipo = TipoEntidad.Block) = 1 AndAlso
+                selected.Count(Function(n) n.Tipo = TipoEntidad.Sondeo) = 1 AndAlso
+                selected.Count(Function(n) n.Tipo = TipoEntidad.Bloque) = 1 AndAlso
                 BlockInterpolationOperations.Available(_proyecto, selected.Single(
-                                                       Function(n) n.Tipo = TipoEntidad.Composite).GroupIndex,
-                                                       selected.Single(Function(n) n.Tipo = TipoEntidad.Block).GroupIndex)
+                                                       Function(n) n.Tipo = TipoEntidad.Sondeo).GroupIndex,
+                                                       selected.Single(Function(n) n.Tipo = TipoEntidad.Bloque).GroupIndex)
     End Function
 
     Private Sub CtxBlockInterpolation_Click(sender As Object, e As RoutedEventArgs)
@@ -315,19 +315,19 @@ Partial Public Class DrawViewWinForms
             ' group at the ellipsoid node's index.
             Dim ellipsoid = If(selected.Length = 3,
                                _proyecto.Triangulos.Groups(selected.Single(
-                                    Function(n) n.Tipo = TipoEntidad.Ellipsoid).GroupIndex).Ellipsoid, Nothing)
+                                    Function(n) n.Tipo = TipoEntidad.Triangulo).GroupIndex).Ellipsoid, Nothing)
             Dim dialog As New BlockInterpolationDialog(_proyecto,
                                                        selected.Single(
-                                                           Function(n) n.Tipo = TipoEntidad.Composite).GroupIndex,
-                                                       selected.Single(Function(n) n.Tipo = TipoEntidad.Block).GroupIndex,
+                                                           Function(n) n.Tipo = TipoEntidad.Sondeo).GroupIndex,
+                                                       selected.Single(Function(n) n.Tipo = TipoEntidad.Bloque).GroupIndex,
                                                        Sub()
                                                            ' The tree is rebuilt only when the project
                                                            ' selection after the run is exactly one block
                                                            ' group.
                                                            Dim affected = _proyecto.SelectedEntities.ToArray
                                                            If affected.Length = 1 AndAlso
-                                                              affected(0).Tipo = TipoEntidad.Block Then _
-                                                               RebuildTreeFromProyecto(TipoEntidad.Block, affected(0).GroupIndex)
+                                                              affected(0).Tipo = TipoEntidad.Bloque Then _
+                                                               RebuildTreeFromProyecto(TipoEntidad.Bloque, affected(0).GroupIndex)
                                                            RefreshProjectInterface()
                                                            Refresh2DAfterGeometryChange()
                                                            MarkView3DForRefresh()

@@ -296,7 +296,7 @@ Partial Public Class DrawViewWinForms
            groupIndex < 0 OrElse groupIndex >= _proyecto.Bloques.Groups.Count OrElse
            _proyecto.Bloques.Groups(groupIndex).Active = active Then Exit Sub
         ProyectoGeom.GroupEditService.ChangeProperty(
-            Of Boolean)(_proyecto, TipoEntidad.Bloques, {groupIndex}, Function(entityGroup) entityGroup.Active, Sub(entityGroup, value) entityGroup.Active = value, active, TranslateDrawView("Command.ChangeActiveState"))
+            Of Boolean)(_proyecto, TipoEntidad.Bloque, {groupIndex}, Function(entityGroup) entityGroup.Active, Sub(entityGroup, value) entityGroup.Active = value, active, TranslateDrawView("Command.ChangeActiveState"))
     End Sub
 
     ''' <summary>

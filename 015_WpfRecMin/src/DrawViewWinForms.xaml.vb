@@ -13,7 +13,7 @@ Partial Public Class DrawViewWinForms
 
     Private Function CanGenerateLineOffset() As Boolean
         Dim nodes = SelectedNodes.ToArray()
-        Return Not _offsetRunning AndAlso nodes.Length = 1 AndAlso nodes(0).Tipo = TipoEntidad.Line AndAlso
+        Return Not _offsetRunning AndAlso nodes.Length = 1 AndAlso nodes(0).Tipo = TipoEntidad.Linea AndAlso
             LineOffsetOperations.Available(_proyecto, nodes(0).GroupIndex)
     End Function
 
@@ -45,7 +45,7 @@ Partial Public Class DrawViewWinForms
             Dim resultIndex = LineOffsetOperations.AddResult(
                 target, nodo.GroupIndex, dialog.Result,
                 LineOffsetDialog.T("Name", sourceGroup.Name), LineOffsetDialog.T("Menu"))
-            RebuildTreeFromProyecto(TipoEntidad.Line, resultIndex)
+            RebuildTreeFromProyecto(TipoEntidad.Linea, resultIndex)
             MarkView3DForRefresh()
             _frm?.RefrescarDibujo()
             TryCast(Window.GetWindow(Me), MainWindow)?.RefreshAfterProjectChange(Me)
@@ -67,7 +67,7 @@ Partial Public Class DrawViewWinForms
         Dim nodo = SelectedNodes.Single
         Dim reference As New EntityRef() With {.Tipo = nodo.Tipo, .GroupIndex = nodo.GroupIndex}
         If Not LineSurfaceCopyOperations.CanCopy(_proyecto, reference) Then Return
-        Dim name = TranslateDrawView(If(reference.Tipo = TipoEntidad.Line, "Menu.CopyAsSurface", "Menu.CopyAsLine"))
+        Dim name = TranslateDrawView(If(reference.Tipo = TipoEntidad.Linea, "Menu.CopyAsSurface", "Menu.CopyAsLine"))
         Dim result = LineSurfaceCopyOperations.Copy(_proyecto, reference, name)
         RebuildTreeFromProyecto(result.Tipo, result.GroupIndex)
         MarkView3DForRefresh()
@@ -83,7 +83,7 @@ Partial Public Class DrawViewWinForms
         e.Handled = True
         If _numberingLine OrElse SelectedNodes.Count <> 1 Then Return
         Dim nodo = SelectedNodes.Single
-        If nodo.Tipo <> TipoEntidad.Line OrElse Not LineVertexExportOperations.Available(_proyecto, nodo.GroupIndex) Then Return
+        If nodo.Tipo <> TipoEntidad.Linea OrElse Not LineVertexExportOperations.Available(_proyecto, nodo.GroupIndex) Then Return
         Dim target = _proyecto
         Dim lineGroup = target.Lineas.Groups(nodo.GroupIndex)
         Dim owner = Window.GetWindow(Me)
@@ -157,28 +157,28 @@ Partial Public Class DrawViewWinForms
         If co Is Nothing Then Exit Sub
         ' Only surface nodes are passed and other selected types are ignored. With no surfaces
         ' selected, the sequence is empty.
-        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Surface).Select(Function(n) n.GroupIndex), True, True)
+        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Superficie).Select(Function(n) n.GroupIndex), True, True)
     End Sub
 
     Private Sub CtxRoofBaseModel_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
         Dim co = TryCast(Window.GetWindow(Me), MainWindow)
         If co Is Nothing Then Exit Sub
-        co.OpenRoofBaseModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Surface).Select(Function(n) n.GroupIndex))
+        co.OpenRoofBaseModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Superficie).Select(Function(n) n.GroupIndex))
     End Sub
 
     Private Sub CtxImplicitLithology_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
         Dim co = TryCast(Window.GetWindow(Me), MainWindow)
         If co Is Nothing Then Exit Sub
-        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Surface).Select(Function(n) n.GroupIndex), True, False)
+        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Superficie).Select(Function(n) n.GroupIndex), True, False)
     End Sub
 
     Private Sub CtxLithologyModel_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
         Dim co = TryCast(Window.GetWindow(Me), MainWindow)
         If co Is Nothing Then Exit Sub
-        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Surface).Select(Function(n) n.GroupIndex), False, False)
+        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Superficie).Select(Function(n) n.GroupIndex), False, False)
     End Sub
 
     Private Sub OnLinearPreviewChanged(sender As FrmDraw, preview As Lines.LinearGeometryPreview)

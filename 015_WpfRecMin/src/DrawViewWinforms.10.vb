@@ -250,7 +250,7 @@ Partial Public Class DrawViewWinForms
     Private Async Sub ConfigureSondeoCatalogMenu()
         UpdateSondeoCatalogMenu()
         Dim nodes As NodeVM() = SelectedNodes.ToArray()
-        If _proyecto Is Nothing OrElse nodes.Length <> 1 OrElse nodes(0).Tipo <> TipoEntidad.Sondeos Then Return
+        If _proyecto Is Nothing OrElse nodes.Length <> 1 OrElse nodes(0).Tipo <> TipoEntidad.Sondeo Then Return
 
         ' The project is captured before the await so the check after it can tell whether another
         ' project was loaded meanwhile.
@@ -353,7 +353,7 @@ Partial Public Class DrawViewWinForms
 
 
     Private Sub RefreshAfterEllipsoidChange(index As Integer)
-        RebuildTreeFromProyecto(TipoEntidad.Ellipsoids, index)
+        RebuildTreeFromProyecto(TipoEntidad.Triangulo, index)
         MarkView3DForRefresh()
         _frm?.RefrescarDibujo()
         TryCast(Window.GetWindow(Me), MainWindow)?.RefreshAfterProjectChange(Me)
@@ -370,14 +370,14 @@ Partial Public Class DrawViewWinForms
 
 
     Private Function CanUseEllipsoidOperations(n As NodeVM) As Boolean
-        Return n.Tipo = GarmeRen.TipoEntidad.Ellipsoids _
+        Return n.Tipo = GarmeRen.TipoEntidad.Triangulo _
            AndAlso EllipsoidOperations.Available(_proyecto, n.GroupIndex)
     End Function
 
     Private Function IsVisibleEllipsoidNode(node As NodeVM) As Boolean
         ' AndAlso stops at the Nothing check, so Deleted and Visible are read only for an existing
         ' group. _proyecto must not be Nothing here.
-        Return node.Tipo = TipoEntidad.Ellipsoids AndAlso
+        Return node.Tipo = TipoEntidad.Triangulo AndAlso
            _proyecto.GetGroup(node.Tipo, node.GroupIndex) IsNot Nothing AndAlso
            Not _proyecto.GetGroup(node.Tipo, node.GroupIndex).Deleted AndAlso
            _proyecto.GetGroup(node.Tipo, node.GroupIndex).Visible

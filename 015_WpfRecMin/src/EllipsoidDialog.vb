@@ -126,7 +126,7 @@ Public Class EllipsoidDialog
                 For i = 0 To groups.Count - 1
                     ' The group being edited is skipped so its current ellipsoid does not pull the
                     ' bounds or the automatic center.
-                    If item.Key = TipoEntidad.Triangulos AndAlso i = _index Then Continue For
+                    If item.Key = TipoEntidad.Triangulo AndAlso i = _index Then Continue For
                     If groups(i).Deleted Then Continue For
                     Dim box = _project.GetGroupBoundingBox(item.Key, i)
                     If Not box.Item3 Then Continue For

@@ -162,7 +162,7 @@ Partial Public Class LithologyModelDialog
             If commit Then
                 Dim index = BlockEnvelopeOperations.AddMesh(_project, result.Mesh, modelName, T(If(_advancedMode, "ImplicitAdvancedTitle", "ImplicitTitle")))
                 _project.Triangulos.Groups(index).Suavizado = True
-                _project.Triangulos.Groups(index).SmoothingMode = TriangleSmoothingMode.SmoothPatch
+                _project.Triangulos.Groups(index).SmoothingMode = TriangleSmoothingMode.Vertex
                 _refresh.Invoke(index)
             End If
             Localize(_status, TextBlock.TextProperty, "LithologyModel", If(commit, "ImplicitFinished", "ImplicitPreviewFinished"),

@@ -52,7 +52,7 @@ Partial Public Class LithologyModelDialog
         }
         For Each item In SurfaceEnvelopeOperations.Sources(_project)
             choices.Add(New UpperLimitChoice With {
-                .Name = T(If(item.Tipo = TipoEntidad.Superficies, "SurfaceChoice", "TriangleChoice"), _project.GetGroup(item.Tipo, item.GroupIndex).Name),
+                .Name = T(If(item.Tipo = TipoEntidad.Superficie, "SurfaceChoice", "TriangleChoice"), _project.GetGroup(item.Tipo, item.GroupIndex).Name),
                 .Reference = item,
                 .Group = _project.GetGroup(item.Tipo, item.GroupIndex)
             })

@@ -43,7 +43,7 @@ Partial Public Class MainWindow
             Try
                 Select Case btn.Name
                     Case "savesup"
-                        SaveEntityFile(TipoEntidad.Superficies, False)
+                        SaveEntityFile(TipoEntidad.Superficie, False)
                     Case "borrasup"
                         ' The view is refreshed only when the delete reports True.
                         If SurfaceToolbarOperations.DeleteAllSurfaces(proyDoc, TranslateMainWindow("SurfaceToolbar.DeleteCommand")) Then
@@ -80,7 +80,7 @@ Partial Public Class MainWindow
 
                 Select Case btn.Name
                     Case "savet3"
-                        SaveEntityFile(TipoEntidad.T3, False)
+                        SaveEntityFile(TipoEntidad.Triangulo, False)
 
                     Case "borrat3"
                         If TriangulationToolbarOperations.DeleteAll(proyDoc, TranslateMainWindow("T3Toolbar.DeleteCommand")) Then

@@ -88,7 +88,7 @@ Partial Public Class MainWindow
             ' A missing database context maps to "MDBFREE", and MySQL and MariaDB both map to
             ' "MariaDB". Any other type uses its enum name.
             Dim databaseType = If(databaseContext Is Nothing, "MDBFREE",
-                If(databaseContext.TipoDb = BlockDatabaseType.Postgres, "PostgreSQL",
+                If(databaseContext.TipoDb = BlockDatabaseType.PostgreSql, "PostgreSQL",
                 If(databaseContext.TipoDb = BlockDatabaseType.MariaDB OrElse databaseContext.TipoDb = BlockDatabaseType.MySQL, "MariaDB", CObj(databaseContext.TipoDb).ToString())))
             Dim reportSource = New ReportBlockSource With {
                 .Name = snapshot.Snapshot.Name,

@@ -18,7 +18,7 @@ Partial Public Class MainWindow
         Return Sub(index As Integer)
                    ' A negative index rebuilds the tree without selecting any group.
                    If index >= 0 Then
-                       winView.RebuildTreeFromProyecto(TipoEntidad.Poligono, index)
+                       winView.RebuildTreeFromProyecto(TipoEntidad.Linea, index)
                    Else
                        winView.RebuildTreeFromProyecto(Nothing, -1)
                    End If
@@ -28,14 +28,14 @@ Partial Public Class MainWindow
 
     Private Function CreatePolygonGroupCallback(winView As DrawViewWinForms) As Action(Of Integer)
         Return Sub(index As Integer)
-                   winView.RebuildTreeFromProyecto(TipoEntidad.Poligono, index)
+                   winView.RebuildTreeFromProyecto(TipoEntidad.Linea, index)
                    Me.RefreshAfterProjectChange(winView)
                End Sub
     End Function
 
     Private Function CreatePolyLinesGroupCallback(winView As DrawViewWinForms) As Action(Of Integer)
         Return Sub(index As Integer)
-                   winView.RebuildTreeFromProyecto(TipoEntidad.PolyLine, index)
+                   winView.RebuildTreeFromProyecto(TipoEntidad.Linea, index)
                    Me.RefreshAfterProjectChange(winView)
                End Sub
     End Function
@@ -45,7 +45,7 @@ Partial Public Class MainWindow
                    ' The callback is ignored once the view is gone or shows a different project
                    ' from the one that was imported.
                    If winView IsNot Nothing AndAlso ReferenceEquals(winView.Proyecto, proyecto) Then
-                       winView.RebuildTreeFromProyecto(TipoEntidad.Poligono, index)
+                       winView.RebuildTreeFromProyecto(TipoEntidad.Linea, index)
                        Me.RefreshAfterProjectChange(winView)
                    End If
                End Sub
@@ -209,7 +209,7 @@ Partial Public Class MainWindow
                     If Not proyecto.IsDisposed AndAlso
                        ReferenceEquals(winView, Me.GetActiveWinFormsView()) AndAlso
                        ReferenceEquals(proyecto, winView.Proyecto) Then
-                        winView.RebuildTreeFromProyecto(TipoEntidad.TriangleGroup, index)
+                        winView.RebuildTreeFromProyecto(TipoEntidad.Triangulo, index)
                         Me.RefreshAfterProjectChange(winView)
                     End If
                 End Sub)
@@ -257,7 +257,7 @@ Partial Public Class MainWindow
                     ' Results are ignored once the project is disposed or another view becomes
                     ' active.
                     If Not proyecto.IsDisposed AndAlso ReferenceEquals(winView, Me.GetActiveWinFormsView()) Then
-                        winView.RebuildTreeFromProyecto(TipoEntidad.TriangleGroup, index)
+                        winView.RebuildTreeFromProyecto(TipoEntidad.Triangulo, index)
                         Me.RefreshAfterProjectChange(winView)
                     End If
                 End Sub)

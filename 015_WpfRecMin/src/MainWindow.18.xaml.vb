@@ -126,7 +126,7 @@ Partial Public Class MainWindow
                 If proj.IsDisposed OrElse Not ReferenceEquals(vista, GetActiveWinFormsView()) Then Exit Sub
 
                 ' Force immediate refresh so the treeview shows the new item at once
-                vista.RebuildTreeFromProyecto(TipoEntidad.EconomicBlock, index)
+                vista.RebuildTreeFromProyecto(TipoEntidad.Bloque, index)
                 RefreshAfterProjectChange(vista)
             End Sub
 

@@ -160,7 +160,7 @@ Partial Public Class MainWindow
             Return
         End If
         ' Uses the group of the first selected block-model entity, or -1 when none is selected.
-        Dim groupIndex = project.SelectedEntities.Where(Function(r) r.Tipo = TipoEntidad.EBloqueModelo).Select(Function(r) r.GroupIndex).DefaultIfEmpty(-1).First()
+        Dim groupIndex = project.SelectedEntities.Where(Function(r) r.Tipo = TipoEntidad.Bloque).Select(Function(r) r.GroupIndex).DefaultIfEmpty(-1).First()
         Dim dialog As New EconomicBlockDialog(project, groupIndex,
             Sub(parameterizedGroupIndex) view?.ApplyParameterizedBlockView(parameterizedGroupIndex), Nothing) With {.Owner = Me}
         For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}

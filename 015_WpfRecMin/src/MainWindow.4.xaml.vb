@@ -80,7 +80,7 @@ Partial Public Class MainWindow
         Dim proyecto = activeView?.Proyecto
         If proyecto Is Nothing Then Exit Sub
         ' Uses the group of the first selected volume, or -1 when no volume is selected.
-        Dim groupIndex = proyecto.SelectedEntities.Where(Function(entity) entity.Tipo = GarmeRen.TipoEntidad.Volumen).Select(Function(entity) entity.GroupIndex).DefaultIfEmpty(-1).First()
+        Dim groupIndex = proyecto.SelectedEntities.Where(Function(entity) entity.Tipo = GarmeRen.TipoEntidad.Triangulo).Select(Function(entity) entity.GroupIndex).DefaultIfEmpty(-1).First()
         Dim activateProject As Action(Of Integer) = AddressOf ActivateFillVolumeProject
         Try
             Dim dialog As New FillVolumeBlocksDialog(proyecto, groupIndex, activateProject, Nothing) With {.Owner = Me}
@@ -447,7 +447,7 @@ Partial Public Class MainWindow
         ' By default the dialog gets the groups of the selected lithology entities. The query is
         ' deferred until the dialog enumerates it.
         If groups Is Nothing Then groups = proyecto.SelectedEntities.
-            Where(Function(entity) entity.Tipo = GarmeRen.TipoEntidad.Litologia).
+            Where(Function(entity) entity.Tipo = GarmeRen.TipoEntidad.Sondeo).
             Select(Function(entity) entity.GroupIndex)
         Dim activateProject As Action(Of Integer) = AddressOf ActivateLithologyProject
         Dim dialog As New LithologyModelDialog(proyecto, groups, activateProject, Nothing, implicitModel, advancedModel) With {.Owner = Me}

@@ -299,7 +299,7 @@ Partial Public Class MainWindow
         ' Limits are recalculated before the new TIN entity is added and the 2D view is redrawn,
         ' so both see the extent that includes the new triangles.
         proyecto.RecalcularLimites3D()
-        view.IncorporarEntidadNueva(TipoEntidad.SuperficieTIN, groupIndex)
+        view.IncorporarEntidadNueva(TipoEntidad.Triangulo, groupIndex)
 
         view.Refresh2DAfterGeometryChange()
 

@@ -215,7 +215,7 @@ Partial Public Class MainWindow
         ' Exactly one selected entity of type Line is accepted. Zero, several, or a non-line
         ' selection all show the same hint.
         Dim selected = proyecto.SelectedEntities.ToList()
-        If selected.Count <> 1 OrElse selected(0).Tipo <> EntityType.Line Then
+        If selected.Count <> 1 OrElse selected(0).Tipo <> TipoEntidad.Linea Then
             MostrarMensajeTemporal(LocalizationService.T("MainWindow", "BenchedSurface.SelectLine"), 5)
             Return
         End If

@@ -29,7 +29,7 @@ Partial Public Class MainWindow
         ' The project is marked modified before the line-group tree node is rebuilt and the view
         ' refreshed.
         proyecto.NotifyProyectoModificado()
-        view.RebuildTreeFromProyecto(TipoEntidad.Lineas, sourceIndex)
+        view.RebuildTreeFromProyecto(TipoEntidad.Linea, sourceIndex)
         RefreshAfterProjectChange(view)
     End Sub
     ''' <summary>
@@ -58,7 +58,7 @@ Partial Public Class MainWindow
         ' This is the first selected block-model group index, or -1 when none is selected. For
         ' example, selecting a note and block groups 3 and 5 gives 3.
         Dim selected = proyecto.SelectedEntities.
-            Where(Function(r) r.Tipo = TipoEntidad.BlockModels).
+            Where(Function(r) r.Tipo = TipoEntidad.Bloque).
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
@@ -92,7 +92,7 @@ Partial Public Class MainWindow
         Dim proyecto = view?.Proyecto
         If proyecto Is Nothing Then Return
         Dim selected = proyecto.SelectedEntities.
-            Where(Function(r) r.Tipo = TipoEntidad.BlockModels).
+            Where(Function(r) r.Tipo = TipoEntidad.Bloque).
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
@@ -122,7 +122,7 @@ Partial Public Class MainWindow
         Dim proyecto = view?.Proyecto
         If proyecto Is Nothing Then Return
         Dim selected = proyecto.SelectedEntities.
-            Where(Function(r) r.Tipo = TipoEntidad.BlockModels).
+            Where(Function(r) r.Tipo = TipoEntidad.Bloque).
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
@@ -151,7 +151,7 @@ Partial Public Class MainWindow
         Dim proyecto = GetActiveWinFormsView()?.Proyecto
         If proyecto Is Nothing Then Return
         Dim selected = proyecto.SelectedEntities.
-            Where(Function(r) r.Tipo = TipoEntidad.BlockModels).
+            Where(Function(r) r.Tipo = TipoEntidad.Bloque).
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
@@ -179,7 +179,7 @@ Partial Public Class MainWindow
         ' A name starting with "blk" selects block models and anything else selects notes. The
         ' name's ending picks save, delete or copy, and any other ending does nothing.
         Dim isBlock = button.Name.StartsWith("blk")
-        Dim action = If(isBlock, TipoEntidad.BlockModels, TipoEntidad.Notes)
+        Dim action = If(isBlock, TipoEntidad.Bloque, TipoEntidad.Nota)
         Dim textPrefix = If(isBlock, "BlockToolbarActions.", "NoteToolbarActions.")
         Try
             Dim nodes = EntityNodeToolbarOperations.Nodes(proyecto, action)
@@ -226,7 +226,7 @@ Partial Public Class MainWindow
         Dim proyecto = view?.Proyecto
         If proyecto Is Nothing Then Return
         Dim selected = proyecto.SelectedEntities.
-            Where(Function(r) r.Tipo = TipoEntidad.BlockModels).
+            Where(Function(r) r.Tipo = TipoEntidad.Bloque).
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
@@ -256,7 +256,7 @@ Partial Public Class MainWindow
         Dim proyecto = view?.Proyecto
         If proyecto Is Nothing Then Return
         Dim selected = proyecto.SelectedEntities.
-            Where(Function(r) r.Tipo = TipoEntidad.BlockModels).
+            Where(Function(r) r.Tipo = TipoEntidad.Bloque).
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
@@ -317,7 +317,7 @@ Partial Public Class MainWindow
                 ' is disposed afterwards.
                 Using capa As New ProyectoGeom()
                     capa.Capas.Groups.Add(dialog.LoadedGroup)
-                    capa.EnsureDrawItem(TipoEntidad.Capas, 0)
+                    capa.EnsureDrawItem(TipoEntidad.Capa, 0)
                     ' The deposit is remembered only if at least one item was transferred.
                     If ViewportImportTransfer.Add(capa, _viewportImport.View.Proyecto, _viewportImport.Window, ViewportImportText("Title")) > 0 Then
                         _viewportImport.View.Proyecto.RememberDeposit(dialog.SelectedDeposit)
@@ -338,13 +338,13 @@ Partial Public Class MainWindow
                     Dim groupCount = proyecto.Capas.Groups.Count
                     proyecto.Capas.Groups.Add(dialog.LoadedGroup)
                     proyecto.RememberDeposit(dialog.SelectedDeposit)
-                    proyecto.EnsureDrawItem(TipoEntidad.Capas, groupCount)
+                    proyecto.EnsureDrawItem(TipoEntidad.Capa, groupCount)
                     Dim command = ImportEditService.BuildAddedGroupsCommand(proyecto, snapshot, ImportEditService.TakeSnapshot(proyecto), CapaDialog.T("Open"))
                     If command IsNot Nothing Then proyecto.RegistrarComandoEjecutado(command)
                     ' Bounds are recalculated after the layer is added and before the view fit
                     ' below.
                     proyecto.RecalcularLimites3D()
-                    proyecto.SetSelection(New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.Capas, .GroupIndex = groupCount}})
+                    proyecto.SetSelection(New EntityRef() {New EntityRef With {.Tipo = TipoEntidad.Capa, .GroupIndex = groupCount}})
                     proyecto.NotifyProyectoModificado()
                     PostImportRefresh(target)
                     target.VerTodoGlobal()

@@ -24,7 +24,7 @@ Partial Public Class MainWindow
         Dim proj = GetActiveProyecto()
         If proj Is Nothing OrElse proj.Sondeos Is Nothing Then Exit Sub
 
-        Dim selected = proj.GetGroups(TipoEntidad.Sondeos)
+        Dim selected = proj.GetGroups(TipoEntidad.Sondeo)
         Dim cmds As New List(Of IEditCommand)
         Dim description As String
         Dim cmd As IEditCommand

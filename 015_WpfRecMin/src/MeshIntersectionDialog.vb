@@ -115,7 +115,7 @@ Partial Public Class MeshIntersectionDialog
         Dim choices As List(Of Choice) = AvailableChoices(_project)
         Dim current1 = TryCast(_first.SelectedItem, Choice)
         Dim current2 = TryCast(_second.SelectedItem, Choice)
-        Dim selected = choices.Where(Function(c) _project.SelectedEntities.Any(Function(r) r.Tipo = TipoEntidad.Triangle AndAlso r.GroupIndex = c.Index)).ToArray
+        Dim selected = choices.Where(Function(c) _project.SelectedEntities.Any(Function(r) r.Tipo = TipoEntidad.Triangulo AndAlso r.GroupIndex = c.Index)).ToArray
         _first.ItemsSource = choices
         _second.ItemsSource = choices
         ' The first box keeps its previous group by index, else takes the first group selected in

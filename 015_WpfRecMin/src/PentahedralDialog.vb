@@ -303,7 +303,7 @@ Public Class PentahedralDialog
                            _interpolationStamp = stamp
                            _savedCalculation = False
                            For Each triangleId In triangles
-                               _refresh(TipoEntidad.Mesh3d, triangleId)
+                               _refresh(TipoEntidad.Triangulo, triangleId)
                            Next
                            _status.Text = T("InterpolationReady", result.Contributions.Length)
                        End Function)
@@ -657,11 +657,11 @@ Public Class PentahedralDialog
         ' Requests that arrive during a job or after deactivation are ignored.
         If _cancel IsNot Nothing OrElse Not _active Then Return
         ReloadChoices()
-        If source.Tipo = TipoEntidad.Hole Then
+        If source.Tipo = TipoEntidad.Sondeo Then
             SelectReference(_holes, source)
             SelectReference(_limitHoles, source)
             SelectReference(_calculationHoles, source)
-        ElseIf source.Tipo = TipoEntidad.Mesh3d Then
+        ElseIf source.Tipo = TipoEntidad.Triangulo Then
             SelectReference(_extensionSource, source)
             SelectReference(_gridSource, source)
             SelectReference(_calculationMesh, source)
@@ -669,7 +669,7 @@ Public Class PentahedralDialog
         ' startStep is capped at the grid tab, so the database and calculation tabs are never
         ' opened directly. Without it, a hole opens the first tab and anything else opens the
         ' extension tab.
-        _tabs.SelectedIndex = If(startStep >= 0, Math.Min(2, startStep), If(source.Tipo <> TipoEntidad.Hole, 1, 0))
+        _tabs.SelectedIndex = If(startStep >= 0, Math.Min(2, startStep), If(source.Tipo <> TipoEntidad.Sondeo, 1, 0))
         UpdateEnabled()
     End Sub
 
@@ -721,7 +721,7 @@ Public Class PentahedralDialog
         Try
             Dim initial As New List(Of Choice), meshes As New List(Of Choice), boundaries As New List(Of Choice)
             boundaries.Add(New Choice With {.Name = T("NoBoundary")})
-            For Each type In {TipoEntidad.Hole, TipoEntidad.Mesh3d, TipoEntidad.Solid}
+            For Each type In {TipoEntidad.Sondeo, TipoEntidad.Triangulo, TipoEntidad.Triangulo}
                 Dim groups = _project.GetGroups(type)
                 For index = 0 To groups.Count - 1
                     Dim group = groups(index)
@@ -730,13 +730,13 @@ Public Class PentahedralDialog
                     If group.Deleted OrElse Not group.Active Then Continue For
                     Dim ref As New EntityRef With {.Tipo = type, .GroupIndex = index}
                     Dim choice As New Choice With {.Name = group.Name, .Reference = ref, .Group = group}
-                    If type = TipoEntidad.Hole Then
+                    If type = TipoEntidad.Sondeo Then
                         If PentahedralOperations.Available(_project, ref) Then initial.Add(choice)
                     ElseIf SurfaceEnvelopeOperations.Available(_project, ref) Then
-                        If type = TipoEntidad.Mesh3d Then meshes.Add(choice)
+                        If type = TipoEntidad.Triangulo Then meshes.Add(choice)
                         ' Both triangulations and solids can serve as boundaries. Only
                         ' triangulations feed the mesh lists.
-                        boundaries.Add(New Choice With {.Name = (If(type = TipoEntidad.Mesh3d, "T3 — ", T("SurfaceType") & " — ") & group.Name), .Reference = ref, .Group = group})
+                        boundaries.Add(New Choice With {.Name = (If(type = TipoEntidad.Triangulo, "T3 — ", T("SurfaceType") & " — ") & group.Name), .Reference = ref, .Group = group})
                     End If
                 Next
             Next
@@ -822,7 +822,7 @@ Public Class PentahedralDialog
         _cancel = Nothing
         Try
             ReloadChoices()
-            Dim ref As New EntityRef With {.Tipo = TipoEntidad.Mesh3d, .GroupIndex = index}
+            Dim ref As New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = index}
             SelectReference(_gridSource, ref)
             If initial Then SelectReference(_extensionSource, ref)
         Finally
@@ -884,7 +884,7 @@ Public Class PentahedralDialog
                            token.ThrowIfCancellationRequested()
                            CheckCurrent(guard)
                            Dim index = PentahedralOperations.AddSurface(_project, surface, T("InitialName", zone))
-                           _refresh(TipoEntidad.Mesh3d, index)
+                           _refresh(TipoEntidad.Triangulo, index)
                            SelectResult(index, True)
                            ' The extension step is preset to limit with the same holes and zone.
                            ' _reloading is False here, so the hole change refills the zones before
@@ -929,7 +929,7 @@ Public Class PentahedralDialog
                            token.ThrowIfCancellationRequested()
                            CheckCurrent(guards.ToArray)
                            Dim index = PentahedralOperations.AddSurface(_project, extended, T("ExtendedName", sourceName))
-                           _refresh(TipoEntidad.Mesh3d, index)
+                           _refresh(TipoEntidad.Triangulo, index)
                            SelectResult(index, False)
                            _status.Text = T("ExtendedDone", extended.Faces.Length, extended.LimitCount)
                        End Function)
@@ -954,11 +954,11 @@ Public Class PentahedralDialog
                                ' The new triangulation is taken to be the last triangle group,
                                ' Count - 1, so this relies on AddInterpolation appending its mesh
                                ' at the end.
-                               SelectReference(_calculationMesh, New EntityRef With {.Tipo = TipoEntidad.Mesh3d, .GroupIndex = _project.Triangulos.Groups.Count - 1})
+                               SelectReference(_calculationMesh, New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = _project.Triangulos.Groups.Count - 1})
                            Finally
                                _cancel = work
                            End Try
-                           _refresh(TipoEntidad.Point, meshEntity)
+                           _refresh(TipoEntidad.Punto, meshEntity)
                            _status.Text = T("InterpolationMeshDone", mesh.Mesh.Vertices.Length, mesh.Mesh.Faces.Length)
                        End Function)
     End Sub

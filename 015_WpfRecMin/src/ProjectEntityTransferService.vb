@@ -368,8 +368,8 @@ Public NotInheritable Class ProjectEntityTransferService
             destino.Sondeos.AddSondeoToGroup(nuevoIdxGrupo, copiaSondeo)
         Next
 
-        ' Drillhole groups are registered for drawing under TipoEntidad.Collar.
-        destino.EnsureDrawItem(TipoEntidad.Collar, nuevoIdxGrupo)
+        ' Drillhole groups are registered for drawing under TipoEntidad.Sondeo.
+        destino.EnsureDrawItem(TipoEntidad.Sondeo, nuevoIdxGrupo)
         Return nuevoIdxGrupo
     End Function
 
@@ -616,7 +616,7 @@ Public NotInheritable Class ProjectEntityTransferService
         grupoCopia.InvalidateMesh()
         grupoCopia.InvalidateColors()
 
-        destino.EnsureDrawItem(TipoEntidad.TriangleMesh, nuevoIndice)
+        destino.EnsureDrawItem(TipoEntidad.Triangulo, nuevoIndice)
         Return nuevoIndice
     End Function
 
@@ -667,7 +667,7 @@ Public NotInheritable Class ProjectEntityTransferService
             destino.Rasters.AddImageToGroup(nuevoIndice, imagenCopia)
         Next
 
-        destino.EnsureDrawItem(TipoEntidad.RasterImage, nuevoIndice)
+        destino.EnsureDrawItem(TipoEntidad.Imagen, nuevoIndice)
         Return nuevoIndice
     End Function
 

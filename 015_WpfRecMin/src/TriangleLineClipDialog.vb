@@ -126,7 +126,7 @@ Partial Public Class TriangleLineClipDialog
         _source.ItemsSource = sources
         _line.ItemsSource = lines
         _source.SelectedItem = If(sources.FirstOrDefault(Function(c) c.Index = preferSource OrElse (preferSource < 0 AndAlso _project.SelectedEntities.Contains(New EntityRef() With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = c.Index}))), sources.FirstOrDefault())
-        _line.SelectedItem = If(lines.FirstOrDefault(Function(c) c.Index = preferLine OrElse (preferLine < 0 AndAlso _project.SelectedEntities.Contains(New EntityRef() With {.Tipo = TipoEntidad.Lineas, .GroupIndex = c.Index}))), lines.FirstOrDefault())
+        _line.SelectedItem = If(lines.FirstOrDefault(Function(c) c.Index = preferLine OrElse (preferLine < 0 AndAlso _project.SelectedEntities.Contains(New EntityRef() With {.Tipo = TipoEntidad.Linea, .GroupIndex = c.Index}))), lines.FirstOrDefault())
         ' When a list is empty, the Start button stays disabled through UpdateControls.
         If sources.Count = 0 OrElse lines.Count = 0 Then _status.Text = T("NeedSources")
         UpdateControls()

@@ -98,7 +98,7 @@ Partial Public Class Viewport3DView
             viewport.Items.Add(modeloraster)
             ' Every raster of the group shares one key with an empty name, so visibility and
             ' colour changes act on the whole group.
-            RegisterModel(New EntityKey(TipoEntidad.RasterImagen, gi, ""), modeloraster)
+            RegisterModel(New EntityKey(TipoEntidad.Imagen, gi, ""), modeloraster)
         Next
     End Sub
 
@@ -296,7 +296,7 @@ Partial Public Class Viewport3DView
                 Dim pm = DirectCast(elem, HelixToolkit.Wpf.SharpDX.PointGeometryModel3D)
                 ' Geometria point models are recoloured per vertex only under UseGroupColor,
                 ' otherwise they are left unchanged. Other key types get a single model colour.
-                If key.Tipo = TipoEntidad.Geometria AndAlso _proyecto.Puntos.Groups(key.GroupIndex).UseGroupColor Then
+                If key.Tipo = TipoEntidad.Punto AndAlso _proyecto.Puntos.Groups(key.GroupIndex).UseGroupColor Then
                     Dim geo = TryCast(pm.Geometry, HelixToolkit.SharpDX.PointGeometry3D)
                     If geo IsNot Nothing Then
                         Dim actividadPm = TryCast(pm, PointActivityModel3D)
@@ -305,7 +305,7 @@ Partial Public Class Viewport3DView
                         Dim c4 = PointStateColor3D(argb, actividadPm Is Nothing OrElse actividadPm.UnitActive, _proyecto.Puntos.Groups(key.GroupIndex).Active)
                         geo.Colors = New Color4Collection(Enumerable.Repeat(c4, geo.Positions.Count))
                     End If
-                ElseIf key.Tipo <> TipoEntidad.Geometria Then
+                ElseIf key.Tipo <> TipoEntidad.Punto Then
                     pm.Color = ArgbToMediaColor(argb)
                 End If
             End If

@@ -87,7 +87,7 @@ Partial Public Class Viewport3DView
             }
 
             viewport.Items.Add(ModeloColor)
-            RegisterModel(New EntityKey(TipoEntidad.TriangleGroup, groupIndex, "fill"), ModeloColor)
+            RegisterModel(New EntityKey(TipoEntidad.Triangulo, groupIndex, "fill"), ModeloColor)
             AddNaturalTriangleTexture(groupIndex, tg, mesh, finalOpacity, cullMode)
 
             If rasterResult IsNot Nothing AndAlso rasterResult.Texture IsNot Nothing Then
@@ -109,7 +109,7 @@ Partial Public Class Viewport3DView
 
 
                 viewport.Items.Add(modeloRaster)
-                RegisterModel(New EntityKey(TipoEntidad.TriangleGroup, groupIndex, "texture"), modeloRaster)
+                RegisterModel(New EntityKey(TipoEntidad.Triangulo, groupIndex, "texture"), modeloRaster)
             End If
 
         End If
@@ -537,16 +537,16 @@ Partial Public Class Viewport3DView
 
         ' Types not listed here are ignored.
         Select Case tipo
-            Case TipoEntidad.Line
+            Case TipoEntidad.Linea
                 AñadirLineas(groupIndex)
 
-            Case TipoEntidad.Surface
+            Case TipoEntidad.Superficie
                 AñadirSuperficies(groupIndex)
 
-            Case TipoEntidad.TriangleGroup
+            Case TipoEntidad.Triangulo
                 AñadirTriangulos(groupIndex)
 
-            Case TipoEntidad.Layer3D
+            Case TipoEntidad.Capa
                 AddCapas3D(groupIndex)
 
         End Select
@@ -589,7 +589,7 @@ Partial Public Class Viewport3DView
     }
 
         viewport.Items.Add(outlineModel)
-        RegisterModel(New EntityKey(TipoEntidad.Line, groupIndex, "outline"), outlineModel)
+        RegisterModel(New EntityKey(TipoEntidad.Linea, groupIndex, "outline"), outlineModel)
     End Sub
 
     Private Function CreateStyledLineGeometry3D(manager As LineManager, groupIndex As Integer, lineType As Integer) As LineGeometry3D

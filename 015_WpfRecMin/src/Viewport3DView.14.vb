@@ -90,7 +90,7 @@ Partial Public Class Viewport3DView
                     vi += 3
                 Next
 
-            Case TriangleSmoothingMode.GroupByAngle, TriangleSmoothingMode.Advanced
+            Case TriangleSmoothingMode.Angle, TriangleSmoothingMode.Extended
                 ' ════════════════════════════════════════════════════════════
                 '  MODOS SUAVIZADOS: vértices compartidos por índice global.
                 ' ════════════════════════════════════════════════════════════
@@ -155,7 +155,7 @@ Partial Public Class Viewport3DView
                 Next
 
                 ' Finaliza el promedio pesado normalizando los acumuladores
-                If smoothingMode = TriangleSmoothingMode.Advanced Then
+                If smoothingMode = TriangleSmoothingMode.Extended Then
                     normalAccum = ExtendVertexNormals(posList, idxList, normalAccum)
                 End If
 
@@ -170,7 +170,7 @@ Partial Public Class Viewport3DView
                     End If
                 Next
 
-            Case TriangleSmoothingMode.AngleEdges
+            Case TriangleSmoothingMode.Angle
                 ' ════════════════════════════════════════════════════════════
                 '  MODO POR ÁNGULO DE ARISTAS
                 ' ════════════════════════════════════════════════════════════

@@ -247,7 +247,7 @@ Partial Public Class Viewport3DView
             Dim selectedEntities = editor.GroupMoveSelection.ToHashSet()
             For Each pair In _modelsByKey
                 ' Only element and volume entities take part in a group move preview.
-                If pair.Key.Tipo <> TipoEntidad.Elemento AndAlso pair.Key.Tipo <> TipoEntidad.Volumen Then Continue For
+                If pair.Key.Tipo <> TipoEntidad.Elemento AndAlso pair.Key.Tipo <> TipoEntidad.Triangulo Then Continue For
                 If selectedEntities.Contains(New EntityRef With {.Tipo = pair.Key.Tipo, .GroupIndex = pair.Key.GroupIndex}) Then
                     For Each model In pair.Value
                         Dim originalTransform = model.Transform

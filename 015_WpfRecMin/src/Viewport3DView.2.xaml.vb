@@ -136,7 +136,7 @@ Partial Public Class Viewport3DView
                 .DepthBias = -1}
             viewport.Items.Add(strokeModel)
             ' Invariant culture keeps the colour in the key the same on every locale.
-            RegisterModel(New EntityKey(TipoEntidad.Zone, index, "zones_stroke_" & k.Key.ToString(CultureInfo.InvariantCulture)), strokeModel)
+            RegisterModel(New EntityKey(TipoEntidad.Sondeo, index, "zones_stroke_" & k.Key.ToString(CultureInfo.InvariantCulture)), strokeModel)
             ' A round point at each distinct vertex, the same size as the stroke, fills the gaps
             ' at joints and ends. Distinct drops the endpoints shared by consecutive segments.
             Dim capsModel As PointGeometryModel3D = New PointGeometryModel3D With {
@@ -147,7 +147,7 @@ Partial Public Class Viewport3DView
                 .DepthBias = -1}
 
             viewport.Items.Add(capsModel)
-            RegisterModel(New EntityKey(TipoEntidad.Zone, index, "zones_caps_" & k.Key.ToString(CultureInfo.InvariantCulture)), capsModel)
+            RegisterModel(New EntityKey(TipoEntidad.Sondeo, index, "zones_caps_" & k.Key.ToString(CultureInfo.InvariantCulture)), capsModel)
         Next
 
         ' Assign text labels
@@ -173,7 +173,7 @@ Partial Public Class Viewport3DView
                     }
             viewport.Items.Add(_text)
             ' The counter keeps each chunk's key unique within the group.
-            RegisterModel(New EntityKey(TipoEntidad.Zone, index, $"zone_labels-{counter}"), _text)
+            RegisterModel(New EntityKey(TipoEntidad.Sondeo, index, $"zone_labels-{counter}"), _text)
 
             counter += 1
         Next

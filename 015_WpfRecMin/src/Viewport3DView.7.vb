@@ -119,7 +119,7 @@ Partial Public Class Viewport3DView
         viewport.Items.Add(edgeModel)
         ' The "edge" model is registered under the same group index as the group's other models,
         ' so it can be looked up with them by key.
-        RegisterModel(New EntityKey(TipoEntidad.TriangleGroup, groupIndex, "edge"), edgeModel)
+        RegisterModel(New EntityKey(TipoEntidad.Triangulo, groupIndex, "edge"), edgeModel)
     End Sub
 
     Public Sub New()
@@ -382,7 +382,7 @@ Partial Public Class Viewport3DView
         ' Triangle groups are added in draw order and only if visible, active and not deleted.
         For Each item As DrawItem In _proyecto.GetDrawItemsOrdered()
             If item.Visible AndAlso Not item.Deleted AndAlso item.Active Then
-                If item.Key.Tipo = TipoEntidad.TriangleGroup Then
+                If item.Key.Tipo = TipoEntidad.Triangulo Then
                     AñadirTriangulos(item.Key.GroupIndex)
                 End If
             End If

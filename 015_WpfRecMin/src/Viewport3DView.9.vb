@@ -317,7 +317,7 @@ Partial Public Class Viewport3DView
 
                 If drItem.Visible AndAlso Not drItem.Deleted Then
                     ' capas no progreso
-                    If (Not drItem.Active AndAlso Not (drItem.Key.Tipo = TipoEntidad.LINEA OrElse drItem.Key.Tipo = TipoEntidad.POLIGONO OrElse drItem.Key.Tipo = TipoEntidad.PUNTO OrElse drItem.Key.Tipo = TipoEntidad.NOTA OrElse drItem.Key.Tipo = TipoEntidad.MALLA OrElse drItem.Key.Tipo = TipoEntidad.SONDEO OrElse drItem.Key.Tipo = TipoEntidad.BLOQUE)) Then
+                    If (Not drItem.Active AndAlso Not (drItem.Key.Tipo = TipoEntidad.LINEA OrElse drItem.Key.Tipo = TipoEntidad.Linea OrElse drItem.Key.Tipo = TipoEntidad.PUNTO OrElse drItem.Key.Tipo = TipoEntidad.NOTA OrElse drItem.Key.Tipo = TipoEntidad.Triangulo OrElse drItem.Key.Tipo = TipoEntidad.SONDEO OrElse drItem.Key.Tipo = TipoEntidad.BLOQUE)) Then
                         Continue For
                     End If
                     Select Case drItem.Key.Tipo
@@ -325,19 +325,19 @@ Partial Public Class Viewport3DView
                             AddCapas3D(drItem.Key.GroupIndex)
                         Case TipoEntidad.NOTA
                             AddNotes3D(drItem.Key.GroupIndex)
-                        Case TipoEntidad.MALLA
+                        Case TipoEntidad.Triangulo
                             AñadirTriangulos(drItem.Key.GroupIndex)
                         Case TipoEntidad.LINEA
                             AñadirLineas(drItem.Key.GroupIndex)
                         Case TipoEntidad.PUNTO
                             AñadirPuntos(drItem.Key.GroupIndex)
-                        Case TipoEntidad.POLIGONO
+                        Case TipoEntidad.Linea
                             AñadirSuperficies(drItem.Key.GroupIndex)
                         Case TipoEntidad.BLOQUE
                             AñadirBloques3D(drItem.Key.GroupIndex)
                         Case TipoEntidad.SONDEO
                             AñadirSondeos3D(drItem.Key.GroupIndex)
-                        Case TipoEntidad.RASTER
+                        Case TipoEntidad.Imagen
                             AñadirRasters3D(drItem.Key.GroupIndex)
                         Case Else
                     End Select
