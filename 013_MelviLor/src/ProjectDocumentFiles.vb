@@ -73,7 +73,7 @@ Public NotInheritable Class ProjectDocumentFiles
             write(temporary)
             ' Checked again after writing, so a cancelled export never replaces the existing file.
             cancellation.ThrowIfCancellationRequested()
-            MoveFile(temporary, destination, True)
+            FileMove(temporary, destination, True)
         Finally
             ' Removes a partial file after a failure or cancellation. After a successful move the
             ' temporary name no longer exists.

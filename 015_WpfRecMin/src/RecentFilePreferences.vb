@@ -15,7 +15,7 @@ Public NotInheritable Class RecentFilePreferences
         ' Format is compared case-sensitively against upper-case codes, so Remember upper-cases it
         ' first.
         Return entry IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(entry.FileName) AndAlso
-                IO.Path.IsPathFullyQualified(entry.FileName) AndAlso
+                IsPathFullyQualified(entry.FileName) AndAlso
                 {"LIN", "TOT", "SUP", "SU", "PTS", "T3", "RMRX", "DXF", "SHP", "RASTER"}.Contains(entry.Format)
     End Function
 
@@ -25,8 +25,8 @@ Public NotInheritable Class RecentFilePreferences
                 Dim values = JsonSerializer.Deserialize(Of Entry())(File.ReadAllText(_path))
                 ' Invalid entries are dropped. For duplicate paths, ignoring case, the earliest
                 ' entry is kept, and at most six are returned.
-                If values IsNot Nothing Then Return values.Where(AddressOf Valid) _
-                    .DistinctBy(Function(item) item.FileName, StringComparer.OrdinalIgnoreCase).Take(6).ToArray()
+                If values IsNot Nothing Then Return DistinctBy(values.Where(AddressOf Valid),
+                    Function(item) item.FileName, StringComparer.OrdinalIgnoreCase).Take(6).ToArray()
             End If
         Catch ex As Exception When PreferenceError(ex)
         End Try
@@ -56,7 +56,7 @@ Public NotInheritable Class RecentFilePreferences
             ' the outer handler.
             For attempt = 0 To 3
                 Try
-                    File.Move(temporary, _path, True)
+                    FileMove(temporary, _path, True)
                     Exit For
                 Catch ex As Exception When attempt < 3 AndAlso (TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException)
                     Thread.Sleep(25 * (attempt + 1))
