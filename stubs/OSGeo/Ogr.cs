@@ -3,7 +3,8 @@
 // real: the POINT, LINE, LWPOLYLINE, POLYLINE (3D polylines and polyface meshes) and 3DFACE entities of
 // the ENTITIES section, each a feature of the single layer "entities" with the fields Layer, Entity (the
 // DXF entity name) and Color (its colour number). Blocks, inserts, texts and binary DXF are not read.
-// The "Memory" driver keeps layers and features in memory.
+// The "Memory" driver keeps layers and features in memory. The "ESRI Shapefile" driver hands on to the
+// served NetTopologySuite.IO.Esri.Shapefile (see Shapefile.cs).
 using System.Globalization;
 using System.Text;
 using OSGeo.OSR;
@@ -21,28 +22,38 @@ namespace OSGeo.OGR
         wkbMultiPolygon = 6,
         wkbGeometryCollection = 7,
         wkbTriangle = 17,
+        wkbLinearRing = 101,
         // The 2.5D kinds carry the high bit.
         wkbPoint25D = unchecked((int)0x80000001),
         wkbLineString25D = unchecked((int)0x80000002),
         wkbPolygon25D = unchecked((int)0x80000003),
+        wkbMultiPoint25D = unchecked((int)0x80000004),
+        wkbMultiLineString25D = unchecked((int)0x80000005),
         wkbMultiPolygon25D = unchecked((int)0x80000006),
     }
 
-    public enum FieldType { OFTInteger, OFTReal, OFTString }
+    public enum FieldType { OFTInteger, OFTReal, OFTString, OFTInteger64 }
 
     public static class Ogr
     {
         public static void RegisterAll() { }
 
         public static Driver? GetDriverByName(string name) =>
-            name.Equals("DXF", StringComparison.OrdinalIgnoreCase) || name.Equals("Memory", StringComparison.OrdinalIgnoreCase) ? new Driver(name) : null;
+            new[] { "DXF", "Memory", Shapefile.DriverName }.FirstOrDefault(n => n.Equals(name, StringComparison.OrdinalIgnoreCase)) is string found
+                ? new Driver(found) : null;
 
-        /// <summary>Opens a DXF file; anything else, or a file that can't be read, gives Nothing.</summary>
+        /// <summary>Opens a DXF file or a shapefile; anything else, or a file that can't be read, gives Nothing.</summary>
         public static DataSource? Open(string path, int update)
         {
-            if (!File.Exists(path) || !Path.GetExtension(path).Equals(".dxf", StringComparison.OrdinalIgnoreCase)) return null;
-            try { return DxfReader.Read(path); }
-            catch (Exception e) when (e is InvalidDataException or FormatException or IOException) { return null; }
+            if (!File.Exists(path)) return null;
+            var extension = Path.GetExtension(path);
+            try
+            {
+                if (extension.Equals(".dxf", StringComparison.OrdinalIgnoreCase)) return DxfReader.Read(path);
+                if (extension.Equals(".shp", StringComparison.OrdinalIgnoreCase)) return Shapefile.Read(path);
+                return null;
+            }
+            catch (Exception e) when (e is InvalidDataException or FormatException or IOException or NetTopologySuite.IO.Esri.ShapefileException) { return null; }
         }
     }
 
@@ -52,7 +63,7 @@ namespace OSGeo.OGR
 
         internal Driver(string name) => this.name = name;
 
-        public DataSource CreateDataSource(string name, string[]? options) => new DataSource();
+        public DataSource CreateDataSource(string name, string[]? options) => new DataSource(this.name, name);
 
         public string GetName() => name;
 
@@ -62,6 +73,17 @@ namespace OSGeo.OGR
     public sealed class DataSource : IDisposable
     {
         internal readonly List<Layer> Layers = new List<Layer>();
+        readonly string driver;
+        // The file or folder a shapefile data source writes to.
+        readonly string? path;
+
+        internal DataSource(string driver = "Memory", string? path = null)
+        {
+            this.driver = driver;
+            this.path = path;
+        }
+
+        public Driver GetDriver() => new Driver(driver);
 
         public int GetLayerCount() => Layers.Count;
 
@@ -69,12 +91,17 @@ namespace OSGeo.OGR
 
         public Layer CreateLayer(string name, SpatialReference? reference, wkbGeometryType type, string[]? options)
         {
-            var layer = new Layer(name);
+            string? file = null;
+            if (driver == Shapefile.DriverName && path != null)
+                file = Path.GetExtension(path).Equals(".shp", StringComparison.OrdinalIgnoreCase) ? path : Path.Combine(path, name + ".shp");
+            var layer = new Layer(name, file, type, options);
             Layers.Add(layer);
             return layer;
         }
 
-        public void Dispose() { }
+        public int SyncToDisk() => Layers.Sum(l => l.SyncToDisk()) == 0 ? 0 : 1;
+
+        public void Dispose() => SyncToDisk();
     }
 
     public sealed class Layer : IDisposable
@@ -83,8 +110,19 @@ namespace OSGeo.OGR
         readonly FeatureDefn definition = new FeatureDefn();
         internal readonly List<Feature> Features = new List<Feature>();
         int next;
+        // A shapefile layer: the file it is written to, its geometry type and creation options.
+        internal readonly string? File;
+        internal readonly wkbGeometryType Type;
+        internal readonly string[] Options;
+        bool written;
 
-        internal Layer(string name) => this.name = name;
+        internal Layer(string name, string? file = null, wkbGeometryType type = wkbGeometryType.wkbUnknown, string[]? options = null)
+        {
+            this.name = name;
+            File = file;
+            Type = type;
+            Options = options ?? new string[0];
+        }
 
         public string GetName() => name;
 
@@ -98,7 +136,22 @@ namespace OSGeo.OGR
 
         public int CreateFeature(Feature feature)
         {
-            Features.Add(feature);
+            Features.Add(feature.Clone());
+            written = false;
+            return 0;
+        }
+
+        /// <summary>Writes a shapefile layer's features to its file; other layers have nothing to write.</summary>
+        public int SyncToDisk()
+        {
+            if (File == null || written) return 0;
+            try { Shapefile.Write(this); }
+            catch (Exception e) when (e is IOException or ArgumentException or InvalidOperationException or FormatException or NetTopologySuite.IO.Esri.ShapefileException)
+            {
+                OSGeo.GDAL.Gdal.Fail(e.Message);
+                return 1;
+            }
+            written = true;
             return 0;
         }
 
@@ -124,9 +177,15 @@ namespace OSGeo.OGR
 
     public sealed class FieldDefn(string name, FieldType type) : IDisposable
     {
+        int width;
+
         public string GetName() => name;
 
         public FieldType GetFieldType() => type;
+
+        public void SetWidth(int value) => width = value;
+
+        public int GetWidth() => width;
 
         public void Dispose() { }
     }
@@ -136,6 +195,8 @@ namespace OSGeo.OGR
         internal readonly List<FieldDefn> Fields = new List<FieldDefn>();
 
         public int GetFieldCount() => Fields.Count;
+
+        public FieldDefn GetFieldDefn(int index) => Fields[index];
 
         public int GetFieldIndex(string name) => Fields.FindIndex(f => f.GetName().Equals(name, StringComparison.OrdinalIgnoreCase));
 
@@ -162,11 +223,30 @@ namespace OSGeo.OGR
 
         public bool IsFieldSet(int index) => values.ContainsKey(index);
 
+        public bool IsFieldSetAndNotNull(int index) => values.TryGetValue(index, out var value) && value != null;
+
+        public string GetFieldAsString(string name) => GetFieldAsString(GetFieldIndex(name));
+
+        public double GetFieldAsDouble(string name) => GetFieldAsDouble(GetFieldIndex(name));
+
+        internal object? GetValue(int index) => values.TryGetValue(index, out var value) ? value : null;
+
+        internal void SetValue(int index, object? value) { if (value != null) values[index] = value; }
+
+        // The layer keeps its own copy, as OGR's CreateFeature does.
+        internal Feature Clone()
+        {
+            var copy = new Feature(definition) { geometry = geometry };
+            foreach (var item in values) copy.values[item.Key] = item.Value;
+            return copy;
+        }
+
         public string GetFieldAsString(int index) =>
             values.TryGetValue(index, out var value) ? Convert.ToString(value, CultureInfo.InvariantCulture) ?? "" : "";
 
         public double GetFieldAsDouble(int index) =>
-            values.TryGetValue(index, out var value) ? Convert.ToDouble(value, CultureInfo.InvariantCulture) : 0;
+            values.TryGetValue(index, out var value) && double.TryParse(Convert.ToString(value, CultureInfo.InvariantCulture),
+                NumberStyles.Float, CultureInfo.InvariantCulture, out var number) ? number : 0;
 
         public void SetField(string name, double value) => Set(name, value);
 
@@ -199,6 +279,19 @@ namespace OSGeo.OGR
         public Geometry(wkbGeometryType type) => this.type = type;
 
         public wkbGeometryType GetGeometryType() => type;
+
+        public bool IsEmpty() => !AllPoints().Any();
+
+        /// <summary>The OGC name of the kind, without a Z suffix, as OGR gives it.</summary>
+        public string GetGeometryName() => (int)type switch
+        {
+            101 => "LINEARRING",
+            var kind => (kind & 0xFF) switch
+            {
+                1 => "POINT", 2 => "LINESTRING", 3 => "POLYGON", 4 => "MULTIPOINT", 5 => "MULTILINESTRING",
+                6 => "MULTIPOLYGON", 7 => "GEOMETRYCOLLECTION", 17 => "TRIANGLE", _ => "UNKNOWN",
+            },
+        };
 
         public int GetGeometryCount() => parts.Count;
 
@@ -248,7 +341,7 @@ namespace OSGeo.OGR
             var lines = File.ReadAllLines(path, Encoding.UTF8);
             if (lines.Length > 0 && lines[0].StartsWith("AutoCAD Binary DXF", StringComparison.Ordinal))
                 throw new InvalidDataException("Binary DXF is not read here.");
-            var source = new DataSource();
+            var source = new DataSource("DXF");
             var layer = source.CreateLayer("entities", null, wkbGeometryType.wkbUnknown, null);
             foreach (var field in new[] { "Layer", "Entity", "Color" }) layer.CreateField(new FieldDefn(field, FieldType.OFTString), 1);
             foreach (var entity in Entities(lines))
