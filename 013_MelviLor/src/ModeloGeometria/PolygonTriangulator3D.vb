@@ -25,7 +25,7 @@ Public NotInheritable Class PolygonTriangulator3D
     ''' Returns indices into points, three per triangle, in the polygon's own winding order. Success
     ''' yields vertexCount - 2 triangles. On failure the list is empty and never Nothing.
     ''' </summary>
-    Public Shared Function TryTriangulate(ByVal points As IList(Of Point3D), ByRef triangleIndices As List(Of Int32)) As Boolean
+    Public Shared Function TryTriangulate(ByVal points As IList(Of Point3D), <Runtime.InteropServices.Out> ByRef triangleIndices As List(Of Int32)) As Boolean
         triangleIndices = New List(Of Int32)()
 
         If points Is Nothing OrElse points.Count < 3 Then
