@@ -163,3 +163,39 @@ class PriorityQueue<TElement, TPriority>
         return true;
     }
 }
+
+// 014 QuavaRex
+static class QuavaRexCompat
+{
+    extension(ReadOnlySpan<char> span)
+    {
+        public int IndexOfAnyInRange(char lowInclusive, char highInclusive)
+        {
+            for (int i = 0; i < span.Length; i++)
+                if (span[i] >= lowInclusive && span[i] <= highInclusive) return i;
+            return -1;
+        }
+    }
+    extension(string text)
+    {
+        /// <summary>The Unicode scalar values of the text; a lone surrogate reads as U+FFFD.</summary>
+        public IEnumerable<Rune> EnumerateRunes()
+        {
+            for (int i = 0; i < text.Length; i++)
+            {
+                if (char.IsHighSurrogate(text[i]) && i + 1 < text.Length && char.IsLowSurrogate(text[i + 1]))
+                    yield return new Rune(char.ConvertToUtf32(text[i], text[++i]));
+                else
+                    yield return new Rune(char.IsSurrogate(text[i]) ? 0xFFFD : text[i]);
+            }
+        }
+    }
+}
+
+/// <summary>014: a Unicode scalar value, as far as EnumerateRunes' callers use it.</summary>
+readonly struct Rune(int value)
+{
+    public int Value => value;
+    public int Utf8SequenceLength => value < 0x80 ? 1 : value < 0x800 ? 2 : value < 0x10000 ? 3 : 4;
+    public override string ToString() => char.ConvertFromUtf32(value);
+}

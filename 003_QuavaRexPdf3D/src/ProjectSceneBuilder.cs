@@ -4,6 +4,7 @@ using System.Drawing.Imaging;
 using MelviLor;
 using MelviLor.ModeloGeometria;
 using GarmeRen;
+using LineFillStyle = GarmeRen.LineFillStyle;
 namespace QuavaRex.Pdf3D;
 
 public static class ProjectSceneBuilder
@@ -36,7 +37,7 @@ public static class ProjectSceneBuilder
           var fillPart=Part($"LIN {gi+1} {g.Name} / fill",Primitive.Mesh,C(g.FillColorArgb,g.FillOpacityPercent/100d));
           fillPart.Positions.AddRange(faceRing);
           fillPart.Indices.AddRange(faceTriangles);
-          if(g.FillMode!=(int)LineFillStyle.AllBlack)
+          if(g.FillMode!=(int)LineFillStyle.Solid)
           {
             string texture;
             if(g.FillMode==(int)LineFillStyle.Raster&&!string.IsNullOrEmpty(g.BitmapName))
@@ -47,8 +48,8 @@ public static class ProjectSceneBuilder
               var patternStyle=(LineFillStyle)g.FillMode switch
               {
                 LineFillStyle.Vertical=>HatchStyle.Vertical,
-                LineFillStyle.BackwardDiagonal=>HatchStyle.BackwardDiagonal,
-                LineFillStyle.ForwardDiagonal=>HatchStyle.ForwardDiagonal,
+                LineFillStyle.DiagonalUp=>HatchStyle.BackwardDiagonal,
+                LineFillStyle.DiagonalDown=>HatchStyle.ForwardDiagonal,
                 LineFillStyle.Cross=>HatchStyle.Cross,
                 LineFillStyle.DiagonalCross=>HatchStyle.DiagonalCross,
                 _=>HatchStyle.Horizontal,
@@ -98,7 +99,7 @@ public static class ProjectSceneBuilder
         Line($"SUP {gi+1} {g.Name}",segment.StartPoint,segment.EndPoint,C(g.ColorArgb));
       }
     }
-    for(var gi=0;gi<project.Puntos.Groups.Count;gi++) { var g=project.Puntos.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Puntos,gi,g.Name);
+    for(var gi=0;gi<project.Puntos.Groups.Count;gi++) { var g=project.Puntos.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Punto,gi,g.Name);
       foreach(var p in project.Puntos.GetPointsOfGroup(gi)) { cancellation.ThrowIfCancellationRequested(); var part=Part($"PTS {gi+1} {g.Name}",Primitive.Points,C(UnitActivityAppearance.Apply(g.UseGroupColor?g.ColorArgb:p.ColorArgb,p.Active)));part.Indices.Add(part.Positions.Count);part.Positions.Add(p.Position);} }
     for(var gi=0;gi<project.Triangulos.Groups.Count;gi++) { var g=project.Triangulos.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Triangulo,gi,g.Name);
       var map=new Dictionary<ScenePart,Dictionary<int,int>>();
@@ -195,7 +196,7 @@ public static class ProjectSceneBuilder
         // A borehole without at least two trace points is shown as a single collar point.
         if(s.Puntos3D.Count<2) { var p=Part(name,Primitive.Points,C(g.ColorArgbInicio));p.Indices.Add(p.Positions.Count);p.Positions.Add(new Point3D(s.X0,s.Y0,s.Z0)); }
       } }
-    for(var gi=0;gi<project.Rasters.Groups.Count;gi++) { var g=project.Rasters.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Raster,gi,g.Name);
+    for(var gi=0;gi<project.Rasters.Groups.Count;gi++) { var g=project.Rasters.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Imagen,gi,g.Name);
       foreach(var r in project.Rasters.GetRastersOfGroup(gi).Where(r=>r.Visible)) { cancellation.ThrowIfCancellationRequested();
         var part=new ScenePart{Entity=entity,Name=$"IMG {gi+1} {g.Name}",Primitive=Primitive.Mesh,Color=C(Color.White.ToArgb(),g.Opacity*r.Opacity)};
         part.Texture=CachedTexture(r.FilePath);part.Positions.AddRange(r.GetWorldCorners());
@@ -331,7 +332,7 @@ public static class ProjectSceneBuilder
       using var measure=new Bitmap(1,1);using var g=Graphics.FromImage(measure);using var format=new StringFormat(StringFormat.GenericTypographic);format.FormatFlags|=StringFormatFlags.NoWrap|StringFormatFlags.MeasureTrailingSpaces;
       var estimate=g.MeasureString(text,font,int.MaxValue,format);var outline=halo?10:4;
       using var bitmap=note.HasValue
-        ?MelviLor.NoteDrawing.CreateBitmap(note.Value,color,transparentBackground:true)
+        ?MelviLor.NoteDrawing.CreateBitmap(note.Value,color)
         :new Bitmap(Math.Clamp((int)Math.Ceiling(estimate.Width)+outline+4,8,4096),
           Math.Clamp((int)Math.Ceiling(estimate.Height)+8,8,4096));
       if(!note.HasValue){using var raster=Graphics.FromImage(bitmap);raster.Clear(Color.Transparent);using var brush=new SolidBrush(color);if(halo){raster.SmoothingMode=SmoothingMode.AntiAlias;using var path=new GraphicsPath();path.AddString(text,font.FontFamily,(int)font.Style,font.Size,new PointF(outline,4),format);using var outline2=new Pen(Color.FromArgb(230,Color.White),2.5f){LineJoin=LineJoin.Round};raster.DrawPath(outline2,path);raster.FillPath(brush,path);}else raster.DrawString(text,font,brush,new PointF(outline,4),format);}

@@ -15,9 +15,8 @@ public sealed record KmlExportReport(long Features, long Invalid, int SkippedGro
 public static class KmlExporter
 {
     public static bool Supports(TipoEntidad type) =>
-        type is TipoEntidad.Linea or TipoEntidad.Triangulo or TipoEntidad.CaraPoly3D or
-            TipoEntidad.Poligono or TipoEntidad.PoliLinea or TipoEntidad.Textos or
-            TipoEntidad.PuntoVacioCategoria or TipoEntidad.Imagen;
+        type is TipoEntidad.Linea or TipoEntidad.Triangulo or TipoEntidad.Nota or
+            TipoEntidad.Punto or TipoEntidad.Imagen;
 
     static SpatialReference Reference(int epsg)
     {

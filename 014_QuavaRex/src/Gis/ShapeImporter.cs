@@ -199,7 +199,7 @@ public static class ShapeImporter
                             // corners are merged depends on AddVertex.
                             project.Triangulos.AddTriangleToGroup(i, project.Triangulos.AddVertex(A), project.Triangulos.AddVertex(B), project.Triangulos.AddVertex(C), bucket.Color);
                         }
-                        project.EnsureDrawItem(TipoEntidad.Triangulo3D, i);
+                        project.EnsureDrawItem(TipoEntidad.Triangulo, i);
                         break;
                     }
                 }
