@@ -35,7 +35,7 @@ Friend Module RecMinCompat
         Return If(value < min, min, If(value > max, max, value))
     End Function
 
-    Friend Sub Fill(Of T)(array As T(), value As T)
+    Friend Sub FillArray(Of T)(array As T(), value As T)
         For i = 0 To array.Length - 1
             array(i) = value
         Next

@@ -281,7 +281,7 @@ Public NotInheritable Class EntityFileExporter
                     Dim values(columnFields.Count - 1) As String
                     ' Columns a group lacks, and values missing on a point, stay "NaN" in DAT and
                     ' empty in CSV.
-                    Fill(values, If(dat, "NaN", ""))
+                    FillArray(values, If(dat, "NaN", ""))
                     For Each mapping In fieldMaps(_ref.GroupIndex)
                         Dim value = PointDisplay.Value(point, mapping.FieldIndex)
                         If value.HasValue Then

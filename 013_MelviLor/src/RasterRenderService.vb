@@ -184,7 +184,7 @@ Public NotInheritable Class RasterRenderService
         Dim blue(pixelCount - 1) As Byte
         Dim alpha(pixelCount - 1) As Byte
         ' Pixels start opaque; only an alpha band, palette or mask can lower them.
-        Fill(alpha, CByte(255))
+        FillArray(alpha, CByte(255))
 
         ' Three or more bands are taken as RGB in bands 1-3. Otherwise band 1 is gray and
         ' copied to all channels; a palette band is recoloured later in ReadTransparency.
@@ -351,7 +351,7 @@ Public NotInheritable Class RasterRenderService
                 If (maskFlags And 1) <> 0 Then
                     ' Filling 255 means the Max merge below can never make these pixels
                     ' transparent.
-                    Fill(combinedMask, CByte(255))
+                    FillArray(combinedMask, CByte(255))
                     Continue For
                 End If
 
