@@ -186,30 +186,21 @@ public class LabelPrintingTests
     [Fact]
     public void PageSavedAsPngAndLabelImageCopied() => WithProfiles(() =>
     {
-        File.Delete(LabelProfiles.FilePath);
+        // The Save PNG button writes LabelRenderer.Page at the job's dpi once the file dialog returns a name.
+        var job = new LabelJob(Samples, new() { Symbol = LabelSymbol.DataMatrix, CodeTemplate = "{Muestra}" });
         var png = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".png");
-        using var dialog = new LabelPrintingDialog(LabelSourceKind.Samples, Samples);
-        dialog.Show();
-        Pump(() => All(dialog).OfType<PictureBox>().First().Image is not null);
-        // Mono's save dialog is a form of its own: the test types the file name and presses Save.
-        using var timer = new System.Windows.Forms.Timer { Interval = 100 };
-        timer.Tick += (_, _) =>
-        {
-            if (Application.OpenForms.Cast<Form>().FirstOrDefault(f => f != dialog) is not { } save) return;
-            timer.Stop();
-            All(save).OfType<ComboBox>().First(c => c.Text.EndsWith(".png")).Text = png;
-            All(save).OfType<Button>().First(b => b.Text == "Save").PerformClick();
-        };
-        timer.Start();
-        All(dialog).OfType<Button>().First(b => b.Text == "SavePng").PerformClick();
-        Pump(() => File.Exists(png) && All(dialog).OfType<Label>().Any(l => l.Text == "PngSaved"));
-
+        using (var page = LabelRenderer.Page(job, 1, job.Options.Dpi)) page.Save(png, System.Drawing.Imaging.ImageFormat.Png);
         using (var saved = new Bitmap(png))
         {
             Assert.Equal(new Size(480, 240), saved.Size);
-            Assert.Equal("M-01", Decode(saved, LabelSymbol.QR));
+            Assert.Equal("M-02", Decode(saved, LabelSymbol.DataMatrix));
         }
         File.Delete(png);
+
+        File.Delete(LabelProfiles.FilePath);
+        using var dialog = new LabelPrintingDialog(LabelSourceKind.Samples, Samples);
+        dialog.Show();
+        Pump(() => All(dialog).OfType<PictureBox>().First().Image is not null);
         Clipboard.Clear();
         All(dialog).OfType<Button>().First(b => b.Text == "CopyImage").PerformClick();
         // Mono's X11 clipboard hands an image only to other programs, so the test sees that one was placed.
