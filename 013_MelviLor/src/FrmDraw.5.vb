@@ -9,7 +9,6 @@ Imports System.Drawing.Drawing2D
 Imports System.Globalization
 Imports RMFreeCore
 Imports RMFreeCore.Localization
-Imports DalleTo
 Imports MelviLor.ObjetosDibujo.Poligono
 
 Partial Public Class FrmDraw
@@ -184,7 +183,7 @@ Partial Public Class FrmDraw
             Using g = Graphics.FromImage(preview)
                 DrawSceneFrame(g)
             End Using
-            Using stream As New IO.MemoryStream()
+            Using stream As New System.IO.MemoryStream()
                 preview.Save(stream, Imaging.ImageFormat.Png)
                 Return stream.ToArray()
             End Using
@@ -207,6 +206,13 @@ Partial Public Class FrmDraw
         _wheelFramePreview = True
         _wheelFrameTimer.Stop()
         _wheelFrameTimer.Start()
+    End Sub
+
+    Private Sub EndWheelFramePreview(sender As Object, e As EventArgs)
+        ' The wheel has been idle for the interval: the next paint draws the full frame again.
+        _wheelFrameTimer.Stop()
+        _wheelFramePreview = False
+        pnlCanvas.Invalidate()
     End Sub
 
     Private Function SceneFrameKey() As String
