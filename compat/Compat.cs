@@ -14,6 +14,18 @@ static class RecMinCompat
             for (int i = 0; i < array.Length; i++) array[i] = value;
         }
     }
+#if WINFORMS
+    // 002 QuavaRex.Labels (projects that define WINFORMS): the cue text is kept with the box; net48 draws none.
+    static readonly Runtime.CompilerServices.ConditionalWeakTable<Windows.Forms.TextBox, string> placeholders = new();
+    extension(Windows.Forms.TextBox box)
+    {
+        public string PlaceholderText
+        {
+            get => placeholders.TryGetValue(box, out var text) ? text : "";
+            set { placeholders.Remove(box); placeholders.Add(box, value); }
+        }
+    }
+#endif
 }
 
 // 004 GarmeRen (double.IsFinite also 001 DalleTo)
@@ -150,4 +162,40 @@ class PriorityQueue<TElement, TPriority>
         }
         return true;
     }
+}
+
+// 014 QuavaRex
+static class QuavaRexCompat
+{
+    extension(ReadOnlySpan<char> span)
+    {
+        public int IndexOfAnyInRange(char lowInclusive, char highInclusive)
+        {
+            for (int i = 0; i < span.Length; i++)
+                if (span[i] >= lowInclusive && span[i] <= highInclusive) return i;
+            return -1;
+        }
+    }
+    extension(string text)
+    {
+        /// <summary>The Unicode scalar values of the text; a lone surrogate reads as U+FFFD.</summary>
+        public IEnumerable<Rune> EnumerateRunes()
+        {
+            for (int i = 0; i < text.Length; i++)
+            {
+                if (char.IsHighSurrogate(text[i]) && i + 1 < text.Length && char.IsLowSurrogate(text[i + 1]))
+                    yield return new Rune(char.ConvertToUtf32(text[i], text[++i]));
+                else
+                    yield return new Rune(char.IsSurrogate(text[i]) ? 0xFFFD : text[i]);
+            }
+        }
+    }
+}
+
+/// <summary>014: a Unicode scalar value, as far as EnumerateRunes' callers use it.</summary>
+readonly struct Rune(int value)
+{
+    public int Value => value;
+    public int Utf8SequenceLength => value < 0x80 ? 1 : value < 0x800 ? 2 : value < 0x10000 ? 3 : 4;
+    public override string ToString() => char.ConvertFromUtf32(value);
 }

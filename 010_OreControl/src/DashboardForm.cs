@@ -118,7 +118,7 @@ namespace OreControl
         {
             // Only trips with a zone whose material counts as mineral are kept. The report type
             // then narrows them by unload point name.
-            bool m = t.zone_id.HasValue && MinetrackProduction.Material(t.material, t.unload_point_name) == MinetrackMaterialState.Mineral;
+            bool m = t.zone_id.HasValue && MinetrackProduction.Material(t.material, t.unload_point_name) == MinetrackMaterialState.Ore;
             if (!m)
                 return false;
 
@@ -968,7 +968,8 @@ namespace OreControl
                     list.Add(row.Col3);
 
 
-                list.AddRange(row.Laws);
+                // Only the grade fields that got a column above give a cell.
+                list.AddRange(row.Laws.Where((_, i) => AppData.ZoneFieldByName.ContainsKey(_currentGradeFields[i])));
 
                 int idx  = dataGridView1.Rows.Add(list.ToArray());
                 var dgvRow = dataGridView1.Rows[idx];

@@ -66,7 +66,7 @@ Public NotInheritable Class ClosedTriangleVolumeOperations
             definition.Active = True
             definition.ColorArgb = Color.Crimson.ToArgb()
             definition.Suavizado = False
-            definition.SmoothingMode = TriangleSmoothingMode.FlatNormals
+            definition.SmoothingMode = TriangleSmoothingMode.None
 
             ' Vertices are shared by exact coordinate equality. For example, two faces with a
             ' common edge add 4 vertices, not 6.
@@ -103,7 +103,7 @@ Public NotInheritable Class ClosedTriangleVolumeOperations
     End Function
 
     Private Shared Function Finite(p As Point3D) As Boolean
-        Return Double.IsFinite(p.X) AndAlso Double.IsFinite(p.Y) AndAlso Double.IsFinite(p.Z)
+        Return IsFinite(p.X) AndAlso IsFinite(p.Y) AndAlso IsFinite(p.Z)
     End Function
 
 End Class

@@ -9,7 +9,6 @@ Imports System.Drawing.Drawing2D
 Imports System.Globalization
 Imports RMFreeCore
 Imports RMFreeCore.Localization
-Imports DalleTo
 Imports MelviLor.ObjetosDibujo.Poligono
 
 Partial Public Class FrmDraw
@@ -71,8 +70,8 @@ Partial Public Class FrmDraw
                                 ' Math.Max(1, ...) keeps the upper bound at or above the lower one
                                 ' when the label is wider or taller than the panel, because
                                 ' Math.Clamp throws when min exceeds max.
-                                Dim labelBounds = New RectangleF(CSng(Math.Clamp(centerX - labelSize.Width / 2, 1, Math.Max(1, pnlCanvas.ClientSize.Width - labelSize.Width - 2))),
-                                                                 CSng(Math.Clamp(centerY - labelSize.Height / 2, 1, Math.Max(1, pnlCanvas.ClientSize.Height - labelSize.Height - 2))),
+                                Dim labelBounds = New RectangleF(CSng(Clamp(centerX - labelSize.Width / 2, 1, Math.Max(1, pnlCanvas.ClientSize.Width - labelSize.Width - 2))),
+                                                                 CSng(Clamp(centerY - labelSize.Height / 2, 1, Math.Max(1, pnlCanvas.ClientSize.Height - labelSize.Height - 2))),
                                                                  labelSize.Width + 2, labelSize.Height)
                                 ' The first label placed wins, and any later label that overlaps
                                 ' it is dropped.
@@ -184,7 +183,7 @@ Partial Public Class FrmDraw
             Using g = Graphics.FromImage(preview)
                 DrawSceneFrame(g)
             End Using
-            Using stream As New IO.MemoryStream()
+            Using stream As New System.IO.MemoryStream()
                 preview.Save(stream, Imaging.ImageFormat.Png)
                 Return stream.ToArray()
             End Using
@@ -207,6 +206,13 @@ Partial Public Class FrmDraw
         _wheelFramePreview = True
         _wheelFrameTimer.Stop()
         _wheelFrameTimer.Start()
+    End Sub
+
+    Private Sub EndWheelFramePreview(sender As Object, e As EventArgs)
+        ' The wheel has been idle for the interval: the next paint draws the full frame again.
+        _wheelFrameTimer.Stop()
+        _wheelFramePreview = False
+        pnlCanvas.Invalidate()
     End Sub
 
     Private Function SceneFrameKey() As String

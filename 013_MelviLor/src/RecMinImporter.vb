@@ -1,7 +1,3 @@
-Imports ACadSharp
-Imports ACadSharp.Entities
-Imports ACadSharp.IO
-Imports ACadSharp.Tables
 Imports MelviLor.basGlobal
 Imports QuavaRex.Display
 Imports QuavaRex.Labels
@@ -12,7 +8,6 @@ Imports RMFreeCore.Models
 Imports RMFreeCore.Render
 Imports GarmeRen
 Imports GarmeRen.Structures
-Imports DalleTo
 Imports System.Drawing
 Imports System.Globalization
 Imports System.IO
@@ -237,6 +232,26 @@ Partial Public Class RecMinImporter
         End If
     End Sub
 
+    ''' <summary>
+    ''' Puts the bytes on the open clipboard under the format. The moveable block passes to the
+    ''' system when SetClipboardData succeeds and is freed here when it fails.
+    ''' </summary>
+    Private Shared Sub SetClipboardBytes(format As Integer, bytes As Byte())
+        Dim handle = ClipboardWin32.GlobalAlloc(ClipboardWin32.GMEM_MOVEABLE, bytes.Length)
+        If handle = IntPtr.Zero Then Return
+        Dim target = ClipboardWin32.GlobalLock(handle)
+        If target = IntPtr.Zero Then
+            ClipboardWin32.GlobalFree(handle)
+            Return
+        End If
+        Try
+            System.Runtime.InteropServices.Marshal.Copy(bytes, 0, target, bytes.Length)
+        Finally
+            ClipboardWin32.GlobalUnlock(handle)
+        End Try
+        If ClipboardWin32.SetClipboardData(format, handle) = IntPtr.Zero Then ClipboardWin32.GlobalFree(handle)
+    End Sub
+
     Public Shared Function ObtenerRMRXDesdePortapapeles() As String
         ' The format name must match the writer's, since the same name yields the same format id.
         Dim format As Integer = ClipboardNative.RegisterClipboardFormat("RecMin clipboard data")
@@ -280,7 +295,7 @@ Partial Public Class RecMinImporter
     Private Shared Function ReadLineSurfaceZIncrement(node As XElement) As Double
         Dim value As Double
         ' Parsing uses the invariant culture, and NaN or infinity falls back to zero.
-        If Double.TryParse(node.Element(EntityState + "zIncrement")?.Value, NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso Double.IsFinite(value) Then
+        If Double.TryParse(node.Element(EntityState + "zIncrement")?.Value, NumberStyles.Float, CultureInfo.InvariantCulture, value) AndAlso IsFinite(value) Then
             Return value
         Else
             Return 0.0

@@ -63,7 +63,7 @@ Partial Public Class RecMinImporter
                     image.GT3 += dy
                     project.Rasters.AddImageToGroup(idx, image)
                 Next
-                project.EnsureDrawItem(TipoEntidad.Raster, idx)
+                project.EnsureDrawItem(TipoEntidad.Imagen, idx)
         End Select
     End Sub
 
@@ -225,7 +225,7 @@ Partial Public Class RecMinImporter
             sourceLayers = New List(Of TriangleTextureLayer)()
             If Not String.IsNullOrWhiteSpace(group.TextureRasterPath) Then
                 ' Opacity is clamped, so a stored 1.4 is saved as 1.0.
-                sourceLayers.Add(New TriangleTextureLayer() With {.RasterPath = group.TextureRasterPath, .Visible = True, .Opacity = Math.Clamp(group.TextureOpacity, 0.0R, 1.0R), .Order = 0})
+                sourceLayers.Add(New TriangleTextureLayer() With {.RasterPath = group.TextureRasterPath, .Visible = True, .Opacity = Clamp(group.TextureOpacity, 0.0R, 1.0R), .Order = 0})
             End If
         End If
         If sourceLayers.Count = 0 Then Return

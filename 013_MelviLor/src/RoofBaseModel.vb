@@ -146,7 +146,7 @@ Public NotInheritable Class RoofBaseModelOperations
                     ' An envelope with no triangles throws here, and the Catch removes everything
                     ' added so far.
                     grp.Visible = mode <> 2 OrElse ReferenceEquals(item.Result, result.Solid) : grp.Active = True : grp.ColorArgb = item.Result.Triangles(0).ColorArgb
-                    grp.Suavizado = True : grp.SmoothingMode = TriangleSmoothingMode.Phong : grp.EdgeWidth = 0.0!
+                    grp.Suavizado = True : grp.SmoothingMode = TriangleSmoothingMode.Vertex : grp.EdgeWidth = 0.0!
                     For Each vertex In item.Result.Vertices
                         m.AddVertex(vertex, 0, 0.0!)
                     Next
@@ -154,7 +154,7 @@ Public NotInheritable Class RoofBaseModelOperations
                         m.AddTriangleToGroup(groupIndex, vertexStart + tri.A, vertexStart + tri.B, vertexStart + tri.C, tri.ColorArgb, -1, Nothing, 0)
                     Next
                     project.UpdateTriangleSunShading(groupIndex)
-                    project.EnsureDrawItem(TipoEntidad.Triangle, groupIndex)
+                    project.EnsureDrawItem(TipoEntidad.Triangulo, groupIndex)
                     groups.Add(grp)
                     indexes.Add(groupIndex)
                 Next
@@ -169,7 +169,7 @@ Public NotInheritable Class RoofBaseModelOperations
                 Throw
             End Try
             ' Selection and notification happen only after the command is registered.
-            project.SetSelection(indexes.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Triangle, .GroupIndex = i}))
+            project.SetSelection(indexes.Select(Function(i) New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = i}))
             project.RecalcularLimites3D()
             project.NotifyProyectoModificado()
             Return indexes.ToArray()

@@ -116,7 +116,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
         ' Entry 0 means collar elevations come from the fields. Entries from 1 onward follow
         ' _targets in order.
         _surface.Items.Add(T("EnteredElevations")) : _surface.SelectedIndex = 0
-        For Each tipo In {TipoEntidad.Superficie, TipoEntidad.Triangulacion}
+        For Each tipo In {TipoEntidad.Superficie, TipoEntidad.Triangulo}
             For index = 0 To project.GetGroups(tipo).Count - 1
                 Dim group = project.GetGroup(tipo, index), count = If(tipo = TipoEntidad.Superficie, project.Superficies.Groups(index).Count, project.Triangulos.Groups(index).Count)
                 ' Deleted groups and empty groups are not offered as collar surfaces.
@@ -213,7 +213,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
         ' AndAlso binds tighter than OrElse, so this fails when both the current-culture and
         ' invariant parses fail, or when the parsed value is NaN or infinite. The message is a
         ' localization key that ErrorText turns into readable text.
-        If Not Double.TryParse(_fields(key).Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) AndAlso Not Double.TryParse(_fields(key).Text, NumberStyles.Float, CultureInfo.InvariantCulture, value) OrElse Not Double.IsFinite(value) Then Throw New ArgumentException("InvalidNumbers")
+        If Not Double.TryParse(_fields(key).Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) AndAlso Not Double.TryParse(_fields(key).Text, NumberStyles.Float, CultureInfo.InvariantCulture, value) OrElse Not IsFinite(value) Then Throw New ArgumentException("InvalidNumbers")
         Return value
     End Function
     Private Function Whole(key As String) As Integer

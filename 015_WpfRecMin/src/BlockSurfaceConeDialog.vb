@@ -151,7 +151,7 @@ End Function
             Select(Function(r) New Choice With {
                   .Reference = r,
                   .Name = _project.GetGroup(r.Tipo, r.GroupIndex).Name & " — " &
-                  T(If(r.Tipo = TipoEntidad.Surface, "Surface", "Triangles"))}).ToList()
+                  T(If(r.Tipo = TipoEntidad.Superficie, "Surface", "Triangles"))}).ToList()
         _terrain.ItemsSource = references
         ' The terrain choice is kept by reference if it is still present. Otherwise the first
         ' selected entity is used, and failing that the first entry.
@@ -211,7 +211,7 @@ End Function
         ' The angle is parsed in the current culture, which matches how it was written into the
         ' box. Only angles strictly between 0 and 90 degrees are accepted.
         If Not Double.TryParse(_angle.Text, NumberStyles.Float, CultureInfo.CurrentCulture, angle) OrElse
-            Not Double.IsFinite(angle) OrElse angle <= 0 OrElse angle >= 90 Then
+            Not IsFinite(angle) OrElse angle <= 0 OrElse angle >= 90 Then
             Localize(_status, TextBlock.TextProperty, "BlockSurfaceCone", "InvalidAngle")
             Return
         End If

@@ -13,7 +13,7 @@ Public NotInheritable Class BlockSurfaceConePreferences
     ''' </summary>
     Private Shared Function ValidAngle(value As Double) As Boolean
         ' Both bounds are exclusive, and NaN or infinity is rejected.
-        Return Double.IsFinite(value) AndAlso value > 0.0 AndAlso value < 90.0
+        Return IsFinite(value) AndAlso value > 0.0 AndAlso value < 90.0
     End Function
 
     ''' <summary>
@@ -39,7 +39,7 @@ Public NotInheritable Class BlockSurfaceConePreferences
             ' caller.
             For attempt As Integer = 0 To 3
                 Try
-                    File.Move(temp, _path, True)
+                    FileMove(temp, _path, True)
                     Exit For
                 Catch ex As Exception When (TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException) AndAlso attempt < 3
                     System.Threading.Thread.Sleep(25)

@@ -116,7 +116,7 @@ Public NotInheritable Class LithologyModelPreferences
             Dim [end] = link.End
             Dim values = New Double() {start.X, start.Y, start.Z, [end].X, [end].Y, [end].Z}
             ' Rejects NaN or infinite endpoints; one such coordinate drops the whole link.
-            Return values.All(Function(value) Double.IsFinite(value))
+            Return values.All(Function(value) IsFinite(value))
         Catch e As ArgumentException
             Return False
         End Try
@@ -143,7 +143,7 @@ Public NotInheritable Class LithologyModelPreferences
         For attempt = 0 To 3
             Try
                 ' Overwrite is true, so an existing target is replaced in one step.
-                File.Move(temporary, destination, True)
+                FileMove(temporary, destination, True)
                 Exit For
             Catch e As IOException When attempt < 3
                 ' Waits 25, 50 and 75 ms after the first three failures. On the fourth attempt

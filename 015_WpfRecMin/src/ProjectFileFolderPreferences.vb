@@ -48,7 +48,7 @@ Public NotInheritable Class ProjectFileFolderPreferences
             ' slashes in database names cannot merge two deposits. A nonzero Codigo alone
             ' identifies the deposit. Otherwise the connection fields do, with FileAccess
             ' upper-cased so case-only path differences share a key.
-            depositKey = Convert.ToHexString(SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(
+            depositKey = ToHexString(Sha256HashData(System.Text.Encoding.UTF8.GetBytes(
                 JsonSerializer.Serialize(parts))))
         End If
         Return $"{depositKey}/{Category(format)}"
@@ -110,7 +110,7 @@ Public NotInheritable Class ProjectFileFolderPreferences
             ' target, so a failed write never leaves a half-written preferences file.
             tempFile = _path & "." & Guid.NewGuid().ToString("N") & ".tmp"
             File.WriteAllText(tempFile, JsonSerializer.Serialize(preferences))
-            File.Move(tempFile, _path, True)
+            FileMove(tempFile, _path, True)
         Catch ex As Exception When PreferenceError(ex)
         Finally
             ' This removes the temp file whenever the move did not happen.

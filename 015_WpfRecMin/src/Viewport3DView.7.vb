@@ -24,7 +24,6 @@ Partial Public Class Viewport3DView
     Private _elementHover3D As Integer = -1
     Private ReadOnly _groupMovePreview3D As New Dictionary(Of Element3D, (Media3D.Transform3D, Media3D.TranslateTransform3D))
     Private ReadOnly _liveMachineVisuals As New Dictionary(Of Integer, LiveMachineVisual)
-    Private ReadOnly _measurement As New PointMeasurementTool
 
     Public Property IsActiveViewport As Boolean = True
     Private _materials As New List(Of PhongMaterial)
@@ -46,13 +45,9 @@ Partial Public Class Viewport3DView
     Private _localizationSubscribed As Boolean = False
 
     Private snapPx As Double = 8
-    Public LineThickness3DFactor As Double = 0.5
 
     Private _isAdjustingCamera As Boolean = False
 
-    Public SuavizadoActivo As Boolean = True
-    Public FillEnabled As Boolean = True
-    Public EdgeSameAsFill As Boolean = True
 
     Private _disposed As Boolean = False
 
@@ -124,7 +119,7 @@ Partial Public Class Viewport3DView
         viewport.Items.Add(edgeModel)
         ' The "edge" model is registered under the same group index as the group's other models,
         ' so it can be looked up with them by key.
-        RegisterModel(New EntityKey(TipoEntidad.TriangleGroup, groupIndex, "edge"), edgeModel)
+        RegisterModel(New EntityKey(TipoEntidad.Triangulo, groupIndex, "edge"), edgeModel)
     End Sub
 
     Public Sub New()
@@ -387,7 +382,7 @@ Partial Public Class Viewport3DView
         ' Triangle groups are added in draw order and only if visible, active and not deleted.
         For Each item As DrawItem In _proyecto.GetDrawItemsOrdered()
             If item.Visible AndAlso Not item.Deleted AndAlso item.Active Then
-                If item.Key.Tipo = TipoEntidad.TriangleGroup Then
+                If item.Key.Tipo = TipoEntidad.Triangulo Then
                     AñadirTriangulos(item.Key.GroupIndex)
                 End If
             End If
