@@ -204,7 +204,7 @@ public static class ImplicitLocalEllipsoids
     {
         Lines.ClosedMeshVolume volume = Lines.ClosedMeshVolume.FromEvenClosedFaces(
             mesh.Triangles.Select(t => new Lines.ProjectionFace(mesh.Vertices[t.A], mesh.Vertices[t.B], mesh.Vertices[t.C])).ToArray(), token);
-        // Only fully confident, non-vertical controls are checked.
+        // Only fully confident, non-contact controls are checked.
         foreach (ImplicitControl control in controls.Where(c => c.Confidence >= 1 && c.Kind != ImplicitControlKind.Contact))
         {
             token.ThrowIfCancellationRequested();

@@ -137,7 +137,7 @@ internal sealed class LocalEllipsoidField
         foreach (var control in controls)
         {
             token.ThrowIfCancellationRequested();
-            // Full-confidence, non-external controls must evaluate with the same sign as their
+            // Full-confidence, non-contact controls must evaluate with the same sign as their
             // Kind. Zero counts as a conflict, so this runs only after every part is fitted.
             if (control.Confidence >= 1.0 && control.Kind != ImplicitControlKind.Contact &&
                 Evaluate(control.Position) * (int)control.Kind <= 0.0)
