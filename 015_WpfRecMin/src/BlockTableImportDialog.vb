@@ -538,7 +538,7 @@ Partial Public Class BlockTableImportDialog
     End Function
 
     Private Shared Function ReadFile(path As String, sheet As String, separator As Char?, header As Boolean, token As CancellationToken) As BlockImportTable
-        If IO.Path.GetExtension(path).Equals(".xls", StringComparison.OrdinalIgnoreCase) Then
+        If System.IO.Path.GetExtension(path).Equals(".xls", StringComparison.OrdinalIgnoreCase) Then
             Dim names = BlockSpreadsheetReader.Sheets(path)
             ' An empty sheet name means the first sheet. A workbook with no sheets throws
             ' "MissingSheet".

@@ -160,7 +160,7 @@ Partial Public Class MainWindow
             ' A layout file gets its own project unless a pending viewport import already names
             ' the target view.
             Dim forceNewForFile = pending Is Nothing AndAlso formatType = "RMRX" AndAlso (newProj OrElse Not HayProyectoActivo())
-            Dim v = If(pending IsNot Nothing, pending.View, ObtenerProyectoDestino(forceNewProjectPerFile OrElse forceNewForFile, IO.Path.GetFileName(File)))
+            Dim v = If(pending IsNot Nothing, pending.View, ObtenerProyectoDestino(forceNewProjectPerFile OrElse forceNewForFile, System.IO.Path.GetFileName(File)))
             ' Skipped files leave the new-project request in place, so the next file still gets
             ' it.
             If v Is Nothing Then Continue For
@@ -201,7 +201,7 @@ Partial Public Class MainWindow
         For Each File In ufd.FileNames
             Dim ext = Path.GetExtension(File).ToUpperInvariant
             Dim fmt = If(ext = ".LIN", "LIN", If(ext = ".TOT", "TOT", If(ext = ".SU", "SUP", If(ext = ".PTS", "PTS", If(ext = ".T3", "T3", If(ext = ".RMRX", "RMRX", tipo.ToUpperInvariant))))))
-            Dim v = ObtenerProyectoDestino(forceNewProjectPerFile, IO.Path.GetFileName(File))
+            Dim v = ObtenerProyectoDestino(forceNewProjectPerFile, System.IO.Path.GetFileName(File))
             If v Is Nothing Then Continue For
             ' Always imports with no pending viewport and no seed project.
             Await ImportarEnProyectoAsync(v, File, fmt, Nothing, Nothing, False, False)
@@ -223,7 +223,7 @@ Partial Public Class MainWindow
             If Not recognized.Contains(ext) Then Continue For
             Dim esRmrx = (ext = ".RMRX")
             ' Whether a project is active is checked again for each file.
-            Dim v = ObtenerProyectoDestino(esRmrx OrElse Not HayProyectoActivo(), IO.Path.GetFileName(File))
+            Dim v = ObtenerProyectoDestino(esRmrx OrElse Not HayProyectoActivo(), System.IO.Path.GetFileName(File))
             Await ImportarEnProyectoAsync(v, File, If(esRmrx, "RMRX", ""), Nothing, Nothing, esRmrx, False)
         Next
         ' Set only after every dropped file has been imported.

@@ -144,7 +144,7 @@ Public Class RoofBaseModelDialog
         ' read back from the button so the two agree.
         Try
             _modelColor.SelectedColorArgb = settings.Color
-        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse
+        Catch ex As Exception When TypeOf ex Is System.IO.IOException OrElse
                 TypeOf ex Is UnauthorizedAccessException
         End Try
         _color = _modelColor.SelectedColorArgb
@@ -203,7 +203,7 @@ Public Class RoofBaseModelDialog
         Try
             _calculationPreferences.Save(settings)
             Return ""
-        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse
+        Catch ex As Exception When TypeOf ex Is System.IO.IOException OrElse
                 TypeOf ex Is UnauthorizedAccessException
             Return Environment.NewLine & T("MemorySaveFailed")
         End Try

@@ -240,7 +240,7 @@ Partial Public Class Viewport3DView
             ' Only drillhole entries whose SubKey begins with "labels" hold name billboards.
             If model.Key.Tipo <> TipoEntidad.Sondeo OrElse
                Not model.Key.SubKey.StartsWith("labels", StringComparison.Ordinal) Then Continue For
-            For Each text In model.Value.OfType(Of HelixToolkit.Wpf.SharpDX.BillboardTextModel3D)()
+            For Each text As HelixToolkit.Wpf.SharpDX.BillboardTextModel3D In model.Value.OfType(Of HelixToolkit.Wpf.SharpDX.BillboardTextModel3D)()
                 ' Labels whose Tag carries the TextInfoExt items are rendered again into a
                 ' 4096×4096 bitmap billboard with the new colours.
                 Dim textItems = TryCast(text.Tag, TextInfoExt())

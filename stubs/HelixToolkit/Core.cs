@@ -61,6 +61,9 @@ namespace HelixToolkit.SharpDX
     public class TextInfoExt : TextInfo
     {
         public float Size { get; set; }
+        public string FontFamily { get; set; } = "Arial";
+        public global::SharpDX.DirectWrite.FontWeight FontWeight { get; set; } = global::SharpDX.DirectWrite.FontWeight.Normal;
+        public global::SharpDX.DirectWrite.FontStyle FontStyle { get; set; } = global::SharpDX.DirectWrite.FontStyle.Normal;
     }
 
     public abstract class BillboardBase : Geometry3D { }
@@ -103,6 +106,23 @@ namespace HelixToolkit.SharpDX
     public static class Converter
     {
         public static MeshGeometry3D ToMeshGeometry3D(HelixToolkit.Geometry.MeshBuilder builder) => builder.ToMesh();
+    }
+}
+
+namespace HelixToolkit.SharpDX.Shaders
+{
+    /// <summary>Texture samplers: linear filtering with anisotropy 4, wrapping.</summary>
+    public static class DefaultSamplers
+    {
+        public static readonly global::SharpDX.Direct3D11.SamplerStateDescription LinearSamplerWrapAni4 = new global::SharpDX.Direct3D11.SamplerStateDescription
+        {
+            Filter = global::SharpDX.Direct3D11.Filter.Anisotropic,
+            AddressU = global::SharpDX.Direct3D11.TextureAddressMode.Wrap,
+            AddressV = global::SharpDX.Direct3D11.TextureAddressMode.Wrap,
+            AddressW = global::SharpDX.Direct3D11.TextureAddressMode.Wrap,
+            MaximumAnisotropy = 4,
+            MaximumLod = float.MaxValue,
+        };
     }
 }
 

@@ -17,25 +17,49 @@ using Geometry3D = HelixToolkit.SharpDX.Geometry3D;
 
 namespace HelixToolkit.Wpf.SharpDX
 {
-    public abstract class Camera { }
+    public abstract class Camera
+    {
+        public Point3D Position { get; set; }
+        public Vector3D LookDirection { get; set; } = new Vector3D(0, 0, -1);
+        public Vector3D UpDirection { get; set; } = new Vector3D(0, 0, 1);
+
+        /// <summary>Nothing is animated in the stand-in.</summary>
+        public void StopAnimation() { }
+    }
 
     public abstract class ProjectionCamera : Camera
     {
-        public Point3D Position { get; set; }
-        public Vector3D LookDirection { get; set; }
-        public Vector3D UpDirection { get; set; } = new Vector3D(0, 0, 1);
         public double NearPlaneDistance { get; set; } = 0.001;
         public double FarPlaneDistance { get; set; } = double.PositiveInfinity;
+        public bool CreateLeftHandSystem { get; set; }
+
+        /// <summary>The view matrix (right-handed, row vectors) of the camera's position, direction and up.</summary>
+        public Matrix4x4 CreateViewMatrix()
+        {
+            var eye = new Vector3((float)Position.X, (float)Position.Y, (float)Position.Z);
+            var look = new Vector3((float)LookDirection.X, (float)LookDirection.Y, (float)LookDirection.Z);
+            return Matrix4x4.CreateLookAt(eye, eye + look, new Vector3((float)UpDirection.X, (float)UpDirection.Y, (float)UpDirection.Z));
+        }
+
+        public abstract Matrix4x4 CreateProjectionMatrix(double aspectRatio);
+
+        protected float Far => double.IsInfinity(FarPlaneDistance) ? 1e7f : (float)FarPlaneDistance;
     }
 
     public class PerspectiveCamera : ProjectionCamera
     {
         public double FieldOfView { get; set; } = 45;
+
+        public override Matrix4x4 CreateProjectionMatrix(double aspectRatio) =>
+            Matrix4x4.CreatePerspectiveFieldOfView((float)(FieldOfView * Math.PI / 180), (float)aspectRatio, (float)NearPlaneDistance, Far);
     }
 
     public class OrthographicCamera : ProjectionCamera
     {
         public double Width { get; set; } = 10;
+
+        public override Matrix4x4 CreateProjectionMatrix(double aspectRatio) =>
+            Matrix4x4.CreateOrthographic((float)Width, (float)(Width / aspectRatio), (float)NearPlaneDistance, Far);
     }
 
     public abstract class Material { }
@@ -56,6 +80,7 @@ namespace HelixToolkit.Wpf.SharpDX
     {
         public Color4 DiffuseColor { get; set; } = Color4.White;
         public TextureModel DiffuseMap { get; set; }
+        public global::SharpDX.Direct3D11.SamplerStateDescription DiffuseMapSampler { get; set; }
         public float VertexColorBlendingFactor { get; set; }
     }
 
