@@ -146,6 +146,12 @@ namespace HelixToolkit.Wpf.SharpDX
         public Vector3D Direction { get; set; } = new Vector3D(0, 0, -1);
     }
 
+    /// <summary>Conversions between WPF 3D values and the renderer's vectors.</summary>
+    public static class VectorExtensions
+    {
+        public static Vector3 ToVector3(this Vector3D vector) => new Vector3((float)vector.X, (float)vector.Y, (float)vector.Z);
+    }
+
     /// <summary>Mouse event on a scene element, with the element hit.</summary>
     public class Mouse3DEventArgs : RoutedEventArgs
     {
