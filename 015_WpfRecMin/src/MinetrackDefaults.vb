@@ -86,7 +86,7 @@ Friend NotInheritable Class MinetrackDefaults
                 ApiIdentity.ImportPreferences(document)
                 Save(credentials)
                 Return credentials
-            Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is Xml.XmlException
+            Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is System.Xml.XmlException
             End Try
         Next
 

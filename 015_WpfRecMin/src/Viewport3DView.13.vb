@@ -254,4 +254,9 @@ Partial Public Class Viewport3DView
         Return New Vector3(CSng(p.X - _center.X), CSng(p.Y - _center.Y), CSng(p.Z - _center.Z))
     End Function
 
+    ''' <summary>The inverse of ToVec3: a scene position back in project coordinates.</summary>
+    Private Function FromVector3(v As Vector3) As GarmeRen.Point3D
+        Return New GarmeRen.Point3D(v.X + _center.X, v.Y + _center.Y, v.Z + _center.Z)
+    End Function
+
 End Class

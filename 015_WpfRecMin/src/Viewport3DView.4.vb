@@ -259,21 +259,21 @@ Partial Public Class Viewport3DView
             _measurementBody.Text = result.Information()
         End If
 
-        Dim occupied As Drawing.Rectangle? = Nothing
+        Dim occupied As System.Drawing.Rectangle? = Nothing
         ' Canvas.GetLeft is NaN until the panel has been positioned once. In that case no occupied
         ' rectangle is passed.
         If _measurementResults.Visibility = Visibility.Visible AndAlso IsFinite(Canvas.GetLeft(_measurementResults)) Then
-            occupied = New Drawing.Rectangle(CInt(Canvas.GetLeft(_measurementResults)), CInt(Canvas.GetTop(_measurementResults)),
+            occupied = New System.Drawing.Rectangle(CInt(Canvas.GetLeft(_measurementResults)), CInt(Canvas.GetTop(_measurementResults)),
                                  CInt(_measurementResults.Width), CInt(_measurementResults.Height))
         End If
         Dim startScreen = SectionProjection3D(result.A)
         Dim endScreen = SectionProjection3D(result.B)
         ' Requested size is 360x160 for dimensions and 430x310 for measurements.
-        Dim bounds = MeasurementPanelLayout.Place(New Drawing.Size(CInt(measurementResultsOverlay.ActualWidth), CInt(measurementResultsOverlay.ActualHeight)),
-                                                If(_dimensionMode.HasValue, New Drawing.Size(360, 160), New Drawing.Size(430, 310)), occupied,
-                                                New Drawing.PointF(CSng(_measurementMouse.X), CSng(_measurementMouse.Y)),
-                                                New Drawing.PointF(CSng(startScreen.X), CSng(startScreen.Y)),
-                                                New Drawing.PointF(CSng(endScreen.X), CSng(endScreen.Y)))
+        Dim bounds = MeasurementPanelLayout.Place(New System.Drawing.Size(CInt(measurementResultsOverlay.ActualWidth), CInt(measurementResultsOverlay.ActualHeight)),
+                                                If(_dimensionMode.HasValue, New System.Drawing.Size(360, 160), New System.Drawing.Size(430, 310)), occupied,
+                                                New System.Drawing.PointF(CSng(_measurementMouse.X), CSng(_measurementMouse.Y)),
+                                                New System.Drawing.PointF(CSng(startScreen.X), CSng(startScreen.Y)),
+                                                New System.Drawing.PointF(CSng(endScreen.X), CSng(endScreen.Y)))
         ' Width and Height are set explicitly because the drag clamp reads them.
         _measurementResults.Width = bounds.Width
         _measurementResults.Height = bounds.Height

@@ -80,6 +80,22 @@ namespace HelixToolkit.SharpDX
         public TextInfo TextInfo { get; set; } = new TextInfo();
     }
 
+    /// <summary>Texts drawn into one bitmap billboard; the stand-in keeps the texts and draws no bitmap.</summary>
+    public class BillboardImage3D : BillboardBase
+    {
+        public List<TextInfoExt> Texts { get; } = new List<TextInfoExt>();
+    }
+
+    public static class BitmapExtensions
+    {
+        public static BillboardImage3D ToBillboardImage3D(this IEnumerable<TextInfoExt> items, EffectsManager manager, int width, int height, bool predictSize)
+        {
+            var billboard = new BillboardImage3D();
+            billboard.Texts.AddRange(items);
+            return billboard;
+        }
+    }
+
     /// <summary>Per-instance parameters of an instanced mesh.</summary>
     public struct InstanceParameter
     {

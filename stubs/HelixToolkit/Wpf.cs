@@ -7,6 +7,7 @@ using System.Numerics;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
+using System.Windows.Media.Imaging;
 using System.Windows.Media.Media3D;
 using HelixToolkit.Maths;
 using HelixToolkit.SharpDX;
@@ -152,6 +153,25 @@ namespace HelixToolkit.Wpf.SharpDX
         public static Vector3 ToVector3(this Vector3D vector) => new Vector3((float)vector.X, (float)vector.Y, (float)vector.Z);
     }
 
+    /// <summary>The surface the viewport renders to.</summary>
+    public interface IRenderHost
+    {
+        bool IsRendering { get; }
+        float DpiScale { get; set; }
+        double ActualWidth { get; }
+        double ActualHeight { get; }
+    }
+
+    /// <summary>One hit of a pick ray.</summary>
+    public class HitTestResult
+    {
+        public bool IsValid { get; set; }
+        public Vector3 PointHit { get; set; }
+        public Vector3 NormalAtHit { get; set; }
+        public double Distance { get; set; }
+        public object ModelHit { get; set; }
+    }
+
     /// <summary>Mouse event on a scene element, with the element hit.</summary>
     public class Mouse3DEventArgs : RoutedEventArgs
     {
@@ -189,8 +209,57 @@ namespace HelixToolkit.Wpf.SharpDX
         public event EventHandler<RelayExceptionEventArgs> RenderExceptionOccurred;
         public event RoutedEventHandler CameraChanged;
 
+        /// <summary>The render host; the stand-in has none, so captures report that nothing renders.</summary>
+        public IRenderHost RenderHost => null;
+
         public void InvalidateRender() { }
         public void StopSpin() { }
+
+        /// <summary>Nothing is rendered: no bitmap.</summary>
+        public BitmapSource RenderBitmap() => null;
+
+        /// <summary>Nothing is drawn, so nothing is hit.</summary>
+        public IList<HitTestResult> FindHits(Point position) => new List<HitTestResult>();
+
+        private bool ViewProjection(out Matrix4x4 matrix)
+        {
+            matrix = Matrix4x4.Identity;
+            if (!(Camera is ProjectionCamera camera) || ActualWidth <= 0 || ActualHeight <= 0) return false;
+            matrix = camera.CreateViewMatrix() * camera.CreateProjectionMatrix(ActualWidth / ActualHeight);
+            return true;
+        }
+
+        /// <summary>The screen position of a scene point.</summary>
+        public Vector2 Project(Vector3 point)
+        {
+            if (!ViewProjection(out var matrix)) return Vector2.Zero;
+            var clip = Vector4.Transform(new Vector4(point, 1f), matrix);
+            return new Vector2((float)((clip.X / clip.W + 1) / 2 * ActualWidth), (float)((1 - clip.Y / clip.W) / 2 * ActualHeight));
+        }
+
+        /// <summary>The ray from the near plane through a screen position.</summary>
+        public bool UnProject(Vector2 position, out Ray ray)
+        {
+            ray = default;
+            if (!ViewProjection(out var matrix) || !Matrix4x4.Invert(matrix, out var inverse)) return false;
+            float x = (float)(2 * position.X / ActualWidth - 1), y = (float)(1 - 2 * position.Y / ActualHeight);
+            var near = Vector4.Transform(new Vector4(x, y, 0f, 1f), inverse);
+            var far = Vector4.Transform(new Vector4(x, y, 1f, 1f), inverse);
+            var start = new Vector3(near.X, near.Y, near.Z) / near.W;
+            ray = new Ray(start, Vector3.Normalize(new Vector3(far.X, far.Y, far.Z) / far.W - start));
+            return true;
+        }
+
+        /// <summary>Where the ray through a screen position meets a plane.</summary>
+        public bool UnProjectOnPlane(Vector2 position, Vector3 planePosition, Vector3 planeNormal, out Vector3 intersection)
+        {
+            intersection = default;
+            if (!UnProject(position, out var ray)) return false;
+            float denominator = Vector3.Dot(planeNormal, ray.Direction);
+            if (Math.Abs(denominator) < 1e-12f) return false;
+            intersection = ray.Position + ray.Direction * (Vector3.Dot(planeNormal, planePosition - ray.Position) / denominator);
+            return true;
+        }
 
         public void Dispose() { }
     }
