@@ -35,7 +35,7 @@ Friend Module RecMinCompat
         Return If(value < min, min, If(value > max, max, value))
     End Function
 
-    Friend Sub Fill(Of T)(array As T(), value As T)
+    Friend Sub FillArray(Of T)(array As T(), value As T)
         For i = 0 To array.Length - 1
             array(i) = value
         Next
@@ -76,6 +76,19 @@ Friend Module RecMinCompat
     <System.Runtime.CompilerServices.Extension>
     Friend Function MaxBy(Of T, TKey)(source As IEnumerable(Of T), key As Func(Of T, TKey)) As T
         Return source.OrderByDescending(key).FirstOrDefault()
+    End Function
+
+    ' 005 QuavaRex.BlockReports: Control.DeviceDpi, which Mono's WinForms lacks; there the DPI of the
+    ' control's graphics. Late bound, so a VB project without WinForms still compiles this module.
+    Friend Function DeviceDpiOf(control As Object) As Integer
+        Try
+            Return control.DeviceDpi
+        Catch ex As MissingMemberException
+            Dim graphics = control.CreateGraphics()
+            Dim dpi = CInt(graphics.DpiX)
+            graphics.Dispose()
+            Return dpi
+        End Try
     End Function
 
     ' 015 WpfRecMin: File.Move(source, destination, overwrite) (net48 has no overwrite overload).
