@@ -148,7 +148,7 @@ Friend NotInheritable Class PortablePackageCheck
             For Each databaseType In {BlockDatabaseType.Mdb, BlockDatabaseType.PostgreSql, BlockDatabaseType.MariaDb}
                 ' sondeos_grupos also contains "sondeos", so its inserts are excluded. Each
                 ' template must hold exactly three drillhole inserts.
-                If DepositDatabaseProvisioner.Template(databaseType).Count(Function(sql) sql.StartsWith("INSERT INTO") AndAlso
+                If Enumerable.Count(DepositDatabaseProvisioner.Template(databaseType), Function(sql) sql.StartsWith("INSERT INTO") AndAlso
                                                                                          sql.Contains("sondeos") AndAlso
                                                                                          Not sql.Contains("sondeos_grupos")) <> 3 Then
                     Throw New InvalidDataException("Embedded deposit examples")
