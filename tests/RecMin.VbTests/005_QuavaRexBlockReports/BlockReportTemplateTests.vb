@@ -13,6 +13,9 @@ Public Class BlockReportTemplateTests
     Public Sub TemplatesSaveRenameDeleteAndListInTheUserCatalog()
         Dim root = TempFolder(), host = TempFolder()
         Dim storage As New RecMinUserStorage(root, New RecMinStorageSources())
+        ' The program's own catalog ships empty beside it.
+        Assert.True(File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ReportTemplateStore.RelativeCatalog)))
+        Assert.Empty(New ReportTemplateStore(Nothing, Nothing, Nothing, Nothing, storage).List())
         ' The catalog that ships beside the program seeds the list.
         Dim seed = Path.Combine(host, ReportTemplateStore.RelativeCatalog)
         Directory.CreateDirectory(Path.GetDirectoryName(seed))
