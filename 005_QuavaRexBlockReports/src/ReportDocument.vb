@@ -234,6 +234,7 @@ Public NotInheritable Class ReportDocument
         Next
     End Sub
 
+    ' g is the XGraphics of a PDF page, or the ReportGdiGraphics of a preview page.
     Public Sub DrawPage(g As Object, number As Integer)
         Dim currentPage = Pages(number)
         Dim currentSection = currentPage.Section
