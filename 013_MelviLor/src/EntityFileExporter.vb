@@ -95,7 +95,7 @@ Public NotInheritable Class EntityFileExporter
             End SyncLock
             ' A cancel arriving after writing still leaves the existing target in place.
             cancellation.ThrowIfCancellationRequested()
-            File.Move(temporaryFile, path, True)
+            FileMove(temporaryFile, path, True)
         Finally
             ' Runs on failure or cancellation; after a successful move the temporary file no
             ' longer exists.
@@ -281,7 +281,7 @@ Public NotInheritable Class EntityFileExporter
                     Dim values(columnFields.Count - 1) As String
                     ' Columns a group lacks, and values missing on a point, stay "NaN" in DAT and
                     ' empty in CSV.
-                    Fill(values, If(dat, "NaN", ""))
+                    FillArray(values, If(dat, "NaN", ""))
                     For Each mapping In fieldMaps(_ref.GroupIndex)
                         Dim value = PointDisplay.Value(point, mapping.FieldIndex)
                         If value.HasValue Then

@@ -201,7 +201,7 @@ namespace RMFreeCore.Data.Blocks
 
         public BlockDatabaseUpdater(Func<DbBlkInfo, IDatabaseEngine> engineFactory = null)
         {
-            ajq = engineFactory;
+            _connectionGuard = engineFactory;
         }
 
         /// <summary>
@@ -216,18 +216,18 @@ namespace RMFreeCore.Data.Blocks
             return info.TipoDb switch
             {
                 BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE => !string.IsNullOrWhiteSpace(info.NombreDbBlks),
-                BlockDatabaseType.MySql or BlockDatabaseType.PostgreSql =>
+                BlockDatabaseType.MySql or BlockDatabaseType.MariaDb or BlockDatabaseType.PostgreSql =>
                     !string.IsNullOrWhiteSpace(info.GeodataDb) &&
                     !string.IsNullOrWhiteSpace(info.Conexion?.Host),
                 _ => false
             };
         }
 
-        private IDatabaseEngine Open(BlockDataSourceContext context)
+        private DatabaseEngineBase Open(BlockDataSourceContext context)
         {
             if (!HasSource(context)) throw new ArgumentException("NoDatabaseSource");
             // Without an injected factory, engines come from the default factory for each call.
-            return (ajq ?? (info => DatabaseEngineFactory.Create(info)))(context.DatabaseInfo);
+            return (DatabaseEngineBase)(_connectionGuard ?? (info => DatabaseEngineFactory.Create(info)))(context.DatabaseInfo);
         }
 
         public List<DbColumnInfo> ReadFields(BlockDataSourceContext context, CancellationToken cancellation = default)
