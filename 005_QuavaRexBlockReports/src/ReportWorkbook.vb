@@ -322,7 +322,7 @@ Friend NotInheritable Class ReportWorkbook
                     Dim workbookFills As New XElement(S + "fills", New XAttribute("count", fills.Count),
                                                       New XElement(S + "fill", New XElement(S + "patternFill", New XAttribute("patternType", "none"))),
                                                       New XElement(S + "fill", New XElement(S + "patternFill", New XAttribute("patternType", "gray125"))))
-                    For Each fill As String In fills.Skip(2)
+                    For Each fill In fills.Skip(2)
                         workbookFills.Add(New XElement(S + "fill",
                                                        New XElement(S + "patternFill",
                                                                     New XAttribute("patternType", "solid"),
