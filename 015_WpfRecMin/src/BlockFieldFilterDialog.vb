@@ -109,7 +109,7 @@ Public Class BlockFieldFilterDialog
         root.Children.Add(_range)
         Dim hint = Localized(Of TextBlock)(New TextBlock With {.Text = T("Hint"), .TextWrapping = TextWrapping.Wrap, .Margin = New Thickness(0, 12, 0, 0)}, _
                                           TextBlock.TextProperty, "BlockFieldFilter", "Hint")
-        For Each text In {_range, _status, _valuesStatus, hint}
+        For Each text As TextBlock In {_range, _status, _valuesStatus, hint}
             text.SetResourceReference(TextBlock.ForegroundProperty, "AppForegroundBrush")
         Next
         root.Children.Add(hint)

@@ -326,7 +326,7 @@ Public Class BlockInterpolationDialog
         Dim legend = RMFreeCore.IO.Xml.LegendsXmlReader.LoadLegendDefinition(RMFreeCore.Common.RecMinPaths.AppDrawPath, legendName)
         If legend Is Nothing Then Return
         Dim style As New Style(GetType(DataGridCell))
-        For Each foreground In {False, True}
+        For Each foreground As Boolean In {False, True}
             Dim binding As New Binding(path) With {.Converter = New AssayCellBrushConverter(legend, foreground)}
             style.Setters.Add(New Setter(If(foreground, Control.ForegroundProperty, Control.BackgroundProperty), binding))
         Next

@@ -49,7 +49,7 @@ Partial Public Class ClosedTriangleVolumeDialog
         Dim sourceLabel = New TextBlock() With {.Text = T("Source")}
         Dim sourceHint = New TextBlock() With {.Text = T("Hint"), .TextWrapping = TextWrapping.Wrap}
 
-        For Each text In {sourceLabel, sourceHint, _status, _resultText}
+        For Each text As TextBlock In {sourceLabel, sourceHint, _status, _resultText}
             text.SetResourceReference(TextBlock.ForegroundProperty, "AppForegroundBrush")
         Next
 

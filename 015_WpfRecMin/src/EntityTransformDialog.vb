@@ -48,7 +48,7 @@ Public NotInheritable Class EntityTransformDialog : Inherits ParameterWindow
         Dim templateBar = New DockPanel()
         templateBar.Children.Add(New TextBlock With {.Text = T("Templates"), .VerticalAlignment = VerticalAlignment.Center, .Margin = New Thickness(0, 0, 12, 0)})
         Dim buttons = New WrapPanel With {.HorizontalAlignment = HorizontalAlignment.Right}
-        For Each text In {"Load", "Save", "Delete", "Reset"}
+        For Each text As String In {"Load", "Save", "Delete", "Reset"}
             Dim value = text
             Dim button = New Button With {.Content = T(value), .Margin = New Thickness(6, 0, 0, 0)}
             AddHandler button.Click, Sub() TemplateAction(value)

@@ -339,7 +339,7 @@ Partial Public Class LithologyModelDialog
         _settings.Children.Add(_anisotropyPanel)
         ' Each name here is also read by reflection, so it must match a property of
         ' LithologyModelParameters exactly.
-        For Each name In {"RatioA", "RatioB", "RatioC", "Azimuth", "Dip", "Roll"}
+        For Each name As String In {"RatioA", "RatioB", "RatioC", "Azimuth", "Dip", "Roll"}
             Dim rowPanel As New DockPanel()
             Dim caption = New TextBlock() With {.Text = T(name), .TextWrapping = TextWrapping.Wrap,
                                                 .Width = 150, .VerticalAlignment = VerticalAlignment.Center}

@@ -82,7 +82,7 @@ Partial Public Class LithologyModelDialog
         _settings.Children.Add(_method)
         ' Each name must be a numeric property of LithologyModelParameters. It also becomes
         ' the key in _inputs, and that key can be added only once.
-        For Each name In {NameOf(stored.Neighbours), NameOf(stored.MinimumNeighbours), NameOf(stored.VotePower)}
+        For Each name As String In {NameOf(stored.Neighbours), NameOf(stored.MinimumNeighbours), NameOf(stored.VotePower)}
             Label(_votePanel, name)
             _votePanel.Children.Add(NumberInput(name, CDbl(GetType(LithologyModelParameters).GetProperty(name).GetValue(stored))))
         Next

@@ -87,7 +87,7 @@ Public Class SurfaceVolumeDialog
 
         _minimumHeight.ToolTip = T("ToleranceHint")
         Dim hint As New TextBlock With {.Text = T("Hint"), .TextWrapping = TextWrapping.Wrap}
-        For Each text In {hint, _status, _resultText}
+        For Each text As TextBlock In {hint, _status, _resultText}
             text.SetResourceReference(TextBlock.ForegroundProperty, "AppForegroundBrush")
         Next
         panel.Children.Add(hint)
