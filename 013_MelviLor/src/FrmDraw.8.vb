@@ -149,6 +149,11 @@ Partial Public Class FrmDraw
 
     Private Const WheelZoomGroupMilliseconds As Double = 400
 
+    Private Sub pnlCanvas_MouseEnter(sender As Object, e As EventArgs)
+        ' The wheel goes to the focused control, so the canvas takes the focus under the pointer.
+        pnlCanvas.Focus()
+    End Sub
+
     Private Sub pnlCanvas_MouseWheel(sender As Object, e As MouseEventArgs)
         ' Raised before the project checks, so listeners are told of the interaction even when
         ' nothing is zoomed.
