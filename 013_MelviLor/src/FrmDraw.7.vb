@@ -422,6 +422,13 @@ Partial Public Class FrmDraw
         _polyTool.IsPointDrawing = True
 
     End Sub
+    ''' <summary>Cancel in the finish menu: the polyline drawn so far is dropped, nothing is saved.</summary>
+    Private Sub DeshacerCambios()
+        If _polyTool Is Nothing Then Exit Sub
+        _polyTool.CancelAll()
+        pnlCanvas.Invalidate()
+    End Sub
+
     Public Sub CancelarDibujoPolilinea()
         CancelMeasurement()
         If _polyTool Is Nothing Then Exit Sub

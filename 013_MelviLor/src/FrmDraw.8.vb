@@ -504,7 +504,7 @@ Partial Public Class FrmDraw
         ' A point drawing can only be saved as points. Triangulation, clipping and unit
         ' deactivation need a closed contour.
         If Not _polyTool.IsPointDrawing Then
-            menu.Items.Add(Translate("Finish.SaveAsLine"), Nothing, Sub() GuardarComoLineas(isClosed))
+            menu.Items.Add(Translate("Finish.SaveAsLine"), Nothing, Sub() GuardarComoLinea(isClosed))
 
             menu.Items.Add(Translate("Finish.SaveAsSurface"), Nothing, Sub() GuardarComoSuperficie(isClosed))
 

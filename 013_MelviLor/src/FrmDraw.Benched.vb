@@ -1,8 +1,9 @@
 Imports GalvaRo.Earthworks.BenchedSurface
 Imports GarmeRen
+Imports RMFreeCore.Models
 
 ''' <summary>
-''' Choice of the starting vertex of a benched surface in the 2D view, as the 3D view does it: the
+''' FrmDraw entries that its other pieces call and none held. Choice of the starting vertex of a benched surface in the 2D view, as the 3D view does it: the
 ''' startable vertices of the line are marked, the edges show the walking direction, and a click on
 ''' a vertex raises BenchedSurfaceStartSelected. After the start, the line stays drawn as reference.
 ''' </summary>
@@ -165,4 +166,62 @@ Partial Public Class FrmDraw
             Next
         End Using
     End Sub
+
+    ' ===== Drillhole and block entries of the 2D context menu =====
+
+    Private Sub ShowSondeoInformation(sondeo As Sondeo, group As SondeoGroup, view As String)
+        Select Case view
+            Case "Lithology" : SondeoInformationWindow.ShowLithology(sondeo, group, Handle, Proyecto)
+            Case "Assays" : SondeoInformationWindow.ShowSamples(sondeo, group, Handle, Proyecto)
+            Case "Zones" : SondeoInformationWindow.ShowZones(sondeo, group, Handle, Proyecto)
+            Case "Collar" : SondeoInformationWindow.ShowSituation(sondeo, group, Handle, Proyecto)
+            Case "Combined" : SondeoInformationWindow.ShowCombined(sondeo, group, Handle, Proyecto)
+        End Select
+    End Sub
+
+    Private Sub ToggleSondeoActivity(sondeo As Sondeo, group As SondeoGroup, activate As Boolean, description As String)
+        If UnitActivityOperations.SetSondeoActive(Proyecto, sondeo, activate, description) Then pnlCanvas.Invalidate()
+    End Sub
+
+    Private Shared Function PlanningCoordinateDefined(endpoint As Double?(), axis As Integer) As Boolean
+        Return endpoint(axis).HasValue
+    End Function
+
+    Private Shared Function FormatPlanningCoordinate(endpoint As Double?(), axis As Integer) As String
+        Return If(endpoint(axis).HasValue, endpoint(axis).Value.ToString("F2"), "-")
+    End Function
+
+    ''' <summary>Sets the chosen axes of the start or end point to the position where the menu opened.</summary>
+    Private Sub SetSondeoPlanningCoordinates(groupIndex As Integer, draft As SondeoPlanningDraft, source As SondeoDataSourceContext,
+                                             isStart As Boolean, axes As Integer(), worldCoords As Double())
+        Dim endpoint = If(isStart, draft.Start, draft.End)
+        For Each axis In axes
+            endpoint(axis) = worldCoords(axis)
+        Next
+        pnlCanvas.Invalidate()
+    End Sub
+
+    Private Sub ResetSondeoPlanningPoint(groupIndex As Integer, draft As SondeoPlanningDraft, source As SondeoDataSourceContext, isStart As Boolean)
+        draft.Reset(isStart)
+        pnlCanvas.Invalidate()
+    End Sub
+
+    ''' <summary>The block under the cursor, the one nearest the viewer, offers its sections window.</summary>
+    Private Sub AddBlockSectionsMenu2D(menu As ContextMenuStrip, mouse As Point)
+        If ViewportState.TipoVista = TipoVista.D3 Then Return
+        Dim block = BlockSectionHitTest.FindNearest(Proyecto, New PointF(mouse.X, mouse.Y), AddressOf EditProjectPoint, AddressOf ViewDepth)
+        If Not block.HasValue Then Return
+        Dim anchor = block.Value
+        menu.Items.Add(New ToolStripSeparator())
+        AddHandler menu.Items.Add(BlockSectionsWindow.T("BlockSections")).Click, Sub() Proyecto.ShowBlockSections(Handle, anchor, _darkMode)
+    End Sub
+
+    ''' <summary>Distance from the viewer along the view direction; the sides mirror as in WorldToScreen.</summary>
+    Private Function ViewDepth(p As Point3D) As Double
+        Select Case ViewportState.TipoVista
+            Case TipoVista.XY : Return If(ViewportState.Lado = LadoVista.Inferior, p.Z, -p.Z)
+            Case TipoVista.XZ : Return If(ViewportState.Lado = LadoVista.Norte, -p.Y, p.Y)
+            Case Else : Return If(ViewportState.Lado = LadoVista.Oeste, p.X, -p.X)
+        End Select
+    End Function
 End Class

@@ -71,6 +71,16 @@ Partial Public Class FrmDraw
         pnlCanvas.Invalidate()
     End Sub
 
+    ''' <summary>The cleanup diagnostics are drawn over the scene at each paint; same threading as above.</summary>
+    Private Sub CleanupDiagnosticsChanged()
+        If IsDisposed OrElse Disposing Then Return
+        If InvokeRequired Then
+            BeginInvoke(New Action(AddressOf CleanupDiagnosticsChanged))
+            Return
+        End If
+        pnlCanvas.Invalidate()
+    End Sub
+
     Private Sub DrawDynamicInformationMarker(g As Graphics)
         ' Proyecto is not checked here; the caller must ensure it is set.
         Dim marker As Point3D? = Proyecto.DynamicInformationPoint
@@ -209,7 +219,7 @@ Partial Public Class FrmDraw
         Dim moveItem As New ToolStripMenuItem(LocalizationService.T("MainWindow", "Edit.Move")) With {.Name = "editMove"}
         Dim deleteItem As New ToolStripMenuItem(LocalizationService.T("MainWindow", "Edit.Delete")) With {.Name = "editDelete"}
         ' The handlers keep the editor that was current when the menu was built.
-        AddHandler moveItem.Click, Sub(sender, args) editor.BeginMoveSelection()
+        AddHandler moveItem.Click, Sub(sender, args) editor.SetAction(GeometryEditAction.Move)
         AddHandler deleteItem.Click, Sub(sender, args) editor.DeleteSelected()
         menu.Items.Add(moveItem)
         menu.Items.Add(deleteItem)
