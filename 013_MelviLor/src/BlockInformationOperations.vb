@@ -57,7 +57,7 @@ Public NotInheritable Class BlockInformationOperations
                 ' example, 3 current values and a field index of 5 give 6 slots.
                 Dim values(Math.Max(If(currentValues Is Nothing, 0, currentValues.Length), fields.Max(Function(f) f.Index) + 1) - 1) As Object
                 If currentValues IsNot Nothing Then Array.Copy(currentValues, values, currentValues.Length)
-                For column = 0 To appliedUpdates.Count - 1
+                For column As Integer = 0 To appliedUpdates.Count - 1
                     ' Per-row update lists are matched to fields by position, so each list must
                     ' follow the order of updates and be no longer than it.
                     Dim field = fields(column)

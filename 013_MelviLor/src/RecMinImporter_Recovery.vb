@@ -237,6 +237,11 @@ Partial Public Class RecMinImporter
         node.Add(New XElement(EntityState + "textures", New XAttribute("version", 1), JsonSerializer.Serialize(layers, TextureJsonOptions)))
     End Sub
 
+    ''' <summary>A copy of the loaded image the layer drapes, or Nothing when none is loaded.</summary>
+    Private Shared Function CloneTextureRaster(project As ProyectoGeom, layer As TriangleTextureLayer) As RasterImageEntity
+        Return project.Rasters.Images.FirstOrDefault(Function(image) image.FilePath = layer.RasterPath)?.Clone()
+    End Function
+
     Private Shared Sub ImportTriangleTextureState(node As XElement, project As ProyectoGeom, group As TriangleGroup, dx As Double, dy As Double, Optional restoreRasters As Boolean = True)
         Dim naturalTexture = node.Element(EntityState + "naturalTexture")
         If naturalTexture IsNot Nothing AndAlso CStr(naturalTexture.Attribute("version")) = "1" Then

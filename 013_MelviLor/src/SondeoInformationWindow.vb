@@ -158,6 +158,23 @@ Partial Public Class SondeoInformationWindow
             depthTable)
     End Function
 
+    ''' <summary>
+    ''' The grid's menu over interval rows: define a zone intersection over the selected depths, or
+    ''' delete the selected one (ZoneMenuOpening shows what applies).
+    ''' </summary>
+    Private Sub ConfigureZoneIntersectionMenu()
+        If _kind = InformationKind.Situation Then Return
+        _zoneMenu = New ContextMenuStrip()
+        _defineZone = New ToolStripMenuItem(SondeoZoneIntersectionDialog.T("Menu"))
+        _deleteZone = New ToolStripMenuItem(SondeoZoneIntersectionDialog.T("DeleteMenu"))
+        AddHandler _defineZone.Click, AddressOf DefineZoneIntersection
+        AddHandler _deleteZone.Click, AddressOf DeleteZoneIntersection
+        AddHandler _zoneMenu.Opening, AddressOf ZoneMenuOpening
+        _zoneMenu.Items.Add(_defineZone)
+        _zoneMenu.Items.Add(_deleteZone)
+        _grid.ContextMenuStrip = _zoneMenu
+    End Sub
+
     Private Sub ConfigureSurveyEditing()
         If _kind <> InformationKind.Situation Then Return
         _editSurvey = New Button With {.Text = SondeoSurveyEditDialog.T("Edit"), .AutoSize = True,
