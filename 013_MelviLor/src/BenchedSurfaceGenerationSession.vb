@@ -52,7 +52,7 @@ Public NotInheritable Class BenchedSurfaceGenerationSession
             _CurrentPolyline = _undoneLine
             _CurrentGroupIndex = _undoneGroup
             SelectContinuationStart()
-            _traversal = TraversalDirection.BoundaryOrder
+            _traversal = TraversalDirection.Cyclic
             ' Puts the undone command back so CanUndo and the redo check below test against it.
             _lastCommand = _undoneCommand
             _undoneCommand = Nothing
@@ -181,7 +181,7 @@ Public NotInheritable Class BenchedSurfaceGenerationSession
         _generatedLines.Add(Project.Lineas.Groups(CurrentGroupIndex))
         SelectContinuationStart()
         ' Only the first step uses the requested traversal; later steps follow boundary order.
-        _traversal = TraversalDirection.BoundaryOrder
+        _traversal = TraversalDirection.Cyclic
     End Sub
 
     ' Chooses where the next bench step starts.
