@@ -96,6 +96,41 @@ Partial Public NotInheritable Class SondeoDatabaseImportBridge
 
 
     ''' <summary>
+    ''' With DatabaseRecordsOnly no survey table is needed: only a missing Collar table is taken from
+    ''' the database, for the holes the selected files name, with length 0 (no path is built).
+    ''' </summary>
+    Private Shared Function WithCollarReferences(files As List(Of SondeoImportFile),
+                                                 source As SondeoDataSourceContext,
+                                                 settings As SondeoImportSettings,
+                                                 token As CancellationToken) As List(Of SondeoImportFile)
+        If files.Any(Function(f) f.Kind = SondeoImportKind.Collar) Then Return files
+        Dim required As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        For Each file In files
+            Dim idColumn = file.Columns.FirstOrDefault(Function(c) c.Role = SondeoImportRole.Hole)
+            If idColumn Is Nothing Then Throw New ArgumentException("RequiredColumns")
+            For Each row In file.Table.Rows
+                required.Add(BlockTableImport.Cell(row, idColumn.Source).Trim())
+            Next
+        Next
+        Dim ds = SondeoDatabaseImportService.References(source, required, token, False)
+        Dim found As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim collarRows As New List(Of String())()
+        For Each r As DataRow In ds.Tables("Collar").Rows
+            Dim name = Convert.ToString(r("sondeo"))
+            For Each [alias] As String In {name, Convert.ToString(r("idsondeo"), CultureInfo.InvariantCulture)}.
+                Where(Function(k) required.Contains(k)).
+                Distinct(StringComparer.OrdinalIgnoreCase)
+                If Not found.Add([alias]) Then Throw New ArgumentException("DuplicateName")
+                collarRows.Add({[alias], name, Convert.ToString(r("este"), CultureInfo.InvariantCulture), Convert.ToString(r("norte"), CultureInfo.InvariantCulture), Convert.ToString(r("elevacion"), CultureInfo.InvariantCulture), "0"})
+            Next
+        Next
+        If required.Any(Function(k) Not found.Contains(k) AndAlso k.Length > 0) Then Throw New ArgumentException("MissingHole")
+        Dim result As New List(Of SondeoImportFile)(files)
+        result.Add(SondeoTableImport.Analyze(SondeoImportKind.Collar, New BlockImportTable With {.Source = "Database collar", .Headers = {"HoleID", "Name", "X", "Y", "Z", "Length"}, .Rows = collarRows}, True, CancellationToken.None))
+        Return result
+    End Function
+
+    ''' <summary>
     ''' Traduce sondeos importados a nombres tipados de provider, preservando
     ''' columnas, defaults requeridos, orden de elementos, intervalos y assays.
     ''' </summary>
