@@ -63,7 +63,7 @@ Public NotInheritable Class SurfaceEnvelopeOperations
       Dim rawFaces = faces.ToArray()
       Return Function()
                cancellation.ThrowIfCancellationRequested()
-               progress?.Report(New TriangulationProgress("Cleaning", 0, rawFaces.LongLength))
+               progress?.Report(New TriangulationProgress("Cleaning", 0, rawFaces.Length))
                ' The "Cleaning" progress is reported even when no cleaning follows.
                If Not clean Then Return rawFaces
                Dim result As CleanedSurfaceFaces = SurfaceGeometryCleanup.Faces(rawFaces, cancellation, invalidFaces, 0.00000001, Nothing, Nothing)
