@@ -3,9 +3,11 @@ Imports GarmeRen
 Imports RMFreeCore.Models
 
 ''' <summary>
-''' FrmDraw entries that its other pieces call and none held. Choice of the starting vertex of a benched surface in the 2D view, as the 3D view does it: the
-''' startable vertices of the line are marked, the edges show the walking direction, and a click on
-''' a vertex raises BenchedSurfaceStartSelected. After the start, the line stays drawn as reference.
+''' FrmDraw members that its other pieces call and none held. First the choice of the starting
+''' vertex of a benched surface in the 2D view, as the 3D view does it: the startable vertices of
+''' the line are marked, the edges show the walking direction, and a click on a vertex raises
+''' BenchedSurfaceStartSelected; after the start, the line stays drawn as reference. Then the
+''' drillhole and block entries of the 2D context menu.
 ''' </summary>
 Partial Public Class FrmDraw
     Inherits Form
