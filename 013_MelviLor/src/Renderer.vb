@@ -1288,9 +1288,9 @@ Public Class Renderer
                 Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.Horizontal, resolvedFillColor, Color.Transparent)
             Case LineFillStyle.Vertical
                 Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.Vertical, resolvedFillColor, Color.Transparent)
-            Case LineFillStyle.ForwardDiagonal
+            Case LineFillStyle.DiagonalDown
                 Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.ForwardDiagonal, resolvedFillColor, Color.Transparent)
-            Case LineFillStyle.BackwardDiagonal
+            Case LineFillStyle.DiagonalUp
                 Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.BackwardDiagonal, resolvedFillColor, Color.Transparent)
             Case LineFillStyle.Cross
                 Return New Drawing2D.HatchBrush(Drawing2D.HatchStyle.Cross, resolvedFillColor, Color.Transparent)
