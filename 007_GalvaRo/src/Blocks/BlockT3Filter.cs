@@ -10,7 +10,9 @@ public enum BlockT3Region
     Inside,
     Outside,
     Above,
-    Below
+    Below,
+    /// <summary>No region chosen: what a field records when its caller names none.</summary>
+    All
 }
 
 /// <summary>

@@ -202,7 +202,7 @@ namespace RMFreeCore.Geometry.Triangulation
             if (surfaceSegments.Count == 0)
                 return new TriangulationResult();
 
-            surfaceSegments = ConstrainedSegmentGraph.Prepare(surfaceSegments);
+            surfaceSegments = ConstrainedSegmentGraph.Prepare(surfaceSegments, default, null);
 
             // ── Paso 1: Bounding box ──
             double minX = double.MaxValue, minY = double.MaxValue;
@@ -518,7 +518,7 @@ namespace RMFreeCore.Geometry.Triangulation
         {
             // Every progress report also checks cancellation, so cancelling takes effect at the
             // next report.
-            void Report(string stage, long processed = 0, long total = 0)
+            void Report(string stage, int processed = 0, int total = 0)
             {
                 cancellation.ThrowIfCancellationRequested();
                 progress?.Report(new TriangulationProgress(stage, processed, total));
