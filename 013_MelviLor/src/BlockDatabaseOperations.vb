@@ -84,7 +84,7 @@ Public NotInheritable Class BlockDatabaseOperations
         Dim info = context.DatabaseInfo
         ' File-based types show the file path. Server types show host, the port only when given,
         ' and the database.
-        If info.TipoDb = BlockDatabaseType.SDFBlk OrElse info.TipoDb = BlockDatabaseType.SpatiliteDb Then
+        If info.TipoDb = BlockDatabaseType.MDB OrElse info.TipoDb = BlockDatabaseType.MDBFREE Then
             Return Path.Combine(info.Directorio, info.NombreDbBlks) & Environment.NewLine & info.NombreTablaBlks
         Else
             Dim server = info.Conexion.Host

@@ -209,11 +209,11 @@ Partial Public Class FrmDraw
                 g.DrawLine(outline, EditProjectPoint(left),
                            EditProjectPoint(right))
             Next
-            ' The hover marker appears only before the first station, or in AbsoluteFromStart
-            ' slope mode. It is a square when snapped to an anchor and a circle otherwise.
+            ' The hover marker appears only before the first station, or in Uniform slope mode
+            ' (where points snap). It is a square when snapped to an anchor and a circle otherwise.
             If _linearHover.HasValue AndAlso
                (_linearSession.Stations.Count = 0 OrElse
-                _linearParameters.SlopeMode = LinearSlopeMode.AbsoluteFromStart) Then
+                _linearParameters.SlopeMode = LinearSlopeMode.Uniform) Then
                 Dim screen = EditProjectPoint(_linearHover.Value)
                 If _linearAnchorSnapped Then
                     g.DrawRectangle(pen, screen.X - 5, screen.Y - 5, 10, 10)

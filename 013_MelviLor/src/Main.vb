@@ -13,16 +13,16 @@ Public NotInheritable Class LiveMachineIcons
     Private Shared ReadOnly Symbols As New Dictionary(Of String, Bitmap)
     Private Shared ReadOnly Images As New Dictionary(Of Integer, Bitmap)
     Public Shared Function SymbolKey(marker As LiveMachineMarker, ByVal dx As Double, ByVal dy As Double) As String
-        ' None markers show the type picture, so their key holds only type and size.
-        If marker.Symbol = MinetrackSymbol.None Then Return $"type:{marker.TypeId}:{marker.SymbolSize}"
+        ' Other markers show the type picture, so their key holds only type and size.
+        If marker.Symbol = MinetrackSymbol.Other Then Return $"type:{marker.TypeId}:{marker.SymbolSize}"
         ' Movement of 0.5 or less gives angle -1, meaning no arrow; this matches the distance test
         ' in CreateSymbol. Otherwise the heading is rounded into 36 steps of 10 degrees. For
         ' example, dx=0 and dy=1 give (π/2+π)·36/2π = 27. A heading of exactly π gives 36, which
         ' Mod wraps to 0.
         Dim angle = If(dx * dx + dy * dy <= 0.25, -1, CInt(((Math.Atan2(dy, dx) + Math.PI) * 36 / (2 * Math.PI))) Mod 36)
-        ' Only Machine and Vehicle keys keep the angle; other shapes share one bitmap whatever the
+        ' Only Truck and Tanker keys keep the angle; other shapes share one bitmap whatever the
         ' movement.
-        If marker.Symbol <> MinetrackSymbol.Machine AndAlso marker.Symbol <> MinetrackSymbol.Vehicle Then angle = -1
+        If marker.Symbol <> MinetrackSymbol.Truck AndAlso marker.Symbol <> MinetrackSymbol.Tanker Then angle = -1
         Return $"{CInt(marker.Symbol)}:{CInt(marker.MaterialState)}:{angle}:{marker.SymbolSize}"
     End Function
 
@@ -47,16 +47,16 @@ Public NotInheritable Class LiveMachineIcons
 
 
     ''' <summary>
-    ''' Vehicle, Triangle and Bar have fixed colours. Only the other shapes show load state, with
-    ''' slate grey for any state other than Empty or Loaded.
+    ''' Tanker, Bulldozer and Worker have fixed colours. Only the other shapes show what they carry,
+    ''' with slate grey when the material is unknown.
     ''' </summary>
     Public Shared Function MarkerColor(marker As LiveMachineMarker) As Color
-        If marker.Symbol = MinetrackSymbol.Vehicle Then Return Color.DodgerBlue
-        If marker.Symbol = MinetrackSymbol.Triangle Then Return Color.Goldenrod
-        If marker.Symbol = MinetrackSymbol.Bar Then Return Color.MediumOrchid
+        If marker.Symbol = MinetrackSymbol.Tanker Then Return Color.DodgerBlue
+        If marker.Symbol = MinetrackSymbol.Bulldozer Then Return Color.Goldenrod
+        If marker.Symbol = MinetrackSymbol.Worker Then Return Color.MediumOrchid
         Select Case marker.MaterialState
-            Case MinetrackMaterialState.Empty : Return Color.ForestGreen
-            Case MinetrackMaterialState.Loaded : Return Color.Firebrick
+            Case MinetrackMaterialState.Waste : Return Color.ForestGreen
+            Case MinetrackMaterialState.Ore : Return Color.Firebrick
         End Select
         Return Color.SlateGray
     End Function
@@ -67,21 +67,21 @@ Public NotInheritable Class LiveMachineIcons
     ''' </summary>
     Public Shared Function CreateSymbol(marker As LiveMachineMarker, ByVal dx As Double, ByVal dy As Double) As Bitmap
         ' Returns a resized copy, leaving the cached type picture untouched.
-        If marker.Symbol = MinetrackSymbol.None Then Return New Bitmap(GetImage(marker.TypeId), marker.SymbolSize, marker.SymbolSize)
+        If marker.Symbol = MinetrackSymbol.Other Then Return New Bitmap(GetImage(marker.TypeId), marker.SymbolSize, marker.SymbolSize)
         Dim symbol As New Bitmap(marker.SymbolSize, marker.SymbolSize)
         Using g = Graphics.FromImage(symbol), brush As New SolidBrush(MarkerColor(marker)), pen As New Pen(Color.White, 2)
             g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
             g.ScaleTransform(marker.SymbolSize / 40.0F, marker.SymbolSize / 40.0F)
-            If marker.Symbol = MinetrackSymbol.Square Then
+            If marker.Symbol = MinetrackSymbol.Loader Then
                 g.FillRectangle(brush, 5, 5, 30, 30) : g.DrawRectangle(pen, 5, 5, 30, 30)
-            ElseIf marker.Symbol = MinetrackSymbol.Triangle Then
+            ElseIf marker.Symbol = MinetrackSymbol.Bulldozer Then
                 Dim points = {New Point(20, 4), New Point(36, 35), New Point(4, 35)}
                 g.FillPolygon(brush, points) : g.DrawPolygon(pen, points)
-            ElseIf marker.Symbol = MinetrackSymbol.Bar Then
+            ElseIf marker.Symbol = MinetrackSymbol.Worker Then
                 g.FillRectangle(brush, 12, 4, 16, 32) : g.DrawRectangle(pen, 12, 4, 16, 32)
             Else
                 g.FillEllipse(brush, 4, 4, 32, 32) : g.DrawEllipse(pen, 4, 4, 32, 32)
-                If marker.Symbol = MinetrackSymbol.Vehicle Then g.DrawEllipse(pen, 10, 10, 20, 20)
+                If marker.Symbol = MinetrackSymbol.Tanker Then g.DrawEllipse(pen, 10, 10, 20, 20)
                 Dim distance = Math.Sqrt(dx * dx + dy * dy)
                 If distance > 0.5 Then
                     ' After normalising, the shaft runs 8 units each side of the centre (20, 20).

@@ -403,9 +403,9 @@ Partial Public Class ProyectoGeom
                     ' ---------- Modo categórico ----------
                     ' Busca cuál ítem de la leyenda corresponde al valor.
                     Dim strVal = Convert.ToString(rawValue, Globalization.CultureInfo.InvariantCulture)
-                    ' The first item whose Label equals the invariant-culture text wins. No match
+                    ' The first item whose key equals the invariant-culture text wins. No match
                     ' gives NullColor.
-                    Dim found = legend.Items.FirstOrDefault(Function(it) it.Label = strVal)
+                    Dim found = legend.Items.FirstOrDefault(Function(it) it.ExactValue = strVal)
                     newColor = If(found IsNot Nothing, found.ColorArgb, legend.NullColor)
                 Else
                     ' ---------- Modo numérico ----------
@@ -417,11 +417,9 @@ Partial Public Class ProyectoGeom
                                    Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands,
                                    Globalization.CultureInfo.InvariantCulture,
                                    dblVal) Then
-                        ' Both range ends are inclusive, and the first matching item wins. For
-                        ' example, 5 with items [0,5] and [5,10] takes the first.
-                        Dim found = legend.Items.FirstOrDefault(
-                        Function(it) dblVal >= it.RangeMin AndAlso dblVal <= it.RangeMax)
-                        newColor = If(found IsNot Nothing, found.ColorArgb, legend.NullColor)
+                        ' The item with the highest MinValue at or below the value gives the
+                        ' colour: 7 with limits 10, 5 and 0 takes 5; below every limit, NullColor.
+                        newColor = New RMFreeCore.Models.LegendColorLookup(legend).Numeric(dblVal)
                     Else
                         newColor = legend.NullColor
                     End If

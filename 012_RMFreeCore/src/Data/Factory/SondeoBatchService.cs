@@ -321,6 +321,17 @@ public static class SondeoBatchService
         try{return value==null||value is DBNull?double.NaN:Convert.ToDouble(value,CultureInfo.InvariantCulture);}catch{return double.NaN;}
     }
 
+    /// <summary>
+    /// One survey row as a station: distancia, direccion and inclinacion (NaN where a column is
+    /// missing or not a number), and the row's index in Original when it came from there.
+    /// </summary>
+    public static SondeoSurveyStation SurveyStation(SondeoBatchTable t,DataRow row)
+    {
+        double Read(string n)=>t.Has(n)?Number(row[t.Column(n)]):double.NaN;
+        int? original=row.Table.Columns.Contains("__quavarex_row")&&!row.IsNull("__quavarex_row")?Convert.ToInt32(row["__quavarex_row"]):null;
+        return new SondeoSurveyStation(original,Read("distancia"),Read("direccion"),Read("inclinacion"));
+    }
+
     public static int Delete(SondeoBatchSnapshot s,IEnumerable<string> tables,bool wholeHoles=false,bool analyticalValuesOnly=false)
     {
         // The flag is set before the check below, so a snapshot is still marked even when the call

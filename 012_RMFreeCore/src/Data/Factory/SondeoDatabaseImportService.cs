@@ -55,18 +55,18 @@ public sealed class SondeoDatabaseImportRequest
     public Dictionary<string, int> LithologyColorsArgb { get; init; } = new(StringComparer.OrdinalIgnoreCase);
     public Dictionary<string, string> LithologyDescriptions { get; init; } = new(StringComparer.OrdinalIgnoreCase);
     public Dictionary<string, string> ZoneDescriptions { get; init; } = new(StringComparer.OrdinalIgnoreCase);
-    public bool WriteCollars { get; init; }
+    public bool WriteCollars { get; set; }
     public bool WriteSurvey { get; init; }
     public bool UpsertRecords { get; init; }
     /// <summary>
     /// New holes are allowed unless a caller turns this off explicitly. Every other write option
     /// starts as false.
     /// </summary>
-    public bool AllowNewHoles { get; init; } = true;
-    public bool ReplaceIntervals { get; init; }
-    public bool WriteAssays { get; init; }
-    public bool WriteLithology { get; init; }
-    public bool WriteZones { get; init; }
+    public bool AllowNewHoles { get; set; } = true;
+    public bool ReplaceIntervals { get; set; }
+    public bool WriteAssays { get; set; }
+    public bool WriteLithology { get; set; }
+    public bool WriteZones { get; set; }
     /// <summary>
     /// This property has a public setter, so it can be assigned after the request is built.
     /// </summary>
