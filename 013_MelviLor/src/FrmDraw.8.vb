@@ -149,6 +149,11 @@ Partial Public Class FrmDraw
 
     Private Const WheelZoomGroupMilliseconds As Double = 400
 
+    Private Sub pnlCanvas_MouseEnter(sender As Object, e As EventArgs)
+        ' The wheel goes to the focused control, so the canvas takes the focus under the pointer.
+        pnlCanvas.Focus()
+    End Sub
+
     Private Sub pnlCanvas_MouseWheel(sender As Object, e As MouseEventArgs)
         ' Raised before the project checks, so listeners are told of the interaction even when
         ' nothing is zoomed.
@@ -462,7 +467,7 @@ Partial Public Class FrmDraw
                 }
                 ' In VB a For Each variable is fresh on each pass, so each lambda toggles its own
                 ' legend.
-                AddHandler item.Click, Sub() ToggleLegendVisible2D(legendName)
+                AddHandler item.Click, Sub() SetLegendVisible2D(legendName, Not IsLegendVisible2D(legendName))
                 legendsItem.DropDownItems.Add(item)
             Next
 
@@ -472,7 +477,7 @@ Partial Public Class FrmDraw
                 .Text = Translate("Context.HideAllLegends"),
                 .Enabled = Proyecto.LegendOverlays.Any(Function(state) state IsNot Nothing AndAlso state.Visible2D)
             }
-            AddHandler hideAllItem.Click, Sub() HideAllLegends2D()
+            AddHandler hideAllItem.Click, Sub() HideAllLegendOverlays2D()
             legendsItem.DropDownItems.Add(hideAllItem)
         End If
 
@@ -499,7 +504,7 @@ Partial Public Class FrmDraw
         ' A point drawing can only be saved as points. Triangulation, clipping and unit
         ' deactivation need a closed contour.
         If Not _polyTool.IsPointDrawing Then
-            menu.Items.Add(Translate("Finish.SaveAsLine"), Nothing, Sub() GuardarComoLineas(isClosed))
+            menu.Items.Add(Translate("Finish.SaveAsLine"), Nothing, Sub() GuardarComoLinea(isClosed))
 
             menu.Items.Add(Translate("Finish.SaveAsSurface"), Nothing, Sub() GuardarComoSuperficie(isClosed))
 

@@ -22,7 +22,7 @@ Friend NotInheritable Class MinetrackDefaults
             ' Writing to a temporary file and then moving it with overwrite ensures a failed
             ' write never leaves a partial Identity.bin.
             IO.File.WriteAllBytes(IdentityPath & ".tmp", protectedBytes)
-            IO.File.Move(IdentityPath & ".tmp", IdentityPath, True)
+            FileMove(IdentityPath & ".tmp", IdentityPath, True)
         Finally
             ' The plaintext JSON bytes are wiped even when protection or writing fails.
             Array.Clear(plain, 0, plain.Length)
@@ -86,7 +86,7 @@ Friend NotInheritable Class MinetrackDefaults
                 ApiIdentity.ImportPreferences(document)
                 Save(credentials)
                 Return credentials
-            Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is Xml.XmlException
+            Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is System.Xml.XmlException
             End Try
         Next
 
