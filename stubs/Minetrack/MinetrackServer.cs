@@ -1,9 +1,13 @@
 // Stand-in for the Minetrack fleet API (it can't be had here): a small HTTP server on this machine. It
 // checks the login against the users of a JSON data file, hands out bearer tokens, and serves the
 // records of that file for the endpoints that 012's MinetrackClient and 010's ApiService call, each
-// list filtered by work, by the query string and by the filters of a POSTed body.
+// list filtered by work, by the query string and by the filters of a POSTed body. On a second address it
+// is the position feed (WebSocket, done by hand: Mono's HttpListener has none): it takes the token and
+// the subscription the client sends and answers with the positions of the subscribed work.
 using System.Globalization;
 using System.Net;
+using System.Net.Sockets;
+using System.Security.Cryptography;
 using System.Text;
 using System.Text.Json;
 using System.Text.Json.Nodes;
@@ -26,13 +30,17 @@ public sealed class MinetrackServer : IDisposable
     private readonly HttpListener listener = new();
     private readonly Dictionary<string, JsonObject> tokens = new();
     private readonly object gate = new();
+    private TcpListener? socketListener;
     public Uri BaseAddress { get; }
+    public Uri? SocketAddress { get; }
 
     /// <param name="dataPath">JSON object of lists: users (email, password, works), works (id, name) and
     /// the lists above, whose records carry a work_id.</param>
     /// <param name="address">Listening prefix, e.g. http://127.0.0.1:5080/.</param>
-    public MinetrackServer(string dataPath, string address)
+    /// <param name="socketAddress">Position feed, e.g. ws://127.0.0.1:5081/ws/; none when null.</param>
+    public MinetrackServer(string dataPath, string address, string? socketAddress = null)
     {
+        if (socketAddress is not null) SocketAddress = new Uri(socketAddress);
         data = JsonNode.Parse(File.ReadAllText(dataPath))!.AsObject();
         BaseAddress = new Uri(address.EndsWith("/") ? address : address + "/");
         listener.Prefixes.Add(BaseAddress.ToString());
@@ -40,6 +48,21 @@ public sealed class MinetrackServer : IDisposable
 
     public void Start()
     {
+        if (SocketAddress is not null)
+        {
+            socketListener = new TcpListener(IPAddress.Parse(SocketAddress.Host), SocketAddress.Port);
+            socketListener.Start();
+            Task.Run(async () =>
+            {
+                while (true)
+                {
+                    TcpClient client;
+                    try { client = await socketListener.AcceptTcpClientAsync(); }
+                    catch (Exception) { return; }
+                    _ = Task.Run(() => Feed(client));
+                }
+            });
+        }
         listener.Start();
         Task.Run(async () =>
         {
@@ -113,6 +136,72 @@ public sealed class MinetrackServer : IDisposable
         var rows = Rows(list).Where(r => r["work_id"] is null || Int(r["work_id"]) == work);
         foreach (var (name, values) in filters) rows = Filter(rows, name, values, timeField);
         return (200, ToArray(rows));
+    }
+
+    private void Feed(TcpClient client)
+    {
+        using (client)
+        using (var stream = client.GetStream())
+        {
+            try
+            {
+                var request = new StringBuilder();
+                while (!request.ToString().EndsWith("\r\n\r\n")) request.Append((char)ReadExactly(stream, 1)[0]);
+                string key = request.ToString().Split('\n').Select(line => line.Trim())
+                    .FirstOrDefault(line => line.StartsWith("Sec-WebSocket-Key:", StringComparison.OrdinalIgnoreCase))?.Substring(18).Trim() ?? "";
+                using var sha1 = SHA1.Create();
+                string accept = Convert.ToBase64String(sha1.ComputeHash(Encoding.ASCII.GetBytes(key + "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")));
+                var answer = Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols\r\nUpgrade: websocket\r\nConnection: Upgrade\r\n"
+                    + "Sec-WebSocket-Accept: " + accept + "\r\n\r\n");
+                stream.Write(answer, 0, answer.Length);
+                string? token = ReadFrame(stream), subscription = ReadFrame(stream);
+                string? positions = null;
+                lock (gate)
+                {
+                    int work = subscription is null ? 0 : Int(JsonNode.Parse(subscription)?["WorkId"]);
+                    if (token is not null && tokens.TryGetValue(token, out var owner) && Allowed(owner, work))
+                        positions = ToArray(Rows("positions").Where(r => r["work_id"] is null || Int(r["work_id"]) == work)).ToJsonString();
+                }
+                Console.WriteLine($"WS {SocketAddress!.AbsolutePath} -> {(positions is null ? "refused" : "subscribed")}");
+                if (positions is null) { WriteFrame(stream, 8, ""); return; }
+                WriteFrame(stream, 1, positions);
+                while (ReadFrame(stream) is not null) { }
+            }
+            catch (IOException) { }
+        }
+    }
+
+    /// <summary>Text of the next client frame (masked, whole); null at a close frame, which is answered.</summary>
+    private static string? ReadFrame(Stream stream)
+    {
+        var head = ReadExactly(stream, 2);
+        long length = head[1] & 0x7F;
+        if (length == 126) length = ReadExactly(stream, 2).Aggregate(0L, (n, b) => n << 8 | b);
+        else if (length == 127) length = ReadExactly(stream, 8).Aggregate(0L, (n, b) => n << 8 | b);
+        var mask = (head[1] & 0x80) != 0 ? ReadExactly(stream, 4) : new byte[4];
+        var payload = ReadExactly(stream, (int)length);
+        for (int i = 0; i < payload.Length; i++) payload[i] ^= mask[i % 4];
+        if ((head[0] & 0x0F) == 8) { WriteFrame(stream, 8, ""); return null; }
+        return Encoding.UTF8.GetString(payload);
+    }
+
+    private static void WriteFrame(Stream stream, int opcode, string text)
+    {
+        var payload = Encoding.UTF8.GetBytes(text);
+        var frame = new List<byte> { (byte)(0x80 | opcode) };
+        if (payload.Length < 126) frame.Add((byte)payload.Length);
+        else if (payload.Length <= ushort.MaxValue) frame.AddRange(new byte[] { 126, (byte)(payload.Length >> 8), (byte)payload.Length });
+        else { frame.Add(127); frame.AddRange(Enumerable.Range(0, 8).Select(i => (byte)((long)payload.Length >> (56 - 8 * i)))); }
+        frame.AddRange(payload);
+        stream.Write(frame.ToArray(), 0, frame.Count);
+    }
+
+    private static byte[] ReadExactly(Stream stream, int count)
+    {
+        var buffer = new byte[count];
+        for (int read = 0, n; read < count; read += n)
+            if ((n = stream.Read(buffer, read, count - read)) == 0) throw new IOException("connection closed");
+        return buffer;
     }
 
     /// <summary>from_date/to_date bound the record's time (no offset = UTC), seconds keeps the records of
@@ -208,5 +297,9 @@ public sealed class MinetrackServer : IDisposable
     private static DateTimeOffset? Time(string text) => DateTimeOffset.TryParse(text, CultureInfo.InvariantCulture,
         DateTimeStyles.AssumeUniversal, out var time) ? time : null;
 
-    public void Dispose() => listener.Close();
+    public void Dispose()
+    {
+        socketListener?.Stop();
+        listener.Close();
+    }
 }

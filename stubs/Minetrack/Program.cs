@@ -1,5 +1,5 @@
 // Stand-in for the Minetrack fleet API (it can't be had here): starts MinetrackServer on this machine.
-// Usage: mono Minetrack.exe <data.json> [http://127.0.0.1:5080/]
+// Usage: mono Minetrack.exe <data.json> [http://127.0.0.1:5080/ [ws://127.0.0.1:5081/ws/]]
 namespace Minetrack;
 
 public static class Program
@@ -8,12 +8,13 @@ public static class Program
     {
         if (args.Length < 1)
         {
-            Console.Error.WriteLine("usage: Minetrack.exe <data.json> [http://127.0.0.1:5080/]");
+            Console.Error.WriteLine("usage: Minetrack.exe <data.json> [http://127.0.0.1:5080/ [ws://127.0.0.1:5081/ws/]]");
             return 2;
         }
-        using var server = new MinetrackServer(args[0], args.Length > 1 ? args[1] : "http://127.0.0.1:5080/");
+        using var server = new MinetrackServer(args[0], args.Length > 1 ? args[1] : "http://127.0.0.1:5080/",
+            args.Length > 2 ? args[2] : null);
         server.Start();
-        Console.WriteLine("Minetrack stand-in listening on " + server.BaseAddress);
+        Console.WriteLine("Minetrack stand-in listening on " + server.BaseAddress + " " + server.SocketAddress);
         var stop = new ManualResetEvent(false);
         Console.CancelKeyPress += (_, e) => { e.Cancel = true; stop.Set(); };
         stop.WaitOne();
