@@ -46,4 +46,4 @@ public enum TriangulationMode { PointCloud, SurfaceConstrained }
 public readonly record struct TriSegment(TriPoint P0, TriPoint P1);
 
 /// <summary>Progress of a triangulation: stage name and items done of total (0 when unknown).</summary>
-public sealed record TriangulationProgress(string Stage, int Processed, int Total);
+public sealed record TriangulationProgress(string Stage, long Processed, long Total);

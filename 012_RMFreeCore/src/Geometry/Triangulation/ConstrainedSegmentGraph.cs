@@ -11,7 +11,7 @@ internal static class ConstrainedSegmentGraph
 {
     private const double Tolerance = 1e-8;
 
-    internal static List<TriSegment> Prepare(List<TriSegment> input, CancellationToken cancellation, IProgress<TriangulationProgress>? progress)
+    internal static List<TriSegment> Prepare(List<TriSegment> input, CancellationToken cancellation = default, IProgress<TriangulationProgress>? progress = null)
     {
         // Empty input returns an empty list before Min, which would throw on an empty sequence.
         if (input.Count == 0) return [];
