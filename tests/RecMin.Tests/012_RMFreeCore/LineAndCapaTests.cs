@@ -52,5 +52,11 @@ public class LineAndCapaTests
         Assert.Equal("Techo", engine.ExecuteScalar("SELECT " + engine.EscapeIdentifier("nombre") + " FROM " + engine.EscapeIdentifier("idcalculos")));
         Assert.Equal(2.5, Convert.ToDouble(engine.ExecuteScalar("SELECT " + engine.EscapeIdentifier("potencia") + " FROM " + engine.EscapeIdentifier(engine.ListTableNames().Single(n => n.StartsWith("rr1", StringComparison.OrdinalIgnoreCase))))));
         Assert.Throws<InvalidOperationException>(() => CapaCalculationWriter.Save(engine, type, "techo", Build));
+
+        var reader = new CapaDataReader(engine);
+        CapaCalculation calculation = Assert.Single(reader.ReadCalculations());
+        Assert.Equal(new[] { 1 }, calculation.AvailableVariants);
+        var units = reader.ReadUnits(new CapaDataSourceContext { DatabaseInfo = db.Info, CalculationId = calculation.Id, CalculationName = "Techo", WhereClause = "POTENCIA > 1" });
+        Assert.Equal(2.5, Convert.ToDouble(Assert.Single(units.Rows.Cast<System.Data.DataRow>())["potencia"]));
     }
 }
