@@ -78,4 +78,37 @@ Friend Module RecMinCompat
         Return source.OrderByDescending(key).FirstOrDefault()
     End Function
 
+    ' 005 QuavaRex.BlockReports: Control.DeviceDpi, which Mono's WinForms lacks; there the DPI of the
+    ' control's graphics. Late bound, so a VB project without WinForms still compiles this module.
+    Friend Function DeviceDpiOf(control As Object) As Integer
+        Try
+            Return control.DeviceDpi
+        Catch ex As MissingMemberException
+            Dim graphics = control.CreateGraphics()
+            Dim dpi = CInt(graphics.DpiX)
+            graphics.Dispose()
+            Return dpi
+        End Try
+    End Function
+
+    ' 015 WpfRecMin: File.Move(source, destination, overwrite) (net48 has no overwrite overload).
+    Friend Sub FileMove(source As String, destination As String, overwrite As Boolean)
+        If overwrite AndAlso System.IO.File.Exists(destination) Then System.IO.File.Delete(destination)
+        System.IO.File.Move(source, destination)
+    End Sub
+
+    ' 015 WpfRecMin: Path.IsPathFullyQualified and Enumerable.DistinctBy (net48 lacks both).
+    Friend Function IsPathFullyQualified(path As String) As Boolean
+        If path.Length >= 2 AndAlso path(0) = "\"c AndAlso path(1) = "\"c Then Return True
+        If path.Length >= 3 AndAlso path(1) = ":"c AndAlso (path(2) = "\"c OrElse path(2) = "/"c) Then Return True
+        Return System.IO.Path.DirectorySeparatorChar = "/"c AndAlso path.StartsWith("/")
+    End Function
+
+    Friend Iterator Function DistinctBy(Of T, TKey)(source As IEnumerable(Of T), keySelector As Func(Of T, TKey), Optional comparer As IEqualityComparer(Of TKey) = Nothing) As IEnumerable(Of T)
+        Dim seen As New HashSet(Of TKey)(comparer)
+        For Each item In source
+            If seen.Add(keySelector(item)) Then Yield item
+        Next
+    End Function
+
 End Module
