@@ -5,6 +5,11 @@ using RMFreeCore.Integrations.Minetrack;
 
 namespace RecMin.Tests;
 
+/// <summary>Runs after the parallel tests: under their load the in-process HTTP stand-in answered too late.</summary>
+[CollectionDefinition(nameof(MinetrackTests), DisableParallelization = true)]
+public sealed class MinetrackCollection;
+
+[Collection(nameof(MinetrackTests))]
 public class MinetrackTests
 {
     [Fact]
