@@ -25,7 +25,8 @@ namespace OSGeo.OGR
         {
             var source = new DataSource(DriverName);
             var layer = source.CreateLayer(Path.GetFileNameWithoutExtension(path), null, wkbGeometryType.wkbUnknown, null);
-            using var reader = NetTopologySuite.IO.Esri.Shapefile.OpenRead(path, new ShapefileReaderOptions());
+            // Shapes are read as they stand, unchecked as OGR reads them: a vertical face has no area in plan.
+            using var reader = NetTopologySuite.IO.Esri.Shapefile.OpenRead(path, new ShapefileReaderOptions { GeometryBuilderMode = GeometryBuilderMode.IgnoreInvalidShapes });
             foreach (var field in reader.Fields)
                 layer.CreateField(new FieldDefn(field.Name, Kind(field)), 1);
             while (reader.Read(out var deleted))
