@@ -88,7 +88,8 @@ namespace OSGeo.OSR
             if (source.SwapsAxes) (x, y) = (y, x);
             try
             {
-                (x, y, z) = transform.Transform(x, y, z);
+                var point = transform.Transform(new[] { x, y, z });
+                (x, y, z) = (point[0], point[1], point.Length > 2 ? point[2] : z);
             }
             catch (Exception e) when (e is ArgumentException or ArithmeticException)
             {
