@@ -18,7 +18,7 @@ public sealed record BlockTableReference(BlockDatabaseType Type, string Director
     {
         // File-based database and table names compare case-insensitively; other types compare
         // exactly. Directory always ignores case.
-        var comparison = Type is BlockDatabaseType.Esri or BlockDatabaseType.Access
+        var comparison = Type is BlockDatabaseType.Esri or BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE
             ? StringComparison.OrdinalIgnoreCase
             : StringComparison.Ordinal;
 

@@ -65,7 +65,7 @@ public sealed class BlockTableEditorDialog : Form
         conn.RowStyles.Add(new(SizeType.Percent, 100));
         Add(conn, 0, 0, "Format", format);
         Add(conn, 2, 0, "Table", table);
-        foreach (FormatChoice item in new[] { new(BlockDatabaseType.AccessMdb, "Access MDB"), new(BlockDatabaseType.AccessMdbFree, "Access MDBFREE"), new(BlockDatabaseType.Postgres, "PostgreSQL"), new(BlockDatabaseType.MariaDb, "MariaDB"), new(BlockDatabaseType.MySql, "MySQL") }) format.Items.Add(item);
+        foreach (FormatChoice item in new FormatChoice[] { new(BlockDatabaseType.MDB, "Access MDB"), new(BlockDatabaseType.MDBFREE, "Access MDBFREE"), new(BlockDatabaseType.PostgreSql, "PostgreSQL"), new(BlockDatabaseType.MariaDb, "MariaDB"), new(BlockDatabaseType.MySql, "MySQL") }) format.Items.Add(item);
         TableLayoutPanel sv = new() { Dock = DockStyle.Fill, ColumnCount = 4 };
         sv.ColumnStyles.Add(new(SizeType.Absolute, 100));
         sv.ColumnStyles.Add(new(SizeType.Percent, 50));
@@ -179,11 +179,11 @@ public sealed class BlockTableEditorDialog : Form
     private void FormatChanged()
     {
         if (format.SelectedItem is null) return;
-        var kind = Kind(); bool access = kind is BlockDatabaseType.AccessMdb or BlockDatabaseType.AccessMdbFree; serverPanel.Visible = !access; filePanel.Visible = access;
+        var kind = Kind(); bool access = kind is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE; serverPanel.Visible = !access; filePanel.Visible = access;
         // For the MDBFREE format a clone's name is given the "blks_" prefix unless it already
         // starts with "blk".
-        if (kind == BlockDatabaseType.AccessMdbFree && !table.Text.StartsWith("blk", StringComparison.OrdinalIgnoreCase) && cloning) table.Text = "blks_" + table.Text;
-        string type = kind switch { BlockDatabaseType.MariaDb => "MARIADB", BlockDatabaseType.Postgres => "POSTGRESQL", _ => "MYSQL" };
+        if (kind == BlockDatabaseType.MDBFREE && !table.Text.StartsWith("blk", StringComparison.OrdinalIgnoreCase) && cloning) table.Text = "blks_" + table.Text;
+        string type = kind switch { BlockDatabaseType.MariaDb => "MARIADB", BlockDatabaseType.PostgreSql => "POSTGRESQL", _ => "MYSQL" };
         // MariaDB and MySQL targets each accept connections saved as either type, including "MYSQL
         // (MARIADB)" written with spaces.
         connections.DataSource = saved.Where(c => c.Tipo.Equals(type, StringComparison.OrdinalIgnoreCase) || ((kind == BlockDatabaseType.MariaDb || kind == BlockDatabaseType.MySql) && (c.Tipo.Equals("MYSQL", StringComparison.OrdinalIgnoreCase) || c.Tipo.Equals("MARIADB", StringComparison.OrdinalIgnoreCase) || c.Tipo.Replace(" ", "").Equals("MYSQL(MARIADB)", StringComparison.OrdinalIgnoreCase)))).ToArray();
@@ -255,7 +255,7 @@ public sealed class BlockTableEditorDialog : Form
         if (!cloning) return snapshot.Source;
         DbBlkInfo target = BlockTableDefinition.Copy(snapshot.Source);
         target.TipoDb = Kind(); target.NombreTablaBlks = table.Text.Trim();
-        if (target.TipoDb is BlockDatabaseType.AccessMdb or BlockDatabaseType.AccessMdbFree)
+        if (target.TipoDb is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE)
         {
             // GetFullPath resolves a relative path, so the directory name is never empty for a
             // rooted file.
@@ -308,7 +308,7 @@ public sealed class BlockTableEditorDialog : Form
         foreach (var item in fields.Where(f => !f.Delete && f.Indexed != snapshot.Indexes.Any(i => i.Columns.Length == 1 && i.Columns[0] == f.Name))) details += $"{Environment.NewLine}{T("Index")}: {item.Name} → {(item.Indexed ? "✓" : "−")}";
         if (BlockTableDefinition.GeometryChanged(snapshot.Metadata, plan.Metadata)) details += $"{Environment.NewLine}{T("OriginX")} / Y / Z: {plan.Metadata.OrigenX} / {plan.Metadata.OrigenY} / {plan.Metadata.OrigenZ}{Environment.NewLine}{T("SizeX")} / Y / Z: {plan.Metadata.SizeX} / {plan.Metadata.SizeY} / {plan.Metadata.SizeZ}";
         details += $"{Environment.NewLine}{T("Weight")}: {plan.Metadata.FieldWeight}; {T("Lithology")}: {plan.Metadata.FieldLithology}; {T("Factor")}: {plan.Metadata.FieldFactorVolume}";
-        if (cloning) details += Environment.NewLine + (target.TipoDb is BlockDatabaseType.AccessMdb or BlockDatabaseType.AccessMdbFree ? Path.Combine(target.Directorio, target.NombreDbBlks) : target.Conexion!.Host + " / " + target.GeodataDb);
+        if (cloning) details += Environment.NewLine + (target.TipoDb is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE ? Path.Combine(target.Directorio, target.NombreDbBlks) : target.Conexion!.Host + " / " + target.GeodataDb);
         if (MessageBox.Show(this, T(cloning ? "ConfirmClone" : "ConfirmEdit", snapshot.Source.NombreTablaBlks, target.NombreTablaBlks, snapshot.Rows) + Environment.NewLine + details, Text, MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) != DialogResult.Yes) return;
         // From here on, busy blocks both closing the form and validation until the finally block
         // runs.

@@ -1,5 +1,4 @@
 using System.Text.Json;
-using RecMin;
 using RMFreeCore.Common;
 using RMFreeCore.Models;
 

@@ -7,4 +7,4 @@ public sealed record DepositColorChoice(string Field="",string Legend="");
 /// <summary>
 /// A null choice leaves that view without a colour choice.
 /// </summary>
-public sealed record DepositColorOptions(QuavaRexDepositReference Deposit,DepositColorChoice? Blocks=null,DepositColorChoice? Right=null,DepositColorChoice? Left=null);
+public sealed record DepositColorOptions(RecMinDepositReference Deposit,DepositColorChoice? Blocks=null,DepositColorChoice? Right=null,DepositColorChoice? Left=null);

@@ -1,4 +1,3 @@
-using RecMin;
 using MelviLor;
 
 namespace RMFreeForms;
@@ -54,4 +53,10 @@ internal static class DrillholeDialogLayout
                     .Max(word => TextRenderer.MeasureText(word, grid.Font).Width) + grid.Pixels(12));
         }
     }
+}
+
+/// <summary>The drillhole dialogs call 013's RecMinDpiLayout.Pixels as an extension of their controls.</summary>
+internal static class DrillholeDialogPixels
+{
+    internal static int Pixels(this Control control, int value) => RecMinDpiLayout.Pixels(control, value);
 }

@@ -1,3 +1,4 @@
+using RMFreeCore.IO.Xml;
 namespace RMFreeForms;
 /// <summary>
 /// WasEffectiveDefinition defaults to true; OriginalName holds the name before saving.

@@ -1,6 +1,5 @@
 using System.Windows.Forms;
 using RecMinDpi = MelviLor.RecMinDpiLayout;
-using RMConfig = RMFreeCore.Common.RecMinConfig;
 using RMFormStyle = MelviLor.RecMinFormStyle;
 
 namespace RMFreeForms;

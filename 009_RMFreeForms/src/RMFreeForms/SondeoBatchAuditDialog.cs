@@ -1,6 +1,5 @@
 using RMFreeCore;
 
-using RMFreeCore.Conversion;
 using RMFreeCore.Data;
 using RMFreeCore.Data.Factory;
 using RMFreeCore.Models;

@@ -1,5 +1,4 @@
 using System.Data;
-using GalvaRo.Sondeos;
 using RMFreeCore.Data.Factory;
 using RMFreeCore.Models;
 

@@ -1,6 +1,4 @@
-using GarmeRen.Survey;
 using RMFreeCore.Geometry;
-using RMFreeCore.Lithology;
 using RMFreeCore.Localization;
 using RMFreeCore.Models;
 using RMFreeCore.Data.Factory;

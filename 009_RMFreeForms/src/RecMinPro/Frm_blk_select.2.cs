@@ -17,7 +17,6 @@ using RMFreeCore.IO.Xml;
 using RMFreeCore.Models;
 using RMFreeCore.UI.DarkMode;
 using GarmeRen;
-using GarmeRen.IO;
 
 
 namespace RecMinPro

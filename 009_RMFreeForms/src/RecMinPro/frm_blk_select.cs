@@ -1,17 +1,12 @@
 using System.Globalization;
 using System.Threading.Tasks;
 using System.Threading;
-using static RecMin.Messages;
 using RMFreeCore.Data;
 using RMFreeCore.Data.Blocks;
 using RMFreeCore.Data.Factory;
 using RMFreeCore.Data.Infrastructure;
-using RMFreeCore.Data.Infrastructure.Ole;
-using RMFreeCore.Data.Utilities;
 using RMFreeCore.IO.Xml;
-using RMFreeCore.Mathematics;
 using RMFreeCore.Models;
-using RMFreeCore.Queries;
 using GarmeRen;
 using RMFreeForms;
 
