@@ -14,6 +14,31 @@ public sealed partial class DatabaseFormulaDialog:Form
 private readonly DbColumnInfo[] schema; private readonly BlockDatabaseType engine; private readonly DatabaseFormulaPreferences preferences; private readonly bool dark;
 private readonly TextBox expression,search; private readonly ListBox fields; private readonly Label status,fieldInfo,operationInfo; private readonly Button accept,cancel; private readonly ToolTip tips; private string validated;
 public string Formula{get;private set;}
+/// <summary>
+/// Fields on the left (searchable), the expression with its operation buttons on the right,
+/// and Accept enabled only once the formula has been validated.
+/// </summary>
+public DatabaseFormulaDialog(IEnumerable<DbColumnInfo> fields,BlockDatabaseType engine,string value,bool dark,DatabaseFormulaPreferences preferences){
+schema=(fields??[]).ToArray(); this.engine=engine; this.dark=dark; this.preferences=preferences??new DatabaseFormulaPreferences(); tips=new ToolTip();
+Text=T("Title"); StartPosition=FormStartPosition.CenterParent; ShowInTaskbar=false; MinimizeBox=false; MaximizeBox=false; Size=new System.Drawing.Size(Pixels(760),Pixels(460));
+search=new TextBox{Dock=DockStyle.Fill,PlaceholderText=T("Search")}; this.fields=new ListBox{Dock=DockStyle.Fill,DisplayMember=nameof(DbColumnInfo.Name),IntegralHeight=false};
+expression=new TextBox{Dock=DockStyle.Fill,Multiline=true,ScrollBars=ScrollBars.Vertical,Text=value??""};
+status=new Label{Dock=DockStyle.Fill,AutoSize=true}; fieldInfo=new Label{Dock=DockStyle.Fill,AutoSize=true}; operationInfo=new Label{Dock=DockStyle.Fill,AutoSize=true};
+accept=new Button{Text=T("Accept"),AutoSize=true,Enabled=false}; cancel=new Button{Text=T("Cancel"),AutoSize=true,DialogResult=DialogResult.Cancel};
+var validate=new Button{Text=T("Validate"),AutoSize=true}; var last=new Button{Text=T("Last"),AutoSize=true}; var clear=new Button{Text=T("Clear"),AutoSize=true};
+var operations=new FlowLayoutPanel{Dock=DockStyle.Fill,AutoSize=true};
+foreach(var operation in DatabaseNumericFormula.Operations){ var button=new Button{Text=operation.Symbol,AutoSize=true}; string symbol=operation.Symbol,description=T(operation.DescriptionKey); tips.SetToolTip(button,description); button.Click+=(_,_)=>InsertOperation(symbol); button.MouseEnter+=(_,_)=>operationInfo.Text=description; operations.Controls.Add(button); }
+var left=new TableLayoutPanel{Dock=DockStyle.Fill,ColumnCount=1,RowCount=3}; left.RowStyles.Add(new RowStyle(SizeType.AutoSize)); left.RowStyles.Add(new RowStyle(SizeType.Percent,100)); left.RowStyles.Add(new RowStyle(SizeType.AutoSize));
+left.Controls.Add(search,0,0); left.Controls.Add(this.fields,0,1); left.Controls.Add(fieldInfo,0,2);
+var right=new TableLayoutPanel{Dock=DockStyle.Fill,ColumnCount=1,RowCount=4}; right.RowStyles.Add(new RowStyle(SizeType.AutoSize)); right.RowStyles.Add(new RowStyle(SizeType.AutoSize)); right.RowStyles.Add(new RowStyle(SizeType.Percent,100)); right.RowStyles.Add(new RowStyle(SizeType.AutoSize));
+right.Controls.Add(operations,0,0); right.Controls.Add(operationInfo,0,1); right.Controls.Add(expression,0,2); right.Controls.Add(status,0,3);
+var buttons=new FlowLayoutPanel{Dock=DockStyle.Bottom,AutoSize=true,FlowDirection=FlowDirection.RightToLeft}; buttons.Controls.AddRange(new Control[]{cancel,accept,validate,clear,last});
+var body=new TableLayoutPanel{Dock=DockStyle.Fill,ColumnCount=2,Padding=new Padding(Pixels(10))}; body.ColumnStyles.Add(new ColumnStyle(SizeType.Percent,35)); body.ColumnStyles.Add(new ColumnStyle(SizeType.Percent,65)); body.Controls.Add(left,0,0); body.Controls.Add(right,1,0);
+Controls.Add(body); Controls.Add(buttons); AcceptButton=accept; CancelButton=cancel;
+search.TextChanged+=SearchChanged; this.fields.DoubleClick+=FieldsDoubleClick; this.fields.KeyDown+=FieldsKeyDown; this.fields.SelectedIndexChanged+=FieldsSelectionChanged;
+validate.Click+=ValidateClick; accept.Click+=AcceptClick; last.Click+=(_,_)=>LoadLast(); clear.Click+=(_,_)=>ClearExpression(); expression.TextChanged+=(_,_)=>{ validated=null; accept.Enabled=false; };
+RefreshFields(); FieldsSelectionChanged(this,EventArgs.Empty); WinFormsThemeHelper.ApplyTheme(this,dark);
+}
 public static string T(string key,params object[] args)=>LocalizationService.T("DatabaseFormula",key,args);
 private void RefreshFields(){ fields.DataSource=schema.Where(DatabaseNumericFormula.IsNumeric).Where(c=>c.Name.Contains(search.Text,StringComparison.CurrentCultureIgnoreCase)).OrderBy(c=>c.Name,StringComparer.CurrentCultureIgnoreCase).ToList(); }
 /// <summary>

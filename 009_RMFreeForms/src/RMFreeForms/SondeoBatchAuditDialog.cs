@@ -166,7 +166,7 @@ public sealed class SondeoBatchAuditDialog : SondeoBatchForm
                 // Measures how many characters of the remaining text fit inside the margins, so
                 // each page draws exactly that slice and the next page resumes after it. The same
                 // StringFormat is used for measuring and drawing so the two counts agree.
-                e.Graphics.MeasureString(report[offset..], font, e.MarginBounds.Size, StringFormat.GenericTypographic, out var charsPrinted, out _);
+                e.Graphics.MeasureString(report[offset..], font, e.MarginBounds.Size, StringFormat.GenericTypographic, out int charsPrinted, out int _);
                 e.Graphics.DrawString(report.Substring(offset, charsPrinted), font, Brushes.Black, e.MarginBounds, StringFormat.GenericTypographic);
                 offset += charsPrinted;
                 // Pages continue until every character has been drawn.

@@ -69,8 +69,8 @@ public sealed class SondeoBatchDeleteDialog : SondeoBatchForm
                 RMFreeCore.Data.Factory.SondeoBatchService.Delete(
                     snapshot,
                     types,
-                    deleteHoles: holes,
-                    deleteAnalysisRows: !holes &&
+                    wholeHoles: holes,
+                    analyticalValuesOnly: !holes &&
                                         !options.GetItemChecked(2) &&
                                         options.GetItemChecked(3));
                 await Commit();
