@@ -1,5 +1,7 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
+using System.Drawing;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
@@ -27,6 +29,64 @@ public sealed partial class SondeoBatchFormulaDialog : SondeoBatchForm
     private readonly DataGridView preview;
     private string? previewExpression;
     private bool previewZero;
+
+    public SondeoBatchFormulaDialog(SondeoDataSourceContext source, IEnumerable<int> ids, bool dark) : base(source, ids, dark, "Formula", false)
+    {
+        target = new ComboBox { DropDownStyle = ComboBoxStyle.DropDownList };
+        element = new ComboBox { DropDownStyle = ComboBoxStyle.DropDownList };
+        formula = new TextBox { Multiline = true, Height = 64, ScrollBars = ScrollBars.Vertical };
+        name = new TextBox { Enabled = false };
+        unit = new TextBox { Enabled = false };
+        create = new CheckBox { Text = T("NewElement"), AutoSize = true };
+        zero = new CheckBox { Text = T("MissingZero"), AutoSize = true };
+        preview = Grid();
+        var form = new TableLayoutPanel { Dock = DockStyle.Top, ColumnCount = 2, AutoSize = true };
+        form.ColumnStyles.Add(new ColumnStyle(SizeType.Percent, 30));
+        form.ColumnStyles.Add(new ColumnStyle(SizeType.Percent, 70));
+        Field(form, 0, T("Target"), target);
+        Field(form, 1, "", create);
+        Field(form, 2, T("Name"), name);
+        Field(form, 3, T("Unit"), unit);
+        Field(form, 4, T("Element"), element);
+        form.RowCount = 6;
+        form.RowStyles.Add(new RowStyle(SizeType.AutoSize));
+        form.Controls.Add(new Label { Text = T("Formula"), Dock = DockStyle.Fill, TextAlign = ContentAlignment.MiddleLeft }, 0, 5);
+        formula.Dock = DockStyle.Fill;
+        form.Controls.Add(formula, 1, 5);
+        tools.Controls.Add(zero);
+        tools.Controls.Add(Tool("Preview", issuepreview));
+        body.Controls.Add(preview);
+        body.Controls.Add(tools);
+        body.Controls.Add(form);
+        element.SelectionChangeCommitted += issueelement;
+        create.CheckedChanged += issuetarget;
+        formula.TextChanged += issueformula;
+        zero.CheckedChanged += issue;
+        apply.Click += issuevalue;
+        Theme(body);
+        CompleteBatchLayout();
+    }
+
+    /// <summary>
+    /// A new element is added to the catalogue first and the holes are read again, which must
+    /// give the same rows with the new column empty; then the formula fills the column and is saved.
+    /// </summary>
+    private async Task ApplyFormula(SondeoBatchElement? selected, string expression, string newName, string newUnit, bool newField, bool missingZero)
+    {
+        var column = selected?.Column;
+        if (newField)
+        {
+            var added = await Task.Run(() => SondeoAnalysisFormula.CreateElement(source, newName, newUnit));
+            var reloaded = await Task.Run(() => SondeoBatchService.Load(source, ids, false, cancellation.Token));
+            SondeoBatchService.AssertSameRowsAfterAddingElement(snapshot, reloaded, added.Column);
+            snapshot = reloaded;
+            column = added.Column;
+        }
+        SondeoAnalysisFormula.Apply(snapshot, column!, expression, missingZero);
+        await Commit();
+        DialogResult = DialogResult.OK;
+        Close();
+    }
 
     protected override void Loaded()
     {
