@@ -61,6 +61,9 @@ namespace HelixToolkit.SharpDX
     public class TextInfoExt : TextInfo
     {
         public float Size { get; set; }
+        public string FontFamily { get; set; } = "Arial";
+        public global::SharpDX.DirectWrite.FontWeight FontWeight { get; set; } = global::SharpDX.DirectWrite.FontWeight.Normal;
+        public global::SharpDX.DirectWrite.FontStyle FontStyle { get; set; } = global::SharpDX.DirectWrite.FontStyle.Normal;
     }
 
     public abstract class BillboardBase : Geometry3D { }
@@ -75,6 +78,22 @@ namespace HelixToolkit.SharpDX
     public class BillboardSingleText3D : BillboardBase
     {
         public TextInfo TextInfo { get; set; } = new TextInfo();
+    }
+
+    /// <summary>Texts drawn into one bitmap billboard; the stand-in keeps the texts and draws no bitmap.</summary>
+    public class BillboardImage3D : BillboardBase
+    {
+        public List<TextInfoExt> Texts { get; } = new List<TextInfoExt>();
+    }
+
+    public static class BitmapExtensions
+    {
+        public static BillboardImage3D ToBillboardImage3D(this IEnumerable<TextInfoExt> items, EffectsManager manager, int width, int height, bool predictSize)
+        {
+            var billboard = new BillboardImage3D();
+            billboard.Texts.AddRange(items);
+            return billboard;
+        }
     }
 
     /// <summary>Per-instance parameters of an instanced mesh.</summary>
@@ -103,6 +122,23 @@ namespace HelixToolkit.SharpDX
     public static class Converter
     {
         public static MeshGeometry3D ToMeshGeometry3D(HelixToolkit.Geometry.MeshBuilder builder) => builder.ToMesh();
+    }
+}
+
+namespace HelixToolkit.SharpDX.Shaders
+{
+    /// <summary>Texture samplers: linear filtering with anisotropy 4, wrapping.</summary>
+    public static class DefaultSamplers
+    {
+        public static readonly global::SharpDX.Direct3D11.SamplerStateDescription LinearSamplerWrapAni4 = new global::SharpDX.Direct3D11.SamplerStateDescription
+        {
+            Filter = global::SharpDX.Direct3D11.Filter.Anisotropic,
+            AddressU = global::SharpDX.Direct3D11.TextureAddressMode.Wrap,
+            AddressV = global::SharpDX.Direct3D11.TextureAddressMode.Wrap,
+            AddressW = global::SharpDX.Direct3D11.TextureAddressMode.Wrap,
+            MaximumAnisotropy = 4,
+            MaximumLod = float.MaxValue,
+        };
     }
 }
 
