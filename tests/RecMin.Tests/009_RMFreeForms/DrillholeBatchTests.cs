@@ -1,0 +1,67 @@
+using RMFreeCore.Data.Infrastructure;
+using RMFreeCore.Models;
+using RMFreeForms;
+
+namespace RecMin.Tests;
+
+public class DrillholeBatchTests
+{
+    static IEnumerable<Control> All(Control root) => root.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
+
+    /// <summary>A hole with two samples: Cu 0.5 and 1.5, Au empty.</summary>
+    static SondeoDataSourceContext Holes(CoreTestDatabases.Scratch db)
+    {
+        using IDatabaseEngine e = db.Open();
+        string q(string n) => e.EscapeIdentifier(n);
+        string real = db.Type == BlockDatabaseType.PostgreSql ? "DOUBLE PRECISION" : "DOUBLE";
+        e.ExecuteNonQuery($"CREATE TABLE {q("sondeos")} ({q("idsondeo")} INTEGER PRIMARY KEY, {q("sondeo")} VARCHAR(50))");
+        e.ExecuteNonQuery($"CREATE TABLE {q("muestras")} ({q("idmuestra")} INTEGER PRIMARY KEY, {q("idsondeo")} INTEGER, {q("desde")} {real}, {q("hasta")} {real}, {q("elemento 1")} {real}, {q("elemento 2")} {real})");
+        e.ExecuteNonQuery($"CREATE TABLE {q("elementos")} ({q("elemento")} INTEGER PRIMARY KEY, {q("nombre")} VARCHAR(20), {q("unidad")} VARCHAR(10))");
+        e.ExecuteNonQuery($"INSERT INTO {q("sondeos")} VALUES (1, 'S-1')");
+        e.ExecuteNonQuery($"INSERT INTO {q("elementos")} VALUES (1, 'Cu', '%'), (2, 'Au', 'g/t')");
+        e.ExecuteNonQuery($"INSERT INTO {q("muestras")} VALUES (1, 1, 0, 1, 0.5, NULL), (2, 1, 1, 2, 1.5, NULL)");
+        return new SondeoDataSourceContext { Deposit = new DepositInfo { Nombre = "Mina", TipoBd = db.Type, BdGeodata = db.Connection.Database }, Connection = db.Connection };
+    }
+
+    [Theory(Skip = FormsDialogTests.WaitsFor013Dpi)]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void BatchFormulaFillsAnElementAfterItsPreview(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        var source = Holes(db);
+        using var dialog = new SondeoBatchFormulaDialog(source, [1], false);
+        int step = 0, ticks = 0;
+        string seen = "";
+        using var timer = new System.Windows.Forms.Timer { Interval = 200 };
+        timer.Tick += (_, _) =>
+        {
+            var box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name.Contains("MessageBox"));
+            if (box != null) { box.DialogResult = DialogResult.Yes; return; }
+            var controls = All(dialog).ToList();
+            seen = step + ": " + string.Join(" | ", controls.OfType<Label>().Select(l => l.Text));
+            if (++ticks > 100) { timer.Stop(); dialog.Close(); return; }
+            var grid = controls.OfType<DataGridView>().First();
+            if (step == 0 && dialog.ResultSnapshot != null && controls.OfType<ComboBox>().First().Items.Count == 2)
+            {
+                controls.OfType<ComboBox>().First().SelectedIndex = 0; // Au, by name
+                controls.OfType<TextBox>().First(t => t.Multiline).Text = "[Cu] * 2";
+                controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Preview")).PerformClick();
+                step = 1;
+            }
+            else if (step == 1 && grid.Rows.Count == 2)
+            {
+                var save = controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Save"));
+                dialog.BeginInvoke(new Action(save.PerformClick)); // its confirmation is answered by a later tick
+                step = 2;
+            }
+            else if (step == 2 && dialog.Saved) timer.Stop();
+        };
+        timer.Start();
+        dialog.ShowDialog();
+
+        Assert.True(dialog.Saved, seen);
+        using IDatabaseEngine e = db.Open();
+        var values = e.ExecuteQuery($"SELECT {e.EscapeIdentifier("elemento 2")} FROM {e.EscapeIdentifier("muestras")} ORDER BY {e.EscapeIdentifier("idmuestra")}");
+        Assert.Equal(new[] { 1.0, 3.0 }, values.Rows.Cast<System.Data.DataRow>().Select(r => Convert.ToDouble(r[0])));
+    }
+}

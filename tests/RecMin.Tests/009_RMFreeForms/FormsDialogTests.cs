@@ -1,0 +1,82 @@
+using System.IO.Compression;
+using RMFreeCore.Data.Infrastructure;
+using RMFreeCore.Models;
+using RMFreeForms;
+
+namespace RecMin.Tests;
+
+public class FormsDialogTests
+{
+    static IEnumerable<Control> All(Control root) => root.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
+
+    /// <summary>013's RecMinDpiLayout and RecMinFormStyle read Control.DeviceDpi, which Mono's WinForms lacks.</summary>
+    internal const string WaitsFor013Dpi = "Passes once 013 RecMinDpiLayout/RecMinFormStyle use DeviceDpiOf (Mono has no Control.DeviceDpi)";
+
+    [Fact(Skip = WaitsFor013Dpi)]
+    public void FormulaEditorReturnsTheValidatedFormulaWithQuotedFields()
+    {
+        using var owner = new Form { ShowInTaskbar = false };
+        owner.Show();
+        DbColumnInfo[] fields = [new() { Name = "ley", DataType = typeof(double) }, new() { Name = "lito", DataType = typeof(string) }];
+        bool acceptedBeforeValidation = true;
+        using var timer = new System.Windows.Forms.Timer { Interval = 100 };
+        timer.Tick += (_, _) =>
+        {
+            var dialog = Application.OpenForms.OfType<DatabaseFormulaDialog>().FirstOrDefault();
+            if (dialog is null) return;
+            timer.Stop();
+            var controls = All(dialog).ToList();
+            Button Button(string key) => controls.OfType<Button>().First(b => b.Text == DatabaseFormulaDialog.T(key));
+            controls.OfType<TextBox>().First(t => t.Multiline).Text = "ley * 2";
+            acceptedBeforeValidation = Button("Accept").Enabled;
+            Button("Validate").PerformClick();
+            Button("Accept").PerformClick();
+        };
+        timer.Start();
+
+        string formula = DatabaseFormulaDialog.Edit(owner.Handle, fields, BlockDatabaseType.MariaDb, "", false);
+
+        Assert.False(acceptedBeforeValidation);
+        Assert.Equal("`ley` * 2", formula);
+        owner.Close();
+    }
+
+    [Fact]
+    public void PdfOfAPrintPageHoldsTheImageAsAZlibStream()
+    {
+        string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".pdf");
+        using var image = new Bitmap(2, 1);
+        image.SetPixel(0, 0, Color.Red);
+        image.SetPixel(1, 0, Color.Blue);
+        ImagePrintOutput.SavePdf(image, path, 210, 297, 10);
+        byte[] pdf = File.ReadAllBytes(path);
+        File.Delete(path);
+        string text = System.Text.Encoding.ASCII.GetString(pdf);
+        Assert.StartsWith("%PDF-1.4", text);
+        Assert.Contains("/MediaBox [0 0 595.275591 841.889764]", text);
+        int length = int.Parse(System.Text.RegularExpressions.Regex.Match(text, @"/FlateDecode /Length (\d+)").Groups[1].Value);
+        int start = text.IndexOf("stream\n", text.IndexOf("/Subtype /Image")) + 7;
+        Assert.Equal(new byte[] { 0x78, 0x01 }, pdf.Skip(start).Take(2));
+        using var inflate = new DeflateStream(new MemoryStream(pdf, start + 2, length - 6), CompressionMode.Decompress);
+        var pixels = new MemoryStream();
+        inflate.CopyTo(pixels);
+        Assert.Equal(new byte[] { 255, 0, 0, 0, 0, 255 }, pixels.ToArray());
+        Assert.Equal(new byte[] { 0x06, 0xFF, 0x01, 0xFF }, pdf.Skip(start + length - 4).Take(4));
+    }
+
+    [Fact]
+    public void SqlHistoryKeepsTheLatestQueryFirstPerTable()
+    {
+        string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".json");
+        var history = new BlockSqlHistory(path);
+        DbBlkInfo table = new() { TipoDb = BlockDatabaseType.MariaDb, Conexion = new() { Host = "h", Port = "3306" }, GeodataDb = "mina", NombreTablaBlks = "blk" };
+        DbBlkInfo other = new() { TipoDb = BlockDatabaseType.MariaDb, Conexion = new() { Host = "h", Port = "3306" }, GeodataDb = "mina", NombreTablaBlks = "blk2" };
+        history.Remember(table, "ley > 1");
+        history.Remember(table, "ley > 2");
+        history.Remember(table, "ley > 1");
+        history.Remember(table, " ");
+        Assert.Equal(["ley > 1", "ley > 2"], new BlockSqlHistory(path).Get(table));
+        Assert.Empty(history.Get(other));
+        File.Delete(path);
+    }
+}
