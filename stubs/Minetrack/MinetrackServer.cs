@@ -1,9 +1,10 @@
 // Stand-in for the Minetrack fleet API (it can't be had here): a small HTTP server on this machine. It
 // checks the login against the users of a JSON data file, hands out bearer tokens, and serves the
 // records of that file for the endpoints that 012's MinetrackClient and 010's ApiService call, each
-// list filtered by work, by the query string and by the filters of a POSTed body. On a second address it
-// is the position feed (WebSocket, done by hand: Mono's HttpListener has none): it takes the token and
-// the subscription the client sends and answers with the positions of the subscribed work.
+// list filtered by work, by the query string and by the filters of a POSTed body. A WebSocket request
+// (any path, e.g. /ws/) is the position feed: it takes the token and the subscription the client sends
+// and answers with the positions of the subscribed work. HTTP and WebSocket are done by hand on a
+// TcpListener: Mono's HttpListener has no WebSocket and breaks once a code-page provider is registered.
 using System.Globalization;
 using System.Net;
 using System.Net.Sockets;
@@ -27,77 +28,85 @@ public sealed class MinetrackServer : IDisposable
         ["query/zone_characterization_config"] = "zone_characterization_config",
     };
     private readonly JsonObject data;
-    private readonly HttpListener listener = new();
+    private readonly TcpListener listener;
     private readonly Dictionary<string, JsonObject> tokens = new();
     private readonly object gate = new();
-    private TcpListener? socketListener;
     public Uri BaseAddress { get; }
-    public Uri? SocketAddress { get; }
 
     /// <param name="dataPath">JSON object of lists: users (email, password, works), works (id, name) and
     /// the lists above, whose records carry a work_id.</param>
-    /// <param name="address">Listening prefix, e.g. http://127.0.0.1:5080/.</param>
-    /// <param name="socketAddress">Position feed, e.g. ws://127.0.0.1:5081/ws/; none when null.</param>
-    public MinetrackServer(string dataPath, string address, string? socketAddress = null)
+    /// <param name="address">Listening address, e.g. http://127.0.0.1:5080/.</param>
+    public MinetrackServer(string dataPath, string address)
     {
-        if (socketAddress is not null) SocketAddress = new Uri(socketAddress);
         data = JsonNode.Parse(File.ReadAllText(dataPath))!.AsObject();
         BaseAddress = new Uri(address.EndsWith("/") ? address : address + "/");
-        listener.Prefixes.Add(BaseAddress.ToString());
+        listener = new TcpListener(IPAddress.Parse(BaseAddress.Host), BaseAddress.Port);
     }
 
     public void Start()
     {
-        if (SocketAddress is not null)
-        {
-            socketListener = new TcpListener(IPAddress.Parse(SocketAddress.Host), SocketAddress.Port);
-            socketListener.Start();
-            Task.Run(async () =>
-            {
-                while (true)
-                {
-                    TcpClient client;
-                    try { client = await socketListener.AcceptTcpClientAsync(); }
-                    catch (Exception) { return; }
-                    _ = Task.Run(() => Feed(client));
-                }
-            });
-        }
         listener.Start();
         Task.Run(async () =>
         {
-            while (listener.IsListening)
+            while (true)
             {
-                HttpListenerContext context;
-                try { context = await listener.GetContextAsync(); }
+                TcpClient client;
+                try { client = await listener.AcceptTcpClientAsync(); }
                 catch (Exception) { return; }
-                _ = Task.Run(() => Handle(context));
+                _ = Task.Run(() => Serve(client));
             }
         });
     }
 
-    private void Handle(HttpListenerContext context)
+    /// <summary>One request a connection, answered with Connection: close.</summary>
+    private void Serve(TcpClient client)
     {
-        int status;
-        JsonNode? body;
-        try { lock (gate) (status, body) = Route(context.Request); }
-        catch (Exception ex) when (ex is JsonException or FormatException or InvalidOperationException)
-        { (status, body) = (400, Error(ex.Message)); }
-        Console.WriteLine($"{context.Request.HttpMethod} {context.Request.Url.PathAndQuery} -> {status}");
-        var bytes = Encoding.UTF8.GetBytes(body?.ToJsonString() ?? "null");
-        context.Response.StatusCode = status;
-        context.Response.ContentType = "application/json; charset=utf-8";
-        context.Response.ContentLength64 = bytes.Length;
-        context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-        context.Response.Close();
+        using (client)
+        using (var stream = client.GetStream())
+        {
+            try
+            {
+                var head = new StringBuilder();
+                while (!head.ToString().EndsWith("\r\n\r\n")) head.Append((char)ReadExactly(stream, 1)[0]);
+                var lines = head.ToString().Split(new[] { "\r\n" }, StringSplitOptions.RemoveEmptyEntries);
+                var start = lines[0].Split(' ');
+                var headers = lines.Skip(1).Select(line => line.Split(new[] { ':' }, 2)).Where(pair => pair.Length == 2)
+                    .GroupBy(pair => pair[0].Trim(), StringComparer.OrdinalIgnoreCase)
+                    .ToDictionary(g => g.Key, g => g.First()[1].Trim(), StringComparer.OrdinalIgnoreCase);
+                string Header(string name) => headers.TryGetValue(name, out var value) ? value : "";
+                if (Header("Upgrade").Equals("websocket", StringComparison.OrdinalIgnoreCase))
+                {
+                    Feed(stream, Header("Sec-WebSocket-Key"));
+                    return;
+                }
+                if (Header("Expect").Equals("100-continue", StringComparison.OrdinalIgnoreCase)) Write(stream, "HTTP/1.1 100 Continue\r\n\r\n");
+                string text = Encoding.UTF8.GetString(ReadExactly(stream, int.TryParse(Header("Content-Length"), out int length) ? length : 0));
+                string target = start[1];
+                int mark = target.IndexOf('?');
+                string path = Uri.UnescapeDataString(mark < 0 ? target : target.Substring(0, mark)).Trim('/');
+                var query = (mark < 0 ? "" : target.Substring(mark + 1)).Split('&').Where(pair => pair != "")
+                    .Select(pair => pair.Split(new[] { '=' }, 2))
+                    .Select(pair => (Name: Unescape(pair[0]), Values: new[] { pair.Length > 1 ? Unescape(pair[1]) : "" })).ToList();
+                int status;
+                JsonNode? body;
+                try { lock (gate) (status, body) = Route(start[0] == "POST", path, query, Header("Authorization"), text); }
+                catch (Exception ex) when (ex is JsonException or FormatException or InvalidOperationException)
+                { (status, body) = (400, Error(ex.Message)); }
+                Console.WriteLine($"{start[0]} {target} -> {status}");
+                var bytes = Encoding.UTF8.GetBytes(body?.ToJsonString() ?? "null");
+                Write(stream, $"HTTP/1.1 {status} {(HttpStatusCode)status}\r\nContent-Type: application/json; charset=utf-8\r\n"
+                    + $"Content-Length: {bytes.Length}\r\nConnection: close\r\n\r\n");
+                stream.Write(bytes, 0, bytes.Length);
+            }
+            catch (IOException) { }
+        }
     }
 
-    private (int, JsonNode?) Route(HttpListenerRequest request)
+    private static string Unescape(string text) => Uri.UnescapeDataString(text.Replace('+', ' '));
+    private static void Write(Stream stream, string text) { var bytes = Encoding.ASCII.GetBytes(text); stream.Write(bytes, 0, bytes.Length); }
+
+    private (int, JsonNode?) Route(bool post, string path, List<(string Name, string[] Values)> filters, string authorization, string text)
     {
-        string path = request.Url.AbsolutePath.Trim('/');
-        string text;
-        using (var reader = new StreamReader(request.InputStream, Encoding.UTF8)) text = reader.ReadToEnd();
-        bool post = request.HttpMethod == "POST";
         if (path == "api/auth/token" && post)
         {
             var login = JsonNode.Parse(text) as JsonObject;
@@ -109,7 +118,6 @@ public sealed class MinetrackServer : IDisposable
             tokens[token] = user;
             return (200, new JsonObject { ["token"] = token });
         }
-        string authorization = request.Headers["Authorization"] ?? "";
         if (!authorization.StartsWith("Bearer ", StringComparison.OrdinalIgnoreCase)
             || !tokens.TryGetValue(authorization.Substring(7).Trim(), out var owner))
             return (401, Error("missing or unknown token"));
@@ -125,8 +133,6 @@ public sealed class MinetrackServer : IDisposable
         if (endpoint == "characterizations/import" && post) return (200, Import(work, text));
         if (!Lists.TryGetValue(endpoint, out var list)) return (404, Error("unknown endpoint"));
 
-        var filters = request.QueryString.AllKeys.Where(key => key != null)
-            .Select(key => (Name: key!, Values: new[] { request.QueryString[key] ?? "" })).ToList();
         // Body filters come as {filters:[{name|field, value|values}]}.
         if (post && !string.IsNullOrWhiteSpace(text) && JsonNode.Parse(text)?["filters"] is JsonArray bodyFilters)
             filters.AddRange(bodyFilters.OfType<JsonObject>().Select(f => (
@@ -138,37 +144,23 @@ public sealed class MinetrackServer : IDisposable
         return (200, ToArray(rows));
     }
 
-    private void Feed(TcpClient client)
+    private void Feed(Stream stream, string key)
     {
-        using (client)
-        using (var stream = client.GetStream())
+        using var sha1 = SHA1.Create();
+        string accept = Convert.ToBase64String(sha1.ComputeHash(Encoding.ASCII.GetBytes(key + "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")));
+        Write(stream, "HTTP/1.1 101 Switching Protocols\r\nUpgrade: websocket\r\nConnection: Upgrade\r\nSec-WebSocket-Accept: " + accept + "\r\n\r\n");
+        string? token = ReadFrame(stream), subscription = ReadFrame(stream);
+        string? positions = null;
+        lock (gate)
         {
-            try
-            {
-                var request = new StringBuilder();
-                while (!request.ToString().EndsWith("\r\n\r\n")) request.Append((char)ReadExactly(stream, 1)[0]);
-                string key = request.ToString().Split('\n').Select(line => line.Trim())
-                    .FirstOrDefault(line => line.StartsWith("Sec-WebSocket-Key:", StringComparison.OrdinalIgnoreCase))?.Substring(18).Trim() ?? "";
-                using var sha1 = SHA1.Create();
-                string accept = Convert.ToBase64String(sha1.ComputeHash(Encoding.ASCII.GetBytes(key + "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")));
-                var answer = Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols\r\nUpgrade: websocket\r\nConnection: Upgrade\r\n"
-                    + "Sec-WebSocket-Accept: " + accept + "\r\n\r\n");
-                stream.Write(answer, 0, answer.Length);
-                string? token = ReadFrame(stream), subscription = ReadFrame(stream);
-                string? positions = null;
-                lock (gate)
-                {
-                    int work = subscription is null ? 0 : Int(JsonNode.Parse(subscription)?["WorkId"]);
-                    if (token is not null && tokens.TryGetValue(token, out var owner) && Allowed(owner, work))
-                        positions = ToArray(Rows("positions").Where(r => r["work_id"] is null || Int(r["work_id"]) == work)).ToJsonString();
-                }
-                Console.WriteLine($"WS {SocketAddress!.AbsolutePath} -> {(positions is null ? "refused" : "subscribed")}");
-                if (positions is null) { WriteFrame(stream, 8, ""); return; }
-                WriteFrame(stream, 1, positions);
-                while (ReadFrame(stream) is not null) { }
-            }
-            catch (IOException) { }
+            int work = subscription is null ? 0 : Int(JsonNode.Parse(subscription)?["WorkId"]);
+            if (token is not null && tokens.TryGetValue(token, out var owner) && Allowed(owner, work))
+                positions = ToArray(Rows("positions").Where(r => r["work_id"] is null || Int(r["work_id"]) == work)).ToJsonString();
         }
+        Console.WriteLine($"WS -> {(positions is null ? "refused" : "subscribed")}");
+        if (positions is null) { WriteFrame(stream, 8, ""); return; }
+        WriteFrame(stream, 1, positions);
+        while (ReadFrame(stream) is not null) { }
     }
 
     /// <summary>Text of the next client frame (masked, whole); null at a close frame, which is answered.</summary>
@@ -297,9 +289,5 @@ public sealed class MinetrackServer : IDisposable
     private static DateTimeOffset? Time(string text) => DateTimeOffset.TryParse(text, CultureInfo.InvariantCulture,
         DateTimeStyles.AssumeUniversal, out var time) ? time : null;
 
-    public void Dispose()
-    {
-        socketListener?.Stop();
-        listener.Close();
-    }
+    public void Dispose() => listener.Stop();
 }
