@@ -59,7 +59,7 @@ Partial Public Class ProyectoGeom
         Dim legends = RMFreeCore.IO.Xml.LegendsXmlReader.LoadLegendDefinitions(RMFreeCore.Common.RecMinPaths.AppDrawPath)
         Dim legendByName = legends.GroupBy(Function(l) l.Name, StringComparer.OrdinalIgnoreCase).ToDictionary(Function(g) g.Key, Function(g) g.First(), StringComparer.OrdinalIgnoreCase)
         ' ToDictionary throws if the draft holds two collar rows with the same id.
-        Dim batchCollarRows = data.Collar.Draft.Rows.Cast(Of DataRow)().ToDictionary(Function(r) CInt(r(data.Collar.Column("id"))))
+        Dim batchCollarRows = data.Collar.Draft.Rows.Cast(Of DataRow)().ToDictionary(Function(r) CInt(r(data.Collar.Column("idsondeo"))))
 
         ' Walks backwards so RemoveAt does not shift the next hole into the slot just checked. A
         ' hole is dropped only if its id is in this batch, its group reads the same database, and
@@ -83,10 +83,10 @@ Partial Public Class ProyectoGeom
         Next
 
         Dim batchTables = data.Tables.Values.ToDictionary(Function(t) t.Name,
-                                                          Function(t) t.Draft.Rows.Cast(Of DataRow)().ToLookup(Function(r) CInt(r("idhole"))),
+                                                          Function(t) t.Draft.Rows.Cast(Of DataRow)().ToLookup(Function(r) CInt(r(t.Column("idsondeo")))),
                                                           StringComparer.OrdinalIgnoreCase)
         ' Scans every draft row for each hole, so the cost grows with rows times holes.
-        Dim samplesFor = Function(table As RMFreeCore.Data.Factory.SondeoBatchTable, holeId As Integer) table.Draft.Rows.Cast(Of DataRow)().Where(Function(r) CInt(r("idhole")) = holeId)
+        Dim samplesFor = Function(table As RMFreeCore.Data.Factory.SondeoBatchTable, holeId As Integer) table.Draft.Rows.Cast(Of DataRow)().Where(Function(r) CInt(r(table.Column("idsondeo"))) = holeId)
 
         For groupIndex = 0 To Sondeos.Groups.Count - 1
             Dim group = Sondeos.Groups(groupIndex)
