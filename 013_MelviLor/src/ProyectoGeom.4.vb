@@ -36,23 +36,23 @@ Partial Public Class ProyectoGeom
     End Sub
 
     'Manejadores para los elementos del modelo de geometría
-    Public Property Lineas As LineManager
+    Public Property Lineas As New LineManager
 
-    Public Property Superficies As SurfaceManager
+    Public Property Superficies As New SurfaceManager
 
-    Public Property Puntos As PointsManager
+    Public Property Puntos As New PointsManager
 
-    Public Property Notas As NotesManager
+    Public Property Notas As New NotesManager
 
-    Public Property Triangulos As TriangleManager
+    Public Property Triangulos As New TriangleManager
 
-    Public Property Bloques As BlockManager
+    Public Property Bloques As New BlockManager
 
-    Public Property Capas As CapaManager
+    Public Property Capas As New CapaManager
 
-    Public Property Sondeos As SondeoManager
+    Public Property Sondeos As New SondeoManager
 
-    Public Property Rasters As RasterImageManager
+    Public Property Rasters As New RasterImageManager
 
     'Instancia de la vista 3D
     Public Property Vista As ViewState
