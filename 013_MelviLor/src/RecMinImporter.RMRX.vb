@@ -157,7 +157,7 @@ Partial Public Class RecMinImporter
         If proj Is Nothing Then Throw New ArgumentNullException(NameOf(proj))
 
         ' Readers must use this same namespace to find any element.
-        Dim ns As XNamespace = "http://rmrx.example/recminpro/xml/rmrx/namespace"
+        Dim ns As XNamespace = "http://lanritra.es/recminpro/xml/rmrx/namespace"
 
         Dim root = New XElement(ns + "recMinScene", New XAttribute("version", "1.0"))
         Dim doc = New XDocument(New XDeclaration("1.0", "UTF-8", "yes"), root)
