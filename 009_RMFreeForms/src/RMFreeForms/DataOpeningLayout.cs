@@ -203,7 +203,7 @@ internal static class DataOpeningLayout
    base.OnPaint(e);if(Width<12||Height<12) return;e.Graphics.SmoothingMode=SmoothingMode.AntiAlias;
    // At 144 DPI the arc size is 15 pixels, and the half-pixel offset keeps the one pixel line
    // sharp inside the bounds.
-   float r=10f*DeviceDpi/96f;var rect=new RectangleF(.5f,.5f,Width-1,Height-1);
+   float r=10f*this.Dpi()/96f;var rect=new RectangleF(.5f,.5f,Width-1,Height-1);
    using var path=new GraphicsPath();path.AddArc(rect.Left,rect.Top,r,r,180,90);path.AddArc(rect.Right-r,rect.Top,r,r,270,90);path.AddArc(rect.Right-r,rect.Bottom-r,r,r,0,90);path.AddArc(rect.Left,rect.Bottom-r,r,r,90,90);path.CloseFigure();
    using var pen=new Pen(BorderColor);e.Graphics.DrawPath(pen,path);
   }

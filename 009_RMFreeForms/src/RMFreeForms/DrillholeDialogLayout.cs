@@ -59,4 +59,14 @@ internal static class DrillholeDialogLayout
 internal static class DrillholeDialogPixels
 {
     internal static int Pixels(this Control control, int value) => RecMinDpiLayout.Pixels(control, value);
+
+    /// <summary>Control.DeviceDpi; Mono's WinForms has none, and there the DPI of the control's graphics is used.</summary>
+    internal static int Dpi(this Control control)
+    {
+        try { return DeviceDpi(control); }
+        catch (MissingMethodException) { using var graphics = control.CreateGraphics(); return (int)Math.Round(graphics.DpiX); }
+    }
+
+    [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+    private static int DeviceDpi(Control control) => control.DeviceDpi;
 }

@@ -1072,9 +1072,9 @@ namespace RMFreeForms
             // Skipped until CompleteSettingsDpi has run, because the layout is not yet DPI-scaled
             // before that.
             if (previewSurface == null || !settingsDpiReady) return;
-            var scale = DeviceDpi / 96F;
+            var scale = this.Dpi() / 96F;
             var required = Math.Max(56,
-                (int)Math.Ceiling(namePreview.Font.GetHeight(DeviceDpi) / scale) + 24);
+                (int)Math.Ceiling(namePreview.Font.GetHeight(this.Dpi()) / scale) + 24);
             tableMain!.RowStyles[2].Height = (132 + required) * scale;
             ClientSize = new Size(ClientSize.Width,
                 (int)Math.Min(Screen.FromControl(this).WorkingArea.Height - 80, Math.Ceiling((698 + required) * scale)));
@@ -1359,7 +1359,7 @@ namespace RMFreeForms
                 // edge is not clipped.
                 var bounds = new RectangleF(.5F, .5F, Width - 1, Height - 1);
                 // The corner arc box scales with DPI: 10 px at 96 dpi, 15 px at 144 dpi.
-                var radius = 10 * DeviceDpi / 96F;
+                var radius = 10 * this.Dpi() / 96F;
                 using var path = new System.Drawing.Drawing2D.GraphicsPath();
                 path.AddArc(bounds.Left, bounds.Top, radius, radius, 180, 90);
                 path.AddArc(bounds.Right - radius, bounds.Top, radius, radius, 270, 90);

@@ -55,7 +55,7 @@ namespace RMFreeForms {
                 textWidth = Math.Max(textWidth,
                     TextRenderer.MeasureText(list.GetItemText(item), list.Font).Width);
             // 10 px of padding at 96 DPI, scaled with the list's DPI; at 144 DPI this gives 15 px.
-            int widthPaddingPx = (int)Math.Ceiling(10 * list.DeviceDpi / 96.0);
+            int widthPaddingPx = (int)Math.Ceiling(10 * list.Dpi() / 96.0);
             list.ColumnWidth = textWidth + widthPaddingPx;
         }
 

@@ -100,14 +100,14 @@ static class OpeningWindowSizeMemory
             // Size is stored in 96-DPI units so it can be rescaled on a monitor with different
             // scaling.
             lastNormal = new WindowSize(
-                form.ClientSize.Width * 96d / form.DeviceDpi,
-                form.ClientSize.Height * 96d / form.DeviceDpi,
+                form.ClientSize.Width * 96d / form.Dpi(),
+                form.ClientSize.Height * 96d / form.Dpi(),
                 form.Left,
                 form.Top,
                 screen.DeviceName,
                 screen.WorkingArea.Left,
                 screen.WorkingArea.Top,
-                form.DeviceDpi);
+                form.Dpi());
         }
 
         void ApplySavedSize()
@@ -130,8 +130,8 @@ static class OpeningWindowSizeMemory
             if (Valid(saved))
             {
                 form.ClientSize = new Size(
-                    (int)Math.Round(Math.Min(maxClient.Width, saved!.Width * form.DeviceDpi / 96)),
-                    (int)Math.Round(Math.Min(maxClient.Height, saved.Height * form.DeviceDpi / 96)));
+                    (int)Math.Round(Math.Min(maxClient.Width, saved!.Width * form.Dpi() / 96)),
+                    (int)Math.Round(Math.Min(maxClient.Height, saved.Height * form.Dpi() / 96)));
             }
             form.Size = new Size(
                 Math.Clamp(form.Width, form.MinimumSize.Width, maxClient.Width),
@@ -151,8 +151,8 @@ static class OpeningWindowSizeMemory
                     form.Size,
                     new Point(saved!.Left!.Value, saved.Top!.Value),
                     origin,
-                    hasOrigin ? saved.Dpi!.Value : form.DeviceDpi,
-                    form.DeviceDpi);
+                    hasOrigin ? saved.Dpi!.Value : form.Dpi(),
+                    form.Dpi());
             }
 
             // Captures straight away, so a dialog closed before any move or resize still saves its

@@ -75,7 +75,7 @@ public sealed class SondeoBatchExportDialog:SondeoBatchForm{
     var x=unchecked((short)(message.LParam.ToInt64()&0xffff));
     var y=unchecked((short)((message.LParam.ToInt64()>>16)&0xffff));
     // Glyph width is taken as 17 pixels at 96 DPI, scaled; 144 DPI gives 26.
-    var index=IndexFromPoint(x,y);var checkbox=(int)Math.Ceiling(17*DeviceDpi/96.0);
+    var index=IndexFromPoint(x,y);var checkbox=(int)Math.Ceiling(17*this.Dpi()/96.0);
     var row=index>=0?GetItemRectangle(index):Rectangle.Empty;
     checkboxHit=index>=0&&row.Contains(x,y)&&(RightToLeft==RightToLeft.Yes?x>=row.Right-checkbox:x<row.Left+checkbox);
    }

@@ -41,6 +41,33 @@ public class FormsDialogTests
         owner.Close();
     }
 
+    [Fact(Skip = WaitsFor013Dpi)]
+    public void InterfaceSettingsAreWrittenOnAcceptAndRolledBackOnCancel()
+    {
+        RMFreeCore.Configuration.InterfaceSettings Run(bool accept, List<bool> previews)
+        {
+            var settings = new RMFreeCore.Configuration.InterfaceSettings();
+            using var form = new FrmInterfaceSettings(settings, s => previews.Add(s.DarkMode));
+            using var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            timer.Tick += (_, _) =>
+            {
+                timer.Stop();
+                var controls = All(form).ToList();
+                controls.OfType<RadioButton>().First(r => r.Name == "rbDarkModeYes").Checked = true;
+                controls.OfType<Button>().First(b => b.Name == (accept ? "btnAccept" : "btnCancel")).PerformClick();
+            };
+            timer.Start();
+            form.ShowDialog();
+            return settings;
+        }
+        var accepted = new List<bool>();
+        Assert.True(Run(true, accepted).DarkMode);
+        Assert.True(accepted.Count > 0 && accepted.All(dark => dark));
+        var cancelled = new List<bool>();
+        Assert.False(Run(false, cancelled).DarkMode);
+        Assert.True(cancelled.First() && !cancelled.Last());
+    }
+
     [Fact]
     public void PdfOfAPrintPageHoldsTheImageAsAZlibStream()
     {
