@@ -92,6 +92,23 @@ public class FormsDialogTests
     }
 
     [Fact]
+    public void DepositColoursAreRememberedPerDepositAndSurviveABadFile()
+    {
+        string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".json");
+        File.WriteAllText(path, "{ not json");
+        var mina = new DepositInfo { Codigo = 1, Nombre = "Mina", TipoBd = BlockDatabaseType.MariaDb, BdGeodata = "mina" };
+        var otra = new DepositInfo { Codigo = 2, Nombre = "Otra", TipoBd = BlockDatabaseType.PostgreSql, BdGeodata = "otra" };
+        var preferences = new DepositColorPreferences(path);
+        Assert.Null(preferences.Get(mina));
+        preferences.RememberBlocks(mina, "ley", "Leyes");
+        preferences.RememberDrillholes(mina, new("cu", "Cobre"), new("lito", ""));
+        var saved = new DepositColorPreferences(path).Get(mina)!;
+        Assert.Equal((new DepositColorChoice("ley", "Leyes"), new DepositColorChoice("cu", "Cobre"), new DepositColorChoice("lito", "")), (saved.Blocks, saved.Right, saved.Left));
+        Assert.Null(preferences.Get(otra));
+        File.Delete(path);
+    }
+
+    [Fact]
     public void SqlHistoryKeepsTheLatestQueryFirstPerTable()
     {
         string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".json");
