@@ -64,4 +64,36 @@ public class DrillholeBatchTests
         var values = e.ExecuteQuery($"SELECT {e.EscapeIdentifier("elemento 2")} FROM {e.EscapeIdentifier("muestras")} ORDER BY {e.EscapeIdentifier("idmuestra")}");
         Assert.Equal(new[] { 1.0, 3.0 }, values.Rows.Cast<System.Data.DataRow>().Select(r => Convert.ToDouble(r[0])));
     }
+    [Theory(Skip = FormsDialogTests.WaitsFor013Dpi)]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void NamedSelectionIsSavedThenRenamedThroughItsDialog(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        var source = Holes(db);
+        using (IDatabaseEngine e = db.Open())
+            e.ExecuteNonQuery($"CREATE TABLE {e.EscapeIdentifier("secciones")} ({e.EscapeIdentifier("seccion")} VARCHAR(20), {e.EscapeIdentifier("idsondeo")} INTEGER, {e.EscapeIdentifier("seleccion")} BOOLEAN)");
+        bool Run(SondeoNamedSelectionsDialog dialog, string key, string text)
+        {
+            using var timer = new System.Windows.Forms.Timer { Interval = 200 };
+            timer.Tick += (_, _) =>
+            {
+                timer.Stop();
+                var controls = All(dialog).ToList();
+                var list = controls.OfType<ListView>().First();
+                if (list.Items.Count > 0) list.Items[0].Selected = true;
+                controls.OfType<TextBox>().First().Text = text;
+                controls.OfType<Button>().First(b => b.Text == SondeoNamedSelectionsDialog.T(key)).PerformClick();
+                dialog.Close();
+            };
+            timer.Start();
+            dialog.ShowDialog();
+            return dialog.Changed;
+        }
+        using (var save = new SondeoNamedSelectionsDialog(source, false, [1]))
+            Assert.True(Run(save, "Save", "Norte"));
+        using (var manage = new SondeoNamedSelectionsDialog(source, false))
+            Assert.True(Run(manage, "Rename", "Fase 1"));
+        var entry = Assert.Single(RMFreeCore.Data.Factory.SondeoNamedSelectionService.List(source));
+        Assert.Equal(("Fase 1", 1), (entry.Name, entry.Count));
+    }
 }
