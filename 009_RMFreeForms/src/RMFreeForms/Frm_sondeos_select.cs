@@ -18,6 +18,7 @@ using RMFreeCore;
 using RMFreeCore.Common;
 using RMFreeCore.Data.Factory;
 using RMFreeCore.Models;
+using RMFreeCore.IO.Xml;
 using QuavaRex.Labels;
 namespace RMFreeForms {
     public class Frm_sondeos_select : Form {

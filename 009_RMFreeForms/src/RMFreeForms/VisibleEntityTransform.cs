@@ -3,7 +3,7 @@ using GarmeRen;
 
 namespace RMFreeForms;
 
-public sealed partial class VisibleEntityTransform : ModeloGeometria.IEditCommand
+public sealed partial class VisibleEntityTransform : MelviLor.ModeloGeometria.IEditCommand
 {
     private readonly ProyectoGeom project;
     private readonly List<(Action Undo, Action Redo)> edits = new();

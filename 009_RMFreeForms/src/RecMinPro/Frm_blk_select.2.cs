@@ -15,7 +15,6 @@ using RMFreeCore.Data.Infrastructure;
 using RMFreeCore.IO.Db;
 using RMFreeCore.IO.Xml;
 using RMFreeCore.Models;
-using RMFreeCore.UI.DarkMode;
 using GarmeRen;
 
 
