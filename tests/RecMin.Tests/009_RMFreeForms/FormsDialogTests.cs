@@ -7,7 +7,7 @@ namespace RecMin.Tests;
 
 public class FormsDialogTests
 {
-    static IEnumerable<Control> All(Control root) => root.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
+    internal static IEnumerable<Control> All(Control root) => root.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
 
     /// <summary>013's RecMinDpiLayout and RecMinFormStyle read Control.DeviceDpi, which Mono's WinForms lacks.</summary>
     internal const string WaitsFor013Dpi = "Passes once 013 RecMinDpiLayout/RecMinFormStyle use DeviceDpiOf (Mono has no Control.DeviceDpi)";
