@@ -2,15 +2,15 @@ Public NotInheritable Class RecMinDpiLayout
     Public Shared Function Pixels(control As Control, value As Integer) As Integer
         ' Converts a value designed at 96 DPI to the control's DPI. Example: 10 at 144 DPI
         ' gives 15.
-        Return CInt(Math.Round(value * control.DeviceDpi / 96.0R))
+        Return CInt(Math.Round(value * DeviceDpiOf(control) / 96.0R))
     End Function
 
     Public Shared Sub Complete(form As Form)
-        Dim factor = CSng(form.DeviceDpi / 96.0F)
+        Dim factor = CSng(DeviceDpiOf(form) / 96.0F)
         ScaleConstraints(form, factor)
         ' Setting AutoScaleDimensions to the current DPI gives the framework's own autoscaling
         ' a factor of 1, so the constraints already scaled are not scaled again.
-        form.AutoScaleDimensions = New SizeF(form.DeviceDpi, form.DeviceDpi)
+        form.AutoScaleDimensions = New SizeF(DeviceDpiOf(form), DeviceDpiOf(form))
         form.AutoScaleMode = AutoScaleMode.Dpi
     End Sub
 

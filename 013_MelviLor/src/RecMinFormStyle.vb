@@ -91,7 +91,7 @@ Public NotInheritable Class RecMinFormStyle
         path.CloseFigure() : Return path
     End Function
     Private Shared Sub PaintButton(sender As Object, e As PaintEventArgs)
-        Dim button = DirectCast(sender, Button), state = States.GetValue(button, Function(b) New Appearance), scale = button.DeviceDpi / 96.0!
+        Dim button = DirectCast(sender, Button), state = States.GetValue(button, Function(b) New Appearance), scale = DeviceDpiOf(button) / 96.0!
         ' Clearing to the parent's colour makes the corners outside the rounded shape blend in. A
         ' button without a parent fails here.
         e.Graphics.Clear(button.Parent.BackColor) : e.Graphics.SmoothingMode = SmoothingMode.AntiAlias
@@ -112,7 +112,7 @@ Public NotInheritable Class RecMinFormStyle
         If button.Focused Then ControlPaint.DrawFocusRectangle(e.Graphics, Rectangle.Inflate(button.ClientRectangle, -4, -4), button.ForeColor, button.BackColor)
     End Sub
     Private Shared Sub PaintCheck(sender As Object, e As PaintEventArgs)
-        Dim check = DirectCast(sender, CheckBox), state = States.GetValue(check, Function(c) New Appearance), scale = check.DeviceDpi / 96.0!
+        Dim check = DirectCast(sender, CheckBox), state = States.GetValue(check, Function(c) New Appearance), scale = DeviceDpiOf(check) / 96.0!
         ' The box is 14 px at 96 DPI, limited to the height minus 2. Below 6 px nothing is drawn.
         Dim size = Math.Min(CInt(14 * scale), check.Height - 2) : If size < 6 Then Return
         ' This is True when the box sits at the right edge, either by alignment or right-to-left

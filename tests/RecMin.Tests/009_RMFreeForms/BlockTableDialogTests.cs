@@ -7,7 +7,7 @@ namespace RecMin.Tests;
 
 public class BlockTableDialogTests
 {
-    [Theory(Skip = FormsDialogTests.WaitsFor013Dpi)]
+    [Theory]
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void TableEditorDropsAFieldAfterItsConfirmation(BlockDatabaseType type)
     {

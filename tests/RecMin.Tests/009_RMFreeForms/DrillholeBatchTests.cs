@@ -23,7 +23,7 @@ public class DrillholeBatchTests
         return new SondeoDataSourceContext { Deposit = new DepositInfo { Nombre = "Mina", TipoBd = db.Type, BdGeodata = db.Connection.Database }, Connection = db.Connection };
     }
 
-    [Theory(Skip = FormsDialogTests.WaitsFor013Dpi)]
+    [Theory]
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void BatchFormulaFillsAnElementAfterItsPreview(BlockDatabaseType type)
     {
@@ -64,7 +64,7 @@ public class DrillholeBatchTests
         var values = e.ExecuteQuery($"SELECT {e.EscapeIdentifier("elemento 2")} FROM {e.EscapeIdentifier("muestras")} ORDER BY {e.EscapeIdentifier("idmuestra")}");
         Assert.Equal(new[] { 1.0, 3.0 }, values.Rows.Cast<System.Data.DataRow>().Select(r => Convert.ToDouble(r[0])));
     }
-    [Theory(Skip = FormsDialogTests.WaitsFor013Dpi)]
+    [Theory]
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void NamedSelectionIsSavedThenRenamedThroughItsDialog(BlockDatabaseType type)
     {

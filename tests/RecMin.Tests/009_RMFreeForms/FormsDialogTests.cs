@@ -10,9 +10,8 @@ public class FormsDialogTests
     internal static IEnumerable<Control> All(Control root) => root.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
 
     /// <summary>013's RecMinDpiLayout and RecMinFormStyle read Control.DeviceDpi, which Mono's WinForms lacks.</summary>
-    internal const string WaitsFor013Dpi = "Passes once 013 RecMinDpiLayout/RecMinFormStyle use DeviceDpiOf (Mono has no Control.DeviceDpi)";
 
-    [Fact(Skip = WaitsFor013Dpi)]
+    [Fact]
     public void FormulaEditorReturnsTheValidatedFormulaWithQuotedFields()
     {
         using var owner = new Form { ShowInTaskbar = false };
@@ -41,7 +40,7 @@ public class FormsDialogTests
         owner.Close();
     }
 
-    [Fact(Skip = WaitsFor013Dpi)]
+    [Fact]
     public void InterfaceSettingsAreWrittenOnAcceptAndRolledBackOnCancel()
     {
         RMFreeCore.Configuration.InterfaceSettings Run(bool accept, List<bool> previews)
