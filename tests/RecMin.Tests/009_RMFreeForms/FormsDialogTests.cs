@@ -7,12 +7,11 @@ namespace RecMin.Tests;
 
 public class FormsDialogTests
 {
-    static IEnumerable<Control> All(Control root) => root.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
+    internal static IEnumerable<Control> All(Control root) => root.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
 
     /// <summary>013's RecMinDpiLayout and RecMinFormStyle read Control.DeviceDpi, which Mono's WinForms lacks.</summary>
-    internal const string WaitsFor013Dpi = "Passes once 013 RecMinDpiLayout/RecMinFormStyle use DeviceDpiOf (Mono has no Control.DeviceDpi)";
 
-    [Fact(Skip = WaitsFor013Dpi)]
+    [Fact]
     public void FormulaEditorReturnsTheValidatedFormulaWithQuotedFields()
     {
         using var owner = new Form { ShowInTaskbar = false };
@@ -42,6 +41,33 @@ public class FormsDialogTests
     }
 
     [Fact]
+    public void InterfaceSettingsAreWrittenOnAcceptAndRolledBackOnCancel()
+    {
+        RMFreeCore.Configuration.InterfaceSettings Run(bool accept, List<bool> previews)
+        {
+            var settings = new RMFreeCore.Configuration.InterfaceSettings();
+            using var form = new FrmInterfaceSettings(settings, s => previews.Add(s.DarkMode));
+            using var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            timer.Tick += (_, _) =>
+            {
+                timer.Stop();
+                var controls = All(form).ToList();
+                controls.OfType<RadioButton>().First(r => r.Name == "rbDarkModeYes").Checked = true;
+                controls.OfType<Button>().First(b => b.Name == (accept ? "btnAccept" : "btnCancel")).PerformClick();
+            };
+            timer.Start();
+            form.ShowDialog();
+            return settings;
+        }
+        var accepted = new List<bool>();
+        Assert.True(Run(true, accepted).DarkMode);
+        Assert.True(accepted.Count > 0 && accepted.All(dark => dark));
+        var cancelled = new List<bool>();
+        Assert.False(Run(false, cancelled).DarkMode);
+        Assert.True(cancelled.First() && !cancelled.Last());
+    }
+
+    [Fact]
     public void PdfOfAPrintPageHoldsTheImageAsAZlibStream()
     {
         string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".pdf");
@@ -62,6 +88,23 @@ public class FormsDialogTests
         inflate.CopyTo(pixels);
         Assert.Equal(new byte[] { 255, 0, 0, 0, 0, 255 }, pixels.ToArray());
         Assert.Equal(new byte[] { 0x06, 0xFF, 0x01, 0xFF }, pdf.Skip(start + length - 4).Take(4));
+    }
+
+    [Fact]
+    public void DepositColoursAreRememberedPerDepositAndSurviveABadFile()
+    {
+        string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".json");
+        File.WriteAllText(path, "{ not json");
+        var mina = new DepositInfo { Codigo = 1, Nombre = "Mina", TipoBd = BlockDatabaseType.MariaDb, BdGeodata = "mina" };
+        var otra = new DepositInfo { Codigo = 2, Nombre = "Otra", TipoBd = BlockDatabaseType.PostgreSql, BdGeodata = "otra" };
+        var preferences = new DepositColorPreferences(path);
+        Assert.Null(preferences.Get(mina));
+        preferences.RememberBlocks(mina, "ley", "Leyes");
+        preferences.RememberDrillholes(mina, new("cu", "Cobre"), new("lito", ""));
+        var saved = new DepositColorPreferences(path).Get(mina)!;
+        Assert.Equal((new DepositColorChoice("ley", "Leyes"), new DepositColorChoice("cu", "Cobre"), new DepositColorChoice("lito", "")), (saved.Blocks, saved.Right, saved.Left));
+        Assert.Null(preferences.Get(otra));
+        File.Delete(path);
     }
 
     [Fact]
