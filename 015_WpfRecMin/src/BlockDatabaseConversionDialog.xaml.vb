@@ -252,7 +252,7 @@ Public Class BlockDatabaseConversionDialog
 
     Private Sub FormatChanged()
         ' The order of _format.ItemsSource must match the type array in StartConversion: 0
-        ' MdbGeomine, 1 Mdb, 2 PostgreSql, 3 MySql. Index 2 and above means a server format.
+        ' MDBFREE, 1 Mdb, 2 PostgreSql, 3 MySql. Index 2 and above means a server format.
         Dim server = _format.SelectedIndex >= 2
         _server.Visibility = If(server, Visibility.Visible, Visibility.Collapsed)
         _access.Visibility = If(server, Visibility.Collapsed, Visibility.Visible)
@@ -323,7 +323,7 @@ Public Class BlockDatabaseConversionDialog
         Dim weightField = CStr(_weightField.SelectedItem)
         Dim lithologyField = CStr(_lithologyField.SelectedItem)
         Dim format = {
-            BlockDatabaseType.MdbGeomine,
+            BlockDatabaseType.MDBFREE,
             BlockDatabaseType.Mdb,
             BlockDatabaseType.PostgreSql,
             BlockDatabaseType.MySql

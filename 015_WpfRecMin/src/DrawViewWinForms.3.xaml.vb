@@ -29,7 +29,7 @@ Partial Public Class DrawViewWinForms
             Dim groupSource = TryCast(group.DataSourceContext, SondeoDataSourceContext)
             If group.Deleted OrElse Not SameCatalogSource(groupSource, source) Then Continue For
 
-            If snapshot.Kind = SondeoCatalogKind.LithologyLegend Then
+            If snapshot.Kind = SondeoCatalogKind.Lithologies Then
                 ' A group with no legend table configured is treated as using "idlitologia".
                 ' Groups bound to another table are skipped without marking a change.
                 Dim tableName = If(String.IsNullOrWhiteSpace(groupSource.LithologyLegendTable), "idlitologia", groupSource.LithologyLegendTable)
@@ -53,7 +53,7 @@ Partial Public Class DrawViewWinForms
                         lithology.ColorArgb = definition.ColorArgb
                     Next
                 Next
-            ElseIf snapshot.Kind = SondeoCatalogKind.ZoneLegend Then
+            ElseIf snapshot.Kind = SondeoCatalogKind.Zones Then
                 ' Unlike the lithology and assay branches, zones have no table-name check, so
                 ' every group on the same source counts as changed.
                 changed = True
@@ -73,7 +73,7 @@ Partial Public Class DrawViewWinForms
                         End If
                     Next
                 Next
-            ElseIf snapshot.Kind = SondeoCatalogKind.AssayElement Then
+            ElseIf snapshot.Kind = SondeoCatalogKind.Elements Then
                 Dim tableName = If(String.IsNullOrWhiteSpace(groupSource.AssayFieldsTable), "elementos", groupSource.AssayFieldsTable)
                 If Not tableName.Equals(snapshot.TableName, StringComparison.OrdinalIgnoreCase) Then Continue For
 

@@ -177,7 +177,7 @@ Public Class MemoryMonitorWindow
             ' ToArray takes a snapshot, so later records appear only after the revision changes.
             _table.ItemsSource = _session.Records().Select(Function(row) New With {
                 .Time = row.After.Time.LocalDateTime.ToString("HH:mm:ss"),
-                .Operation = If(row.Phase = MemoryRecordPhase.Baseline, T("Baseline"), row.Operation &
+                .Operation = If(row.Phase = MemoryRecordPhase.Reference, T("Baseline"), row.Operation &
                    If(row.Source.Length = 0, "", ": " & IO.Path.GetFileName(row.Source))),
                 .Source = row.Source,
                 .Phase = T("Phase." & row.Phase.ToString()),
@@ -221,7 +221,7 @@ Public Class MemoryMonitorWindow
             For Each row In _session.Records()
                 writer.WriteLine(String.Join(";", {
                     row.After.Time.ToString("O"),
-                    If(row.Phase = MemoryRecordPhase.Baseline, T("Baseline"), row.Operation),
+                    If(row.Phase = MemoryRecordPhase.Reference, T("Baseline"), row.Operation),
                     row.Source,
                     T("Phase." & row.Phase.ToString()),
                     bytes(row.Before.WorkingSet), bytes(row.After.WorkingSet), bytes(row.Increment),

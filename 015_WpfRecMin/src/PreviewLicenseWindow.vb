@@ -81,7 +81,7 @@ Partial Public Class PreviewLicenseWindow
         _message.Text = T("Checking")
         Dim analysis As LicenseInformation
         Try
-            analysis = Await _service.GetInformationAsync(Nothing, _lifetime.Token)
+            analysis = Await _service.RefreshAsync(_lifetime.Token)
         Catch
             analysis = Nothing
         End Try
@@ -90,9 +90,9 @@ Partial Public Class PreviewLicenseWindow
         If _closed OrElse _lifetime.IsCancellationRequested Then Return
         _checking = False
         _retry.IsEnabled = True
-        ' Only the two valid statuses are accepted, and only together with a token to apply.
-        If analysis IsNot Nothing AndAlso (analysis.Status = LicenseStatus.ValidPublicKey OrElse analysis.Status = LicenseStatus.ValidAuthority) AndAlso analysis.Token IsNot Nothing Then
-            _service.ApplyPreviewToken(analysis.Token)
+        ' Only a licence the server confirmed (now, or before in the cache) that the preview policy allows is
+        ' accepted; RefreshAsync has already made that answer the service's Current.
+        If analysis IsNot Nothing AndAlso PreviewLicensePolicy.Evaluate(analysis) = PreviewLicenseDecision.Allowed Then
             DialogResult = True
             Close()
         Else

@@ -137,9 +137,9 @@ Public Class SondeoCatalogDialog : Inherits ParameterWindow
         rowActions.Children.Add(_reset)
         rowActions.Children.Add(_delete)
         footer.Children.Add(rowActions)
-        ' The sample-control button appears only for sample intervals and is disabled when no
+        ' The sample-control button appears only for the assay elements (whose table it edits per user) and is disabled when no
         ' callback was given.
-        If _kind = SondeoCatalogKind.SampleIntervals Then
+        If _kind = SondeoCatalogKind.Elements Then
             Dim sampleButton = New Button() With {.Content = T("SampleControlLink"),
                                                   .HorizontalAlignment = HorizontalAlignment.Left,
                                                   .Margin = New Thickness(0, 14, 0, 0),

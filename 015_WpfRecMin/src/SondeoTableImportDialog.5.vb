@@ -20,7 +20,7 @@ Partial Class SondeoTableImportDialog
     ' A set created just now takes precedence over the current selection of its kind, and the
     ' initial database tables are the last fallback.
     If created IsNot Nothing AndAlso created.Kind = SondeoTableSetKind.Samples Then samplesText = created.DataTable
-    If created IsNot Nothing AndAlso created.Kind = SondeoTableSetKind.Geology Then geologyText = created.DataTable
+    If created IsNot Nothing AndAlso created.Kind = SondeoTableSetKind.Lithology Then geologyText = created.DataTable
     samplesText = If(samplesText, _initialDatabase?.AssaysTable)
     geologyText = If(geologyText, _initialDatabase?.LithologyTable)
     ' Each call takes a new generation, so a load that finishes after a newer one has started
@@ -36,10 +36,10 @@ Partial Class SondeoTableImportDialog
       ' In database-only mode the sets come from the initial database, not from the deposit's
       ' context.
       Dim factory = If(_databaseOnly, _initialDatabase.Clone(), SondeoTableSetService.Context(deposit))
-      Dim sets = Await Task.Run(Function() SondeoTableSetService.GetSets(factory))
+      Dim sets = Await Task.Run(Function() SondeoTableSetService.List(factory))
       If generation <> _databaseGeneration Then Return
       _databaseSamples.ItemsSource = sets.Where(Function(s) s.Kind = SondeoTableSetKind.Samples AndAlso s.Ready).ToList()
-      _databaseGeology.ItemsSource = sets.Where(Function(s) s.Kind = SondeoTableSetKind.Geology AndAlso s.Ready).ToList()
+      _databaseGeology.ItemsSource = sets.Where(Function(s) s.Kind = SondeoTableSetKind.Lithology AndAlso s.Ready).ToList()
       _databaseSamples.SelectedItem = _databaseSamples.Items.Cast(Of SondeoTableSet)().FirstOrDefault(Function(s) s.DataTable = samplesText)
       _databaseGeology.SelectedItem = _databaseGeology.Items.Cast(Of SondeoTableSet)().FirstOrDefault(Function(s) s.DataTable = geologyText)
       ' If the previous table is no longer listed, the first ready set is chosen; an empty list
@@ -83,12 +83,12 @@ Partial Class SondeoTableImportDialog
     If confirm <> MessageBoxResult.Yes Then Return
     Dim token = BeginWork()
     Try
-      Dim result = Await Task.Run(Function() RMFreeCore.Data.Factory.SondeoTableImportResultService.SaveSondeos(save, _project, request))
+      Dim result = Await Task.Run(Function() SondeoDatabaseImportService.Save(save, request))
       ' The database write has already succeeded here, so a failure in the project update below is
       ' reported as a refresh failure rather than rethrown.
       DatabaseSaved = True
       Try
-        Dim snapshot = Await Task.Run(Function() RMFreeCore.Data.Factory.SondeoTableImportResultService.BuildSnapshot(_project, save, request, result))
+        Dim snapshot = Await Task.Run(Function() SondeoBatchService.Load(save, result.HoleIds.Values))
         If _project IsNot Nothing AndAlso Not _databaseOnly Then
           ImportedIndex = SondeoTableImportOperations.Add(_project, _result, _settings, _files, T("Command"), Nothing)
           Dim grupo = _project.Sondeos.Groups(ImportedIndex)

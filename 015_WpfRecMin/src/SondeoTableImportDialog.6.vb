@@ -46,7 +46,7 @@ Partial Public Class SondeoTableImportDialog
     Dim busyToken = BeginWork()
     Try
       Dim result = Await Task.Run(Function()
-                                    Return SondeoDatabaseImporterService.ImportDatabase(destination,
+                                    Return SondeoDatabaseImportService.Save(destination,
                                                                                         request)
                                   End Function)
       ' The database write has already succeeded here, so these are set before the refresh steps
@@ -59,7 +59,7 @@ Partial Public Class SondeoTableImportDialog
         MelviLor.SondeoNodeDatabaseTransfer.Attach(_project, _nodeTransfer,
                                                      destination, result, False)
         savePersisted = True
-        Dim batchSnapshot = Await Task.Run(Function() SondeoBatchService.LoadSnapshot(destination))
+        Dim batchSnapshot = Await Task.Run(Function() SondeoBatchService.Load(destination, result.HoleIds.Values))
         _project.ApplySondeoBatchDatabaseChanges(batchSnapshot)
         savedToProject = True
         _refresh?.Invoke()

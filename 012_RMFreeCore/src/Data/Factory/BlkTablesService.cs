@@ -1,7 +1,12 @@
 using System.Data;
 using System.Globalization;
+using RMFreeCore.Common;
 using RMFreeCore.Data.Blocks;
+using RMFreeCore.Data.Blocks.Access;
+using RMFreeCore.Data.Blocks.MySql;
+using RMFreeCore.Data.Blocks.PostgreSql;
 using RMFreeCore.Data.Infrastructure;
+using RMFreeCore.IO.Xml;
 using RMFreeCore.Models;
 
 namespace RMFreeCore.Data.Factory;
@@ -12,6 +17,52 @@ namespace RMFreeCore.Data.Factory;
 /// </summary>
 public static class BlkTablesService
 {
+    /// <summary>
+    /// The block models of a deposit: for a server deposit the tables its database lists in
+    /// _blks_index, for an Access deposit those of each .mdb file in its "blks" folder.
+    /// </summary>
+    public static List<DbBlkInfo> GetBlockTables(DepositInfo deposit, string? appDataPath = null)
+    {
+        ArgumentNullException.ThrowIfNull(deposit);
+        if (deposit.IsAccess)
+        {
+            string folder = Path.Combine(deposit.Directorio, "blks");
+            return Directory.Exists(folder)
+                ? Directory.EnumerateFiles(folder, "*.mdb").OrderBy(f => f, StringComparer.OrdinalIgnoreCase)
+                    .SelectMany(f => GetBlockTablesFromAccessFile(deposit, f)).ToList()
+                : [];
+        }
+        ConnectionInfo connection = ConnectionsXmlReader.LoadConnectionByCodigo(appDataPath ?? RecMinPaths.AppDataPath, deposit.IdConnection)
+            ?? throw new InvalidOperationException("The database connection is unavailable.");
+        List<string> names = deposit.TipoBd == BlockDatabaseType.PostgreSql
+            ? PostgreSqlBlocksData.ReadBlksIndexPostgres(connection, deposit.BdGeodata)
+            : MySqlBlocksData.ReadBlksIndex(connection, deposit.BdGeodata);
+        return names.Where(n => n.Length > 0).Select(n => new DbBlkInfo
+        {
+            TipoDb = deposit.TipoBd, Conexion = connection, GeodataDb = deposit.BdGeodata, NombreDbBlks = deposit.BdGeodata,
+            NombreTablaBlks = n, NombreProject = deposit.Nombre, Editable = true
+        }).ToList();
+    }
+
+    /// <summary>
+    /// The block models of one Access file: every model of an MDBFREE file ("indice"), the one
+    /// model of an MDB file (_blks_index).
+    /// </summary>
+    public static List<DbBlkInfo> GetBlockTablesFromAccessFile(DepositInfo deposit, string path)
+    {
+        ArgumentNullException.ThrowIfNull(deposit);
+        string file = Path.GetFullPath(path);
+        BlockDatabaseType type = AccessBlockSchemaReader.GetMdbBlockFormat(file) == "MDB" ? BlockDatabaseType.MDB : BlockDatabaseType.MDBFREE;
+        List<string> names = type == BlockDatabaseType.MDBFREE
+            ? AccessBlockSchemaReader.GetBlockTableNamesFromMdbFree(file)
+            : [AccessBlockSchemaReader.GetBlockTableNameFromMdb(file)];
+        return names.Where(n => n.Length > 0).Select(n => new DbBlkInfo
+        {
+            TipoDb = type, Directorio = Path.GetDirectoryName(file)!, NombreDbBlks = Path.GetFileName(file),
+            NombreTablaBlks = n, NombreProject = deposit.Nombre, Editable = true
+        }).ToList();
+    }
+
     /// <summary>
     /// The catalogue row of the table. Without one row (none, or several), required throws and
     /// otherwise an empty BlockInfo comes back. The engine, when given, is used and left open.
