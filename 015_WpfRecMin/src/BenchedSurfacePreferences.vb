@@ -64,7 +64,7 @@ Public NotInheritable Class BenchedSurfacePreferences
         parameters.Validate()
         Dim copied = JsonSerializer.Deserialize(Of BenchedSurfaceParameters)(JsonSerializer.Serialize(parameters, Options), Options)
         copied.StartVertexIndex = 0
-        copied.TraversalDirection = TraversalDirection.ClockwiseClosed
+        copied.TraversalDirection = TraversalDirection.Cyclic
         copied.TriangleColorArgb = parameters.TriangleColorArgb
         Return copied
     End Function

@@ -108,7 +108,7 @@ Partial Public Class LithologyModelDialog
             ' Only a default-sampling preview without advanced mode or local ellipsoids is
             ' coarsened; a committed mesh always uses the full grid.
             If Not _advancedMode AndAlso Not commit AndAlso Not options.UseLocalEllipsoids AndAlso
-                    sampledOptions.ImplicitSampling = ImplicitSamplingMode.[Default] Then
+                    sampledOptions.ImplicitSampling = ImplicitSamplingMode.Fixed Then
                 Dim grid = sampledOptions.Grid()
                 Dim samplingFactor = 1
                 ' Doubles the factor until the coarse grid has at most 20000 cells, e.g.

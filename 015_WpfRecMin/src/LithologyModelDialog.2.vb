@@ -68,8 +68,8 @@ Partial Public Class LithologyModelDialog
             If Not projected.HasValue Then Continue For
 
             Dim selected = _controlList.SelectedIndex >= 0 AndAlso _manualControls(_controlList.SelectedIndex) Is control
-            Dim pointBrush = If(control.Kind = ImplicitControlKind.Inside, Brushes.LimeGreen,
-                                If(control.Kind = ImplicitControlKind.Outside, Brushes.OrangeRed, Brushes.Yellow))
+            Dim pointBrush = If(control.Kind = ImplicitControlKind.Interior, Brushes.LimeGreen,
+                                If(control.Kind = ImplicitControlKind.Exterior, Brushes.OrangeRed, Brushes.Yellow))
             Dim radius = If(control.Source = "Manual", 6.0, 3.0)
             Dim marker As New Ellipse With {.Width = radius * 2, .Height = radius * 2, .Fill = pointBrush,
                 .Stroke = If(selected, Brushes.White, Brushes.Black), .StrokeThickness = If(selected, 2.5, 1)}

@@ -25,7 +25,7 @@ Partial Public Class LithologyModelDialog
             options.UseLocalEllipsoids = _ellipsoidMode.SelectedIndex = 1
             options.ImplicitSourceField = FieldName()
         End If
-        options.Method = If(Not _implicitMode AndAlso _method.SelectedIndex = 1, LithologyModelMethod.Indicator, LithologyModelMethod.NearestSample)
+        options.Method = If(Not _implicitMode AndAlso _method.SelectedIndex = 1, LithologyModelMethod.WeightedVote, LithologyModelMethod.NearestSample)
         For Each item In _inputs
             ' In adaptive sampling the Size inputs are not parsed; they are replaced below by the
             ' adaptive spacing, so a blank or invalid size box is not an error there.

@@ -254,9 +254,9 @@ Partial Public Class SondeoTableImportDialog
         For Each file As SondeoImportFile In _files
             Dim grid As DataGrid = TableGrid()
             _grids.Add(grid)
-            ' Only dip tables get the Include checkbox and the name, type, unit and description
+            ' Only assay tables get the Include checkbox and the name, type, unit and description
             ' columns. Other kinds show just the original name, role and examples.
-            If file.Kind = SondeoImportKind.Dip Then
+            If file.Kind = SondeoImportKind.Assays Then
                 grid.Columns.Add(New DataGridCheckBoxColumn() With {
                     .Header = T("Include"),
                     .Binding = New Binding("Include") With {.Mode = BindingMode.TwoWay}
@@ -280,7 +280,7 @@ Partial Public Class SondeoTableImportDialog
                 .SelectedValueBinding = New Binding("Role") With {.Mode = BindingMode.TwoWay},
                 .MinWidth = 155
             })
-            If file.Kind = SondeoImportKind.Dip Then
+            If file.Kind = SondeoImportKind.Assays Then
                 Column(grid, "ElementName", "Name", True, 130)
                 TypeColumn(grid)
                 UnitColumn(grid)

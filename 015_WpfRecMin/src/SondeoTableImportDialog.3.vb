@@ -56,7 +56,7 @@ Partial Public Class SondeoTableImportDialog
         UnitColumn(_elementEditor)
         Column(_elementEditor, "Description", "Description", True, 150)
         ' Only included element-role columns from assay files are listed for editing.
-        _elementEditor.ItemsSource = _files.Where(Function(f) f.Kind = SondeoImportKind.Assay).SelectMany(Function(f) f.Columns).Where(Function(c) c.Include AndAlso c.Role = SondeoImportRole.Element).ToList()
+        _elementEditor.ItemsSource = _files.Where(Function(f) f.Kind = SondeoImportKind.Assays).SelectMany(Function(f) f.Columns).Where(Function(c) c.Include AndAlso c.Role = SondeoImportRole.Element).ToList()
         ' The editor grid is rebuilt on every preview, so these handlers are attached to the new
         ' grid each time.
         AddHandler _elementEditor.BeginningEdit, AddressOf OpenElementEditor

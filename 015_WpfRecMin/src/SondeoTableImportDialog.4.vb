@@ -105,7 +105,7 @@ Partial Public Class SondeoTableImportDialog
         ' Without the database destination, both a collars and an assays file are required;
         ' with it, any single file is enough.
         If Not _databaseDestination.IsChecked AndAlso
-            Not (input.Any(Function(r) r.Item1 = SondeoImportKind.Collars) AndAlso
+            Not (input.Any(Function(r) r.Item1 = SondeoImportKind.Collar) AndAlso
             input.Any(Function(r) r.Item1 = SondeoImportKind.Assays)) Then
             Throw New ArgumentException("RequiredFiles")
         End If
@@ -125,7 +125,7 @@ Partial Public Class SondeoTableImportDialog
             BuildMappingTabs()
             UpdateValueSummary(SondeoAssayImport.Inspect(files, CancellationToken.None))
             If String.IsNullOrWhiteSpace(_name.Text) Then
-                Dim source = input.FirstOrDefault(Function(r) r.Item1 = SondeoImportKind.Collars)
+                Dim source = input.FirstOrDefault(Function(r) r.Item1 = SondeoImportKind.Collar)
                 ' With no collars file, FirstOrDefault returns a default tuple whose path is
                 ' empty, so the first listed file names the import instead.
                 If String.IsNullOrWhiteSpace(source.Item2) Then source = input(0)

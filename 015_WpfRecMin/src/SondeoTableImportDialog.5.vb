@@ -71,7 +71,7 @@ Partial Class SondeoTableImportDialog
     If _previewDatabaseSource Is Nothing OrElse save.AssaysTable <> _previewDatabaseSource.AssaysTable OrElse
        save.LithologyTable <> _previewDatabaseSource.LithologyTable OrElse save.Deposit.Nombre <> _previewDatabaseSource.Deposit.Nombre Then _
       Throw New ArgumentException("Changed")
-    If Not _databaseOnly AndAlso Not _files.Any(Function(f) {SondeoImportKind.Samples, SondeoImportKind.Geology, SondeoImportKind.Combined}.Contains(f.Kind)) Then _
+    If Not _databaseOnly AndAlso Not _files.Any(Function(f) {SondeoImportKind.Assays, SondeoImportKind.Lithology, SondeoImportKind.Zones}.Contains(f.Kind)) Then _
       Throw New ArgumentException("EmptyDatabaseImport")
     Dim request = _databaseRequest
     ' A single blocked review row stops the whole save.

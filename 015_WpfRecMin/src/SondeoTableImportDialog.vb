@@ -44,9 +44,9 @@ Partial Public Class SondeoTableImportDialog
         Dim database As Boolean = _databaseDestination.IsChecked.GetValueOrDefault()
         _import.Content = If(database, DT("SaveDatabase"), T("Import"))
         If _destinationFileHelp IsNot Nothing Then _destinationFileHelp.Text = If(_databaseOnly, DT("UpsertFilesHelp"), If(database, DT("DatabaseFilesHelp"), T("FilesHelp")))
-        For Each kind In {SondeoImportKind.Assays, SondeoImportKind.Surveys}
+        For Each kind In {SondeoImportKind.Assays, SondeoImportKind.Survey}
             If _destinationFileCaptions.ContainsKey(kind) Then
-                _destinationFileCaptions(kind).Text = If(_databaseOnly AndAlso kind = SondeoImportKind.Surveys, DT("SurveyDatabaseOptional"), If(database, DT(kind.ToString() & "DatabaseFile"), T(kind.ToString() & "File")))
+                _destinationFileCaptions(kind).Text = If(_databaseOnly AndAlso kind = SondeoImportKind.Survey, DT("SurveyDatabaseOptional"), If(database, DT(kind.ToString() & "DatabaseFile"), T(kind.ToString() & "File")))
             End If
         Next
     End Sub

@@ -33,5 +33,5 @@ public enum LithologyUpperLimitMode { CenterHeight, EntireBlock }
 /// <summary>Sampling of the implicit field: 0 manual spacing, 1 adaptive (the dialog's order).</summary>
 public enum ImplicitSamplingMode { Fixed, Adaptive, Legacy }
 
-/// <summary>Subdivision of the implicit iso-surface cells.</summary>
-public enum ImplicitDetailLevel { Normal, Fine }
+/// <summary>Subdivision of the implicit iso-surface cells; the value is the subdivision level (the dialog's order).</summary>
+public enum ImplicitDetailLevel { Draft, Normal, Fine }

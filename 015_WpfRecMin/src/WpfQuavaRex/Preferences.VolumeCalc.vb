@@ -9,7 +9,7 @@ Public Class SurfaceVolumeGridSizes
     Public Property SizeX As Double = 1
     Public Property SizeY As Double = 1
     Public Property MinimumHeight As Double = 0.5
-    Public Property MeshSide As Surfaces.SurfaceVolumeMeshSide = Surfaces.SurfaceVolumeMeshSide.UseSurface
+    Public Property MeshSide As Surfaces.SurfaceVolumeMeshSide = Surfaces.SurfaceVolumeMeshSide.None
 End Class
 
 Public NotInheritable Class SurfaceVolumePreferences
