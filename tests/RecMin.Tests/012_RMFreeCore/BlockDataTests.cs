@@ -46,4 +46,25 @@ public class BlockDataTests
         }
         finally { CoreTestDatabases.Drop(type, info.NombreTablaBlks); }
     }
+
+    /// <summary>The block selection form lists a deposit's block models, then reads the geometry of the one chosen.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void DepositBlockModelsAreListedFromTheCatalogue(BlockDatabaseType type)
+    {
+        using var scratch = new CoreTestDatabases.Scratch(type);
+        DepositInfo deposit = scratch.Deposit(out string appDataPath);
+        using (IDatabaseEngine engine = scratch.Open())
+        {
+            string q(string n) => engine.EscapeIdentifier(n);
+            engine.ExecuteNonQuery($"CREATE TABLE {q("_blks_index")} ({q("name_table")} VARCHAR(63), {q("size_x")} REAL)");
+            foreach (var (name, size) in new[] { ("blks_a", 5.0), ("blks_b", 10.0) })
+                engine.ExecuteNonQuery($"INSERT INTO {q("_blks_index")} VALUES (@n, @s)", engine.CreateParameter("@n", name), engine.CreateParameter("@s", size));
+        }
+        List<DbBlkInfo> models = RMFreeCore.Data.Factory.BlkTablesService.GetBlockTables(deposit, appDataPath);
+        Assert.Equal(new[] { "blks_a", "blks_b" }, models.Select(m => m.NombreTablaBlks).OrderBy(n => n));
+        DbBlkInfo chosen = models.Single(m => m.NombreTablaBlks == "blks_b");
+        Assert.Equal((type, deposit.BdGeodata, "Mina"), (chosen.TipoDb, chosen.GeodataDb, chosen.NombreProject));
+        Assert.Equal(10f, RMFreeCore.Data.Factory.BlkTablesService.ReadBlockInformation(chosen, true).SizeX);
+    }
 }
