@@ -69,4 +69,22 @@ public class DrillholeTests
         SondeoSelectionsService.EnsureTableAndCleanup(deposit, appData);
         Assert.True(engine.TableExists("SONDEO_SELECTIONS"));
     }
+
+    /// <summary>The table-set list (import destination, sets dialog) holds each samples and lithology set once.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void TableSetsAreListedOncePerKind(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        using IDatabaseEngine e = db.Open();
+        string q(string n) => e.EscapeIdentifier(n);
+        foreach (string data in new[] { "muestras", "litologia" })
+            e.ExecuteNonQuery($"CREATE TABLE {q(data)} ({q("id")} INTEGER PRIMARY KEY, {q("idsondeo")} INTEGER, {q("desde")} REAL, {q("hasta")} REAL, {q("idlito")} INTEGER)");
+        e.ExecuteNonQuery($"CREATE TABLE {q("elementos")} ({q("elemento")} INTEGER PRIMARY KEY, {q("nombre")} VARCHAR(50))");
+        e.ExecuteNonQuery($"CREATE TABLE {q("idlitologia")} ({q("idlito")} INTEGER PRIMARY KEY, {q("nombre corto")} VARCHAR(50), {q("color")} INTEGER)");
+        var sets = SondeoTableSetService.List(e);
+        Assert.Equal(new[] { (SondeoTableSetKind.Samples, "muestras", "elementos"), (SondeoTableSetKind.Lithology, "litologia", "idlitologia") },
+            sets.Select(s => (s.Kind, s.DataTable, s.CatalogTable)));
+        Assert.All(sets, s => Assert.True(s.Ready));
+    }
 }

@@ -49,7 +49,8 @@ public static class SondeoTableSetService
     {
         var names = engine.ListTableNames();
         var output = new List<SondeoTableSet>();
-        foreach (var kind in Enum.GetValues<SondeoTableSetKind>())
+        // Only samples and lithology have data tables of their own (muestras/muemue*, litologia/litlit*).
+        foreach (var kind in new[] { SondeoTableSetKind.Samples, SondeoTableSetKind.Lithology })
         {
             var root = kind == SondeoTableSetKind.Samples ? "muestras" : "litologia";
             var prefix = kind == SondeoTableSetKind.Samples ? "muemue" : "litlit";
