@@ -69,51 +69,6 @@ Partial Public Class DrawViewWinForms
 
     Private _pendingSingleSelection As NodeVM
 
-    Friend WithEvents pitTracking As System.Windows.Controls.Border
-    Friend WithEvents pitTrackingOpen As System.Windows.Controls.Button
-    Friend WithEvents pitTrackingCancel As System.Windows.Controls.Button
-    Friend WithEvents pitTrackingDismiss As System.Windows.Controls.Button
-    Friend WithEvents pitTrackingText As System.Windows.Controls.TextBlock
-    Friend WithEvents pitTrackingProgress As System.Windows.Controls.ProgressBar
-    Friend WithEvents pitWorkspace As System.Windows.Controls.Grid
-    Friend WithEvents colTree As System.Windows.Controls.ColumnDefinition
-    Friend WithEvents colSplitter As System.Windows.Controls.ColumnDefinition
-    Friend WithEvents colView As System.Windows.Controls.ColumnDefinition
-    Friend WithEvents panelTree As System.Windows.Controls.DockPanel
-    Friend WithEvents btnMoveUp As System.Windows.Controls.Button
-    Friend WithEvents imgMoveUp As System.Windows.Controls.Image
-    Friend WithEvents btnMoveDown As System.Windows.Controls.Button
-    Friend WithEvents imgMoveDown As System.Windows.Controls.Image
-    Friend WithEvents btnExpandAll As System.Windows.Controls.Button
-    Friend WithEvents imgExpandAll As System.Windows.Controls.Image
-    Friend WithEvents btnCollapseAll As System.Windows.Controls.Button
-    Friend WithEvents imgCollapseAll As System.Windows.Controls.Image
-    Friend WithEvents btnShowAll As System.Windows.Controls.Button
-    Friend WithEvents imgShowAll As System.Windows.Controls.Image
-    Friend WithEvents btnHideAll As System.Windows.Controls.Button
-    Friend WithEvents imgHideAll As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroTodos As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroTodos As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroLineas As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroLineas As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroSuperficies As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroSuperficies As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroPuntos As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroPuntos As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroNotas As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroNotas As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroTriangulos As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroTriangulos As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroSondeos As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroSondeos As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroBloques As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroBloques As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroCapas As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroCapas As System.Windows.Controls.Image
-    Friend WithEvents btnFiltroRasters As System.Windows.Controls.RadioButton
-    Friend WithEvents imgFiltroRasters As System.Windows.Controls.Image
-    Friend WithEvents DefaultHost2D As System.Windows.Forms.Integration.WindowsFormsHost
-    Friend WithEvents DefaultView3D As Viewport3DView
 
     ''' <summary>
     ''' Returns True only when no along-line profile run is in progress, exactly one node is

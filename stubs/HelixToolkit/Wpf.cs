@@ -187,6 +187,10 @@ namespace HelixToolkit.Wpf.SharpDX
     /// <summary>The viewport control: keeps items, camera and options; renders nothing.</summary>
     public class Viewport3DX : ItemsControl, IDisposable
     {
+        public event RoutedEventHandler MouseDown3D, MouseUp3D, MouseMove3D;
+        protected override void OnMouseDown(System.Windows.Input.MouseButtonEventArgs e) { base.OnMouseDown(e); MouseDown3D?.Invoke(this, e); }
+        protected override void OnMouseUp(System.Windows.Input.MouseButtonEventArgs e) { base.OnMouseUp(e); MouseUp3D?.Invoke(this, e); }
+        protected override void OnMouseMove(System.Windows.Input.MouseEventArgs e) { base.OnMouseMove(e); MouseMove3D?.Invoke(this, e); }
         public Camera Camera { get; set; } = new PerspectiveCamera();
         public EffectsManager EffectsManager { get; set; }
         public Color BackgroundColor { get; set; } = Colors.White;
