@@ -33,7 +33,7 @@ Partial Public Class MainWindow
         If _dimensionsEnabled Then
             ' With no active view, the null check falls back to False and a plain 2D dimension
             ' starts.
-            StartDimension(If(If(GetActiveWinFormsView()?.EstaEnVista3D, False), DimensionMode.Dimension3D, DimensionMode.Dimension))
+            StartDimension(If(If(GetActiveWinFormsView()?.EstaEnVista3D, False), DimensionMode.ThreeDimensions, DimensionMode.Alignable))
         Else
             ' Cancel only where a measurement is active. Both the 2D and the 3D owner are checked,
             ' since either one may hold it, and a missing owner is skipped.

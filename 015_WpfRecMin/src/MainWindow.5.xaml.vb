@@ -322,7 +322,7 @@ Partial Public Class MainWindow
                             Dim trail As Point3D()
                             ' Only trucks and articulated trucks carry a trail. Other machines
                             ' get an empty array.
-                            If symbol <> MinetrackSymbol.Truck AndAlso symbol <> MinetrackSymbol.ArticulatedTruck Then
+                            If symbol <> MinetrackSymbol.Truck AndAlso symbol <> MinetrackSymbol.Truck Then
                                 trail = Array.Empty(Of Point3D)()
                             Else
                                 Dim history = session.Client.Fleet.Trail(machine.Id, DateTimeOffset.UtcNow)
@@ -378,7 +378,7 @@ Partial Public Class MainWindow
         Dim symbol = MinetrackProduction.Symbol(machine.TypeId, CatalogName(catalog.Types, machine.TypeId))
         ' Trucks always get a transported line, showing dashes when there is no trip. Other
         ' machines get one only when a latest trip exists.
-        If symbol = MinetrackSymbol.Truck OrElse symbol = MinetrackSymbol.ArticulatedTruck OrElse latestTrip IsNot Nothing Then
+        If symbol = MinetrackSymbol.Truck OrElse symbol = MinetrackSymbol.Truck OrElse latestTrip IsNot Nothing Then
             lines.Add(MinetrackText("Transported", MinetrackNumber(latestTrip?.Quantity), MinetrackMissingText(latestTrip?.QuantityUnit)))
         End If
         lines.Add(MinetrackText("Operator", MinetrackMissingText(latestTrip?.OperatorName)))

@@ -359,7 +359,7 @@ Partial Public Class MainWindow
         End If
 
         Dim options = New TriangulationOptions() With {
-            .Mode = TriangulationMode.ConstrainedTIN,
+            .Mode = TriangulationMode.SurfaceConstrained,
             .GroupName = proyecto.Superficies.Groups(groupIndex).Name & "_TRI"
         }
 
@@ -443,7 +443,7 @@ Partial Public Class MainWindow
         End If
 
         Dim options = New TriangulationOptions() With {
-            .Mode = TriangulationMode.ConstrainedTIN,
+            .Mode = TriangulationMode.SurfaceConstrained,
             .GroupName = proyecto.Superficies.Groups(groupIndex).Name & "_REG"
         }
 

@@ -649,9 +649,9 @@ Partial Public Class Viewport3DView
     ''' </summary>
     Private Shared Function GetLinePattern3D(lineType As Integer) As Single()
         Select Case CType(lineType, LineStrokeStyle)
-            Case LineStrokeStyle.Dash
+            Case LineStrokeStyle.DashLine
                 Return {4.0F, 2.0F}
-            Case LineStrokeStyle.Dot
+            Case LineStrokeStyle.DotLine
                 Return {0.5F, 1.5F}
             Case LineStrokeStyle.DashDot
                 Return {4.0F, 1.5F, 0.5F, 1.5F}

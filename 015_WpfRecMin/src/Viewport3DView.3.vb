@@ -263,7 +263,7 @@ Partial Public Class Viewport3DView
         ' BeginMeasurement can return without starting (when disposed or without a project), so
         ' the mode is set only when measuring actually began.
         If IsMeasuring Then
-            _dimensionMode = DimensionMode.Free
+            _dimensionMode = DimensionMode.ThreeDimensions
             MeasurementChanged()
         End If
     End Sub
@@ -272,7 +272,7 @@ Partial Public Class Viewport3DView
         Dim cam As HelixToolkit.Wpf.SharpDX.ProjectionCamera = TryCast(viewport.Camera, HelixToolkit.Wpf.SharpDX.ProjectionCamera)
         Dim up? As Point3D = Nothing
         If cam IsNot Nothing Then up = New Point3D(cam.UpDirection.X, cam.UpDirection.Y, cam.UpDirection.Z)
-        Dim dimension = DimensionOperations.Build(result, TipoVista.Vista3D, DimensionMode.Free, up, _dimensionPlacement)
+        Dim dimension = DimensionOperations.Build(result, TipoVista.Vista3D, DimensionMode.ThreeDimensions, up, _dimensionPlacement)
         If cam Is Nothing Then Return dimension
 
         Dim look = cam.LookDirection

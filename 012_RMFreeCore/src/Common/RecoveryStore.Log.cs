@@ -6,7 +6,7 @@ public sealed partial class RecoveryStore
     /// Appends a time-stamped line, with secrets masked by Redact, to the session's Diagnostico.log.
     /// Nothing is written after Dispose, and a failed write is dropped.
     /// </summary>
-    void Log(string message, Exception? ex = null)
+    public void Log(string message, Exception? ex = null)
     {
         lock (logGate)
         {
