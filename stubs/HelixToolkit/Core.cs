@@ -78,6 +78,13 @@ namespace HelixToolkit.SharpDX
     public class BillboardSingleText3D : BillboardBase
     {
         public TextInfo TextInfo { get; set; } = new TextInfo();
+        public string FontFamily { get; set; } = "Arial";
+        public int FontSize { get; set; } = 12;
+        public Color4 FontColor { get; set; } = Color4.Black;
+        public global::SharpDX.DirectWrite.FontWeight FontWeight { get; set; } = global::SharpDX.DirectWrite.FontWeight.Normal;
+        public global::SharpDX.DirectWrite.FontStyle FontStyle { get; set; } = global::SharpDX.DirectWrite.FontStyle.Normal;
+        public BillboardHorizontalAlignment HorizontalAlignment { get; set; } = BillboardHorizontalAlignment.Center;
+        public BillboardVerticalAlignment VerticalAlignment { get; set; } = BillboardVerticalAlignment.Center;
     }
 
     /// <summary>Texts drawn into one bitmap billboard; the stand-in keeps the texts and draws no bitmap.</summary>
