@@ -28,7 +28,7 @@ Public NotInheritable Class PitModelData
 
         Dim database As DbBlkInfo = context.DatabaseInfo
 
-        If database.TipoDb = BlockDatabaseType.Access OrElse database.TipoDb = BlockDatabaseType.AccessAlias Then
+        If database.TipoDb = BlockDatabaseType.MDB OrElse database.TipoDb = BlockDatabaseType.MDBFREE Then
             Dim accessPath As String = Path.Combine(database.Directorio, database.NombreDbBlks)
 
             ' A database name with no extension gets ".mdb", so "model" and "model.mdb" in the
@@ -101,7 +101,7 @@ Public NotInheritable Class PitModelData
         If config.CreateField AndAlso (outputField IsNot Nothing OrElse outputColumn IsNot Nothing) Then Throw New ArgumentException(PitText.T("OutputExists"))
         If Not config.CreateField AndAlso outputField Is Nothing AndAlso outputColumn Is Nothing Then Throw New ArgumentException(PitText.T("OutputMissing"))
         ' A database output column must be updatable and of Double or Integer kind.
-        If outputColumn IsNot Nothing AndAlso (Not BlockDatabaseUpdater.CanUpdateField(outputColumn) OrElse Not {DatabaseFieldKind.Double, DatabaseFieldKind.Integer}.Contains(DatabaseFieldValue.Kind(outputColumn))) Then Throw New ArgumentException(PitText.T("OutputNotEditable"))
+        If outputColumn IsNot Nothing AndAlso (Not BlockDatabaseUpdater.CanUpdateField(outputColumn) OrElse Not {DatabaseFieldKind.Number, DatabaseFieldKind.Integer}.Contains(DatabaseFieldValue.Kind(outputColumn))) Then Throw New ArgumentException(PitText.T("OutputNotEditable"))
         If outputField IsNot Nothing AndAlso Not Numeric(outputField) Then Throw New ArgumentException(PitText.T("OutputNotNumeric"))
 
         If outputColumn IsNot Nothing Then
@@ -294,7 +294,7 @@ Public NotInheritable Class PitModelData
     ''' <summary>Determine whether a BLOCK field is numeric.</summary>
     Public Shared Function Numeric(ByVal field As BlockFieldDef) As Boolean
         ' Blank fields count as numeric.
-        Return {BlockFieldType.Double, BlockFieldType.Integer, BlockFieldType.Blank}.Contains(field.DataType)
+        Return {BlockFieldType.Double, BlockFieldType.Integer, BlockFieldType.Unknown}.Contains(field.DataType)
     End Function
 
     ''' <summary> Create the custom legend if it is missing. </summary>
