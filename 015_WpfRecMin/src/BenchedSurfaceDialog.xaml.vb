@@ -102,9 +102,9 @@ Public Class BenchedSurfaceDialog
     ''' they are rejected when reading or capturing.
     ''' </summary>
     Private Shared Function NumericSlopeField(field As BlockFieldDef) As Boolean
-        Return field.DataType = BlockFieldType.Entero OrElse
+        Return field.DataType = BlockFieldType.Integer OrElse
             field.DataType = BlockFieldType.Real OrElse
-            field.DataType = BlockFieldType.Texto
+            field.DataType = BlockFieldType.String
     End Function
 
     Private Sub LoadBlockSlopeFields(preferred As String)

@@ -298,8 +298,8 @@ Public Class BlockDatabaseDialog
         Dim source = TryCast(_source.SelectedItem, Choice)
         Dim selectedName = TryCast(_modelField.SelectedItem, BlockFieldDef)?.Name
         Dim fields = If(source Is Nothing, New List(Of BlockFieldDef),
-            _project.Bloques.Groups(source.Index).Fields.Where(Function(f) f.DataType = BlockFieldType.DoubleType OrElse
-            f.DataType = BlockFieldType.IntType OrElse f.DataType = BlockFieldType.BooleanType).ToList())
+            _project.Bloques.Groups(source.Index).Fields.Where(Function(f) f.DataType = BlockFieldType.Double OrElse
+            f.DataType = BlockFieldType.Integer OrElse f.DataType = BlockFieldType.Boolean).ToList())
         _modelField.ItemsSource = fields
         _modelField.SelectedItem = If(fields.FirstOrDefault(Function(f) f.Name = selectedName),
             If(fields.FirstOrDefault(Function(f) f.Name = "FRACCION_T3"), fields.FirstOrDefault()))
@@ -343,7 +343,7 @@ Public Class BlockDatabaseDialog
             Dim column = TryCast(_field.SelectedItem, DbColumnInfo)
             canStart = canStart AndAlso column IsNot Nothing AndAlso
                 BlockDatabaseUpdater.CanUpdateField(column) AndAlso
-                DatabaseFieldValue.Kind(column) = DatabaseFieldKind.Numeric
+                DatabaseFieldValue.Kind(column) = DatabaseFieldKind.Number
         End If
         ' Percent storage applies only to T3ColumnQuadrature fields. It is unchecked when disabled
         ' so that a factor of 100 is never applied to other fields.
@@ -549,7 +549,7 @@ Public Class BlockDatabaseDialog
             End If
             ' Whole-number ranges come from the type's MinValue and MaxValue fields; for Int16
             ' that is -32768 to 32767.
-            If DatabaseFieldValue.Kind(column) = DatabaseFieldKind.Whole Then
+            If DatabaseFieldValue.Kind(column) = DatabaseFieldKind.Integer Then
                 description.Add(T("Range", column.DataType.GetField("MinValue").GetValue(Nothing),
                     column.DataType.GetField("MaxValue").GetValue(Nothing)))
             End If

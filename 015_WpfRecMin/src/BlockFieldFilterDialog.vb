@@ -205,7 +205,7 @@ Public Class BlockFieldFilterDialog
         Dim field = TryCast(_fields.SelectedItem, BlockFieldDef)
         Dim oldText = _textField
         Dim oldComparison = _comparison.SelectedIndex
-        _textField = field IsNot Nothing AndAlso field.DataType = BlockFieldType.Text
+        _textField = field IsNot Nothing AndAlso field.DataType = BlockFieldType.String
         _loading = True
         _comparison.Items.Clear()
         ' The position of each name is cast to BlockTextComparison or BlockFieldComparison in

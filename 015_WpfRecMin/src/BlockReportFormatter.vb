@@ -66,7 +66,7 @@ Public NotInheritable Class BlockReportPreferences
         If info IsNot Nothing AndAlso (Not String.IsNullOrWhiteSpace(info.GeodataDb) OrElse Not String.IsNullOrWhiteSpace(info.NombreProject)) Then
             ' Access databases are keyed by folder and name. Trailing separators are trimmed and
             ' case is folded so the same folder always gives the same key.
-            Dim access = info.TipoDb = 0 OrElse info.TipoDb = RMFreeCore.Models.BlockDatabaseType.Geodata
+            Dim access = info.TipoDb = 0 OrElse info.TipoDb = RMFreeCore.Models.BlockDatabaseType.MDBFREE
             Dim dbname = If(String.IsNullOrWhiteSpace(info.GeodataDb), info.NombreProject, info.GeodataDb)
             parameters = {If(access, "Access", info.TipoDb.ToString()),
                           If(access, If(info.Directorio, "").TrimEnd("\"c, "/"c).ToUpperInvariant(), info.Conexion?.Host?.Trim.ToLowerInvariant),

@@ -225,8 +225,8 @@ Public Class CapaDialog
                 Dim tipo As BlockDatabaseType
                 ' Access and Unknown connections are skipped, because Access files are added only
                 ' through Browse. Enum parsing ignores case.
-                If Not [Enum].TryParse(ConexionDB.Tipo, True, tipo) OrElse tipo = BlockDatabaseType.Access OrElse
-                        tipo = BlockDatabaseType.Unknown Then Continue For
+                If Not [Enum].TryParse(ConexionDB.Tipo, True, tipo) OrElse tipo = BlockDatabaseType.MDB OrElse
+                        tipo = BlockDatabaseType.None Then Continue For
                 _source.Items.Add(New SourceChoice() With {.Name = ConexionDB.Nombre & " — " & ConexionDB.Host,
                     .Info = New DbBlkInfo() With {.TipoDb = tipo, .Conexion = ConexionDB, .GeodataDb = ConexionDB.Database}})
             Next
@@ -258,7 +258,7 @@ Public Class CapaDialog
 
     Private Shared Function IsAccess(info As DbBlkInfo) As Boolean
         ' Unknown is treated like Access, so it uses the file path and not the database name.
-        Return info.TipoDb = BlockDatabaseType.Access OrElse info.TipoDb = BlockDatabaseType.Unknown
+        Return info.TipoDb = BlockDatabaseType.MDB OrElse info.TipoDb = BlockDatabaseType.None
     End Function
 
     Private Sub AddField(panel As StackPanel, key As String, field As Control)
@@ -338,7 +338,7 @@ Public Class CapaDialog
             .Filter = "Access (*.mdb;*.accdb)|*.mdb;*.accdb", .CheckFileExists = True, .Title = T("Access")}
         If Not dialog.ShowDialog(Me) Then Return
         Dim access As New SourceChoice() With {.Name = Path.GetFileName(dialog.FileName),
-            .Info = New DbBlkInfo() With {.TipoDb = BlockDatabaseType.Access,
+            .Info = New DbBlkInfo() With {.TipoDb = BlockDatabaseType.MDB,
                  .Directorio = Path.GetDirectoryName(dialog.FileName), .NombreDbBlks = Path.GetFileName(dialog.FileName)}}
         _source.Items.Add(access)
         _source.SelectedItem = access

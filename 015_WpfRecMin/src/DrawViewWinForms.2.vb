@@ -282,7 +282,7 @@ Partial Public Class DrawViewWinForms
 
     Private Shared Function IsNumericBlockField(field As BlockFieldDef) As Boolean
         Return field IsNot Nothing AndAlso
-               (field.DataType = BlockFieldType.Int32 OrElse
+               (field.DataType = BlockFieldType.Integer OrElse
                 field.DataType = BlockFieldType.Int64 OrElse
                 field.DataType = BlockFieldType.Double)
     End Function

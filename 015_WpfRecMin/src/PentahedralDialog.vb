@@ -334,7 +334,7 @@ Public Class PentahedralDialog
                                                               ' The writer calls this with the mesh and triangle
                                                               ' ids it assigns, and the tables are built from the
                                                               ' stored result under the same name.
-                                                              Return CapaCalculationWriter.Save(database, If(useAccess, BlockDatabaseType.Access, deposit.TipoBd), name, Function(meshId, triangleId)
+                                                              Return CapaCalculationWriter.Save(database, If(useAccess, BlockDatabaseType.MDB, deposit.TipoBd), name, Function(meshId, triangleId)
                                                                                                                                                                          Dim tables = PentahedralCalculationTables.Build(result, name, meshId, triangleId, token)
                                                                                                                                                                          Return New CapaCalculationWriter.Payload(tables.[Shared], tables.Calculation)
                                                                                                                                                                      End Function, token)
