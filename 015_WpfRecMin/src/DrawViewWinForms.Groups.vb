@@ -16,7 +16,7 @@ Partial Public Class DrawViewWinForms
 
         ' The group is read once here, so the placement builds from this group even if the
         ' selection changes before the pick.
-        Dim bloque As MelviLor.ModeloGeometria.BloqueModelo = _proyecto.Bloques.Groups(selected(0).GroupIndex)
+        Dim bloque As GarmeRen.BlockGroup = _proyecto.Bloques.Groups(selected(0).GroupIndex)
         Dim owner As Window = Window.GetWindow(Me)
         Dim onPicked As Action(Of Point3D) =
             Sub(actualPos)

@@ -101,7 +101,7 @@ Friend NotInheritable Class PortablePackageCheck
             Dim pdfAssembly = Assembly.LoadFrom(Path.Combine(root, "RecMin.Pdf3D.dll"))
             ' With throwOnError set, GetType raises TypeLoadException itself when the type is
             ' missing.
-            If pdfAssembly.GetType("RecMin.Pdf3D.Pdf3DExporter", True) Is Nothing Then Throw New TypeLoadException("PDF 3D exporter")
+            If pdfAssembly.GetType("QuavaRex.Pdf3D.Pdf3DExporter", True) Is Nothing Then Throw New TypeLoadException("PDF 3D exporter")
             checks.Add("External PDF 3D plug-in and converter files")
 
             Dim table As New DataTable()
