@@ -373,14 +373,12 @@ namespace RMFreeForms {
             _rightLegendPreview = new LegendComboPreviewController(
                 leyennum,
                 legendPreviews,
-                useDarkMode: true,
-                specialNames: new[] { leyendasNombres[0] });
+                fixedOptions: new[] { leyendasNombres[0] });
 
             _leftLegendPreview = new LegendComboPreviewController(
                 leyennum2,
                 legendPreviews,
-                useDarkMode: true,
-                specialNames: new[] { leyendasNombres[0] });
+                fixedOptions: new[] { leyendasNombres[0] });
             RestoreDrillholeColors();
         }
 
@@ -1420,7 +1418,7 @@ namespace RMFreeForms {
             // The created set is used only when the dialog's deposit matches the current one by
             // code and name.
             if (editor.CreatedSet is { } created && editor.SelectedSource?.Deposit?.Codigo == CurrentDepositInfo.Codigo && editor.SelectedSource.Deposit.Nombre == CurrentDepositInfo.Nombre) {
-                if (created.Kind == SondeoTableSetKind.Data) combomue.SelectedValue = created.DataTable;
+                if (created.Kind == SondeoTableSetKind.Samples) combomue.SelectedValue = created.DataTable;
                 else combolito.SelectedValue = created.DataTable;
             }
         }

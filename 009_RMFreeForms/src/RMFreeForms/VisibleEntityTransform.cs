@@ -53,6 +53,9 @@ public sealed partial class VisibleEntityTransform : MelviLor.ModeloGeometria.IE
             () => { foreach (var x in selected) list[x.Index] = x.After; }));
     }
 
+    /// <summary>Records one value's before and after states; Execute sets the after, Undo the before.</summary>
+    private void Add<T>(T before, T after, Action<T> set) => edits.Add((() => set(before), () => set(after)));
+
     private static float Size(double v)
     {
         // Rejects NaN, infinity, values of zero or less, and values that would overflow float.
@@ -97,7 +100,7 @@ public sealed partial class VisibleEntityTransform : MelviLor.ModeloGeometria.IE
             Add(before, after, q => { g.OriginX = (float)q.X; g.OriginY = (float)q.Y; g.OriginZ = (float)q.Z; });
         }
 
-        PrepareMesh(parameters, groups.GetValueOrDefault(TipoEntidad.SuperficieTriangulada, new HashSet<int>()));
+        PrepareMesh(parameters, groups.GetValueOrDefault(TipoEntidad.Triangulo, new HashSet<int>()));
         foreach (var c in refs.Where(k => k.Tipo == TipoEntidad.Capa))
         {
             var g = p.Capas.Groups[c.GroupIndex];
@@ -149,7 +152,7 @@ public sealed partial class VisibleEntityTransform : MelviLor.ModeloGeometria.IE
             }
             ItemCount++;
         }
-        foreach (var raster in p.Rasters.Images.Where(r => Selected(TipoEntidad.Raster, r.GroupIndex) && r.Visible))
+        foreach (var raster in p.Rasters.Images.Where(r => Selected(TipoEntidad.Imagen, r.GroupIndex) && r.Visible))
         {
             // Sends three pixel corners through the transform to rebuild the six geotransform
             // terms. The result must stay in the z=0 plane, because a raster cannot hold a tilt.
