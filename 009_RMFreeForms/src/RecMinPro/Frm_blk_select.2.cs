@@ -530,8 +530,8 @@ namespace RecMinPro
 
             switch (first.TipoDb)
             {
-                case BlockDatabaseType.Access2000:
-                case BlockDatabaseType.Access2007:
+                case BlockDatabaseType.MDB:
+                case BlockDatabaseType.MDBFREE:
                     {
                         string firstPath = ObtenerRutaCompletaAccess(first);
                         string secondPath = ObtenerRutaCompletaAccess(second);
@@ -569,7 +569,7 @@ namespace RecMinPro
 
             list_DB_BLKs.Add(blk);
 
-            int rowIndex = blk.TipoDb is BlockDatabaseType.Access2000 or BlockDatabaseType.Access2007
+            int rowIndex = blk.TipoDb is BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE
                 ? DGW1.Rows.Add(blk.TipoDb, blk.NombreTablaBlks, blk.NombreDbBlks, blk.Directorio)
                 : DGW1.Rows.Add(blk.TipoDb, blk.NombreTablaBlks, blk.NombreDbBlks, blk.Conexion.Host);
 
@@ -602,7 +602,7 @@ namespace RecMinPro
 
             // Only Access2007 entries get the external row style. Access2000 rows use the normal
             // colours.
-            bool isExternal = blk.TipoDb == BlockDatabaseType.Access2007;
+            bool isExternal = blk.TipoDb == BlockDatabaseType.MDBFREE;
             row.DefaultCellStyle.BackColor = isExternal ? externalBackColor : normalBackColor;
             row.DefaultCellStyle.ForeColor = isExternal ? externalForeColor : normalForeColor;
         }
@@ -633,7 +633,7 @@ namespace RecMinPro
 
                     // Access2007 keeps saved filters in a table named SQL, keyed by block table
                     // name. Other engines use _blks_sqls, keyed by the database name.
-                    if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.Access2007)
+                    if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.MDBFREE)
                     {
                         tableName = CurrentDbBlkInfo.NombreTablaBlks;
 
@@ -815,7 +815,7 @@ namespace RecMinPro
 
             return list_DB_BLKs.Any(db =>
             {
-                if (db.TipoDb != BlockDatabaseType.Access2000 && db.TipoDb != BlockDatabaseType.Access2007)
+                if (db.TipoDb != BlockDatabaseType.MDB && db.TipoDb != BlockDatabaseType.MDBFREE)
                     return false;
 
                 if (string.IsNullOrWhiteSpace(db.NombreDbBlks) || string.IsNullOrWhiteSpace(db.Directorio))

@@ -20,7 +20,7 @@ namespace RecMinPro
             // Only SluPrimary or SluSecondary entries outside the project's "blks" folder count as
             // external; anything else is refused, paths compared case-insensitively after
             // normalizing.
-            if (blockInfo.TipoDb is not (BlockDatabaseType.SluPrimary or BlockDatabaseType.SluSecondary) ||
+            if (blockInfo.TipoDb is not (BlockDatabaseType.MDB or BlockDatabaseType.MDBFREE) ||
                 string.Equals(NormalizarDirectorio(blockInfo.Directorio), projectBlocksDirectory, StringComparison.OrdinalIgnoreCase))
             {
                 MessageBox.Show(TranslateBlockForm("ExternalDb.ProjectDatabase"), TranslateBlockForm("MessageBox.Title"));

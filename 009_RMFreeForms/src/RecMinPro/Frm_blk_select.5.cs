@@ -27,7 +27,7 @@ namespace RecMinPro
             densityField = "";
             using var form = new Form
             {
-                Text = iq("ConfirmFields"),
+                Text = UI("ConfirmFields"),
                 Width = 620,
                 Height = 380,
                 StartPosition = FormStartPosition.CenterParent,
@@ -45,13 +45,13 @@ namespace RecMinPro
             var weight = new ComboBox { Dock = DockStyle.Fill, DropDownStyle = ComboBoxStyle.DropDownList };
             var lithology = new ComboBox { Dock = DockStyle.Fill, DropDownStyle = ComboBoxStyle.DropDownList };
             var density = new ComboBox { Dock = DockStyle.Fill, DropDownStyle = ComboBoxStyle.DropDownList, Enabled = false };
-            var fromDensity = new CheckBox { Text = iq("FromDensity"), AutoSize = true };
+            var fromDensity = new CheckBox { Text = UI("FromDensity"), AutoSize = true };
             // The id and id1 columns are left out of all three lists. Only numeric columns can
             // serve as weight or density, but any column can hold the rock type.
             foreach (var f in fields.Where(f => !new[] { "id", "id1" }.Contains(f.Name.ToLowerInvariant())))
             {
                 lithology.Items.Add(f.Name);
-                if (f.DataType is BlockFieldType.Int32 or BlockFieldType.Single or BlockFieldType.Double)
+                if (f.DataType is BlockFieldType.Integer or BlockFieldType.Single or BlockFieldType.Double)
                 {
                     weight.Items.Add(f.Name);
                     density.Items.Add(f.Name);
@@ -60,12 +60,12 @@ namespace RecMinPro
             weight.SelectedItem = weight.Items.Cast<string>().FirstOrDefault(n => string.Equals(n, metadata.FieldWeight, StringComparison.OrdinalIgnoreCase) || string.Equals(n, metadata.FieldWeight, StringComparison.OrdinalIgnoreCase));
             lithology.SelectedItem = lithology.Items.Cast<string>().FirstOrDefault(n =>
                 string.Equals(n, metadata.FieldLithology, StringComparison.OrdinalIgnoreCase));
-            panel.Controls.Add(new Label { Text = iq("WeightField"), AutoSize = true });
+            panel.Controls.Add(new Label { Text = UI("WeightField"), AutoSize = true });
             panel.Controls.Add(weight);
-            panel.Controls.Add(new Label { Text = iq("LithologyField"), AutoSize = true });
+            panel.Controls.Add(new Label { Text = UI("LithologyField"), AutoSize = true });
             panel.Controls.Add(lithology);
             panel.Controls.Add(fromDensity);
-            panel.Controls.Add(new Label { Text = iq("DensityField"), AutoSize = true });
+            panel.Controls.Add(new Label { Text = UI("DensityField"), AutoSize = true });
             panel.Controls.Add(density);
             // Guesses the density column from common names after normalizing with
             // BlockImportMetadata.Key. An earlier choice on the next line takes precedence over

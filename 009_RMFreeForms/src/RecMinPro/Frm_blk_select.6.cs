@@ -262,7 +262,7 @@ namespace RecMinPro
                 {
                     // File-based databases are shown by path, server databases by host and
                     // database name.
-                    var location = info.TipoDb is BlockDatabaseType.Access or BlockDatabaseType.Esri
+                    var location = info.TipoDb is BlockDatabaseType.MDB or BlockDatabaseType.Esri
                         ? Path.Combine(info.Directorio, info.NombreDbBlks)
                         : info.Conexion.Host + " / " + info.GeodataDb;
                     if (MessageBox.Show(this, BlockTableEditorDialog.T("ConfirmDeleteTable", info.NombreTablaBlks, snapshot.Rows, location),

@@ -84,7 +84,7 @@ public partial class Frm_blk_select
         group.ColorFieldName = selectedFieldName;
         group.ColorLegendName = leyen_current;
 
-        project.EnsureDrawItem(TipoEntidad.Bloques, groupIndex);
+        project.EnsureDrawItem(TipoEntidad.Bloque, groupIndex);
 
         IBlockDataSource dataSource = BlockDataSourceFactory.Create(databaseInfo.TipoDb);
 
@@ -427,13 +427,12 @@ public partial class Frm_blk_select
     {
         switch (dbInfo.TipoDb)
         {
-            case BlockDatabaseType.Access2003:
-            case BlockDatabaseType.Access2007:
+            case BlockDatabaseType.MDB:
+            case BlockDatabaseType.MDBFREE:
                 // Access normalmente usa corchetes
                 return ("[", "]", "\"");
 
             case BlockDatabaseType.Firebird:
-            case BlockDatabaseType.Firebird3:
                 // Firebird usa backticks
                 return ("`", "`", "'");
 
@@ -491,12 +490,12 @@ public partial class Frm_blk_select
         _numericLegendPreviewController = new LegendComboPreviewController(
             leyennum,
             numericLegends,
-            isNumeric: true);
+            numeric: true);
 
         _textLegendPreviewController = new LegendComboPreviewController(
             leyentxt,
             textLegends,
-            isNumeric: false);
+            numeric: false);
 
         RestoreBlockColors();
     }
@@ -532,7 +531,7 @@ public partial class Frm_blk_select
         // Only Access 2007 keeps saved queries in the SQL table keyed by the block table name;
         // every other type uses _blks_sqls keyed by the database name. The same split appears in
         // the save and read methods and must stay in step.
-        if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.Access2007)
+        if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.MDBFREE)
         {
             tabla = CurrentDbBlkInfo.NombreTablaBlks;
 
@@ -599,7 +598,7 @@ public partial class Frm_blk_select
             string sql;
             string tableName;
 
-            if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.Access2007)
+            if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.MDBFREE)
             {
                 tableName = CurrentDbBlkInfo.NombreTablaBlks;
 
@@ -706,7 +705,7 @@ public partial class Frm_blk_select
             string tablaSqls;
             string campoNombre;
 
-            if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.Access2007)
+            if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.MDBFREE)
             {
                 tablaSqls = "SQL";
                 campoNombre = "NOMBRE";
@@ -733,7 +732,7 @@ public partial class Frm_blk_select
 
             IDataParameter param = engine.CreateParameter(
                 "@name",
-                CurrentDbBlkInfo.TipoDb == BlockDatabaseType.Access2007
+                CurrentDbBlkInfo.TipoDb == BlockDatabaseType.MDBFREE
                     ? CurrentDbBlkInfo.NombreTablaBlks
                     : CurrentDbBlkInfo.NombreDbBlks);
 
@@ -769,7 +768,7 @@ public partial class Frm_blk_select
             string sql;
             string tableName;
 
-            if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.Access2007)
+            if (CurrentDbBlkInfo.TipoDb == BlockDatabaseType.MDBFREE)
             {
                 tableName = CurrentDbBlkInfo.NombreTablaBlks;
 

@@ -360,7 +360,7 @@ namespace RecMinPro;
 
                     // Splitting into at most two parts keeps any further ';' inside the directory
                     // part.
-                    var partes = line.Split(';', 2, StringSplitOptions.TrimEntries);
+                    var partes = line.Split(';', 2).Select(p => p.Trim()).ToArray();
                     if (partes.Length != 2)
                         continue;
 
@@ -425,17 +425,17 @@ namespace RecMinPro;
         {
             Type t = Nullable.GetUnderlyingType(fieldType) ?? fieldType;
             if (t == typeof(byte) || t == typeof(short) || t == typeof(int) || t == typeof(long) || t == typeof(sbyte) || t == typeof(ushort) || t == typeof(uint) || t == typeof(ulong))
-                return BlockFieldType.Int;
+                return BlockFieldType.Integer;
             // Narrow integer widths and signedness all collapse to Int; only float keeps its own
             // Float kind, while decimal joins double as Double.
             if (t == typeof(float))
-                return BlockFieldType.Float;
+                return BlockFieldType.Single;
             if (t == typeof(double) || t == typeof(decimal))
                 return BlockFieldType.Double;
             if (t == typeof(bool))
-                return BlockFieldType.Bool;
+                return BlockFieldType.Boolean;
             if (t == typeof(DateTime))
-                return BlockFieldType.DateTime;
+                return BlockFieldType.Date;
 
             // Any type not matched above, including Guid or byte arrays, is treated as String, so
             // colouring falls back to text legends for it.
@@ -447,8 +447,8 @@ namespace RecMinPro;
             if (field == null)
                 return false;
 
-            return field.DataType == BlockFieldType.Int ||
-                   field.DataType == BlockFieldType.Float ||
+            return field.DataType == BlockFieldType.Integer ||
+                   field.DataType == BlockFieldType.Single ||
                    field.DataType == BlockFieldType.Double;
         }
 
@@ -571,7 +571,7 @@ namespace RecMinPro;
             // entries; several tables from one file collapse to a single line through Distinct.
             var filas = this.list_DB_BLKs
                 .Where(db => !db.Borrada &&
-                             (db.TipoDb == BlockDatabaseType.Access || db.TipoDb == BlockDatabaseType.AccessExterna) &&
+                             (db.TipoDb == BlockDatabaseType.MDB || db.TipoDb == BlockDatabaseType.MDBFREE) &&
                              !string.IsNullOrWhiteSpace(db.Directorio) &&
                              !string.IsNullOrWhiteSpace(db.NombreDbBlks) &&
                              !string.Equals(NormalizarDirectorio(db.Directorio), normalizedBlksDirectory, StringComparison.OrdinalIgnoreCase))
