@@ -45,7 +45,8 @@ public class DrillholeBatchTests
             {
                 controls.OfType<ComboBox>().First().SelectedIndex = 0; // Au, by name
                 controls.OfType<TextBox>().First(t => t.Multiline).Text = "[Cu] * 2";
-                controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Preview")).PerformClick();
+                var preview = controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Preview"));
+                dialog.BeginInvoke(new Action(preview.PerformClick)); // a message it shows is answered by a later tick
                 step = 1;
             }
             else if (step == 1 && grid.Rows.Count == 2)
