@@ -27,17 +27,22 @@ Public Class DrawViewTests
         End Using
     End Function
 
+    Private Shared Function OpenView(project As ProyectoGeom) As FrmDraw
+        ' Grid labels off: under Mono, libgdiplus keeps VisibleClipBounds rotated after the labels'
+        ' Save/RotateTransform/Restore, and the renderer then culls triangles and points.
+        project.Vista = New ViewState()
+        project.Vista.Grid.ShowLabels = False
+        Dim form As New FrmDraw With {.Size = New Size(640, 480), .StartPosition = FormStartPosition.Manual}
+        form.Show()
+        form.SetProyecto(project)
+        form.VerTodo()
+        Application.DoEvents()
+        Return form
+    End Function
+
     <Fact>
     Public Sub FrmDrawShowsTheProjectAfterZoomAllAndInASideView()
-        Using project = SampleProject(), form As New FrmDraw With {.Size = New Size(640, 480), .StartPosition = FormStartPosition.Manual}
-            form.Show()
-            ' Grid labels off: under Mono, libgdiplus keeps VisibleClipBounds rotated after the labels'
-            ' Save/RotateTransform/Restore, and the renderer then culls triangles and points.
-            project.Vista = New ViewState()
-            project.Vista.Grid.ShowLabels = False
-            form.SetProyecto(project)
-            form.VerTodo()
-            Application.DoEvents()
+        Using project = SampleProject(), form = OpenView(project)
             Dim plan = form.CaptureScenePreviewPng()
             Assert.True(DrawnPixels(plan) > 200)
             Assert.True(form.CanUndoView())
