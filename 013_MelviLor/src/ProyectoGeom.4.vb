@@ -184,7 +184,7 @@ Partial Public Class ProyectoGeom
 
     Public Property vista3DIniciada As Boolean
 
-    Public Property Snap As SnapSettings
+    Public Property Snap As New SnapSettings
 
     ''' <summary>
     ''' Replaces the entire selection with the given entities.  Only raises

@@ -1,0 +1,77 @@
+Imports System.IO
+Imports GarmeRen
+Imports MelviLor
+
+Public Class ProjectImportAndUndoTests
+
+    Private Shared Function TempFile(extension As String, text As String) As String
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "RecMinImport" & Guid.NewGuid().ToString("N") & extension)
+        File.WriteAllText(path, text)
+        Return path
+    End Function
+
+    <Fact>
+    Public Sub CsvPointsLoadIntoAGroupNamedAfterTheFile()
+        Dim path = TempFile(".csv", "ID;X;Y;Z;Au" & vbLf & "1;100,5;200;10;1,25" & vbLf & "2;110;205;12;0,5" & vbLf)
+        Try
+            Dim project As New ProyectoGeom()
+            RecMinImporter.CargarRecMinEnProyecto(project, path, "PTS", 0)
+            Assert.Equal(1, project.Puntos.Groups.Count)
+            Assert.Equal(IO.Path.GetFileNameWithoutExtension(path), project.Puntos.Groups(0).Name)
+            Assert.Equal("Au", project.Puntos.Groups(0).ColorFieldName)
+            Dim read = project.Puntos.GetPointsOfGroup(0).ToList()
+            Assert.Equal({(100.5, 200.0, 10.0), (110.0, 205.0, 12.0)}, read.Select(Function(p) (p.Position.X, p.Position.Y, p.Position.Z)))
+            Assert.Equal(1.25, read(0).Values(0))
+        Finally
+            File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GslibPointsSkipTextColumnsAndRowsWithoutCoordinates()
+        Dim path = TempFile(".dat", "samples" & vbLf & "5" & vbLf & "X" & vbLf & "Y" & vbLf & "Z" & vbLf & "Cu" & vbLf & "Rock" & vbLf &
+                            "1 2 3 0.7 granite" & vbLf & "4 5 NA 0.1 schist" & vbLf & "7 8 9 0.3 granite" & vbLf)
+        Try
+            Dim project As New ProyectoGeom()
+            RecMinImporter.CargarRecMinEnProyecto(project, path, "PTS", 0)
+            Dim read = project.Puntos.GetPointsOfGroup(0).ToList()
+            Assert.Equal({(1.0, 2.0, 3.0), (7.0, 8.0, 9.0)}, read.Select(Function(p) (p.Position.X, p.Position.Y, p.Position.Z)))
+            Assert.Equal({"Cu"}, project.Puntos.Groups(0).Fields.Select(Function(f) f.Name))
+            Assert.Equal(0.3, read(1).Values(0))
+        Finally
+            File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DwgReportsThatItCannotBeReadAndLeavesNoTemporaryFolder()
+        Dim path = TempFile(".dwg", "AC1032")
+        Try
+            Dim before = Directory.GetDirectories(IO.Path.GetTempPath(), "RecMin-DWG-*").Length
+            Dim project As New ProyectoGeom()
+            Assert.Throws(Of NotSupportedException)(Sub() RecMinImporter.CargarRecMinEnProyecto(project, path, "DWG", 0))
+            Assert.Equal(before, Directory.GetDirectories(IO.Path.GetTempPath(), "RecMin-DWG-*").Length)
+            Assert.Equal(0, project.Puntos.Groups.Count)
+        Finally
+            File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MovedPointsGoBackOnUndoAndAgainOnRedo()
+        Dim project As New ProyectoGeom()
+        EntitiesSaveHelper.GuardarComoPuntos(project, New List(Of Point3D) From {New Point3D(1, 2, 3), New Point3D(4, 5, 6)})
+        Dim selection = {New EntityRef With {.Tipo = TipoEntidad.Punto, .GroupIndex = 0}}
+        Dim command = GeometryGroupOperations.Move(project, selection, New Point3D(10, 0, -1), "Move")
+        Assert.NotNull(command)
+        project.EjecutarComando(command)
+        Dim positions = Function() project.Puntos.GetPointsOfGroup(0).Select(Function(p) (p.Position.X, p.Position.Y, p.Position.Z)).ToList()
+        Assert.Equal({(11.0, 2.0, 2.0), (14.0, 5.0, 5.0)}, positions())
+        Assert.True(project.Undo())
+        Assert.Equal({(1.0, 2.0, 3.0), (4.0, 5.0, 6.0)}, positions())
+        Assert.False(project.CommandManager.CanUndo)
+        Assert.True(project.Redo())
+        Assert.Equal({(11.0, 2.0, 2.0), (14.0, 5.0, 5.0)}, positions())
+    End Sub
+
+End Class
