@@ -111,4 +111,14 @@ Friend Module RecMinCompat
         Next
     End Function
 
+    ' 015 WpfRecMin: Enumerable.Chunk (net48 lacks it).
+    Friend Iterator Function Chunk(Of T)(source As IEnumerable(Of T), size As Integer) As IEnumerable(Of T())
+        Dim part As New List(Of T)(size)
+        For Each item In source
+            part.Add(item)
+            If part.Count = size Then Yield part.ToArray() : part.Clear()
+        Next
+        If part.Count > 0 Then Yield part.ToArray()
+    End Function
+
 End Module

@@ -35,10 +35,10 @@ Public NotInheritable Class CameraWheelNavigation
         ' This is the world height visible at the look point, which lies LookDirection's length
         ' ahead.
         Dim viewHeight As Double
-        If TypeOf camera Is OrthographicCamera Then
-            viewHeight = DirectCast(camera, OrthographicCamera).Width * size.Height / size.Width
-        ElseIf TypeOf camera Is PerspectiveCamera Then
-            Dim fov = DirectCast(camera, PerspectiveCamera).FieldOfView
+        If TypeOf camera Is HelixToolkit.Wpf.SharpDX.OrthographicCamera Then
+            viewHeight = DirectCast(camera, HelixToolkit.Wpf.SharpDX.OrthographicCamera).Width * size.Height / size.Width
+        ElseIf TypeOf camera Is HelixToolkit.Wpf.SharpDX.PerspectiveCamera Then
+            Dim fov = DirectCast(camera, HelixToolkit.Wpf.SharpDX.PerspectiveCamera).FieldOfView
             If Not IsFinite(fov) OrElse fov <= 0.0 OrElse fov >= 179.0 Then Return False
             viewHeight = 2.0 * distance * Math.Tan(fov * Math.PI / 360.0)
         Else
@@ -134,8 +134,8 @@ Public NotInheritable Class CameraWheelNavigation
 
         Dim aspect = size.Width / size.Height
         Dim verticalHalf As Double
-        Dim perspective = TryCast(camera, PerspectiveCamera)
-        Dim orthographic = TryCast(camera, OrthographicCamera)
+        Dim perspective = TryCast(camera, HelixToolkit.Wpf.SharpDX.PerspectiveCamera)
+        Dim orthographic = TryCast(camera, HelixToolkit.Wpf.SharpDX.OrthographicCamera)
         If perspective IsNot Nothing Then
             If Not IsFinite(perspective.FieldOfView) OrElse perspective.FieldOfView <= 0.0 OrElse
                    perspective.FieldOfView >= 179.0 Then Return False

@@ -109,11 +109,11 @@ Partial Public Class DrawViewWinForms
             _paneChanging = False
 
             If i > 0 Then
-                Dim lookups = {TipoVista.Planta, TipoVista.Perfil, TipoVista.Transversal}
+                Dim lookups = {TipoVista.XY, TipoVista.XZ, TipoVista.YZ}
                 ' Keeps each pane's state consistent with its selector. Pane 1 matches SetPaneView
                 ' index 1 (Perfil, EsteAbajo) and pane 2 matches index 2 (Transversal, Derecha).
-                pane.State.TipoVista = If(i = 3, TipoVista.Perspectiva3D, lookups(i))
-                pane.State.Lado = {LadoVista.EsteAbajo, LadoVista.Derecha, LadoVista.NorteAbajo}(i - 1)
+                pane.State.TipoVista = If(i = 3, TipoVista.D3, lookups(i))
+                pane.State.Lado = {LadoVista.Sur, LadoVista.Este, LadoVista.Libre}(i - 1)
             End If
 
         Next
@@ -188,8 +188,8 @@ Partial Public Class DrawViewWinForms
             pane.ThreeD.Visibility = Visibility.Hidden
             ' Indexed by selector position 0 to 7. Entries 3 and 4 are never read here because
             ' those indices take the 3D branch; they only keep the other positions aligned.
-            Dim tiposVista = {TipoVista.Planta, TipoVista.Perfil, TipoVista.Transversal, TipoVista.Planta, TipoVista.Planta, TipoVista.Planta, TipoVista.Perfil, TipoVista.Transversal}
-            Dim ladosVista = {LadoVista.NorteArriba, LadoVista.EsteAbajo, LadoVista.Derecha, LadoVista.NorteArriba, LadoVista.NorteArriba, LadoVista.SurArriba, LadoVista.OesteAbajo, LadoVista.Izquierda}
+            Dim tiposVista = {TipoVista.XY, TipoVista.XZ, TipoVista.YZ, TipoVista.XY, TipoVista.XY, TipoVista.XY, TipoVista.XZ, TipoVista.YZ}
+            Dim ladosVista = {LadoVista.Superior, LadoVista.Sur, LadoVista.Este, LadoVista.Superior, LadoVista.Superior, LadoVista.Inferior, LadoVista.Norte, LadoVista.Oeste}
             pane.Form.CambiarTipoVista(tiposVista(index), ladosVista(index))
         End If
         ' Only a change to the active pane is reported.
@@ -265,9 +265,9 @@ Partial Public Class DrawViewWinForms
         Select Case s.TipoVista
             ' This is the inverse of the tables in SetPaneView. For example, Planta with SurArriba
             ' maps to 5 (Bottom), and any other Planta side maps to 0 (XY).
-            Case TipoVista.Planta : index = If(s.Lado = LadoVista.SurArriba, 5, 0)
-            Case TipoVista.Perfil : index = If(s.Lado = LadoVista.OesteAbajo, 6, 1)
-            Case TipoVista.Transversal : index = If(s.Lado = LadoVista.Izquierda, 7, 2)
+            Case TipoVista.XY : index = If(s.Lado = LadoVista.Inferior, 5, 0)
+            Case TipoVista.XZ : index = If(s.Lado = LadoVista.Norte, 6, 1)
+            Case TipoVista.YZ : index = If(s.Lado = LadoVista.Oeste, 7, 2)
             Case Else : index = If(s.Proyeccion3D = TipoProyeccion3D.Ortogonal, 4, 3)
         End Select
         _paneChanging = True

@@ -100,7 +100,7 @@ Partial Public Class DrawViewWinForms
             End If
 
             ' La vista activa siempre debe arrancar en Plano + Norte.
-            _proyecto.Vista.TipoVista = TipoVista.Plano
+            _proyecto.Vista.TipoVista = TipoVista.XY
             _proyecto.Vista.Lado = LadoVista.Norte
             _proyecto.Vista.Proyeccion3D = TipoProyeccion3D.Ortogonal
 

@@ -404,7 +404,7 @@ Partial Public Class MainWindow
 
         v.Frm?.GuardarVista2DActual()    ' guarda ANTES de salir
         v.MostrarVista3D()
-        proyecto.Vista.TipoVista = TipoVista.Vista3D
+        proyecto.Vista.TipoVista = TipoVista.D3
         ActualizarEstadoBotonesVista()
         If Not proyecto.vista3DIniciada Then
             ' Ejecutar después de que la UI haya pintado

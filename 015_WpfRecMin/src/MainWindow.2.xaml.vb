@@ -135,8 +135,8 @@ Partial Public Class MainWindow
         Next
         ' The horizontal button is labelled X, or Y in an isometric view. The vertical button is
         ' labelled Z, or Y in plan view. For example, a plan view shows "↔X" and "↕Y".
-        Dim top As String = If(hasView AndAlso view.Frm.ViewportState.TipoVista = TipoVista.ISOMETRICO, "Y", "X")
-        Dim depth As String = If(hasView AndAlso view.Frm.ViewportState.TipoVista <> TipoVista.PLANTA, "Z", "Y")
+        Dim top As String = If(hasView AndAlso view.Frm.ViewportState.TipoVista = TipoVista.D3, "Y", "X")
+        Dim depth As String = If(hasView AndAlso view.Frm.ViewportState.TipoVista <> TipoVista.XY, "Z", "Y")
         SetDimensionIcon(_dimensionButtons(DimensionMode.Horizontal), "↔" & top)
         SetDimensionIcon(_dimensionButtons(DimensionMode.Vertical), "↕" & depth)
         SetDimensionIcon(_dimensionButtons(DimensionMode.Alignable), "↗")

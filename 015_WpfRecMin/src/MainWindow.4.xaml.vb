@@ -262,7 +262,7 @@ Partial Public Class MainWindow
         _benchedSurfaceDialog?.Close()
         activeView.cancelar_dibujo_3D()
         activeView.MostrarVista2D()
-        frm.CambiarVista(MelviLor.TipoVista.Plano, MelviLor.LadoVista.Espalda)
+        frm.CambiarVista(MelviLor.TipoVista.XY, MelviLor.LadoVista.Superior)
         btnDraw.IsChecked = False
         btnDrawPoints.IsChecked = False
         ActualizarEstadoBotonesVista()

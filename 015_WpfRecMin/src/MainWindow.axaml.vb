@@ -165,28 +165,28 @@ Partial Public Class MainWindow
             ' Any side other than the named one falls back to the opposite button (Superior, Sur,
             ' Este). A TipoVista not listed here leaves every button unchecked.
             Select Case proy.Vista.TipoVista
-                Case TipoVista.PlantaSuperior
+                Case TipoVista.XY
                     Select Case proy.Vista.Lado
                         Case LadoVista.Inferior
                             btnVistaInferior.IsChecked = True
                         Case Else
                             btnVistaSuperior.IsChecked = True
                     End Select
-                Case TipoVista.PlantaFrontal
+                Case TipoVista.XZ
                     Select Case proy.Vista.Lado
                         Case LadoVista.Norte
                             btnVistaNorte.IsChecked = True
                         Case Else
                             btnVistaSur.IsChecked = True
                     End Select
-                Case TipoVista.SeccionTransversal 'Seccion transversal
+                Case TipoVista.YZ 'Seccion transversal
                     Select Case proy.Vista.Lado
                         Case LadoVista.Oeste
                             btnVistaOeste.IsChecked = True
                         Case Else
                             btnVistaEste.IsChecked = True
                     End Select
-                Case TipoVista.Vista3D 'Vista3D
+                Case TipoVista.D3 'Vista3D
                     ' Every projection other than Ortogonal is shown as the conic button.
                     If proy.Vista.Proyeccion3D = TipoProyeccion3D.Ortogonal Then
                         btnVista3DOrtogonal.IsChecked = True

@@ -163,7 +163,7 @@ Partial Public Class Viewport3DView
 
         If unitActive Is Nothing Then
             AñadirBloquesEstado3D(gi, True)
-            If bm.GetBlocksOfGroup(gi).Any(Function(b) b.Block Is Nothing) Then AñadirBloquesEstado3D(gi, False)
+            If bm.GetBlocksOfGroup(gi).Any(Function(b) Not b.Active) Then AñadirBloquesEstado3D(gi, False)
             Return
         End If
 

@@ -212,7 +212,7 @@ Partial Public Class Viewport3DView
                 If Not layer.Visible Then Continue For
                 If String.IsNullOrWhiteSpace(layer.RasterPath) Then Continue For
 
-                Dim raster = _proyecto.Rasters.Images.FirstOrDefault(Function(item As RasterImageEntity) item.Id = layer.RasterPath)
+                Dim raster = _proyecto.Rasters.Images.FirstOrDefault(Function(item As RasterImageEntity) item.FilePath = layer.RasterPath)
                 If raster Is Nothing Then Continue For
 
                 Dim renderResult = RasterRenderService.ReadWindow(
@@ -563,7 +563,7 @@ Partial Public Class Viewport3DView
 
         ' A fill is added only for closed groups with a fill mode. It is added before the outline
         ' so it still appears when the stroke style is None.
-        If lg.Closed AndAlso lg.FillMode <> LineFillMode.None Then
+        If lg.Closed AndAlso lg.FillMode <> LineFillStyle.None Then
             AñadirRellenoLinea3D(lm, lg, groupIndex)
         End If
 
@@ -653,9 +653,9 @@ Partial Public Class Viewport3DView
                 Return {4.0F, 2.0F}
             Case LineStrokeStyle.DotLine
                 Return {0.5F, 1.5F}
-            Case LineStrokeStyle.DashDot
+            Case LineStrokeStyle.DashDotLine
                 Return {4.0F, 1.5F, 0.5F, 1.5F}
-            Case LineStrokeStyle.DashDotDot
+            Case LineStrokeStyle.DashDotDotLine
                 Return {4.0F, 1.25F, 0.5F, 1.25F, 0.5F, 1.25F}
             Case Else
                 Return Nothing

@@ -208,7 +208,7 @@ Partial Public Class Viewport3DView
                     ' to 128. SondeoNameFontSize must be positive; zero makes the ratio infinite
                     ' and CInt overflows.
                     Dim slize = Clamp(CInt(128 * (8.0 / drillNameStyle.SondeoNameFontSize) ^ 2), 8, 128)
-                    For Each slice In Labels.Chunk(slize)
+                    For Each slice In Chunk(Labels, slize)
                         Dim sourceImage = slice.ToBillboardImage3D(viewport.EffectsManager)
                         Dim label = New HelixToolkit.Wpf.SharpDX.BillboardTextModel3D() With {
                                 .Geometry = sourceImage,

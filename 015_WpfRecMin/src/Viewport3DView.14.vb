@@ -42,10 +42,10 @@ Partial Public Class Viewport3DView
 
         Dim mode As TriangleSmoothingMode
         ' Without smoothing the flat mode is always used, whatever smoothingMode says.
-        If suavizar Then mode = smoothingMode Else mode = TriangleSmoothingMode.[Default]
+        If suavizar Then mode = smoothingMode Else mode = TriangleSmoothingMode.None
 
         Select Case mode
-            Case TriangleSmoothingMode.[Default]
+            Case TriangleSmoothingMode.None
                 ' Modo por defecto: cada triángulo tiene sus propios 3 vértices
                 ' (desconexión total entre triángulos para wireframe, normales y color).
                 posList.Capacity = triangles.Count * 3

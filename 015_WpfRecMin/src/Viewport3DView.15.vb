@@ -117,7 +117,7 @@ Partial Public Class Viewport3DView
             Return
         End If
 
-        _polyTool.UpdateHoverPoint(previewPoint, TipoVista.Vista)
+        _polyTool.UpdateHoverPoint(previewPoint, TipoVista.D3)
         UpdatePreview3D(True)
     End Sub
 
@@ -161,7 +161,7 @@ Partial Public Class Viewport3DView
 
             ' Si hay snap activo, usarlo directamente
             If previewData.CurrentSnap IsNot Nothing AndAlso previewData.CurrentSnap.IsValid Then
-                _polyTool.CommitPoint(previewData.CurrentSnap.WorldPoint, TipoVista.Vista)
+                _polyTool.CommitPoint(previewData.CurrentSnap.WorldPoint, TipoVista.D3)
                 UpdatePreview3D(True)
             Else
                 ' Si no hay snap, proyectar al plano activo (comportamiento original)
@@ -175,7 +175,7 @@ Partial Public Class Viewport3DView
                         _polyTool.NotifyFirstPointViewDirection(viewDir2)
                     End If
 
-                    _polyTool.CommitPoint(worldPointOnPlane.Value, TipoVista.Vista)
+                    _polyTool.CommitPoint(worldPointOnPlane.Value, TipoVista.D3)
                     UpdatePreview3D(True)
                 End If
             End If
@@ -211,13 +211,13 @@ Partial Public Class Viewport3DView
                 viewDir3D.Normalize()
                 _polyTool.NotifyViewRotation(viewDir3D)
             ElseIf _polyTool.IsPointDrawing Then
-                _polyTool.FinishPolyline(_polyTool.LastWorldPoint, TipoVista.Vista)
+                _polyTool.FinishPolyline(_polyTool.LastWorldPoint, TipoVista.D3)
             ElseIf _polyTool IsNot Nothing AndAlso _polyTool.GetPreviewData().CurrentSnap IsNot Nothing AndAlso _polyTool.GetPreviewData().CurrentSnap.IsValid Then
-                _polyTool.FinishPolyline(_polyTool.GetPreviewData().CurrentSnap.WorldPoint, TipoVista.Vista)
+                _polyTool.FinishPolyline(_polyTool.GetPreviewData().CurrentSnap.WorldPoint, TipoVista.D3)
             Else
                 Dim worldPointOnPlane = GetWorldPointOnActivePlane(e)
                 If worldPointOnPlane.HasValue Then
-                    _polyTool.FinishPolyline(worldPointOnPlane.Value, TipoVista.Vista)
+                    _polyTool.FinishPolyline(worldPointOnPlane.Value, TipoVista.D3)
                 End If
             End If
         End If

@@ -36,7 +36,7 @@ Partial Public Class Viewport3DView
         ' Opacidad de la capa multiplicando la alfa que ya aporta cada vértice.
         Dim opacity As Single = CSng(Clamp(group.Opacity, 0.0, 1.0))
 
-        For Each d In faces.Where(Function(fc) fc.Face IsNot Nothing)
+        For Each d In faces
             Dim color = ArgbToColor4(CapaDisplayGeometry.ColorArgb(group, d))
             color.Alpha *= opacity
 
@@ -164,9 +164,9 @@ Partial Public Class Viewport3DView
     ''' </summary>
     Private Sub PublishCursorSnap(Optional ByVal point As Point3D? = Nothing)
         If point.HasValue AndAlso CursorCoordinateReadout.IsFinite(point.Value) Then
-            RaiseEvent MouseWorldChanged(point.Value.X, point.Value.Y, point.Value.Z, TipoVista.e3D, True)
+            RaiseEvent MouseWorldChanged(point.Value.X, point.Value.Y, point.Value.Z, TipoVista.D3, True)
         Else
-            RaiseEvent MouseWorldChanged(Double.NaN, Double.NaN, Double.NaN, TipoVista.e3D, False)
+            RaiseEvent MouseWorldChanged(Double.NaN, Double.NaN, Double.NaN, TipoVista.D3, False)
         End If
     End Sub
 
@@ -247,7 +247,7 @@ Partial Public Class Viewport3DView
             Dim selectedEntities = editor.GroupMoveSelection.ToHashSet()
             For Each pair In _modelsByKey
                 ' Only element and volume entities take part in a group move preview.
-                If pair.Key.Tipo <> TipoEntidad.Elemento AndAlso pair.Key.Tipo <> TipoEntidad.Triangulo Then Continue For
+                If pair.Key.Tipo <> TipoEntidad.Linea AndAlso pair.Key.Tipo <> TipoEntidad.Triangulo Then Continue For
                 If selectedEntities.Contains(New EntityRef With {.Tipo = pair.Key.Tipo, .GroupIndex = pair.Key.GroupIndex}) Then
                     For Each model In pair.Value
                         Dim originalTransform = model.Transform
@@ -284,15 +284,15 @@ Partial Public Class Viewport3DView
             .PlacementTarget = renderHost3D, .Placement = Primitives.PlacementMode.MousePoint}
         Dim moveItem As New MenuItem() With {.Name = "editMove", .Header = RMFreeCore.Localization.LocalizationService.T("MainWindow", "Edit.Move")}
         Dim deleteItem As New MenuItem() With {.Name = "editDelete", .Header = RMFreeCore.Localization.LocalizationService.T("MainWindow", "Edit.Delete")}
-        AddHandler moveItem.Click, AddressOf _proyecto.EditMoveSelectionAction
-        AddHandler deleteItem.Click, AddressOf _proyecto.EditDeleteSelectionAction
+        AddHandler moveItem.Click, Sub(sender, args) editor.SetAction(GeometryEditAction.Move)
+        AddHandler deleteItem.Click, Sub(sender, args) editor.DeleteSelected()
         menu.Items.Add(moveItem)
         menu.Items.Add(deleteItem)
 
         If editor.CanInvertSelectedFaces Then
             Dim invertFacesItem As New MenuItem() With {.Name = "editInvertFaces",
                                                         .Header = RMFreeCore.Localization.LocalizationService.T("MainWindow", "Edit.InvertFaces")}
-            AddHandler invertFacesItem.Click, AddressOf _proyecto.EditInvertFacesAction
+            AddHandler invertFacesItem.Click, Sub(sender, args) editor.InvertSelectedFaces()
             menu.Items.Add(invertFacesItem)
         End If
 
@@ -330,6 +330,14 @@ Partial Public Class Viewport3DView
         Dim depth As Func(Of Point3D, Double) = Function(p As Point3D) ScreenDepth(p, cameraDirection, Not TypeOf camera Is PerspectiveCamera)
         Return _proyecto.ElementEditor.HitTest(New PointF(CSng(position.X), CSng(position.Y)), AddressOf EditProjection3D, 10.0, depth,
                                                TypeOf camera Is PerspectiveCamera)
+    End Function
+
+    ''' <summary>
+    ''' Depth of a world point along the camera's view direction (larger is farther). Hits are
+    ''' ordered by it; a constant offset does not change the order, so both projections use it.
+    ''' </summary>
+    Private Shared Function ScreenDepth(ByVal p As Point3D, ByVal direction As Media3D.Vector3D, ByVal orthographic As Boolean) As Double
+        Return p.X * direction.X + p.Y * direction.Y + p.Z * direction.Z
     End Function
 
     Private Function ElementInsertionHit3D(ByVal position As Point) As GeometryInsertionHit

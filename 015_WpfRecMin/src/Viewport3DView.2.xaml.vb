@@ -40,7 +40,7 @@ Partial Public Class Viewport3DView
 
 
         Dim inklines As Dictionary(Of Integer, LineGeometry3D) = New Dictionary(Of Integer, LineGeometry3D)
-        For Each currentSondeo In manager.GetSondeosOfGroup(index).Where(Function(s) s.IsActive)
+        For Each currentSondeo In manager.GetSondeosOfGroup(index).Where(Function(s) s.Active)
             Dim tubeRadius = If(group.DrawLithology, group.LithologyWidth / 2, 0.0)
 
             If group.DrawAssays Then
@@ -48,7 +48,7 @@ Partial Public Class Viewport3DView
                     If Not assayDisplay.Enabled Then Continue For
 
                     Dim assayFieldIndex = group.AssayFields.FindIndex(
-                        Function(f) f.Field = assayDisplay.Field)
+                        Function(f) f.Name = assayDisplay.FieldName)
 
                     For Each it In currentSondeo.Assays
                         Dim assayValue = it.GetAssayValue(assayFieldIndex)
@@ -160,7 +160,7 @@ Partial Public Class Viewport3DView
         Dim labelChunkSize = Clamp(expectedSize, 8, 128)
         Dim counter = 0
 
-        For Each chunk In labels.Chunk(labelChunkSize)
+        For Each chunk As TextInfoExt() In RecMinCompat.Chunk(labels, labelChunkSize)
             Dim _image = BitmapExtensions.ToBillboardImage3D(
                 chunk, viewport.EffectsManager,
                 4096, 4096, False)
@@ -212,6 +212,9 @@ Partial Public Class Viewport3DView
             CSng(areaX2Y / areaX2Length * angle),
             CSng(areaX2Z / areaX2Length * angle))
     End Function
+
+    ' Squared distance under which two positions count as the same point (duplicated seam vertices).
+    Private Const SondeoNormalPositionToleranceSquared As Single = 1.0E-12F
 
     Friend Shared Function ExtendVertexNormals(
         positions As IList(Of Vector3),
@@ -481,7 +484,7 @@ Partial Public Class Viewport3DView
                     Sub(s, ev)
                         Dim selected = CType(s, MenuItem)
                         SetLegendVisible3D(localName, CBool(selected.IsChecked))
-                        UpdateLegends3DVisibility()
+                        RefreshLegendOverlays3D()
                     End Sub
                 legendsMenuItem.Items.Add(item)
             Next
@@ -492,8 +495,8 @@ Partial Public Class Viewport3DView
                 .IsEnabled = legendNames.Any(Function(legendName) IsLegendVisible3D(legendName))}
             AddHandler hideAllLegendsItem.Click,
                 Sub()
-                    HideAllLegends3D()
-                    UpdateLegends3DVisibility()
+                    HideAllLegendOverlays3D()
+                    RefreshLegendOverlays3D()
                 End Sub
             legendsMenuItem.Items.Add(hideAllLegendsItem)
         End If

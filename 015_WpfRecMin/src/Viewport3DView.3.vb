@@ -42,7 +42,8 @@ Partial Public Class Viewport3DView
         ' The hint update is queued on the dispatcher so the text is set on the UI thread,
         ' whatever thread raised the event.
         Dispatcher.BeginInvoke(New Action(Sub()
-                                              RenderingHint.Text = T("Perspective", "GpuFallback")
+                                              graphicsErrorText.Text = T("Perspective", "GpuFallback")
+                                              graphicsErrorPanel.Visibility = Visibility.Visible
                                           End Sub))
     End Sub
 
@@ -272,7 +273,7 @@ Partial Public Class Viewport3DView
         Dim cam As HelixToolkit.Wpf.SharpDX.ProjectionCamera = TryCast(viewport.Camera, HelixToolkit.Wpf.SharpDX.ProjectionCamera)
         Dim up? As Point3D = Nothing
         If cam IsNot Nothing Then up = New Point3D(cam.UpDirection.X, cam.UpDirection.Y, cam.UpDirection.Z)
-        Dim dimension = DimensionOperations.Build(result, TipoVista.Vista3D, DimensionMode.ThreeDimensions, up, _dimensionPlacement)
+        Dim dimension = DimensionOperations.Build(result, TipoVista.D3, DimensionMode.ThreeDimensions, up, _dimensionPlacement)
         If cam Is Nothing Then Return dimension
 
         Dim look = cam.LookDirection

@@ -490,8 +490,8 @@ Partial Public Class Viewport3DView
         ' If the camera is already orthographic, only the view state is synchronised and the
         ' camera is left untouched.
         If TypeOf currentCamera Is OrthographicCamera Then
-            ViewportState.TipoVista = TipoVista.Vista3d
-            ViewportState.Lado = LadoVista.isometrica
+            ViewportState.TipoVista = TipoVista.D3
+            ViewportState.Lado = LadoVista.Libre
             ViewportState.Proyeccion3D = TipoProyeccion3D.Ortogonal
             Return
         End If
@@ -532,8 +532,8 @@ Partial Public Class Viewport3DView
         viewport.InvalidateRender()
         viewport.InvalidateVisual()
 
-        ViewportState.TipoVista = TipoVista.Vista3d
-        ViewportState.Lado = LadoVista.isometrica
+        ViewportState.TipoVista = TipoVista.D3
+        ViewportState.Lado = LadoVista.Libre
         ViewportState.Proyeccion3D = TipoProyeccion3D.Ortogonal
         ' The head light is updated after the camera swap so it follows the new camera.
         ActualizarHeadLight()
@@ -545,8 +545,8 @@ Partial Public Class Viewport3DView
         If currentCamera Is Nothing Then Return
         ' If the camera is already perspective, only the view state is synchronised.
         If TypeOf currentCamera Is PerspectiveCamera Then
-            ViewportState.TipoVista = TipoVista.Vista3d
-            ViewportState.Lado = LadoVista.isometrica
+            ViewportState.TipoVista = TipoVista.D3
+            ViewportState.Lado = LadoVista.Libre
             ViewportState.Proyeccion3D = TipoProyeccion3D.Conica
             Return
         End If
@@ -575,8 +575,8 @@ Partial Public Class Viewport3DView
         viewport.InvalidateRender()
         viewport.InvalidateVisual()
 
-        ViewportState.TipoVista = TipoVista.Vista3d
-        ViewportState.Lado = LadoVista.isometrica
+        ViewportState.TipoVista = TipoVista.D3
+        ViewportState.Lado = LadoVista.Libre
         ViewportState.Proyeccion3D = TipoProyeccion3D.Conica
         ActualizarHeadLight()
     End Sub

@@ -239,7 +239,7 @@ Partial Public Class Viewport3DView
                                                              End Sub
             ' Capture can also be lost without a button-up event, for example on focus change, so
             ' the drag is ended there too.
-            AddHandler _measurementHeader.LostMouseCapture, AddressOf EndMeasurementPanelDrag
+            AddHandler _measurementHeader.LostMouseCapture, Sub(sender, e) _measurementDrag = Nothing
         End If
         ' Same dark test as the overlay stroke, so the panel and the drawn lines agree on theme.
         Dim darkOverlay = CInt(viewport.BackgroundColor.R) + CInt(viewport.BackgroundColor.G) + CInt(viewport.BackgroundColor.B) < 380

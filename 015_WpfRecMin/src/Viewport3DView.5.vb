@@ -141,8 +141,7 @@ Partial Public Class Viewport3DView
         ' Diferido: el dialogo debe abrirse sin estar el PreviewMouseDown parado sobre el viewport.
         Dispatcher.BeginInvoke(New Action(
            Sub()
-               AddNoteEntity(_proyecto, anchor.Value)
-               action?.Invoke(anchor.Value)
+               If action Is Nothing Then RaiseEvent NoteRequested(anchor.Value) Else action(anchor.Value)
            End Sub))
     End Sub
 
@@ -163,7 +162,7 @@ Partial Public Class Viewport3DView
             .IsEnabled = anchor.HasValue}
         ' anchor.Value is read only when the item is clicked, and the item is disabled when there
         ' is no anchor.
-        AddHandler noteItem.Click, Sub() RaiseEvent NoteRequested(CurrentGroup, anchor.Value)
+        AddHandler noteItem.Click, Sub() RaiseEvent NoteRequested(anchor.Value)
         menu.Items.Add(noteItem)
     End Sub
 

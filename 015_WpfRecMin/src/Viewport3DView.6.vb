@@ -28,7 +28,7 @@ Partial Public Class Viewport3DView
             If Not IsFinite(startScreen.X) OrElse Not IsFinite(endScreen.X) Then Return
             ' The band is drawn only once the width step is reached and the width is not
             ' effectively zero, which would give a degenerate polygon.
-            If _section3DStep >= SectionStep3D.Width AndAlso _section3DWidth > 0.0000001 Then
+            If _section3DStep >= SectionStep3D.WidthReady AndAlso _section3DWidth > 0.0000001 Then
                 Dim corners = SectionFrame3D(-1).Rectangle.Select(
                     Function(p) SectionProjection3D(p)).ToArray()
                 If corners.All(Function(p) IsFinite(p.X) AndAlso IsFinite(p.Y)) Then
@@ -101,6 +101,22 @@ Partial Public Class Viewport3DView
         menu.Items.Add(CreateSondeoInformationItem3D(sondeo))
     End Sub
 
+    ''' <summary>The block under the cursor, the one nearest the viewer, offers its sections window (as in the 2D view).</summary>
+    Private Sub AddBlockSectionsMenu3D(menu As ContextMenu, mouse As Point)
+        Dim camera = TryCast(viewport.Camera, HelixToolkit.Wpf.SharpDX.ProjectionCamera)
+        If camera Is Nothing Then Return
+        Dim direction = camera.LookDirection
+        Dim block = BlockSectionHitTest.FindNearest(_proyecto, New System.Drawing.PointF(CSng(mouse.X), CSng(mouse.Y)), AddressOf EditProjection3D,
+                                                    Function(p As Point3D) ScreenDepth(p, direction, False))
+        If Not block.HasValue Then Return
+        Dim anchor = block.Value
+        Dim dark = CInt(viewport.BackgroundColor.R) + CInt(viewport.BackgroundColor.G) + CInt(viewport.BackgroundColor.B) < 380
+        Dim item As New MenuItem() With {.Header = BlockSectionsWindow.T("BlockSections")}
+        AddHandler item.Click, Sub() _proyecto.ShowBlockSections(New System.Windows.Interop.WindowInteropHelper(Window.GetWindow(Me)).Handle, anchor, dark)
+        menu.Items.Add(New Separator())
+        menu.Items.Add(item)
+    End Sub
+
     Private Function CreateSondeoInformationItem3D(sondeo As Sondeo) As MenuItem
         Dim group = _proyecto.Sondeos.Groups(sondeo.GroupIndex)
         Dim item As New MenuItem() With {
@@ -114,10 +130,7 @@ Partial Public Class Viewport3DView
             .Header = activityText,
             .Name = "sondeoActivity"
         }
-        AddHandler activityItem.Click, Sub()
-                                           sondeo.Active = activate
-                                           RaiseEvent ModeChanged(Me, EventArgs.Empty)
-                                       End Sub
+        AddHandler activityItem.Click, Sub() UnitActivityOperations.SetSondeoActive(_proyecto, sondeo, activate, activityText)
         item.Items.Add(activityItem)
         item.Items.Add(New Separator())
         Dim itemWithSource As MenuItem
@@ -125,31 +138,31 @@ Partial Public Class Viewport3DView
                                               .IsEnabled = SondeoInformationWindow.CanRead(sondeo, group)}
         If Not itemWithSource.IsEnabled Then itemWithSource.ToolTip = SondeoInformationWindow.T("NoSource")
         AddHandler itemWithSource.Click,
-            Sub(sender, e) SondeoInformationWindow.ShowData(Me, _proyecto, sondeo, SondeoInformationType.Lithology)
+            Sub(sender, e) SondeoInformationWindow.ShowLithology(sondeo, group, New System.Windows.Interop.WindowInteropHelper(Window.GetWindow(Me)).Handle, _proyecto)
         item.Items.Add(itemWithSource)
         itemWithSource = New MenuItem() With {.Header = SondeoInformationWindow.T("ViewAssays"),
                                               .IsEnabled = itemWithSource.IsEnabled}
         If Not itemWithSource.IsEnabled Then itemWithSource.ToolTip = SondeoInformationWindow.T("NoSource")
         AddHandler itemWithSource.Click,
-            Sub(sender, e) SondeoInformationWindow.ShowData(Me, _proyecto, sondeo, SondeoInformationType.Assays)
+            Sub(sender, e) SondeoInformationWindow.ShowSamples(sondeo, group, New System.Windows.Interop.WindowInteropHelper(Window.GetWindow(Me)).Handle, _proyecto)
         item.Items.Add(itemWithSource)
         itemWithSource = New MenuItem() With {.Header = SondeoInformationWindow.T("ViewZones"),
                                               .IsEnabled = itemWithSource.IsEnabled}
         If Not itemWithSource.IsEnabled Then itemWithSource.ToolTip = SondeoInformationWindow.T("NoSource")
         AddHandler itemWithSource.Click,
-            Sub(sender, e) SondeoInformationWindow.ShowData(Me, _proyecto, sondeo, SondeoInformationType.Zones)
+            Sub(sender, e) SondeoInformationWindow.ShowZones(sondeo, group, New System.Windows.Interop.WindowInteropHelper(Window.GetWindow(Me)).Handle, _proyecto)
         item.Items.Add(itemWithSource)
         itemWithSource = New MenuItem() With {.Header = SondeoInformationWindow.T("ViewCollar"),
                                               .IsEnabled = itemWithSource.IsEnabled}
         If Not itemWithSource.IsEnabled Then itemWithSource.ToolTip = SondeoInformationWindow.T("NoSource")
         AddHandler itemWithSource.Click,
-            Sub(sender, e) SondeoInformationWindow.ShowData(Me, _proyecto, sondeo, SondeoInformationType.Collar)
+            Sub(sender, e) SondeoInformationWindow.ShowSituation(sondeo, group, New System.Windows.Interop.WindowInteropHelper(Window.GetWindow(Me)).Handle, _proyecto)
         item.Items.Add(itemWithSource)
         itemWithSource = New MenuItem() With {.Header = SondeoInformationWindow.T("ViewCombined"),
                                               .IsEnabled = itemWithSource.IsEnabled}
         If Not itemWithSource.IsEnabled Then itemWithSource.ToolTip = SondeoInformationWindow.T("NoSource")
         AddHandler itemWithSource.Click,
-            Sub(sender, e) SondeoInformationWindow.ShowData(Me, _proyecto, sondeo, SondeoInformationType.Combined)
+            Sub(sender, e) SondeoInformationWindow.ShowCombined(sondeo, group, New System.Windows.Interop.WindowInteropHelper(Window.GetWindow(Me)).Handle, _proyecto)
         item.Items.Add(itemWithSource)
         Return item
     End Function
@@ -169,7 +182,7 @@ Partial Public Class Viewport3DView
                 ' Black is added first at 8 px and yellow on top at 4 px, which leaves a black
                 ' outline that stays visible on any background. Reversing the order hides the
                 ' yellow.
-                For Each ink In {Brushes.Black, Brushes.Yellow}
+                For Each ink As SolidColorBrush In {Brushes.Black, Brushes.Yellow}
                     sondeoIntervalOverlay.Children.Add(New Line With {
                         .X1 = startPoint.X, .Y1 = startPoint.Y, .X2 = endPoint.X, .Y2 = endPoint.Y,
                         .Stroke = ink, .StrokeThickness = If(ink Is Brushes.Black, 8, 4),

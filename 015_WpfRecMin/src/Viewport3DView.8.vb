@@ -28,14 +28,14 @@ Partial Public Class Viewport3DView
         _modelsByKey.Clear()
         _materials.Clear()
         ' Generated texture streams are disposed only after every model has left the viewport.
-        For Each ms In _generatedTextureStreams
+        For Each ms As IO.MemoryStream In _generatedTextureStreams
             ms.Dispose()
         Next
         _generatedTextureStreams.Clear()
     End Sub
 
     Private Sub ActualizarSolDesdeCamara()
-        Dim hcam = TryCast(viewport.Camera, ProjectionCamera)
+        Dim hcam = TryCast(viewport.Camera, HelixToolkit.Wpf.SharpDX.ProjectionCamera)
         If hcam Is Nothing Then Return
         Dim fwd = hcam.LookDirection
         Dim fn = New Vector3(CSng(fwd.X), CSng(fwd.Y), 0.0F)
@@ -61,7 +61,7 @@ Partial Public Class Viewport3DView
     ''' normal along the view direction.
     ''' </summary>
     Private Function GetFallbackDrawPlaneFromCamera() As MelviLor.DrawPolylineTool.DrawPlane3D
-        Dim cam = TryCast(viewport.Camera, ProjectionCamera)
+        Dim cam = TryCast(viewport.Camera, HelixToolkit.Wpf.SharpDX.ProjectionCamera)
         If cam Is Nothing Then Return Nothing
         Dim viewDir As New Media3D.Vector3D(cam.LookDirection.X, cam.LookDirection.Y, cam.LookDirection.Z)
         viewDir.Normalize()
@@ -84,7 +84,7 @@ Partial Public Class Viewport3DView
 
         ' The default camera sits south of the origin and above it, looking north and down, with Z
         ' up to match the E, N, Z axis labels.
-        viewport.Camera = New PerspectiveCamera With {
+        viewport.Camera = New HelixToolkit.Wpf.SharpDX.PerspectiveCamera With {
             .Position = New Media3D.Point3D(0.0, -100.0, 80.0),
             .LookDirection = New Media3D.Vector3D(0.0, 100.0, -80.0),
             .UpDirection = New Media3D.Vector3D(0.0, 0.0, 1.0),
@@ -150,7 +150,7 @@ Partial Public Class Viewport3DView
     End Sub
 
     Private Sub ActualizarHeadLight()
-        Dim cam = TryCast(viewport.Camera, ProjectionCamera)
+        Dim cam = TryCast(viewport.Camera, HelixToolkit.Wpf.SharpDX.ProjectionCamera)
         If cam Is Nothing Then Return
         Dim vec = cam.LookDirection
         If vec.LengthSquared < 0.000001 Then Return
@@ -234,7 +234,7 @@ Partial Public Class Viewport3DView
 
         Dim activeDrawPlane = _polyTool.ActiveDrawPlane3D
         If activeDrawPlane Is Nothing Then
-            Dim hcam = TryCast(viewport.Camera, ProjectionCamera)
+            Dim hcam = TryCast(viewport.Camera, HelixToolkit.Wpf.SharpDX.ProjectionCamera)
             If hcam Is Nothing Then Return Nothing
             Dim viewDir As New Media3D.Vector3D(hcam.LookDirection.X, hcam.LookDirection.Y, hcam.LookDirection.Z)
             If viewDir.LengthSquared <= 0.000000000001 Then Return Nothing
@@ -338,7 +338,7 @@ Partial Public Class Viewport3DView
     End Function
 
     Private Function GetWorldPointOnPlane(e As Mouse3DEventArgs) As GarmeRen.Point3D?
-        If Not TypeOf viewport.Camera Is ProjectionCamera Then Return Nothing
+        If Not TypeOf viewport.Camera Is HelixToolkit.Wpf.SharpDX.ProjectionCamera Then Return Nothing
 
         Dim pp = New Vector2(CSng(e.Position.X), CSng(e.Position.Y))
         Dim planeOrigin = New Vector3(0.0F, 0.0F, 0.0F)
@@ -491,7 +491,7 @@ Partial Public Class Viewport3DView
         ' world spot after the scene is recentred. When adjustCamera is set, the fit below
         ' replaces the position instead.
         If centerChanged AndAlso Not adjustCamera Then
-            Dim hcam = TryCast(viewport.Camera, ProjectionCamera)
+            Dim hcam = TryCast(viewport.Camera, HelixToolkit.Wpf.SharpDX.ProjectionCamera)
             If hcam IsNot Nothing Then
                 hcam.Position = New Media3D.Point3D(hcam.Position.X + oldCenter.X - _center.X,
                                                     hcam.Position.Y + oldCenter.Y - _center.Y,
@@ -505,7 +505,7 @@ Partial Public Class Viewport3DView
         If adjustCamera Then
             AjustarCamaraDesdeLimites()
             Select Case ViewportState.Proyeccion3D
-                Case MelviLor.TipoProyeccion3D.Orthogonal
+                Case MelviLor.TipoProyeccion3D.Ortogonal
                     ActivarVista3DOrtogonal()
                 Case Else
                     ActivarVista3DConica()
@@ -525,6 +525,19 @@ Partial Public Class Viewport3DView
     Public Sub RefreshSnapVertexMarkers()
         If _disposed Then Return
         UpdatePreview3D(True)
+    End Sub
+
+    ' The three light sliders of the lighting panel re-apply the lights.
+    Private Sub ambServer(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
+        ActualizarIluminacion()
+    End Sub
+
+    Private Sub difServer(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
+        ActualizarIluminacion()
+    End Sub
+
+    Private Sub speServer(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
+        ActualizarIluminacion()
     End Sub
 
     Public Sub RefreshLegendOverlays3D()

@@ -128,7 +128,7 @@ Partial Public Class Viewport3DView
         _autoOrbitClock.Restart()
         _autoOrbitTimer.Start()
 
-        ViewportState.Lado = LadoVista.v3D
+        ViewportState.Lado = LadoVista.Libre
         viewport.Focus()
         RaiseEvent AutoOrbitStateChanged()
         Return True

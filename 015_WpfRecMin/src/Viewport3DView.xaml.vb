@@ -35,7 +35,7 @@ Partial Public Class Viewport3DView
                             New PointF(CSng(p.X), CSng(p.Y)),
                             AddressOf EditProjection3D,
                             ViewportState.SnapTolerancePx)
-        ElseIf controller.SelectionMode = GeometrySelectionMode.Single Then
+        ElseIf controller.SelectionMode = GeometrySelectionMode.Pointer Then
             _elementHover3D = ElementHit3D(p)
             _elementInsertionHover3D = ElementInsertionHit3D(p)
         End If
@@ -139,7 +139,7 @@ Partial Public Class Viewport3DView
                              End Sub
 
             ' For paths, the first point of every element is marked, selected or not.
-            If controller.Kind = GeometryElementKind.Path Then
+            If controller.Kind = GeometryElementKind.Vertex Then
                 For Each element In controller.Elements
                     drawVertex(element.Points(0), False)
                 Next
@@ -148,10 +148,10 @@ Partial Public Class Viewport3DView
             Dim selectedElements = controller.SelectedElements.ToList
             ' The hovered element is drawn like a selected one, but only in Single mode and not
             ' while dragging. The range check drops a negative or stale index.
-            If controller.SelectionMode = GeometrySelectionMode.Single AndAlso Not controller.IsDragging AndAlso
+            If controller.SelectionMode = GeometrySelectionMode.Pointer AndAlso Not controller.IsDragging AndAlso
                _elementHover3D >= 0 AndAlso _elementHover3D < controller.Elements.Count Then selectedElements.Add(controller.Elements(_elementHover3D))
             For Each element In selectedElements
-                Dim screenPoints = element.Points.Select(AddressOf controller.EditProjection).ToArray
+                Dim screenPoints = element.Points.Select(AddressOf controller.PreviewPoint).ToArray
                 ' Group bounds show only their outline, without vertex handles.
                 If Not element.IsGroupBounds Then
                     For Each vertex In screenPoints
@@ -161,7 +161,7 @@ Partial Public Class Viewport3DView
                 ' Sections are closed, so n points give n edges and the last edge wraps to point 0
                 ' through Mod. Other kinds give n - 1 edges. Four points give 4 or 3 edges, and an
                 ' empty list gives none.
-                Dim edgeCount = If(controller.Kind = GeometryElementKind.Section, screenPoints.Length, screenPoints.Length - 1)
+                Dim edgeCount = If(controller.Kind = GeometryElementKind.Face, screenPoints.Length, screenPoints.Length - 1)
                 For edgeIndex = 0 To edgeCount - 1
                     Dim firstScreen As Point
                     Dim secondScreen As Point
@@ -250,7 +250,7 @@ Partial Public Class Viewport3DView
             End If
 
             ' The hover index is passed only in Single mode; otherwise -1 is passed.
-            Dim measurement = controller.GetVertexMeasurement(If(controller.SelectionMode = GeometrySelectionMode.Single, _elementHover3D, -1))
+            Dim measurement = controller.GetVertexMeasurement(If(controller.SelectionMode = GeometrySelectionMode.Pointer, _elementHover3D, -1))
             Dim measurementScreen As Point
             ' The tip appears only while the vertex projects inside the view.
             If measurement IsNot Nothing AndAlso ProjectBenched3DVertex(measurement.Position, measurementScreen) AndAlso
@@ -313,7 +313,7 @@ Partial Public Class Viewport3DView
         viewport.Focus()
         ' In Point mode the press is only recorded and left unhandled, so the viewport still
         ' receives it. The pick happens on release.
-        If controller.Mode = EntitySelectionMode.Point Then
+        If controller.Mode = GeometrySelectionMode.Pointer Then
             _entityPointerStart3D = p
             Return
         End If

@@ -4,8 +4,8 @@ Imports GalvaRo.Import
 Public NotInheritable Class ViewportImportTransfer
 
     Public Shared Function IsAvailable(state As ViewState) As Boolean
-        ' Accepts view types ordered from YZ through _3D.
-        Return state IsNot Nothing AndAlso state.TipoVista >= ViewTypes.YZ AndAlso state.TipoVista <= ViewTypes._3D
+        ' Accepts view types ordered from YZ through D3.
+        Return state IsNot Nothing AndAlso state.TipoVista >= TipoVista.YZ AndAlso state.TipoVista <= TipoVista.D3
     End Function
 
     Public Shared Function Add(source As ProyectoGeom, destination As ProyectoGeom, window As ProjectedImportWindow, description As String) As Integer

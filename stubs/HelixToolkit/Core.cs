@@ -54,6 +54,7 @@ namespace HelixToolkit.SharpDX
         public Color4 Background { get; set; }
         public float Scale { get; set; } = 1f;
         public float Angle { get; set; }
+        public Vector2 Offset { get; set; }
         public BillboardHorizontalAlignment HorizontalAlignment { get; set; } = BillboardHorizontalAlignment.Center;
         public BillboardVerticalAlignment VerticalAlignment { get; set; } = BillboardVerticalAlignment.Center;
     }
@@ -87,6 +88,16 @@ namespace HelixToolkit.SharpDX
         public BillboardVerticalAlignment VerticalAlignment { get; set; } = BillboardVerticalAlignment.Center;
     }
 
+    /// <summary>One image (a PNG stream) shown as a billboard at a 3D centre; the stand-in keeps the stream and draws nothing.</summary>
+    public class BillboardSingleImage3D : BillboardBase
+    {
+        public BillboardSingleImage3D(Stream image) { Image = image; }
+        public Stream Image { get; }
+        public Vector3 Center { get; set; }
+        public BillboardHorizontalAlignment HorizontalAlignment { get; set; } = BillboardHorizontalAlignment.Center;
+        public BillboardVerticalAlignment VerticalAlignment { get; set; } = BillboardVerticalAlignment.Center;
+    }
+
     /// <summary>Texts drawn into one bitmap billboard; the stand-in keeps the texts and draws no bitmap.</summary>
     public class BillboardImage3D : BillboardBase
     {
@@ -95,7 +106,7 @@ namespace HelixToolkit.SharpDX
 
     public static class BitmapExtensions
     {
-        public static BillboardImage3D ToBillboardImage3D(this IEnumerable<TextInfoExt> items, EffectsManager manager, int width, int height, bool predictSize)
+        public static BillboardImage3D ToBillboardImage3D(this IEnumerable<TextInfoExt> items, EffectsManager manager, int width = 0, int height = 0, bool predictSize = false)
         {
             var billboard = new BillboardImage3D();
             billboard.Texts.AddRange(items);

@@ -128,6 +128,8 @@ namespace HelixToolkit.Wpf.SharpDX
         public Color Color { get; set; } = Colors.Black;
         public Size Size { get; set; } = new Size(1, 1);
         public PointFigure Figure { get; set; }
+        public bool EnableColorBlending { get; set; }
+        public double BlendingFactor { get; set; }
     }
 
     public class BillboardTextModel3D : GeometryModel3D
@@ -160,6 +162,8 @@ namespace HelixToolkit.Wpf.SharpDX
         float DpiScale { get; set; }
         double ActualWidth { get; }
         double ActualHeight { get; }
+        void Resize(int width, int height);
+        void UpdateAndRender();
     }
 
     /// <summary>One hit of a pick ray.</summary>
@@ -175,10 +179,11 @@ namespace HelixToolkit.Wpf.SharpDX
     /// <summary>Mouse event on a scene element, with the element hit.</summary>
     public class Mouse3DEventArgs : RoutedEventArgs
     {
-        public Mouse3DEventArgs(object hitTestResult, Point position, Viewport3DX viewport = null)
+        public Mouse3DEventArgs(object hitTestResult, Point position, Viewport3DX viewport = null, System.Windows.Input.InputEventArgs originalInputEventArgs = null)
         {
-            HitTestResult = hitTestResult; Position = position; Viewport = viewport;
+            HitTestResult = hitTestResult; Position = position; Viewport = viewport; OriginalInputEventArgs = originalInputEventArgs;
         }
+        public System.Windows.Input.InputEventArgs OriginalInputEventArgs { get; }
         public object HitTestResult { get; }
         public Point Position { get; }
         public Viewport3DX Viewport { get; }
@@ -188,9 +193,9 @@ namespace HelixToolkit.Wpf.SharpDX
     public class Viewport3DX : ItemsControl, IDisposable
     {
         public event RoutedEventHandler MouseDown3D, MouseUp3D, MouseMove3D;
-        protected override void OnMouseDown(System.Windows.Input.MouseButtonEventArgs e) { base.OnMouseDown(e); MouseDown3D?.Invoke(this, e); }
-        protected override void OnMouseUp(System.Windows.Input.MouseButtonEventArgs e) { base.OnMouseUp(e); MouseUp3D?.Invoke(this, e); }
-        protected override void OnMouseMove(System.Windows.Input.MouseEventArgs e) { base.OnMouseMove(e); MouseMove3D?.Invoke(this, e); }
+        protected override void OnMouseDown(System.Windows.Input.MouseButtonEventArgs e) { base.OnMouseDown(e); MouseDown3D?.Invoke(this, new Mouse3DEventArgs(null, e.GetPosition(this), this, e)); }
+        protected override void OnMouseUp(System.Windows.Input.MouseButtonEventArgs e) { base.OnMouseUp(e); MouseUp3D?.Invoke(this, new Mouse3DEventArgs(null, e.GetPosition(this), this, e)); }
+        protected override void OnMouseMove(System.Windows.Input.MouseEventArgs e) { base.OnMouseMove(e); MouseMove3D?.Invoke(this, new Mouse3DEventArgs(null, e.GetPosition(this), this, e)); }
         public Camera Camera { get; set; } = new PerspectiveCamera();
         public EffectsManager EffectsManager { get; set; }
         public Color BackgroundColor { get; set; } = Colors.White;
