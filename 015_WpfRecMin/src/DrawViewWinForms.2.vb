@@ -108,7 +108,7 @@ Partial Public Class DrawViewWinForms
                                                                BoundaryText("Name", sourceGroup.Name),
                                                                BoundaryText("Menu"), dialog.HasWarnings)
             ' First() throws on an empty result, and that ends in the "Failed" message.
-            RebuildTreeFromProyecto(TipoEntidad.POLIGONO3D, newGroups.First())
+            RebuildTreeFromProyecto(TipoEntidad.Linea, newGroups.First())
             MarkView3DForRefresh()
             _frm?.RefrescarDibujo()
             Dim mainWindow = TryCast(Window.GetWindow(Me), MainWindow)
@@ -185,7 +185,7 @@ Partial Public Class DrawViewWinForms
             ' The header key joins the two flags, for example "ActivateInside" or "Outside".
             parent.Header = ClosedLineUnitDeactivation.T((If(activate, "Activate", "")) & (If(inside, "Inside", "Outside")))
             parent.Items.Clear()
-            For Each kind In {TipoEntidad.POLILINEA4D, TipoEntidad.Sondeo, TipoEntidad.POLIGONO25D, TipoEntidad.POLIGONO2D}
+            For Each kind In {TipoEntidad.Bloque, TipoEntidad.Sondeo, TipoEntidad.Capa, TipoEntidad.Punto}
                 Dim child As New MenuItem With {.Header = ClosedLineUnitDeactivation.T(kind.ToString())}
                 ' Each handler captures the kind and flags of its own iteration.
                 AddHandler child.Click, Sub() DeactivateSelectedLineUnits(kind, inside, activate)
@@ -283,7 +283,7 @@ Partial Public Class DrawViewWinForms
     Private Shared Function IsNumericBlockField(field As BlockFieldDef) As Boolean
         Return field IsNot Nothing AndAlso
                (field.DataType = BlockFieldType.Integer OrElse
-                field.DataType = BlockFieldType.Int64 OrElse
+                field.DataType = BlockFieldType.Single OrElse
                 field.DataType = BlockFieldType.Double)
     End Function
 
@@ -317,7 +317,7 @@ Partial Public Class DrawViewWinForms
             ' The order uses the untrimmed name and the current culture. Any failure while reading
             ' gives an empty list.
             Return LegendsXmlReader.LoadLegendPreviews(RecMinPaths.AppDrawPath) _
-                 .Where(Function(r) r.IsRangeLegend = expectNumericRange) _
+                 .Where(Function(r) r.IsNumeric = expectNumericRange) _
                  .GroupBy(Function(r) r.Name.Trim(), StringComparer.OrdinalIgnoreCase) _
                  .Select(Function(grouping) grouping.First()) _
                  .OrderBy(Function(r) r.Name, StringComparer.CurrentCultureIgnoreCase) _

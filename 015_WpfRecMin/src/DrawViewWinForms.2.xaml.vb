@@ -419,7 +419,7 @@ Partial Public Class DrawViewWinForms
         If nodes.Length = 1 AndAlso nodes(0).Tipo = TipoEntidad.Nota Then
             _frm?.PrepareElementEditing()
             View3D.CancelNotePlacement()
-            _proyecto.ElementEditor.SetKind(GeometryElementKind.Note)
+            _proyecto.ElementEditor.SetKind(GeometryElementKind.Vertex)
             _proyecto.ElementEditor.SetAction(GeometryEditAction.Move)
         End If
     End Sub

@@ -68,7 +68,7 @@ Partial Public Class DrawViewWinForms
             RebuildTreeFromProyecto()
             Dim flatNodes = GetAllNodes(RootNodes).ToList()
             For Each node In flatNodes
-                node.IsExpanded = expandedKeys.Any(Function(key) key.Tipo = node.Tipo AndAlso key.GroupIndex = node.GroupIndex AndAlso key.Subtipo = "")
+                node.IsExpanded = expandedKeys.Any(Function(key) key.Tipo = node.Tipo AndAlso key.GroupIndex = node.GroupIndex AndAlso key.SubKey = "")
             Next
 
             ' Selection is cleared first so only the captured keys end up selected, not leftovers

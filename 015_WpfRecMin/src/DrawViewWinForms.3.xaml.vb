@@ -18,7 +18,7 @@ Partial Public Class DrawViewWinForms
         If _proyecto Is Nothing OrElse _proyecto.IsDisposed Then Return
 
         ' ToDictionary throws on a repeated id, so the draft must hold unique ids per row.
-        Dim draft As Dictionary(Of Integer, DataRow) = snapshot.Draft.Rows.Cast(Of DataRow)().ToDictionary(AddressOf GetIdItem)
+        Dim draft As Dictionary(Of Integer, DataRow) = snapshot.Draft.Rows.Cast(Of DataRow)().ToDictionary(Function(row) Convert.ToInt32(row(snapshot.Key)))
         Dim textAt = Function(row As DataRow, field As String) As String
                          ' A missing column or a null cell both read as "".
                          Return If(row.Table.Columns.Contains(field) AndAlso Not row.IsNull(field), Convert.ToString(row(field)), "")
@@ -64,7 +64,7 @@ Partial Public Class DrawViewWinForms
                 ' Selected names with no match in the old catalog are kept unchanged rather than
                 ' dropped.
                 group.SelectedZones = group.SelectedZones.Select(Function(zoneName) If(descriptions.ContainsKey(zoneName), descriptions(zoneName), zoneName)).ToList()
-                group.ZoneCatalog = draft.Select(Function(item) New SondeoZoneDefinition With {.Id = item.Key, .Name = textAt(item.Value, snapshot.Name), .Description = textAt(item.Value, "descripcion")}).ToList()
+                group.ZoneCatalog = draft.Select(Function(item) New SondeoZoneDefinition With {.Id = item.Key, .Name = textAt(item.Value, snapshot.Name)}).ToList()
                 For Each hole In _proyecto.Sondeos.GetSondeosOfGroup(groupIndex)
                     For Each zone In hole.Zonas
                         If draft.ContainsKey(zone.IdItem) Then
@@ -165,10 +165,10 @@ Partial Public Class DrawViewWinForms
                                     If _proyecto Is Nothing OrElse index < 0 OrElse index >= _proyecto.Sondeos.Groups.Count Then Return
                                     ' For 0 to 2 exactly one flag is true. Any other value passes
                                     ' all three as false.
-                                    _proyecto.ChangeTextPositionSondeo(index, value = 0, value = 1, value = 2)
+                                    _proyecto.Sondeos.Groups(index).NamesAtStart = (value = 1)
+                                    _proyecto.Sondeos.Groups(index).NamesAtBothEnds = (value = 2)
                                     _proyecto.NotifyProyectoModificado()
                                     RefreshProjectInterface()
-                                    InvalidateRenderedDrawing()
                                     Refresh2DAfterGeometryChange()
                                     MarkView3DForRefresh()
                                 End Sub
@@ -204,7 +204,7 @@ Partial Public Class DrawViewWinForms
         ' overload uses this control as owner.
         Dim markOwner As New Object()
         Dim dialog As New SondeoSearchWindow(holes, Sub(selectedHole) LocateSondeo(selectedHole, markOwner))
-        AddHandler dialog.Closed, Sub(o, a) proyecto?.ClearSondeoSearchMark(markOwner)
+        AddHandler dialog.Closed, Sub(o, a) proyecto?.ClearSondeoIntervalMark(markOwner)
         Return dialog
     End Function
 
@@ -227,7 +227,7 @@ Partial Public Class DrawViewWinForms
         If EstaEnVista3D Then
             View3D.FocusGeometryPoints(markedPoints)
         Else
-            Frm.FocusGeometryPoints(markedPoints)
+            Frm.FocusBenchedSurfaceDiagnostic(markedPoints)
         End If
     End Sub
 
@@ -362,9 +362,9 @@ Partial Public Class DrawViewWinForms
                                     Not group.SelectedZones(0).Equals(zoneNames(zoneIndex), StringComparison.OrdinalIgnoreCase)) Then
                                         QueueSondeoZoneEdit(index, group, Sub()
                                                                               If selection = SondeoZoneSelection.All Then
-                                                                                  _proyecto.SelectAllZonesSondeo(index)
+                                                                                  ChangeSondeoZoneChoice(index, SondeoZoneSelection.All, Enumerable.ToList(group.SelectedZones))
                                                                               Else
-                                                                                  _proyecto.SelectSolaZonaSondeo(index, zoneIndex)
+                                                                                  ChangeSondeoZoneChoice(index, SondeoZoneSelection.Selected, New List(Of String) From {zoneNames(zoneIndex)})
                                                                               End If
                                                                           End Sub)
                                     End If
@@ -385,11 +385,11 @@ Partial Public Class DrawViewWinForms
                                                         Return
                                                     End If
 
-                                                    ' NameZonaSondeo takes no value, so it is only
+                                                    ' The flag is set to the requested value; it is only
                                                     ' reached when the request differs from the current
                                                     ' state.
                                                     QueueSondeoZoneEdit(index, group, Sub()
-                                                                                          _proyecto.NameZonaSondeo(index)
+                                                                                          ApplySondeoBooleanProperty(index, Function(g) g.DrawZoneNames, Sub(g, v) g.DrawZoneNames = v, value, "Command.ChangeSondeoZoneNames")
                                                                                       End Sub)
                                                 End Sub
         properties.Add(zoneNamesProperty)
@@ -415,6 +415,60 @@ Partial Public Class DrawViewWinForms
                                    ' change between queueing and execution.
                                    edit()
                                End Sub))
+    End Sub
+
+    ''' <summary>Two drillhole sources share a catalogue when they read the same deposit.</summary>
+    Private Shared Function SameCatalogSource(a As SondeoDataSourceContext, b As SondeoDataSourceContext) As Boolean
+        If a?.Deposit Is Nothing OrElse b?.Deposit Is Nothing Then Return False
+        Return a.Deposit.TipoBd = b.Deposit.TipoBd AndAlso
+               String.Equals(a.Deposit.Nombre, b.Deposit.Nombre, StringComparison.OrdinalIgnoreCase) AndAlso
+               String.Equals(a.Deposit.FileAccess, b.Deposit.FileAccess, StringComparison.OrdinalIgnoreCase) AndAlso
+               a.Deposit.IdConnection = b.Deposit.IdConnection AndAlso
+               String.Equals(a.Deposit.BdGeodata, b.Deposit.BdGeodata, StringComparison.Ordinal)
+    End Function
+
+    ''' <summary>The single selected drillhole group's source, when it can be read and edited.</summary>
+    Private Function SelectedSondeoCatalogSource() As SondeoDataSourceContext
+        Dim nodes = SelectedNodes.ToArray()
+        If _proyecto Is Nothing OrElse _proyecto.IsDisposed OrElse nodes.Length <> 1 OrElse nodes(0).Tipo <> TipoEntidad.Sondeo Then Return Nothing
+        If nodes(0).GroupIndex < 0 OrElse nodes(0).GroupIndex >= _proyecto.Sondeos.Groups.Count Then Return Nothing
+        Dim source = TryCast(_proyecto.Sondeos.Groups(nodes(0).GroupIndex).DataSourceContext, SondeoDataSourceContext)
+        If source Is Nothing OrElse SondeoSourceAvailability.IsUnavailable(source) Then Return Nothing
+        Return source
+    End Function
+
+    Private Function CanEditSondeoCatalog() As Boolean
+        Return SelectedSondeoCatalogSource() IsNot Nothing
+    End Function
+
+    ''' <summary>
+    ''' The catalogue submenu offers one editor per catalogue kind: its first items are labelled
+    ''' and tagged with the kinds, the rest are hidden.
+    ''' </summary>
+    Private Sub UpdateSondeoCatalogMenu()
+        Dim kinds = DirectCast([Enum].GetValues(GetType(SondeoCatalogKind)), SondeoCatalogKind())
+        Dim items = ctxSondeoCatalogs.Items.OfType(Of System.Windows.Controls.MenuItem)().ToArray()
+        For i = 0 To items.Length - 1
+            If i < kinds.Length Then
+                items(i).Tag = kinds(i)
+                items(i).Header = SondeoCatalogDialog.T(kinds(i).ToString())
+            End If
+            SetMenuItemVisible(items(i), i < kinds.Length)
+        Next
+        For Each separator In ctxSondeoCatalogs.Items.OfType(Of System.Windows.Controls.Separator)()
+            separator.Visibility = Visibility.Collapsed
+        Next
+        SetMenuItemVisible(ctxSondeoCatalogs, CanEditSondeoCatalog())
+    End Sub
+
+    Private Sub CtxSondeoCatalog_Click(sender As Object, e As RoutedEventArgs)
+        e.Handled = True
+        Dim source = SelectedSondeoCatalogSource()
+        Dim item = TryCast(sender, System.Windows.Controls.MenuItem)
+        If source Is Nothing OrElse item Is Nothing OrElse Not TypeOf item.Tag Is SondeoCatalogKind Then Return
+        Dim dialog As New SondeoCatalogDialog(source, DirectCast(item.Tag, SondeoCatalogKind),
+                                              Sub(snapshot) ApplySondeoCatalogMetadata(source, snapshot)) With {.Owner = Window.GetWindow(Me)}
+        dialog.ShowDialog()
     End Sub
 
 End Class

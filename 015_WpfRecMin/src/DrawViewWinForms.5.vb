@@ -387,7 +387,7 @@ Partial Public Class DrawViewWinForms
         ' full AssayFields list because values store that position in AssayFieldIndex.
         Dim assayFieldIndex = holeGroup.AssayFields.FindIndex(Function(fieldDef) _
             fieldDef IsNot Nothing AndAlso
-            fieldDef.Visible AndAlso
+            fieldDef.IsVisible AndAlso
             String.Equals(fieldDef.Name, fieldName, StringComparison.OrdinalIgnoreCase))
 
         If assayFieldIndex < 0 Then
@@ -407,7 +407,7 @@ Partial Public Class DrawViewWinForms
                 ' Only the first value for the field in each interval is used.
                 Dim assayValue = intervalAssay.Valores.FirstOrDefault(Function(valueItem) _
                     valueItem IsNot Nothing AndAlso
-                    valueItem.AssayFieldIndex = assayFieldIndex)
+                    valueItem.FieldIndex = assayFieldIndex)
 
                 If assayValue Is Nothing Then
                     Continue For

@@ -53,10 +53,7 @@ Partial Public Class DrawViewWinForms
                                     Dim effectiveValue = If(String.Equals(value, noneText, StringComparison.Ordinal),
                                                             String.Empty,
                                                             value)
-                                    ApplyPropertyModification(TipoEntidad.Sondeo,
-                                                              groupIndex,
-                                                              If(useRightDisplay, PropertyID.SG_RightAssayField, PropertyID.SG_LeftAssayField),
-                                                              effectiveValue)
+                                    ApplySondeoAssayField(groupIndex, useRightDisplay, effectiveValue)
                                 End Sub
 
         Return vm
@@ -72,7 +69,7 @@ Partial Public Class DrawViewWinForms
 
     Private Function FindTreeNode(tipo As TipoEntidad, groupIndex As Integer) As NodeVM
         Return RootNodes.OfType(Of NodeVM)().
-            FirstOrDefault(Function(n) n.DrawItem.DrawItemTE = tipo AndAlso n.DrawItem.ID = groupIndex)
+            FirstOrDefault(Function(n) n.Tipo = tipo AndAlso n.GroupIndex = groupIndex)
     End Function
 
     ''' <summary>
@@ -82,11 +79,11 @@ Partial Public Class DrawViewWinForms
         If _proyecto Is Nothing Then Exit Sub
 
         Dim node = RootNodes.OfType(Of NodeVM)().
-            FirstOrDefault(Function(n) n.DrawItem.DrawItemTE = tipo AndAlso n.DrawItem.ID = groupIndex)
+            FirstOrDefault(Function(n) n.Tipo = tipo AndAlso n.GroupIndex = groupIndex)
         If node Is Nothing Then Exit Sub
 
         Dim modelItem = _proyecto.GetDrawItemsOrdered().
-            FirstOrDefault(Function(it) it.DrawItemTE = tipo AndAlso it.ID = groupIndex)
+            FirstOrDefault(Function(it) it.Key.Tipo = tipo AndAlso it.Key.GroupIndex = groupIndex)
         If modelItem Is Nothing Then Exit Sub
 
         ' Restores the node's expanded state after its children are rebuilt.

@@ -214,20 +214,13 @@ Partial Public Class DrawViewWinForms
             Where(Function(i) i >= 0 AndAlso i < triangleGroups.Count).
             ToArray()
 
-        ' New layer objects are built so that the before-state passed to the command is separate
-        ' from the group's live layer list. The Material reference is passed on as it is.
+        ' Layer copies are taken so that the before-state passed to the command is separate from
+        ' the group's live layer list.
         Dim previousLayers = triangleGroupIndexes.ToDictionary(
         Function(i) i,
         Function(i) DirectCast(triangleGroups(i), TriangleGroup).
-            GetTextureLayers().
-            Select(Function(l) New TriangleTextureLayer(l.Material) With {
-                .HasTextureTransformation = l.HasTextureTransformation,
-                .TextureAngle = l.TextureAngle,
-                .TextureScaleU = l.TextureScaleU,
-                .TextureScaleV = l.TextureScaleV,
-                .TextureOffsetU = l.TextureOffsetU,
-                .TextureOffsetV = l.TextureOffsetV
-            }).ToList())
+            TextureLayers.
+            Select(Function(l) l.Clone()).ToList())
 
         Dim dialog As New TextureTransparencyDialog(
         triangleGroupIndexes.Select(

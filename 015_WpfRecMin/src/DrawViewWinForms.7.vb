@@ -29,7 +29,7 @@ Partial Public Class DrawViewWinForms
                 Dim gi As Integer = item.Key.GroupIndex
                 Dim g = _proyecto.Lineas.Groups(gi)
 
-                AddElevationOffsetProperty(result, TipoEntidad.LINEA, gi, g.ZIncrement,
+                AddElevationOffsetProperty(result, TipoEntidad.Linea, gi, g.ZIncrement,
                                            g.Active)
 
                 Dim activeProp As PropVM = Nothing
@@ -47,7 +47,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexLine As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetLineGroupActive(groupIndexLine, value)
+                            ApplyLineActiveState(groupIndexLine, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -65,7 +65,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexLine2 = item.Key.GroupIndex
                 widthProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            Me.SetLineGroupLineWidth(groupIndexLine2, value)
+                            ApplyLineWidth(groupIndexLine2, value)
                         End Sub
                 result.Add(widthProp)
 
@@ -82,7 +82,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexLine3 = item.Key.GroupIndex
                 typeProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            Me.SetLineGroupLineType(groupIndexLine3, value)
+                            ApplyLineType(groupIndexLine3, value)
                         End Sub
                 result.Add(typeProp)
 
@@ -94,7 +94,7 @@ Partial Public Class DrawViewWinForms
                 closedProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
 
-                            Me.SetLineGroupClosed(item.Key.GroupIndex, value)
+                            ApplyLineClosedState(item.Key.GroupIndex, value)
 
                         End Sub
                 result.Add(closedProp)
@@ -116,7 +116,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexLine4 = item.Key.GroupIndex
                     fillModeProp.ApplyIntegerToModel =
                                 Sub(value As Integer)
-                                    Me.SetLineGroupFillMode(groupIndexLine4, value)
+                                    ApplyLineFillMode(groupIndexLine4, value)
                                 End Sub
                     result.Add(fillModeProp)
 
@@ -131,7 +131,7 @@ Partial Public Class DrawViewWinForms
                         Dim groupIndexLine5 = item.Key.GroupIndex
                         fillColorProp.ApplyColorToModel =
                                     Sub(value As Integer)
-                                        Me.SetLineGroupFillColorArgb(groupIndexLine5, value)
+                                        ApplyLineFillColor(groupIndexLine5, value)
                                     End Sub
                         result.Add(fillColorProp)
 
@@ -148,7 +148,7 @@ Partial Public Class DrawViewWinForms
                         Dim groupIndexLine6 = item.Key.GroupIndex
                         opacityProp.ApplyIntegerToModel =
                                     Sub(value As Integer)
-                                        Me.SetLineGroupFillOpacityPercent(groupIndexLine6, value)
+                                        ApplyLineFillOpacity(groupIndexLine6, value)
                                     End Sub
                         result.Add(opacityProp)
 
@@ -174,7 +174,7 @@ Partial Public Class DrawViewWinForms
                 Dim gi As Integer = item.Key.GroupIndex
                 Dim g = _proyecto.Superficies.Groups(gi)
 
-                AddElevationOffsetProperty(result, TipoEntidad.SUPERFICIE, gi, g.ZIncrement,
+                AddElevationOffsetProperty(result, TipoEntidad.Superficie, gi, g.ZIncrement,
                                            g.Active)
 
                 Dim activeProp As PropVM = Nothing
@@ -188,7 +188,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexSurface As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetSurfaceGroupActive(groupIndexSurface, value)
+                            ApplySurfaceActiveState(groupIndexSurface, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -209,7 +209,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexSurface2 = item.Key.GroupIndex
                 widthProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            Me.SetSurfaceGroupLineWidth(groupIndexSurface2, value)
+                            ApplySurfaceLineWidth(groupIndexSurface2, value)
                         End Sub
                 result.Add(widthProp)
 
@@ -226,7 +226,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexSurface3 = item.Key.GroupIndex
                 typeProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            Me.SetSurfaceGroupLineType(groupIndexSurface3, value)
+                            ApplySurfaceLineType(groupIndexSurface3, value)
                         End Sub
                 result.Add(typeProp)
 
@@ -253,7 +253,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexPoint As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetPointGroupActive(groupIndexPoint, value)
+                            ApplyPointActiveState(groupIndexPoint, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -271,7 +271,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexPoint2 = item.Key.GroupIndex
                 sizeProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            Me.SetPointGroupPointSize(groupIndexPoint2, value)
+                            ApplyPointSize(groupIndexPoint2, value)
                         End Sub
                 result.Add(sizeProp)
 
@@ -306,7 +306,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexTriangle As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetTriangleGroupActive(groupIndexTriangle, value)
+                            ApplyTriangleActiveState(groupIndexTriangle, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -336,7 +336,7 @@ Partial Public Class DrawViewWinForms
 
                 ' The row is enabled only for an active group that is not being retriangulated.
                 AddElevationOffsetProperty(result,
-                                           TipoEntidad.TRIANGULO,
+                                           TipoEntidad.Triangulo,
                                            item.Key.GroupIndex,
                                            g.ZIncrement,
                                            g.Active AndAlso Not trianglesUpdating)
@@ -349,7 +349,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexTriangle2 = item.Key.GroupIndex
                 fillProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetTriangleGroupFillEnabled(groupIndexTriangle2, value)
+                            ApplyTriangleFillEnabled(groupIndexTriangle2, value)
                         End Sub
                 result.Add(fillProp)
 
@@ -361,7 +361,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexTriangle3 = item.Key.GroupIndex
                 backFacesProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetTriangleGroupShowBackFaces(groupIndexTriangle3, value)
+                            ApplyTriangleShowBackFaces(groupIndexTriangle3, value)
                         End Sub
                 result.Add(backFacesProp)
 
@@ -384,7 +384,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexTriangle4 = item.Key.GroupIndex
                 opProp.ApplyNumericToModel =
                         Sub(value As Double)
-                            Me.SetTriangleGroupOpacity(groupIndexTriangle4, value)
+                            ApplyTriangleTransparency(groupIndexTriangle4, value)
                         End Sub
                 result.Add(opProp)
 
@@ -405,7 +405,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexTriangle5 = item.Key.GroupIndex
                 smoothProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetTriangleGroupSmoothingEnabled(groupIndexTriangle5, value)
+                            ApplyTriangleSmoothing(groupIndexTriangle5, value)
                         End Sub
                 result.Add(smoothProp)
 
@@ -424,7 +424,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexTriangle6 = item.Key.GroupIndex
                     smoothingModeProp.ApplyIntegerToModel =
                                 Sub(value As Integer)
-                                    Me.SetTriangleGroupSmoothingMode(groupIndexTriangle6, value)
+                                    ApplyTriangleSmoothingMode(groupIndexTriangle6, value)
                                 End Sub
                     result.Add(smoothingModeProp)
 
@@ -445,7 +445,7 @@ Partial Public Class DrawViewWinForms
                         Dim groupIndexTriangle7 = item.Key.GroupIndex
                         smoothingAngleProp.ApplyNumericToModel =
                                 Sub(value As Double)
-                                    Me.SetTriangleGroupSmoothingAngle(groupIndexTriangle7, value)
+                                    ApplyTriangleSmoothingAngle(groupIndexTriangle7, value)
                                 End Sub
                         result.Add(smoothingAngleProp)
                     End If
@@ -465,7 +465,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexTriangle8 = item.Key.GroupIndex
                 edgeWidthProp.ApplyIntegerToModel =
                             Sub(value As Integer)
-                                Me.SetTriangleGroupEdgeWidth(groupIndexTriangle8, value)
+                                ApplyTriangleEdgeWidth(groupIndexTriangle8, value)
                             End Sub
                 result.Add(edgeWidthProp)
 
@@ -481,7 +481,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexTriangle9 = item.Key.GroupIndex
                     edgeSameAsFillProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetTriangleGroupEdgeSameAsFill(groupIndexTriangle9, value)
+                            ApplyTriangleEdgeSameAsFill(groupIndexTriangle9, value)
                         End Sub
                     result.Add(edgeSameAsFillProp)
 
@@ -496,7 +496,7 @@ Partial Public Class DrawViewWinForms
                         Dim groupIndexTriangle10 = item.Key.GroupIndex
                         edgeColorProp.ApplyColorToModel =
                             Sub(value As Integer)
-                                Me.SetTriangleGroupEdgeColorArgb(groupIndexTriangle10, value)
+                                ApplyTriangleEdgeColor(groupIndexTriangle10, value)
                             End Sub
                         result.Add(edgeColorProp)
                     End If
@@ -523,7 +523,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexTriangle11 = item.Key.GroupIndex
                     textureOpacityProp.ApplyIntegerToModel =
                             Sub(value As Integer)
-                                Me.SetTriangleGroupTextureOpacity(groupIndexTriangle11, value)
+                                ApplyTriangleTextureOpacity(groupIndexTriangle11, value)
                             End Sub
                     result.Add(textureOpacityProp)
                 End If
@@ -565,11 +565,11 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexBorehole As Integer = item.Key.GroupIndex
                 lithologyWidthProp.ApplyNumericPreviewToModel =
                     Sub(value As Double)
-                        Me.PreviewSondeoGroupLithologyWidth(groupIndexBorehole, value)
+                        PreviewSondeoLithologyWidth(groupIndexBorehole, value)
                     End Sub
                 lithologyWidthProp.ApplyNumericToModel =
                     Sub(value As Double)
-                        Me.SetSondeoGroupLithologyWidth(groupIndexBorehole, value)
+                        ApplySondeoLithologyWidth(groupIndexBorehole, value)
                     End Sub
                 result.Add(lithologyWidthProp)
 
@@ -584,7 +584,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexBorehole2 As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetSondeoGroupActive(groupIndexBorehole2, value)
+                            ApplySondeoActiveState(groupIndexBorehole2, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -597,7 +597,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexBorehole3 As Integer = item.Key.GroupIndex
                 namesProp.ApplyBooleanToModel =
                     Sub(value As Boolean)
-                        Me.SetSondeoGroupDrawNames(groupIndexBorehole3, value)
+                        ApplySondeoBooleanProperty(groupIndexBorehole3, Function(group) group.DrawNames, Sub(group, newValue) group.DrawNames = newValue, value, "Command.ChangeSondeoNames")
                     End Sub
                 result.Add(namesProp)
 
@@ -614,7 +614,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexBorehole5 As Integer = item.Key.GroupIndex
                 axisProp.ApplyBooleanToModel =
                     Sub(value As Boolean)
-                        Me.SetSondeoGroupDrawAxis(groupIndexBorehole5, value)
+                        ApplySondeoDrawAxis(groupIndexBorehole5, value)
                     End Sub
                 result.Add(axisProp)
 
@@ -629,7 +629,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndexBorehole6 As Integer = item.Key.GroupIndex
                     collarColorProp.ApplyColorToModel =
                         Sub(value As Integer)
-                            Me.SetSondeoGroupCollarColor(groupIndexBorehole6, value)
+                            ApplySondeoStartColor(groupIndexBorehole6, value)
                         End Sub
                     result.Add(collarColorProp)
 
@@ -644,7 +644,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexBorehole7 As Integer = item.Key.GroupIndex
                 lithologyProp.ApplyBooleanToModel =
                     Sub(value As Boolean)
-                        Me.SetSondeoGroupDrawLithology(groupIndexBorehole7, value)
+                        ApplySondeoDrawLithology(groupIndexBorehole7, value)
                     End Sub
                 result.Add(lithologyProp)
 
@@ -656,7 +656,7 @@ Partial Public Class DrawViewWinForms
                 Dim groupIndexBorehole8 As Integer = item.Key.GroupIndex
                 assaysProp.ApplyBooleanToModel =
                     Sub(value As Boolean)
-                        Me.SetSondeoGroupDrawAssays(groupIndexBorehole8, value)
+                        ApplySondeoDrawAssays(groupIndexBorehole8, value)
                     End Sub
                 result.Add(assaysProp)
 
@@ -708,7 +708,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndex As Integer = item.Key.GroupIndex
                     rightLegendProp.ApplyStringToModel =
                         Sub(value As String)
-                            Me.SetSondeoGroupAssayLegend(groupIndex, True, value)
+                            ApplySondeoAssayLegend(groupIndex, True, value)
                         End Sub
                     result.Add(rightLegendProp)
                 End If
@@ -745,7 +745,7 @@ Partial Public Class DrawViewWinForms
                     Dim groupIndex As Integer = item.Key.GroupIndex
                     leftLegendProp.ApplyStringToModel =
                         Sub(value As String)
-                            Me.SetSondeoGroupAssayLegend(groupIndex, False, value)
+                            ApplySondeoAssayLegend(groupIndex, False, value)
                         End Sub
                     result.Add(leftLegendProp)
                 End If
@@ -786,7 +786,7 @@ Partial Public Class DrawViewWinForms
                 }
                 transparencyProp.ApplyNumericToModel =
                     Sub(value As Double)
-                        Me.SetBlockGroupOpacity(groupIndex, value)
+                        ApplyBlockTransparency(groupIndex, value)
                     End Sub
                 result.Add(transparencyProp)
 
@@ -806,7 +806,7 @@ Partial Public Class DrawViewWinForms
                 }
                 drawSizeProp.ApplyNumericToModel =
                     Sub(value As Double)
-                        Me.SetBlockGroupDrawSizePercent(groupIndex, value)
+                        ApplyBlockDrawSizePercent(groupIndex, value)
                     End Sub
                 result.Add(drawSizeProp)
 
@@ -820,7 +820,7 @@ Partial Public Class DrawViewWinForms
                     }
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            Me.SetBlockGroupActive(groupIndex, value)
+                            ApplyBlockActiveState(groupIndex, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -852,7 +852,7 @@ Partial Public Class DrawViewWinForms
                 Next
                 blockFieldProp.ApplyStringToModel =
                     Sub(value As String)
-                        Me.SetBlockGroupColorField(groupIndex, value)
+                        ApplyBlockColourField(groupIndex, value)
                     End Sub
                 result.Add(blockFieldProp)
 
@@ -887,7 +887,7 @@ Partial Public Class DrawViewWinForms
                 Next
                 blockLegendProp.ApplyStringToModel =
                     Sub(value As String)
-                        Me.SetBlockGroupColorLegend(groupIndex, value)
+                        ApplyBlockLegend(groupIndex, value)
                     End Sub
                 result.Add(blockLegendProp)
 
@@ -909,5 +909,31 @@ Partial Public Class DrawViewWinForms
         Return result
 
     End Function
+
+    ''' <summary>
+    ''' The colour field of a point group with data fields: one choice among its named fields,
+    ''' empty for the group colour. Groups without fields get no row.
+    ''' </summary>
+    Private Sub AddPointFieldProperties(result As List(Of PropVM), groupIndex As Integer)
+        Dim g = _proyecto.Puntos.Groups(groupIndex)
+        If g.Fields Is Nothing OrElse g.Fields.Count = 0 Then Return
+        Dim fieldProp As New PropVM With {
+            .Name = TranslateDrawView("Property.PointColourField"),
+            .IsStringSelectionEditor = True,
+            .SelectedStringValue = g.ColorFieldName,
+            .IsEnabled = g.Active}
+        fieldProp.StringOptions.Add(String.Empty)
+        For Each f In g.Fields.Where(Function(fieldDefinition) Not String.IsNullOrWhiteSpace(fieldDefinition.Name))
+            fieldProp.StringOptions.Add(f.Name)
+        Next
+        fieldProp.ApplyStringToModel =
+            Sub(value As String)
+                ProyectoGeom.GroupEditService.ChangeProperty(_proyecto, TipoEntidad.Punto, {groupIndex},
+                    Function(entityGroup) CType(entityGroup, PointGroup).ColorFieldName,
+                    Sub(entityGroup, newValue) CType(entityGroup, PointGroup).ColorFieldName = newValue,
+                    If(value, String.Empty), TranslateDrawView("Command.ChangePointColourField"))
+            End Sub
+        result.Add(fieldProp)
+    End Sub
 
 End Class

@@ -49,7 +49,7 @@ Partial Public Class DrawViewWinForms
         End If
 
         Dim dbInfo = dataContext.DatabaseInfo
-        If dbInfo.TipoDb = BlockDatabaseType.Cache OrElse dbInfo.TipoDb = BlockDatabaseType.KBM Then
+        If dbInfo.TipoDb = BlockDatabaseType.MDB OrElse dbInfo.TipoDb = BlockDatabaseType.MDBFREE Then
             ' A null directory or file name becomes an empty string, so Path.Combine does not
             ' receive Nothing.
             Dim dbPath = Path.Combine(If(dbInfo.Directorio, String.Empty), If(dbInfo.NombreDbBlks, String.Empty))
@@ -110,8 +110,7 @@ Partial Public Class DrawViewWinForms
         Dim legendScope = GetBlockLegendPreviews(group, group.ColorFieldName)
         ' The legend must be one of this group's previews for the current colour field. Otherwise
         ' the interface is refreshed and the group is left unchanged.
-        If Not legendScope.Any(Function(preview) preview.IsThisGroup AndAlso
-           String.Equals(preview.Name, groupName, StringComparison.OrdinalIgnoreCase)) Then
+        If Not legendScope.Any(Function(preview) String.Equals(preview.Name, groupName, StringComparison.OrdinalIgnoreCase)) Then
             RefreshProjectInterface()
             Return
         End If
@@ -161,7 +160,7 @@ Partial Public Class DrawViewWinForms
                 SelectedNodes.Select(Function(n) n.GroupIndex))
             ' The engine is assigned inside the background task and read only after the progress
             ' window has closed.
-            Dim engine As ClosedLineTriangulationOperations.Result = Nothing
+            Dim engine As ClosedLineTriangulationOperations.Batch = Nothing
             ' Continuations run asynchronously, so the code after the await does not run inline
             ' inside the window's Closed handler.
             Dim completion = New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
@@ -169,10 +168,10 @@ Partial Public Class DrawViewWinForms
                 Function(progress, cancellationToken)
                     Return Task.Run(
                         Sub()
-                            engine = ClosedLineTriangulationOperations.Run(
+                            engine = ClosedLineTriangulationOperations.Calculate(
                                 selectedPolylines,
-                                progress,
-                                cancellationToken)
+                                cancellationToken,
+                                progress)
                         End Sub, cancellationToken)
                 End Function,
                 "ClosedLineTriangulation")
@@ -194,7 +193,7 @@ Partial Public Class DrawViewWinForms
             End If
             Dim mesh = ClosedLineTriangulationOperations.AddResult(project, engine)
             If mesh.Length > 0 Then
-                RebuildTreeFromProyecto(TipoEntidad.Triangulación, mesh(0))
+                RebuildTreeFromProyecto(TipoEntidad.Triangulo, mesh(0))
                 MarkView3DForRefresh()
                 If _frm IsNot Nothing Then _frm.RefrescarDibujo()
                 TryCast(Window.GetWindow(Me), MainWindow)?.RefreshAfterProjectChange(Me)
@@ -242,9 +241,9 @@ Partial Public Class DrawViewWinForms
             ' Yielding at Background priority lets the progress status render before the paste
             ' work starts.
             Await Dispatcher.Yield(DispatcherPriority.Background)
-            ' The geometry is appended off the UI thread. The 3D limits are then recalculated
-            ' after the append completes.
-            Await Task.Run(Sub() project.AppendClipGeometry(DrawNetglobals.GeometriaClip))
+            ' The clipboard is read on the UI thread (it needs an STA thread). The 3D limits are
+            ' then recalculated after the append completes.
+            MelviLor.RecMinImporter.leer_portapapeles_y_pegar_en_proyecto(project)
             project.RecalcularLimites3D()
             Dim afterSnapshot = ImportEditService.TakeSnapshot(project)
             Dim pasteCommand = ImportEditService.BuildImportCommand(

@@ -383,7 +383,7 @@ Partial Public Class DrawViewWinForms
         Dim items As List(Of MelviLor.DrawItem) = _proyecto.GetDrawItemsOrdered()
         ' Matches a draw item by entity type and group index. FindIndex returns -1 when there is
         ' no match.
-        Dim selectedIndex As Integer = items.FindIndex(Function(i) i.Key.Tipo = selectedNode.Tipo AndAlso i.Key.Index = selectedNode.GroupIndex)
+        Dim selectedIndex As Integer = items.FindIndex(Function(i) i.Key.Tipo = selectedNode.Tipo AndAlso i.Key.GroupIndex = selectedNode.GroupIndex)
 
         ' Covers both the not-found case and the first item, which cannot move up.
         If selectedIndex <= 0 Then Return
@@ -414,7 +414,7 @@ Partial Public Class DrawViewWinForms
         If selectedNode Is Nothing Then Return
 
         Dim items As List(Of MelviLor.DrawItem) = _proyecto.GetDrawItemsOrdered()
-        Dim selectedIndex As Integer = items.FindIndex(Function(i) i.Key.Tipo = selectedNode.Tipo AndAlso i.Key.Index = selectedNode.GroupIndex)
+        Dim selectedIndex As Integer = items.FindIndex(Function(i) i.Key.Tipo = selectedNode.Tipo AndAlso i.Key.GroupIndex = selectedNode.GroupIndex)
 
         ' Not found, or already the last item.
         If selectedIndex < 0 OrElse selectedIndex >= items.Count - 1 Then Return

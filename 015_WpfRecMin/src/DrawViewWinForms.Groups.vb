@@ -20,8 +20,15 @@ Partial Public Class DrawViewWinForms
         Dim owner As Window = Window.GetWindow(Me)
         Dim onPicked As Action(Of Point3D) =
             Sub(actualPos)
-                BeginRegionPlacement("BlockReportNote",
-                    Function(r, a) MelviLor.BlockReportOperations.Build(_proyecto, bloque, r, a), "Nota")
+                ' The report is set up in a note dialog placed at the picked point, as a plain note is.
+                Dim dlg As New BlockReportDialog(_proyecto, _proyecto.Bloques.Groups.IndexOf(bloque),
+                    _noteAppearancePreferences.Apply(New NoteEntity With {.Position = actualPos, .FontFamily = "Arial", .FontSize = 20, .ColorArgb = System.Drawing.Color.Black.ToArgb()}),
+                    _noteAppearancePreferences)
+                If ShowNoteDialog(dlg) Then
+                    MelviLor.NoteOperations.Add(_proyecto, dlg.NoteName, dlg.Note, BlockReportFormatter.T("NoteName", bloque.Name))
+                    RebuildTreeFromProyecto(Nothing, -1)
+                    Frm?.RefrescarDibujo()
+                End If
             End Sub
         If EstaEnVista3D Then
             Dim frm3D As MelviLor.FrmDraw = Frm
@@ -29,7 +36,7 @@ Partial Public Class DrawViewWinForms
             If frm3D IsNot Nothing Then frm3D.EndLinearGeometry()
             View3D.BeginNotePlacement(onPicked)
         Else
-            Me.BeginNotePlacement(onPicked)
+            Frm.BeginNotePlacement(onPicked)
         End If
         ' Prompts the user to pick the point for the note.
         TryCast(owner, MainWindow)?.MostrarMensajeTemporal(BlockReportFormatter.T("PickPoint"), 15)
@@ -75,8 +82,8 @@ Partial Public Class DrawViewWinForms
                 ' were removed, so the captured index is checked again.
                 If _proyecto Is Nothing OrElse _proyecto.IsDisposed OrElse
                  index < 0 OrElse index >= _proyecto.Capas.Groups.Count Then Return
-                MelviLor.ProyectoGeom.GroupEditService.SetActive(_proyecto, TipoEntidad.Capa,
-                                                        {index}, v,
+                MelviLor.ProyectoGeom.GroupEditService.ChangeProperty(_proyecto, TipoEntidad.Capa,
+                                                        {index}, Function(g) g.Active, Sub(g, value) g.Active = value, v,
                                                         TranslateDrawView("Property.Active"))
                 ' The other editors take their enabled state from Active, so the properties are
                 ' refreshed along with both views.
@@ -305,6 +312,26 @@ Partial Public Class DrawViewWinForms
     End Sub
 
     ''' <summary>
+    ''' Moves a line, surface or triangle group to a new elevation offset as one undoable command;
+    ''' a value the command refuses leaves the group as it was.
+    ''' </summary>
+    Private Sub ChangeElevationOffset(kind As TipoEntidad, index As Integer, value As Double)
+        If _proyecto Is Nothing OrElse _proyecto.IsDisposed Then Return
+        Dim description = LocalizationService.T("DrawViewWinForms", "Property.ZIncrement")
+        Try
+            If kind = TipoEntidad.Triangulo Then
+                _proyecto.EjecutarComando(New MelviLor.TriangleElevationCommand(_proyecto, index, value, description))
+            Else
+                _proyecto.EjecutarComando(New MelviLor.LineSurfaceElevationCommand(_proyecto, kind, index, value, description))
+            End If
+        Catch ex As ArgumentException
+        End Try
+        RefreshProjectInterface()
+        Refresh2DAfterGeometryChange()
+        MarkView3DForRefresh()
+    End Sub
+
+    ''' <summary>
     ''' Expande ramas plegadas que alcanzan nodos seleccionados. Devuelve <c>true</c> si el
     ''' subárbol de la rama contiene algún nodo seleccionado (el propio o un descendiente).
     ''' </summary>
@@ -348,7 +375,7 @@ Partial Public Class DrawViewWinForms
 
 #Region "Export KML / KMZ"
 
-    ''' <summary>Export de la selección a KML/KMZ vía <see cref="MelviLor.KmlExportOperations"/>: diálogo de guardado, opciones (con el depósito activo como predeterminado) y export en background con progreso cancelable; al terminar, opción de abrir en Google Earth.</summary>
+    ''' <summary>Export de la selección a KML/KMZ vía <see cref="QuavaRex.Gis.KmlExporter"/>: diálogo de guardado, opciones (con el depósito activo como predeterminado) y export en background con progreso cancelable; al terminar, opción de abrir en Google Earth.</summary>
     Private Sub CtxExportKml_Click(sender As Object, e As RoutedEventArgs)
         If _proyecto Is Nothing Then Return
 
@@ -404,12 +431,12 @@ Partial Public Class DrawViewWinForms
         If Not optionsDialog.ShowDialog() Then Return
 
         '── 4. Export en background con progreso cancelable ────────────────────────────
-        Dim exportResult As MelviLor.KmlExportResult = Nothing
+        Dim exportResult As QuavaRex.Gis.KmlExportReport = Nothing
         Dim progressWindow As New GeometryExportProgressWindow(
             Async Function(report, cancel)
                 ' exportResult is filled by this delegate and read only after the modal progress
                 ' window has returned and reported success.
-                exportResult = Await MelviLor.KmlExportOperations.ExportAsync(_proyecto, selectedEntities, dialog.FileName, optionsDialog.Options, report, cancel)
+                exportResult = Await Task.Run(Function() QuavaRex.Gis.KmlExporter.Export(_proyecto, selectedEntities, dialog.FileName, optionsDialog.SourceEpsg, optionsDialog.UseElevation, cancel))
             End Function,
             "KmlExport") With {.Owner = owner}
         ' Same brush copy as for the options window.

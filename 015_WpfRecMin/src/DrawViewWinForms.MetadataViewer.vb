@@ -117,7 +117,7 @@ Partial Public Class DrawViewWinForms
                     .Name = NoteDialog.T(key),
                     .IsBooleanEditor = True,
                     .BoolValue = If(key = "Bold", note.Bold, If(key = "Italic", note.Italic, System.Drawing.Color.FromArgb(note.BackgroundArgb).A = 0)),
-                    .IsEnabled = group.Active AndAlso (key <> "Transparent" OrElse note.Outline <> GarmeRen.NoteOutline.No)
+                    .IsEnabled = group.Active AndAlso (key <> "Transparent" OrElse note.Outline <> GarmeRen.NoteOutline.None)
                 }
                 prop.ApplyBooleanToModel = Sub(value) change(key, value)
                 result.Add(prop)
@@ -144,7 +144,7 @@ Partial Public Class DrawViewWinForms
                     .Name = NoteDialog.T(key),
                     .IsColorEditor = True,
                     .ColorArgb = If(key = "Colour", If(group.UseGroupColor, group.ColorArgb, note.ColorArgb), If(background, _noteAppearancePreferences.Background(), note.BackgroundArgb)),
-                    .IsEnabled = group.Active AndAlso (key = "Colour" OrElse (note.Outline <> GarmeRen.NoteOutline.No AndAlso Not background))
+                    .IsEnabled = group.Active AndAlso (key = "Colour" OrElse (note.Outline <> GarmeRen.NoteOutline.None AndAlso Not background))
                 }
                 prop.ApplyColorToModel = Sub(value) change(key, value)
                 result.Add(prop)
@@ -247,9 +247,9 @@ Partial Public Class DrawViewWinForms
 #Region "Pit optimization"
 
     Private Sub InitializePitTracking()
-        AddHandler Loaded, AddressOf PitTrackingUserControl_Loaded
-        AddHandler Unloaded, AddressOf PitTrackingUserControl_Unloaded
-        AddHandler _pitTimer.Tick, AddressOf PitTimer_Tick
+        AddHandler Loaded, AddressOf AttachPitPanel
+        AddHandler Unloaded, AddressOf DetachPitPanel
+        AddHandler _pitTimer.Tick, AddressOf OnPitTimerTick
     End Sub
 
     Public Property CurrentPitJob As PitJob
@@ -322,7 +322,7 @@ Partial Public Class DrawViewWinForms
             Return
         End If
         _pitDialog = New PitOptimizationDialog(Me, tags(0).GroupIndex) With {.Owner = Window.GetWindow(Me)}
-        AddHandler _pitDialog.Closed, AddressOf PitOptimizationDialog_Closed
+        AddHandler _pitDialog.Closed, AddressOf ClearPitDialog
         _pitDialog.Show()
     End Sub
 

@@ -70,8 +70,8 @@ Partial Public Class DrawViewWinForms
    End Sub
 
    Private Sub InitializeCalculationTracking()
-      AddHandler Loaded, AddressOf attachCalculationCollection
-      AddHandler Unloaded, AddressOf detachCalculationCollection
+      AddHandler Loaded, AddressOf AttachCalculationPanel
+      AddHandler Unloaded, AddressOf DetachCalculationPanel
       ' Ticks only refresh the panel. Starting and stopping the timer is decided at the end of
       ' UpdateCalculationPanel.
       AddHandler _calculationTimer.Tick, Sub() UpdateCalculationPanel()
@@ -106,12 +106,12 @@ Partial Public Class DrawViewWinForms
          Dim openButton As New WPF.Button With {.Content = BackgroundCalculation.T("Open"),
                                                 .Margin = New Thickness(4, 0, 0, 0),
                                                 .Padding = New Thickness(9, 3, 9, 3)}
-         AddHandler openButton.Click, Sub() WindowLifetimeScenarios.Show(job.Window)
+         AddHandler openButton.Click, Sub() job.ShowWindow()
          Dim stopButton As New WPF.Button With {.Content = BackgroundCalculation.T(If(job.Running, "Cancel", "Dismiss")),
                                                 .Margin = New Thickness(4, 0, 0, 0),
                                                 .Padding = New Thickness(9, 3, 9, 3)}
-         ' The handler reads _proyecto when clicked, not when the row was built.
-         AddHandler stopButton.Click, Sub() BackgroundCalculation.Complete(_proyecto, job.Window)
+         ' A running job is cancelled; a finished one is dismissed.
+         AddHandler stopButton.Click, Sub() If job.Running Then job.Cancel() Else job.Dismiss()
          actions.Children.Add(openButton)
          actions.Children.Add(stopButton)
          DockPanel.SetDock(actions, Dock.Right)
@@ -160,14 +160,14 @@ Partial Public Class DrawViewWinForms
          Dim context = data.Context
          Dim databasePath = context.DatabaseInfo.GeodataDb
          ' The database path is taken in this order: the context's GeodataDb, then the default
-         ' deposit's Database if that is blank. Below, a deposits-file entry matching DepositName
+         ' deposit's Database if that is blank. Below, a deposits-file entry matching NombreProject
          ' (case-insensitive) replaces it, or else the default deposit resolved against that file.
          If String.IsNullOrWhiteSpace(databasePath) AndAlso _proyecto.DefaultDeposit IsNot Nothing Then _
             databasePath = _proyecto.DefaultDeposit.Database
          ' A failure reading the deposits file is swallowed, so the path chosen above is kept.
          Try
             Dim deposits = DepositsXmlReader.LoadDeposits(RecMinPaths.AppDataPath)
-            Dim current = deposits.FirstOrDefault(Function(item) String.Equals(item.Name, context.DatabaseInfo.DepositName,
+            Dim current = deposits.FirstOrDefault(Function(item) String.Equals(item.Nombre, context.DatabaseInfo.NombreProject,
                                                                                 StringComparison.OrdinalIgnoreCase))
             If current Is Nothing AndAlso _proyecto.DefaultDeposit IsNot Nothing Then _
                current = _proyecto.DefaultDeposit.Resolve(deposits)

@@ -79,6 +79,13 @@ Partial Public Class DrawViewWinForms
         Return RMFreeCore.Localization.LocalizationService.T("LineVertexExport", key, args)
     End Function
 
+    ' Writes the vertex CSV off the UI thread; the progress window shows the title meanwhile.
+    Private Shared Function ExportVerticesWithProgressAsync(vertices As LineVertexExportOperations.Vertex(), headers As String(), path As String,
+                                                            progress As IProgress(Of String), cancellation As System.Threading.CancellationToken) As System.Threading.Tasks.Task
+        progress?.Report(VertexExportText("Title"))
+        Return Task.Run(Sub() LineVertexExportOperations.Save(vertices, path, headers, cancellation), cancellation)
+    End Function
+
     Private Sub CtxNumberAndExportVertices_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
         If _numberingLine OrElse SelectedNodes.Count <> 1 Then Return

@@ -303,6 +303,48 @@ Partial Public Class Viewport3DView
         Return RMFreeCore.Localization.LocalizationService.T("CameraLine", key)
     End Function
 
+    ''' <summary>
+    ''' Flies the camera along a line. A small window shows the position along the line and the
+    ''' direction; the flight covers 20 m a second and stops at the end, on manual input in the
+    ''' view or when the window closes.
+    ''' </summary>
+    Public Sub ShowCameraLine(ByVal path As GalvaRo.Lines.CameraLinePath, ByVal name As String, ByVal owner As Window)
+        StopCameraLine()
+        Dim camera = TryCast(viewport.Camera, ProjectionCamera)
+        If camera Is Nothing OrElse path Is Nothing Then Return
+        Dim progress As New Slider With {.Minimum = 0, .Maximum = 1, .Width = 260, .Margin = New Thickness(8)}
+        Dim reverse As New CheckBox With {.Content = CameraLineText("Reverse"), .Margin = New Thickness(8, 0, 8, 8)}
+        Dim panel As New StackPanel
+        panel.Children.Add(progress)
+        panel.Children.Add(reverse)
+        Dim lineWindow As New Window With {.Title = CameraLineText("Title") & " - " & name, .Content = panel, .Owner = owner,
+                                           .SizeToContent = SizeToContent.WidthAndHeight, .ResizeMode = ResizeMode.NoResize, .ShowInTaskbar = False}
+        Dim place = Sub()
+                        Dim pose = path.Sample(progress.Value, reverse.IsChecked = True)
+                        Dim position As New Media3D.Point3D(pose.Position.X - _center.X, pose.Position.Y - _center.Y, pose.Position.Z - _center.Z)
+                        camera.Position = position
+                        camera.LookDirection = New Media3D.Point3D(pose.Target.X - _center.X, pose.Target.Y - _center.Y, pose.Target.Z - _center.Z) - position
+                    End Sub
+        AddHandler progress.ValueChanged, Sub() place()
+        AddHandler reverse.Click, Sub() place()
+        Dim timer As New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(40)}
+        Dim stepSize = 0.04 * 20.0 / Math.Max(path.Length, 1.0)
+        AddHandler timer.Tick, Sub()
+                                   progress.Value = Math.Min(1.0, progress.Value + stepSize)
+                                   If progress.Value >= 1.0 Then timer.Stop()
+                               End Sub
+        AddHandler lineWindow.Closed, Sub()
+                                          If _cameraLineWindow IsNot lineWindow Then Return
+                                          _cameraLineWindow = Nothing
+                                          StopCameraLine()
+                                      End Sub
+        _cameraLineWindow = lineWindow
+        _cameraLineTimer = timer
+        place()
+        lineWindow.Show()
+        timer.Start()
+    End Sub
+
     Public Sub StopCameraLine()
         _cameraLineTimer?.Stop()
         _cameraLineWindow?.Close()
