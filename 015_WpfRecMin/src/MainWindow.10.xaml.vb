@@ -224,7 +224,7 @@ Partial Public Class MainWindow
         ' whatever camera the user left.
         If Not proyecto.vista3DIniciada Then
             ' Ejecutar después de que la UI haya pintado
-            Dispatcher.BeginInvoke(Sub()
+            Dispatcher.InvokeAsync(Sub()
                                        ' Dropping to Normal and back to Maximized makes the hosted
                                        ' form go through a resize. ZoomExtent3D then fits the
                                        ' model to the form's final size.
@@ -254,7 +254,7 @@ Partial Public Class MainWindow
         ActualizarEstadoBotonesVista()
         If Not proyecto.vista3DIniciada Then
             ' Ejecutar después de que la UI haya pintado
-            Dispatcher.BeginInvoke(Sub()
+            Dispatcher.InvokeAsync(Sub()
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Normal
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Maximized
 
@@ -342,7 +342,7 @@ Partial Public Class MainWindow
                 ElseIf vistaWin.EstaEnVista3D Then
                     ' The 3D view is passed as a capture function, so the bitmap is rendered at
                     ' whatever width and height the print form requests.
-                    frm = New RMFreeForms.TechnicalPrintForm(Function(w As Integer, h As Integer) vistaWin.CapturarVista3DBitmap(w, h), Nothing)
+                    frm = New RMFreeForms.TechnicalPrintForm(Function(w As Integer, h As Integer) vistaWin.View3D.CapturePrintImage(w, h), Nothing)
                 Else
                     frm = New RMFreeForms.TechnicalPrintForm(vistaRM.CreateTechnicalPrintPage(), Nothing, Nothing)
                 End If
@@ -408,7 +408,7 @@ Partial Public Class MainWindow
         ActualizarEstadoBotonesVista()
         If Not proyecto.vista3DIniciada Then
             ' Ejecutar después de que la UI haya pintado
-            Dispatcher.BeginInvoke(Sub()
+            Dispatcher.InvokeAsync(Sub()
 
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Normal
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Maximized
@@ -521,7 +521,7 @@ Partial Public Class MainWindow
                                                            ' The flag is read on the raising thread before
                                                            ' marshalling. While it is off, progress reports are
                                                            ' dropped rather than queued.
-                                                           Dispatcher.BeginInvoke(Sub()
+                                                           Dispatcher.InvokeAsync(Sub()
                                                                                       ' N0 formats with group separators and no decimals,
                                                                                       ' e.g. 12345 of 50000 shows as "12,345/50,000" under
                                                                                       ' an English culture.
@@ -540,7 +540,7 @@ Partial Public Class MainWindow
         AddHandler RecMinImporter.ProgressChanged, Sub(info As ImportProgress)
                                                        ' ----------- Callback --------------
                                                        ' Siempre marshalear al hilo de la UI
-                                                       Dispatcher.BeginInvoke(Sub()
+                                                       Dispatcher.InvokeAsync(Sub()
                                                                                   SetStatus($"Importando {info.PatternName} : {info.Current:N0}/{info.Total:N0}")
                                                                               End Sub,
                                                                             DispatcherPriority.Normal)
@@ -562,8 +562,7 @@ Partial Public Class MainWindow
             ' below. Those calls clear that state, so checking afterwards would always find
             ' nothing.
             If vistaRM IsNot Nothing Then
-                If vistaRM.IsSelectingBenchedSurfaceVertex OrElse
-                       vistaRM.PreparedBenchedSurfaceStart IsNot Nothing Then
+                If vistaRM.IsSelectingBenchedSurfaceVertex Then
                     vistaCancelada = True
                 End If
             End If

@@ -272,14 +272,14 @@ Partial Public Class MainWindow
         ' ConfirmDocumentClose refuses to close it. Finally removes it on every path, and the
         ' requery refreshes the commands.
         _savingDocuments.Add(project)
-        CommandManager.InvalidateRequerySuggested()
+        System.Windows.Input.CommandManager.InvalidateRequerySuggested()
         Try
             ' The snapshot is taken before the write starts, so the revision marked as saved is
             ' the one captured here, not the one at completion. TOT export takes no snapshot.
             Dim snapshot As ProjectDocumentSnapshot = If(toTot, Nothing, New ProjectDocumentSnapshot(project))
             Dim progressWindow = New GeometryExportProgressWindow(Function(progress As IProgress(Of String), cancellation As CancellationToken) As Task
-                                                                      If toTot Then Return project.ExportAsTotAsync(filePath, progress, cancellation)
-                                                                      Return project.SaveToRmrxAsync(filePath, progress, cancellation)
+                                                                      If toTot Then Return Task.Run(Sub() MelviLor.ProjectDocumentFiles.WriteScene(project, filePath, cancellation), cancellation)
+                                                                      Return Task.Run(Sub() snapshot.Write(filePath, cancellation), cancellation)
                                                                   End Function, "DxfExport") With {.Owner = Me, .Title = DocumentText(If(saveAs, "SaveAs", "Save"))}
             ' The progress window is a separate window and does not inherit this window's
             ' resources, so the two brushes are copied in.
@@ -303,7 +303,7 @@ Partial Public Class MainWindow
             Return False
         Finally
             _savingDocuments.Remove(project)
-            CommandManager.InvalidateRequerySuggested()
+            System.Windows.Input.CommandManager.InvalidateRequerySuggested()
         End Try
     End Function
 
@@ -345,7 +345,7 @@ Partial Public Class MainWindow
                 tab.ToolTip = If(project.DocumentPath, DocumentText("Unassociated"))
             End If
         Next
-        CommandManager.InvalidateRequerySuggested()
+        System.Windows.Input.CommandManager.InvalidateRequerySuggested()
     End Sub
 
 End Class
