@@ -103,7 +103,7 @@ Public Class BenchedSurfaceDialog
     ''' </summary>
     Private Shared Function NumericSlopeField(field As BlockFieldDef) As Boolean
         Return field.DataType = BlockFieldType.Integer OrElse
-            field.DataType = BlockFieldType.Real OrElse
+            field.DataType = BlockFieldType.Double OrElse
             field.DataType = BlockFieldType.String
     End Function
 

@@ -451,7 +451,7 @@ Public Class BlockInformationDialog
         Dim names As String() = {"Count", "Volume", "WeightValue", "Content", "Mean", "Density"}
         For row = 0 To 6
             _table.RowDefinitions.Add(New RowDefinition() With {.Height = GridLength.Auto})
-            For column = 0 To 3
+            For column As Integer = 0 To 3
                 Dim text As String
                 If row = 0 Then
                     text = If(column = 0, "", T(CType(column - 1, BlockActivityScope).ToString()))

@@ -250,7 +250,7 @@ Public Class BlockInterpolationDialog
         ' An explicit Filter wins. Otherwise RespectDomains maps to mode 1. The combo index is the
         ' CompositeFilter value itself, so the item order in BuildDomainFilter must match the
         ' enum.
-        Dim selected = If(options.Filter <> CompositeFilter.None, CInt(options.Filter),
+        Dim selected = If(options.Filter <> CompositeFilter.All, CInt(options.Filter),
                           If(options.RespectDomains, 1, 0))
         ' An empty stored list is not kept. With no saved selection, every choice starts checked
         ' when the list loads.
@@ -263,7 +263,7 @@ Public Class BlockInterpolationDialog
     Private Sub FilterDomainChoices()
         For Each item As CheckBox In _domainChoices.Items
             ' An empty search matches every choice, because Contains("") is true.
-            item.Visibility = If(CStr(item.Content).Contains(_domainSearch.Text.Trim(), StringComparison.CurrentCultureIgnoreCase),
+            item.Visibility = If(CStr(item.Content).IndexOf(_domainSearch.Text.Trim(), StringComparison.CurrentCultureIgnoreCase) >= 0,
                                  Visibility.Visible, Visibility.Collapsed)
         Next
     End Sub
@@ -603,7 +603,7 @@ Public Class BlockInterpolationDialog
         options.MinimumDilutedGrade = If(String.IsNullOrWhiteSpace(_numbers("Diluted").Text), CType(Nothing, Double?), Number(_numbers("Diluted").Text))
         ' Only active filters send domains. Checked choices hidden by the search box are still
         ' included, because searching only changes visibility.
-        If options.Filter <> CompositeFilter.None Then options.IncludedDomains =
+        If options.Filter <> CompositeFilter.All Then options.IncludedDomains =
             _domainChoices.Items.Cast(Of CheckBox)().Where(Function(c) c.IsChecked.Value).Select(Function(c) CStr(c.Content)).ToArray()
         options.Validate()
         Return options
@@ -745,9 +745,9 @@ Public Class BlockInterpolationDialog
         Dim root As New DockPanel()
         Dim summary As New TextBlock() With {.TextWrapping = TextWrapping.Wrap, .FontWeight = FontWeights.SemiBold}
         summary.Text = If(_compositesOnly, T("CompositeSourceSummary", _project.Sondeos.Groups(_holeIndex).Name,
-                                             _project.Sondeos.Sondeos.Count(Function(h) h.GroupIndex = _holeIndex)),
+                                             Enumerable.Count(_project.Sondeos.Sondeos, Function(h) h.GroupIndex = _holeIndex)),
                                              T("SourceSummary", _project.Sondeos.Groups(_holeIndex).Name,
-                                             _project.Sondeos.Sondeos.Count(Function(h) h.GroupIndex = _holeIndex),
+                                             Enumerable.Count(_project.Sondeos.Sondeos, Function(h) h.GroupIndex = _holeIndex),
                                              If(_compositesOnly, "", _project.Bloques.Groups(_blockIndex).Name), If(_compositesOnly, 0,
                                              _project.Bloques.GetBlocksOfGroup(_blockIndex).Count())))
         Dim card = DialogCard(summary, 12) : card.Margin = New Thickness(0, 0, 0, 12) : DockPanel.SetDock(card, Dock.Top)
@@ -815,7 +815,7 @@ Public Class BlockInterpolationDialog
         ' Only numeric, boolean and unknown-typed block fields are offered as existing targets.
         Dim names = If(_compositesOnly, Array.Empty(Of String)(),
                        _project.Bloques.Groups(_blockIndex).Fields.Where(
-                           Function(f) New BlockFieldType() {BlockFieldType.Numeric, BlockFieldType.[Boolean], BlockFieldType.Unknown}.Contains(f.DataType)).Select(Function(f) f.Name).ToArray())
+                           Function(f) New BlockFieldType() {BlockFieldType.Double, BlockFieldType.[Boolean], BlockFieldType.Unknown}.Contains(f.DataType)).Select(Function(f) f.Name).ToArray())
         Dim assayFields = _project.Sondeos.Groups(_holeIndex).AssayFields
         ' Listed in display Order, but Index keeps the field's position in AssayFields, which is
         ' what SourceIndex must carry.

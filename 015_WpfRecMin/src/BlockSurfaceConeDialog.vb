@@ -286,7 +286,7 @@ End Function
             ' Ore blocks are compared in order by position, size, grid indices and active flag.
             ' Any difference discards the result as stale.
             Dim current = BlockSurfaceConeOperations.Snapshot(_project, ore.Index, False)
-            If current.Length <> snapshot.Length OrElse Not current.Zip(snapshot).All(Function(pair) SameGeometry(pair.Item1, pair.Item2)) Then
+            If current.Length <> snapshot.Length OrElse Not current.Zip(snapshot, Function(a, b) SameGeometry(a, b)).All(Function(same) same) Then
                 Throw New ArgumentException("SourceChanged")
             End If
             LastResult = result

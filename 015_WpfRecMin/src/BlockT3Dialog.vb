@@ -111,7 +111,7 @@ Public Class BlockT3Dialog
         Dim field = group.Fields.FirstOrDefault(Function(f) String.Equals(f.Name, name, StringComparison.OrdinalIgnoreCase))
         ' An existing field is reused only if it is numeric and was produced by this calculation
         ' method. The name match ignores case.
-        If field IsNot Nothing AndAlso (field.CalculationMethod <> "T3ColumnQuadrature" OrElse field.DataType <> BlockFieldType.Numeric) Then
+        If field IsNot Nothing AndAlso (field.CalculationMethod <> "T3ColumnQuadrature" OrElse field.DataType <> BlockFieldType.Double) Then
             Localize(_status, TextBlock.TextProperty, "BlockT3", "FieldExists")
             Return False
         End If

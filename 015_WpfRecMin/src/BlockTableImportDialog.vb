@@ -24,7 +24,7 @@ Partial Public Class BlockTableImportDialog
     ''' All captions in this dialog come from the BlockTableImport localization section.
     ''' </summary>
     Public Shared Function T(key As String, ParamArray args() As Object) As String
-        Return Localization.LocalizationService.T("BlockTableImport", key, args)
+        Return RMFreeCore.Localization.LocalizationService.T("BlockTableImport", key, args)
     End Function
 
     ''' <summary>
@@ -304,7 +304,7 @@ Partial Public Class BlockTableImportDialog
         Dim modelFields = New WrapPanel()
         For Each field In {("WeightField", _weightField), ("LithologyField", _lithologyField), ("DensityField", _densityField)}
             Dim group = New StackPanel() With {.Margin = New Thickness(4), .MinWidth = 190}
-            group.Children.Add(New TextBlock() With {.Text = Localization.LocalizationService.T("BlockModelFields", field.Item1)})
+            group.Children.Add(New TextBlock() With {.Text = RMFreeCore.Localization.LocalizationService.T("BlockModelFields", field.Item1)})
             field.Item2.DisplayMemberPath = "Original"
             field.Item2.MinHeight = 26
             group.Children.Add(field.Item2)
@@ -312,7 +312,7 @@ Partial Public Class BlockTableImportDialog
             AddHandler field.Item2.SelectionChanged, Sub() InvalidatePreview()
         Next
         controls.Children.Add(modelFields)
-        _fromDensity.Content = Localization.LocalizationService.T("BlockModelFields", "FromDensity")
+        _fromDensity.Content = RMFreeCore.Localization.LocalizationService.T("BlockModelFields", "FromDensity")
         _fromDensity.Margin = New Thickness(4)
         controls.Children.Add(_fromDensity)
         AddHandler _fromDensity.Click, Sub()
@@ -566,8 +566,8 @@ Partial Public Class BlockTableImportDialog
     Private Function ErrorText(message As String) As String
         ' These keys live in the BlockModelFields section. Other messages use the form "Key"
         ' or "Key:detail", split at the first colon only.
-        If {"RequiredModelFields", "MissingModelValue", "InvalidWeight"}.Contains(message) Then Return Localization.LocalizationService.T("BlockModelFields", message)
-        Dim parts = message.Split(":"c, 2)
+        If {"RequiredModelFields", "MissingModelValue", "InvalidWeight"}.Contains(message) Then Return RMFreeCore.Localization.LocalizationService.T("BlockModelFields", message)
+        Dim parts = message.Split({":"c}, 2)
         Dim localized = T(parts(0))
         ' When T returns the key unchanged, the key is treated as untranslated and the raw
         ' message is shown. For example, "MissingSheet:x" becomes the localized text followed

@@ -33,7 +33,7 @@ Public Class CapaDialog
     Private ReadOnly _fixedSides As New CheckBox()
     Private ReadOnly _sideColour As New Button() With {.MinHeight = 28, .Padding = New Thickness(10, 4, 10, 4),
         .HorizontalAlignment = HorizontalAlignment.Left}
-    Private _sideArgb As Integer = Drawing.Color.Gray.ToArgb()
+    Private _sideArgb As Integer = System.Drawing.Color.Gray.ToArgb()
     Private ReadOnly _details As New TextBlock() With {.TextWrapping = TextWrapping.Wrap, .Margin = New Thickness(0, 8, 0, 0)}
     Private ReadOnly _status As New TextBlock() With {.TextWrapping = TextWrapping.Wrap, .Margin = New Thickness(0, 10, 0, 0)}
     Private ReadOnly _browse As New Button()
@@ -167,7 +167,7 @@ Public Class CapaDialog
         AddHandler _fixedSides.Checked, Sub(s, e) UpdateDisplayControls()
         AddHandler _fixedSides.Unchecked, Sub(s, e) UpdateDisplayControls()
         AddHandler _sideColour.Click, Sub(s, e)
-                                          Using dialog As New GeometryColorDialog(GeometryColorPicker.IsDark(Me)) With {.Color = Drawing.Color.FromArgb(_sideArgb)}
+                                          Using dialog As New GeometryColorDialog(GeometryColorPicker.IsDark(Me)) With {.Color = System.Drawing.Color.FromArgb(_sideArgb)}
                                               ' Only OK changes the colour. The dialog is disposed
                                               ' either way by Using.
                                               If GeometryColorPicker.Show(dialog, Me) = Forms.DialogResult.OK Then
@@ -297,7 +297,7 @@ Public Class CapaDialog
     End Sub
 
     Private Sub UpdateSideColour()
-        Dim drawingColor = Drawing.Color.FromArgb(_sideArgb)
+        Dim drawingColor = System.Drawing.Color.FromArgb(_sideArgb)
         _sideColour.Content = T("SideColor")
         ' Converts the System.Drawing ARGB value to a WPF colour, keeping the alpha.
         _sideColour.Background = New SolidColorBrush(System.Windows.Media.Color.FromArgb(drawingColor.A, drawingColor.R, drawingColor.G, drawingColor.B))

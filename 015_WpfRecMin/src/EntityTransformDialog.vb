@@ -98,7 +98,7 @@ Public NotInheritable Class EntityTransformDialog : Inherits ParameterWindow
         Dim scopeCard = New StackPanel() : scopeCard.Children.Add(Heading("Scope"))
         Dim typesPanel = New WrapPanel()
         Dim labels = {"Lines", "Surfaces", "Points", "Triangles", "Blocks", "Drillholes", "Rasters", "Notes", "Layers"}
-        For Each kind In [Enum].GetValues(Of TipoEntidad)()
+        For Each kind As TipoEntidad In [Enum].GetValues(GetType(TipoEntidad))
             ' labels is indexed by the enum's integer value. Every TipoEntidad value must lie in
             ' 0..8, matching the order of labels, or this throws.
             Dim chip = New CheckBox With {.Content = T(labels(CInt(kind))), .IsChecked = True, .Margin = New Thickness(0, 4, 16, 4)}
@@ -152,16 +152,16 @@ Public NotInheritable Class EntityTransformDialog : Inherits ParameterWindow
             Dim value As Double : If Not Double.TryParse(pair.Value.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Not IsFinite(value) Then Throw New ArgumentException("InvalidParameters")
             values(pair.Key) = value
         Next
-        Dim result = New EntityTransformParameters With {.OldX = values("OldX"), .OldY = values("OldY"), .OldZ = values("OldZ"), .NewX = values("NewX"), .NewY = values("NewY"), .NewZ = values("NewZ"), .TurnZ = values("TurnZ"), .TurnNorth = values("TurnNorth"), .TurnEast = values("TurnEast"), .Factor = values("Factor")}
-        result.Scale = CBool(_scale.IsChecked)
-        result.ScaleSizes = CBool(_sizes.IsChecked)
-        result.ScaleX = CBool(_axes(0).IsChecked)
-        result.ScaleY = CBool(_axes(1).IsChecked)
-        result.ScaleZ = CBool(_axes(2).IsChecked)
-        ' Each checked kind sets bit (1 << value). For example, kinds with values 0 and 2 give 1 +
-        ' 4 = 5. Sum acts as a bitwise Or only because the dictionary keys are distinct. Fill
-        ' decodes the mask with the same shifts.
-        result.EntityMask = _types.Where(Function(pair) CBool(pair.Value.IsChecked)).Sum(Function(pair) (1 << CInt(pair.Key)))
+        Dim result = New EntityTransformParameters With {.OldX = values("OldX"), .OldY = values("OldY"), .OldZ = values("OldZ"), .NewX = values("NewX"), .NewY = values("NewY"), .NewZ = values("NewZ"), .TurnZ = values("TurnZ"), .TurnNorth = values("TurnNorth"), .TurnEast = values("TurnEast"), .Factor = values("Factor"),
+            .Scale = CBool(_scale.IsChecked),
+            .ScaleSizes = CBool(_sizes.IsChecked),
+            .ScaleX = CBool(_axes(0).IsChecked),
+            .ScaleY = CBool(_axes(1).IsChecked),
+            .ScaleZ = CBool(_axes(2).IsChecked),
+            .EntityMask = _types.Where(Function(pair) CBool(pair.Value.IsChecked)).Sum(Function(pair) (1 << CInt(pair.Key)))}
+        ' Each checked kind sets bit (1 << value) of EntityMask. For example, kinds with values 0
+        ' and 2 give 1 + 4 = 5. Sum acts as a bitwise Or only because the dictionary keys are
+        ' distinct. Fill decodes the mask with the same shifts.
         result.Validate() : Return result
     End Function
     Private Sub Fill(p As EntityTransformParameters)
@@ -201,7 +201,7 @@ Public NotInheritable Class EntityTransformDialog : Inherits ParameterWindow
         If points.Length = 0 Then Return
         ' The midpoint of the combined box of all chosen entities. For example, X spanning 100 to
         ' 300 gives 200.
-        Dim result = New EntityTransformParameters() : result.OldX = ((points.Min(Function(v) v.X) + points.Max(Function(v) v.X)) / 2) : result.OldY = ((points.Min(Function(v) v.Y) + points.Max(Function(v) v.Y)) / 2) : result.OldZ = ((points.Min(Function(v) v.Z) + points.Max(Function(v) v.Z)) / 2)
+        Dim result = New EntityTransformParameters() With {.OldX = ((points.Min(Function(v) v.X) + points.Max(Function(v) v.X)) / 2), .OldY = ((points.Min(Function(v) v.Y) + points.Max(Function(v) v.Y)) / 2), .OldZ = ((points.Min(Function(v) v.Z) + points.Max(Function(v) v.Z)) / 2)}
         ' Rounds to whole units away from zero (12.5 becomes 13, -12.5 becomes -13). New is set
         ' equal to Old, so recentring adds no translation. Each text assignment triggers a
         ' preview.

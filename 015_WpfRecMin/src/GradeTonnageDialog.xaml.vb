@@ -79,7 +79,7 @@ Public Class GradeTonnageDialog
         ' Header cells are quoted with inner quotes doubled, so a"b becomes "a""b". Data cells are
         ' numbers and are not quoted.
         Dim quote As Func(Of String, String) = Function(value As String) """" & value.Replace("""", """""") & """"
-        Dim output As New Text.StringBuilder
+        Dim output As New System.Text.StringBuilder
         output.AppendLine(String.Join(separator, {
             T("Cutoff") & " — " & selected.Name & If(selected.DisplayAsPercentage, " (%)", ""),
             T("Tonnes"), T("MeanGrade") & If(selected.DisplayAsPercentage, " (%)", ""), T("Blocks")}.Select(quote)))
@@ -111,7 +111,7 @@ Public Class GradeTonnageDialog
                          Dim dialog As New Microsoft.Win32.SaveFileDialog With {.Filter = T("CsvFilter"), .DefaultExt = ".csv", .FileName = "tonnes-grade.csv"}
                          ' The culture's list separator keeps the fields apart from the culture's
                          ' decimal separator, and the BOM marks the file as UTF-8.
-                         If dialog.ShowDialog(Me) = True Then IO.File.WriteAllText(dialog.FileName, TableText(Globalization.CultureInfo.CurrentCulture.TextInfo.ListSeparator), New Text.UTF8Encoding(True))
+                         If dialog.ShowDialog(Me) = True Then IO.File.WriteAllText(dialog.FileName, TableText(Globalization.CultureInfo.CurrentCulture.TextInfo.ListSeparator), New System.Text.UTF8Encoding(True))
                      End Sub)
     End Sub
 

@@ -33,7 +33,7 @@ Public Class LocalLithologyColorsDialog
 
         Public ReadOnly Property ColorBrush As Brush
             Get
-                Dim c = Drawing.Color.FromArgb(_argb)
+                Dim c = System.Drawing.Color.FromArgb(_argb)
                 Dim b As New SolidColorBrush(Windows.Media.Color.FromRgb(c.R, c.G, c.B))
                 b.Freeze()
                 Return b
@@ -72,7 +72,7 @@ Public Class LocalLithologyColorsDialog
         _snapshot = LocalLithologyColorOperations.Capture(project, index)
         _saved = saved
         _chooseColor = If(chooseColor, Function(initial As Integer) As Integer?
-                                          Using dialog As New GeometryColorDialog(GeometryColorPicker.IsDark(Me)) With {.Color = Drawing.Color.FromArgb(initial)}
+                                          Using dialog As New GeometryColorDialog(GeometryColorPicker.IsDark(Me)) With {.Color = System.Drawing.Color.FromArgb(initial)}
                                               Return If(GeometryColorPicker.Show(dialog, Me) = Forms.DialogResult.OK, dialog.Color.ToArgb(), CType(Nothing, Integer?))
                                           End Using
                                       End Function)

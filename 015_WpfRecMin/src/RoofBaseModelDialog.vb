@@ -618,7 +618,7 @@ Public Class RoofBaseModelDialog
 
 
     Public Shared Function T(key As String, ParamArray args() As Object) As String
-        Return Localization.LocalizationService.T("RoofBaseModel", key, args)
+        Return RMFreeCore.Localization.LocalizationService.T("RoofBaseModel", key, args)
     End Function
 
     Private Shared Sub Label(panel As Panel, key As String)

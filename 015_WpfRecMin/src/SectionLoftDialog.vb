@@ -966,7 +966,7 @@ Partial Public Class SectionLoftDialog
             Dim upperSnapshot = Me.ReadUpperSnapshot(cancellation.Token)
             Me._result = Await Task.Run(Function() SectionLoft.GenerateWithCompatibleClosures(Me._snapshot, parameters, cancellation.Token), cancellation.Token)
             If upperSnapshot IsNot Nothing Then
-                Dim upperFaces = Await Task.Run(AddressOf upperSnapshot.Prepare, cancellation.Token)
+                Dim upperFaces = Await Task.Run(upperSnapshot.Prepare, cancellation.Token)
                 Me._result = Await Task.Run(Function() SectionLoftUpperLimit.Apply(Me._result, upperFaces, cancellation.Token), cancellation.Token)
                 If Not upperSnapshot.Matches(Me._project) Then Throw New ArgumentException("ChangedUpperSurface")
             End If

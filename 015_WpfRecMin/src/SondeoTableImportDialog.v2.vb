@@ -24,7 +24,7 @@ Partial Public Class SondeoTableImportDialog
     ''' Returns a localized drill-hole import text.
     ''' </summary>
     Public Shared Function T(key As String, ParamArray args() As Object) As String
-        Return Localization.LocalizationService.T("SondeoTableImport", key, args)
+        Return RMFreeCore.Localization.LocalizationService.T("SondeoTableImport", key, args)
     End Function
 
     Private _databaseDestination As New CheckBox

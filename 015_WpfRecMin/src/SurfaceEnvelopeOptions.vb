@@ -12,6 +12,16 @@ Public NotInheritable Class SurfaceEnvelopePreferences
     Private ReadOnly _path As String
     Private _options As SurfaceEnvelopeOptions
 
+    Public Sub New(Optional path As String = Nothing)
+        _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "SurfaceEnvelopePreferences.json"))
+        _options = New SurfaceEnvelopeOptions()
+        ' A missing or unreadable file leaves the defaults.
+        Try
+            If File.Exists(_path) Then _options = If(JsonSerializer.Deserialize(Of SurfaceEnvelopeOptions)(File.ReadAllText(_path)), _options)
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
+        End Try
+    End Sub
+
     Public Function GetOptions() As SurfaceEnvelopeOptions
         ' Returns a copy, so callers cannot alter the cached settings.
         Return New SurfaceEnvelopeOptions With {.Upper = _options.Upper, .HideSources = _options.HideSources, .CleanGeometry = _options.CleanGeometry, .OmitVerticalFaces = _options.OmitVerticalFaces}

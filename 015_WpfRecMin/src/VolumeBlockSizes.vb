@@ -19,6 +19,24 @@ Public NotInheritable Class VolumeBlockPreferences
     Private _origin As Point3D?
     Private _density As Double
 
+    Public Sub New(Optional path As String = Nothing)
+        _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "VolumeBlockPreferences.json"))
+        _density = New VolumeBlockSizes().AverageDensity
+        ' A missing, unreadable or invalid file leaves no stored sizes and the default density.
+        Try
+            If Not File.Exists(_path) Then Return
+            Dim data = JsonSerializer.Deserialize(Of VolumeBlockSizes)(File.ReadAllText(_path))
+            If data Is Nothing Then Return
+            Dim origin As Point3D? = Nothing
+            If data.OriginX.HasValue AndAlso data.OriginY.HasValue AndAlso data.OriginZ.HasValue Then origin = New Point3D(data.OriginX.Value, data.OriginY.Value, data.OriginZ.Value)
+            Call New VolumeBlockParameters With {.SizeX = data.SizeX, .SizeY = data.SizeY, .SizeZ = data.SizeZ, .Origin = origin.GetValueOrDefault(), .AverageDensity = data.AverageDensity}.Validate()
+            _sizes = {data.SizeX, data.SizeY, data.SizeZ}
+            _origin = origin
+            _density = data.AverageDensity
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
+        End Try
+    End Sub
+
     Public Function GetDensity() As Double
         Return _density
     End Function

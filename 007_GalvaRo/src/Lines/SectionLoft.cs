@@ -439,6 +439,32 @@ public static class SectionLoft
         return false;
     }
 
+    /// <summary>
+    /// Generate, with an end closure that cannot be built left open instead of failing the loft: the closure of
+    /// an open end profile ("OpenProfile") and a cap that Generate rejects for its end (the error's message as
+    /// the reason). The omissions are listed in OmittedClosures; the options passed in are not changed.
+    /// </summary>
+    public static SectionLoftResult GenerateWithCompatibleClosures(IReadOnlyList<LoftSection> sections, SectionLoftParameters options, CancellationToken token = default)
+    {
+        var profiles = Inspect(sections, token);
+        var work = new SectionLoftParameters { First = Clone(options.First), Last = Clone(options.Last), EndSteps = options.EndSteps, Guides = options.Guides };
+        var notes = new List<LoftClosureOmission>();
+        for (var end = 0; end < 2; end++)
+            if (!(end == 0 ? work.First : work.Last).Omit && !(end == 0 ? profiles[0] : profiles[^1]).Closed)
+                Closure(end, "OpenProfile", work, notes, profiles);
+        while (true)
+        {
+            try
+            {
+                return Generate(sections, work, token) with { OmittedClosures = notes.ToArray() };
+            }
+            catch (ArgumentException error) when (error.Data["LoftEnd"] is int end && !(end == 0 ? work.First : work.Last).Omit)
+            {
+                Closure(end, error.Message, work, notes, profiles);
+            }
+        }
+    }
+
     internal static LoftEnd Clone(LoftEnd end) => new() { Omit = end.Omit, Curved = end.Curved, Length = end.Length, Roundness = end.Roundness };
 
     private static void Closure(int end, string reason, SectionLoftParameters options, List<LoftClosureOmission> notes, LoftProfile[] profiles)

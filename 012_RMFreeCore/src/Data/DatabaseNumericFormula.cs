@@ -157,6 +157,18 @@ public static class DatabaseNumericFormula
         return kind is DatabaseFieldKind.Integer or DatabaseFieldKind.Number;
     }
 
+    /// <summary>A result of Compile as a value of the numeric column's type, checked as the write
+    /// checks it; null stays null. A result the column type cannot hold throws InvalidFieldValue.</summary>
+    public static object? ConvertResult(DbColumnInfo column, double? value)
+    {
+        if (!IsNumeric(column)) throw new ArgumentException("InvalidFieldValue");
+        object? converted;
+        try { converted = value is null ? null : Convert.ChangeType(value.Value, column.DataType, CultureInfo.InvariantCulture); }
+        catch (OverflowException ex) { throw new ArgumentException("InvalidFieldValue", ex); }
+        DatabaseFieldValue.Validate(column, converted);
+        return converted;
+    }
+
     /// <summary>Engine-specific identifier quoting for normalized expressions.</summary>
     public static string QuoteField(string name, BlockDatabaseType engine) => engine switch
     {

@@ -17,6 +17,18 @@ Public NotInheritable Class SurfaceVolumePreferences
     Private ReadOnly _path As String
     Private _sizes As SurfaceVolumeGridSizes
 
+    Public Sub New(Optional path As String = Nothing)
+        _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "SurfaceVolumePreferences.json"))
+        _sizes = New SurfaceVolumeGridSizes()
+        ' A missing, unreadable or invalid file leaves the defaults.
+        Try
+            If Not File.Exists(_path) Then Return
+            Dim stored = JsonSerializer.Deserialize(Of SurfaceVolumeGridSizes)(File.ReadAllText(_path))
+            If stored IsNot Nothing AndAlso Valid(stored.SizeX, stored.SizeY) AndAlso IsFinite(stored.MinimumHeight) AndAlso stored.MinimumHeight >= 0 Then _sizes = stored
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
+        End Try
+    End Sub
+
     Private Shared Function Valid(x As Double, y As Double) As Boolean
         Return IsFinite(x) AndAlso IsFinite(y) AndAlso x > 0 AndAlso y > 0
     End Function

@@ -162,6 +162,12 @@ public sealed partial class BlockDatabaseUpdater
     public static bool CanStoreMining(DbColumnInfo column) =>
         CanUpdateField(column) && !column.IsKey && DatabaseFieldValue.Kind(column) is DatabaseFieldKind.Text or DatabaseFieldKind.Number or DatabaseFieldKind.Integer;
 
+    /// <summary>A project block field that can hold a box number, as BlockMiningNodePlan.Materialize checks it: text
+    /// or numeric, and not an id column.</summary>
+    public static bool CanStoreMining(GarmeRen.BlockFieldDef field) =>
+        !new[] { "id", "id1", "idx", "idy", "idz" }.Contains(field.Name, StringComparer.OrdinalIgnoreCase) &&
+        field.DataType is GarmeRen.BlockFieldType.String or GarmeRen.BlockFieldType.Integer or GarmeRen.BlockFieldType.Single or GarmeRen.BlockFieldType.Double;
+
     public BlockMiningWriteResult SaveMining(BlockMiningSnapshot snapshot, IReadOnlyList<BlockMiningAssignment> assignments, string targetName, string gradeName, string weightName, CancellationToken token = default, IProgress<int> progress = null)
     {
         if (assignments.Select(a => a.Key).Distinct().Count() != assignments.Count) throw new ArgumentException("ConflictingBlocks");
