@@ -1,6 +1,7 @@
 // Stand-in for the ACadSharp CAD library (not served here): only the members that 013's DwgConversion
 // calls. Reading DWG is a CAD system's work and is not rebuilt: DwgReader.Read reports that the file
-// can't be read, so a DWG import fails with that message and a DXF import still works.
+// can't be read, so a DWG import fails with that message and a DXF import still works. Writing DWG
+// (015's portable package check) is not rebuilt either: DwgWriter.Write reports that it can't.
 using ACadSharp.Blocks;
 using ACadSharp.Entities;
 using ACadSharp.IO;
@@ -8,7 +9,7 @@ using ACadSharp.Tables;
 
 namespace ACadSharp
 {
-    public enum ACadVersion { Unknown = 0 }
+    public enum ACadVersion { Unknown = 0, AC1032 = 33 }
 
     public class CadHeader
     {
@@ -20,6 +21,8 @@ namespace ACadSharp
     {
         public CadHeader Header { get; } = new CadHeader();
         public List<BlockRecord> BlockRecords { get; } = new List<BlockRecord>();
+        public List<Layer> Layers { get; } = new List<Layer>();
+        public List<Entity> Entities { get; } = new List<Entity>();
     }
 }
 
@@ -33,6 +36,12 @@ namespace ACadSharp.Blocks
 
 namespace ACadSharp.Tables
 {
+    public class Layer
+    {
+        public Layer(string name) => Name = name;
+        public string Name { get; set; }
+    }
+
     public class BlockRecord
     {
         public string Name { get; set; } = "";
@@ -46,6 +55,14 @@ namespace ACadSharp.Entities
     public class Entity
     {
         public virtual string ObjectName => "";
+        public Layer? Layer { get; set; }
+    }
+
+    public class Line : Entity
+    {
+        public override string ObjectName => "LINE";
+        public CSMath.XYZ StartPoint { get; set; }
+        public CSMath.XYZ EndPoint { get; set; }
     }
 
     public class Spline : Entity
@@ -92,9 +109,26 @@ namespace ACadSharp.IO
             throw new NotSupportedException("DWG files can't be read here: convert the drawing to DXF and import that.");
     }
 
+    public static class DwgWriter
+    {
+        public static void Write(string path, CadDocument document, object? configuration, NotificationEventHandler? notification) =>
+            throw new NotSupportedException("DWG files can't be written here.");
+    }
+
     public static class DxfWriter
     {
         public static void Write(string path, CadDocument document, bool binary, DxfWriterConfiguration configuration, NotificationEventHandler? notification = null) =>
             throw new NotSupportedException("DXF can't be written from a DWG document here.");
+    }
+}
+
+namespace CSMath
+{
+    public struct XYZ
+    {
+        public XYZ(double x, double y, double z) { X = x; Y = y; Z = z; }
+        public double X { get; set; }
+        public double Y { get; set; }
+        public double Z { get; set; }
     }
 }
