@@ -6,7 +6,19 @@ Imports System.Text.Json
 ''' </summary>
 Public NotInheritable Class BlockSurfaceConePreferences
     Private ReadOnly _path As String
-    Private _angle As Double
+    Private _angle As Double = New BlockSurfaceConeOptions().SlopeDegrees
+
+    ''' <summary>
+    ''' Reads the saved angle; a missing, unreadable or out-of-range file keeps the default.
+    ''' </summary>
+    Public Sub New(Optional path As String = Nothing)
+        _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "BlockSurfaceConePreferences.json"))
+        Try
+            Dim options = If(File.Exists(_path), JsonSerializer.Deserialize(Of BlockSurfaceConeOptions)(File.ReadAllText(_path)), Nothing)
+            If options IsNot Nothing AndAlso ValidAngle(options.SlopeDegrees) Then _angle = options.SlopeDegrees
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Validates the cone slope angle in degrees.

@@ -7,7 +7,20 @@ Imports GalvaRo.Lines
 ''' </summary>
 Public NotInheritable Class LinearGeometryPreferences
     Private ReadOnly _path As String
-    Private _parameters As LinearGeometryParameters
+    Private _parameters As New LinearGeometryParameters
+
+    ''' <summary>
+    ''' Reads the saved parameters; a missing, unreadable or invalid file keeps the defaults.
+    ''' </summary>
+    Public Sub New(Optional path As String = Nothing)
+        _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "LinearGeometryPreferences.json"))
+        Try
+            Dim saved = If(File.Exists(_path), JsonSerializer.Deserialize(Of LinearGeometryParameters)(File.ReadAllText(_path)), Nothing)
+            saved?.Validate()
+            If saved IsNot Nothing Then _parameters = saved
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
+        End Try
+    End Sub
 
     Public Function GetParameters() As LinearGeometryParameters
         ' The JSON round trip returns a separate object, so callers cannot alter the cached

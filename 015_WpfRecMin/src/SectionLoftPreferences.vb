@@ -13,7 +13,22 @@ End Class
 Public NotInheritable Class SectionLoftPreferences
 
     Private ReadOnly _path As String
-    Private _options As SectionLoftOptions
+    Private _options As New SectionLoftOptions
+
+    ''' <summary>
+    ''' Reads the saved options; a missing, unreadable or invalid file keeps the defaults.
+    ''' </summary>
+    Public Sub New(Optional path As String = Nothing)
+        _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "SectionLoftPreferences.json"))
+        Try
+            Dim saved = If(File.Exists(_path), JsonSerializer.Deserialize(Of SectionLoftOptions)(File.ReadAllText(_path)), Nothing)
+            If saved IsNot Nothing Then
+                Validate(saved)
+                _options = saved
+            End If
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
+        End Try
+    End Sub
 
     Private Shared Sub Validate(options As SectionLoftOptions)
         If options.Parameters Is Nothing Then Throw New ArgumentException("InvalidParameters")
