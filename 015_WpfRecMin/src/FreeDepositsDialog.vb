@@ -170,7 +170,7 @@ Public Class FreeDepositsDialog
         _grid.CommitEdit(DataGridEditingUnit.Row, True)
         If _utm.SelectedItem Is Nothing Then
             _status.Text = DepositsDialog.T("InvalidUtm")
-        ElseIf Not Path.IsPathFullyQualified(_destination.Text) Then
+        ElseIf Not IsPathFullyQualified(_destination.Text) Then
             _status.Text = DepositsDialog.T("InvalidDirectory")
         Else
             ' CanImport is tested again, so an entry can only be returned if it may be imported,
