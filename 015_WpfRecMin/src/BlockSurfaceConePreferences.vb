@@ -6,17 +6,17 @@ Imports System.Text.Json
 ''' </summary>
 Public NotInheritable Class BlockSurfaceConePreferences
     Private ReadOnly _path As String
-    Private _angle As Double = New BlockSurfaceConeOptions().SlopeDegrees
+    Private _angle As Double
 
-    ''' <summary>
-    ''' Reads the saved angle; a missing, unreadable or out-of-range file keeps the default.
-    ''' </summary>
     Public Sub New(Optional path As String = Nothing)
         _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "BlockSurfaceConePreferences.json"))
+        _angle = New BlockSurfaceConeOptions().SlopeDegrees
+        ' A missing, unreadable or invalid file leaves the default angle.
         Try
-            Dim options = If(File.Exists(_path), JsonSerializer.Deserialize(Of BlockSurfaceConeOptions)(File.ReadAllText(_path)), Nothing)
-            If options IsNot Nothing AndAlso ValidAngle(options.SlopeDegrees) Then _angle = options.SlopeDegrees
-        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException
+            If Not File.Exists(_path) Then Return
+            Dim stored = JsonSerializer.Deserialize(Of BlockSurfaceConeOptions)(File.ReadAllText(_path))
+            If stored IsNot Nothing AndAlso ValidAngle(stored.SlopeDegrees) Then _angle = stored.SlopeDegrees
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
         End Try
     End Sub
 

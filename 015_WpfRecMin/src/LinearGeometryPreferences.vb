@@ -7,17 +7,18 @@ Imports GalvaRo.Lines
 ''' </summary>
 Public NotInheritable Class LinearGeometryPreferences
     Private ReadOnly _path As String
-    Private _parameters As New LinearGeometryParameters
+    Private _parameters As LinearGeometryParameters
 
-    ''' <summary>
-    ''' Reads the saved parameters; a missing, unreadable or invalid file keeps the defaults.
-    ''' </summary>
     Public Sub New(Optional path As String = Nothing)
         _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "LinearGeometryPreferences.json"))
+        _parameters = New LinearGeometryParameters()
+        ' A missing, unreadable or invalid file leaves the defaults.
         Try
-            Dim saved = If(File.Exists(_path), JsonSerializer.Deserialize(Of LinearGeometryParameters)(File.ReadAllText(_path)), Nothing)
-            saved?.Validate()
-            If saved IsNot Nothing Then _parameters = saved
+            If Not File.Exists(_path) Then Return
+            Dim stored = JsonSerializer.Deserialize(Of LinearGeometryParameters)(File.ReadAllText(_path))
+            If stored Is Nothing Then Return
+            stored.Validate()
+            _parameters = stored
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
         End Try
     End Sub

@@ -13,19 +13,18 @@ End Class
 Public NotInheritable Class SectionLoftPreferences
 
     Private ReadOnly _path As String
-    Private _options As New SectionLoftOptions
+    Private _options As SectionLoftOptions
 
-    ''' <summary>
-    ''' Reads the saved options; a missing, unreadable or invalid file keeps the defaults.
-    ''' </summary>
     Public Sub New(Optional path As String = Nothing)
         _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "SectionLoftPreferences.json"))
+        _options = New SectionLoftOptions()
+        ' A missing, unreadable or invalid file leaves the defaults.
         Try
-            Dim saved = If(File.Exists(_path), JsonSerializer.Deserialize(Of SectionLoftOptions)(File.ReadAllText(_path)), Nothing)
-            If saved IsNot Nothing Then
-                Validate(saved)
-                _options = saved
-            End If
+            If Not File.Exists(_path) Then Return
+            Dim stored = JsonSerializer.Deserialize(Of SectionLoftOptions)(File.ReadAllText(_path))
+            If stored Is Nothing Then Return
+            Validate(stored)
+            _options = stored
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
         End Try
     End Sub
