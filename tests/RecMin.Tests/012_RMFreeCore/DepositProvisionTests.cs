@@ -23,9 +23,9 @@ public class DepositProvisionTests
                 DepositDatabaseProvisioner.CheckCompatible(engine);
                 Assert.Contains("sondeos", engine.ListTableNames());
             }
-            // A second run finds the database and leaves it as it is.
+            // A second run finds the database and leaves it as it is, with the template's three example holes.
             Assert.False((await DepositDatabaseProvisioner.EnsureAsync(deposit, appData)).Created);
-            Assert.Empty(SondeoTablesService.ReadSondeos(deposit, appData));
+            Assert.Equal(new[] { "DH-001", "DH-002", "DH-003" }, SondeoTablesService.ReadSondeos(deposit, appData).Select(s => s.Nombre));
         }
         finally
         {

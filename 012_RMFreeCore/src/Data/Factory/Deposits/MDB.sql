@@ -11,3 +11,7 @@ CREATE TABLE [zonas] ([idzona] LONG NOT NULL PRIMARY KEY, [zona] TEXT(50), [colo
 CREATE TABLE [intersecciones] ([idsondeo] LONG, [idzona] LONG, [desde] DOUBLE, [hasta] DOUBLE);
 CREATE TABLE [secciones] ([seccion] TEXT(50), [idsondeo] LONG, [seleccion] YESNO);
 CREATE TABLE [permisos] ([user] TEXT(4), [tabla] TEXT(50));
+-- Three example drill holes, as the program's package check expects of each template.
+INSERT INTO [sondeos] ([idsondeo], [sondeo], [este], [norte], [elevacion], [longitud]) VALUES (1, 'DH-001', 600000.0, 4700000.0, 350.0, 120.0);
+INSERT INTO [sondeos] ([idsondeo], [sondeo], [este], [norte], [elevacion], [longitud]) VALUES (2, 'DH-002', 600050.0, 4700000.0, 352.5, 150.0);
+INSERT INTO [sondeos] ([idsondeo], [sondeo], [este], [norte], [elevacion], [longitud]) VALUES (3, 'DH-003', 600025.0, 4700050.0, 348.0, 100.0);

@@ -11,3 +11,7 @@ CREATE TABLE `zonas` (`idzona` INT NOT NULL PRIMARY KEY, `zona` VARCHAR(50), `co
 CREATE TABLE `intersecciones` (`idsondeo` INT, `idzona` INT, `desde` DOUBLE, `hasta` DOUBLE) ENGINE=InnoDB;
 CREATE TABLE `secciones` (`seccion` VARCHAR(50), `idsondeo` INT, `seleccion` BOOLEAN) ENGINE=InnoDB;
 CREATE TABLE `permisos` (`user` VARCHAR(4), `tabla` VARCHAR(50)) ENGINE=InnoDB;
+-- Three example drill holes, as the program's package check expects of each template.
+INSERT INTO `sondeos` (`idsondeo`, `sondeo`, `este`, `norte`, `elevacion`, `longitud`) VALUES (1, 'DH-001', 600000.0, 4700000.0, 350.0, 120.0);
+INSERT INTO `sondeos` (`idsondeo`, `sondeo`, `este`, `norte`, `elevacion`, `longitud`) VALUES (2, 'DH-002', 600050.0, 4700000.0, 352.5, 150.0);
+INSERT INTO `sondeos` (`idsondeo`, `sondeo`, `este`, `norte`, `elevacion`, `longitud`) VALUES (3, 'DH-003', 600025.0, 4700050.0, 348.0, 100.0);
