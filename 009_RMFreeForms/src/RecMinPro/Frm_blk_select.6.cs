@@ -34,17 +34,17 @@ namespace RecMinPro
             // restores state afterwards.
             if (_darkMode && context != null)
             {
-                var style = ProgressBarStyle;
+                var style = bar1.Style;
                 // Records each sibling control's Enabled state so the finally block restores it
                 // exactly, rather than enabling controls that were already disabled.
                 var previousControls = Parent?.Controls.Cast<Control>().ToDictionary(control => control, control => control.Enabled)
                     ?? new Dictionary<Control, bool>();
                 // Travel runs with a null directory when the deposit has no directory.
-                var travelDirectory = context.DepositDirectory is { Length: > 0 } directory
+                var travelDirectory = CurrentDepositInfo?.Directorio is { Length: > 0 } directory
                     ? Path.Combine(directory, "blks")
                     : null;
                 _sqlWriting = true;
-                ProgressBarStyle = ProgressBarStyle.Marquee;
+                bar1.Style = ProgressBarStyle.Marquee;
                 Enabled = false;
                 foreach (var control in previousControls.Keys)
                 {
@@ -67,7 +67,7 @@ namespace RecMinPro
                 finally
                 {
                     _sqlWriting = false;
-                    ProgressBarStyle = style;
+                    bar1.Style = style;
                     Enabled = true;
                     foreach (var control in previousControls)
                     {
@@ -77,7 +77,7 @@ namespace RecMinPro
                 return;
             }
 
-            var sql = RichTextBox7.Text;
+            var sql = sqltxt.Text;
             // The count runs first so a statement matching zero rows never reaches the
             // confirmation or write steps. context is assumed non-null here.
             if (await Task.Run(() => _sqlUpdater.CountSqlMatches(context!, sql)) == 0)
@@ -86,25 +86,25 @@ namespace RecMinPro
                 return;
             }
 
-            var expression = RichTextBox10.Text.Trim();
+            var expression = valuenew.Text.Trim();
             // An update needs either an expression or a selected model field; with neither, the
             // message is shown and nothing runs.
-            if (updating && string.IsNullOrWhiteSpace(expression) && DataGridView6.CurrentRow?.Tag is not DbColumnInfo)
+            if (updating && string.IsNullOrWhiteSpace(expression) && camposcambio.SelectedItem is not DbColumnInfo)
             {
-                Label7.Text = RMFreeForms.TxtIO.Text("BlockSqlSelectModelField");
+                estado.Text = RMFreeForms.TxtIO.Text("BlockSqlSelectModelField");
                 return;
             }
 
-            if (updating && DataGridView6.CurrentRow?.Tag is DbColumnInfo fieldForValidation)
+            if (updating && camposcambio.SelectedItem is DbColumnInfo fieldForValidation)
             {
                 // An empty expression means the untrimmed text is a literal value; otherwise the
                 // trimmed text is validated as an expression against the field.
                 string? validationMessage = string.IsNullOrWhiteSpace(expression)
-                    ? _sqlUpdater.ValidateValue(fieldForValidation, RichTextBox10.Text)
+                    ? _sqlUpdater.ValidateValue(fieldForValidation, valuenew.Text)
                     : _sqlUpdater.ValidateExpression(fieldForValidation, expression);
                 if (!string.IsNullOrWhiteSpace(validationMessage))
                 {
-                    Label7.Text = validationMessage;
+                    estado.Text = validationMessage;
                     return;
                 }
             }
@@ -116,23 +116,23 @@ namespace RecMinPro
                 return;
             }
 
-            string? travelDir = context!.DepositDirectory is { Length: > 0 } dir
+            string? travelDir = CurrentDepositInfo?.Directorio is { Length: > 0 } dir
                 ? Path.Combine(dir, "blks")
                 : null;
 
             // Previous states are captured so the finally block restores them even if travel or
             // the write throws.
             var oldEnabled = Enabled;
-            var oldTableEnabled = DataGridView5.Enabled;
-            var oldReadEnabled = Button8.Enabled;
-            var oldStyle = ProgressBarStyle;
+            var oldTableEnabled = DGW1.Enabled;
+            var oldReadEnabled = leer_bloques.Enabled;
+            var oldStyle = bar1.Style;
             _sqlWriting = true;
             Enabled = false;
-            DataGridView5.Enabled = false;
-            Button8.Enabled = false;
-            ProgressBarStyle = ProgressBarStyle.Marquee;
-            Label7.Text = RMFreeForms.TxtIO.Text("BlockSqlAutotravelMessage");
-            LabelResult.Text = RMFreeForms.TxtIO.Text("BlockSqlAutotravelMessage");
+            DGW1.Enabled = false;
+            leer_bloques.Enabled = false;
+            bar1.Style = ProgressBarStyle.Marquee;
+            estado.Text = RMFreeForms.TxtIO.Text("BlockSqlAutotravelMessage");
+            estado.Text = RMFreeForms.TxtIO.Text("BlockSqlAutotravelMessage");
             // Lets the marquee and status labels paint before the awaited work starts.
             Application.DoEvents();
 
@@ -140,14 +140,14 @@ namespace RecMinPro
             try
             {
                 await Task.Run(() => _blockTravel.Run(travelDir));
-                Label7.Text = RMFreeForms.TxtIO.Text("BlockSqlMessage");
-                LabelResult.Text = operationLabel;
+                estado.Text = RMFreeForms.TxtIO.Text("BlockSqlMessage");
+                estado.Text = operationLabel;
                 Application.DoEvents();
 
                 // Safe to force-cast only because the earlier checks returned unless an update has
                 // a DbColumnInfo row selected.
-                DbColumnInfo? field = updating ? (DbColumnInfo)DataGridView6.CurrentRow!.Tag! : null;
-                object value = RichTextBox10.Text;
+                DbColumnInfo? field = updating ? (DbColumnInfo)camposcambio.SelectedItem! : null;
+                object value = valuenew.Text;
                 result = await Task.Run(() => updating
                     ? string.IsNullOrWhiteSpace(expression)
                         ? _sqlUpdater.UpdateSqlField(context, sql, field!, value)
@@ -159,10 +159,10 @@ namespace RecMinPro
                 // Runs before result is read, so the form is re-enabled even when the operation
                 // throws; the exception then propagates and no result message is built.
                 _sqlWriting = false;
-                ProgressBarStyle = oldStyle;
+                bar1.Style = oldStyle;
                 Enabled = oldEnabled;
-                DataGridView5.Enabled = oldTableEnabled;
-                Button8.Enabled = oldReadEnabled;
+                DGW1.Enabled = oldTableEnabled;
+                leer_bloques.Enabled = oldReadEnabled;
             }
 
             // Errors are appended one per line only when ErrorCount is nonzero.
@@ -173,8 +173,8 @@ namespace RecMinPro
                 + $" ({RMFreeForms.TxtIO.Format("BlockSqlRowsMessage", result.Message)}).{errorSuffix}";
             // On failure the label carries the result message after the operation name.
             var resultMessage = result.Success ? operationLabel : $"{operationLabel} - {result.Message}";
-            Label7.Text = sqlMessage;
-            LabelResult.Text = resultMessage;
+            estado.Text = sqlMessage;
+            estado.Text = resultMessage;
             Invalidate();
             leer_blktabla_info();
             LeerSqls();

@@ -14,7 +14,15 @@ public sealed class BlockRow
 public sealed record BlockDatabaseFieldRow(BlockDatabaseKey Key, object? Value);
 
 /// <summary>Rows matched by an SQL condition and rows changed.</summary>
-public sealed record BlockDatabaseSqlResult(long Matched, int Affected);
+public sealed record BlockDatabaseSqlResult(long Matched, int Affected)
+{
+    /// <summary>The rows written, as the SQL result messages show them.</summary>
+    public string Message => Affected.ToString(System.Globalization.CultureInfo.CurrentCulture);
+    /// <summary>A write that fails throws, so a result holds no errors.</summary>
+    public string[] Errors { get; } = [];
+    public int ErrorCount => Errors.Length;
+    public bool Success => ErrorCount == 0;
+}
 
 /// <summary>Key range of blocks to read for mining.</summary>
 public sealed record BlockMiningBounds(BlockDatabaseKey Minimum, BlockDatabaseKey Maximum);

@@ -444,6 +444,24 @@ public sealed partial class BlockDatabaseUpdater
         return WriteSql(context, sqlText, field, value, null);
     }
 
+    /// <summary>The code UpdateSqlField would refuse the typed text with, or null when it can be written.</summary>
+    public string? ValidateValue(DbColumnInfo field, string text)
+    {
+        try
+        {
+            if (!CanUpdateSqlField(field)) return "ReadOnlyField";
+            DatabaseFieldValue.Parse(field, text, false, System.Globalization.CultureInfo.CurrentCulture);
+            return null;
+        }
+        catch (ArgumentException ex) { return ex.Message; }
+    }
+
+    /// <summary>The code UpdateSqlFieldExpression would refuse an expression for the field with, or null.</summary>
+    public string? ValidateExpression(DbColumnInfo field, string expression) =>
+        !CanUpdateSqlField(field) ? "ReadOnlyField"
+        : DatabaseFieldValue.Kind(field) is not DatabaseFieldKind.Number and not DatabaseFieldKind.Boolean ? "InvalidFieldValue"
+        : string.IsNullOrWhiteSpace(expression) ? "InvalidFieldValue" : null;
+
     public BlockDatabaseSqlResult UpdateSqlFieldExpression(
         BlockDataSourceContext context,
         string sqlText,
