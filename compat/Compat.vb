@@ -111,6 +111,14 @@ Friend Module RecMinCompat
         Next
     End Function
 
+    ' 015 WpfRecMin: HttpRequestException.StatusCode (net48 lacks it): the code EnsureSuccessStatusCode puts in
+    ' its message ("... does not indicate success: 401 (Unauthorized)."), Nothing when there is none.
+    Friend Function HttpStatusCodeOf(ex As Exception) As Integer?
+        Dim match = System.Text.RegularExpressions.Regex.Match(If(ex?.Message, ""), ":\s*(\d{3})\s*\(")
+        If match.Success Then Return Integer.Parse(match.Groups(1).Value, System.Globalization.CultureInfo.InvariantCulture)
+        Return Nothing
+    End Function
+
     ' 015 WpfRecMin: Enumerable.Chunk (net48 lacks it).
     Friend Iterator Function Chunk(Of T)(source As IEnumerable(Of T), size As Integer) As IEnumerable(Of T())
         Dim part As New List(Of T)(size)

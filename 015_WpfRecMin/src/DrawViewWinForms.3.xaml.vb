@@ -417,6 +417,15 @@ Partial Public Class DrawViewWinForms
                                End Sub))
     End Sub
 
+    ''' <summary>
+    ''' A saved sample control changes the assay fields a database offers: the properties of the
+    ''' drillhole groups read from that source are rebuilt.
+    ''' </summary>
+    Friend Sub ApplySondeoSampleControl(source As SondeoDataSourceContext, snapshot As SondeoSampleControlSnapshot)
+        If _proyecto Is Nothing OrElse _proyecto.IsDisposed Then Return
+        If _proyecto.Sondeos.Groups.Any(Function(g) Not g.Deleted AndAlso SameCatalogSource(TryCast(g.DataSourceContext, SondeoDataSourceContext), source)) Then RefreshProjectInterface()
+    End Sub
+
     ''' <summary>Two drillhole sources share a catalogue when they read the same deposit.</summary>
     Private Shared Function SameCatalogSource(a As SondeoDataSourceContext, b As SondeoDataSourceContext) As Boolean
         If a?.Deposit Is Nothing OrElse b?.Deposit Is Nothing Then Return False

@@ -226,12 +226,12 @@ Partial Public Class MainWindow
             ' Ejecutar después de que la UI haya pintado
             Dispatcher.InvokeAsync(Sub()
                                        ' Dropping to Normal and back to Maximized makes the hosted
-                                       ' form go through a resize. ZoomExtent3D then fits the
+                                       ' form go through a resize. VerTodo3D then fits the
                                        ' model to the form's final size.
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Normal
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Maximized
 
-                                       v.View3D.ZoomExtent3D()
+                                       v.View3D.VerTodo3D()
                                    End Sub, DispatcherPriority.Loaded)
             ' The flag is set right away, before the deferred callback runs. A second 3D click in
             ' the meantime therefore does not queue another resize and fit. The first-time fit
@@ -258,7 +258,7 @@ Partial Public Class MainWindow
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Normal
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Maximized
 
-                                       v.View3D.ZoomExtent3D()
+                                       v.View3D.VerTodo3D()
                                    End Sub, DispatcherPriority.Loaded)
             proyecto.vista3DIniciada = True
         End If
@@ -412,7 +412,7 @@ Partial Public Class MainWindow
 
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Normal
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Maximized
-                                       v.View3D.ZoomExtent3D()
+                                       v.View3D.VerTodo3D()
                                    End Sub, DispatcherPriority.Loaded)
             proyecto.vista3DIniciada = True
         End If
@@ -522,10 +522,7 @@ Partial Public Class MainWindow
                                                            ' marshalling. While it is off, progress reports are
                                                            ' dropped rather than queued.
                                                            Dispatcher.InvokeAsync(Sub()
-                                                                                      ' N0 formats with group separators and no decimals,
-                                                                                      ' e.g. 12345 of 50000 shows as "12,345/50,000" under
-                                                                                      ' an English culture.
-                                                                                      SetStatus($"Importando {info.PatternName} : {info.Current:N0}/{info.Total:N0}")
+                                                                                      SetStatus(info.Message)
                                                                                   End Sub,
                                                                                 DispatcherPriority.Normal)
                                                        End If
@@ -541,7 +538,7 @@ Partial Public Class MainWindow
                                                        ' ----------- Callback --------------
                                                        ' Siempre marshalear al hilo de la UI
                                                        Dispatcher.InvokeAsync(Sub()
-                                                                                  SetStatus($"Importando {info.PatternName} : {info.Current:N0}/{info.Total:N0}")
+                                                                                  SetStatus(info.Message)
                                                                               End Sub,
                                                                             DispatcherPriority.Normal)
                                                    End Sub

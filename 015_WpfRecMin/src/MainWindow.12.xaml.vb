@@ -105,6 +105,77 @@ Partial Public Class MainWindow
         _gpuWindow = Nothing
     End Sub
 
+    Private Sub PrintLabels_Click(sender As Object, e As RoutedEventArgs)
+        ' The native handle of this WPF window becomes the owner of the label dialog. It is zero
+        ' until the window's source exists.
+        QuavaRex.Labels.LabelPrintingDialog.ShowFree(New WindowInteropHelper(Me).Handle, _darkMode)
+    End Sub
+
+    ' The block tools are modeless: closing one lets the next request open a new dialog.
+    Private Sub BlockDatabaseDialog_Closed(sender As Object, e As EventArgs)
+        _blockDatabaseDialog = Nothing
+    End Sub
+
+    Private Sub BlockEnvelopeDialog_Closed(sender As Object, e As EventArgs)
+        _blockEnvelopeDialog = Nothing
+    End Sub
+
+    Private Sub BlockFieldFilterDialog_Closed(sender As Object, e As EventArgs)
+        _blockFieldFilterDialog = Nothing
+    End Sub
+
+    Private Sub BlockInformationDialog_Closed(sender As Object, e As EventArgs)
+        _blockInformationDialog = Nothing
+    End Sub
+
+    Private Sub BlockSurfaceConeDialog_Closed(sender As Object, e As EventArgs)
+        _blockSurfaceConeDialog = Nothing
+    End Sub
+
+    Private Sub BlockT3Dialog_Closed(sender As Object, e As EventArgs)
+        _blockT3Dialog = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' A tool added or changed a group: the view's tree is rebuilt with that group selected (none
+    ''' for Nothing) and both views and the toolbars follow.
+    ''' </summary>
+    Private Sub ShowNewGroup(view As DrawViewWinForms, kind As GarmeRen.TipoEntidad?, index As Integer)
+        If view?.Proyecto Is Nothing OrElse view.Proyecto.IsDisposed Then Return
+        view.RebuildTreeFromProyecto(kind, index)
+        view.MarkView3DForRefresh()
+        view.Refresh2DAfterGeometryChange()
+        RefreshAfterProjectChange(view)
+    End Sub
+
+    Private Sub UpdatePropertyEditor()
+        GetActiveWinFormsView()?.RefreshProjectInterface()
+    End Sub
+
+    ''' <summary>The view buttons follow the active view; previous and next view follow its history.</summary>
+    Private Sub ActualizarEstadoBotonesVista()
+        ActualizarUI_TipoVistaSeleccionado()
+        Dim frm = GetActiveFrmDraw()
+        btnVistaPrev.IsEnabled = frm IsNot Nothing AndAlso frm.CanUndoView()
+        btnVistaSig.IsEnabled = frm IsNot Nothing AndAlso frm.CanRedoView()
+    End Sub
+
+    ''' <summary>The window title names the active document, marked when it has unsaved changes.</summary>
+    Private Sub ActualizarTituloVentana()
+        Dim project = GetActiveProyecto()
+        Title = If(project Is Nothing, "RecMin", DocumentDisplayName(project) & If(project.HasUnsavedChanges, " *", "") & " - RecMin")
+    End Sub
+
+    ''' <summary>
+    ''' The drillhole table import for a database the selection form names; True when the
+    ''' import ran.
+    ''' </summary>
+    Private Function AbrirSondeoTablesImportWizard(source As SondeoDataSourceContext, form As Frm_sondeos_select, project As MelviLor.ProyectoGeom) As Boolean
+        Dim view = GetActiveWinFormsView()
+        Dim dialog As New SondeoTableImportDialog(project, Sub() ShowNewGroup(view, Nothing, -1), source, True) With {.Owner = Me}
+        Return dialog.ShowDialog() = True
+    End Function
+
     Private Sub LegendEditor_Closed(sender As Object, e As System.Windows.Forms.FormClosedEventArgs)
         _legendEditor = Nothing
     End Sub

@@ -77,7 +77,7 @@ Partial Public Class MainWindow
                         MostrarMensajeTemporal(TranslateMainWindow("LineToolbar.Projecting"), 0)
                         ' The background lambda uses only the captured segments and polygon,
                         ' never the project itself.
-                        projection = Await Task.Run(Function() LineToolbarOperations.ProjectLinePortion(sourceSegments, targetPolygon))
+                        projection = Await Task.Run(Function() GalvaRo.Lines.LineEditingAlgorithms.ProjectVertical(sourceSegments, targetPolygon()))
                     Finally
                         ' The handler is removed even when the projection throws, so the
                         ' project never keeps a reference to this closure.

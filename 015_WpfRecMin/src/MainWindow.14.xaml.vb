@@ -100,13 +100,13 @@ Partial Public Class MainWindow
             recovery.Log("Recovery started: project=" & state.Id & "; revision=" & CStr(revision), Nothing)
             Dim timer = Stopwatch.StartNew()
             candidate = recovery.CandidatePath(state.Id)
-            Dim saved = Await Task.Run(Function() project.SaveProyecto(candidate, True, False, True, True), cancel.Token)
+            Dim saved = Await Task.Run(Function() RecMinImporter.WriteRecoveryCandidate(project, candidate, cancel.Token), cancel.Token)
             ' Everything is rechecked after the save because the project may have changed while it
             ' ran. Any difference throws OperationCanceledException, so the snapshot is never
             ' committed and Finally deletes the candidate.
             If cancel.IsCancellationRequested OrElse _recoveryStopping OrElse project.IsDisposed OrElse _showImporterProgress OrElse Not _recoveryOptions.Enabled OrElse project.DocumentRevision <> revision OrElse project.CommandManager.RecoveryEpoch <> recoveryEpoch OrElse project.CommandManager.RecoveryBusy OrElse DateTime.UtcNow - project.CommandManager.LastTransientEditUtc < TimeSpan.FromSeconds(_recoveryOptions.TransientDelaySeconds) Then Throw New OperationCanceledException()
             Dim name = DocumentDisplayName(project), path = project.DocumentPath, keep = _recoveryOptions.Versions
-            Await Task.Run(Function() recovery.Commit(candidate, state.Id, name, path, keep, saved))
+            Await Task.Run(Function() recovery.Commit(candidate, name, path, state.Id, revision, keep, saved))
             state.Revision = revision
             state.LastBackupUtc = DateTime.UtcNow
             recoveryStatusText.Text = RecoveryText("Saved")
@@ -145,7 +145,7 @@ Partial Public Class MainWindow
         If recovery Is Nothing OrElse _recoveryDialogOpen OrElse _recoveryStopping Then Return
         _recoveryDialogOpen = True
         Try
-            Dim versions = Await Task.Run(Function() recovery.ListVersions())
+            Dim versions = Await Task.Run(Function() recovery.PreviousVersions())
             ' The automatic prompt appears only after an unexpected exit. Stopping is checked
             ' again because it may begin during the listing.
             If _recoveryStopping OrElse (automatic AndAlso Not recovery.HasPreviousUnexpectedExit) Then Return

@@ -62,12 +62,12 @@ Partial Public Class MainWindow
     Public Async Sub OpenActiveBlockReport(view As DrawViewWinForms, index As Integer)
         Dim m = view.Proyecto
         If Not BlockReportTableOperations.Available(m, index) Then Return
-        Dim snapshot As BlockReportTableSnapshot = Nothing
+        Dim snapshot As BlockReportTableOperations.Source = Nothing
         Dim dialog = New GeometryExportProgressWindow(
             Function(progress, cancellation)
                 ' Runs inside the progress dialog. The result comes back only through this
                 ' captured variable, so it stays Nothing if the load throws or is cancelled first.
-                snapshot = BlockReportTableOperations.Load(m, index, progress, cancellation)
+                snapshot = BlockReportTableOperations.Capture(m, index, cancellation)
                 Return Task.CompletedTask
             End Function,
             "ReportBLK") With {.Owner = Me}
@@ -104,7 +104,7 @@ Partial Public Class MainWindow
             If reportSource.GradeFields.Length = 0 Then reportSource.GradeFields = {snapshot.VolumeField}
             ' Uses the first lithology-flagged field, or an empty name when none is flagged.
             reportSource.GroupField = If(fields.FirstOrDefault(Function(f) f.IsLito)?.Name, "")
-            reportSource.Read = AddressOf snapshot.Read
+            reportSource.Read = Function(names, cancellation) Task.Run(Function() BlockReportTableOperations.Read(snapshot, names, cancellation), cancellation)
             Using reportForm = New ParallelBlockReportForm(
                 reportSource,
                 LocalizationService.CurrentCulture,

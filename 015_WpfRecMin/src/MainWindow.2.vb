@@ -175,7 +175,7 @@ Partial Public Class MainWindow
             My.Settings.QuickStartRevisionSeen = Math.Max(My.Settings.QuickStartRevisionSeen, 1)
             Try
                 My.Settings.Save()
-            Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ConfigurationErrorsException
+            Catch ex As Exception When TypeOf ex Is System.IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ConfigurationErrorsException
                 Trace.TraceWarning("Could not save welcome preference: " & ex.Message)
             End Try
         End If
@@ -197,7 +197,7 @@ Partial Public Class MainWindow
         For index = 0 To files.Length - 1
             Dim file = files(index)
             Dim item As New MenuItem With {
-                .Header = "_" & (index + 1).ToString() & "  " & IO.Path.GetFileName(file.FileName).Replace("_", "__"),
+                .Header = "_" & (index + 1).ToString() & "  " & System.IO.Path.GetFileName(file.FileName).Replace("_", "__"),
                 .ToolTip = file.FileName
             }
             ' `file` is declared inside the loop, so each lambda captures its own entry and opens
@@ -205,6 +205,21 @@ Partial Public Class MainWindow
             AddHandler item.Click, Sub() OpenProjectFile(file.FileName)
             menu.Items.Add(item)
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Opens one named file (a recent file) as AbrirFicheroRecMin opens each chosen file: a
+    ''' .rmrx document, or any file when no project is open, in a new project; other kinds into
+    ''' the active one.
+    ''' </summary>
+    Private Async Sub OpenProjectFile(fileName As String)
+        Dim ext = System.IO.Path.GetExtension(fileName).ToUpperInvariant()
+        Dim formatType = If(ext = ".SU", "SUP", If(ext = ".DWG", "DXF", ext.TrimStart("."c)))
+        Dim asDocument = formatType = "RMRX" OrElse Not HayProyectoActivo()
+        Dim view = ObtenerProyectoDestino(asDocument, System.IO.Path.GetFileName(fileName))
+        If view Is Nothing Then Return
+        Dim opened = Await ImportarEnProyectoAsync(view, fileName, formatType, Nothing, GetActiveProyecto(), asDocument, False)
+        If opened AndAlso asDocument Then view.Frm?.VerTodo()
     End Sub
 
     Friend Shared Function RecoveryText(key As String, ParamArray args() As Object) As String
@@ -294,9 +309,9 @@ Partial Public Class MainWindow
         If project Is Nothing Then Return
         ' When no groups are passed, the indexes of the selected group entities are used.
         Dim requestedGroups = If(groups, From item In project.SelectedEntities
-                                 Where item.Tipo = TipoEntidad.Grupo
+                                 Where item.Tipo = TipoEntidad.Sondeo
                                  Select item.GroupIndex)
-        Dim dialog = New RoofBaseModelDialog(project, requestedGroups, AddressOf Me.OpenRevisedForm, Nothing) With {.Owner = Me}
+        Dim dialog = New RoofBaseModelDialog(project, requestedGroups, Sub(index) ShowNewGroup(view, TipoEntidad.Triangulo, index), Nothing) With {.Owner = Me}
         ' The modeless dialog receives the current theme brushes.
         For Each resourceName In {"AppBackgroundBrush", "AppForegroundBrush"}
             dialog.Resources(resourceName) = FindResource(resourceName)
@@ -485,7 +500,7 @@ Partial Public Class MainWindow
         }
         If folderDialog.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Return
         Dim projectName = If(String.IsNullOrWhiteSpace(proyecto.Nombre), "RecMin", proyecto.Nombre)
-        For Each invalid In IO.Path.GetInvalidFileNameChars()
+        For Each invalid In System.IO.Path.GetInvalidFileNameChars()
             projectName = projectName.Replace(invalid, "_"c)
         Next
         ' Trailing dots are removed as well as spaces. For example, a name of " . " becomes empty
@@ -493,23 +508,23 @@ Partial Public Class MainWindow
         projectName = projectName.Trim().TrimEnd("."c)
         If projectName.Length > 80 Then projectName = projectName.Substring(0, 80)
         If projectName.Length = 0 Then projectName = "RecMin"
-        Dim baseOutputRoot = IO.Path.Combine(folderDialog.SelectedPath, projectName & "_SHP")
+        Dim baseOutputRoot = System.IO.Path.Combine(folderDialog.SelectedPath, projectName & "_SHP")
         Dim outputRoot = baseOutputRoot
         Dim suffix = 2
         ' This picks the first free name in the order base, base_2, base_3 and so on. Both folders
         ' and plain files count as taken, so nothing already there is written into.
-        While IO.Directory.Exists(outputRoot) OrElse IO.File.Exists(outputRoot)
+        While System.IO.Directory.Exists(outputRoot) OrElse System.IO.File.Exists(outputRoot)
             outputRoot = baseOutputRoot & "_" & suffix.ToString(CultureInfo.InvariantCulture)
             suffix += 1
         End While
-        Dim report As GeometryExportReport = Nothing
+        Dim report As QuavaRex.Gis.ShapeExportReport = Nothing
         Dim progress = New GeometryExportProgressWindow(
             Function(reportProgress, cancellationToken)
                 Return Task.Run(
                     Sub()
                         ' `report` is assigned on the worker thread. It is read only after
                         ' ShowDialog returns, and only when the export succeeded.
-                        report = proyecto.ExportVisibleToShapefiles(outputRoot, reportProgress, cancellationToken)
+                        report = QuavaRex.Gis.ShapeExporter.Export(proyecto, outputRoot, cancellationToken)
                     End Sub,
                     cancellationToken)
             End Function,
@@ -542,7 +557,7 @@ Partial Public Class MainWindow
         If warnings.Count = 0 Then Return
         MessageBox.Show(
             Me,
-            LocalizationService.T("DwgImport", "Warning", IO.Path.GetFileName(fileName)) & Environment.NewLine & Environment.NewLine &
+            LocalizationService.T("DwgImport", "Warning", System.IO.Path.GetFileName(fileName)) & Environment.NewLine & Environment.NewLine &
             String.Join(Environment.NewLine, warnings.Take(12)),
             LocalizationService.T("DwgImport", "Title"),
             MessageBoxButton.OK,

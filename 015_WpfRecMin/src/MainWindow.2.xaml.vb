@@ -53,7 +53,7 @@ Partial Public Class MainWindow
     Private Sub AddDimensionMenu(tools As MenuItem)
         _dimensionMenu = New MenuItem() With {.Header = LocalizationService.T("Dimensions", "Activate"), .IsCheckable = True, .IsChecked = _dimensionsEnabled}
         RequireActiveProject(_dimensionMenu)
-        AddHandler _dimensionMenu.Click, Sub() ToggleDimensionsEnabled()
+        AddHandler _dimensionMenu.Click, AddressOf Dimension_Click
         tools.Items.Add(_dimensionMenu)
         ' The toolbar is built only once. The menu item and the localized texts below are
         ' refreshed on every call.
@@ -70,7 +70,7 @@ Partial Public Class MainWindow
             Next
             _dimensionStop = New Button() With {.Focusable = False}
             _dimensionStop.Style = CType(tbVistas.FindResource("TopToolbarButtonStyle"), Style)
-            AddHandler _dimensionStop.Click, Sub() CancelActiveMeasurement()
+            AddHandler _dimensionStop.Click, AddressOf MeasureToolSettings_Click
             _dimensionToolbar.Children.Add(_dimensionStop)
             tbVistas.Items.Add(_dimensionToolbar)
         End If
@@ -169,10 +169,10 @@ Partial Public Class MainWindow
     End Function
 
     Private Sub InitializeDocumentCommands()
-        CommandBindings.Add(New CommandBinding(ApplicationCommands.[New], Sub() NewDocument()))
+        CommandBindings.Add(New CommandBinding(ApplicationCommands.[New], Sub() btnNew_Click(Nothing, Nothing)))
         CommandBindings.Add(New CommandBinding(ApplicationCommands.Open, Sub() OpenNativeDocument()))
-        CommandBindings.Add(New CommandBinding(ApplicationCommands.Save, Sub() SaveActiveDocument(), AddressOf CanSaveDocument))
-        CommandBindings.Add(New CommandBinding(ApplicationCommands.SaveAs, Sub() SaveActiveDocumentAs(), AddressOf CanSaveDocument))
+        CommandBindings.Add(New CommandBinding(ApplicationCommands.Save, Sub() btnSave_Click(Nothing, Nothing), AddressOf CanSaveDocument))
+        CommandBindings.Add(New CommandBinding(ApplicationCommands.SaveAs, Sub() btnSaveAs_Click(Nothing, Nothing), AddressOf CanSaveDocument))
         InputBindings.Add(New KeyBinding(ApplicationCommands.[New], Key.N, ModifierKeys.Control))
         InputBindings.Add(New KeyBinding(ApplicationCommands.Open, Key.O, ModifierKeys.Control))
         InputBindings.Add(New KeyBinding(ApplicationCommands.Save, Key.S, ModifierKeys.Control))
@@ -194,17 +194,17 @@ Partial Public Class MainWindow
         menu.Items.Add(New MenuItem() With {.Header = DocumentText("Save"), .Command = ApplicationCommands.Save})
         menu.Items.Add(New MenuItem() With {.Header = DocumentText("SaveAs"), .Command = ApplicationCommands.SaveAs})
         AddRecentFilesMenu(menu)
-        AddSep(menu)
+        menu.Items.Add(New Separator())
     End Sub
 
     Private Sub AddDocumentExportMenus(menu As MenuItem)
         Dim menuItem = New MenuItem() With {.Name = "mexportdxf", .Header = LocalizationService.T("DxfExport", "Title")}
         RequireActiveProject(menuItem)
-        AddHandler menuItem.Click, Sub() ExportarGeometriasDxf(getFileName())
+        AddHandler menuItem.Click, Sub() ExportVisibleDxf()
         menu.Items.Add(menuItem)
         menuItem = New MenuItem() With {.Name = "mexportshape", .Header = LocalizationService.T("ShapeExport", "Title")}
         RequireActiveProject(menuItem)
-        AddHandler menuItem.Click, Sub() ExportarGeometriasShape(getFileName())
+        AddHandler menuItem.Click, Sub() ExportVisibleShape()
         menu.Items.Add(menuItem)
     End Sub
 
@@ -278,8 +278,7 @@ Partial Public Class MainWindow
             ' the one captured here, not the one at completion. TOT export takes no snapshot.
             Dim snapshot As ProjectDocumentSnapshot = If(toTot, Nothing, New ProjectDocumentSnapshot(project))
             Dim progressWindow = New GeometryExportProgressWindow(Function(progress As IProgress(Of String), cancellation As CancellationToken) As Task
-                                                                      If toTot Then Return Task.Run(Sub() MelviLor.ProjectDocumentFiles.WriteScene(project, filePath, cancellation), cancellation)
-                                                                      Return Task.Run(Sub() snapshot.Write(filePath, cancellation), cancellation)
+                                                                      Return Task.Run(CreateDocumentWriter(toTot, project, filePath, snapshot, cancellation), cancellation)
                                                                   End Function, "DxfExport") With {.Owner = Me, .Title = DocumentText(If(saveAs, "SaveAs", "Save"))}
             ' The progress window is a separate window and does not inherit this window's
             ' resources, so the two brushes are copied in.
@@ -313,7 +312,7 @@ Partial Public Class MainWindow
         If _savingDocuments.Contains(project) Then Return False
         ' Yes saves through SaveProjectDocument, No discards, and anything else cancels the close.
         Return MelviLor.ProjectDocumentFiles.CanClose(project, Function()
-                                                                     Select Case MessageBox.Show(Me, DocumentText("CloseUnsaved"), TabTitle(project), MessageBoxButton.YesNoCancel, MessageBoxImage.Warning)
+                                                                     Select Case MessageBox.Show(Me, DocumentText("CloseUnsaved"), DocumentDisplayName(project), MessageBoxButton.YesNoCancel, MessageBoxImage.Warning)
                                                                          Case MessageBoxResult.Yes : Return MelviLor.DocumentCloseDecision.Save
                                                                          Case MessageBoxResult.No : Return MelviLor.DocumentCloseDecision.Discard
                                                                          Case Else : Return MelviLor.DocumentCloseDecision.Cancel

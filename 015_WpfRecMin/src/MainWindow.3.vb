@@ -50,7 +50,7 @@ Partial Public Class MainWindow
                 Using transferredProject As New ProyectoGeom()
                     ' The load runs off the UI thread and only fills the warnings list; UI
                     ' controls are touched after the await.
-                    Await System.Threading.Tasks.Task.Run(Sub() LoadImportedProjectToTarget(transferredProject, fileName, tipoReal, proyecto, warnings))
+                    Await System.Threading.Tasks.Task.Run(Sub() ImportGeometryFile(transferredProject, fileName, tipoReal, _interfaceSettings.DefaultNonGeoreferencedPixelSize, warnings))
                     ViewportImportTransfer.Add(transferredProject, proyecto, viewportRequest.Window,
                         $"{ViewportImportText(NameOf(Title))}: {Path.GetFileName(fileName)}")
                 End Using
@@ -68,7 +68,7 @@ Partial Public Class MainWindow
             Dim beforeSnapshot = ImportEditService.TakeSnapshot(proyecto)
             ' The snapshots bracket only the load, so the undo command covers exactly what the
             ' import changed.
-            Await System.Threading.Tasks.Task.Run(Sub() LoadImportedProjectToTarget(proyecto, fileName, tipoReal, proyecto, warnings))
+            Await System.Threading.Tasks.Task.Run(Sub() ImportGeometryFile(proyecto, fileName, tipoReal, _interfaceSettings.DefaultNonGeoreferencedPixelSize, warnings))
             lblStatus.Text = "Actualizando proyecto..."
             Dim afterSnapshot = ImportEditService.TakeSnapshot(proyecto)
             Dim command = ImportEditService.BuildImportCommand(proyecto, beforeSnapshot, afterSnapshot, fileName)

@@ -102,11 +102,11 @@ Partial Public Class MainWindow
 
         ' Assigned on a worker thread and read only after the modal progress window closes with
         ' Succeeded. A cancelled export leaves it Nothing and shows no message.
-        Dim exportResult As Dxf.DxfExportResult = Nothing
+        Dim exportResult As QuavaRex.Dxf.DxfExportReport = Nothing
         Dim progress As New GeometryExportProgressWindow(
             Function(progressReporter, token) Task.Run(
                 Sub()
-                    exportResult = project.ExportVisibleGeometryDxf(dialog.FileName, progressReporter, token)
+                    exportResult = QuavaRex.Dxf.DxfExporter.Export(project, dialog.FileName, token)
                 End Sub, token),
             "DxfExport") With {.Owner = Me}
         ' Missing theme brushes are skipped and the window keeps its own defaults.
@@ -162,7 +162,7 @@ Partial Public Class MainWindow
         ' Uses the group of the first selected block-model entity, or -1 when none is selected.
         Dim groupIndex = project.SelectedEntities.Where(Function(r) r.Tipo = TipoEntidad.Bloque).Select(Function(r) r.GroupIndex).DefaultIfEmpty(-1).First()
         Dim dialog As New EconomicBlockDialog(project, groupIndex,
-            Sub(parameterizedGroupIndex) view?.ApplyParameterizedBlockView(parameterizedGroupIndex), Nothing) With {.Owner = Me}
+            Sub(parameterizedGroupIndex) ShowNewGroup(view, TipoEntidad.Bloque, parameterizedGroupIndex), Nothing) With {.Owner = Me}
         For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}
             ' FindResource throws when a key is missing, so both brushes must be defined for this
             ' dialog to open.
@@ -171,7 +171,7 @@ Partial Public Class MainWindow
         _economicBlockDialog = dialog
         AddHandler dialog.Closed,
                    Sub(s, args)
-                       view?.CloseEconomicBlockView()
+                       ShowNewGroup(view, Nothing, -1)
                        ' The second activation runs once pending dispatcher work is done, so the
                        ' main window ends up active even if closing the dialog moves focus
                        ' afterwards.
@@ -203,10 +203,10 @@ Partial Public Class MainWindow
         ' suffix back. Renaming an enum member or a button breaks the round trip.
         ' GeometryElementKind is tried before GeometryEditAction, so the two enums must not share
         ' member names.
-        For Each kind In {GeometryElementKind.Draillage,
-                          GeometryElementKind.ElementosDeVoladura,
-                          GeometryElementKind.Construccion3D,
-                          GeometryElementKind.VariedadesSecciones}
+        For Each kind In {GeometryElementKind.Vertex,
+                          GeometryElementKind.Edge,
+                          GeometryElementKind.ContinuousLine,
+                          GeometryElementKind.Face}
             Dim kindText = kind.ToString()
             buttonsPanel.Children.Add(
                 Btn("editElement" & kindText,
@@ -215,7 +215,7 @@ Partial Public Class MainWindow
                     AddressOf ElementEditing_Click,
                     True))
         Next
-        For Each action In {GeometryEditAction.Groups, GeometryEditAction.Points}
+        For Each action In {GeometryEditAction.Move, GeometryEditAction.Delete}
             Dim actionText = action.ToString()
             buttonsPanel.Children.Add(
                 Btn("editElement" & actionText,
@@ -271,7 +271,7 @@ Partial Public Class MainWindow
                     button.IsEnabled = editor IsNot Nothing AndAlso editor.CanEdit(kind)
                     button.IsChecked = editor IsNot Nothing AndAlso editor.Kind = kind
                 Else
-                    Dim action = [Enum].Parse(Of GeometryEditAction)(value)
+                    Dim action = CType([Enum].Parse(GetType(GeometryEditAction), value), GeometryEditAction)
                     button.IsEnabled = editor IsNot Nothing AndAlso (editor.IsActive OrElse editor.CanEditGroups(action))
                     button.IsChecked = editor IsNot Nothing AndAlso editor.Action = action
                 End If
@@ -361,7 +361,7 @@ Partial Public Class MainWindow
         If [Enum].TryParse(value, kind) Then
             editor.SetKind(If(active, kind, GeometryElementKind.None))
         Else
-            Dim action = [Enum].Parse(Of GeometryEditAction)(value)
+            Dim action = CType([Enum].Parse(GetType(GeometryEditAction), value), GeometryEditAction)
             editor.SetAction(If(active, action, GeometryEditAction.None))
         End If
         ' Read after SetKind/SetAction, so the hint matches the new editor state.
@@ -385,9 +385,9 @@ Partial Public Class MainWindow
             .Margin = New Thickness(1)
         }
 
-        For Each mode In {GeometrySelectionMode.Features,
-                          GeometrySelectionMode.Groups,
-                          GeometrySelectionMode.Elements}
+        For Each mode In {GeometrySelectionMode.Pointer,
+                          GeometrySelectionMode.Rectangle,
+                          GeometrySelectionMode.Polygon}
             Dim modeText = mode.ToString()
             buttonsPanel.Children.Add(
                 Btn("selectElement" & modeText,
@@ -433,7 +433,7 @@ Partial Public Class MainWindow
             Dim button = TryCast(element, ToggleButton)
             If button IsNot Nothing Then
                 button.IsChecked = (enabled OrElse outEditor) AndAlso
-                                   If(enabled, editor.SelectionMode, project.EntitySelection.Mode) = [Enum].Parse(Of GeometrySelectionMode)(value)
+                                   If(enabled, editor.SelectionMode, project.EntitySelection.Mode) = CType([Enum].Parse(GetType(GeometrySelectionMode), value), GeometrySelectionMode)
             End If
         Next
     End Sub
@@ -445,9 +445,9 @@ Partial Public Class MainWindow
 
         Dim button = CType(sender, Control)
         Dim value = button.Name.Substring("selectElement".Length)
-        Dim mode = GeometrySelectionMode.Features
+        Dim mode = GeometrySelectionMode.Pointer
         ' Clear, or unchecking the active mode, falls back to Features.
-        If Not value = "Clear" AndAlso CType(button, ToggleButton).IsChecked = True Then mode = [Enum].Parse(Of GeometrySelectionMode)(value)
+        If Not value = "Clear" AndAlso CType(button, ToggleButton).IsChecked = True Then mode = CType([Enum].Parse(GetType(GeometrySelectionMode), value), GeometrySelectionMode)
 
         ' Without an active editor, selection works on the project's EntitySelection. Pending
         ' rosette-origin and vertex picks are cancelled first so the next click is read as a
@@ -498,7 +498,7 @@ Partial Public Class MainWindow
         ' of being propagated.
         Try
             Dim dialog = New EllipsoidDialog(project,
-                                             Sub(parameterizedIndex) view?.ApplyParameterizedBlockView(parameterizedIndex),
+                                             Sub(parameterizedIndex) ShowNewGroup(view, TipoEntidad.Bloque, parameterizedIndex),
                                              index) With {.Owner = Me}
             For Each key In {"AppBackgroundBrush", "AppForegroundBrush", "ModelPreviewBackgroundBrush"}
                 Dim brush = TryFindResource(key)

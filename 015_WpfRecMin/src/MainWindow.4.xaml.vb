@@ -47,7 +47,7 @@ Partial Public Class MainWindow
         dialog.InitialDirectory = _fileFolders.InitialDirectory(proyecto, extension)
         If dialog.ShowDialog(Me) <> True Then Exit Sub
         Dim exportWindow As New GeometryExportProgressWindow(
-            Function(progress, ct) EntityFileExportService.ExportAsync(proyecto, entities, kind, excludeHiddenRows:=False, dialog.FileName, progress, ct), "EntityFileExport") With {.Owner = Me}
+            Function(progress, ct) Task.Run(Sub() MelviLor.EntityFileExporter.Save(proyecto, kind, entities, dialog.FileName, ct), ct), "EntityFileExport") With {.Owner = Me}
         exportWindow.ShowDialog()
         ' A failure is checked before success. A cancelled export sets neither, so it shows no
         ' message.
@@ -67,7 +67,7 @@ Partial Public Class MainWindow
     Private Sub AddEntityTransformMenu(tools As MenuItem)
         Dim transform As New MenuItem() With {.Name = "mEntityTransform", .Header = EntityTransformDialog.T("Title")}
         RequireActiveProject(transform)
-        AddHandler transform.Click, Sub() EntityTransform_Click()
+        AddHandler transform.Click, AddressOf btnTransformEntity_Click
         tools.Items.Add(transform)
     End Sub
 
@@ -81,7 +81,7 @@ Partial Public Class MainWindow
         If proyecto Is Nothing Then Exit Sub
         ' Uses the group of the first selected volume, or -1 when no volume is selected.
         Dim groupIndex = proyecto.SelectedEntities.Where(Function(entity) entity.Tipo = GarmeRen.TipoEntidad.Triangulo).Select(Function(entity) entity.GroupIndex).DefaultIfEmpty(-1).First()
-        Dim activateProject As Action(Of Integer) = AddressOf ActivateFillVolumeProject
+        Dim activateProject As Action(Of Integer) = Sub(index) ShowNewGroup(activeView, GarmeRen.TipoEntidad.Bloque, index)
         Try
             Dim dialog As New FillVolumeBlocksDialog(proyecto, groupIndex, activateProject, Nothing) With {.Owner = Me}
             ' Owner does not pass resources to the dialog, so the theme brushes are copied in for
@@ -125,8 +125,8 @@ Partial Public Class MainWindow
         Dim activeView = GetActiveWinFormsView()
         Dim proyecto = activeView?.Proyecto
         If proyecto Is Nothing Then Exit Sub
-        Dim activateProject As New Action(Sub() ActivateGeometryCleanupProject(proyecto))
-        Dim applyProject As New Func(Of Boolean)(Function() ApplyGeometryCleanupProject(proyecto))
+        Dim activateProject As New Action(Sub() ShowNewGroup(activeView, Nothing, -1))
+        Dim applyProject As New Func(Of Boolean)(Function() ReferenceEquals(GetActiveProyecto(), proyecto))
         Dim dialog As New GeometryCleanupDialog(proyecto, activateProject, applyProject, Nothing) With {.Owner = Me}
         _geometryCleanupDialog = dialog
         AddHandler dialog.Closed,
@@ -190,7 +190,7 @@ Partial Public Class MainWindow
 
     Private Sub AddLabelPrintingMenu(parent As ItemsControl)
         Dim labels As New MenuItem() With {.Name = "mprintFreeLabels", .Header = LabelPrintingDialog.T("FreeMenu")}
-        AddHandler labels.Click, Sub() PrintLabels_Click()
+        AddHandler labels.Click, AddressOf PrintLabels_Click
         parent.Items.Add(labels)
     End Sub
 
@@ -247,6 +247,26 @@ Partial Public Class MainWindow
         UpdateLeftToolbarsVisibilityFromProject()
     End Sub
 
+    ''' <summary>
+    ''' Builds the drawn linear geometry with the dialog's parameters and adds it to the project
+    ''' as one command; ending the session then closes the dialog. A refused finish leaves the
+    ''' session open and the message in the dialog.
+    ''' </summary>
+    Private Sub FinishLinearGeometry(view As DrawViewWinForms, dialog As LinearGeometryDialog)
+        Dim parameters As GalvaRo.Lines.LinearGeometryParameters = Nothing
+        If view?.Frm Is Nothing OrElse Not view.Frm.IsDrawingLinearGeometry OrElse Not dialog.TryReadParameters(parameters) OrElse
+           Not view.Frm.ValidateLinearGeometryFinish(parameters) Then Return
+        Try
+            Dim result = GalvaRo.Lines.LinearGeometryGenerator.Generate(view.Frm.LinearStations, parameters)
+            Dim created = MelviLor.LinearGeometryOperations.AddResult(view.Proyecto, result, LinearGeometryDialog.T("Title"), LinearGeometryDialog.T("Title"))
+            view.Frm.EndLinearGeometry()
+            If created.Count > 0 Then view.RebuildTreeFromProyecto(created(0).Tipo, created(0).GroupIndex)
+            RefreshAfterProjectChange(view)
+        Catch ex As ArgumentException
+            dialog.ShowMessage(LinearGeometryDialog.T(ex.Message))
+        End Try
+    End Sub
+
     Private Sub StartLinearGeometry()
         If _linearGeometryDialog IsNot Nothing Then
             _linearGeometryDialog.Activate()
@@ -282,42 +302,40 @@ Partial Public Class MainWindow
         Dim dialogIsClosing = False
         Dim finishApplied = False
         Dim parametersChanged As LinearGeometryDialog.ParametersChangedEventHandler =
-            Sub(sender, e)
+            Sub(newParameters)
                 Dim changedParameters As GalvaRo.Lines.LinearGeometryParameters = Nothing
                 Dim v = GetActiveWinFormsView()
                 ' Parameter updates go to whichever view is active when the event fires, which is
                 ' not necessarily the frm the session began on.
-                If v IsNot Nothing AndAlso dialog.TryReadParameters(changedParameters) Then v.Frm.UpdateLinearGeometryParameters(changedParameters)
+                If v IsNot Nothing AndAlso dialog.TryReadParameters(changedParameters) Then v.Frm.UpdateLinearGeometry(changedParameters)
             End Sub
-        Dim frmMessage As MelviLor.FrmDraw.LinearGeometryMessageEventHandler = Sub(sender, e) If Not dialogIsClosing AndAlso Not finishApplied Then dialog.ShowMessage(e.Message)
+        Dim frmMessage As MelviLor.FrmDraw.LinearGeometryMessageEventHandler = Sub(message) If Not dialogIsClosing AndAlso Not finishApplied Then dialog.ShowMessage(message)
         Dim frmInformation As MelviLor.FrmDraw.LinearGeometryInformationChangedEventHandler =
-            Sub(sender, e)
-                If Not dialogIsClosing AndAlso Not finishApplied Then dialog.ShowInformation(e.Information)
+            Sub(information)
+                If Not dialogIsClosing AndAlso Not finishApplied Then dialog.ShowDrawingInformation(information)
             End Sub
         Dim frmEnded As MelviLor.FrmDraw.LinearGeometryEndedEventHandler =
-            Sub(sender, e)
+            Sub()
                 ' Set before Close so that messages raised during the close are ignored by
                 ' frmMessage and frmInformation.
                 dialogIsClosing = True
                 dialog.Close()
             End Sub
         Dim drawRequested As LinearGeometryDialog.DrawRequestedEventHandler =
-            Sub(sender, e)
+            Sub()
                 Dim v = GetActiveWinFormsView()
                 If v IsNot Nothing Then
                     ' Set before FinishLinearGeometry so that any message or information the form
                     ' raises while finishing is dropped instead of shown in a dialog that is about
-                    ' to close. AllowCloseWithoutConfirmation also comes first, because finishing
-                    ' can lead to the dialog closing.
+                    ' to close.
                     finishApplied = True
-                    dialog.AllowCloseWithoutConfirmation()
-                    v.Frm.FinishLinearGeometry()
+                    FinishLinearGeometry(v, dialog)
                 End If
             End Sub
         Dim finishRequested As MelviLor.FrmDraw.LinearGeometryFinishRequestedEventHandler =
-            Sub(sender, e)
-                dialog.AllowCloseWithoutConfirmation()
-                dialog.Close()
+            Sub()
+                finishApplied = True
+                FinishLinearGeometry(GetActiveWinFormsView(), dialog)
             End Sub
         AddHandler dialog.ParametersChanged, parametersChanged
         AddHandler dialog.DrawRequested, drawRequested
@@ -328,7 +346,7 @@ Partial Public Class MainWindow
         AddHandler dialog.Closing,
             Sub(sender, e)
                 Dim v = GetActiveWinFormsView()
-                If v IsNot Nothing Then v.Frm.CheckCanFinishLinearGeometry()
+                If v IsNot Nothing Then v.Frm.EndLinearGeometry(False)
             End Sub
         AddHandler dialog.Closed,
             Sub(sender, e)
@@ -343,7 +361,7 @@ Partial Public Class MainWindow
                 RemoveHandler frm.LinearGeometryInformationChanged, frmInformation
                 dialogIsClosing = True
                 Dim v = GetActiveWinFormsView()
-                If v IsNot Nothing AndAlso finishApplied Then v.Frm.CancelLinearGeometry()
+                If v IsNot Nothing AndAlso finishApplied Then v.Frm.EndLinearGeometry(False)
                 ' Clears the field only if it still points at this dialog, so a dialog opened
                 ' later is not forgotten.
                 If ReferenceEquals(_linearGeometryDialog, dialog) Then _linearGeometryDialog = Nothing
@@ -449,7 +467,7 @@ Partial Public Class MainWindow
         If groups Is Nothing Then groups = proyecto.SelectedEntities.
             Where(Function(entity) entity.Tipo = GarmeRen.TipoEntidad.Sondeo).
             Select(Function(entity) entity.GroupIndex)
-        Dim activateProject As Action(Of Integer) = AddressOf ActivateLithologyProject
+        Dim activateProject As Action(Of Integer) = Sub(index) ShowNewGroup(GetActiveWinFormsView(), GarmeRen.TipoEntidad.Triangulo, index)
         Dim dialog As New LithologyModelDialog(proyecto, groups, activateProject, Nothing, implicitModel, advancedModel) With {.Owner = Me}
         For Each resourceName In {"AppBackgroundBrush", "AppForegroundBrush"}
             dialog.Resources(resourceName) = FindResource(resourceName)

@@ -152,7 +152,7 @@ Partial Public Class MainWindow
         Dim project As ProyectoGeom = view?.Proyecto
         If MeshIntersectionDialog.CanOpen(project) Then
             ' The intersection dialog is modal, unlike the smoothing and remeshing dialogs.
-            Dim dialog As New MeshIntersectionDialog(project, Sub() MeshIntersectionsCompleted(view)) With {.Owner = Me}
+            Dim dialog As New MeshIntersectionDialog(project, Sub() ShowNewGroup(view, Nothing, -1)) With {.Owner = Me}
             For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}
                 dialog.Resources(key) = FindResource(key)
             Next
@@ -177,7 +177,7 @@ Partial Public Class MainWindow
             ' When no selected entity is a surface, -1 is passed instead of a group index. The
             ' completion callback comes before the group index here, while the remeshing
             ' dialog takes them the other way round.
-            Dim dialog As New TaubinSmoothingDialog(project, If(selected.Tipo = TipoEntidad.Superficie, selected.GroupIndex, -1), Sub(groupIndex) TaubinSmoothingCompleted(view, groupIndex), Nothing) With {.Owner = Me}
+            Dim dialog As New TaubinSmoothingDialog(project, If(selected.Tipo = TipoEntidad.Superficie, selected.GroupIndex, -1), Sub(groupIndex) ShowNewGroup(view, TipoEntidad.Triangulo, groupIndex), Nothing) With {.Owner = Me}
             For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}
                 dialog.Resources(key) = FindResource(key)
             Next
@@ -198,7 +198,7 @@ Partial Public Class MainWindow
             End If
             Dim selection = project.SelectedEntities
             Dim selected As EntityRef = selection.FirstOrDefault(Function(r) r.Tipo = TipoEntidad.Superficie)
-            Dim dialog As New MeshRemeshingDialog(project, Sub(groupIndex) MeshRemeshingCompleted(view, groupIndex), If(selected.Tipo = TipoEntidad.Superficie, selected.GroupIndex, -1), Nothing) With {.Owner = Me}
+            Dim dialog As New MeshRemeshingDialog(project, Sub(groupIndex) ShowNewGroup(view, TipoEntidad.Triangulo, groupIndex), If(selected.Tipo = TipoEntidad.Superficie, selected.GroupIndex, -1), Nothing) With {.Owner = Me}
             For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}
                 dialog.Resources(key) = FindResource(key)
             Next
@@ -350,7 +350,7 @@ Partial Public Class MainWindow
                 End If
                 connection = session.Client.ConnectionState
                 liveText = MinetrackText("LiveStatus", markers.Count, session.Work.Name, MinetrackMapReference(session.Projection.Epsg))
-                stateText = MinetrackText(If(connection = MinetrackConnectionState.Connected, "Listening", If(connection = MinetrackConnectionState.Connecting, "Connecting", "Reconnecting")))
+                stateText = MinetrackText(If(connection = MinetrackConnectionState.Live, "Listening", If(connection = MinetrackConnectionState.Connecting, "Connecting", "Reconnecting")))
                 button = If(session.OreControl, btnOreControl, btnMinetrack)
                 button.ToolTip = liveText & Environment.NewLine & stateText & Environment.NewLine & MinetrackText("Legend") & Environment.NewLine & MinetrackText("Stop")
                 If session.Catalog.UnavailableCatalogs.Count > 0 Then
@@ -468,7 +468,7 @@ Partial Public Class MainWindow
             Dim information As LicenseInformation = LicenseSession.Service.Current
             ' A pending verification never stops tracking. Only a finished check that the
             ' policy rejects does.
-            If information.Verification <> LicenseVerification.Pending AndAlso _minetrackSession IsNot Nothing AndAlso Not MinetrackLicensePolicy.IsAllowed(information) Then
+            If information.Verification <> LicenseVerification.Checking AndAlso _minetrackSession IsNot Nothing AndAlso PreviewLicensePolicy.Evaluate(information) <> PreviewLicenseDecision.Allowed Then
                 StopMinetrack()
                 ShowMinetrackCompanyDenied()
             End If

@@ -258,7 +258,7 @@ Partial Public Class MainWindow
 
         ' The conversion callback keeps the view that was active when the dialog opened.
         Dim onConvert As Action(Of TipoEntidad, Integer) =
-            Sub(tipo, index) GeometryCommands.ConvertWith(view, tipo, index)
+            Sub(tipo, index) ShowNewGroup(view, tipo, index)
         Dim dialog = New PentahedralDialog(proyecto, source, onConvert, startStep) With {.Owner = Me}
         For Each key As String In {"AppBackgroundBrush", "AppForegroundBrush"}
             ' FindResource throws when a key is missing. The PDF progress dialog instead uses
@@ -380,7 +380,7 @@ Partial Public Class MainWindow
         AddHandler Me.PreviewMouseDown, AddressOf ProtectPitMouse
         AddHandler Me.PreviewKeyDown, AddressOf ProtectPitKeyboard
         AddHandler BackgroundCalculation.Finished, AddressOf BackgroundCalculationFinished
-        AddHandler Closed, Sub() MainWindowClosed()
+        AddHandler Closed, Sub() DetachBackgroundCalculation()
     End Sub
 
     Private Sub BackgroundCalculationFinished(ByVal job As BackgroundCalculation)
@@ -521,7 +521,7 @@ Partial Public Class MainWindow
         Dim proyecto = view?.Proyecto
         If Not PointFieldFilterOperations.Available(proyecto, index) Then Return
         Dim dialog = New PointFieldFilterDialog(proyecto, index,
-            Sub() view.VerPuntos = True) With {.Owner = Me}
+            Sub() ShowNewGroup(view, TipoEntidad.Punto, index)) With {.Owner = Me}
         _pointFieldFilterDialog = dialog
         AddHandler dialog.Closed, Sub(s, args)
                                       If ReferenceEquals(_pointFieldFilterDialog, dialog) Then _pointFieldFilterDialog = Nothing

@@ -164,7 +164,7 @@ Partial Public Class MainWindow
         Dim project As ProyectoGeom = view?.Proyecto
         If project Is Nothing Then Return
 
-        Dim dialog As SondeoTableImportDialog = New SondeoTableImportDialog(project, Sub() AbrirSondeoTablesImportWizard(view.Proyecto))
+        Dim dialog As SondeoTableImportDialog = New SondeoTableImportDialog(project, Sub() ShowNewGroup(view, Nothing, -1))
         dialog.Owner = Me
         ' The theme brushes are copied into the dialog so it matches the app. FindResource throws
         ' if a key is missing.
@@ -178,7 +178,7 @@ Partial Public Class MainWindow
     Private Sub AddSondeoTableSetsMenu(parent As ItemsControl)
         Dim menuItem As MenuItem = New MenuItem() With {.Header = SondeoTableSetsDialog.T("Manage"),
                                                         .Name = "mSondeoTableSets"}
-        AddHandler menuItem.Click, Sub(a0, a1) GestionarQuerysImportacion()
+        AddHandler menuItem.Click, AddressOf ProjectStoreOptions_Click
         parent.Items.Add(menuItem)
     End Sub
 
@@ -237,7 +237,7 @@ Partial Public Class MainWindow
             Return
         End If
 
-        Dim createEnvelope As Action(Of Integer) = Sub(index) CreateSurfaceEnvelope(view, index)
+        Dim createEnvelope As Action(Of Integer) = Sub(index) ShowNewGroup(view, TipoEntidad.Triangulo, index)
         Dim dialog As SurfaceEnvelopeDialog = New SurfaceEnvelopeDialog(project, createEnvelope, Nothing) With {.Owner = Me}
         For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}
             dialog.Resources(key) = FindResource(key)
@@ -253,7 +253,7 @@ Partial Public Class MainWindow
         For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}
             dialog.Resources(key) = FindResource(key)
         Next
-        AddHandler dialog.MeshGenerated, AddressOf MeshGenerated
+        AddHandler dialog.MeshGenerated, Sub(index) ShowNewGroup(view, TipoEntidad.Triangulo, index)
         dialog.ShowDialog()
     End Sub
 
@@ -273,7 +273,7 @@ Partial Public Class MainWindow
         Dim project As ProyectoGeom = view?.Proyecto
         If project Is Nothing Then Return
 
-        Dim createGroup As Action(Of Integer) = Sub(index) CreateTriangleContours(view, index)
+        Dim createGroup As Action(Of Integer) = Sub(index) ShowNewGroup(view, TipoEntidad.Superficie, index)
         Dim dialog As TriangleContoursDialog = New TriangleContoursDialog(project, createGroup, Nothing) With {.Owner = Me}
         For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}
             dialog.Resources(key) = FindResource(key)
@@ -286,7 +286,7 @@ Partial Public Class MainWindow
         Dim project As ProyectoGeom = view?.Proyecto
         If project Is Nothing Then Return
 
-        Dim createGroup As Action(Of Integer) = Sub(index) CreateTriangleLineClip(view, index)
+        Dim createGroup As Action(Of Integer) = Sub(index) ShowNewGroup(view, TipoEntidad.Triangulo, index)
         Dim dialog As TriangleLineClipDialog = New TriangleLineClipDialog(project, createGroup) With {.Owner = Me}
         dialog.ShowDialog()
     End Sub
@@ -305,9 +305,7 @@ Partial Public Class MainWindow
 
         ' The window runs this function and supplies its own token and progress. Zero segment
         ' length and cell size are passed through unchanged.
-        Dim operation = Function(token As CancellationToken,
-                                 progress As IProgress(Of TriangulationProgress)) CalculateConstrainedTriangulationAsync(
-                                     project, group, maxSegmentLength, regularCellSize, token, progress)
+        Dim operation = CreateTriangulationJob(project, groupIndex, group, regularCellSize, maxSegmentLength, view)
         Dim dialog As TriangulationStatusWindow = New TriangulationStatusWindow(operation) With {.Owner = Me}
         dialog.ShowDialog()
     End Sub
@@ -554,7 +552,7 @@ Partial Public Class MainWindow
     Private Sub InicializarStatusTimer()
         ' Three seconds is only the timer's starting interval.
         _statusClearTimer = New DispatcherTimer With {.Interval = TimeSpan.FromSeconds(3)}
-        AddHandler _statusClearTimer.Tick, Sub() LimpiarMensajeTemporal()
+        AddHandler _statusClearTimer.Tick, AddressOf StatusClearTimer_Tick
     End Sub
 
     Public Sub InitGdal()

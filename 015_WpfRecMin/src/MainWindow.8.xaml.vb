@@ -548,7 +548,7 @@ Partial Public Class MainWindow
 
         Dim view = New DrawViewWinForms()
         view.UpdateCoords = Sub(x, y, z, tv, snapped)
-                                Dim update As Action = Sub() UpdateMouseCoords(x, y, z, tv, snapped)
+                                Dim update As Action = CreateCursorCoordinatesUpdate(x, y, z, tv, snapped)
                                 ' Coordinates may arrive from a thread other than the UI thread.
                                 ' They are marshalled to the dispatcher there, and asynchronously,
                                 ' so the display may update after the callback returns.
@@ -590,7 +590,7 @@ Partial Public Class MainWindow
         AddHandler view.ActiveViewportChanged, AddressOf ActiveViewportChanged
 
         If view.Frm IsNot Nothing Then
-            AddHandler view.Frm.KeyDown, AddressOf FrmDibujo_KeyDown
+            AddHandler view.Frm.KeyDown, CreateDocumentKeyDownHandler(tab)
         End If
 
         ' Toolbar del árbol de entidades: aplicar la preferencia actual del usuario
@@ -603,14 +603,14 @@ Partial Public Class MainWindow
         view.SetViewBackgroundColors(_view2DBackgroundArgb, _view3DBackgroundArgb)
         view.Frm.AplicarTemaVisual(_darkMode)
 
-        AddHandler view.ProyectoModificado, AddressOf Vista_ProyectoModificado
+        AddHandler view.ProyectoModificado, Sub() RefreshAfterProjectChange(view)
         AddHandler view.Frm.MeasurementStateChanged, AddressOf SyncMeasurementToolbar
         AddHandler view.View3D.MeasurementStateChanged, AddressOf SyncMeasurementToolbar
         AddHandler view.Frm.SectionToolStateChanged, AddressOf OnSectionToolStateChanged
         AddHandler view.Frm.SectionMessage, Sub(message) SetStatus(message)
         AddHandler view.View3D.SectionToolStateChanged, AddressOf OnSectionToolStateChanged
         AddHandler view.View3D.SectionMessage, Sub(message) SetStatus(message)
-        AddHandler view.OrdenDibujoModificado, AddressOf Vista_OrdenDibujoModificado
+        AddHandler view.OrdenDibujoModificado, AddressOf CreateDrawingRefresh(view).Invoke
 
         ActualizarUI_TipoVistaSeleccionado()
         ActualizarEstadoBotonesVista()
@@ -619,7 +619,7 @@ Partial Public Class MainWindow
         proyecto.InitializeUntitledDocument()
         ' The untitled document is initialized before subscribing, so its own state change is not
         ' handled. UpdateDocumentTab then shows the initial state explicitly.
-        AddHandler proyecto.DocumentStateChanged, AddressOf Proyecto_DocumentStateChanged
+        AddHandler proyecto.DocumentStateChanged, AddressOf CreateDocumentTabUpdate(proyecto).Invoke
         UpdateDocumentTab(proyecto)
 
         InicializarEdicion(view)

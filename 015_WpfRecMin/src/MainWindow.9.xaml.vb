@@ -311,7 +311,7 @@ Partial Public Class MainWindow
         ActualizarIconoToggleTriangulacion(toggle)
         Dim groups = proyecto.GetGroups(GarmeRen.TipoEntidad.Triangulo)
         Dim value As Boolean = CBool(toggle.IsChecked)
-        Dim selectedIndices = Enumerable.Range(0, groups.Count).Where(Function(i) groups(i).IsSelected).ToList()
+        Dim selectedIndices = Enumerable.Range(0, groups.Count).Where(Function(i) proyecto.SelectedEntities.Any(Function(r) r.Tipo = GarmeRen.TipoEntidad.Triangulo AndAlso r.GroupIndex = i)).ToList()
         ' With no selected triangulation the toolbar is refreshed from the project instead of
         ' changing anything.
         If selectedIndices.Count = 0 Then

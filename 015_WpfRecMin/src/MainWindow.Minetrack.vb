@@ -104,7 +104,7 @@ Partial Public Class MainWindow
                 _minetrackTimer = New DispatcherTimer With {
                     .Interval = TimeSpan.FromSeconds(1)
                 }
-                AddHandler _minetrackTimer.Tick, AddressOf UpdateMinetrackStatus
+                AddHandler _minetrackTimer.Tick, AddressOf UpdateMinetrackDisplay
             End If
 
             ' Production data is optional, so an HTTP failure here does not stop the connection.
@@ -133,11 +133,11 @@ Partial Public Class MainWindow
                 Dim message =
                     If(TypeOf ex Is System.Security.Cryptography.CryptographicException OrElse ex.Message = "MinetrackCredentials", MinetrackText("CredentialsUnavailable"),
                        If(ex.Message = "MinetrackNoWorks", MinetrackText("NoWorks"),
-                          If(TypeOf ex Is HttpRequestException AndAlso DirectCast(ex, HttpRequestException).StatusCode.HasValue,
-                             MinetrackText("HttpError", CInt(DirectCast(ex, HttpRequestException).StatusCode.Value)),
+                          If(TypeOf ex Is HttpRequestException AndAlso HttpStatusCodeOf(ex).HasValue,
+                             MinetrackText("HttpError", HttpStatusCodeOf(ex).Value),
                              If(TypeOf ex Is HttpRequestException, MinetrackText("NetworkError"), MinetrackText("ConnectionError")))))
                 SetStatus(message)
-                If TypeOf ex Is HttpRequestException AndAlso DirectCast(ex, HttpRequestException).StatusCode = CInt(HttpStatusCode.Unauthorized) Then
+                If TypeOf ex Is HttpRequestException AndAlso HttpStatusCodeOf(ex) = CInt(HttpStatusCode.Unauthorized) Then
                     Using login As New OreControl.FrmApiLogin
                         retryAuthentication = login.ShowDialog(New ApiWindowOwner(Me)) = Forms.DialogResult.OK
                     End Using
@@ -166,11 +166,11 @@ Partial Public Class MainWindow
     Private Async Function EnsureMinetrackLicenseAccessAsync() As Task(Of Boolean)
         Dim license = LicenseSession.Service.Current
         ' Only a currently valid licence is re-verified. Any other state is judged as it stands.
-        If license.Verification = LicenseVerification.Valid Then
+        If license.Verification = LicenseVerification.Confirmed Then
             license = Await LicenseSession.CheckAsync()
         End If
 
-        If MinetrackLicensePolicy.IsAllowed(license) Then
+        If PreviewLicensePolicy.Evaluate(license) = PreviewLicenseDecision.Allowed Then
             Return True
         End If
 

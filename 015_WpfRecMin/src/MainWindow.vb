@@ -267,6 +267,62 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
+    ''' The start vertex is chosen: a generation session begins on the line and the benched
+    ''' surface dialog opens. Each Draw generates off the UI thread from the session's current
+    ''' line and commits one step; Undo takes the last step back; closing ends the session.
+    ''' </summary>
+    Private Sub OnBenchedSurfaceStartSelected(sender As Object, request As BenchedSurfaceStartRequest)
+        Dim view = GetActiveWinFormsView()
+        If view Is Nothing OrElse _benchedSurfaceDialog IsNot Nothing Then Return
+        Dim session As New BenchedSurfaceGenerationSession(request)
+        Dim dialog As New BenchedSurfaceDialog(request.Parameters) With {.Owner = Me}
+        dialog.SetBlockSources(request.SourceProject)
+        dialog.SetProjectName(request.SourceProject.Nombre)
+        Dim showCurrentGroup = Sub()
+                                   view.RebuildTreeFromProyecto(TipoEntidad.Linea, session.CurrentGroupIndex)
+                                   RefreshAfterProjectChange(view)
+                               End Sub
+        AddHandler dialog.RosetteGuideChanged, Sub(rosette) view.SetRosetteGuide(rosette)
+        AddHandler dialog.DrawRequested,
+            Async Sub(parameters)
+                If _benchedSurfaceGenerationCancellation IsNot Nothing Then Return
+                Dim cancellation As New CancellationTokenSource()
+                _benchedSurfaceGenerationCancellation = cancellation
+                dialog.SetSessionState(True, session.CanUndo)
+                Try
+                    Dim prepared = session.PrepareParameters(parameters)
+                    If prepared.UseBlockSlopes Then prepared.DesignField = New BenchedSurface.BlockSlopeDesignField(dialog.CaptureBlockSlope(prepared, cancellation.Token),
+                        prepared.BlockSlopeAnglesIncludeBerm, prepared.BenchWidth, prepared.BlockSlopeUseFallback, prepared.MeanSlopeDegrees, cancellation.Token)
+                    If prepared.IncludeOreBlocks Then prepared.OreBlocks = dialog.CaptureOre(prepared, cancellation.Token)
+                    Dim line = session.CurrentPolyline
+                    Dim result = Await Task.Run(Function() BenchedSurface.BenchedSurfaceGenerator.Generate(line, prepared, cancellation.Token), cancellation.Token)
+                    session.Commit(result, BenchedSurfaceDialog.Text("Title"))
+                    dialog.RememberSuccessfulParameters(parameters)
+                    showCurrentGroup()
+                Catch ex As OperationCanceledException
+                Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is InvalidOperationException
+                    dialog.ShowSessionMessage(BenchedSurfaceDialog.ExplainError(ex))
+                Finally
+                    _benchedSurfaceGenerationCancellation = Nothing
+                    dialog.SetSessionState(False, session.CanUndo)
+                End Try
+            End Sub
+        AddHandler dialog.UndoRequested,
+            Sub()
+                If _benchedSurfaceGenerationCancellation Is Nothing AndAlso session.UndoLastStep() Then showCurrentGroup()
+                dialog.SetSessionState(False, session.CanUndo)
+            End Sub
+        AddHandler dialog.Closed,
+            Sub()
+                _benchedSurfaceGenerationCancellation?.Cancel()
+                view.SetRosetteGuide(Nothing)
+                If ReferenceEquals(_benchedSurfaceDialog, dialog) Then _benchedSurfaceDialog = Nothing
+            End Sub
+        _benchedSurfaceDialog = dialog
+        dialog.Show()
+    End Sub
+
+    ''' <summary>
     ''' The linear geometry job is cancelled as well. Both calls do nothing when no operation is
     ''' running.
     ''' </summary>

@@ -96,7 +96,7 @@ Partial Public Class MainWindow
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
-        Dim callback As Action(Of Integer) = AddressOf AddBlockEntityToView
+        Dim callback As Action(Of Integer) = Sub(index) ShowNewGroup(view, Nothing, index)
         Dim dialog As New BlockEnvelopeDialog(proyecto, selected, callback) With {.Owner = Me}
         For Each resourceKey In {"AppBackgroundBrush", "AppForegroundBrush"}
             dialog.Resources(resourceKey) = FindResource(resourceKey)
@@ -126,7 +126,7 @@ Partial Public Class MainWindow
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
-        Dim callback As Action(Of Integer) = AddressOf AddBlockEntityToView
+        Dim callback As Action(Of Integer) = Sub(index) ShowNewGroup(view, Nothing, index)
         Dim dialog As New BlockFieldFilterDialog(proyecto, selected, callback) With {.Owner = Me}
         For Each resourceKey In {"AppBackgroundBrush", "AppForegroundBrush"}
             dialog.Resources(resourceKey) = FindResource(resourceKey)
@@ -230,7 +230,7 @@ Partial Public Class MainWindow
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
-        Dim callback As Action(Of Integer) = AddressOf AddBlockEntityToView
+        Dim callback As Action(Of Integer) = Sub(index) ShowNewGroup(view, Nothing, index)
         Dim dialog As New BlockSurfaceConeDialog(proyecto, selected, callback, Nothing) With {.Owner = Me}
         For Each resourceKey In {"AppBackgroundBrush", "AppForegroundBrush"}
             dialog.Resources(resourceKey) = FindResource(resourceKey)
@@ -260,7 +260,7 @@ Partial Public Class MainWindow
             Select(Function(r) r.GroupIndex).
             DefaultIfEmpty(-1).
             First
-        Dim callback As Action(Of Integer) = AddressOf AddBlockEntityToView
+        Dim callback As Action(Of Integer) = Sub(index) ShowNewGroup(view, Nothing, index)
         Dim dialog As New BlockT3Dialog(proyecto, selected, callback) With {.Owner = Me}
         For Each resourceKey In {"AppBackgroundBrush", "AppForegroundBrush"}
             dialog.Resources(resourceKey) = FindResource(resourceKey)
@@ -373,7 +373,7 @@ Partial Public Class MainWindow
             Dim viewwf = GetActiveWinFormsView()
             ' The handler is attached before the modal ShowDialog, which blocks until the dialog
             ' closes.
-            AddHandler fx.ErrorMeshGenerated, AddressOf ErrorMeshGenerated
+            AddHandler fx.ErrorMeshGenerated, Sub(index) ShowNewGroup(viewwf, TipoEntidad.Triangulo, index)
             fx.ShowDialog()
         End If
 
@@ -382,7 +382,7 @@ Partial Public Class MainWindow
     Private Sub AddDatabaseConnectionsMenu(menu As ItemsControl)
         Dim item = New MenuItem With {.Name = "meditDatabaseConnections"}
         item.Header = DatabaseConnectionsDialog.T("Title")
-        AddHandler item.Click, AddressOf EditDatabaseConnections
+        AddHandler item.Click, AddressOf DatabaseConnections_Click
         ' A separator always precedes the connections item.
         menu.Items.Add(New Separator())
         menu.Items.Add(item)

@@ -289,8 +289,7 @@ Partial Public Class MainWindow
         frmd.SetPolylineTool(polyline)
         view.inicializa_DrawPolylineTool(polyline)
 
-        AddHandler frmd.EntidadCreada, Sub(sender As Object, e As FrmDraw.EntidadCreadaEventArgs)
-                                       End Sub
+        AddHandler frmd.EntidadCreada, AddressOf CreateNewEntityCallback(view).Invoke
         ' Removing the handler before adding it keeps a repeated call on the same view from
         ' subscribing twice. RemoveHandler does nothing when there is no subscription.
         RemoveHandler frmd.ViewHistoryChanged, AddressOf Me.OnViewHistoryChanged
