@@ -224,6 +224,111 @@ Partial Public Class MainWindow
         ApplyViewBackgroundColors()
         RefreshModelAppearance()
     End Sub
+#Region "Start: menu, left toolbars and top toolbar"
+
+    ''' <summary>
+    ''' Once the window is loaded, the main menu is built from the menu builders and the tools'
+    ''' StartXxx handlers, the left toolbars are created, and the top toolbar buttons are joined to
+    ''' their handlers. Tool items are enabled only while a project is open.
+    ''' </summary>
+    Private Sub BuildMainCommands(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        Dim menuOf = Function(key As String)
+                         Dim menu As New MenuItem With {.Header = TranslateMainWindow("Menu." & key)}
+                         mainMenu.Items.Add(menu)
+                         Return menu
+                     End Function
+        Dim command = Sub(menu As MenuItem, header As String, handler As RoutedEventHandler)
+                          Dim item = RequireActiveProject(New MenuItem With {.Header = header})
+                          AddHandler item.Click, handler
+                          menu.Items.Add(item)
+                      End Sub
+        Dim file = menuOf("File")
+        AddDocumentMenu(file)
+        AddDocumentExportMenus(file)
+        AddPdf3DMenu(file)
+        AddLabelPrintingMenu(file)
+        Dim data = menuOf("Data")
+        AddDepositsMenu(data)
+        AddDatabaseConnectionsMenu(data)
+        AddSondeoTableImportMenu(data)
+        AddSondeoTableSetsMenu(data)
+        AddBlockTableImportMenu(data)
+        Dim tools = menuOf("Tools")
+        AddDimensionMenu(tools)
+        AddEntityTransformMenu(tools)
+        command(tools, LinearGeometryDialog.T("Title"), AddressOf StartLinearGeometry)
+        command(tools, GeometryCleanupDialog.T("Title"), AddressOf StartGeometryCleanup)
+        Dim surfaces = menuOf("Surfaces")
+        command(surfaces, SurfaceEnvelopeDialog.T("Title"), AddressOf StartSurfaceEnvelope)
+        command(surfaces, SurfaceVolumeDialog.T("Title"), AddressOf StartSurfaceVolume)
+        command(surfaces, TriangleContoursDialog.T("Title"), AddressOf StartTriangleContours)
+        command(surfaces, TriangleLineClipDialog.T("Title"), AddressOf StartTriangleLineClip)
+        command(surfaces, MeshIntersectionDialog.T("Title"), AddressOf StartMeshIntersections)
+        command(surfaces, TaubinSmoothingDialog.T("Title"), AddressOf StartTaubinSmoothing)
+        command(surfaces, MeshRemeshingDialog.T("Title"), AddressOf StartMeshRemeshing)
+        command(surfaces, RoofBaseModelDialog.T("Title"), AddressOf StartRoofBaseModel)
+        command(surfaces, EllipsoidDialog.T("Title"), AddressOf StartEllipsoid)
+        Dim lithology = menuOf("Lithology")
+        command(lithology, LithologyModelDialog.T("Title"), AddressOf StartLithologyModel)
+        command(lithology, LithologyModelDialog.T("ImplicitTitle"), AddressOf StartImplicitLithology)
+        If AdvancedImplicitAvailable Then command(lithology, LithologyModelDialog.T("AdvancedImplicitTitle"), AddressOf StartAdvancedImplicitLithology)
+        Dim blocks = menuOf("Blocks")
+        command(blocks, BlockDatabaseDialog.T("Title"), AddressOf StartBlockDatabase)
+        command(blocks, BlockInformationDialog.T("Title"), AddressOf StartBlockInformation)
+        command(blocks, BlockFieldFilterDialog.T("Title"), AddressOf StartBlockFieldFilter)
+        command(blocks, BlockEnvelopeDialog.T("Title"), AddressOf StartBlockEnvelope)
+        command(blocks, BlockSurfaceConeDialog.T("Title"), AddressOf StartBlockSurfaceCone)
+        command(blocks, BlockT3Dialog.T("Title"), AddressOf StartBlockT3)
+        command(blocks, FillVolumeBlocksDialog.T("Title"), AddressOf StartFillVolumeBlocks)
+        command(blocks, EconomicBlockDialog.T("Title"), AddressOf StartEconomicBlock)
+        Dim help = menuOf("Help")
+        For Each entry In {(QuickStartDialog.T("Title"), New RoutedEventHandler(AddressOf QuickStartHelp_Click)),
+                           (ReleaseNotesDialog.T("Title"), New RoutedEventHandler(AddressOf ReleaseNotesHelp_Click)),
+                           (TranslateMainWindow("Menu.RecoveryVersions"), New RoutedEventHandler(AddressOf RecoveryVersions_Click)),
+                           (TranslateMainWindow("Menu.About"), New RoutedEventHandler(Sub() Call New AboutDialog(LicenseSession.Service) With {.Owner = Me}.ShowDialog()))}
+            Dim item As New MenuItem With {.Header = entry.Item1}
+            AddHandler item.Click, entry.Item2
+            help.Items.Add(item)
+        Next
+        ConfigureLiveSymbolSizeMenu(miOreSymbolSize)
+        ConfigureLiveSymbolSizeMenu(miMinetrackSymbolSize)
+        AddHandler miOreApiAccount.Click, AddressOf ApiLoginClick
+        AddHandler miMinetrackApiAccount.Click, AddressOf ApiLoginClick
+        InitLeftToolbars()
+
+        _btnUndoProyecto.Tag = "undoescena"
+        _btnRedoProyecto.Tag = "redoescena"
+        For Each pair In {(CType(btnEditDeposits, ButtonBase), New RoutedEventHandler(AddressOf EditDeposits)),
+                          (btnInterfaceSettings, New RoutedEventHandler(AddressOf btnInterfaceSettings_Click)),
+                          (_btnUndoProyecto, New RoutedEventHandler(AddressOf Tool_Click)), (_btnRedoProyecto, New RoutedEventHandler(AddressOf Tool_Click)),
+                          (btnVerTodo, New RoutedEventHandler(AddressOf btnVerTodo_Click)), (btnZoomWin, New RoutedEventHandler(AddressOf btnZoomWin_Click)),
+                          (btnZoomIn, New RoutedEventHandler(AddressOf btnZoomIn_Click)), (btnZoomOut, New RoutedEventHandler(AddressOf btnZoomOut_Click)),
+                          (btnVistaPrev, New RoutedEventHandler(AddressOf btnVistaPrev_Click)), (btnVistaSig, New RoutedEventHandler(AddressOf btnVistaSig_Click)),
+                          (btnGridSpacing, New RoutedEventHandler(AddressOf GridSpacing_Click)), (btnFourViews, New RoutedEventHandler(AddressOf FourViews_Click)),
+                          (btnTwoViews, New RoutedEventHandler(AddressOf TwoViews_Click)), (btnStackedViews, New RoutedEventHandler(AddressOf StackedViews_Click)),
+                          (btnLegendEditor, New RoutedEventHandler(AddressOf btnLegendEditor_Click)), (btnDrawingGrid, New RoutedEventHandler(AddressOf DrawingGrid_Click)),
+                          (btnUndoSection, New RoutedEventHandler(AddressOf btnUndoSection_Click))}
+            AddHandler pair.Item1.Click, pair.Item2
+        Next
+        ' Radio buttons act when checked; toggles act on both states (their handlers read IsChecked).
+        For Each pair In {(CType(btnVista3DConico, ToggleButton), New RoutedEventHandler(AddressOf btnVista3DConico_Checked), False),
+                          (btnVista3DOrtogonal, New RoutedEventHandler(AddressOf btnVista3DOrtogonal_Checked), False),
+                          (btnVistaSuperior, New RoutedEventHandler(AddressOf btnVistaSuperior_Checked), False), (btnVistaSur, New RoutedEventHandler(AddressOf btnVistaSur_Checked), False),
+                          (btnVistaEste, New RoutedEventHandler(AddressOf btnVistaEste_Checked), False), (btnVistaInferior, New RoutedEventHandler(AddressOf btnVistaInferior_Checked), False),
+                          (btnVistaNorte, New RoutedEventHandler(AddressOf btnVistaNorte_Checked), False), (btnVistaOeste, New RoutedEventHandler(AddressOf btnVistaOeste_Checked), False),
+                          (btnVerArbol, New RoutedEventHandler(AddressOf btnVerArbol_Checked), False),
+                          (btnPan, New RoutedEventHandler(AddressOf btnPan_Checked), True), (btnMeasure, New RoutedEventHandler(AddressOf btnMeasure_Checked), True),
+                          (btnAutoOrbit, New RoutedEventHandler(AddressOf AutoOrbitButtonChanged), True),
+                          (btnOreControl, New RoutedEventHandler(AddressOf OreControlButtonChanged), True),
+                          (btnMinetrack, New RoutedEventHandler(AddressOf MinetrackButtonChanged), True)}
+            AddHandler pair.Item1.Checked, pair.Item2
+            If pair.Item3 Then AddHandler pair.Item1.Unchecked, pair.Item2
+        Next
+        AddHandler btnVerArbol.Unchecked, AddressOf btnVerArbol_Unchecked
+    End Sub
+
+#End Region
+
 #Region "Toolbars Izquierdos"
     Private Sub InitLeftToolbars()
         ' Both the panel and the dictionary are cleared, so calling this again rebuilds the
