@@ -271,7 +271,7 @@ Partial Public Class MainWindow
         Dim lithology = menuOf("Lithology")
         command(lithology, LithologyModelDialog.T("Title"), AddressOf StartLithologyModel)
         command(lithology, LithologyModelDialog.T("ImplicitTitle"), AddressOf StartImplicitLithology)
-        If AdvancedImplicitAvailable Then command(lithology, LithologyModelDialog.T("AdvancedImplicitTitle"), AddressOf StartAdvancedImplicitLithology)
+        If AdvancedImplicitAvailable Then command(lithology, LithologyModelDialog.T("ImplicitAdvancedTitle"), AddressOf StartAdvancedImplicitLithology)
         Dim blocks = menuOf("Blocks")
         command(blocks, BlockDatabaseDialog.T("Title"), AddressOf StartBlockDatabase)
         command(blocks, BlockInformationDialog.T("Title"), AddressOf StartBlockInformation)
