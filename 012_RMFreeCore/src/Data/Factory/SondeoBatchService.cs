@@ -29,18 +29,18 @@ public static class SondeoBatchService
                     var original=Read(e,name,schema,s.Ids,null,token);
                     // Add the internal handle only after reading. The draft can be
                     // freely reordered/filtered; a missing handle is an insertion.
-                    if(original.Columns.Contains("__quavarex_row"))throw new ArgumentException("InvalidSchema");
+                    if(original.Columns.Contains(SondeoBatchTable.Token))throw new ArgumentException("InvalidSchema");
                     // The draft drops constraints and relaxes ReadOnly, AutoIncrement and
                     // AllowDBNull, so edits and inserted rows are not rejected by the DataTable.
                     // The per-column rules are enforced again at Save through Typed with write set
                     // to true.
                     var draft=original.Copy();draft.Constraints.Clear();
                     foreach(DataColumn col in draft.Columns){col.ReadOnly=false;col.AutoIncrement=false;col.AllowDBNull=true;}
-                    draft.Columns.Add("__quavarex_row",typeof(int));
+                    draft.Columns.Add(SondeoBatchTable.Token,typeof(int));
                     // Stores each row's index in Original, so a draft row can be reordered or
-                    // filtered and still be matched. A row whose __quavarex_row is null is written
+                    // filtered and still be matched. A row whose token is null is written
                     // as an insertion.
-                    for(var i=0;i<draft.Rows.Count;i++)draft.Rows[i]["__quavarex_row"]=i;
+                    for(var i=0;i<draft.Rows.Count;i++)draft.Rows[i][SondeoBatchTable.Token]=i;
                     s.Tables.Add(name,new SondeoBatchTable{Name=name,Schema=schema,Original=original,Draft=draft});
                 }
             }
@@ -143,11 +143,11 @@ public static class SondeoBatchService
         // most once, and still point to the same idsondeo.
         foreach(var t in snapshot.Tables.Values){var retained=new HashSet<int>();foreach(DataRow row in t.Draft.Rows){
             if(row.IsNull(t.Column("idsondeo"))||!snapshot.Ids.Contains(Convert.ToInt32(row[t.Column("idsondeo")])))throw new ArgumentException("InvalidSelection");
-            if(!row.IsNull("__quavarex_row")){var i=Convert.ToInt32(row["__quavarex_row"]);if(i<0||i>=t.Original.Rows.Count||!retained.Add(i)||!Equals(row[t.Column("idsondeo")],t.Original.Rows[i][t.Column("idsondeo")]))throw new ArgumentException("InvalidSelection");}
+            if(!row.IsNull(SondeoBatchTable.Token)){var i=Convert.ToInt32(row[SondeoBatchTable.Token]);if(i<0||i>=t.Original.Rows.Count||!retained.Add(i)||!Equals(row[t.Column("idsondeo")],t.Original.Rows[i][t.Column("idsondeo")]))throw new ArgumentException("InvalidSelection");}
         }}
         // Skip connections for clean tables. Locking all workspace tables before this
         // check would block unrelated writers during open or no-op Save.
-        var edited=snapshot.Tables.Values.Where(t=>t.Original.Rows.Count!=t.Draft.Rows.Count||t.Draft.Rows.Cast<DataRow>().Any(r=>r.IsNull("__quavarex_row")||!Equal(t.Original.Rows[Convert.ToInt32(r["__quavarex_row"])],r,t.Schema.Select(c=>c.Name)))).ToArray();
+        var edited=snapshot.Tables.Values.Where(t=>t.Original.Rows.Count!=t.Draft.Rows.Count||t.Draft.Rows.Cast<DataRow>().Any(r=>r.IsNull(SondeoBatchTable.Token)||!Equal(t.Original.Rows[Convert.ToInt32(r[SondeoBatchTable.Token])],r,t.Schema.Select(c=>c.Name)))).ToArray();
         if(edited.Length==0)return 0;
         // Sorted as other tables first, then samples, lithology, survey and intersecciones, then
         // the collar last. Dependent rows are therefore written before the collar rows.
@@ -158,18 +158,18 @@ public static class SondeoBatchService
             foreach(DataRow row in t.Draft.Rows)
             {
                 if(!snapshot.Ids.Contains(Convert.ToInt32(row[t.Column("idsondeo")])))throw new ArgumentException("InvalidSelection");
-                if(!row.IsNull("__quavarex_row"))
+                if(!row.IsNull(SondeoBatchTable.Token))
                 {
-                    var i=Convert.ToInt32(row["__quavarex_row"]);
+                    var i=Convert.ToInt32(row[SondeoBatchTable.Token]);
                     if(i<0||i>=t.Original.Rows.Count||!retained.Add(i)||!Equals(row[t.Column("idsondeo")],t.Original.Rows[i][t.Column("idsondeo")]))throw new ArgumentException("InvalidSelection");
                 }
-                foreach(var c in t.Schema.Where(c=>row.IsNull("__quavarex_row")||!Equals(row[c.Name],t.Original.Rows[Convert.ToInt32(row["__quavarex_row"])][c.Name])))
+                foreach(var c in t.Schema.Where(c=>row.IsNull(SondeoBatchTable.Token)||!Equals(row[c.Name],t.Original.Rows[Convert.ToInt32(row[SondeoBatchTable.Token])][c.Name])))
                 {
-                    if(!row.IsNull("__quavarex_row")&&(c.IsAutoIncrement||c.IsReadOnly))throw new ArgumentException("ReadOnly");
+                    if(!row.IsNull(SondeoBatchTable.Token)&&(c.IsAutoIncrement||c.IsReadOnly))throw new ArgumentException("ReadOnly");
                     // Inserted rows may leave a null "id" column, since the value is filled in
                     // later from the table's maximum. All other changed values are checked with
                     // DatabaseFieldValue.Validate.
-                    if(!c.IsAutoIncrement&&!(row.IsNull("__quavarex_row")&&c.Name.Equals("id",StringComparison.OrdinalIgnoreCase)&&row.IsNull(c.Name)))Typed(c,row[c.Name],true);
+                    if(!c.IsAutoIncrement&&!(row.IsNull(SondeoBatchTable.Token)&&c.Name.Equals("id",StringComparison.OrdinalIgnoreCase)&&row.IsNull(c.Name)))Typed(c,row[c.Name],true);
                 }
             }
             using var rowLock=e.BeginWriteTransaction(t.Name);
@@ -202,7 +202,7 @@ public static class SondeoBatchService
         foreach(var t in ordered)
         {
             token.ThrowIfCancellationRequested();
-            var retained=t.Draft.Rows.Cast<DataRow>().Where(r=>!r.IsNull("__quavarex_row")).Select(r=>Convert.ToInt32(r["__quavarex_row"])).ToHashSet();
+            var retained=t.Draft.Rows.Cast<DataRow>().Where(r=>!r.IsNull(SondeoBatchTable.Token)).Select(r=>Convert.ToInt32(r[SondeoBatchTable.Token])).ToHashSet();
             // An emptied table deletes every row of the selected holes.
             if(t.Draft.Rows.Count==0){
                 // Keep IDs in SQL Server parameter limits for any selected count.
@@ -223,7 +223,7 @@ public static class SondeoBatchService
             if(autoKey!=null){cmd.Parameters.Clear();cmd.CommandText="SELECT MAX("+Id(autoKey.Name)+") FROM "+Id(t.Name);using var reader=cmd.ExecuteReader();if(reader.Read()&&!reader.IsDBNull(0))next=Convert.ToInt64(reader[0]);}
             foreach(DataRow row in t.Draft.Rows)
             {
-                var insert=row.IsNull("__quavarex_row");var old=insert?null:t.Original.Rows[Convert.ToInt32(row["__quavarex_row"])];
+                var insert=row.IsNull(SondeoBatchTable.Token);var old=insert?null:t.Original.Rows[Convert.ToInt32(row[SondeoBatchTable.Token])];
                 // checked makes an overflow past Int64.MaxValue throw instead of wrapping to a
                 // negative id. Example: with a maximum of 41, two inserted rows get ids 42 and 43.
                 if(insert&&autoKey!=null&&row.IsNull(autoKey.Name))row[autoKey.Name]=Typed(autoKey,checked(++next));
@@ -328,7 +328,7 @@ public static class SondeoBatchService
     public static SondeoSurveyStation SurveyStation(SondeoBatchTable t,DataRow row)
     {
         double Read(string n)=>t.Has(n)?Number(row[t.Column(n)]):double.NaN;
-        int? original=row.Table.Columns.Contains("__quavarex_row")&&!row.IsNull("__quavarex_row")?Convert.ToInt32(row["__quavarex_row"]):null;
+        int? original=row.Table.Columns.Contains(SondeoBatchTable.Token)&&!row.IsNull(SondeoBatchTable.Token)?Convert.ToInt32(row[SondeoBatchTable.Token]):null;
         return new SondeoSurveyStation(original,Read("distancia"),Read("direccion"),Read("inclinacion"));
     }
 

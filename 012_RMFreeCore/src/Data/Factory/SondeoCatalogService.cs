@@ -63,9 +63,9 @@ public static class SondeoCatalogService
         {
             cancellation.ThrowIfCancellationRequested();
             var set = sets.FirstOrDefault(f => f.DataTable.Equals(name, StringComparison.OrdinalIgnoreCase) || f.CatalogTable.Equals(name, StringComparison.OrdinalIgnoreCase));
-            // For elements, tables that belong to another table set are skipped, except a profile
+            // For elements, tables that belong to another table set are skipped, except the samples
             // set whose catalog is this table.
-            if (kind == SondeoCatalogKind.Elements && set is not null && (set.Kind != SondeoTableSetKind.Profile || !set.CatalogTable.Equals(table, StringComparison.OrdinalIgnoreCase))) { continue; }
+            if (kind == SondeoCatalogKind.Elements && set is not null && (set.Kind != SondeoTableSetKind.Samples || !set.CatalogTable.Equals(table, StringComparison.OrdinalIgnoreCase))) { continue; }
             if (kind == SondeoCatalogKind.Lithologies && set is not null && (set.Kind != SondeoTableSetKind.Lithology || !set.CatalogTable.Equals(table, StringComparison.OrdinalIgnoreCase))) { continue; }
             var otherSchema = engine.GetTableSchema(name);
             if (!name.Equals(table, StringComparison.OrdinalIgnoreCase))

@@ -1,7 +1,7 @@
 namespace RMFreeCore.Data.Factory;
 
-/// <summary>Kind of a drill-hole table set: samples (assays), lithology, or an element profile.</summary>
-public enum SondeoTableSetKind { Samples, Lithology, Profile }
+/// <summary>Kind of a drill-hole table set: samples (assays) or lithology.</summary>
+public enum SondeoTableSetKind { Samples, Lithology }
 
 /// <summary>Drill-hole catalogue tables (SondeoCatalogService.Definition).</summary>
 public enum SondeoCatalogKind { Sectors, Groups, Zones, Lithologies, Elements }
