@@ -9,7 +9,7 @@ namespace RecMin.Tests;
 public class DrillholeEditTests
 {
     /// <summary>The scratch database laid out from the deposit template, and the source the drillhole windows pass.</summary>
-    static SondeoDataSourceContext Source(CoreTestDatabases.Scratch db)
+    internal static SondeoDataSourceContext Source(CoreTestDatabases.Scratch db)
     {
         using (IDatabaseEngine e = db.Open()) DepositDatabaseProvisioner.Initialize(e, db.Type);
         var deposit = new DepositInfo { Nombre = "Mina", TipoBd = db.Type, BdGeodata = db.Connection.Database };
@@ -17,7 +17,7 @@ public class DrillholeEditTests
     }
 
     /// <summary>A collar with its survey stations, and (from, to, idlito) lithology rows.</summary>
-    static void Hole(IDatabaseEngine e, int id, string name, (double D, double Az, double Dip)[] survey, params (double From, double To, int Lito)[] lithology)
+    internal static void Hole(IDatabaseEngine e, int id, string name, (double D, double Az, double Dip)[] survey, params (double From, double To, int Lito)[] lithology)
     {
         string q(string n) => e.EscapeIdentifier(n);
         IDataParameter p(string n, object v) => e.CreateParameter(n, v);
@@ -26,6 +26,14 @@ public class DrillholeEditTests
             e.ExecuteNonQuery($"INSERT INTO {q("angulos")} VALUES (@i, @d, @a, @v)", p("@i", id), p("@d", s.D), p("@a", s.Az), p("@v", s.Dip));
         foreach (var l in lithology)
             e.ExecuteNonQuery($"INSERT INTO {q("litologia")} VALUES (@i, @f, @t, @l)", p("@i", id), p("@f", l.From), p("@t", l.To), p("@l", l.Lito));
+    }
+
+    /// <summary>Sample rows (from, to, grade in the template's "elemento 1").</summary>
+    internal static void Samples(IDatabaseEngine e, int id, params (double From, double To, double Grade)[] rows)
+    {
+        foreach (var r in rows)
+            e.ExecuteNonQuery($"INSERT INTO {e.EscapeIdentifier("muestras")} VALUES (@i, @f, @t, @g)",
+                e.CreateParameter("@i", id), e.CreateParameter("@f", r.From), e.CreateParameter("@t", r.To), e.CreateParameter("@g", r.Grade));
     }
 
     static SondeoDatabaseImportHole ImportHole(string key, string name) => new() { InputKey = key, Name = name, East = 10, North = 20, Elevation = 30, HasCollar = true };
@@ -125,5 +133,167 @@ public class DrillholeEditTests
         sectors = SondeoCatalogService.Load(source, SondeoCatalogKind.Sectors);
         sectors.Remove(sectors.Draft.Rows[0]);
         Assert.Equal("Referenced", Assert.Throws<ArgumentException>(() => SondeoCatalogService.Save(source, sectors)).Message);
+    }
+
+    /// <summary>013's survey dialog moves the collar, edits, drops and adds stations in one save.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void SurveyEditMovesTheCollarAndReplacesStations(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open()) Hole(e, 1, "DH-1", [(20, 12, -75), (0, 10, -80), (40, 15, -70)]);
+        SondeoSurveyEditSnapshot original = SondeoSurveyEditService.Load(source, 1);
+        List<SondeoSurveyStation> stations = original.Stations;
+        Assert.Equal(new[] { 0d, 20, 40 }, stations.Select(s => s.Distance));
+        var edited = new List<SondeoSurveyStation> { stations[0] with { Direction = 11 }, stations[2], new(null, 60, 15, -70) };
+        SondeoSurveyEditService.ValidateChange(original, new(101, 202, 55), edited);
+        Assert.Equal(new SondeoCollarPosition(101, 202, 55), SondeoSurveyEditService.Save(source, original, new(101, 202, 55), edited).Position);
+        Assert.Equal(new[] { (0d, 11d), (40, 15), (60, 15) }, SondeoSurveyEditService.Load(source, 1).Stations.Select(s => (s.Distance, s.Direction)));
+        // The first snapshot is stale now.
+        Assert.Equal("Changed", Assert.Throws<ArgumentException>(() => SondeoSurveyEditService.Save(source, original, new(1, 2, 3), edited)).Message);
+        Assert.Equal("MissingHole", Assert.Throws<ArgumentException>(() => SondeoSurveyEditService.Load(source, 9)).Message);
+    }
+
+    [Fact]
+    public void SurveyChangesAreRefusedWhenTheTrajectoryIsBroken()
+    {
+        var survey = new DataTable();
+        foreach (string c in new[] { "distancia", "direccion", "inclinacion" }) survey.Columns.Add(c, typeof(double));
+        survey.Rows.Add(0d, 0d, -90d); survey.Rows.Add(30d, 0d, -90d);
+        var original = new SondeoSurveyEditSnapshot(1, "sondeos", "angulos", new DataTable(), survey);
+        SondeoCollarPosition at = new(0, 0, 0);
+        string Refused(SondeoCollarPosition p, params SondeoSurveyStation[] s) => Assert.Throws<ArgumentException>(() => SondeoSurveyEditService.ValidateChange(original, p, s)).Message;
+        Assert.Equal("InvalidCoordinates", Refused(new(double.NaN, 0, 0), new SondeoSurveyStation(0, 0, 0, -90)));
+        Assert.Equal("SurveyRequired", Refused(at));
+        Assert.Equal("InvalidSurvey", Refused(at, new SondeoSurveyStation(0, 0, 0, -95)));
+        Assert.Equal("DuplicateDistance", Refused(at, new SondeoSurveyStation(0, 0, 0, -90), new SondeoSurveyStation(null, 0, 10, -90)));
+        Assert.Equal("InvalidSelection", Refused(at, new SondeoSurveyStation(0, 0, 0, -90), new SondeoSurveyStation(0, 30, 0, -90)));
+        Assert.Equal("InsufficientSurvey", Refused(at, new SondeoSurveyStation(0, 0, 0, -90)));
+    }
+
+    /// <summary>015's sample control dialog keeps one user's element settings in that user's profile table.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void SampleControlSettingsAreKeptPerUser(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open())
+            e.ExecuteNonQuery($"INSERT INTO {e.EscapeIdentifier("elementos")} ({e.EscapeIdentifier("elemento")}, {e.EscapeIdentifier("nombre")}, {e.EscapeIdentifier("unidad")}) VALUES (1, 'Au', 'g/t'), (2, 'Cu', '%')");
+        SondeoSampleControlSnapshot mine = SondeoSampleControlService.Load(source, "ab");
+        Assert.Equal(new[] { "Au", "Cu" }, mine.Draft.DefaultView.ToTable().Rows.Cast<DataRow>().Select(r => (string)r["Name"]));
+        DataRow au = mine.Draft.Rows[0];
+        au["Visible"] = false; au["Decimals"] = 3;
+        mine.Move(2, 1);
+        Assert.Equal(2, SondeoSampleControlService.Save(source, mine));
+        DataRow saved = SondeoSampleControlService.Load(source, "ab").Draft.Rows[0];
+        Assert.Equal((false, 3, 2), ((bool)saved["Visible"], (int)saved["Decimals"], (int)saved["Order"]));
+        Assert.True((bool)SondeoSampleControlService.Load(source, "cd").Draft.Rows[0]["Visible"]);
+        // The loaded copy is stale after its save.
+        Assert.Equal("Changed", Assert.Throws<ArgumentException>(() => SondeoSampleControlService.Save(source, mine)).Message);
+    }
+
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void SampleControlRefusesBadSettings(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open()) e.ExecuteNonQuery("DROP TABLE " + e.EscapeIdentifier("elementos"));
+        string Refused(string user, string column, object value)
+        {
+            SondeoSampleControlSnapshot s = SondeoSampleControlService.Load(source, user);
+            s.Draft.Rows[0][column] = value;
+            return Assert.Throws<ArgumentException>(() => SondeoSampleControlService.Save(source, s)).Message;
+        }
+        // Without an elements table the list comes from the samples' element columns.
+        Assert.Equal("MissingUser", Refused("", "Decimals", 2));
+        Assert.Equal("InvalidDecimals", Refused("ab", "Decimals", 16));
+        Assert.Equal("InvalidOrder", Refused("ab", "Order", 2));
+        Assert.Equal("ReadOnly", Refused("ab", "Name", "Ag"));
+        Assert.Equal("InvalidUser", Assert.Throws<ArgumentException>(() => SondeoSampleControlService.Load(source, new string('u', 60))).Message);
+    }
+
+    /// <summary>013's zone dialog adds an interval with a new zone, reuses it, moves and deletes intervals.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void ZoneIntervalsAreAddedMovedAndDeleted(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open()) Hole(e, 1, "DH-1", [(0, 0, -90)]);
+        SondeoZoneIntersectionResult created = SondeoZoneIntersectionService.Save(source, 1, 0, 5, null, " Oxidos ");
+        Assert.Equal((1, "Oxidos", true), (created.ZoneId, created.ZoneName, created.CreatedZone));
+        Assert.False(SondeoZoneIntersectionService.Save(source, 1, 5, 9, null, "OXIDOS").CreatedZone);
+        SondeoZoneCatalog loaded = SondeoZoneIntersectionService.LoadForHole(source, 1);
+        Assert.Equal(new[] { (0d, 5d), (5, 9) }, loaded.Intersections.Select(i => (i.From!.Value, i.To!.Value)));
+        var moved = SondeoZoneIntersectionService.UpdateDepths(source, 1, loaded.Intersections[1], 6, 9);
+        Assert.Equal(new[] { (0d, 5d), (6, 9) }, moved.Intersections.Select(i => (i.From, i.To)));
+        Assert.Single(SondeoZoneIntersectionService.DeleteDefined(source, 1, loaded.Intersections[0]).Intersections);
+        Assert.Empty(SondeoZoneIntersectionService.Delete(source, 1, new(null, 1, "Oxidos", 6, 9)).Intersections);
+        // The loaded rows are gone now.
+        Assert.Equal("Changed", Assert.Throws<ArgumentException>(() => SondeoZoneIntersectionService.DeleteDefined(source, 1, loaded.Intersections[0])).Message);
+    }
+
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void ZoneIntervalsAreRefusedForBadInput(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open()) Hole(e, 1, "DH-1", [(0, 0, -90)]);
+        SondeoZoneIntersectionService.Save(source, 1, 0, 5, null, "Oxidos");
+        string Refused(Action save) => Assert.Throws<ArgumentException>(save).Message;
+        Assert.Equal("InvalidInterval", Refused(() => SondeoZoneIntersectionService.Save(source, 1, 5, 5, 1, null)));
+        Assert.Equal("ZoneRequired", Refused(() => SondeoZoneIntersectionService.Save(source, 1, 0, 5, null, " ")));
+        Assert.Equal("MissingHole", Refused(() => SondeoZoneIntersectionService.Save(source, 9, 0, 5, 1, null)));
+        Assert.Equal("MissingZone", Refused(() => SondeoZoneIntersectionService.Save(source, 1, 0, 5, 7, null)));
+        Assert.Equal("DuplicateInterval", Refused(() => SondeoZoneIntersectionService.Save(source, 1, 0, 5, 1, null)));
+        SondeoDefinedZone first = SondeoZoneIntersectionService.LoadForHole(source, 1).Intersections[0];
+        Assert.Equal("InvalidInterval", Refused(() => SondeoZoneIntersectionService.UpdateDepths(source, 1, first, 3, 1)));
+        Assert.Equal("MissingZone", Refused(() => SondeoZoneIntersectionService.DeleteDefined(source, 1, first with { ZoneId = 0 })));
+    }
+
+    static PlannedGridSondeo Planned(string name, double inclination = -60) => new(new(name, 1, 500, 600, 70, 45, inclination, 120, 2), 3, true);
+
+    /// <summary>013's grid planning checks the names, writes a batch of planned holes with their two stations, and undoes it.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void GridPlannedHolesAreSavedAndUndone(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open()) Hole(e, 1, "DH-1", [(0, 0, -90)]);
+        var names = SondeoGridPlanningService.CheckNames(source, ["DH-1", "G-1", "G-1", " "]);
+        Assert.Equal(("ExistingName", "DuplicateName", "InvalidNameLength"), (names["DH-1"], names["G-1"], names[" "]));
+        SavedSondeoGridBatch batch = SondeoGridPlanningService.Save(source, [Planned("G-1"), Planned("G-2", -90)]);
+        Assert.Equal(new[] { 2, 3 }, batch.Holes.Select(h => h.Id));
+        using IDatabaseEngine check = db.Open();
+        string q(string n) => check.EscapeIdentifier(n);
+        Assert.Equal(4L, Convert.ToInt64(check.ExecuteScalar($"SELECT COUNT(*) FROM {q("angulos")} WHERE {q("idsondeo")} > 1")));
+        Assert.Equal(2L, Convert.ToInt64(check.ExecuteScalar($"SELECT COUNT(*) FROM {q("sondeos")} WHERE {q("plan")} = @t AND {q("control")} = @t AND {q("cat")} = 3", check.CreateParameter("@t", true))));
+        Assert.Equal(0d, Convert.ToDouble(check.ExecuteScalar($"SELECT MAX({q("direccion")}) FROM {q("angulos")} WHERE {q("idsondeo")} = 3")));
+        SondeoGridPlanningService.Undo(source, batch);
+        Assert.Equal(1L, Convert.ToInt64(check.ExecuteScalar($"SELECT COUNT(*) FROM {q("sondeos")}")));
+    }
+
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void GridPlanningRefusesBadHolesAndChangedBatches(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open()) Hole(e, 1, "DH-1", [(0, 0, -90)]);
+        Exception Refused(params PlannedGridSondeo[] holes) => Assert.ThrowsAny<InvalidOperationException>(() => SondeoGridPlanningService.Save(source, holes));
+        Assert.Equal("TooMany", Assert.Throws<ArgumentException>(() => SondeoGridPlanningService.Save(source, [])).Message);
+        Assert.Equal("InvalidNameLength", Assert.Throws<ArgumentException>(() => SondeoGridPlanningService.Save(source, [Planned("G-1 ")])).Message);
+        Assert.Equal("InvalidSurvey", Assert.Throws<ArgumentException>(() => SondeoGridPlanningService.Save(source, [Planned("G-1", -95)])).Message);
+        Assert.Equal("DuplicateName", Assert.Throws<ArgumentException>(() => SondeoGridPlanningService.Save(source, [Planned("G-1"), Planned("g-1")])).Message);
+        Assert.Equal("ExistingName", Refused(Planned("DH-1")).Message);
+        // A batch whose survey was edited after the save is not undone.
+        SavedSondeoGridBatch batch = SondeoGridPlanningService.Save(source, [Planned("G-1")]);
+        using (IDatabaseEngine e = db.Open()) e.ExecuteNonQuery($"UPDATE {e.EscapeIdentifier("angulos")} SET {e.EscapeIdentifier("direccion")} = 50 WHERE {e.EscapeIdentifier("idsondeo")} = 2");
+        Assert.Equal("UndoChanged", Assert.Throws<InvalidOperationException>(() => SondeoGridPlanningService.Undo(source, batch)).Message);
     }
 }
