@@ -68,6 +68,47 @@ public class DrillholeEditTests
         Assert.Equal("Oxidos", Convert.ToString(e.ExecuteScalar($"SELECT z.{q("zona")} FROM {q("intersecciones")} s JOIN {q("zonas")} z ON z.{q("idzona")} = s.{q("idzona")}")));
         // The preview of the same request now differs, so a save bound to the old preview is refused.
         Assert.Equal("Changed", Assert.Throws<ArgumentException>(() => SondeoDatabaseImportService.Save(source, request)).Message);
+        // 013's import bridge reads the stored collars and surveys back by hole name or id.
+        DataSet references = SondeoDatabaseImportService.References(source, ["dh-1"]);
+        Assert.Equal((1, 2), (references.Tables["Collar"]!.Rows.Count, references.Tables["Survey"]!.Rows.Count));
+        Assert.Equal("MissingHole", Assert.Throws<ArgumentException>(() => SondeoDatabaseImportService.References(source, ["9"])).Message);
+    }
+
+    /// <summary>Replace mode swaps a stored hole's intervals; upsert mode updates its collar and the station at the same depth.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void ImportReplacesOrUpdatesStoredHoles(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open()) Hole(e, 1, "DH-1", [(0, 0, -90), (30, 0, -90)], (0, 5, 1), (5, 9, 1));
+        SondeoDatabaseImportHole replaced = ImportHole("A", "DH-1");
+        replaced.Lithology.Add(new(0, 8, "Granito"));
+        SondeoDatabaseImportService.Save(source, new() { WriteLithology = true, ReplaceIntervals = true, Holes = { replaced } });
+        SondeoDatabaseImportHole updated = ImportHole("A", "DH-1");
+        updated.Survey.Add(new(0, 45, -60));
+        SondeoDatabaseImportService.Save(source, new() { WriteCollars = true, WriteSurvey = true, UpsertRecords = true, Holes = { updated } });
+        using IDatabaseEngine check = db.Open();
+        string q(string n) => check.EscapeIdentifier(n);
+        Assert.Equal(8d, Convert.ToDouble(check.ExecuteScalar($"SELECT {q("hasta")} FROM {q("litologia")}")));
+        Assert.Equal(10d, Convert.ToDouble(check.ExecuteScalar($"SELECT {q("este")} FROM {q("sondeos")}")));
+        Assert.Equal(new[] { 45d, 0 }, check.ExecuteQuery($"SELECT {q("direccion")} FROM {q("angulos")} ORDER BY {q("distancia")}").Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r[0])));
+    }
+
+    /// <summary>A MySQL deposit widens the element name column for a long imported name.</summary>
+    [Fact]
+    public void LongElementNameWidensTheCatalogueOnAMySqlDeposit()
+    {
+        using var db = new CoreTestDatabases.Scratch(BlockDatabaseType.MariaDb);
+        SondeoDataSourceContext source = Source(db);
+        source.Deposit!.TipoBd = BlockDatabaseType.MySql;
+        var request = new SondeoDatabaseImportRequest { WriteAssays = true, Holes = { ImportHole("A", "DH-1") } };
+        request.Elements.Add(new("0", new string('x', 60), "ppm", true));
+        request.Holes[0].Survey.Add(new(0, 0, -90));
+        request.Holes[0].Assays.Add(new(0, 1, new() { ["0"] = 3.0 }));
+        Assert.Equal(1, SondeoDatabaseImportService.Save(source, request).Samples);
+        using IDatabaseEngine e = db.Open();
+        Assert.Equal(255, e.GetTableSchema("elementos").Single(c => c.Name == "nombre").MaxLength);
     }
 
     [Theory]
@@ -295,5 +336,24 @@ public class DrillholeEditTests
         SavedSondeoGridBatch batch = SondeoGridPlanningService.Save(source, [Planned("G-1")]);
         using (IDatabaseEngine e = db.Open()) e.ExecuteNonQuery($"UPDATE {e.EscapeIdentifier("angulos")} SET {e.EscapeIdentifier("direccion")} = 50 WHERE {e.EscapeIdentifier("idsondeo")} = 2");
         Assert.Equal("UndoChanged", Assert.Throws<InvalidOperationException>(() => SondeoGridPlanningService.Undo(source, batch)).Message);
+    }
+
+    /// <summary>013's planning window writes one planned hole, and overwrites it only when told its id.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void PlannedHoleIsSavedAndOverwrittenByName(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open()) e.ExecuteNonQuery($"INSERT INTO {e.EscapeIdentifier("sectores")} VALUES (1, 'Sur'), (2, 'Este')");
+        Assert.Equal(new[] { "Este", "Sur" }, SondeoPlanningService.Sectors(source).Select(s => s.Name));
+        PlannedSondeo hole = new("P-1", 2, 500, 600, 70, 45, -60, 120, 1);
+        int id = SondeoPlanningService.Save(source, hole);
+        Assert.Equal(id, Assert.Throws<SondeoNameExistsException>(() => SondeoPlanningService.Save(source, hole with { Length = 80 })).Id);
+        Assert.Equal(id, SondeoPlanningService.Save(source, hole with { Length = 80 }, id));
+        using IDatabaseEngine check = db.Open();
+        Assert.Equal(new[] { 0d, 80 }, check.ExecuteQuery($"SELECT {check.EscapeIdentifier("distancia")} FROM {check.EscapeIdentifier("angulos")} ORDER BY 1").Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r[0])));
+        Assert.Throws<ArgumentException>(() => SondeoPlanningService.Save(source, hole with { Name = " " }));
+        Assert.Throws<ArgumentException>(() => SondeoPlanningService.Save(source, hole with { Name = "P-2", Length = 0 }));
     }
 }

@@ -62,6 +62,33 @@ public class SondeoBatchTests
         Assert.Equal("InvalidSelection", Refused(() => SondeoBatchService.Save(s)));
     }
 
+    /// <summary>009's delete dialog clears only the assay values, or removes whole holes from every table.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void BatchDeleteClearsAssaysOrWholeHoles(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open())
+        {
+            e.ExecuteNonQuery($"INSERT INTO {e.EscapeIdentifier("elementos")} ({e.EscapeIdentifier("elemento")}, {e.EscapeIdentifier("nombre")}) VALUES (1, 'Au')");
+            Hole(e, 1, "DH-1", [(0, 0, -90)], (0, 10, 1));
+            Hole(e, 2, "DH-2", [(0, 0, -90)]);
+            Samples(e, 1, (0, 2, 1.0));
+        }
+        SondeoBatchSnapshot s = SondeoBatchService.Load(source, [1]);
+        Assert.Equal(1, SondeoBatchService.Delete(s, [], analyticalValuesOnly: true));
+        SondeoBatchService.Save(s);
+        s = SondeoBatchService.Load(source, [1], allAssociated: true);
+        Assert.True(Table(s, "muestras").Original.Rows[0].IsNull("elemento 1"));
+        SondeoBatchService.Delete(s, [], wholeHoles: true);
+        SondeoBatchService.Save(s);
+        using IDatabaseEngine check = db.Open();
+        foreach (string table in new[] { "sondeos", "angulos", "litologia", "muestras" })
+            Assert.Equal(0L, Convert.ToInt64(check.ExecuteScalar($"SELECT COUNT(*) FROM {check.EscapeIdentifier(table)} WHERE {check.EscapeIdentifier("idsondeo")} = 1")));
+        Assert.Equal(1L, Convert.ToInt64(check.ExecuteScalar($"SELECT COUNT(*) FROM {check.EscapeIdentifier("sondeos")}")));
+    }
+
     /// <summary>The audit dialog finds the faults by their rows, merges touching lithology and adds the missing collar station.</summary>
     [Theory]
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]

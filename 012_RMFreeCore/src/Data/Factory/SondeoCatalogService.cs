@@ -161,7 +161,7 @@ public static class SondeoCatalogService
         var alter = type switch
         {
             BlockDatabaseType.PostgreSql => "ALTER COLUMN " + column + " TYPE " + declaration,
-            BlockDatabaseType.MariaDb => "MODIFY COLUMN " + column + " " + declaration + " " + (field.IsNullable ? "NULL" : "NOT NULL"),
+            BlockDatabaseType.MariaDb or BlockDatabaseType.MySql => "MODIFY COLUMN " + column + " " + declaration + " " + (field.IsNullable ? "NULL" : "NOT NULL"),
             _ => $"ALTER COLUMN {column} {declaration} {(field.IsNullable ? "NULL" : "NOT NULL")}",
         };
         engine.ExecuteNonQuery("ALTER TABLE " + table + " " + alter);
