@@ -356,4 +356,51 @@ public class DrillholeEditTests
         Assert.Throws<ArgumentException>(() => SondeoPlanningService.Save(source, hole with { Name = " " }));
         Assert.Throws<ArgumentException>(() => SondeoPlanningService.Save(source, hole with { Name = "P-2", Length = 0 }));
     }
+
+    /// <summary>013's information window: the collar and its survey, and the samples with the lithology and zones they cross.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void HoleInformationCombinesSamplesWithLithologyAndZones(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open())
+        {
+            string q(string n) => e.EscapeIdentifier(n);
+            e.ExecuteNonQuery($"INSERT INTO {q("idlitologia")} VALUES (1, 'GR', 'Granito', 255), (2, 'AND', 'Andesita', 65280)");
+            e.ExecuteNonQuery($"INSERT INTO {q("elementos")} ({q("elemento")}, {q("nombre")}, {q("colores")}) VALUES (1, 'Au', 'Oro')");
+            Hole(e, 1, "DH-1", [(30, 5, -80), (0, 0, -90)], (0, 1, 1), (1, 4, 2));
+            Samples(e, 1, (0, 2, 1.5));
+        }
+        SondeoZoneIntersectionService.Save(source, 1, 0, 3, null, "Oxidos");
+        var fields = new[] { new SondeoSampleField { SourceElementId = 1, SourceColumnName = "elemento 1", Name = "Au", Unit = "g/t" } };
+        DataTable combined = SondeoInformationService.ReadCombinedSamples(source, 1, fields);
+        DataRow row = Assert.Single(combined.Rows.Cast<DataRow>());
+        Assert.Equal(("GR / AND", 1.5, "Au (g/t)", "Oro"), (row["CombinedLithology"].ToString(), Convert.ToDouble(row["Assay0"]), combined.Columns["Assay0"]!.Caption, (string)combined.Columns["Assay0"]!.ExtendedProperties["LegendName"]!));
+        Assert.Equal("Oxidos", combined.Columns["CombinedZone0"]!.Caption);
+        DataSet situation = SondeoInformationService.ReadSituationAndDeviations(source, 1);
+        Assert.Equal(new[] { 0d, 30 }, situation.Tables["Deviations"]!.Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r["Distance"])));
+        Assert.Throws<InvalidOperationException>(() => SondeoInformationService.ReadSituationAndDeviations(source, 9));
+        Assert.Throws<InvalidOperationException>(() => SondeoInformationService.ReadSamples(source, 1, [new SondeoSampleField { Name = "Cu" }]));
+    }
+
+    /// <summary>A new samples set copies the template's columns and its element catalogue under the set's own names.</summary>
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void TableSetIsCreatedFromItsTemplate(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        SondeoDataSourceContext source = Source(db);
+        using (IDatabaseEngine e = db.Open())
+            e.ExecuteNonQuery($"INSERT INTO {e.EscapeIdentifier("elementos")} ({e.EscapeIdentifier("elemento")}, {e.EscapeIdentifier("nombre")}) VALUES (1, 'Au')");
+        SondeoTableSet set = SondeoTableSetService.Create(source, SondeoTableSetKind.Samples, " Norte ", "muestras");
+        Assert.Equal(("muemueNorte", "eleeleNorte"), (set.DataTable, set.CatalogTable));
+        SondeoDataSourceContext chosen = SondeoTableSetService.Select(source, set.DataTable, null);
+        Assert.Equal("Au", Assert.Single(SondeoCatalogService.Load(chosen, SondeoCatalogKind.Elements).Draft.Rows.Cast<DataRow>())["nombre"]);
+        Assert.Contains(SondeoTableSetService.List(source), s => s.DataTable == "muemueNorte" && s.Ready);
+        string Refused(string name, string template) => Assert.Throws<ArgumentException>(() => SondeoTableSetService.Create(source, SondeoTableSetKind.Samples, name, template)).Message;
+        Assert.Equal("SetExists", Refused("Norte", "muestras"));
+        Assert.Equal("InvalidSetName", Refused("a/b", "muestras"));
+        Assert.Equal("IncompleteSet", Refused("Sur", "litologia"));
+    }
 }
