@@ -4,8 +4,8 @@ Imports GalvaRo.Import
 Public NotInheritable Class ViewportImportTransfer
 
     Public Shared Function IsAvailable(state As ViewState) As Boolean
-        ' Accepts view types ordered from YZ through D3.
-        Return state IsNot Nothing AndAlso state.TipoVista >= TipoVista.YZ AndAlso state.TipoVista <= TipoVista.D3
+        ' Accepts the 2D view types, XY through YZ: the views FrmDraw.CaptureImportWindow projects.
+        Return state IsNot Nothing AndAlso state.TipoVista >= TipoVista.XY AndAlso state.TipoVista <= TipoVista.YZ
     End Function
 
     Public Shared Function Add(source As ProyectoGeom, destination As ProyectoGeom, window As ProjectedImportWindow, description As String) As Integer
