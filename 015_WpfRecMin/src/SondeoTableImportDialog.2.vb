@@ -49,10 +49,10 @@ Partial Public Class SondeoTableImportDialog
         panel.Children.Add(_tabs)
 
         AddHandler _tabs.SelectionChanged, AddressOf TabSelectionChanged
-        AddHandler _previous.Click, AddressOf OnPrevious
+        AddHandler _previous.Click, AddressOf PreviousTab
         AddHandler _next.Click, AddressOf NextStep
         AddHandler _import.Click, AddressOf ImportResult
-        AddHandler _cancel.Click, AddressOf CancelDialog
+        AddHandler _cancel.Click, AddressOf CancelOrClose
 
         Dim files As DockPanel = Page("Files")
         Dim fileList As New StackPanel

@@ -105,7 +105,7 @@ Partial Public Class SondeoTableImportDialog
             CType(_tabs.Items(i), TabItem).Visibility = Visibility.Collapsed
         Next
         RestoreNodeTransferPreview()
-        AddHandler Loaded, AddressOf OnNodeTransferLoaded
+        AddHandler Loaded, AddressOf RestoreNodeTransferPreview
     End Sub
 
     Public Shared Function NT(key As String, ParamArray args() As Object) As String

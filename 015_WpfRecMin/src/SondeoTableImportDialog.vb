@@ -95,15 +95,15 @@ Partial Public Class SondeoTableImportDialog
         If deposits.Count > 0 Then _databaseDeposit.SelectedIndex = 0
         ' Click fires only on user interaction, so setting IsChecked in code below does not run
         ' ToggleDatabase. That is why the panel is enabled by hand there.
-        AddHandler _databaseDestination.Click, AddressOf ToggleDatabase
-        AddHandler _databaseDeposit.SelectionChanged, AddressOf ChangeDeposit
+        AddHandler _databaseDestination.Click, AddressOf DatabaseDestination_Changed
+        AddHandler _databaseDeposit.SelectionChanged, AddressOf Database_OnChecked
         AddHandler _databaseSamples.SelectionChanged, AddressOf ChangeTableSet
         AddHandler _databaseGeology.SelectionChanged, AddressOf ChangeTableSet
         AddHandler _databaseReplace.Click, AddressOf UpdateDatabaseScope
-        AddHandler manage.Click, AddressOf ManageTables
+        AddHandler manage.Click, AddressOf BtnCreateSet_Click
         ' Restoring the saved table sets waits for Loaded, after the handlers above are attached.
         If _initialDatabase IsNot Nothing Then
-            _databaseDestination.IsChecked = True : _databasePanel.IsEnabled = True : AddHandler Loaded, AddressOf RestoreDatabase
+            _databaseDestination.IsChecked = True : _databasePanel.IsEnabled = True : AddHandler Loaded, AddressOf SondeoTableImportDialog_SourceInitialized
         End If
         ' In database-only mode the destination and deposit are fixed, and the replace option and
         ' table management are hidden.
@@ -142,7 +142,7 @@ Partial Public Class SondeoTableImportDialog
         grid.Columns.Add(New DataGridTemplateColumn With {.Header = T("ResolveOverlap"), .CellTemplate = New DataTemplate With {.VisualTree = repair}})
         Column(grid, "Problem", "Problem", width:=400)
         ' The issues are turned into a fixed array once, so the grid shows this result only.
-        Dim rows = result.Issues.Select(AddressOf NewIssueRow).ToArray()
+        Dim rows = result.Issues.Select(AddressOf IssuePreview).ToArray()
         grid.ItemsSource = rows
         _previewTabs.Items.Add(New TabItem With {.Header = T("Issues"), .Content = grid})
     End Sub
