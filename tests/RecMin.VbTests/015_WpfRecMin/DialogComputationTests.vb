@@ -78,6 +78,37 @@ Public Class DialogComputationTests
     End Sub
 
     <Fact>
+    Public Sub DepositsOfAnotherCatalogueComeInWithTheirConnectionAndAFreeName()
+        Dim pro = New RecMinUserStorage(Path.Combine(_folder, "pro"), New RecMinStorageSources())
+        Dim proConnections = New RMFreeCore.IO.Xml.DatabaseConnectionsCatalog(pro)
+        Dim server = proConnections.Add()
+        For Each pair In {("NOMBRE", "Mina"), ("HOST", "localhost"), ("PORT", "5433"), ("USER", "geo"), ("TIPO", "PostgreSQL"), ("DATABASE", "postgres"),
+                          (RMFreeCore.IO.Xml.DatabaseConnectionsCatalog.PasswordColumn, "secret")}
+            server(pair.Item1) = pair.Item2
+        Next
+        proConnections.Save()
+        Dim proCatalog = New DepositsCatalog(pro)
+        proCatalog.Add(New DepositInfo With {.Nombre = "Sur", .TipoBd = BlockDatabaseType.PostgreSql, .IdConnection = CInt(server("CODIGO")), .BdGeodata = "sur"})
+        proCatalog.Add(New DepositInfo With {.Nombre = "Norte", .TipoBd = BlockDatabaseType.MDB, .BdGeodata = "norte", .FileAccess = Path.Combine(_folder, "pro", "norte.mdb")})
+        proCatalog.Save()
+        Dim storage = New RecMinUserStorage(Path.Combine(_folder, "local"), New RecMinStorageSources())
+        Dim catalog = New DepositsCatalog(storage)
+        catalog.Add(New DepositInfo With {.Nombre = "Norte", .TipoBd = BlockDatabaseType.MDB, .BdGeodata = "norte", .FileAccess = Path.Combine(_folder, "local", "norte.mdb")})
+
+        Dim review = RMFreeCore.IO.Xml.RecMinProCatalog.Read(proCatalog.DirectoryPath, catalog)
+        Dim added = catalog.Import(review, review.Entries)
+        catalog.Save()
+
+        Assert.Equal({"Norte (2)", "Sur"}, added.Select(Function(d) d.Nombre).OrderBy(Function(n) n).ToArray())
+        Dim sur = New DepositsCatalog(storage).Table.Rows.Cast(Of System.Data.DataRow)().Select(Function(r) DepositsCatalog.Deposit(r)).Single(Function(d) d.Nombre = "Sur")
+        Dim local = New RMFreeCore.IO.Xml.DatabaseConnectionsCatalog(storage).Table.Rows.Cast(Of System.Data.DataRow)().Single()
+        Assert.Equal(CStr(local("CODIGO")), sur.IdConnection.ToString(CultureInfo.InvariantCulture))
+        Assert.Equal(("localhost", "5433", "secret"), (CStr(local("HOST")), CStr(local("PORT")), CStr(local(RMFreeCore.IO.Xml.DatabaseConnectionsCatalog.PasswordColumn))))
+        ' The same catalogue read again offers nothing new.
+        Assert.DoesNotContain(RMFreeCore.IO.Xml.RecMinProCatalog.Read(proCatalog.DirectoryPath, New DepositsCatalog(storage)).Entries, Function(e) e.CanImport)
+    End Sub
+
+    <Fact>
     Public Sub LayerConditionsWriteTheValueAsALiteralOfTheEngine()
         Dim grade = New CapaSelectionField("RR1-Calc.LEY", "R.""LEY""", New DbColumnInfo With {.Name = "LEY", .DataType = GetType(Double)})
         Dim name = New CapaSelectionField("CAMPOS-Calc.NOMBRE", "C.`NOMBRE`", New DbColumnInfo With {.Name = "NOMBRE", .DataType = GetType(String)})
