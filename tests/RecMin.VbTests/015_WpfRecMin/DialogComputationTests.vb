@@ -133,6 +133,35 @@ Public Class DialogComputationTests
         Assert.Throws(Of ArgumentException)(Function() RMFreeCore.Data.DatabaseNumericFormula.ConvertResult(small, 1.0E+9))
     End Sub
 
+    ' A section of the loft: the polyline through the given (x, y) corners at height z.
+    Private Shared Function Section(name As String, z As Double, closed As Boolean, ParamArray corners As Double()()) As GalvaRo.Lines.LoftSection
+        Dim points = corners.Select(Function(c) New GarmeRen.Point3D(c(0), c(1), z)).ToList()
+        If closed Then points.Add(points(0))
+        Return New GalvaRo.Lines.LoftSection(name, Enumerable.Range(1, points.Count - 1).Select(
+            Function(i) New GarmeRen.LineSegment With {.StartPoint = points(i - 1), .EndPoint = points(i)}).ToList())
+    End Function
+
+    <Fact>
+    Public Sub SectionLoftLeavesOpenTheEndsThatCannotBeClosed()
+        Dim square = {New Double() {0, 0}, New Double() {10, 0}, New Double() {10, 10}, New Double() {0, 10}}
+        Dim parameters = New GalvaRo.Lines.SectionLoftParameters()
+        Dim closed = GalvaRo.Lines.SectionLoft.GenerateWithCompatibleClosures({Section("A", 0, True, square), Section("B", 10, True, square)}, parameters)
+        Assert.True(closed.IsClosed)
+        Assert.Empty(closed.OmittedClosures)
+        Assert.Equal(1000.0, closed.Volume, 6)
+
+        ' Open profiles cannot be capped; a curved cap on a concave contour is refused by the loft.
+        Dim open = GalvaRo.Lines.SectionLoft.GenerateWithCompatibleClosures({Section("A", 0, False, square), Section("B", 10, False, square)}, parameters)
+        Assert.Equal({(True, "A", "OpenProfile"), (False, "B", "OpenProfile")}, open.OmittedClosures.Select(Function(o) (o.First, o.SectionName, o.Reason)).ToArray())
+        Assert.False(open.IsClosed)
+        Dim notch = {New Double() {0, 0}, New Double() {10, 0}, New Double() {10, 10}, New Double() {5, 3}, New Double() {0, 10}}
+        parameters.Last.Curved = True
+        Dim curved = GalvaRo.Lines.SectionLoft.GenerateWithCompatibleClosures({Section("A", 0, True, notch), Section("B", 10, True, notch)}, parameters)
+        Assert.Equal({(False, "B", "CurvedConcave")}, curved.OmittedClosures.Select(Function(o) (o.First, o.SectionName, o.Reason)).ToArray())
+        ' The caller's options are left as they were.
+        Assert.False(parameters.Last.Omit)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             Directory.Delete(_folder, True)
