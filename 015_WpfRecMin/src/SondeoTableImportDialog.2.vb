@@ -66,7 +66,7 @@ Partial Public Class SondeoTableImportDialog
 
         ' One card is added per SondeoImportKind, in the enum's declaration order, so every kind
         ' gets an entry in _sources.
-        For Each kind In [Enum].GetValues(Of SondeoImportKind)()
+        For Each kind In [Enum].GetValues(GetType(SondeoImportKind)).Cast(Of SondeoImportKind)()
             FileInput(fileList, kind)
         Next
         Caption(fileList, "FileHelp")
@@ -105,7 +105,7 @@ Partial Public Class SondeoTableImportDialog
             })
         ' Items are the enum member names as strings, so SelectedIndex matches the member's
         ' position in SondeoDipConvention, and index 0 is its first member.
-        _dip.ItemsSource = [Enum].GetValues(Of SondeoDipConvention)() _
+        _dip.ItemsSource = [Enum].GetValues(GetType(SondeoDipConvention)).Cast(Of SondeoDipConvention)() _
             .Select(Function(value) value.ToString()) _
             .ToArray()
         _dip.SelectedIndex = 0
@@ -118,7 +118,7 @@ Partial Public Class SondeoTableImportDialog
         })
         ' As with the dip box, SelectedIndex matches the position in SondeoAngleUnit, and index 0
         ' is its first member.
-        _angle.ItemsSource = [Enum].GetValues(Of SondeoAngleUnit)() _
+        _angle.ItemsSource = [Enum].GetValues(GetType(SondeoAngleUnit)).Cast(Of SondeoAngleUnit)() _
             .Select(Function(value) value.ToString()) _
             .ToArray()
         _angle.SelectedIndex = 0
@@ -150,7 +150,7 @@ Partial Public Class SondeoTableImportDialog
             ' The below-detection box offers the first five SondeoAssayConversion members and the
             ' other two boxes only the first three, so these counts depend on the enum's
             ' declaration order.
-            Dim assays = [Enum].GetValues(Of SondeoAssayConversion)().Take(If(combo.Item1 Is _belowValues, 5, 3))
+            Dim assays = [Enum].GetValues(GetType(SondeoAssayConversion)).Cast(Of SondeoAssayConversion)().Take(If(combo.Item1 Is _belowValues, 5, 3))
             combo.Item1.ItemsSource = assays.Select(Function(value) value.ToString()).ToArray()
             ' The default is the third member for below-detection values and the second for
             ' missing and other values, again by declaration order.

@@ -27,7 +27,7 @@ Partial Public Class SondeoTableImportDialog
         ' The 250-row cap applies to the flattened list, not to each hole. Later holes may show no
         ' stations at all.
         PreviewTable("Stations", result.Holes _
-            .SelectMany(Function(h) h.Desviaciones.Select(Function(d) New With {.Hole = h.Nombre, .Depth = d.Profundidad, .Azimuth = d.Azimuth, .Dip = d.Inclinacion})) _
+            .SelectMany(Function(h) h.Desviaciones.Select(Function(d) New With {.Hole = h.Nombre, .Depth = d.Distancia, .Azimuth = d.Azimut, .Dip = d.Inclinacion})) _
             .Take(250).ToArray(), "Hole", "Depth", "Azimuth", "Dip")
         Dim assays = TableGrid()
         assays.IsReadOnly = True
@@ -44,10 +44,10 @@ Partial Public Class SondeoTableImportDialog
             .Take(250).ToArray()
         _previewTabs.Items.Add(New TabItem With {.Header = T("Assays"), .Content = assays})
         PreviewTable("Lithology", result.Holes _
-            .SelectMany(Function(h) h.Lithologias.Select(Function(r) New With {.Hole = h.Nombre, .From = r.Desde, .[To] = r.Hasta, .Name = r.Nombre, .Id = r.IdLitologia})) _
+            .SelectMany(Function(h) h.Lithologias.Select(Function(r) New With {.Hole = h.Nombre, .From = r.Desde, .[To] = r.Hasta, .Name = r.Valor, .Id = r.IdItem})) _
             .Take(250).ToArray(), "Hole", "From", "To", "Name", "Id")
         PreviewTable("Zones", result.Holes _
-            .SelectMany(Function(h) h.Zonas.Select(Function(r) New With {.Hole = h.Nombre, .From = r.Desde, .[To] = r.Hasta, .Name = r.Nombre, .Id = r.IdZona})) _
+            .SelectMany(Function(h) h.Zonas.Select(Function(r) New With {.Hole = h.Nombre, .From = r.Desde, .[To] = r.Hasta, .Name = r.Valor, .Id = r.IdItem})) _
             .Take(250).ToArray(), "Hole", "From", "To", "Name", "Id")
         _elementEditor = TableGrid()
         Column(_elementEditor, "Original", "Original", False, 160)

@@ -49,6 +49,17 @@ Partial Public Class SondeoTableImportDialog
         Public Property [To] As Double
         Public Property Values As Object()
 
+        ''' <summary>Values(i) is the value of the group's assay field i, Nothing where the sample has none.</summary>
+        Public Sub New(hole As String, sample As GarmeRen.SondeoIntervaloMulti)
+            Me.Hole = hole
+            From = sample.Desde
+            [To] = sample.Hasta
+            Values = New Object(If(sample.Valores.Count = 0, -1, sample.Valores.Max(Function(v) v.FieldIndex))) {}
+            For Each value In sample.Valores
+                Values(value.FieldIndex) = value.Value
+            Next
+        End Sub
+
     End Class
 
     Private Class SourceInput
@@ -142,6 +153,123 @@ Partial Public Class SondeoTableImportDialog
             _updating = False
             EndWork(cancel)
         End Try
+    End Function
+
+    ''' <summary>Only the wizard's own page changes count: the selection events of the controls inside bubble up too.</summary>
+    Private Sub TabSelectionChanged(sender As Object, e As SelectionChangedEventArgs)
+        If e.OriginalSource Is _tabs Then UpdateButtons()
+    End Sub
+
+    ' A new file, separator or header row needs the files read again; options and mapping edits only the preview.
+    Private Sub SetPath(source As Boolean)
+        If source Then InvalidateSources() Else InvalidatePreview()
+    End Sub
+
+    Private Sub FileInputChanged()
+        InvalidateSources()
+    End Sub
+
+    Private Sub FileHeaderToggled()
+        InvalidateSources()
+    End Sub
+
+    Private Sub DipConventionChanged()
+        InvalidatePreview()
+    End Sub
+
+    Private Sub AngleUnitChanged()
+        InvalidatePreview()
+    End Sub
+
+    Private Sub ValueConversionChanged()
+        InvalidatePreview()
+    End Sub
+
+    Private Sub ApplyOptions()
+        InvalidatePreview()
+    End Sub
+
+    Private Sub ClearDipSelection()
+        InvalidatePreview()
+    End Sub
+
+    Private Sub RefreshMapping()
+        InvalidatePreview()
+    End Sub
+
+    Private Sub ChangeTableSet()
+        InvalidatePreview()
+    End Sub
+
+    Private Sub UpdateDatabaseScope()
+        InvalidatePreview()
+    End Sub
+
+    ''' <summary>Element names, types and units are not edited while a preview or an import runs.</summary>
+    Private Sub OpenElementEditor(sender As Object, e As DataGridBeginningEditEventArgs)
+        If _cancelSource IsNot Nothing Then e.Cancel = True
+    End Sub
+
+    Private Sub RefreshElementEditor(sender As Object, e As DataGridCellEditEndingEventArgs)
+        ElementMetadataChanged()
+    End Sub
+
+    Private Shared Function CountInterval(hole As RMFreeCore.Data.Factory.SondeoDatabaseImportHole) As Integer
+        Return hole.Assays.Count + hole.Lithology.Count + hole.Zones.Count
+    End Function
+
+    Private Sub Choose(box As TextBox)
+        Dim dialog As New Microsoft.Win32.OpenFileDialog With {.Filter = BlockTableImportDialog.T("DataFilter"), .CheckFileExists = True}
+        If dialog.ShowDialog(Me) = True Then box.Text = dialog.FileName
+    End Sub
+
+    ''' <summary>
+    ''' Holes that the data files name but the collars file lacks are looked up in the destination database: those
+    ''' found there get a collar row with its coordinates; the others are left out of the import and listed as
+    ''' skipped in the review.
+    ''' </summary>
+    Private Async Function ResolveMissingReferences(files As List(Of SondeoImportFile), destination As SondeoDataSourceContext,
+                                                    settings As SondeoImportSettings, token As CancellationToken) As Task(Of List(Of SondeoImportFile))
+        _skippedReferences.Clear()
+        Dim holeCell = Function(file As SondeoImportFile, row As String()) As String
+                           Dim column = file.Columns.FirstOrDefault(Function(c) c.Role = SondeoImportRole.Hole)
+                           Return If(column Is Nothing, "", GalvaRo.Blocks.BlockTableImport.Cell(row, column.Source).Trim())
+                       End Function
+        Dim collar = files.FirstOrDefault(Function(f) f.Kind = SondeoImportKind.Collar)
+        Dim known As New HashSet(Of String)(If(collar Is Nothing, Enumerable.Empty(Of String)(), collar.Table.Rows.Select(Function(r) holeCell(collar, r))), StringComparer.OrdinalIgnoreCase)
+        Dim missing = files.Where(Function(f) f.Kind <> SondeoImportKind.Collar).SelectMany(Function(f) f.Table.Rows.Select(Function(r) holeCell(f, r))).
+            Where(Function(key) key.Length > 0 AndAlso Not known.Contains(key)).Distinct(StringComparer.OrdinalIgnoreCase).ToList()
+        If missing.Count = 0 Then Return files
+        Dim found = Await Task.Run(Function() RMFreeCore.Data.Factory.SondeoDatabaseImportService.References(destination, missing, token, collarsOnly:=True).Tables("Collar"), token)
+        If collar Is Nothing Then
+            Dim roles = {SondeoImportRole.Hole, SondeoImportRole.X, SondeoImportRole.Y, SondeoImportRole.Z}
+            collar = New SondeoImportFile(SondeoImportKind.Collar, New GalvaRo.Blocks.BlockImportTable With {.Headers = roles.Select(Function(role) role.ToString()).ToArray()},
+                                          roles.Select(Function(role, i) New SondeoImportColumn With {.Source = i, .Original = role.ToString(), .Name = role.ToString(), .Role = role}).ToList())
+        Else
+            collar = New SondeoImportFile(collar.Kind, New GalvaRo.Blocks.BlockImportTable With {.Source = collar.Table.Source, .Headers = collar.Table.Headers, .Rows = collar.Table.Rows.ToList()}, collar.Columns, collar.FirstDataRow)
+        End If
+        Dim width = Math.Max(collar.Table.Headers.Length, collar.Columns.Max(Function(c) c.Source) + 1)
+        For Each key In missing
+            Dim hole = key
+            Dim row = found.Rows.Cast(Of System.Data.DataRow)().FirstOrDefault(Function(r) String.Equals(Number(r("sondeo")).Trim(), hole, StringComparison.OrdinalIgnoreCase) OrElse Number(r("idsondeo")) = hole)
+            If row Is Nothing Then
+                settings.ExcludedHoleKeys.Add(key)
+                _skippedReferences.Add(key)
+                Continue For
+            End If
+            Dim cells = Enumerable.Repeat("", width).ToArray()
+            For Each pair In {(SondeoImportRole.Hole, key), (SondeoImportRole.X, Number(row("este"))), (SondeoImportRole.Y, Number(row("norte"))), (SondeoImportRole.Z, Number(row("elevacion")))}
+                Dim role = pair.Item1
+                Dim column = collar.Columns.FirstOrDefault(Function(c) c.Role = role)
+                If column IsNot Nothing Then cells(column.Source) = pair.Item2
+            Next
+            collar.Table.Rows.Add(cells)
+        Next
+        Return files.Where(Function(f) f.Kind <> SondeoImportKind.Collar).Prepend(collar).ToList()
+    End Function
+
+    Private Shared Function Number(value As Object) As String
+        Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Private Sub UpdateProgress(value As Integer)

@@ -135,7 +135,7 @@ Partial Class SondeoTableImportDialog
     Dim row = TryCast(TryCast(sender, FrameworkElement)?.DataContext, IssuePreviewRow)
     ' Ignored while work is running or before a preview result exists.
     If row Is Nothing OrElse _cancelSource IsNot Nothing OrElse _result Is Nothing Then Return
-    Dim file = _files.First(Function(item) item.Path = row.Issue.OtherPath)
+    Dim file = _files.First(Function(item) item.Kind = row.Issue.File)
     Try
       Dim window = New SondeoOverlapWindow(file, row.Issue) With {.Owner = Me}
       If Not window.ShowDialog() Then Return

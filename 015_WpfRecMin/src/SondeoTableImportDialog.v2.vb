@@ -354,7 +354,7 @@ Partial Public Class SondeoTableImportDialog
         End If
         ' Messages may be "key:detail". The split keeps at most two parts so colons inside the
         ' detail survive. For example, "Key:hole A1:2" looks up "Key" and appends ": hole A1:2".
-        Dim part = message.Split(":"c, 2)
+        Dim part = message.Split({":"c}, 2)
         ' A lookup that returns its key unchanged counts as missing, and the next localizer is
         ' tried. If none knows the key, the original message is returned whole.
         Dim text = T(part(0))
@@ -370,7 +370,7 @@ Partial Public Class SondeoTableImportDialog
     ''' </summary>
     Protected Overrides Sub OnClosing(e As System.ComponentModel.CancelEventArgs)
         ' Las tareas asíncronas dejan de reportar al cerrar la ventana.
-        Threading.Interlocked.Increment(_databaseGeneration)
+        System.Threading.Interlocked.Increment(_databaseGeneration)
         ' This close is deferred: the token is cancelled and _closeWhenDone makes EndWork call
         ' Close again. By then _cancelSource is Nothing, so the second close goes through.
         If _cancelSource IsNot Nothing Then

@@ -213,7 +213,7 @@ Partial Public Class SondeoTableImportDialog
     Private Sub TypeColumn(grid As DataGrid)
         ' The list offers one entry per BlockFieldType value. It stores DatabaseFieldType of the
         ' value and shows the translated enum name.
-        Dim types = [Enum].GetValues(Of BlockFieldType)().Select(Function(fieldType) New OptionItem(DatabaseFieldType(fieldType), T(fieldType.ToString()))).ToArray()
+        Dim types = [Enum].GetValues(GetType(BlockFieldType)).Cast(Of BlockFieldType)().Select(Function(fieldType) New OptionItem With {.Value = fieldType, .Label = T(fieldType.ToString())}).ToArray()
         grid.Columns.Add(New DataGridComboBoxColumn With {.Header = T("Type"), .ItemsSource = types, .DisplayMemberPath = "Label", .SelectedValuePath = "Value", .SelectedValueBinding = New Binding("Type") With {.Mode = BindingMode.TwoWay}, .MinWidth = 100})
     End Sub
 End Class

@@ -13,7 +13,7 @@ Partial Public Class SondeoTableImportDialog
     ''' Builds source-parse and, when requested, database-insertion previews.
     ''' </summary>
     Private Async Function BuildPreview() As Task
-        Dim settings As ImportSettings
+        Dim settings As SondeoImportSettings
         For Each grid In If(_elementEditor Is Nothing,
                             _grids,
                             _grids.Concat({_elementEditor}))
@@ -26,7 +26,7 @@ Partial Public Class SondeoTableImportDialog
         Next
         settings = ReadSettings()
         Dim numericInspection = SondeoAssayImport.Inspect(_files, CancellationToken.None)
-        Dim databaseDestination As SondeoDatabaseImportSource
+        Dim databaseDestination As SondeoDataSourceContext
         UpdateValueSummary(numericInspection)
         ' The key covers the value summary and all three choices. Changing any of them asks for
         ' confirmation again.
@@ -57,7 +57,7 @@ Partial Public Class SondeoTableImportDialog
         End If
         Dim files = _files.Select(
             Function(f)
-                Return New SondeoImportFile(f)
+                Return New SondeoImportFile(f.Kind, f.Table, f.Columns, f.FirstDataRow)
             End Function).ToList()
         ' Corrections are copied by index, which relies on files keeping the order and count of
         ' _files.
@@ -73,7 +73,7 @@ Partial Public Class SondeoTableImportDialog
         _status.Text = T("Validating")
         Try
             Dim progress As New Progress(Of Integer)(
-                AddressOf ReportProgress)
+                AddressOf UpdateProgress)
             databaseDestination = If(_databaseDestination.IsChecked,
                                      ReadDatabaseDestination(),
                                      Nothing)
@@ -84,7 +84,7 @@ Partial Public Class SondeoTableImportDialog
             _reviewFiles = files
             Dim result = Await Task.Run(
                 Function()
-                    Return SondeoAssayImport.Import(files, settings, progress, token)
+                    Return SondeoTableImport.Build(files, settings, token, progress)
                 End Function, token)
             _previewDatabaseSource = databaseDestination
             ' A cancel that arrives after parsing finishes still stops the result from being
@@ -96,9 +96,8 @@ Partial Public Class SondeoTableImportDialog
                 _databaseRequest = ReviewRequest()
                 _databaseReview = Await Task.Run(
                     Function()
-                        Return SondeoDatabaseImporter.Load(
-                            databaseDestination, result, settings,
-                            _databaseRequest, token)
+                        Return SondeoDatabaseImportService.Preview(
+                            databaseDestination, _databaseRequest, token)
                     End Function, token)
                 _databaseRequest.ExpectedPreviewFingerprint =
                     _databaseReview.Fingerprint
@@ -126,7 +125,7 @@ Partial Public Class SondeoTableImportDialog
             If _databaseReview IsNot Nothing AndAlso
                _databaseReview.Rows.Any(
                     Function(item)
-                        Return item.Blocked
+                        Return item.Action = "Blocked"
                     End Function) Then
                 _status.Text = RT("BlockedHelp")
             End If
