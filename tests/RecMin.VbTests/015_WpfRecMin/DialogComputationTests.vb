@@ -60,6 +60,29 @@ Public Class DialogComputationTests
     End Sub
 
     <Fact>
+    Public Sub DrillholeTablesAreReadWithTheirRolesAndBuildTheHoles()
+        Dim collars = Path.Combine(_folder, "collars.csv"), survey = Path.Combine(_folder, "survey.csv"), assays = Path.Combine(_folder, "assays.txt")
+        File.WriteAllLines(survey, {"HOLEID,DEPTH,AZIMUTH,DIP", "DH1,0,0,90", "DH2,0,45,90"})
+        File.WriteAllLines(collars, {"HOLEID;EAST;NORTH;ELEVATION;DEPTH", "DH1;1000;2000;300;20", "DH2;1010;2000;301;15"})
+        File.WriteAllLines(assays, {"holeid" & vbTab & "from" & vbTab & "to" & vbTab & "Cu_pct", "DH1" & vbTab & "0" & vbTab & "2" & vbTab & "0.5", "DH2" & vbTab & "1" & vbTab & "3" & vbTab & "1.25"})
+        Dim input = {(GalvaRo.Boreholes.SondeoImportKind.Collar, collars, CType(";"c, Char?), CType(True, Boolean?)),
+                     (GalvaRo.Boreholes.SondeoImportKind.Survey, survey, CType(Nothing, Char?), CType(True, Boolean?)),
+                     (GalvaRo.Boreholes.SondeoImportKind.Assays, assays, CType(Nothing, Char?), CType(True, Boolean?))}
+
+        Dim files = WpfRecMin.SondeoTableReader.ReadInput(input, Nothing, CancellationToken.None)
+
+        Assert.Equal({GalvaRo.Boreholes.SondeoImportRole.Hole, GalvaRo.Boreholes.SondeoImportRole.X, GalvaRo.Boreholes.SondeoImportRole.Y, GalvaRo.Boreholes.SondeoImportRole.Z, GalvaRo.Boreholes.SondeoImportRole.Length},
+                     files(0).Columns.Select(Function(c) c.Role).ToArray())
+        Assert.Equal(GalvaRo.Boreholes.SondeoImportRole.Element, files(2).Columns(3).Role)
+        Dim result = GalvaRo.Boreholes.SondeoTableImport.Build(files, New GalvaRo.Boreholes.SondeoImportSettings With {.Name = "Test"})
+        Assert.Equal(0, result.ErrorCount)
+        Assert.Equal({"DH1", "DH2"}, result.Holes.Select(Function(h) h.Nombre).ToArray())
+        Assert.Equal(1.25, Convert.ToDouble(result.Holes(1).Assays.Single().Valores.Single().Value), 9)
+        ' A workbook or file that cannot be read stops the reading.
+        Assert.ThrowsAny(Of Exception)(Function() WpfRecMin.SondeoTableReader.ReadInput({(GalvaRo.Boreholes.SondeoImportKind.Collar, Path.Combine(_folder, "none.csv"), CType(Nothing, Char?), CType(True, Boolean?))}, Nothing, CancellationToken.None))
+    End Sub
+
+    <Fact>
     Public Sub DepositAddedToTheCatalogueIsReadBackAfterSaving()
         Dim storage = New RecMinUserStorage(_folder, New RecMinStorageSources())
         Dim catalog = New DepositsCatalog(storage)
