@@ -246,8 +246,9 @@ Partial Public Class Viewport3DView
         If _groupMovePreview3D.Count = 0 Then
             Dim selectedEntities = editor.GroupMoveSelection.ToHashSet()
             For Each pair In _modelsByKey
-                ' Only element and volume entities take part in a group move preview.
-                If pair.Key.Tipo <> TipoEntidad.Linea AndAlso pair.Key.Tipo <> TipoEntidad.Triangulo Then Continue For
+                ' Only surface and triangle entities (the ones the editor shows as a bounding box) take part in a
+                ' group move preview.
+                If pair.Key.Tipo <> TipoEntidad.Superficie AndAlso pair.Key.Tipo <> TipoEntidad.Triangulo Then Continue For
                 If selectedEntities.Contains(New EntityRef With {.Tipo = pair.Key.Tipo, .GroupIndex = pair.Key.GroupIndex}) Then
                     For Each model In pair.Value
                         Dim originalTransform = model.Transform
