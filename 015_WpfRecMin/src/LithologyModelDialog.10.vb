@@ -253,7 +253,7 @@ Partial Public Class LithologyModelDialog
                 ' Progress posts back to the UI thread, so late reports after a cancel are dropped
                 ' to keep them from overwriting the reset bar.
                 Dim progress As New Progress(Of Integer)(Sub(value) If Not cancellation.IsCancellationRequested Then _progress.Value = value)
-                Dim result As LithologyModelResult = Await Task.Run(Function() LithologyModelBuilder.Build(samples, modelOptions, upperFaces, progress, cancellation.Token), cancellation.Token)
+                Dim result As LithologyModelResult = Await Task.Run(Function() LithologyModel.Generate(samples, modelOptions, cancellation.Token, progress, Nothing, upperFaces), cancellation.Token)
                 cancellation.Token.ThrowIfCancellationRequested()
                 ' If the dialog closed or the project was disposed during the build, the result is
                 ' treated as canceled and is never stored.

@@ -97,7 +97,7 @@ Partial Public Class LithologyModelDialog
                 ' from another surface.
                 If Not Object.ReferenceEquals(selectedUpper.Group, preparedUpperData.Group) Then Throw New ArgumentException("ChangedUpperSurface")
 
-                topFaces = Await Task.Run(Of ProjectionFace())(AddressOf preparedUpperData.Prepare, cancellation.Token)
+                topFaces = Await Task.Run(Of ProjectionFace())(preparedUpperData.Prepare, cancellation.Token)
             End If
 
             ' A JSON round trip gives a separate copy, so scaling the cell sizes below leaves
@@ -138,10 +138,10 @@ Partial Public Class LithologyModelDialog
             ' Taken from the unscaled options, so controls follow the real cell size even in a
             ' coarse preview.
             Dim minimumSize = Math.Min(options.SizeX, Math.Min(options.SizeY, options.SizeZ))
-            Dim controls = Await Task.Run(Function() ImplicitLithologySolver.CreateControls(keyedSources, manualControls, minimumSize, color), cancellation.Token)
+            Dim controls = Await Task.Run(Function() ImplicitLithology.Constraints(keyedSources, category, minimumSize, manualControls, cancellation.Token), cancellation.Token)
             Dim progress = New Progress(Of ImplicitModelProgress)(AddressOf DisplayImplicitProgress)
             Dim continuitySystem = _advancedRequireContinuity.IsChecked
-            Dim result = Await Task.Run(Function() ImplicitLithologySolver.Build(keyedSources, sampledOptions, controls, topFaces, cancellation.Token, progress, continuitySystem, localEllipsoids, links), cancellation.Token)
+            Dim result = Await Task.Run(Function() ImplicitLithology.Generate(controls, sampledOptions, color, topFaces, sampledOptions.RbfRegularization, cancellation.Token, Nothing, progress, links, localEllipsoids), cancellation.Token)
             ' Task.Run's token only stops a task that has not started, so a cancel arriving while
             ' Build runs is raised here.
             cancellation.Token.ThrowIfCancellationRequested()
@@ -167,7 +167,7 @@ Partial Public Class LithologyModelDialog
             End If
             Localize(_status, TextBlock.TextProperty, "LithologyModel", If(commit, "ImplicitFinished", "ImplicitPreviewFinished"),
                      result.Mesh.Triangles.Count, result.Volume,
-                     controls.Count(Function(control) control.Kind = ImplicitControlKind.Cost), result.Residual)
+                     controls.Count(Function(control) control.Kind = ImplicitControlKind.Contact), result.Residual)
             If hasRealRegularization Then _status.Text += Environment.NewLine + T("ImplicitReduced")
             If result.Sampling IsNot Nothing Then
                 _status.Text += Environment.NewLine + T("ImplicitAdaptiveFinished", result.Sampling.Cells, result.Sampling.Evaluations,

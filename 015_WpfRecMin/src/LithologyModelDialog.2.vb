@@ -60,8 +60,7 @@ Partial Public Class LithologyModelDialog
     Private Sub DrawImplicitControls()
         If Not _implicitMode Then Return
         Dim automatic = If(_showContacts.IsChecked,
-                           _observations.Where(Function(c) c.Kind = ImplicitControlKind.Observation AndAlso
-                                                           c.Source <> "Manual"),
+                           _observations.Where(Function(c) c.Source <> "Manual"),
                            Enumerable.Empty(Of ImplicitControl)())
         For Each control In automatic.Concat(_manualControls)
             Dim projected = Project(ToScene(control.Position))

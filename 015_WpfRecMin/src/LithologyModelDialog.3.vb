@@ -156,6 +156,7 @@ Partial Public Class LithologyModelDialog
         If Not CanConvertImplicitLink() Then Return
         Try
             Dim link = _intervalLinks(_linkList.SelectedIndex)
+            Dim built = link
             Dim options = ReadOptions(False)
             Dim definition = ImplicitLocalEllipsoids.
                 FromLink(link, options, "").Definition
@@ -168,7 +169,7 @@ Partial Public Class LithologyModelDialog
             ' The link is resolved again against the current holes. If its start or end no longer
             ' equals the ellipsoid built above, the source intervals changed and no node is
             ' created.
-            If Not (link.Start.Equals(definition.Start) AndAlso link.End.Equals(definition.End)) Then Throw New ArgumentException("ImplicitLinkSourceChanged")
+            If Not (link.Start.Equals(built.Start) AndAlso link.End.Equals(built.End)) Then Throw New ArgumentException("ImplicitLinkSourceChanged")
             Dim nodeName = T("ImplicitLinkNodeName", link.First.Category, link.First.Borehole,
                 link.Second.Borehole)
             Dim existing = _project.Triangulos.Groups.Select(Function(g) g.Name).

@@ -150,7 +150,7 @@ Partial Public Class LithologyModelDialog
         Dim advancedConflicts = If(_advancedMode, AdvancedImplicitLinks.Conflicts(normalizedLinks, observations, category, settings), ImplicitIntervalLinks.Conflicts(normalizedLinks, observations, category, settings, CancellationToken.None))
         ' A manual control conflicts when its Positive flag disagrees with whether it belongs to
         ' the linked category.
-        Dim manualConflicts = If(_advancedMode, Array.Empty(Of ImplicitControl)(), _manualControls.Where(Function(control) control.Positive <> (control.Category = category)).ToArray())
+        Dim manualConflicts = If(_advancedMode, Array.Empty(Of ImplicitControl)(), _manualControls.Where(Function(control) control.Kind <> ImplicitControlKind.Contact AndAlso (control.Kind = ImplicitControlKind.Interior) <> String.Equals(_manualCategoryKey.Substring(_manualCategoryKey.IndexOf(ChrW(0)) + 1), category, StringComparison.OrdinalIgnoreCase)).ToArray())
         _linkConflictCount = advancedConflicts.Length + manualConflicts.Length
         If _advancedMode AndAlso _linkConflictCount > 0 Then Localize(_status, TextBlock.TextProperty, "LithologyModel", "ImplicitAdvancedLinkConflict") : Return False
         If _linkConflictCount = 0 OrElse _linkWarningShown Then Return True

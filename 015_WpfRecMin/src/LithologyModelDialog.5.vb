@@ -187,6 +187,12 @@ Partial Public Class LithologyModelDialog
         AddHandler graphicBorder.MouseDown,
             Sub(s, e)
                 If e.ChangedButton <> MouseButton.Left Then Return
+                ' Without Ctrl, a click places a control point or a link end when that tool is chosen.
+                If (Keyboard.Modifiers And ModifierKeys.Control) = 0 AndAlso
+                   (AddImplicitControlAtScreen(e.GetPosition(_viewport)) OrElse AddImplicitLinkAtScreen(e.GetPosition(_viewport))) Then
+                    e.Handled = True
+                    Return
+                End If
                 ' Ctrl with the left button rotates the view. Without Ctrl, the left button grabs
                 ' ellipsoid handles.
                 If BeginEllipsoidDrag(e.GetPosition(_viewport), ((Keyboard.Modifiers And ModifierKeys.Control) <> 0)) Then

@@ -316,8 +316,8 @@ Partial Public Class LithologyModelDialog
         Label(_settings, "ImplicitAdaptiveHint")
         ' Handlers are attached after the stored selections are set, so those settings do not fire
         ' them.
-        AddHandler _samplingMode.SelectionChanged, AddressOf ImplicitSamplingModeChanged
-        AddHandler _samplingDetail.SelectionChanged, AddressOf ImplicitSamplingDetailChanged
+        AddHandler _samplingMode.SelectionChanged, AddressOf NotifyParametersChanged
+        AddHandler _samplingDetail.SelectionChanged, AddressOf NotifyParametersChanged
     End Sub
 
     Private Sub UpdateImplicitSamplingInputs()

@@ -376,11 +376,11 @@ Partial Public Class LithologyModelDialog
                                                               Sub() _cancellation?.Cancel())
         BuildModernWorkspace(CreateScenePanel(), actions)
 
-        AddHandler _preview.Click, AddressOf Preview
-        AddHandler _generate.Click, AddressOf Generate
-        AddHandler _close.Click, AddressOf CloseWindow
+        AddHandler _preview.Click, Async Sub() Await RunAsync(False)
+        AddHandler _generate.Click, Async Sub() Await RunAsync(True)
+        AddHandler _close.Click, AddressOf CancelOrClose
         AddHandler _project.ProyectoModificado, AddressOf RefreshUpperChoices
-        AddHandler Closed, AddressOf DialogClosed
+        AddHandler Closed, AddressOf FinishClosed
         ' Remembered links are saved on every close attempt, even one that gets cancelled. While a
         ' calculation is running, the close is cancelled and the window is only hidden, so the
         ' work carries on.

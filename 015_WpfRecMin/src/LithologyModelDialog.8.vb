@@ -90,7 +90,7 @@ Partial Public Class LithologyModelDialog
         _settings.Children.Add(_votePanel)
         _votePanel.Visibility = If(_method.SelectedIndex = 1, Visibility.Visible, Visibility.Collapsed)
         AddHandler _method.SelectionChanged, Sub()
-                                                 VoteControlsChanged()
+                                                 UpdateVotePanel()
                                              End Sub
     End Sub
 

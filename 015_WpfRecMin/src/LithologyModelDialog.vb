@@ -162,7 +162,11 @@ Partial Public Class LithologyModelDialog
     ''' </summary>
     Private Function ApplyModelColors(samples As IEnumerable(Of LithologySegment)) As LithologySegment()
         Dim palette = ModelColors.ReadPalette()
-        Return samples.Select(Function(s) s.With(category:=s.Category, code:=s.Code, value:=s.Value, color:=ModelColors.Color(s, palette))).ToArray()
+        Return samples.Select(Function(s)
+                                  Dim argb As Integer
+                                  If Not palette.TryGetValue(CategoryColorKey(s.Category), argb) Then argb = s.ColorArgb
+                                  Return New LithologySegment(s.A, s.B, s.Category, argb, s.Borehole, s.BoreholeKey)
+                              End Function).ToArray()
     End Function
 
     Private Sub CreateImplicitSettings()

@@ -3,7 +3,13 @@ using GarmeRen;
 namespace GalvaRo.Blocks;
 
 public sealed record LithologySegment(
-    Point3D A,Point3D B,string Category,int ColorArgb,string Borehole,string? BoreholeKey=null);
+    Point3D A,Point3D B,string Category,int ColorArgb,string Borehole,string? BoreholeKey=null)
+{
+    /// <summary>The same interval of the same hole and category, whatever its display colour and hole key.</summary>
+    public bool Matches(LithologySegment other) =>
+        A.Equals(other.A) && B.Equals(other.B) && Borehole == other.Borehole &&
+        string.Equals(Category, other.Category, StringComparison.OrdinalIgnoreCase);
+}
 
 public sealed class LithologyModelParameters
 {

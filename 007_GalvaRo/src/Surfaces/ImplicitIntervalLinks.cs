@@ -366,6 +366,13 @@ public static class ImplicitIntervalLinks
         return failed;
     }
 
+    /// <summary>Joins the same two intervals, in either order (links between one pair of intervals exclude each other).</summary>
+    public static bool Contradict(ImplicitIntervalLink a, ImplicitIntervalLink b) =>
+        Same(a.First, b.First) && Same(a.Second, b.Second) || Same(a.First, b.Second) && Same(a.Second, b.First);
+    /// <summary>The same link: the same intervals at the same fractions, in either order.</summary>
+    public static bool Same(ImplicitIntervalLink a, ImplicitIntervalLink b) =>
+        Same(a.First, b.First) && Same(a.Second, b.Second) && a.FirstFraction == b.FirstFraction && a.SecondFraction == b.SecondFraction ||
+        Same(a.First, b.Second) && Same(a.Second, b.First) && a.FirstFraction == b.SecondFraction && a.SecondFraction == b.FirstFraction;
     internal static bool Same(LithologySegment a, LithologySegment b) => a.A.Equals(b.A) && a.B.Equals(b.B) && SameHole(a, b) && string.Equals(a.Category, b.Category, StringComparison.OrdinalIgnoreCase);
     /// <summary>
     /// Rounding to 8 decimals merges controls that differ only by floating-point noise.
