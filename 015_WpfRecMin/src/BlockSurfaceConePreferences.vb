@@ -8,6 +8,18 @@ Public NotInheritable Class BlockSurfaceConePreferences
     Private ReadOnly _path As String
     Private _angle As Double
 
+    Public Sub New(Optional path As String = Nothing)
+        _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "BlockSurfaceConePreferences.json"))
+        _angle = New BlockSurfaceConeOptions().SlopeDegrees
+        ' A missing, unreadable or invalid file leaves the default angle.
+        Try
+            If Not File.Exists(_path) Then Return
+            Dim stored = JsonSerializer.Deserialize(Of BlockSurfaceConeOptions)(File.ReadAllText(_path))
+            If stored IsNot Nothing AndAlso ValidAngle(stored.SlopeDegrees) Then _angle = stored.SlopeDegrees
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Validates the cone slope angle in degrees.
     ''' </summary>

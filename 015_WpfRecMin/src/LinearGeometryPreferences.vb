@@ -9,6 +9,20 @@ Public NotInheritable Class LinearGeometryPreferences
     Private ReadOnly _path As String
     Private _parameters As LinearGeometryParameters
 
+    Public Sub New(Optional path As String = Nothing)
+        _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "LinearGeometryPreferences.json"))
+        _parameters = New LinearGeometryParameters()
+        ' A missing, unreadable or invalid file leaves the defaults.
+        Try
+            If Not File.Exists(_path) Then Return
+            Dim stored = JsonSerializer.Deserialize(Of LinearGeometryParameters)(File.ReadAllText(_path))
+            If stored Is Nothing Then Return
+            stored.Validate()
+            _parameters = stored
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
+        End Try
+    End Sub
+
     Public Function GetParameters() As LinearGeometryParameters
         ' The JSON round trip returns a separate object, so callers cannot alter the cached
         ' settings.

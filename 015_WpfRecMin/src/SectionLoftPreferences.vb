@@ -15,6 +15,20 @@ Public NotInheritable Class SectionLoftPreferences
     Private ReadOnly _path As String
     Private _options As SectionLoftOptions
 
+    Public Sub New(Optional path As String = Nothing)
+        _path = If(path, IO.Path.Combine(RMFreeCore.Common.RecMinPaths.AppDrawPath, "SectionLoftPreferences.json"))
+        _options = New SectionLoftOptions()
+        ' A missing, unreadable or invalid file leaves the defaults.
+        Try
+            If Not File.Exists(_path) Then Return
+            Dim stored = JsonSerializer.Deserialize(Of SectionLoftOptions)(File.ReadAllText(_path))
+            If stored Is Nothing Then Return
+            Validate(stored)
+            _options = stored
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is ArgumentException
+        End Try
+    End Sub
+
     Private Shared Sub Validate(options As SectionLoftOptions)
         If options.Parameters Is Nothing Then Throw New ArgumentException("InvalidParameters")
         options.Parameters.Validate()
