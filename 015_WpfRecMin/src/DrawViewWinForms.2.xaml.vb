@@ -109,11 +109,11 @@ Partial Public Class DrawViewWinForms
             _paneChanging = False
 
             If i > 0 Then
-                Dim lookups = {TipoVista.Planta, TipoVista.Perfil, TipoVista.Transversal}
+                Dim lookups = {TipoVista.XY, TipoVista.XZ, TipoVista.YZ}
                 ' Keeps each pane's state consistent with its selector. Pane 1 matches SetPaneView
                 ' index 1 (Perfil, EsteAbajo) and pane 2 matches index 2 (Transversal, Derecha).
-                pane.State.TipoVista = If(i = 3, TipoVista.Perspectiva3D, lookups(i))
-                pane.State.Lado = {LadoVista.EsteAbajo, LadoVista.Derecha, LadoVista.NorteAbajo}(i - 1)
+                pane.State.TipoVista = If(i = 3, TipoVista.D3, lookups(i))
+                pane.State.Lado = {LadoVista.Sur, LadoVista.Este, LadoVista.Libre}(i - 1)
             End If
 
         Next
@@ -188,8 +188,8 @@ Partial Public Class DrawViewWinForms
             pane.ThreeD.Visibility = Visibility.Hidden
             ' Indexed by selector position 0 to 7. Entries 3 and 4 are never read here because
             ' those indices take the 3D branch; they only keep the other positions aligned.
-            Dim tiposVista = {TipoVista.Planta, TipoVista.Perfil, TipoVista.Transversal, TipoVista.Planta, TipoVista.Planta, TipoVista.Planta, TipoVista.Perfil, TipoVista.Transversal}
-            Dim ladosVista = {LadoVista.NorteArriba, LadoVista.EsteAbajo, LadoVista.Derecha, LadoVista.NorteArriba, LadoVista.NorteArriba, LadoVista.SurArriba, LadoVista.OesteAbajo, LadoVista.Izquierda}
+            Dim tiposVista = {TipoVista.XY, TipoVista.XZ, TipoVista.YZ, TipoVista.XY, TipoVista.XY, TipoVista.XY, TipoVista.XZ, TipoVista.YZ}
+            Dim ladosVista = {LadoVista.Superior, LadoVista.Sur, LadoVista.Este, LadoVista.Superior, LadoVista.Superior, LadoVista.Inferior, LadoVista.Norte, LadoVista.Oeste}
             pane.Form.CambiarTipoVista(tiposVista(index), ladosVista(index))
         End If
         ' Only a change to the active pane is reported.
@@ -265,9 +265,9 @@ Partial Public Class DrawViewWinForms
         Select Case s.TipoVista
             ' This is the inverse of the tables in SetPaneView. For example, Planta with SurArriba
             ' maps to 5 (Bottom), and any other Planta side maps to 0 (XY).
-            Case TipoVista.Planta : index = If(s.Lado = LadoVista.SurArriba, 5, 0)
-            Case TipoVista.Perfil : index = If(s.Lado = LadoVista.OesteAbajo, 6, 1)
-            Case TipoVista.Transversal : index = If(s.Lado = LadoVista.Izquierda, 7, 2)
+            Case TipoVista.XY : index = If(s.Lado = LadoVista.Inferior, 5, 0)
+            Case TipoVista.XZ : index = If(s.Lado = LadoVista.Norte, 6, 1)
+            Case TipoVista.YZ : index = If(s.Lado = LadoVista.Oeste, 7, 2)
             Case Else : index = If(s.Proyeccion3D = TipoProyeccion3D.Ortogonal, 4, 3)
         End Select
         _paneChanging = True
@@ -419,7 +419,7 @@ Partial Public Class DrawViewWinForms
         If nodes.Length = 1 AndAlso nodes(0).Tipo = TipoEntidad.Nota Then
             _frm?.PrepareElementEditing()
             View3D.CancelNotePlacement()
-            _proyecto.ElementEditor.SetKind(GeometryElementKind.Note)
+            _proyecto.ElementEditor.SetKind(GeometryElementKind.Vertex)
             _proyecto.ElementEditor.SetAction(GeometryEditAction.Move)
         End If
     End Sub
@@ -448,6 +448,83 @@ Partial Public Class DrawViewWinForms
             RebuildTreeFromProyecto(Nothing, -1)
             Frm?.RefrescarDibujo()
         End If
+    End Sub
+
+    ' Members the view panes, the slope-rosette guide and the section loft menu call.
+    Private Function PaneOf(frame As Object) As ViewPane
+        Return _viewPanes.FirstOrDefault(Function(pane) pane.Frame Is frame OrElse pane.Host Is frame OrElse pane.Selector Is frame)
+    End Function
+
+    ' A click or a wheel turn in a pane makes it the active one.
+    Private Sub Pane_PreviewMouseDown(sender As Object, e As System.Windows.Input.MouseButtonEventArgs)
+        Dim pane = PaneOf(sender)
+        If pane IsNot Nothing Then ActivatePane(pane)
+    End Sub
+
+    Private Sub Pane_PreviewMouseWheel(sender As Object, e As System.Windows.Input.MouseWheelEventArgs)
+        Dim pane = PaneOf(sender)
+        If pane IsNot Nothing Then ActivatePane(pane)
+    End Sub
+
+    ' The 2D forms take their mouse input outside WPF; the pane under the cursor is activated.
+    Private Sub Pane_ViewportInteraction()
+        Dim pane = _viewPanes.FirstOrDefault(Function(p) p.Form.Visible AndAlso p.Form.RectangleToScreen(p.Form.ClientRectangle).Contains(WinForms.Control.MousePosition))
+        If pane IsNot Nothing Then ActivatePane(pane)
+    End Sub
+
+    Private Sub ChangeViewPane(sender As Object, e As SelectionChangedEventArgs)
+        If _paneChanging Then Return
+        Dim pane = PaneOf(sender)
+        If pane Is Nothing Then Return
+        ActivatePane(pane)
+        SetPaneView(pane, pane.Selector.SelectedIndex)
+    End Sub
+
+    ' The maximize button shows its pane alone, or all panes again.
+    Private Sub MaximizePane(sender As Object, e As RoutedEventArgs)
+        Dim pane = _viewPanes.FirstOrDefault(Function(p) p.Header.Children.Contains(TryCast(sender, UIElement)))
+        If pane Is Nothing Then Return
+        ActivatePane(pane)
+        _maximizedPane = Not _maximizedPane
+        ArrangeViewPanes()
+    End Sub
+
+    Private Sub PnlBody2D_SizeChanged(sender As Object, e As SizeChangedEventArgs)
+        PaneOf(sender)?.Form.RefrescarDibujo()
+    End Sub
+
+    Private Sub Host2D_SizeChanged(sender As Object, e As SizeChangedEventArgs)
+        _frm?.RefrescarDibujo()
+    End Sub
+
+    Private Sub DrawViewWinForms_Loaded(sender As Object, e As RoutedEventArgs)
+        _frm?.RefrescarDibujo()
+    End Sub
+
+    ''' <summary>The slope rosette shown as a guide in the 2D views; Nothing removes it.</summary>
+    Public Sub SetRosetteGuide(rosette As GalvaRo.Earthworks.BenchedSurface.SlopeRosette)
+        _rosetteGuide = rosette
+        _frm?.SetRosetteGuide(rosette)
+        For Each pane In _viewPanes
+            pane.Form.SetRosetteGuide(rosette)
+        Next
+    End Sub
+
+    Private Function SelectedEntityRefs() As EntityRef()
+        Return SelectedNodes.Select(Function(node) New EntityRef With {.Tipo = node.Tipo, .GroupIndex = node.GroupIndex}).ToArray()
+    End Function
+
+    Private Function CanGenerateSelectedSectionLoft() As Boolean
+        Return _proyecto IsNot Nothing AndAlso SectionLoftOperations.CanGenerate(_proyecto, SelectedEntityRefs())
+    End Function
+
+    ' "Generate 3D model": a solid lofted through the selected sections.
+    Private Sub CtxGenerarModelo3D_Click(sender As Object, e As RoutedEventArgs)
+        e.Handled = True
+        If Not CanGenerateSelectedSectionLoft() Then Return
+        Dim dialog As New SectionLoftDialog(_proyecto, SelectedEntityRefs()) With {.Owner = Window.GetWindow(Me)}
+        AddHandler dialog.ModelGenerated, AddressOf RefreshAfterEllipsoidChange
+        dialog.Show()
     End Sub
 
 End Class

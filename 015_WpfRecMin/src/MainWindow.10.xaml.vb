@@ -224,14 +224,14 @@ Partial Public Class MainWindow
         ' whatever camera the user left.
         If Not proyecto.vista3DIniciada Then
             ' Ejecutar después de que la UI haya pintado
-            Dispatcher.BeginInvoke(Sub()
+            Dispatcher.InvokeAsync(Sub()
                                        ' Dropping to Normal and back to Maximized makes the hosted
-                                       ' form go through a resize. ZoomExtent3D then fits the
+                                       ' form go through a resize. VerTodo3D then fits the
                                        ' model to the form's final size.
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Normal
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Maximized
 
-                                       v.View3D.ZoomExtent3D()
+                                       v.View3D.VerTodo3D()
                                    End Sub, DispatcherPriority.Loaded)
             ' The flag is set right away, before the deferred callback runs. A second 3D click in
             ' the meantime therefore does not queue another resize and fit. The first-time fit
@@ -254,11 +254,11 @@ Partial Public Class MainWindow
         ActualizarEstadoBotonesVista()
         If Not proyecto.vista3DIniciada Then
             ' Ejecutar después de que la UI haya pintado
-            Dispatcher.BeginInvoke(Sub()
+            Dispatcher.InvokeAsync(Sub()
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Normal
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Maximized
 
-                                       v.View3D.ZoomExtent3D()
+                                       v.View3D.VerTodo3D()
                                    End Sub, DispatcherPriority.Loaded)
             proyecto.vista3DIniciada = True
         End If
@@ -342,7 +342,7 @@ Partial Public Class MainWindow
                 ElseIf vistaWin.EstaEnVista3D Then
                     ' The 3D view is passed as a capture function, so the bitmap is rendered at
                     ' whatever width and height the print form requests.
-                    frm = New RMFreeForms.TechnicalPrintForm(Function(w As Integer, h As Integer) vistaWin.CapturarVista3DBitmap(w, h), Nothing)
+                    frm = New RMFreeForms.TechnicalPrintForm(Function(w As Integer, h As Integer) vistaWin.View3D.CapturePrintImage(w, h), Nothing)
                 Else
                     frm = New RMFreeForms.TechnicalPrintForm(vistaRM.CreateTechnicalPrintPage(), Nothing, Nothing)
                 End If
@@ -404,15 +404,15 @@ Partial Public Class MainWindow
 
         v.Frm?.GuardarVista2DActual()    ' guarda ANTES de salir
         v.MostrarVista3D()
-        proyecto.Vista.TipoVista = TipoVista.Vista3D
+        proyecto.Vista.TipoVista = TipoVista.D3
         ActualizarEstadoBotonesVista()
         If Not proyecto.vista3DIniciada Then
             ' Ejecutar después de que la UI haya pintado
-            Dispatcher.BeginInvoke(Sub()
+            Dispatcher.InvokeAsync(Sub()
 
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Normal
                                        v.Frm.WindowState = System.Windows.Forms.FormWindowState.Maximized
-                                       v.View3D.ZoomExtent3D()
+                                       v.View3D.VerTodo3D()
                                    End Sub, DispatcherPriority.Loaded)
             proyecto.vista3DIniciada = True
         End If
@@ -521,11 +521,8 @@ Partial Public Class MainWindow
                                                            ' The flag is read on the raising thread before
                                                            ' marshalling. While it is off, progress reports are
                                                            ' dropped rather than queued.
-                                                           Dispatcher.BeginInvoke(Sub()
-                                                                                      ' N0 formats with group separators and no decimals,
-                                                                                      ' e.g. 12345 of 50000 shows as "12,345/50,000" under
-                                                                                      ' an English culture.
-                                                                                      SetStatus($"Importando {info.PatternName} : {info.Current:N0}/{info.Total:N0}")
+                                                           Dispatcher.InvokeAsync(Sub()
+                                                                                      SetStatus(info.Message)
                                                                                   End Sub,
                                                                                 DispatcherPriority.Normal)
                                                        End If
@@ -540,8 +537,8 @@ Partial Public Class MainWindow
         AddHandler RecMinImporter.ProgressChanged, Sub(info As ImportProgress)
                                                        ' ----------- Callback --------------
                                                        ' Siempre marshalear al hilo de la UI
-                                                       Dispatcher.BeginInvoke(Sub()
-                                                                                  SetStatus($"Importando {info.PatternName} : {info.Current:N0}/{info.Total:N0}")
+                                                       Dispatcher.InvokeAsync(Sub()
+                                                                                  SetStatus(info.Message)
                                                                               End Sub,
                                                                             DispatcherPriority.Normal)
                                                    End Sub
@@ -562,8 +559,7 @@ Partial Public Class MainWindow
             ' below. Those calls clear that state, so checking afterwards would always find
             ' nothing.
             If vistaRM IsNot Nothing Then
-                If vistaRM.IsSelectingBenchedSurfaceVertex OrElse
-                       vistaRM.PreparedBenchedSurfaceStart IsNot Nothing Then
+                If vistaRM.IsSelectingBenchedSurfaceVertex Then
                     vistaCancelada = True
                 End If
             End If
