@@ -161,7 +161,7 @@ Partial Public Class DrawViewWinForms
                 SelectedNodes.Select(Function(n) n.GroupIndex))
             ' The engine is assigned inside the background task and read only after the progress
             ' window has closed.
-            Dim engine As ClosedLineTriangulationOperations.Result = Nothing
+            Dim engine As ClosedLineTriangulationOperations.Batch = Nothing
             ' Continuations run asynchronously, so the code after the await does not run inline
             ' inside the window's Closed handler.
             Dim completion = New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
@@ -169,10 +169,10 @@ Partial Public Class DrawViewWinForms
                 Function(progress, cancellationToken)
                     Return Task.Run(
                         Sub()
-                            engine = ClosedLineTriangulationOperations.Run(
+                            engine = ClosedLineTriangulationOperations.Calculate(
                                 selectedPolylines,
-                                progress,
-                                cancellationToken)
+                                cancellationToken,
+                                progress)
                         End Sub, cancellationToken)
                 End Function,
                 "ClosedLineTriangulation")
