@@ -10,7 +10,7 @@ Public NotInheritable Class ClosedTriangleVolumeOperations
     ''' </summary>
     Public Shared Function Capture(project As ProyectoGeom, source As EntityRef) As ProjectionFace()
         SyncLock project.SyncGeom
-            If project.IsDisposed OrElse source.Tipo <> TipoEntidad.Superficie OrElse Not SurfaceEnvelopeOperations.Available(project, source) Then
+            If project.IsDisposed OrElse source.Tipo <> TipoEntidad.Triangulo OrElse Not SurfaceEnvelopeOperations.Available(project, source) Then
                 Throw New ArgumentException("EmptySource")
             End If
 
@@ -87,10 +87,10 @@ Public NotInheritable Class ClosedTriangleVolumeOperations
             Next
 
             project.UpdateTriangleSunShading(group)
-            project.EnsureDrawItem(TipoEntidad.Superficie, group)
+            project.EnsureDrawItem(TipoEntidad.Triangulo, group)
             project.RegistrarComandoEjecutado(New AddEntitiesCommand(project, {definition}, description))
             ' The new error surface becomes the selection, so it is the one highlighted.
-            project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Superficie, .GroupIndex = group}})
+            project.SetSelection({New EntityRef With {.Tipo = TipoEntidad.Triangulo, .GroupIndex = group}})
             project.NotifyProyectoModificado()
             Return (group, triangles.Count, skippedNaN)
         Catch
