@@ -10,7 +10,7 @@ Public NotInheritable Class ClosedTriangleVolumeOperations
     ''' </summary>
     Public Shared Function Capture(project As ProyectoGeom, source As EntityRef) As ProjectionFace()
         SyncLock project.SyncGeom
-            If project.IsDisposed OrElse source.Tipo <> TipoEntidad.Superficie OrElse Not SurfaceEnvelopeOperations.Available(project, source) Then
+            If project.IsDisposed OrElse source.Tipo <> TipoEntidad.Triangulo OrElse Not SurfaceEnvelopeOperations.Available(project, source) Then
                 Throw New ArgumentException("EmptySource")
             End If
 
