@@ -19,4 +19,20 @@ Friend Module BlockFixture
         Return project
     End Function
 
+    ' A group of vertical 10 m holes at (x, y) from z 5 down to -5, each with one Cu assay and one lithology over its length.
+    Friend Function AddHoles(project As ProyectoGeom, ParamArray holes As (X As Double, Y As Double, Cu As Double, Lito As String)()) As Integer
+        Dim g = project.Sondeos.AddGroup("Holes")
+        project.Sondeos.Groups(g).AssayFields.Add(New SondeoGroup.SondeoAssayFieldDef With {.Name = "Cu", .IsNumeric = True})
+        For Each h In holes
+            Dim top As New Point3D(h.X, h.Y, 5), bottom As New Point3D(h.X, h.Y, -5)
+            Dim hole As New Sondeo With {.Id = "H" & h.X, .Nombre = "H" & h.X, .X0 = h.X, .Y0 = h.Y, .Z0 = 5, .LongitudTotal = 10,
+                                         .Puntos3D = New List(Of Point3D) From {top, bottom}}
+            hole.Assays.Add(New SondeoIntervaloMulti With {.Desde = 0, .Hasta = 10, .PuntoInicio = top, .PuntoFin = bottom,
+                                                             .Valores = New List(Of SondeoAssayValue) From {New SondeoAssayValue With {.FieldIndex = 0, .Value = h.Cu}}})
+            hole.Lithologias.Add(New SondeoIntervalo With {.Desde = 0, .Hasta = 10, .Valor = h.Lito, .PuntoInicio = top, .PuntoFin = bottom})
+            project.Sondeos.AddSondeoToGroup(g, hole)
+        Next
+        Return g
+    End Function
+
 End Module
