@@ -1,0 +1,46 @@
+Imports System.Data.Common
+Imports RMFreeCore.Data.Infrastructure
+Imports RMFreeCore.Models
+
+' The MariaDB and PostgreSQL test servers from RECMIN_TEST_MARIADB / RECMIN_TEST_POSTGRES (set by .ci/run).
+Friend Module TestDatabases
+
+    Friend Function Connection(type As BlockDatabaseType) As ConnectionInfo
+        Dim name = If(type = BlockDatabaseType.PostgreSql, "RECMIN_TEST_POSTGRES", "RECMIN_TEST_MARIADB")
+        Dim text = Environment.GetEnvironmentVariable(name)
+        If text Is Nothing Then Throw New InvalidOperationException(name & " is not set: the test needs that database server.")
+        Dim b As New DbConnectionStringBuilder() With {.ConnectionString = text}
+        Dim value = Function(a As String, c As String) CStr(b(If(b.ContainsKey(a), a, c)))
+        Return New ConnectionInfo With {.Nombre = name, .Host = value("Server", "Host"), .Port = value("Port", "Port"), .User = value("User ID", "Username"),
+            .Password = value("Password", "Password"), .Database = value("Database", "Database"), .Tipo = If(type = BlockDatabaseType.PostgreSql, "PostgreSQL", "MySQL (MariaDB)")}
+    End Function
+
+    ' A new block table idx, idy, idz, ley, lito holding blocks (i, 1, 1) with ley = 10 i, lito "L" & i, for i in 1..3.
+    Friend Function BlockTable(type As BlockDatabaseType) As DbBlkInfo
+        Dim c = Connection(type)
+        Dim info As New DbBlkInfo With {.TipoDb = type, .Conexion = c, .GeodataDb = c.Database, .NombreTablaBlks = "blk_" & Guid.NewGuid().ToString("N").Substring(0, 10)}
+        Using engine = DatabaseEngineFactory.Create(info)
+            Dim q = Function(n As String) engine.EscapeIdentifier(n)
+            engine.ExecuteNonQuery($"CREATE TABLE {q(info.NombreTablaBlks)} ({q("idx")} INTEGER NOT NULL, {q("idy")} INTEGER NOT NULL, {q("idz")} INTEGER NOT NULL, {q("ley")} DOUBLE PRECISION, {q("lito")} VARCHAR(20), PRIMARY KEY ({q("idx")}, {q("idy")}, {q("idz")}))")
+            For i = 1 To 3
+                engine.ExecuteNonQuery($"INSERT INTO {q(info.NombreTablaBlks)} VALUES (@x, 1, 1, @ley, @lito)",
+                    engine.CreateParameter("@x", i), engine.CreateParameter("@ley", i * 10.0), engine.CreateParameter("@lito", "L" & i))
+            Next
+        End Using
+        Return info
+    End Function
+
+    Friend Function Query(info As DbBlkInfo, column As String) As Object()
+        Using engine = DatabaseEngineFactory.Create(info)
+            Dim q = Function(n As String) engine.EscapeIdentifier(n)
+            Return engine.ExecuteQuery($"SELECT {q(column)} FROM {q(info.NombreTablaBlks)} ORDER BY {q("idx")}").Rows.Cast(Of DataRow)().Select(Function(r) r(0)).ToArray()
+        End Using
+    End Function
+
+    Friend Sub Drop(info As DbBlkInfo)
+        Using engine = DatabaseEngineFactory.Create(info)
+            engine.ExecuteNonQuery("DROP TABLE IF EXISTS " & engine.EscapeIdentifier(info.NombreTablaBlks))
+        End Using
+    End Sub
+
+End Module
