@@ -87,4 +87,38 @@ Public Class BlockDatabaseTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub UnlinkedGroupConvertsThroughAMemorySourceOnItsOwnGrid()
+        Dim project = NewBlockProject()
+        Dim data = BlockDatabaseOperations.CaptureConversion(project, 0)
+        Dim info = data.MemorySource.Metadata
+        Assert.Equal((0.0F, -10.0F, 1, 3, "Peso", "Lito"), (info.OrigenX, info.OrigenY, info.IniX, info.FinX, info.FieldWeight, info.FieldLithology))
+        Dim read As New List(Of (Integer, Double, String))
+        Using reader = data.MemorySource.OpenReader(data.MemorySource.Columns)
+            While reader.Read()
+                read.Add((CInt(reader("idx")), CDbl(reader("Au")), CStr(reader("Lito"))))
+            End While
+        End Using
+        Assert.Equal({(1, 1.0, "A"), (2, 2.0, "B"), (3, 3.0, "B")}, read)
+        Dim blocks = project.Bloques.Blocks
+        Dim moved = blocks(1) : moved.Center = New Point3D(21, 0, 0) : blocks(1) = moved
+        Assert.Equal("MemoryGeometry", Assert.Throws(Of ArgumentException)(Sub() BlockDatabaseOperations.CaptureConversion(project, 0)).Message)
+    End Sub
+
+    <Fact>
+    Public Sub InformationUpdateWritesTheActiveBlocksAndRecolours()
+        Dim project = NewBlockProject()
+        project.Bloques.Groups(0).ColorFieldName = "Au"
+        Dim blocks = project.Bloques.Blocks
+        Dim first = blocks(0) : first.Active = False : blocks(0) = first
+        Dim snapshot = BlockReportOperations.Capture(project, 0)
+        Dim update As New BlockDatabaseFieldUpdate(BlockInformationOperations.Column(snapshot.Fields(0)), 5.0)
+        project.EjecutarComando(BlockInformationOperations.PrepareUpdate(project, 0, snapshot, GalvaRo.Blocks.BlockActivityScope.Active, {update}, "info"))
+        Assert.Equal({1.0, 5.0, 5.0}, project.Bloques.Blocks.Select(Function(b) CDbl(b.Values(0))))
+        Assert.Equal({False, True, True}, project.Bloques.Blocks.Select(Function(b) b.HasColorValue AndAlso b.ColorNumericValue = 5))
+        Assert.Equal("ChangedSource", Assert.Throws(Of ArgumentException)(Sub() BlockInformationOperations.CheckCurrent(project, 0, snapshot)).Message)
+        Assert.True(project.Undo())
+        Assert.Equal({1.0, 2.0, 3.0}, project.Bloques.Blocks.Select(Function(b) CDbl(b.Values(0))))
+    End Sub
+
 End Class
