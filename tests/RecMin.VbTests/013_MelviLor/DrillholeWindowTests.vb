@@ -2,6 +2,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports GarmeRen
 Imports MelviLor
+Imports RMFreeCore.Data.Factory
 
 Public Class DrillholeWindowTests
 
@@ -39,6 +40,51 @@ Public Class DrillholeWindowTests
         Assert.Equal(1.5, CDbl(samples.Rows(0)("LocalField_0")))
         Dim situation = Shown(project, Sub() SondeoInformationWindow.ShowSituation(hole, group, IntPtr.Zero, project))
         Assert.Equal({(0.0, 5.0), (10.0, -5.0)}, situation.Rows.Cast(Of DataRow)().Select(Function(r) (CDbl(r("Distance")), CDbl(r("Elevation")))))
+    End Sub
+
+    Private Shared Function Field(Of T)(owner As Object, name As String) As T
+        Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
+    End Function
+
+    Private Shared Sub WaitFor(condition As Func(Of Boolean))
+        Dim limit = Date.UtcNow.AddSeconds(10)
+        While Not condition() AndAlso Date.UtcNow < limit
+            Application.DoEvents()
+            Thread.Sleep(10)
+        End While
+    End Sub
+
+    <Fact>
+    Public Sub SurveyEditSavesTheTypedCollarAndAnAddedStation()
+        Dim collar As New DataTable(), survey As New DataTable()
+        For Each c In {"este", "norte", "elevacion"} : collar.Columns.Add(c, GetType(Double)) : Next
+        For Each c In {"distancia", "direccion", "inclinacion"} : survey.Columns.Add(c, GetType(Double)) : Next
+        collar.Rows.Add(10.0, 5.0, 5.0)
+        survey.Rows.Add(0.0, 0.0, -90.0) : survey.Rows.Add(10.0, 0.0, -90.0)
+        Dim written As (Position As SondeoCollarPosition, Stations As List(Of SondeoSurveyStation)) = Nothing
+        Dim original As New SondeoSurveyEditSnapshot(7, "", "", collar, survey)
+        Using dialog As New SondeoSurveyEditDialog("H7", Function() original,
+                Function(o, p, s)
+                    SondeoSurveyEditService.ValidateChange(o, p, s)
+                    written = (p, s)
+                    Return o
+                End Function)
+            Try
+                dialog.Show()
+                Dim grid = Field(Of DataGridView)(dialog, "_grid")
+                WaitFor(Function() grid.DataSource IsNot Nothing)
+                Assert.Equal(2, grid.Rows.Count)
+                Field(Of TextBox)(dialog, "_east").Text = "12,5"
+                Field(Of Button)(dialog, "_add").PerformClick()
+                Field(Of Button)(dialog, "_save").PerformClick()
+                WaitFor(Function() dialog.SavedSurvey IsNot Nothing)
+                Assert.Same(original, dialog.SavedSurvey)
+                Assert.Equal((12.5, 5.0), (written.Position.East, written.Position.North))
+                Assert.Equal({0.0, 10.0, 11.0}, written.Stations.Select(Function(s) s.Distance))
+            Finally
+                dialog.Close()
+            End Try
+        End Using
     End Sub
 
 End Class
