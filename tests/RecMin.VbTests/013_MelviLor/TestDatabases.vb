@@ -43,4 +43,32 @@ Friend Module TestDatabases
         End Using
     End Sub
 
+    ' A new database on the test server laid out from the deposit template; Dispose drops it.
+    Friend NotInheritable Class ScratchDeposit
+        Implements IDisposable
+        Private ReadOnly _server As DbBlkInfo
+        Public ReadOnly Property Source As SondeoDataSourceContext
+
+        Public Sub New(type As BlockDatabaseType)
+            Dim c = Connection(type)
+            _server = New DbBlkInfo With {.TipoDb = type, .Conexion = Connection(type), .GeodataDb = c.Database}
+            c.Database = "recmin_d_" & Guid.NewGuid().ToString("N").Substring(0, 10)
+            Using server = DatabaseEngineFactory.Create(_server)
+                server.ExecuteNonQuery("CREATE DATABASE " & c.Database)
+            End Using
+            Using e = DatabaseEngineFactory.Create(New DbBlkInfo With {.TipoDb = type, .Conexion = c, .GeodataDb = c.Database})
+                RMFreeCore.Data.Factory.DepositDatabaseProvisioner.Initialize(e, type)
+            End Using
+            Dim deposit As New DepositInfo With {.Nombre = "Mina", .TipoBd = type, .BdGeodata = c.Database}
+            Source = RMFreeCore.Data.Factory.SondeoTableSetService.Select(New SondeoDataSourceContext With {.Deposit = deposit, .Connection = c}, Nothing, Nothing)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If _server.TipoDb = BlockDatabaseType.PostgreSql Then Npgsql.NpgsqlConnection.ClearAllPools() Else MySqlConnector.MySqlConnection.ClearAllPools()
+            Using server = DatabaseEngineFactory.Create(_server)
+                server.ExecuteNonQuery("DROP DATABASE IF EXISTS " & Source.Deposit.BdGeodata)
+            End Using
+        End Sub
+    End Class
+
 End Module
