@@ -93,8 +93,8 @@ static class OpeningWindowSizeMemory
         {
             if (form.WindowState != FormWindowState.Normal) return;
             // WindowState can still read Normal during minimize or maximize transitions, so the
-            // native state is checked as well.
-            if (form.IsHandleCreated && (IsIconic(form.Handle) || IsZoomed(form.Handle))) return;
+            // native state is checked as well (user32, so on Windows only: Mono has no such entry).
+            if (form.IsHandleCreated && Environment.OSVersion.Platform == PlatformID.Win32NT && (IsIconic(form.Handle) || IsZoomed(form.Handle))) return;
             if (form.ClientSize.Width <= 0 || form.ClientSize.Height <= 0) return;
             var screen = Screen.FromControl(form);
             // Size is stored in 96-DPI units so it can be rescaled on a monitor with different
