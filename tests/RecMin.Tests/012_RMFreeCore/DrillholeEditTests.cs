@@ -8,10 +8,14 @@ namespace RecMin.Tests;
 /// <summary>The drillhole editing jobs of 012 (import, survey, batch, zones, planning, catalogues), on a deposit template database.</summary>
 public class DrillholeEditTests
 {
-    /// <summary>The scratch database laid out from the deposit template, and the source the drillhole windows pass.</summary>
+    /// <summary>The scratch database laid out from the deposit template without its example holes, and the source the drillhole windows pass.</summary>
     internal static SondeoDataSourceContext Source(CoreTestDatabases.Scratch db)
     {
-        using (IDatabaseEngine e = db.Open()) DepositDatabaseProvisioner.Initialize(e, db.Type);
+        using (IDatabaseEngine e = db.Open())
+        {
+            DepositDatabaseProvisioner.Initialize(e, db.Type);
+            e.ExecuteNonQuery($"DELETE FROM {e.EscapeIdentifier("sondeos")}"); // the template's three example holes
+        }
         var deposit = new DepositInfo { Nombre = "Mina", TipoBd = db.Type, BdGeodata = db.Connection.Database };
         return SondeoTableSetService.Select(new SondeoDataSourceContext { Deposit = deposit, Connection = db.Connection }, null, null);
     }
