@@ -228,8 +228,9 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' Once the window is loaded, the main menu is built from the menu builders and the tools'
-    ''' StartXxx handlers, the left toolbars are created, and the top toolbar buttons are joined to
-    ''' their handlers. Tool items are enabled only while a project is open.
+    ''' StartXxx handlers, the left toolbars are created, and the top toolbar buttons, the project
+    ''' tabs and file drops are joined to their handlers. Tool items are enabled only while a
+    ''' project is open.
     ''' </summary>
     Private Sub BuildMainCommands(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Dim menuOf = Function(key As String)
@@ -325,6 +326,14 @@ Partial Public Class MainWindow
             If pair.Item3 Then AddHandler pair.Item1.Unchecked, pair.Item2
         Next
         AddHandler btnVerArbol.Unchecked, AddressOf btnVerArbol_Unchecked
+        ' Only the tab control's own selection counts: the selectors inside the tabs raise the same
+        ' routed event.
+        AddHandler tabProyectos.SelectionChanged, Sub(s, args) If args.OriginalSource Is tabProyectos Then tabProyectos_SelectionChanged(s, args)
+        ' Files dropped on the window are opened.
+        AllowDrop = True
+        AddHandler DragEnter, AddressOf Window_DragEnter
+        AddHandler DragOver, AddressOf Window_DragOver
+        AddHandler Drop, AddressOf Window_Drop
     End Sub
 
 #End Region
