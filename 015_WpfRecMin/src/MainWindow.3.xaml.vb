@@ -498,7 +498,7 @@ Partial Public Class MainWindow
         ' of being propagated.
         Try
             Dim dialog = New EllipsoidDialog(project,
-                                             Sub(parameterizedIndex) ShowNewGroup(view, TipoEntidad.Bloque, parameterizedIndex),
+                                             Sub(parameterizedIndex) ShowNewGroup(view, TipoEntidad.Triangulo, parameterizedIndex),
                                              index) With {.Owner = Me}
             For Each key In {"AppBackgroundBrush", "AppForegroundBrush", "ModelPreviewBackgroundBrush"}
                 Dim brush = TryFindResource(key)

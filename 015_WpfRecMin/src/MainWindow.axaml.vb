@@ -233,6 +233,8 @@ Partial Public Class MainWindow
     ''' project is open.
     ''' </summary>
     Private Sub BuildMainCommands(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        ' The theme brushes the windows and dialogs look up (AppBackgroundBrush, ...) follow the saved setting.
+        AplicarTema(_darkMode)
         Dim menuOf = Function(key As String)
                          Dim menu As New MenuItem With {.Header = TranslateMainWindow("Menu." & key)}
                          mainMenu.Items.Add(menu)
