@@ -297,7 +297,6 @@ Partial Public Class LithologyModelDialog
     Private Sub SelectImplicitFieldValues()
         RememberImplicitField()
         RefreshCategories()
-        AutoBounds()
         ParametersChanged()
     End Sub
 
