@@ -138,10 +138,10 @@ Partial Public Class LithologyModelDialog
             ' Taken from the unscaled options, so controls follow the real cell size even in a
             ' coarse preview.
             Dim minimumSize = Math.Min(options.SizeX, Math.Min(options.SizeY, options.SizeZ))
-            Dim controls = Await Task.Run(Function() ImplicitLithology.Constraints(keyedSources, category, minimumSize, manualControls, cancellation.Token), cancellation.Token)
+            Dim controls = Await Task.Run(Function() If(_advancedMode, AdvancedImplicitLinks.Constraints(keyedSources, category, options, manualControls, cancellation.Token), ImplicitLithology.Constraints(keyedSources, category, minimumSize, manualControls, cancellation.Token)), cancellation.Token)
             Dim progress = New Progress(Of ImplicitModelProgress)(AddressOf DisplayImplicitProgress)
             Dim continuitySystem = _advancedRequireContinuity.IsChecked
-            Dim result = Await Task.Run(Function() ImplicitLithology.Generate(controls, sampledOptions, color, topFaces, sampledOptions.RbfRegularization, cancellation.Token, Nothing, progress, links, localEllipsoids), cancellation.Token)
+            Dim result = Await Task.Run(Function() If(_advancedMode, AdvancedImplicitLithology.Generate(controls, sampledOptions, color, topFaces, sampledOptions.RbfRegularization, cancellation.Token, Nothing, progress, links, localEllipsoids, continuitySystem), ImplicitLithology.Generate(controls, sampledOptions, color, topFaces, sampledOptions.RbfRegularization, cancellation.Token, Nothing, progress, links, localEllipsoids)), cancellation.Token)
             ' Task.Run's token only stops a task that has not started, so a cancel arriving while
             ' Build runs is raised here.
             cancellation.Token.ThrowIfCancellationRequested()
