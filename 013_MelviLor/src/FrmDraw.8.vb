@@ -26,7 +26,6 @@ Partial Public Class FrmDraw
         ' Eventos nuevos:
         AddHandler pnlCanvas.MouseWheel, AddressOf pnlCanvas_MouseWheel
         AddHandler pnlCanvas.MouseEnter, AddressOf pnlCanvas_MouseEnter
-        AddHandler pnlCanvas.MouseDown, AddressOf pnlCanvas_MouseDown
 
         ' KeyPreview lets the form see key presses before the focused canvas does.
         Me.KeyPreview = True

@@ -6,7 +6,7 @@ Imports MelviLor
 
 Public Class DrawViewTests
 
-    Private Shared Function SampleProject() As ProyectoGeom
+    Friend Shared Function SampleProject() As ProyectoGeom
         Dim project As New ProyectoGeom()
         EntitiesSaveHelper.GuardarComoLinea(project, New List(Of Point3D) From {New Point3D(1000, 2000, 100), New Point3D(1400, 2000, 120), New Point3D(1400, 2300, 140), New Point3D(1000, 2300, 110)}, True)
         EntitiesSaveHelper.GuardarComoTriangulacion(project, New List(Of Point3D) From {New Point3D(1100, 2100, 90), New Point3D(1300, 2100, 95), New Point3D(1300, 2250, 100), New Point3D(1100, 2250, 92)})
@@ -27,7 +27,7 @@ Public Class DrawViewTests
         End Using
     End Function
 
-    Private Shared Function OpenView(project As ProyectoGeom) As FrmDraw
+    Friend Shared Function OpenView(project As ProyectoGeom) As FrmDraw
         ' Grid labels off: under Mono, libgdiplus keeps VisibleClipBounds rotated after the labels'
         ' Save/RotateTransform/Restore, and the renderer then culls triangles and points.
         project.Vista = New ViewState()
