@@ -964,7 +964,7 @@ Partial Public Class SectionLoftDialog
             ' the Matches check after clipping then detects a project edit made while the loft was
             ' computing.
             Dim upperSnapshot = Me.ReadUpperSnapshot(cancellation.Token)
-            Me._result = Await Task.Run(Function() SectionLoft.Generate(Me._snapshot, parameters, cancellation.Token), cancellation.Token)
+            Me._result = Await Task.Run(Function() SectionLoft.GenerateWithCompatibleClosures(Me._snapshot, parameters, cancellation.Token), cancellation.Token)
             If upperSnapshot IsNot Nothing Then
                 Dim upperFaces = Await Task.Run(upperSnapshot.Prepare, cancellation.Token)
                 Me._result = Await Task.Run(Function() SectionLoftUpperLimit.Apply(Me._result, upperFaces, cancellation.Token), cancellation.Token)
