@@ -12,7 +12,7 @@ Public Class BenchedSurfaceSessionTests
             Dim session As New BenchedSurfaceGenerationSession(New BenchedSurfaceStartRequest(project, floor, line, 0))
             Dim settings As New BenchedSurfaceParameters With {.MeanSlopeDegrees = 45, .BenchHeight = 10, .BenchWidth = 5, .BenchCount = 1,
                 .SegmentIntersection = SegmentIntersectionMode.Straight, .Side = GenerationSide.Right}
-            Dim [step] = Sub() session.Commit(BenchedSurfaceGenerator.Generate(session.CurrentPolyline, session.PrepareParameters(settings)), "Bench", "Crest", "Benched surface")
+            Dim [step] = Sub() session.Commit(BenchedSurfaceGenerator.Generate(session.CurrentPolyline, session.PrepareParameters(settings)), "Benched surface")
             Dim crestZ = Function() project.Lineas.GetSegmentsOfGroup(session.CurrentGroupIndex).Select(Function(s) s.StartPoint.Z).Distinct().Single()
 
             [step]()
