@@ -116,6 +116,35 @@ Public Class DrawToolTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ClippingByADrawnSquareKeepsWhatIsInsideItsPrism()
+        Using project = DrawViewTests.SampleProject(), form = DrawViewTests.OpenView(project)
+            Dim canvasControl = Canvas(form)
+            Dim tool As New DrawPolylineTool(project)
+            form.SetPolylineTool(tool)
+            form.ActivarDibujoPolilinea()
+            Dim finishMenu As ContextMenuStrip = Nothing
+            AddHandler tool.RequestFinishMenu, Sub(closed) finishMenu = OpenFinishMenu()
+            For Each corner In {(1150, 2125), (1250, 2125), (1250, 2175), (1150, 2175), (1150, 2125)}
+                Click(canvasControl, ToScreen(form, corner.Item1, corner.Item2))
+            Next
+            Try
+                finishMenu.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = "[FrmDraw.Clip.Inside]").PerformClick()
+            Finally
+                finishMenu.Close()
+            End Try
+            ' The point at 1200, 2150 stays; the outline lies wholly outside; the triangulation is cut to the square.
+            Assert.Equal(1, project.Puntos.Points.Count)
+            Assert.Empty(project.Lineas.Segments)
+            Dim t = project.Triangulos
+            Assert.NotEmpty(t.Triangles)
+            Assert.All(t.Triangles.SelectMany(Function(f) {f.V0, f.V1, f.V2}).Select(Function(v) t.Vertices(v).Position),
+                       Sub(p) Assert.True(p.X >= 1150 - 1 AndAlso p.X <= 1250 + 1 AndAlso p.Y >= 2125 - 1 AndAlso p.Y <= 2175 + 1, $"{p.X}, {p.Y}"))
+            Assert.True(project.Undo())
+            Assert.Equal(4, project.Lineas.Segments.Count)
+        End Using
+    End Sub
+
     ''' <summary>The finish menu FrmDraw has just shown: Mono keeps every tool strip in ToolStripManager's list.</summary>
     Private Shared Function OpenFinishMenu() As ContextMenuStrip
         Dim strips = CType(GetType(ToolStripManager).GetField("toolstrips", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), List(Of WeakReference))
