@@ -75,4 +75,52 @@ Public Class DrillholeDatabaseTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData(BlockDatabaseType.MariaDb)>
+    <InlineData(BlockDatabaseType.PostgreSql)>
+    Public Sub GridPlanningWindowSavesAPlannedBatch(type As BlockDatabaseType)
+        Using deposit As New ScratchDeposit(type)
+            Dim id = ImportH1(deposit.Source)
+            Using e = deposit.Open()
+                e.ExecuteNonQuery($"INSERT INTO {e.EscapeIdentifier("sectores")} ({e.EscapeIdentifier("idsector")}, {e.EscapeIdentifier("sector")}) VALUES (1, 'Centro')")
+            End Using
+            Dim project As New ProyectoGeom()
+            Dim g = AddHoles(project, (100, 200, 1.0, "Ox"))
+            project.Sondeos.Groups(g).DataSourceContext = deposit.Source
+            project.Sondeos.Sondeos(0).Id = id.ToString()
+            Dim windows = DirectCast(GetType(ProyectoGeom).GetField("_projectInformationWindows", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(project), IEnumerable(Of Form))
+            project.ShowSondeoGridPlanning(g, IntPtr.Zero)
+            Dim window = Assert.IsType(Of SondeoGridPlanningWindow)(Assert.Single(windows))
+            Try
+                Dim field = Function(name As String) GetType(SondeoGridPlanningWindow).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window)
+                Dim status = DirectCast(field("_status"), Label)
+                Dim waitUntil = Sub(condition As Func(Of Boolean))
+                                    Dim limit = Date.UtcNow.AddSeconds(15)
+                                    While Not condition() AndAlso Date.UtcNow < limit
+                                        Application.DoEvents() : Thread.Sleep(10)
+                                    End While
+                                End Sub
+                waitUntil(Function() Not CBool(field("_busy")) AndAlso Not CBool(field("_loading")))
+                Dim fields = DirectCast(field("_fields"), Dictionary(Of String, TextBox))
+                fields("ToE").Text = "1" : fields("ToN").Text = "0"
+                DirectCast(field("_previewButton"), Button).PerformClick()
+                waitUntil(Function() field("_preview") IsNot Nothing)
+                Assert.True(field("_preview") IsNot Nothing, status.Text)
+                Dim before = project.Sondeos.Sondeos.Count
+                DirectCast(field("_save"), Button).PerformClick()
+                waitUntil(Function() project.Sondeos.Sondeos.Count > before)
+                Assert.True(project.Sondeos.Sondeos.Count = before + 2, status.Text)
+                Dim planned = project.Sondeos.Sondeos.Skip(before).ToList()
+                Assert.All(planned, Sub(h) Assert.True(h.IsPlanned))
+                Assert.Equal({100.0, 125.0}, planned.Select(Function(h) h.X0).OrderBy(Function(x) x))
+                Assert.Equal(2, SondeoGridPlanningService.CheckNames(deposit.Source, {"PLAN0001", "PLAN0002", "PLAN0003"}).Count)
+                ' Its undo asks through a message box first, which is not driven here.
+                Assert.True(DirectCast(field("_undo"), Button).Enabled)
+            Finally
+                window.Close()
+                window.Dispose()
+            End Try
+        End Using
+    End Sub
+
 End Class

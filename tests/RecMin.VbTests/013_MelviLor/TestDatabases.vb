@@ -63,6 +63,10 @@ Friend Module TestDatabases
             Source = RMFreeCore.Data.Factory.SondeoTableSetService.Select(New SondeoDataSourceContext With {.Deposit = deposit, .Connection = c}, Nothing, Nothing)
         End Sub
 
+        Public Function Open() As IDatabaseEngine
+            Return DatabaseEngineFactory.Create(New DbBlkInfo With {.TipoDb = _server.TipoDb, .Conexion = Source.Connection, .GeodataDb = Source.Deposit.BdGeodata})
+        End Function
+
         Public Sub Dispose() Implements IDisposable.Dispose
             If _server.TipoDb = BlockDatabaseType.PostgreSql Then Npgsql.NpgsqlConnection.ClearAllPools() Else MySqlConnector.MySqlConnection.ClearAllPools()
             Using server = DatabaseEngineFactory.Create(_server)
