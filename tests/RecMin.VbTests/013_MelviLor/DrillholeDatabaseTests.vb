@@ -2,6 +2,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports GalvaRo.Blocks
 Imports GalvaRo.Boreholes
+Imports GarmeRen
 Imports MelviLor
 Imports RMFreeCore.Data.Factory
 Imports RMFreeCore.Models
@@ -75,40 +76,79 @@ Public Class DrillholeDatabaseTests
         End Using
     End Sub
 
+    ' A project whose drillhole group holds H1 and reads the deposit, which gets one sector for planned holes.
+    Private Shared Function PlanningProject(deposit As ScratchDeposit) As ProyectoGeom
+        Dim id = ImportH1(deposit.Source)
+        Using e = deposit.Open()
+            e.ExecuteNonQuery($"INSERT INTO {e.EscapeIdentifier("sectores")} ({e.EscapeIdentifier("idsector")}, {e.EscapeIdentifier("sector")}) VALUES (1, 'Centro')")
+        End Using
+        Dim project As New ProyectoGeom()
+        AddHoles(project, (100, 200, 1.0, "Ox"))
+        project.Sondeos.Groups(0).DataSourceContext = deposit.Source
+        project.Sondeos.Sondeos(0).Id = id.ToString()
+        Return project
+    End Function
+
+    Private Shared Sub WaitUntil(condition As Func(Of Boolean))
+        Dim limit = Date.UtcNow.AddSeconds(15)
+        While Not condition() AndAlso Date.UtcNow < limit
+            Application.DoEvents() : Thread.Sleep(10)
+        End While
+    End Sub
+
+    <Theory>
+    <InlineData(BlockDatabaseType.MariaDb)>
+    <InlineData(BlockDatabaseType.PostgreSql)>
+    Public Sub PlanningWindowSavesAHoleFromItsStartAndEndPoints(type As BlockDatabaseType)
+        Using deposit As New ScratchDeposit(type)
+            Dim project = PlanningProject(deposit)
+            Dim draft As New SondeoPlanningDraft()
+            For axis = 0 To 2
+                draft.Start(axis) = {100.0, 200.0, 50.0}(axis) : draft.End(axis) = {100.0, 210.0, 40.0}(axis)
+            Next
+            Using window As New SondeoPlanningWindow(project, 0, draft, deposit.Source, False)
+                Try
+                    Dim field = Function(name As String) GetType(SondeoPlanningWindow).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window)
+                    window.Show()
+                    Dim save = DirectCast(field("_save"), Button), fields = DirectCast(field("_fields"), Dictionary(Of String, TextBox))
+                    WaitUntil(Function() save.Enabled)
+                    fields("Name").Text = "P-1"
+                    save.PerformClick()
+                    WaitUntil(Function() project.Sondeos.Sondeos.Count > 1)
+                    Assert.True(project.Sondeos.Sondeos.Count = 2, DirectCast(field("_status"), Label).Text)
+                Finally
+                    window.Close()
+                End Try
+            End Using
+            Dim planned = project.Sondeos.Sondeos(1)
+            Assert.Equal(("P-1", True, 200.0), (planned.Nombre, planned.IsPlanned, planned.Y0))
+            ' 10 m north and 10 m down: 45 degrees below the horizontal, due north.
+            Assert.Equal((0.0, -45.0, Math.Round(Math.Sqrt(200), 1)), (planned.Desviaciones(0).Azimut, planned.Desviaciones(0).Inclinacion, planned.LongitudTotal))
+            Assert.Equal(1, SondeoGridPlanningService.CheckNames(deposit.Source, {"P-1"}).Count)
+        End Using
+    End Sub
+
     <Theory>
     <InlineData(BlockDatabaseType.MariaDb)>
     <InlineData(BlockDatabaseType.PostgreSql)>
     Public Sub GridPlanningWindowSavesAPlannedBatch(type As BlockDatabaseType)
         Using deposit As New ScratchDeposit(type)
-            Dim id = ImportH1(deposit.Source)
-            Using e = deposit.Open()
-                e.ExecuteNonQuery($"INSERT INTO {e.EscapeIdentifier("sectores")} ({e.EscapeIdentifier("idsector")}, {e.EscapeIdentifier("sector")}) VALUES (1, 'Centro')")
-            End Using
-            Dim project As New ProyectoGeom()
-            Dim g = AddHoles(project, (100, 200, 1.0, "Ox"))
-            project.Sondeos.Groups(g).DataSourceContext = deposit.Source
-            project.Sondeos.Sondeos(0).Id = id.ToString()
+            Dim project = PlanningProject(deposit), g = 0
             Dim windows = DirectCast(GetType(ProyectoGeom).GetField("_projectInformationWindows", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(project), IEnumerable(Of Form))
             project.ShowSondeoGridPlanning(g, IntPtr.Zero)
             Dim window = Assert.IsType(Of SondeoGridPlanningWindow)(Assert.Single(windows))
             Try
                 Dim field = Function(name As String) GetType(SondeoGridPlanningWindow).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window)
                 Dim status = DirectCast(field("_status"), Label)
-                Dim waitUntil = Sub(condition As Func(Of Boolean))
-                                    Dim limit = Date.UtcNow.AddSeconds(15)
-                                    While Not condition() AndAlso Date.UtcNow < limit
-                                        Application.DoEvents() : Thread.Sleep(10)
-                                    End While
-                                End Sub
-                waitUntil(Function() Not CBool(field("_busy")) AndAlso Not CBool(field("_loading")))
+                WaitUntil(Function() Not CBool(field("_busy")) AndAlso Not CBool(field("_loading")))
                 Dim fields = DirectCast(field("_fields"), Dictionary(Of String, TextBox))
                 fields("ToE").Text = "1" : fields("ToN").Text = "0"
                 DirectCast(field("_previewButton"), Button).PerformClick()
-                waitUntil(Function() field("_preview") IsNot Nothing)
+                WaitUntil(Function() field("_preview") IsNot Nothing)
                 Assert.True(field("_preview") IsNot Nothing, status.Text)
                 Dim before = project.Sondeos.Sondeos.Count
                 DirectCast(field("_save"), Button).PerformClick()
-                waitUntil(Function() project.Sondeos.Sondeos.Count > before)
+                WaitUntil(Function() project.Sondeos.Sondeos.Count > before)
                 Assert.True(project.Sondeos.Sondeos.Count = before + 2, status.Text)
                 Dim planned = project.Sondeos.Sondeos.Skip(before).ToList()
                 Assert.All(planned, Sub(h) Assert.True(h.IsPlanned))
