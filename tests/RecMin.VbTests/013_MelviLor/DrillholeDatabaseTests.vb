@@ -49,6 +49,20 @@ Public Class DrillholeDatabaseTests
     <Theory>
     <InlineData(BlockDatabaseType.MariaDb)>
     <InlineData(BlockDatabaseType.PostgreSql)>
+    Public Sub InformationWindowReadsTheLithologyOfALinkedHoleFromTheDeposit(type As BlockDatabaseType)
+        Using deposit As New ScratchDeposit(type)
+            Dim project = PlanningProject(deposit)
+            Dim hole = project.Sondeos.Sondeos(0), group = project.Sondeos.Groups(0)
+            hole.Lithologias.Clear()
+            Dim table = DrillholeWindowTests.Shown(project, Sub() SondeoInformationWindow.ShowLithology(hole, group, IntPtr.Zero, project))
+            Assert.Equal(2, table.Rows.Count)
+            Assert.Equal({8.0, 20.0}, table.Rows.Cast(Of DataRow)().Select(Function(r) Convert.ToDouble(r(1))))
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData(BlockDatabaseType.MariaDb)>
+    <InlineData(BlockDatabaseType.PostgreSql)>
     Public Sub ZoneIntersectionDialogSavesANewZoneOverTheChosenDepths(type As BlockDatabaseType)
         Using deposit As New ScratchDeposit(type)
             Dim id = ImportH1(deposit.Source)

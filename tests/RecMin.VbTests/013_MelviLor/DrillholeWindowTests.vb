@@ -7,17 +7,16 @@ Imports RMFreeCore.Data.Factory
 Public Class DrillholeWindowTests
 
     ' Opens an information window through its Show entry and waits (at most 10 s) for its grid to be filled.
-    Private Shared Function Shown(project As ProyectoGeom, show As Action) As DataTable
+    Friend Shared Function Shown(project As ProyectoGeom, show As Action) As DataTable
         Dim windows = DirectCast(GetType(ProyectoGeom).GetField("_projectInformationWindows", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(project), IEnumerable(Of Form))
+        ' As on the program's UI thread, awaits in the Show entries come back to this thread.
+        If Not TypeOf SynchronizationContext.Current Is WindowsFormsSynchronizationContext Then SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         show()
+        WaitFor(Function() windows.Any())
         Dim window = Assert.Single(windows)
         Try
             Dim grid = DirectCast(GetType(SondeoInformationWindow).GetField("_grid", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window), DataGridView)
-            Dim limit = Date.UtcNow.AddSeconds(10)
-            While grid.DataSource Is Nothing AndAlso Date.UtcNow < limit
-                Application.DoEvents()
-                Thread.Sleep(10)
-            End While
+            WaitFor(Function() grid.DataSource IsNot Nothing)
             Return Assert.IsType(Of DataTable)(grid.DataSource)
         Finally
             window.Close()
@@ -46,7 +45,7 @@ Public Class DrillholeWindowTests
         Return DirectCast(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
     End Function
 
-    Private Shared Sub WaitFor(condition As Func(Of Boolean))
+    Friend Shared Sub WaitFor(condition As Func(Of Boolean))
         Dim limit = Date.UtcNow.AddSeconds(10)
         While Not condition() AndAlso Date.UtcNow < limit
             Application.DoEvents()
