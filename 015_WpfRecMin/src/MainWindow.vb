@@ -312,6 +312,23 @@ Partial Public Class MainWindow
                 If _benchedSurfaceGenerationCancellation Is Nothing AndAlso session.UndoLastStep() Then showCurrentGroup()
                 dialog.SetSessionState(False, session.CanUndo)
             End Sub
+        ' The rosette origin is picked in the plan view while the dialog is hidden; the pick
+        ' then opens the rosette editor at that point.
+        AddHandler dialog.RosetteOriginRequested,
+            Sub()
+                If _benchedSurfaceGenerationCancellation IsNot Nothing Then Return
+                If view.EstaEnVista3D OrElse view.Frm.ViewportState.TipoVista <> MelviLor.TipoVista.XY Then dialog.ShowSessionMessage(BenchedSurfaceDialog.Text("Rosette.PlanOnly")) : Return
+                dialog.Hide()
+                MostrarMensajeTemporal(BenchedSurfaceDialog.Text("Rosette.PickOrigin"), 0)
+                view.Frm.BeginRosetteOriginSelection(
+                    Sub(point)
+                        If Not ReferenceEquals(_benchedSurfaceDialog, dialog) Then Return
+                        dialog.Show()
+                        dialog.Activate()
+                        MostrarMensajeTemporal(TranslateMainWindow("Status.Ready"), 0)
+                        If point.HasValue Then dialog.EditRosette(point.Value.X, point.Value.Y)
+                    End Sub)
+            End Sub
         AddHandler dialog.Closed,
             Sub()
                 _benchedSurfaceGenerationCancellation?.Cancel()
