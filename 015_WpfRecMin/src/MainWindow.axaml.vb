@@ -298,6 +298,7 @@ Partial Public Class MainWindow
         AddHandler miOreApiAccount.Click, AddressOf ApiLoginClick
         AddHandler miMinetrackApiAccount.Click, AddressOf ApiLoginClick
         InitLeftToolbars()
+        InitializeRecovery()
 
         _btnUndoProyecto.Tag = "undoescena"
         _btnRedoProyecto.Tag = "redoescena"
