@@ -514,6 +514,7 @@ Partial Public Class MainWindow
             If form.ShowDialog(New WinFormsWindowOwner(New System.Windows.Interop.WindowInteropHelper(Me).Handle)) <> System.Windows.Forms.DialogResult.OK Then Return
         End Using
         AplicarConfiguracionInterfaz(_interfaceSettings)
+        SaveRecoveryPreferences()
         My.Settings.SondeoNameFontFamily = _interfaceSettings.SondeoNameFontFamily
         My.Settings.SondeoNameFontSize = _interfaceSettings.SondeoNameFontSize
         My.Settings.SondeoNameBold = _interfaceSettings.SondeoNameBold
