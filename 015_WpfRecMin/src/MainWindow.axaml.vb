@@ -299,6 +299,8 @@ Partial Public Class MainWindow
         AddHandler miMinetrackApiAccount.Click, AddressOf ApiLoginClick
         InitLeftToolbars()
         InitializeRecovery()
+        ' The importer reports its progress through a shared event; the status bar shows it while a file loads.
+        AddHandler RecMinImporter.ProgressChanged, AddressOf PthProgressReport
 
         _btnUndoProyecto.Tag = "undoescena"
         _btnRedoProyecto.Tag = "redoescena"
