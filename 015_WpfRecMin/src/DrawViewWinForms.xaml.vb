@@ -162,30 +162,30 @@ Partial Public Class DrawViewWinForms
         e.Handled = True
         Dim co = TryCast(Window.GetWindow(Me), MainWindow)
         If co Is Nothing Then Exit Sub
-        ' Only surface nodes are passed and other selected types are ignored. With no surfaces
-        ' selected, the sequence is empty.
-        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Superficie).Select(Function(n) n.GroupIndex), True, True)
+        ' Only drillhole nodes are passed (the menu shows for drillhole selections); other selected
+        ' types are ignored.
+        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex), True, True)
     End Sub
 
     Private Sub CtxRoofBaseModel_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
         Dim co = TryCast(Window.GetWindow(Me), MainWindow)
         If co Is Nothing Then Exit Sub
-        co.OpenRoofBaseModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Superficie).Select(Function(n) n.GroupIndex))
+        co.OpenRoofBaseModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex))
     End Sub
 
     Private Sub CtxImplicitLithology_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
         Dim co = TryCast(Window.GetWindow(Me), MainWindow)
         If co Is Nothing Then Exit Sub
-        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Superficie).Select(Function(n) n.GroupIndex), True, False)
+        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex), True, False)
     End Sub
 
     Private Sub CtxLithologyModel_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
         Dim co = TryCast(Window.GetWindow(Me), MainWindow)
         If co Is Nothing Then Exit Sub
-        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Superficie).Select(Function(n) n.GroupIndex), False, False)
+        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex), False, False)
     End Sub
 
     Private Sub OnLinearPreviewChanged(sender As FrmDraw, preview As Lines.LinearGeometryPreview)
