@@ -480,4 +480,18 @@ Partial Public Class DrawViewWinForms
         dialog.ShowDialog()
     End Sub
 
+    ''' <summary>The lithology colours of a drillhole group whose source is unavailable, edited in the project.</summary>
+    Private Sub CtxLocalLithologyColors_Click(sender As Object, e As RoutedEventArgs)
+        e.Handled = True
+        Dim nodes = SelectedNodes.ToArray()
+        If nodes.Length <> 1 OrElse nodes(0).Tipo <> TipoEntidad.Sondeo OrElse Not LocalLithologyColorOperations.Available(_proyecto, nodes(0).GroupIndex) Then Return
+        Dim dialog As New LocalLithologyColorsDialog(_proyecto, nodes(0).GroupIndex,
+                                                     Sub()
+                                                         RefreshProjectInterface()
+                                                         Refresh2DAfterGeometryChange()
+                                                         MarkView3DForRefresh()
+                                                     End Sub) With {.Owner = Window.GetWindow(Me)}
+        dialog.ShowDialog()
+    End Sub
+
 End Class

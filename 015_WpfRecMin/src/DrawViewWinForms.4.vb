@@ -179,6 +179,9 @@ Partial Public Class DrawViewWinForms
         ' node is selected, so multi-selection hides or disables all of them.
         Dim rootNode As NodeVM = If(selectionSummary.Count = 1, selectionSummary.SelectedNodes.First(), Nothing)
         ConfigureSondeoCatalogMenu()
+        ' Drillholes whose source is unavailable keep their lithology colours in the project.
+        ctxLocalLithologyColors.Header = LocalLithologyColorsDialog.T("Title")
+        SetMenuItemVisible(ctxLocalLithologyColors, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeo AndAlso LocalLithologyColorOperations.Available(_proyecto, rootNode.GroupIndex))
         ctxSaveSondeoSelection.Header = RMFreeForms.SondeoNamedSelectionsDialog.T("SaveTitle")
         SetMenuItemVisible(ctxSaveSondeoSelection, rootNode IsNot Nothing AndAlso rootNode.Tipo = TipoEntidad.Sondeo)
         ctxSaveSondeoSelection.IsEnabled = CanEditSondeoCatalog()
