@@ -202,7 +202,7 @@ Partial Public Class MainWindow
             }
             ' `file` is declared inside the loop, so each lambda captures its own entry and opens
             ' that item's path.
-            AddHandler item.Click, Sub() OpenProjectFile(file.FileName)
+            AddHandler item.Click, Sub() OpenProjectFile(file.FileName, file.Format)
             menu.Items.Add(item)
         Next
     End Sub
@@ -210,11 +210,11 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' Opens one named file (a recent file) as AbrirFicheroRecMin opens each chosen file: a
     ''' .rmrx document, or any file when no project is open, in a new project; other kinds into
-    ''' the active one.
+    ''' the active one. The file is read as the kind it was opened as (a .csv of points as PTS).
     ''' </summary>
-    Private Async Sub OpenProjectFile(fileName As String)
+    Private Async Sub OpenProjectFile(fileName As String, Optional format As String = Nothing)
         Dim ext = System.IO.Path.GetExtension(fileName).ToUpperInvariant()
-        Dim formatType = If(ext = ".SU", "SUP", If(ext = ".DWG", "DXF", ext.TrimStart("."c)))
+        Dim formatType = If(format, If(ext = ".SU", "SUP", If(ext = ".DWG", "DXF", ext.TrimStart("."c))))
         Dim asDocument = formatType = "RMRX" OrElse Not HayProyectoActivo()
         Dim view = ObtenerProyectoDestino(asDocument, System.IO.Path.GetFileName(fileName))
         If view Is Nothing Then Return
