@@ -173,11 +173,11 @@ Partial Public Class MainWindow
                 Return
             End If
             Dim selection = project.SelectedEntities
-            Dim selected As EntityRef = selection.FirstOrDefault(Function(r) r.Tipo = TipoEntidad.Superficie)
-            ' When no selected entity is a surface, -1 is passed instead of a group index. The
+            Dim selected As EntityRef = selection.FirstOrDefault(Function(r) r.Tipo = TipoEntidad.Triangulo)
+            ' When no selected entity is a triangulation, -1 is passed instead of a group index. The
             ' completion callback comes before the group index here, while the remeshing
             ' dialog takes them the other way round.
-            Dim dialog As New TaubinSmoothingDialog(project, If(selected.Tipo = TipoEntidad.Superficie, selected.GroupIndex, -1), Sub(groupIndex) ShowNewGroup(view, TipoEntidad.Triangulo, groupIndex), Nothing) With {.Owner = Me}
+            Dim dialog As New TaubinSmoothingDialog(project, If(selected.Tipo = TipoEntidad.Triangulo, selected.GroupIndex, -1), Sub(groupIndex) ShowNewGroup(view, TipoEntidad.Triangulo, groupIndex), Nothing) With {.Owner = Me}
             For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}
                 dialog.Resources(key) = FindResource(key)
             Next
@@ -197,8 +197,8 @@ Partial Public Class MainWindow
                 Return
             End If
             Dim selection = project.SelectedEntities
-            Dim selected As EntityRef = selection.FirstOrDefault(Function(r) r.Tipo = TipoEntidad.Superficie)
-            Dim dialog As New MeshRemeshingDialog(project, Sub(groupIndex) ShowNewGroup(view, TipoEntidad.Triangulo, groupIndex), If(selected.Tipo = TipoEntidad.Superficie, selected.GroupIndex, -1), Nothing) With {.Owner = Me}
+            Dim selected As EntityRef = selection.FirstOrDefault(Function(r) r.Tipo = TipoEntidad.Triangulo)
+            Dim dialog As New MeshRemeshingDialog(project, Sub(groupIndex) ShowNewGroup(view, TipoEntidad.Triangulo, groupIndex), If(selected.Tipo = TipoEntidad.Triangulo, selected.GroupIndex, -1), Nothing) With {.Owner = Me}
             For Each key In {"AppBackgroundBrush", "AppForegroundBrush"}
                 dialog.Resources(key) = FindResource(key)
             Next
