@@ -298,6 +298,9 @@ Partial Public Class MainWindow
         AddHandler miOreApiAccount.Click, AddressOf ApiLoginClick
         AddHandler miMinetrackApiAccount.Click, AddressOf ApiLoginClick
         InitLeftToolbars()
+        InitializeRecovery()
+        ' The importer reports its progress through a shared event; the status bar shows it while a file loads.
+        AddHandler RecMinImporter.ProgressChanged, AddressOf PthProgressReport
 
         _btnUndoProyecto.Tag = "undoescena"
         _btnRedoProyecto.Tag = "redoescena"
