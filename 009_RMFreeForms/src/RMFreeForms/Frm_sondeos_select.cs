@@ -36,6 +36,9 @@ namespace RMFreeForms {
             InitializeDatabaseImport();
             InitializeNamedSelections();
             ApplyLocalization();
+            // Mono's WinForms fails laying out a multi-column list narrower than its border (a
+            // negative scroll position), so there the lists keep one column.
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT) sondeos.MultiColumn = lista.MultiColumn = false;
             BuildModernOpeningLayout();
             ApplyFormTheme();
             OpeningWindowSizeMemory.Attach(this, "Drillholes");
@@ -43,9 +46,13 @@ namespace RMFreeForms {
             foreach (ListBox list in new[] { sondeos, lista })
             {
                 list.FontChanged += (_, _) => UpdateHoleListColumnWidth(list);
-                list.DpiChangedAfterParent += (_, _) => UpdateHoleListColumnWidth(list);
+                if (Environment.OSVersion.Platform == PlatformID.Win32NT) WatchDpi(list);
             }
         }
+
+        // Control.DpiChangedAfterParent is missing from Mono's WinForms, so it is reached on Windows only, outside the constructor.
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        private static void WatchDpi(ListBox list) => list.DpiChangedAfterParent += (_, _) => UpdateHoleListColumnWidth(list);
 
         private static void UpdateHoleListColumnWidth(ListBox list)
         {

@@ -4,10 +4,11 @@ CREATE TABLE [angulos] ([idsondeo] LONG, [distancia] DOUBLE, [direccion] DOUBLE,
 CREATE TABLE [muestras] ([idsondeo] LONG, [desde] DOUBLE, [hasta] DOUBLE, [elemento 1] DOUBLE);
 CREATE TABLE [elementos] ([elemento] LONG NOT NULL PRIMARY KEY, [nombre] TEXT(50), [descripcion] TEXT(255), [unidad] TEXT(20), [decimales] LONG, [colores] TEXT(255));
 CREATE TABLE [litologia] ([idsondeo] LONG, [desde] DOUBLE, [hasta] DOUBLE, [idlito] LONG);
-CREATE TABLE [idlitologia] ([idlito] LONG NOT NULL PRIMARY KEY, [nombre corto] TEXT(20), [nombre] TEXT(100), [color] LONG);
+CREATE TABLE [idlitologia] ([idlito] LONG NOT NULL PRIMARY KEY, [nombre corto] TEXT(20), [nombre] TEXT(100), [descripcion] TEXT(255), [color] LONG);
 CREATE TABLE [sectores] ([idsector] LONG NOT NULL PRIMARY KEY, [sector] TEXT(50));
 CREATE TABLE [grupos] ([idgrupo] LONG NOT NULL PRIMARY KEY, [grupo] TEXT(50));
 CREATE TABLE [zonas] ([idzona] LONG NOT NULL PRIMARY KEY, [zona] TEXT(50), [color] LONG);
 CREATE TABLE [intersecciones] ([idsondeo] LONG, [idzona] LONG, [desde] DOUBLE, [hasta] DOUBLE);
 CREATE TABLE [secciones] ([seccion] TEXT(50), [idsondeo] LONG, [seleccion] YESNO);
+CREATE TABLE [secvis] ([nombre] TEXT(50));
 CREATE TABLE [permisos] ([user] TEXT(4), [tabla] TEXT(50));

@@ -1,0 +1,45 @@
+using MelviLor;
+using RMFreeCore.Data.Factory;
+using RMFreeCore.Data.Infrastructure;
+using RMFreeCore.Models;
+using RMFreeForms;
+
+namespace RecMin.Tests;
+
+public class DrillholeSelectTests
+{
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void SelectedDrillholesAreLoadedIntoTheProjectWithTheirSamples(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        using (IDatabaseEngine e = db.Open())
+        {
+            DepositDatabaseProvisioner.Initialize(e, type);
+            string q(string n) => e.EscapeIdentifier(n);
+            e.ExecuteNonQuery($"INSERT INTO {q("sondeos")} ({q("idsondeo")}, {q("sondeo")}, {q("este")}, {q("norte")}, {q("elevacion")}, {q("CL ESTE")}, {q("CL NORTE")}, {q("CL Z")}, {q("plan")}, {q("control")}, {q("cat")}, {q("idsector")}, {q("idgrupo")}) VALUES (1, 'S-1', 100, 200, 50, 100, 200, 50, false, false, 0, 0, 0), (2, 'S-2', 300, 200, 50, 300, 200, 50, false, false, 0, 0, 0)");
+            e.ExecuteNonQuery($"INSERT INTO {q("angulos")} VALUES (1, 0, 0, -90), (1, 50, 0, -90), (2, 0, 0, -90), (2, 50, 0, -90)");
+            e.ExecuteNonQuery($"INSERT INTO {q("muestras")} ({q("idsondeo")}, {q("desde")}, {q("hasta")}, {q("elemento 1")}) VALUES (1, 0, 10, 0.5), (1, 10, 20, 1.5)");
+        }
+        DepositInfo deposit = BlockSelectTests.Catalogue(db);
+        var project = new ProyectoGeom();
+        project.RememberDeposit(deposit);
+        using var form = new Frm_sondeos_select(project, false);
+        int step = 0;
+        ModalDriver.Run(() => form.ShowDialog(), () =>
+        {
+            var available = FormsDialogTests.All(form).OfType<ListBox>().First(l => l.Name == "sondeos");
+            if (step == 0 && available.Items.Count == 2)
+            {
+                available.SelectedIndex = 0; // S-1
+                FormsDialogTests.All(form).OfType<Button>().First(b => b.Name == "button1").PerformClick();
+                ModalDriver.Click(FormsDialogTests.All(form).OfType<Button>().First(b => b.Name == "leer_sondeos"));
+                step = 1;
+            }
+            return step == 1 && !form.Visible;
+        });
+
+        var hole = Assert.Single(project.Sondeos.Sondeos);
+        Assert.Equal(("S-1", 100d, 200d, 50d, 2), (hole.Nombre, hole.X0, hole.Y0, hole.Z0, hole.Assays.Count));
+    }
+}
