@@ -7,7 +7,7 @@ namespace RecMin.Tests;
 
 public class BlockTableDialogTests
 {
-    [Theory(Skip = "Opens a dialog driven by timers: passes alone, can hang in the whole suite under Mono (to be looked at)")]
+    [Theory]
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void TableEditorDropsAFieldAfterItsConfirmation(BlockDatabaseType type)
     {
@@ -24,22 +24,18 @@ public class BlockTableDialogTests
         var manager = new BlockTableManager();
         using var editor = new BlockTableEditorDialog(manager.Read(info), false, false, manager);
         int step = 0;
-        using var timer = new System.Windows.Forms.Timer { Interval = 200 };
-        timer.Tick += (_, _) =>
+        ModalDriver.Run(() => editor.ShowDialog(), () =>
         {
-            var box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name.Contains("MessageBox"));
-            if (box != null) { box.DialogResult = DialogResult.Yes; return; }
-            if (step++ > 0) { if (step > 150) editor.Close(); return; }
+            if (ModalDriver.Answer(DialogResult.Yes)) return false;
+            if (step++ > 0) return !editor.Visible;
             var grid = FormsDialogTests.All(editor).OfType<DataGridView>().First();
             var row = grid.Rows.Cast<DataGridViewRow>().First(r => Equals(r.Cells["Name"].Value, "lito"));
             grid.CurrentCell = row.Cells["Delete"];
             row.Cells["Delete"].Value = true;
             grid.EndEdit();
-            var save = FormsDialogTests.All(editor).OfType<Button>().First(b => b.Text == BlockTableEditorDialog.T("Apply"));
-            editor.BeginInvoke(new Action(save.PerformClick)); // its confirmation is answered by a later tick
-        };
-        timer.Start();
-        editor.ShowDialog();
+            ModalDriver.Click(FormsDialogTests.All(editor).OfType<Button>().First(b => b.Text == BlockTableEditorDialog.T("Apply"))); // its confirmation is answered by a later step
+            return false;
+        });
         Assert.Equal("blk_model", editor.Result?.NombreTablaBlks);
         using IDatabaseEngine engine = DatabaseEngineFactory.Create(info);
         Assert.Equal(["idx", "idy", "idz", "ley"], engine.GetTableSchema(info.NombreTablaBlks).Select(c => c.Name));

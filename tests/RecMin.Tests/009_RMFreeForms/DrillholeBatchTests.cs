@@ -23,49 +23,43 @@ public class DrillholeBatchTests
         return new SondeoDataSourceContext { Deposit = new DepositInfo { Nombre = "Mina", TipoBd = db.Type, BdGeodata = db.Connection.Database }, Connection = db.Connection };
     }
 
-    [Theory(Skip = "Passes alone; in the whole suite under Mono it sometimes hangs on a modal message inside the dialog (to be looked at)")]
+    [Theory]
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void BatchFormulaFillsAnElementAfterItsPreview(BlockDatabaseType type)
     {
         using var db = new CoreTestDatabases.Scratch(type);
         var source = Holes(db);
         using var dialog = new SondeoBatchFormulaDialog(source, [1], false);
-        int step = 0, ticks = 0;
+        int step = 0;
         string seen = "";
-        using var timer = new System.Windows.Forms.Timer { Interval = 200 };
-        timer.Tick += (_, _) =>
+        ModalDriver.Run(() => dialog.ShowDialog(), () =>
         {
-            var box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name.Contains("MessageBox"));
-            if (box != null) { box.DialogResult = DialogResult.Yes; return; }
+            if (ModalDriver.Answer(DialogResult.Yes)) return false;
             var controls = All(dialog).ToList();
             seen = step + ": " + string.Join(" | ", controls.OfType<Label>().Select(l => l.Text));
-            if (++ticks > 100) { timer.Stop(); dialog.Close(); return; }
             var grid = controls.OfType<DataGridView>().First();
             if (step == 0 && dialog.ResultSnapshot != null && controls.OfType<ComboBox>().First().Items.Count == 2)
             {
                 controls.OfType<ComboBox>().First().SelectedIndex = 0; // Au, by name
                 controls.OfType<TextBox>().First(t => t.Multiline).Text = "[Cu] * 2";
-                var preview = controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Preview"));
-                dialog.BeginInvoke(new Action(preview.PerformClick)); // a message it shows is answered by a later tick
+                ModalDriver.Click(controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Preview"))); // a message it shows is answered by a later step
                 step = 1;
             }
             else if (step == 1 && grid.Rows.Count == 2)
             {
-                var save = controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Save"));
-                dialog.BeginInvoke(new Action(save.PerformClick)); // its confirmation is answered by a later tick
+                ModalDriver.Click(controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Save"))); // its confirmation is answered by a later step
                 step = 2;
             }
-            else if (step == 2 && dialog.Saved) timer.Stop();
-        };
-        timer.Start();
-        dialog.ShowDialog();
+            else if (step == 2 && dialog.Saved) { dialog.Close(); return true; }
+            return false;
+        });
 
         Assert.True(dialog.Saved, seen);
         using IDatabaseEngine e = db.Open();
         var values = e.ExecuteQuery($"SELECT {e.EscapeIdentifier("elemento 2")} FROM {e.EscapeIdentifier("muestras")} ORDER BY {e.EscapeIdentifier("idmuestra")}");
         Assert.Equal(new[] { 1.0, 3.0 }, values.Rows.Cast<System.Data.DataRow>().Select(r => Convert.ToDouble(r[0])));
     }
-    [Theory(Skip = "Opens a dialog driven by timers: passes alone, can hang in the whole suite under Mono (to be looked at)")]
+    [Theory]
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void NamedSelectionIsSavedThenRenamedThroughItsDialog(BlockDatabaseType type)
     {
@@ -75,19 +69,16 @@ public class DrillholeBatchTests
             e.ExecuteNonQuery($"CREATE TABLE {e.EscapeIdentifier("secciones")} ({e.EscapeIdentifier("seccion")} VARCHAR(20), {e.EscapeIdentifier("idsondeo")} INTEGER, {e.EscapeIdentifier("seleccion")} BOOLEAN)");
         bool Run(SondeoNamedSelectionsDialog dialog, string key, string text)
         {
-            using var timer = new System.Windows.Forms.Timer { Interval = 200 };
-            timer.Tick += (_, _) =>
+            ModalDriver.Run(() => dialog.ShowDialog(), () =>
             {
-                timer.Stop();
                 var controls = All(dialog).ToList();
                 var list = controls.OfType<ListView>().First();
                 if (list.Items.Count > 0) list.Items[0].Selected = true;
                 controls.OfType<TextBox>().First().Text = text;
                 controls.OfType<Button>().First(b => b.Text == SondeoNamedSelectionsDialog.T(key)).PerformClick();
                 dialog.Close();
-            };
-            timer.Start();
-            dialog.ShowDialog();
+                return true;
+            });
             return dialog.Changed;
         }
         using (var save = new SondeoNamedSelectionsDialog(source, false, [1]))

@@ -9,8 +9,6 @@ public class FormsDialogTests
 {
     internal static IEnumerable<Control> All(Control root) => root.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
 
-    /// <summary>013's RecMinDpiLayout and RecMinFormStyle read Control.DeviceDpi, which Mono's WinForms lacks.</summary>
-
     [Fact]
     public void FormulaEditorReturnsTheValidatedFormulaWithQuotedFields()
     {
@@ -18,23 +16,18 @@ public class FormsDialogTests
         owner.Show();
         DbColumnInfo[] fields = [new() { Name = "ley", DataType = typeof(double) }, new() { Name = "lito", DataType = typeof(string) }];
         bool acceptedBeforeValidation = true;
-        using var timer = new System.Windows.Forms.Timer { Interval = 100 };
-        timer.Tick += (_, _) =>
+        string formula = "";
+        ModalDriver.Run(() => formula = DatabaseFormulaDialog.Edit(owner.Handle, fields, BlockDatabaseType.MariaDb, "", false), () =>
         {
-            var dialog = Application.OpenForms.OfType<DatabaseFormulaDialog>().FirstOrDefault();
-            if (dialog is null) return;
-            timer.Stop();
+            if (ModalDriver.Open(nameof(DatabaseFormulaDialog)) is not { } dialog) return false;
             var controls = All(dialog).ToList();
             Button Button(string key) => controls.OfType<Button>().First(b => b.Text == DatabaseFormulaDialog.T(key));
             controls.OfType<TextBox>().First(t => t.Multiline).Text = "ley * 2";
             acceptedBeforeValidation = Button("Accept").Enabled;
             Button("Validate").PerformClick();
             Button("Accept").PerformClick();
-        };
-        timer.Start();
-
-        string formula = DatabaseFormulaDialog.Edit(owner.Handle, fields, BlockDatabaseType.MariaDb, "", false);
-
+            return true;
+        });
         Assert.False(acceptedBeforeValidation);
         Assert.Equal("`ley` * 2", formula);
         owner.Close();
@@ -47,16 +40,13 @@ public class FormsDialogTests
         {
             var settings = new RMFreeCore.Configuration.InterfaceSettings();
             using var form = new FrmInterfaceSettings(settings, s => previews.Add(s.DarkMode));
-            using var timer = new System.Windows.Forms.Timer { Interval = 100 };
-            timer.Tick += (_, _) =>
+            ModalDriver.Run(() => form.ShowDialog(), () =>
             {
-                timer.Stop();
                 var controls = All(form).ToList();
                 controls.OfType<RadioButton>().First(r => r.Name == "rbDarkModeYes").Checked = true;
                 controls.OfType<Button>().First(b => b.Name == (accept ? "btnAccept" : "btnCancel")).PerformClick();
-            };
-            timer.Start();
-            form.ShowDialog();
+                return true;
+            });
             return settings;
         }
         var accepted = new List<bool>();
