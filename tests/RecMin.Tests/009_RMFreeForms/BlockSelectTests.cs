@@ -135,4 +135,39 @@ public class BlockSelectTests
         var rows = e.ExecuteQuery($"SELECT {e.EscapeIdentifier("ley")} FROM {e.EscapeIdentifier("blk_model")} ORDER BY {e.EscapeIdentifier("idx")}");
         Assert.Equal(new[] { 0.5, 3.0, 5.0 }, rows.Rows.Cast<DataRow>().Select(r => Convert.ToDouble(r[0])));
     }
+
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void DarkSqlDeleteRunsInItsDialogAndRemovesTheMatchingBlocks(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        DepositInfo deposit = Model(db);
+        var project = new ProyectoGeom();
+        project.RememberDeposit(deposit);
+        using var form = new Frm_blk_select(project, true);
+        int step = 0;
+        bool ran = false;
+        string result = "";
+        ModalDriver.Run(() => form.ShowDialog(), () =>
+        {
+            if (step == 0 && SelectTable(form))
+            {
+                Find<TextBox>(form, "sqltxt").Text = "lito = 'A'";
+                ModalDriver.Click(FormsDialogTests.All(form).OfType<Button>().First(b => b.Name == "deleteinsql"));
+                step = 1;
+            }
+            else if (step == 1 && ModalDriver.Open(nameof(DarkSqlResultDialog)) is { } dialog)
+            {
+                var label = FormsDialogTests.All(dialog).OfType<Label>().Single();
+                if (label.Text.Length > 0) { result = label.Text; dialog.Close(); step = 2; }
+                else if (!ran) { ran = true; ModalDriver.Click(FormsDialogTests.All(dialog).OfType<Button>().Single()); }
+            }
+            else if (step == 2 && ModalDriver.Open(nameof(DarkSqlResultDialog)) == null) { form.Close(); step = 3; }
+            return step == 3 && !form.Visible;
+        });
+
+        Assert.Contains("BlockSqlExecutedMessage", result);
+        using IDatabaseEngine e = db.Open();
+        Assert.Equal(2L, Convert.ToInt64(e.ExecuteScalar($"SELECT COUNT(*) FROM {e.EscapeIdentifier("blk_model")}")));
+    }
 }

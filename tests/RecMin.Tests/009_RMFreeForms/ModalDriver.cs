@@ -4,42 +4,67 @@ namespace RecMin.Tests;
 /// Drives a modal dialog under Mono without a WinForms Timer: a worker thread posts the step to the UI
 /// thread (Control.BeginInvoke) every 100 ms, so it also runs inside any nested modal loop, never re-entered.
 /// A click that opens another modal must be posted with BeginInvoke by the step. At the deadline, and
-/// in any case when the show returns, every form the test opened is closed, so no modal loop outlives it.
+/// in any case when the show returns, every form the test opened is closed (disposed if it refuses), so no
+/// modal loop outlives it. Mono's WindowsFormsSynchronizationContext posts to the thread that first used
+/// WinForms, which is not this test's thread in a whole run, so while the dialog runs the awaits of the
+/// program resume through this thread's own pump instead.
 /// </summary>
 static class ModalDriver
 {
+    sealed class PumpContext(Control pump) : SynchronizationContext
+    {
+        public override void Post(SendOrPostCallback d, object? state) => pump.BeginInvoke(d, new[] { state });
+        public override void Send(SendOrPostCallback d, object? state) => pump.Invoke(d, new[] { state });
+        public override SynchronizationContext CreateCopy() => this;
+    }
+
     /// <summary>Runs show (which blocks in a modal loop) while step is called until it returns true.</summary>
     public static void Run(Action show, Func<bool> step, int seconds = 30)
     {
         var before = Application.OpenForms.Cast<Form>().ToList();
         using var pump = new Control();
         pump.CreateControl();
+        var previous = SynchronizationContext.Current;
+        bool autoInstall = WindowsFormsSynchronizationContext.AutoInstall;
+        WindowsFormsSynchronizationContext.AutoInstall = false;
+        SynchronizationContext.SetSynchronizationContext(new PumpContext(pump));
         bool busy = false, finished = false, timedOut = false;
         Exception? failure = null;
         var deadline = DateTime.UtcNow.AddSeconds(seconds);
-        void CloseOpened()
+        void CloseOpened(bool dispose)
         {
             foreach (Form form in Application.OpenForms.Cast<Form>().Except(before).Reverse().ToList())
-                try { form.DialogResult = DialogResult.Cancel; form.Close(); } catch (ObjectDisposedException) { }
+                try { form.DialogResult = DialogResult.Cancel; form.Close(); if (dispose) form.Dispose(); } catch (ObjectDisposedException) { }
         }
         void Tick()
         {
-            // The deadline is checked also while a step is still running (a modal it opened pumps this tick).
-            if (DateTime.UtcNow > deadline) { timedOut = true; CloseOpened(); return; }
+            // The deadline is checked also while a step is still running (a modal it opened pumps this tick);
+            // a form still open 5 s after it (one that refuses to close) is disposed.
+            if (DateTime.UtcNow > deadline) { timedOut = true; CloseOpened(DateTime.UtcNow > deadline.AddSeconds(5)); return; }
             if (busy || finished) return;
             busy = true;
             try { finished = step(); }
-            catch (Exception ex) { failure ??= ex; finished = true; CloseOpened(); }
+            catch (Exception ex) { failure ??= ex; finished = true; CloseOpened(false); }
             finally { busy = false; }
         }
-        using (var worker = new System.Threading.Timer(_ =>
+        bool stop = false;
+        var worker = new Thread(() =>
         {
-            try { if (pump.IsHandleCreated && !pump.IsDisposed) pump.BeginInvoke(new Action(Tick)); }
-            catch (Exception) { } // the pump is gone: the test has ended
-        }, null, 100, 100))
+            while (!stop)
+            {
+                Thread.Sleep(100);
+                try { if (!stop && pump.IsHandleCreated && !pump.IsDisposed) pump.BeginInvoke(new Action(Tick)); }
+                catch (Exception) { } // the pump is gone: the test has ended
+            }
+        }) { IsBackground = true };
+        worker.Start();
+        try { show(); }
+        finally
         {
-            try { show(); }
-            finally { finished = true; CloseOpened(); }
+            stop = finished = true;
+            CloseOpened(false);
+            SynchronizationContext.SetSynchronizationContext(previous);
+            WindowsFormsSynchronizationContext.AutoInstall = autoInstall;
         }
         if (failure != null) throw new InvalidOperationException("A step of the dialog failed", failure);
         Assert.False(timedOut, "The dialog did not finish within " + seconds + " s");
