@@ -27,13 +27,15 @@ public class BlockTableDialogTests
         ModalDriver.Run(() => editor.ShowDialog(), () =>
         {
             if (ModalDriver.Answer(DialogResult.Yes)) return false;
-            if (step++ > 0) return !editor.Visible;
+            if (step > 0) return !editor.Visible;
             var grid = FormsDialogTests.All(editor).OfType<DataGridView>().First();
-            var row = grid.Rows.Cast<DataGridViewRow>().First(r => Equals(r.Cells["Name"].Value, "lito"));
+            var apply = FormsDialogTests.All(editor).OfType<Button>().First(b => b.Text == BlockTableEditorDialog.T("Apply"));
+            if (!apply.Enabled || grid.Rows.Cast<DataGridViewRow>().FirstOrDefault(r => Equals(r.Cells["Name"].Value, "lito")) is not { } row) return false;
+            step = 1;
             grid.CurrentCell = row.Cells["Delete"];
             row.Cells["Delete"].Value = true;
             grid.EndEdit();
-            ModalDriver.Click(FormsDialogTests.All(editor).OfType<Button>().First(b => b.Text == BlockTableEditorDialog.T("Apply"))); // its confirmation is answered by a later step
+            ModalDriver.Click(apply); // its confirmation is answered by a later step
             return false;
         });
         Assert.Equal("blk_model", editor.Result?.NombreTablaBlks);

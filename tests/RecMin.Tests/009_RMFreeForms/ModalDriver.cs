@@ -30,6 +30,7 @@ static class ModalDriver
         SynchronizationContext.SetSynchronizationContext(new PumpContext(pump));
         bool busy = false, finished = false, timedOut = false;
         Exception? failure = null;
+        string open = "";
         var deadline = DateTime.UtcNow.AddSeconds(seconds);
         void CloseOpened(bool dispose)
         {
@@ -40,7 +41,13 @@ static class ModalDriver
         {
             // The deadline is checked also while a step is still running (a modal it opened pumps this tick);
             // a form still open 5 s after it (one that refuses to close) is disposed.
-            if (DateTime.UtcNow > deadline) { timedOut = true; CloseOpened(DateTime.UtcNow > deadline.AddSeconds(5)); return; }
+            if (DateTime.UtcNow > deadline)
+            {
+                if (!timedOut) open = string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + " \"" + f.Text + "\""));
+                timedOut = true;
+                CloseOpened(DateTime.UtcNow > deadline.AddSeconds(5));
+                return;
+            }
             if (busy || finished) return;
             busy = true;
             try { finished = step(); }
@@ -67,7 +74,7 @@ static class ModalDriver
             WindowsFormsSynchronizationContext.AutoInstall = autoInstall;
         }
         if (failure != null) throw new InvalidOperationException("A step of the dialog failed", failure);
-        Assert.False(timedOut, "The dialog did not finish within " + seconds + " s");
+        Assert.False(timedOut, "The dialog did not finish within " + seconds + " s; open: " + open);
     }
 
     /// <summary>The first open form of the given kind, or null (a MessageBox is found by its class name).</summary>
