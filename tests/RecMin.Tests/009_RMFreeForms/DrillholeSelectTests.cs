@@ -17,9 +17,9 @@ public class DrillholeSelectTests
         {
             DepositDatabaseProvisioner.Initialize(e, type);
             string q(string n) => e.EscapeIdentifier(n);
-            e.ExecuteNonQuery($"INSERT INTO {q("sondeos")} ({q("idsondeo")}, {q("sondeo")}, {q("este")}, {q("norte")}, {q("elevacion")}, {q("CL ESTE")}, {q("CL NORTE")}, {q("CL Z")}, {q("plan")}, {q("control")}, {q("cat")}, {q("idsector")}, {q("idgrupo")}) VALUES (1, 'S-1', 100, 200, 50, 100, 200, 50, false, false, 0, 0, 0), (2, 'S-2', 300, 200, 50, 300, 200, 50, false, false, 0, 0, 0)");
-            e.ExecuteNonQuery($"INSERT INTO {q("angulos")} VALUES (1, 0, 0, -90), (1, 50, 0, -90), (2, 0, 0, -90), (2, 50, 0, -90)");
-            e.ExecuteNonQuery($"INSERT INTO {q("muestras")} ({q("idsondeo")}, {q("desde")}, {q("hasta")}, {q("elemento 1")}) VALUES (1, 0, 10, 0.5), (1, 10, 20, 1.5)");
+            e.ExecuteNonQuery($"INSERT INTO {q("sondeos")} ({q("idsondeo")}, {q("sondeo")}, {q("este")}, {q("norte")}, {q("elevacion")}, {q("CL ESTE")}, {q("CL NORTE")}, {q("CL Z")}, {q("plan")}, {q("control")}, {q("cat")}, {q("idsector")}, {q("idgrupo")}) VALUES (11, 'S-1', 100, 200, 50, 100, 200, 50, false, false, 0, 0, 0), (12, 'S-2', 300, 200, 50, 300, 200, 50, false, false, 0, 0, 0)");
+            e.ExecuteNonQuery($"INSERT INTO {q("angulos")} VALUES (11, 0, 0, -90), (11, 50, 0, -90), (12, 0, 0, -90), (12, 50, 0, -90)");
+            e.ExecuteNonQuery($"INSERT INTO {q("muestras")} ({q("idsondeo")}, {q("desde")}, {q("hasta")}, {q("elemento 1")}) VALUES (11, 0, 10, 0.5), (11, 10, 20, 1.5)");
         }
         DepositInfo deposit = BlockSelectTests.Catalogue(db);
         var project = new ProyectoGeom();
@@ -29,9 +29,9 @@ public class DrillholeSelectTests
         ModalDriver.Run(() => form.ShowDialog(), () =>
         {
             var available = FormsDialogTests.All(form).OfType<ListBox>().First(l => l.Name == "sondeos");
-            if (step == 0 && available.Items.Count == 2)
+            if (step == 0 && available.Items.Cast<SondeoTablesService.SondeoListItem>().FirstOrDefault(h => h.Nombre == "S-1") is { } hole)
             {
-                available.SelectedIndex = 0; // S-1
+                available.SelectedItem = hole;
                 FormsDialogTests.All(form).OfType<Button>().First(b => b.Name == "button1").PerformClick();
                 ModalDriver.Click(FormsDialogTests.All(form).OfType<Button>().First(b => b.Name == "leer_sondeos"));
                 step = 1;

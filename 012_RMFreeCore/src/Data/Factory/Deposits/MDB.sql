@@ -4,7 +4,7 @@ CREATE TABLE [angulos] ([idsondeo] LONG, [distancia] DOUBLE, [direccion] DOUBLE,
 CREATE TABLE [muestras] ([idsondeo] LONG, [desde] DOUBLE, [hasta] DOUBLE, [elemento 1] DOUBLE);
 CREATE TABLE [elementos] ([elemento] LONG NOT NULL PRIMARY KEY, [nombre] TEXT(50), [descripcion] TEXT(255), [unidad] TEXT(20), [decimales] LONG, [colores] TEXT(255));
 CREATE TABLE [litologia] ([idsondeo] LONG, [desde] DOUBLE, [hasta] DOUBLE, [idlito] LONG);
-CREATE TABLE [idlitologia] ([idlito] LONG NOT NULL PRIMARY KEY, [nombre corto] TEXT(20), [nombre] TEXT(100), [descripcion] TEXT(255), [color] LONG);
+CREATE TABLE [idlitologia] ([idlito] LONG NOT NULL PRIMARY KEY, [nombre corto] TEXT(20), [descripcion] TEXT(100), [color] LONG);
 CREATE TABLE [sectores] ([idsector] LONG NOT NULL PRIMARY KEY, [sector] TEXT(50));
 CREATE TABLE [grupos] ([idgrupo] LONG NOT NULL PRIMARY KEY, [grupo] TEXT(50));
 CREATE TABLE [zonas] ([idzona] LONG NOT NULL PRIMARY KEY, [zona] TEXT(50), [color] LONG);

@@ -4,7 +4,7 @@ CREATE TABLE `angulos` (`idsondeo` INT, `distancia` DOUBLE, `direccion` DOUBLE, 
 CREATE TABLE `muestras` (`idsondeo` INT, `desde` DOUBLE, `hasta` DOUBLE, `elemento 1` DOUBLE) ENGINE=InnoDB;
 CREATE TABLE `elementos` (`elemento` INT NOT NULL PRIMARY KEY, `nombre` VARCHAR(50), `descripcion` VARCHAR(255), `unidad` VARCHAR(20), `decimales` INT, `colores` VARCHAR(255)) ENGINE=InnoDB;
 CREATE TABLE `litologia` (`idsondeo` INT, `desde` DOUBLE, `hasta` DOUBLE, `idlito` INT) ENGINE=InnoDB;
-CREATE TABLE `idlitologia` (`idlito` INT NOT NULL PRIMARY KEY, `nombre corto` VARCHAR(20), `nombre` VARCHAR(100), `descripcion` VARCHAR(255), `color` INT) ENGINE=InnoDB;
+CREATE TABLE `idlitologia` (`idlito` INT NOT NULL PRIMARY KEY, `nombre corto` VARCHAR(20), `descripcion` VARCHAR(100), `color` INT) ENGINE=InnoDB;
 CREATE TABLE `sectores` (`idsector` INT NOT NULL PRIMARY KEY, `sector` VARCHAR(50)) ENGINE=InnoDB;
 CREATE TABLE `grupos` (`idgrupo` INT NOT NULL PRIMARY KEY, `grupo` VARCHAR(50)) ENGINE=InnoDB;
 CREATE TABLE `zonas` (`idzona` INT NOT NULL PRIMARY KEY, `zona` VARCHAR(50), `color` INT) ENGINE=InnoDB;

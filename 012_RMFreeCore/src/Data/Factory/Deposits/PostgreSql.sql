@@ -4,7 +4,7 @@ CREATE TABLE "angulos" ("idsondeo" INTEGER, "distancia" DOUBLE PRECISION, "direc
 CREATE TABLE "muestras" ("idsondeo" INTEGER, "desde" DOUBLE PRECISION, "hasta" DOUBLE PRECISION, "elemento 1" DOUBLE PRECISION);
 CREATE TABLE "elementos" ("elemento" INTEGER NOT NULL PRIMARY KEY, "nombre" VARCHAR(50), "descripcion" VARCHAR(255), "unidad" VARCHAR(20), "decimales" INTEGER, "colores" VARCHAR(255));
 CREATE TABLE "litologia" ("idsondeo" INTEGER, "desde" DOUBLE PRECISION, "hasta" DOUBLE PRECISION, "idlito" INTEGER);
-CREATE TABLE "idlitologia" ("idlito" INTEGER NOT NULL PRIMARY KEY, "nombre corto" VARCHAR(20), "nombre" VARCHAR(100), "descripcion" VARCHAR(255), "color" INTEGER);
+CREATE TABLE "idlitologia" ("idlito" INTEGER NOT NULL PRIMARY KEY, "nombre corto" VARCHAR(20), "descripcion" VARCHAR(100), "color" INTEGER);
 CREATE TABLE "sectores" ("idsector" INTEGER NOT NULL PRIMARY KEY, "sector" VARCHAR(50));
 CREATE TABLE "grupos" ("idgrupo" INTEGER NOT NULL PRIMARY KEY, "grupo" VARCHAR(50));
 CREATE TABLE "zonas" ("idzona" INTEGER NOT NULL PRIMARY KEY, "zona" VARCHAR(50), "color" INTEGER);
