@@ -70,6 +70,7 @@ public class BlockSelectTests
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void BlocksOfAnSqlFilterAreOpenedIntoTheProjectAndTheFilterRemembered(BlockDatabaseType type)
     {
+        using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
         DepositInfo deposit = Model(db);
         var project = new ProyectoGeom();
@@ -101,6 +102,7 @@ public class BlockSelectTests
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void SqlUpdateWritesTheExpressionToMatchingBlocksAndShowsItsResult(BlockDatabaseType type)
     {
+        using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
         DepositInfo deposit = Model(db);
         var project = new ProyectoGeom();
@@ -140,6 +142,7 @@ public class BlockSelectTests
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void DarkSqlDeleteRunsInItsDialogAndRemovesTheMatchingBlocks(BlockDatabaseType type)
     {
+        using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
         DepositInfo deposit = Model(db);
         var project = new ProyectoGeom();

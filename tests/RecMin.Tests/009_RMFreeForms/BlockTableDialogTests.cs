@@ -11,6 +11,7 @@ public class BlockTableDialogTests
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void TableEditorDropsAFieldAfterItsConfirmation(BlockDatabaseType type)
     {
+        using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
         DbBlkInfo info = db.Info;
         info.NombreTablaBlks = "blk_model";

@@ -27,6 +27,7 @@ public class DrillholeBatchTests
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void BatchFormulaFillsAnElementAfterItsPreview(BlockDatabaseType type)
     {
+        using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
         var source = Holes(db);
         using var dialog = new SondeoBatchFormulaDialog(source, [1], false);
@@ -63,6 +64,7 @@ public class DrillholeBatchTests
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void NamedSelectionIsSavedThenRenamedThroughItsDialog(BlockDatabaseType type)
     {
+        using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
         var source = Holes(db);
         using (IDatabaseEngine e = db.Open())

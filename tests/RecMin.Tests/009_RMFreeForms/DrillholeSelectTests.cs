@@ -12,6 +12,7 @@ public class DrillholeSelectTests
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void SelectedDrillholesAreLoadedIntoTheProjectWithTheirSamples(BlockDatabaseType type)
     {
+        using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
         using (IDatabaseEngine e = db.Open())
         {

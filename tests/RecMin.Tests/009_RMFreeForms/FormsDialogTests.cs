@@ -38,6 +38,7 @@ public class FormsDialogTests
     {
         RMFreeCore.Configuration.InterfaceSettings Run(bool accept, List<bool> previews)
         {
+            using var ui = ModalDriver.OnThisThread();
             var settings = new RMFreeCore.Configuration.InterfaceSettings();
             using var form = new FrmInterfaceSettings(settings, s => previews.Add(s.DarkMode));
             ModalDriver.Run(() => form.ShowDialog(), () =>

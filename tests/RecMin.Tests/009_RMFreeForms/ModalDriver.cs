@@ -18,16 +18,37 @@ static class ModalDriver
         public override SynchronizationContext CreateCopy() => this;
     }
 
+    /// <summary>
+    /// Makes this thread's own pump the synchronization context until disposed. A test calls it before it
+    /// creates a form whose constructor already awaits (Run does it for itself otherwise).
+    /// </summary>
+    public static IDisposable OnThisThread() => new Scope();
+
+    sealed class Scope : IDisposable
+    {
+        readonly SynchronizationContext? previous = SynchronizationContext.Current;
+        readonly bool autoInstall = WindowsFormsSynchronizationContext.AutoInstall;
+        public readonly Control Pump = new();
+        public Scope()
+        {
+            Pump.CreateControl();
+            WindowsFormsSynchronizationContext.AutoInstall = false;
+            SynchronizationContext.SetSynchronizationContext(new PumpContext(Pump));
+        }
+        public void Dispose()
+        {
+            SynchronizationContext.SetSynchronizationContext(previous);
+            WindowsFormsSynchronizationContext.AutoInstall = autoInstall;
+            Pump.Dispose();
+        }
+    }
+
     /// <summary>Runs show (which blocks in a modal loop) while step is called until it returns true.</summary>
     public static void Run(Action show, Func<bool> step, int seconds = 30)
     {
         var before = Application.OpenForms.Cast<Form>().ToList();
-        using var pump = new Control();
-        pump.CreateControl();
-        var previous = SynchronizationContext.Current;
-        bool autoInstall = WindowsFormsSynchronizationContext.AutoInstall;
-        WindowsFormsSynchronizationContext.AutoInstall = false;
-        SynchronizationContext.SetSynchronizationContext(new PumpContext(pump));
+        using var scope = new Scope();
+        var pump = scope.Pump;
         bool busy = false, finished = false, timedOut = false;
         Exception? failure = null;
         string open = "";
@@ -70,8 +91,6 @@ static class ModalDriver
         {
             stop = finished = true;
             CloseOpened(false);
-            SynchronizationContext.SetSynchronizationContext(previous);
-            WindowsFormsSynchronizationContext.AutoInstall = autoInstall;
         }
         if (failure != null) throw new InvalidOperationException("A step of the dialog failed", failure);
         Assert.False(timedOut, "The dialog did not finish within " + seconds + " s; open: " + open);

@@ -9,6 +9,7 @@ public class TechnicalPrintTests
     [Fact]
     public void ThreeDCaptureIsSavedAsAPngPage()
     {
+        using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         var folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "rm009print" + Guid.NewGuid().ToString("N"))).FullName;
         var png = Path.Combine(folder, "page.png");
         var sizes = new List<Size>();
