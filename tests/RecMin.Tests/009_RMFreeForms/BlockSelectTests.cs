@@ -130,7 +130,7 @@ public class BlockSelectTests
                 step = 2;
             }
             return step == 2 && !form.Visible;
-        });
+        }, state: () => $"step {step}, confirmed {confirmed}, field {(Find<ComboBox>(form, "camposcambio").SelectedItem as DbColumnInfo)?.Name}, value {Find<TextBox>(form, "valuenew").Text}, status {Find<Label>(form, "estado").Text}");
 
         Assert.True(confirmed && shown);
         using IDatabaseEngine e = db.Open();

@@ -53,7 +53,7 @@ public class DrillholeBatchTests
             }
             else if (step == 2 && dialog.Saved) { dialog.Close(); return true; }
             return false;
-        });
+        }, state: () => seen + " / " + System.Globalization.CultureInfo.CurrentCulture.Name);
 
         Assert.True(dialog.Saved, seen);
         using IDatabaseEngine e = db.Open();

@@ -43,8 +43,8 @@ static class ModalDriver
         }
     }
 
-    /// <summary>Runs show (which blocks in a modal loop) while step is called until it returns true.</summary>
-    public static void Run(Action show, Func<bool> step, int seconds = 30)
+    /// <summary>Runs show (which blocks in a modal loop) while step is called until it returns true; state describes a timeout.</summary>
+    public static void Run(Action show, Func<bool> step, int seconds = 30, Func<string>? state = null)
     {
         var before = Application.OpenForms.Cast<Form>().ToList();
         using var scope = new Scope();
@@ -64,7 +64,7 @@ static class ModalDriver
             // a form still open 5 s after it (one that refuses to close) is disposed.
             if (DateTime.UtcNow > deadline)
             {
-                if (!timedOut) open = string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + " \"" + f.Text + "\""));
+                if (!timedOut) open = string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + " \"" + f.Text + "\"")) + "; " + state?.Invoke();
                 timedOut = true;
                 CloseOpened(DateTime.UtcNow > deadline.AddSeconds(5));
                 return;
@@ -96,9 +96,12 @@ static class ModalDriver
         Assert.False(timedOut, "The dialog did not finish within " + seconds + " s; open: " + open);
     }
 
-    /// <summary>The first open form of the given kind, or null (a MessageBox is found by its class name).</summary>
+    /// <summary>
+    /// The first open form of the given kind made on this thread, or null (a MessageBox is found by its class
+    /// name); a form another test's thread left open is not this test's.
+    /// </summary>
     public static Form? Open(string typeName) =>
-        Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f.GetType().Name.Contains(typeName));
+        Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && !f.InvokeRequired && f.GetType().Name.Contains(typeName));
 
     /// <summary>Answers an open message box; true when there was one.</summary>
     public static bool Answer(DialogResult answer)

@@ -25,7 +25,7 @@ public class TechnicalPrintTests
                 return false;
             }
             // Mono's save dialog: its file name box holds the suggested name until the path is typed.
-            var save = Application.OpenForms.Cast<Form>().Where(f => f != form && f.Visible).SelectMany(FormsDialogTests.All).ToList();
+            var save = Application.OpenForms.Cast<Form>().Where(f => f != form && f.Visible && !f.InvokeRequired).SelectMany(FormsDialogTests.All).ToList();
             if (save.OfType<ComboBox>().FirstOrDefault(c => c.Text == "RecMin_3D") is { } name)
             {
                 name.Text = png;
