@@ -25,20 +25,24 @@ public class BlockTableDialogTests
         var manager = new BlockTableManager();
         using var editor = new BlockTableEditorDialog(manager.Read(info), false, false, manager);
         int step = 0;
+        var clicked = DateTime.MaxValue;
         ModalDriver.Run(() => editor.ShowDialog(), () =>
         {
-            if (ModalDriver.Answer(DialogResult.Yes)) return false;
-            if (step > 0) return !editor.Visible;
+            if (ModalDriver.Answer(DialogResult.Yes)) { clicked = DateTime.UtcNow; return false; }
             var grid = FormsDialogTests.All(editor).OfType<DataGridView>().First();
             var apply = FormsDialogTests.All(editor).OfType<Button>().First(b => b.Text == BlockTableEditorDialog.T("Apply"));
+            if (step > 0 && editor.Visible) ModalDriver.ClickAgainWhenLost(apply, ref clicked);
+            if (step > 0) return !editor.Visible;
             if (!apply.Enabled || grid.Rows.Cast<DataGridViewRow>().FirstOrDefault(r => Equals(r.Cells["Name"].Value, "lito")) is not { } row) return false;
             step = 1;
             grid.CurrentCell = row.Cells["Delete"];
             row.Cells["Delete"].Value = true;
             grid.EndEdit();
+            clicked = DateTime.UtcNow;
             ModalDriver.Click(apply); // its confirmation is answered by a later step
             return false;
-        });
+        }, state: () => $"step {step}, " + string.Join(" | ", FormsDialogTests.All(editor).Where(c => c is Button or Label).Select(c => c.Text + (c.Enabled ? "" : " (off)")))
+            + "; forms " + string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + (f.InvokeRequired ? " (other thread)" : ""))));
         Assert.Equal("blk_model", editor.Result?.NombreTablaBlks);
         using IDatabaseEngine engine = DatabaseEngineFactory.Create(info);
         Assert.Equal(["idx", "idy", "idz", "ley"], engine.GetTableSchema(info.NombreTablaBlks).Select(c => c.Name));

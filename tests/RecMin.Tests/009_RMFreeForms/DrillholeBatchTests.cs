@@ -33,9 +33,10 @@ public class DrillholeBatchTests
         using var dialog = new SondeoBatchFormulaDialog(source, [1], false);
         int step = 0;
         string seen = "";
+        var clicked = DateTime.MaxValue;
         ModalDriver.Run(() => dialog.ShowDialog(), () =>
         {
-            if (ModalDriver.Answer(DialogResult.Yes)) return false;
+            if (ModalDriver.Answer(DialogResult.Yes)) { clicked = DateTime.UtcNow; return false; }
             var controls = All(dialog).ToList();
             seen = step + ": " + string.Join(" | ", controls.OfType<Label>().Select(l => l.Text));
             var grid = controls.OfType<DataGridView>().First();
@@ -43,15 +44,18 @@ public class DrillholeBatchTests
             {
                 controls.OfType<ComboBox>().First().SelectedIndex = 0; // Au, by name
                 controls.OfType<TextBox>().First(t => t.Multiline).Text = "[Cu] * 2";
+                clicked = DateTime.UtcNow;
                 ModalDriver.Click(controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Preview"))); // a message it shows is answered by a later step
                 step = 1;
             }
             else if (step == 1 && grid.Rows.Count == 2)
             {
+                clicked = DateTime.UtcNow;
                 ModalDriver.Click(controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T("Save"))); // its confirmation is answered by a later step
                 step = 2;
             }
             else if (step == 2 && dialog.Saved) { dialog.Close(); return true; }
+            else if (step > 0) ModalDriver.ClickAgainWhenLost(controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T(step == 1 ? "Preview" : "Save")), ref clicked);
             return false;
         }, state: () => seen + " / " + System.Globalization.CultureInfo.CurrentCulture.Name);
 

@@ -112,6 +112,17 @@ static class ModalDriver
     }
 
     /// <summary>
+    /// Clicks the button again when nothing came of the last click (no message box answered since) within 3 s:
+    /// in a whole run under Mono a posted click, or its confirmation, is now and then lost.
+    /// </summary>
+    public static void ClickAgainWhenLost(Button button, ref DateTime clicked)
+    {
+        if (DateTime.UtcNow - clicked < TimeSpan.FromSeconds(3) || !button.Enabled) return;
+        clicked = DateTime.UtcNow;
+        Click(button);
+    }
+
+    /// <summary>
     /// Clicks a button after the current step returns, so a modal it opens never runs inside the step; the tab
     /// pages holding it are brought to front first, as a user would (a hidden button takes no click).
     /// </summary>
