@@ -18,16 +18,37 @@ static class ModalDriver
         public override SynchronizationContext CreateCopy() => this;
     }
 
-    /// <summary>Runs show (which blocks in a modal loop) while step is called until it returns true.</summary>
-    public static void Run(Action show, Func<bool> step, int seconds = 30)
+    /// <summary>
+    /// Makes this thread's own pump the synchronization context until disposed. A test calls it before it
+    /// creates a form whose constructor already awaits (Run does it for itself otherwise).
+    /// </summary>
+    public static IDisposable OnThisThread() => new Scope();
+
+    sealed class Scope : IDisposable
+    {
+        readonly SynchronizationContext? previous = SynchronizationContext.Current;
+        readonly bool autoInstall = WindowsFormsSynchronizationContext.AutoInstall;
+        public readonly Control Pump = new();
+        public Scope()
+        {
+            Pump.CreateControl();
+            WindowsFormsSynchronizationContext.AutoInstall = false;
+            SynchronizationContext.SetSynchronizationContext(new PumpContext(Pump));
+        }
+        public void Dispose()
+        {
+            SynchronizationContext.SetSynchronizationContext(previous);
+            WindowsFormsSynchronizationContext.AutoInstall = autoInstall;
+            Pump.Dispose();
+        }
+    }
+
+    /// <summary>Runs show (which blocks in a modal loop) while step is called until it returns true; state describes a timeout.</summary>
+    public static void Run(Action show, Func<bool> step, int seconds = 30, Func<string>? state = null)
     {
         var before = Application.OpenForms.Cast<Form>().ToList();
-        using var pump = new Control();
-        pump.CreateControl();
-        var previous = SynchronizationContext.Current;
-        bool autoInstall = WindowsFormsSynchronizationContext.AutoInstall;
-        WindowsFormsSynchronizationContext.AutoInstall = false;
-        SynchronizationContext.SetSynchronizationContext(new PumpContext(pump));
+        using var scope = new Scope();
+        var pump = scope.Pump;
         bool busy = false, finished = false, timedOut = false;
         Exception? failure = null;
         string open = "";
@@ -43,7 +64,7 @@ static class ModalDriver
             // a form still open 5 s after it (one that refuses to close) is disposed.
             if (DateTime.UtcNow > deadline)
             {
-                if (!timedOut) open = string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + " \"" + f.Text + "\""));
+                if (!timedOut) open = string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + " \"" + f.Text + "\"")) + "; " + state?.Invoke();
                 timedOut = true;
                 CloseOpened(DateTime.UtcNow > deadline.AddSeconds(5));
                 return;
@@ -70,16 +91,17 @@ static class ModalDriver
         {
             stop = finished = true;
             CloseOpened(false);
-            SynchronizationContext.SetSynchronizationContext(previous);
-            WindowsFormsSynchronizationContext.AutoInstall = autoInstall;
         }
         if (failure != null) throw new InvalidOperationException("A step of the dialog failed", failure);
         Assert.False(timedOut, "The dialog did not finish within " + seconds + " s; open: " + open);
     }
 
-    /// <summary>The first open form of the given kind, or null (a MessageBox is found by its class name).</summary>
+    /// <summary>
+    /// The first open form of the given kind made on this thread, or null (a MessageBox is found by its class
+    /// name); a form another test's thread left open is not this test's.
+    /// </summary>
     public static Form? Open(string typeName) =>
-        Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && f.GetType().Name.Contains(typeName));
+        Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && !f.InvokeRequired && f.GetType().Name.Contains(typeName));
 
     /// <summary>Answers an open message box; true when there was one.</summary>
     public static bool Answer(DialogResult answer)
@@ -87,6 +109,17 @@ static class ModalDriver
         if (Open("MessageBox") is not { } box) return false;
         box.DialogResult = answer;
         return true;
+    }
+
+    /// <summary>
+    /// Clicks the button again when nothing came of the last click (no message box answered since) within 3 s:
+    /// in a whole run under Mono a posted click, or its confirmation, is now and then lost.
+    /// </summary>
+    public static void ClickAgainWhenLost(Button button, ref DateTime clicked)
+    {
+        if (DateTime.UtcNow - clicked < TimeSpan.FromSeconds(3) || !button.Enabled) return;
+        clicked = DateTime.UtcNow;
+        Click(button);
     }
 
     /// <summary>
