@@ -57,7 +57,7 @@ public class DrillholeBatchTests
             else if (step == 2 && dialog.Saved) { dialog.Close(); return true; }
             else if (step > 0) ModalDriver.ClickAgainWhenLost(controls.OfType<Button>().First(b => b.Text == SondeoBatchForm.T(step == 1 ? "Preview" : "Save")), ref clicked);
             return false;
-        }, state: () => seen + " / " + System.Globalization.CultureInfo.CurrentCulture.Name);
+        }, state: () => seen + " / boxes answered " + ModalDriver.Answered + " / forms " + string.Join(", ", Application.OpenForms.Cast<Form>().Select(f => f.GetType().Name + (f.InvokeRequired ? " (other thread)" : "") + (f.Visible ? "" : " (hidden)"))));
 
         Assert.True(dialog.Saved, seen);
         using IDatabaseEngine e = db.Open();

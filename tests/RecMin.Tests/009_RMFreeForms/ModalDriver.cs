@@ -75,6 +75,9 @@ static class ModalDriver
             catch (Exception ex) { failure ??= ex; finished = true; CloseOpened(false); }
             finally { busy = false; }
         }
+        // An exception the program lets out into the message loop fails the test with it.
+        ThreadExceptionEventHandler escaped = (_, e) => failure ??= e.Exception;
+        Application.ThreadException += escaped;
         bool stop = false;
         var worker = new Thread(() =>
         {
@@ -91,8 +94,9 @@ static class ModalDriver
         {
             stop = finished = true;
             CloseOpened(false);
+            Application.ThreadException -= escaped;
         }
-        if (failure != null) throw new InvalidOperationException("A step of the dialog failed", failure);
+        if (failure != null) throw new InvalidOperationException("A step of the dialog, or the dialog, failed", failure);
         Assert.False(timedOut, "The dialog did not finish within " + seconds + " s; open: " + open);
     }
 
@@ -103,11 +107,14 @@ static class ModalDriver
     public static Form? Open(string typeName) =>
         Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && !f.InvokeRequired && f.GetType().Name.Contains(typeName));
 
+    public static int Answered;
+
     /// <summary>Answers an open message box; true when there was one.</summary>
     public static bool Answer(DialogResult answer)
     {
         if (Open("MessageBox") is not { } box) return false;
         box.DialogResult = answer;
+        Answered++;
         return true;
     }
 
