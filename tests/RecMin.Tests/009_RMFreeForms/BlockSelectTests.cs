@@ -10,6 +10,7 @@ using RMFreeForms;
 namespace RecMin.Tests;
 
 /// <summary>Frm_blk_select as 015 opens it: a project, the deposits of the program's catalogue, a block table of the deposit's database.</summary>
+[Trait("Process", "009Dialogs")] // run in a test process of their own (see .ci/run)
 public class BlockSelectTests
 {
     /// <summary>The scratch database as the one deposit of the program's own catalogue, where the forms read deposits.</summary>

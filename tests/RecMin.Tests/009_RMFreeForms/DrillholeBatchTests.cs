@@ -4,6 +4,7 @@ using RMFreeForms;
 
 namespace RecMin.Tests;
 
+[Trait("Process", "009Dialogs")] // run in a test process of their own (see .ci/run)
 public class DrillholeBatchTests
 {
     static IEnumerable<Control> All(Control root) => root.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(All(c)));
