@@ -57,6 +57,14 @@ public class BlockSelectTests
 
     static T Find<T>(Control root, string name) where T : Control => FormsDialogTests.All(root).OfType<T>().First(c => c.Name == name);
 
+    /// <summary>The form as 015 opens it, on a project that remembers the deposit of the scratch database.</summary>
+    static Frm_blk_select Open(CoreTestDatabases.Scratch db, bool dark, out ProyectoGeom project)
+    {
+        project = new ProyectoGeom();
+        project.RememberDeposit(Model(db));
+        return new Frm_blk_select(project, dark);
+    }
+
     /// <summary>Picks the catalogued table once the form has listed it; true when done.</summary>
     static bool SelectTable(Frm_blk_select form)
     {
@@ -73,10 +81,7 @@ public class BlockSelectTests
     {
         using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
-        DepositInfo deposit = Model(db);
-        var project = new ProyectoGeom();
-        project.RememberDeposit(deposit);
-        using var form = new Frm_blk_select(project, false);
+        using var form = Open(db, false, out var project);
         int step = 0;
         ModalDriver.Run(() => form.ShowDialog(), () =>
         {
@@ -105,10 +110,7 @@ public class BlockSelectTests
     {
         using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
-        DepositInfo deposit = Model(db);
-        var project = new ProyectoGeom();
-        project.RememberDeposit(deposit);
-        using var form = new Frm_blk_select(project, false);
+        using var form = Open(db, false, out var project);
         int step = 0;
         bool confirmed = false, shown = false;
         ModalDriver.Run(() => form.ShowDialog(), () =>
@@ -145,10 +147,7 @@ public class BlockSelectTests
     {
         using var ui = ModalDriver.OnThisThread(); // before the dialog is made: its constructor may already await
         using var db = new CoreTestDatabases.Scratch(type);
-        DepositInfo deposit = Model(db);
-        var project = new ProyectoGeom();
-        project.RememberDeposit(deposit);
-        using var form = new Frm_blk_select(project, true);
+        using var form = Open(db, true, out var project);
         int step = 0;
         bool ran = false;
         string result = "";
