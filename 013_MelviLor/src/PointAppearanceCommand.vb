@@ -45,8 +45,8 @@ Public NotInheritable Class PointAppearanceCommand
 		_after = Clone(settings)
 		_Description = description
 		' A group with no fields accepts any colour field name. Otherwise the name must match a
-		' field, ignoring case.
-		If _after.Fields.Count > 0 AndAlso Not _after.Fields.Any(
+		' field, ignoring case, or be empty (the group colour).
+		If _after.Fields.Count > 0 AndAlso Not String.IsNullOrEmpty(_after.ColorFieldName) AndAlso Not _after.Fields.Any(
 				Function(f) String.Equals(f.Name, _after.ColorFieldName, StringComparison.OrdinalIgnoreCase)) Then
 			Throw New ArgumentException("InvalidField")
 		End If

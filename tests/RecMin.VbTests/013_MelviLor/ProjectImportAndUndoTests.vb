@@ -28,6 +28,34 @@ Public Class ProjectImportAndUndoTests
     End Sub
 
     <Fact>
+    Public Sub CsvPointsColouredByAFieldAreOfferedTheFieldFilterAndTheEmptyFieldGoesBackToTheGroupColour()
+        Dim path = TempFile(".csv", "ID;X;Y;Z;Au;Cu" & vbLf & "1;1;0;0;3;0,2" & vbLf & "2;2;0;0;2;0,9" & vbLf & "3;3;0;0;1;0,5" & vbLf)
+        Try
+            Dim project As New ProyectoGeom()
+            RecMinImporter.ImportPointsCsvIntoActiveProject(project, path, selectField:=Function(fields) "Au")
+            Assert.False(PointFieldFilterOperations.Available(project, 0))
+            ' What the tree's colour-field row hands to PointAppearanceCommand through ChangePointDisplay.
+            Dim choose = Sub(field As String)
+                             Dim settings = PointAppearanceCommand.Clone(project.Puntos.Groups(0))
+                             settings.ColorFieldName = field
+                             settings.UseGroupColor = field = ""
+                             project.EjecutarComando(New PointAppearanceCommand(project, 0, settings, "Colour"))
+                         End Sub
+            choose("Cu")
+            Assert.True(PointFieldFilterOperations.Available(project, 0))
+            Dim source = PointFieldFilterOperations.Capture(project, 0)
+            Dim result = PointFieldFilterOperations.Calculate(source, GalvaRo.Blocks.BlockFieldComparison.Greater, 0.6)
+            Assert.Equal(1, PointFieldFilterOperations.Apply(project, source, result, False, "Filter"))
+            Assert.Equal({1.0, 3.0}, project.Puntos.GetPointsOfGroup(0).Select(Function(p) p.Position.X))
+            choose("")
+            Assert.True(project.Puntos.Groups(0).UseGroupColor)
+            Assert.False(PointFieldFilterOperations.Available(project, 0))
+        Finally
+            File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub GslibPointsSkipTextColumnsAndRowsWithoutCoordinates()
         Dim path = TempFile(".dat", "samples" & vbLf & "5" & vbLf & "X" & vbLf & "Y" & vbLf & "Z" & vbLf & "Cu" & vbLf & "Rock" & vbLf &
                             "1 2 3 0.7 granite" & vbLf & "4 5 NA 0.1 schist" & vbLf & "7 8 9 0.3 granite" & vbLf)
