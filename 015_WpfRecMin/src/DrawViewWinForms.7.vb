@@ -926,13 +926,13 @@ Partial Public Class DrawViewWinForms
         For Each f In g.Fields.Where(Function(fieldDefinition) Not String.IsNullOrWhiteSpace(fieldDefinition.Name))
             fieldProp.StringOptions.Add(f.Name)
         Next
+        ' A chosen field draws the group by it; the empty choice goes back to the group colour.
         fieldProp.ApplyStringToModel =
-            Sub(value As String)
-                ProyectoGeom.GroupEditService.ChangeProperty(_proyecto, TipoEntidad.Punto, {groupIndex},
-                    Function(entityGroup) CType(entityGroup, PointGroup).ColorFieldName,
-                    Sub(entityGroup, newValue) CType(entityGroup, PointGroup).ColorFieldName = newValue,
-                    If(value, String.Empty), TranslateDrawView("Command.ChangePointColourField"))
-            End Sub
+            Sub(value As String) ChangePointDisplay(groupIndex,
+                Sub(group)
+                    group.ColorFieldName = If(value, String.Empty)
+                    group.UseGroupColor = String.IsNullOrEmpty(value)
+                End Sub)
         result.Add(fieldProp)
     End Sub
 

@@ -377,10 +377,10 @@ Partial Public Class DrawViewWinForms
         ' An empty legend name skips the lookup.
         Dim legend = If(String.IsNullOrEmpty(group.ColorLegendName), Nothing, RMFreeCore.IO.Xml.LegendsXmlReader.LoadLegendDefinition(
                         RMFreeCore.Common.RecMinPaths.AppDrawPath, group.ColorLegendName))
-        ' If the legend is missing and the colour field changed, the legend is dropped and the
-        ' group colour is used. With the same field, the legend name is kept even if it cannot be
-        ' loaded.
-        If legend Is Nothing AndAlso
+        ' If a named legend cannot be loaded and the colour field changed, the legend is dropped and
+        ' the group colour is used. With the same field, the legend name is kept even if it cannot
+        ' be loaded.
+        If legend Is Nothing AndAlso Not String.IsNullOrEmpty(group.ColorLegendName) AndAlso
            Not String.Equals(group.ColorFieldName, _proyecto.Puntos.Groups(index).ColorFieldName, StringComparison.OrdinalIgnoreCase) Then
             group.ColorLegendName = ""
             group.UseGroupColor = True
