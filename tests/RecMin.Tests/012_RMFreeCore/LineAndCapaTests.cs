@@ -12,15 +12,18 @@ public class LineAndCapaTests
     public void LinesSavedToTheDepositAreReadBack(BlockDatabaseType type)
     {
         using var db = new CoreTestDatabases.Scratch(type);
-        using IDatabaseEngine engine = db.Open();
-        var header = new DatabaseLineHeader("", "Rampa", "ana", null, 255, 1, 2, false, 1, 0);
-        var line = new DatabaseLineData(header, [new(0, 0, 100, 10, 0, 101), new(10, 0, 101, 10, 5, 102)]);
-        Assert.Equal(1, LineDatabaseService.Save(engine, [line]));
-        Assert.Throws<ArgumentException>(() => LineDatabaseService.Save(engine, [line]));
+        DepositInfo deposit = db.Deposit(out string appDataPath);
+        var line = new DatabaseLineData(new("", "Rampa 3", "ana", null, 255, 1, 2, false, 1, 0), [new(0, 0, 100, 10, 0, 101), new(10, 0, 101, 10, 5, 102)]);
+        // One save of two lines whose names differ in length, as the line save dialog sends them.
+        var longer = new DatabaseLineData(line.Header with { Name = "Limite tajo" }, [new(5, 5, 90, 6, 6, 91)]);
+        Assert.Equal(2, LineDatabaseService.Save(deposit, appDataPath, [line, longer]));
+        Assert.Throws<ArgumentException>(() => LineDatabaseService.Save(deposit, appDataPath, [line]));
 
-        DatabaseLineHeader stored = Assert.Single(LineDatabaseService.Catalog(engine).Lines);
-        Assert.Equal(("Rampa", "ana", 2), (stored.Name, stored.User, stored.Width));
-        DatabaseLineData read = Assert.Single(LineDatabaseService.Read(engine, [stored]));
+        using IDatabaseEngine engine = db.Open();
+        DatabaseLineHeader[] stored = LineDatabaseService.Catalog(engine).Lines.ToArray();
+        Assert.Equal(new[] { "Limite tajo", "Rampa 3" }, stored.Select(l => l.Name));
+        Assert.Equal(("ana", 2), (stored[1].User, stored[1].Width));
+        DatabaseLineData read = Assert.Single(LineDatabaseService.Read(engine, [stored[1]]));
         Assert.Equal(line.Segments, read.Segments);
     }
 

@@ -213,7 +213,11 @@ public static class LineDatabaseService
         else
         {
             for(int i=0;i<values.Length;i++)
-                ((IDataParameter)command.Parameters[i]!).Value=ConvertValue(columns[i],values[i].Value)??DBNull.Value;
+            {
+                var parameter=(IDataParameter)command.Parameters[i]!;var value=ConvertValue(columns[i],values[i].Value);parameter.Value=value??DBNull.Value;
+                // A string's size follows each value, as the first row's length would cut longer names.
+                if(parameter is IDbDataParameter d&&parameter.DbType==DbType.String)d.Size=Math.Max(1,value is string s?s.Length:1);
+            }
         }
         command.ExecuteNonQuery();
     }
