@@ -34,4 +34,19 @@ public class DepositProvisionTests
             server.ExecuteNonQuery("DROP DATABASE IF EXISTS " + deposit.BdGeodata);
         }
     }
+
+    [Fact]
+    public void FreeCopyGetsTheTemplatesYesNoColumns()
+    {
+        // AdaptFreeCopy runs on Access copies; its reading of the MDB template's columns is run here on
+        // MariaDB, which takes the ALTER TABLE ... ADD COLUMN it writes with the template's Jet types.
+        using var db = new CoreTestDatabases.Scratch(BlockDatabaseType.MariaDb);
+        using IDatabaseEngine engine = db.Open();
+        DepositDatabaseProvisioner.Initialize(engine, BlockDatabaseType.MariaDb);
+        engine.ExecuteNonQuery("ALTER TABLE sondeos DROP COLUMN plan, DROP COLUMN control");
+        engine.ExecuteNonQuery("ALTER TABLE secciones DROP COLUMN seleccion");
+        DepositDatabaseProvisioner.AdaptFreeCopy(engine);
+        Assert.Equal(2, engine.GetTableSchema("sondeos").Count(c => c.Name is "plan" or "control"));
+        Assert.Contains(engine.GetTableSchema("secciones"), c => c.Name == "seleccion");
+    }
 }
