@@ -298,6 +298,10 @@ Partial Public Class MainWindow
         grid.Children.Clear()
         grid.Children.Add(Btn("savet3", RMFreeCore.Localization.LocalizationService.T("MainWindow", "3042"), "t3save", AddressOf T3_Click))
         grid.Children.Add(Btn("borrat3", RMFreeCore.Localization.LocalizationService.T("MainWindow", "3043"), "t3borra", AddressOf T3_Click))
+        ' The fill and edge colour toggles start unchecked, with their unchecked icon;
+        ' UpdateTriangulosToolbarFromProject checks them from the project.
+        grid.Children.Add(Btn("t3_fill", RMFreeCore.Localization.LocalizationService.T("MainWindow", "Command.ChangeTriangulationFill"), "t3_r2", AddressOf T3_Toggle_Click, True))
+        grid.Children.Add(Btn("t3_edgecolor", RMFreeCore.Localization.LocalizationService.T("MainWindow", "Command.ChangeTriangulationEdgeColor"), "t3_r2", AddressOf T3_Toggle_Click, True))
         grid.Children.Add(Btn("t3copy", RMFreeCore.Localization.LocalizationService.T("MainWindow", "3047"), "t3copy", AddressOf T3_Click))
     End Sub
 

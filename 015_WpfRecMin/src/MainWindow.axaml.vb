@@ -542,6 +542,8 @@ Partial Public Class MainWindow
         grid.Children.Add(Btn("sonsave", LocalizationService.T("MainWindow", "SondeoToolbar.Save"), "sonsave", AddressOf SondeoToolbar_Click, False))
         grid.Children.Add(Btn("sondelete", LocalizationService.T("MainWindow", "SondeoToolbar.Delete"), "sonborra", AddressOf SondeoToolbar_Click, False))
         grid.Children.Add(Btn("soncopy", LocalizationService.T("MainWindow", "SondeoToolbar.Copy"), "soncopy", AddressOf SondeoToolbar_Click, False))
+        grid.Children.Add(Btn("barras", LocalizationService.T("MainWindow", "Command.ChangeAssayDisplay"), "sonbarras", AddressOf Son_Toggle_Click, True))
+        grid.Children.Add(Btn("lito", LocalizationService.T("MainWindow", "Command.ChangeLithologyDisplay"), "sonlito", AddressOf Son_Toggle_Click, True))
         AddUnitActivityButtons(grid, TipoEntidad.Sondeo)
     End Sub
 #End Region
