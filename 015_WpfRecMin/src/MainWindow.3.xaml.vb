@@ -171,6 +171,8 @@ Partial Public Class MainWindow
         _economicBlockDialog = dialog
         AddHandler dialog.Closed,
                    Sub(s, args)
+                       ' Cleared so the next click opens a new dialog (unless a newer one took the field).
+                       If _economicBlockDialog Is dialog Then _economicBlockDialog = Nothing
                        ShowNewGroup(view, Nothing, -1)
                        ' The second activation runs once pending dispatcher work is done, so the
                        ' main window ends up active even if closing the dialog moves focus
