@@ -15,7 +15,7 @@ namespace QuavaRex.Pdf3D
     /// </summary>
     public static class Pdf3DExporter
     {
-        public static string T(string key) => RMFreeCore.Localization.LocalizationService.T("", key);
+        public static string T(string key) => RMFreeCore.Localization.LocalizationService.T("Pdf3D", key);
         public static async Task<ExportReport> ExportAsync(
             ProyectoGeom project,
             string destination,

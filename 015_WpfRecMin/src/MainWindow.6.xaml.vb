@@ -341,8 +341,8 @@ Partial Public Class MainWindow
                 Sub()
                     warnings = U3DBuilder.BuildPdf(proyecto, file.FileName, preview, view3DVisible,
                         Sub(p)
-                            ' A progress reporter may not be supplied.
-                            If report IsNot Nothing Then report.Report(Pdf3DModule.T(p))
+                            ' A progress reporter may not be supplied. The backend reports its steps already translated.
+                            If report IsNot Nothing Then report.Report(p)
                         End Sub, ct)
                 End Sub)) With {.Owner = Me}
         ' The dialog does not inherit the application resource brushes: this

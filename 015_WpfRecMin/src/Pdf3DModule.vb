@@ -23,6 +23,6 @@ Public NotInheritable Class Pdf3DModule
     End Function
 
     Public Shared Function T(key As String) As String
-        Return LocalizationService.T("", key)
+        Return LocalizationService.T("Pdf3D", key)
     End Function
 End Class

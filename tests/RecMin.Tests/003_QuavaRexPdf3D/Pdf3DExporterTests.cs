@@ -42,10 +42,12 @@ public class Pdf3DExporterTests : IDisposable
 
         Assert.Equal(path, report.Path);
         Assert.Equal(3, steps.Count);       // building, encoding, writing
+        Assert.DoesNotContain(steps, string.IsNullOrEmpty);
         var pdf = Encoding.ASCII.GetString(File.ReadAllBytes(path));
         Assert.StartsWith("%PDF-1.7", pdf);
         Assert.EndsWith("%%EOF\n", pdf);
         Assert.Contains("/Subtype /3D", pdf);
+        Assert.DoesNotContain("/Contents <FEFF>", pdf);   // the 3D annotation's text
         Assert.Contains("/Subtype /U3D /Filter /FlateDecode /VA [", pdf);
         Assert.Equal(4, pdf.Split(new[] { "/Type /3DView" }, StringSplitOptions.None).Length - 1);
         Assert.Contains("/Filter /DCTDecode", pdf);
