@@ -17,13 +17,25 @@ Public Class LegendEditorForm
 
     Public Sub New(directory As String, darkMode As Boolean)
         _directory = directory
-        Text = "Legend"
+        Text = T("Title")
         Width = 320 : Height = 220
-        Dim save As New WinForms.Button With {.Text = "Save", .Dock = WinForms.DockStyle.Bottom}
+        Dim save As New WinForms.Button With {.Text = T("Save"), .Dock = WinForms.DockStyle.Bottom}
         AddHandler save.Click, AddressOf Save_Click
-        Controls.AddRange(New WinForms.Control() {save, _count, _step, _start, _name})
+        ' Each box on its row, its label beside it.
+        Dim fields As New WinForms.TableLayoutPanel With {.Dock = WinForms.DockStyle.Top, .AutoSize = True, .ColumnCount = 2}
+        fields.ColumnStyles.Add(New WinForms.ColumnStyle(WinForms.SizeType.AutoSize))
+        fields.ColumnStyles.Add(New WinForms.ColumnStyle(WinForms.SizeType.Percent, 100.0F))
+        For Each field In New(Box As WinForms.Control, Key As String)() {(_name, "Name"), (_start, "Start"), (_step, "Step"), (_count, "Count")}
+            fields.Controls.Add(New WinForms.Label With {.Text = T(field.Key), .AutoSize = True, .Anchor = WinForms.AnchorStyles.Left})
+            fields.Controls.Add(field.Box)
+        Next
+        Controls.AddRange(New WinForms.Control() {fields, save})
         WinFormsThemeHelper.ApplyTheme(Me, darkMode)
     End Sub
+
+    Public Shared Function T(key As String) As String
+        Return RMFreeCore.Localization.LocalizationService.T("LegendEditor", key)
+    End Function
 
     Private Sub Save_Click(sender As Object, e As EventArgs)
         Dim definition As New LegendDefinition With {.Name = _name.Text, .IsNumeric = True, .IsInterval = True,
