@@ -37,7 +37,7 @@ Partial Public Class DrawViewWinForms
                 If groupIndex >= 0 AndAlso groupIndex < _proyecto.Lineas.Groups.Count Then
                     Return $"{LocalizationService.T("General", "Segments")}: {_proyecto.Lineas.Groups(groupIndex).Count:N0}"
                 End If
-            Case TipoEntidad.Linea
+            Case TipoEntidad.Superficie
                 If groupIndex >= 0 AndAlso groupIndex < _proyecto.Superficies.Groups.Count Then
                     Return $"{LocalizationService.T("General", "Segments")}: {_proyecto.Superficies.Groups(groupIndex).Count:N0}"
                 End If

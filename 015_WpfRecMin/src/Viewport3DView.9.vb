@@ -317,7 +317,7 @@ Partial Public Class Viewport3DView
 
                 If drItem.Visible AndAlso Not drItem.Deleted Then
                     ' capas no progreso
-                    If (Not drItem.Active AndAlso Not (drItem.Key.Tipo = TipoEntidad.LINEA OrElse drItem.Key.Tipo = TipoEntidad.Linea OrElse drItem.Key.Tipo = TipoEntidad.PUNTO OrElse drItem.Key.Tipo = TipoEntidad.NOTA OrElse drItem.Key.Tipo = TipoEntidad.Triangulo OrElse drItem.Key.Tipo = TipoEntidad.SONDEO OrElse drItem.Key.Tipo = TipoEntidad.BLOQUE)) Then
+                    If (Not drItem.Active AndAlso Not (drItem.Key.Tipo = TipoEntidad.LINEA OrElse drItem.Key.Tipo = TipoEntidad.Superficie OrElse drItem.Key.Tipo = TipoEntidad.PUNTO OrElse drItem.Key.Tipo = TipoEntidad.NOTA OrElse drItem.Key.Tipo = TipoEntidad.Triangulo OrElse drItem.Key.Tipo = TipoEntidad.SONDEO OrElse drItem.Key.Tipo = TipoEntidad.BLOQUE)) Then
                         Continue For
                     End If
                     Select Case drItem.Key.Tipo
@@ -331,7 +331,7 @@ Partial Public Class Viewport3DView
                             AñadirLineas(drItem.Key.GroupIndex)
                         Case TipoEntidad.PUNTO
                             AñadirPuntos(drItem.Key.GroupIndex)
-                        Case TipoEntidad.Linea
+                        Case TipoEntidad.Superficie
                             AñadirSuperficies(drItem.Key.GroupIndex)
                         Case TipoEntidad.BLOQUE
                             AñadirBloques3D(drItem.Key.GroupIndex)
