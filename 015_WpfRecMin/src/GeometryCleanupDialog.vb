@@ -145,7 +145,7 @@ Public Class GeometryCleanupDialog
         Dim selectedKind = _project.SelectedEntities.FirstOrDefault.Tipo
         ' This order must match the combo items (Surfaces, Triangles, Lines, Points) and the array
         ' in CurrentKind.
-        Dim orderedKinds As TipoEntidad() = {TipoEntidad.Superficie, TipoEntidad.Triangulo, TipoEntidad.Superficie, TipoEntidad.Punto}
+        Dim orderedKinds As TipoEntidad() = {TipoEntidad.Superficie, TipoEntidad.Triangulo, TipoEntidad.Linea, TipoEntidad.Punto}
         ' Start with the kind of the first selected entity if it has a usable group. Otherwise
         ' keep Surfaces while it has one, else take the first kind that does. If no kind has one,
         ' fall back to Surfaces.
@@ -327,7 +327,7 @@ Public Class GeometryCleanupDialog
         _angle.Visibility = If(lineCleanup, Visibility.Visible, Visibility.Collapsed)
         _angleLabel.Visibility = _angle.Visibility
         Localize(_toleranceHint, TextBlock.TextProperty, "GeometryCleanup", If(lineCleanup, "ToleranceHint", If(CurrentKind = TipoEntidad.Triangulo, "MeshRepairHint", "RepairHint")))
-        _closeEnds.Visibility = If(CurrentKind = TipoEntidad.Superficie, Visibility.Visible, Visibility.Collapsed)
+        _closeEnds.Visibility = If(CurrentKind = TipoEntidad.Linea, Visibility.Visible, Visibility.Collapsed)
         _closeHoles.Visibility = If(CurrentKind = TipoEntidad.Triangulo, Visibility.Visible, Visibility.Collapsed)
         _mergeConflicts.Visibility = If(CurrentKind = TipoEntidad.Punto, Visibility.Visible, Visibility.Collapsed)
         _showIssues.Visibility = If(lineCleanup, Visibility.Collapsed, Visibility.Visible)
@@ -375,7 +375,7 @@ Public Class GeometryCleanupDialog
 
     Private ReadOnly Property CurrentKind As TipoEntidad
         Get
-            Dim kinds = {TipoEntidad.Superficie, TipoEntidad.Triangulo, TipoEntidad.Superficie, TipoEntidad.Punto}
+            Dim kinds = {TipoEntidad.Superficie, TipoEntidad.Triangulo, TipoEntidad.Linea, TipoEntidad.Punto}
             ' An index of -1 maps to Surfaces.
             Return kinds(Math.Max(0, _kinds.SelectedIndex))
         End Get
@@ -411,7 +411,7 @@ Public Class GeometryCleanupDialog
                 Dim groupName = snapshot.Nodes(i).Group.Name
                 lines.Add(T("GeneralResult", groupName, value.Original, value.Remaining, value.Invalid, value.Degenerate, value.Duplicates, value.Welded))
                 Select Case kind
-                    Case TipoEntidad.Superficie
+                    Case TipoEntidad.Linea
                         lines.Add(T("LineResult", value.ClosedChains, value.OpenChains, value.Branches, T(If(value.ClosedLine, "IsClosed", "IsOpen")), value.ClosingEdges, value.Conflicts))
                     Case TipoEntidad.Punto
                         lines.Add(T("PointResult", value.Conflicts, value.RepeatedNumbers, value.InvalidValues))
@@ -452,7 +452,7 @@ Public Class GeometryCleanupDialog
         previous.UnionWith(_project.SelectedEntities.Where(Function(r) r.Tipo = kind AndAlso r.GroupIndex >= 0 AndAlso r.GroupIndex < groups.Length).Select(Function(r) groups(r.GroupIndex)))
         ' Item counts per group index. Groups without items have no key, so GetValueOrDefault
         ' yields 0 and filters them out. That is why counts(i) below never misses.
-        Dim counts = If(kind = TipoEntidad.Superficie,
+        Dim counts = If(kind = TipoEntidad.Linea,
             _project.Lineas.Segments.GroupBy(Function(s) s.GroupIndex).ToDictionary(Function(g) g.Key, Function(g) g.Count),
             If(kind = TipoEntidad.Punto,
             _project.Puntos.Points.GroupBy(Function(s) s.GroupIndex).ToDictionary(Function(g) g.Key, Function(g) g.Count),
