@@ -68,8 +68,8 @@ Partial Public Class DrawViewWinForms
         Dim node As NodeVM = SelectedNodes.Single()
         Dim proyecto = _proyecto
         Dim source As EntityRef = New EntityRef() With {.Tipo = node.Tipo, .GroupIndex = node.GroupIndex}
-        ' Perforacion groups take a separate path with no progress window.
-        If source.Tipo = TipoEntidad.Sondeo Then
+        ' Surface groups take a separate path (the trials dialog) with no progress window.
+        If source.Tipo = TipoEntidad.Superficie Then
             ShowSurfaceBoundaryTrials(proyecto, source)
             Return
         End If
@@ -121,7 +121,7 @@ Partial Public Class DrawViewWinForms
                 proyecto, source, boundaries,
                 BoundaryText("Name", sourceGroup.Name),
                 BoundaryText("Menu"), False)
-            RebuildTreeFromProyecto(TipoEntidad.Superficie, indices(0))
+            RebuildTreeFromProyecto(TipoEntidad.Linea, indices(0))
             MarkView3DForRefresh()
             _frm?.RefrescarDibujo()
             If ownerWindow IsNot Nothing Then ownerWindow.RefreshAfterProjectChange(Me)
