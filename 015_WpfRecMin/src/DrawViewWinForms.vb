@@ -51,7 +51,7 @@ Partial Public Class DrawViewWinForms
             Return
          End If
 
-         RebuildTreeFromProyecto(TipoEntidad.Sondeo, index)
+         RebuildTreeFromProyecto(TipoEntidad.Linea, index)
          MarkView3DForRefresh()
          _frm?.RefrescarDibujo()
          TryCast(Window.GetWindow(Me), MainWindow)?.RefreshAfterProjectChange(Me)
