@@ -721,7 +721,7 @@ Public Class PentahedralDialog
         Try
             Dim initial As New List(Of Choice), meshes As New List(Of Choice), boundaries As New List(Of Choice)
             boundaries.Add(New Choice With {.Name = T("NoBoundary")})
-            For Each type In {TipoEntidad.Sondeo, TipoEntidad.Triangulo, TipoEntidad.Triangulo}
+            For Each type In {TipoEntidad.Sondeo, TipoEntidad.Triangulo, TipoEntidad.Superficie}
                 Dim groups = _project.GetGroups(type)
                 For index = 0 To groups.Count - 1
                     Dim group = groups(index)
@@ -734,7 +734,7 @@ Public Class PentahedralDialog
                         If PentahedralOperations.Available(_project, ref) Then initial.Add(choice)
                     ElseIf SurfaceEnvelopeOperations.Available(_project, ref) Then
                         If type = TipoEntidad.Triangulo Then meshes.Add(choice)
-                        ' Both triangulations and solids can serve as boundaries. Only
+                        ' Both triangulations and surfaces can serve as boundaries. Only
                         ' triangulations feed the mesh lists.
                         boundaries.Add(New Choice With {.Name = (If(type = TipoEntidad.Triangulo, "T3 — ", T("SurfaceType") & " — ") & group.Name), .Reference = ref, .Group = group})
                     End If
