@@ -234,7 +234,7 @@ Partial Public Class FrmDraw
         For Each activate As Boolean In New Boolean() {False, True}
             For Each inside As Boolean In New Boolean() {True, False}
                 Dim item As New ToolStripMenuItem(ClosedLineUnitDeactivation.T(If(activate, "Activate", "") & If(inside, "Inside", "Outside")))
-                For Each kind As TipoEntidad In New TipoEntidad() {TipoEntidad.Triangulo, TipoEntidad.Sondeo, TipoEntidad.Bloque, TipoEntidad.Punto}
+                For Each kind As TipoEntidad In New TipoEntidad() {TipoEntidad.Capa, TipoEntidad.Sondeo, TipoEntidad.Bloque, TipoEntidad.Punto}
                     ' Each entity kind is localized by its enum name.
                     item.DropDownItems.Add(ClosedLineUnitDeactivation.T(kind.ToString()), Nothing, Sub(sender, args) DeactivateDrawingUnits(kind, inside, activate))
                 Next

@@ -145,6 +145,44 @@ Public Class DrawToolTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DeactivatingLayerUnitsInsideADrawnSquareSwitchesOffOnlyTheUnitThere()
+        Using project = DrawViewTests.SampleProject(), form = DrawViewTests.OpenView(project)
+            ' A layer with one unit (triangle) inside the square 1150..1250 x 2125..2175 and one outside it.
+            Dim layer As New CapaGroup With {.Name = "Seam"}
+            For Each c In {(1180, 2140), (1220, 2140), (1200, 2160), (1300, 2250), (1340, 2250), (1320, 2280)}
+                layer.Vertices.Add(New CapaVertex("v", New Point3D(c.Item1, c.Item2, 100), New Point3D(0, 0, 1), 2))
+            Next
+            layer.Units.Add(New CapaEntity With {.V0 = 0, .V1 = 1, .V2 = 2})
+            layer.Units.Add(New CapaEntity With {.V0 = 3, .V1 = 4, .V2 = 5})
+            project.Capas.Groups.Add(layer)
+            Dim canvasControl = Canvas(form)
+            Dim tool As New DrawPolylineTool(project)
+            form.SetPolylineTool(tool)
+            form.ActivarDibujoPolilinea()
+            Dim finishMenu As ContextMenuStrip = Nothing
+            AddHandler tool.RequestFinishMenu, Sub(closed) finishMenu = OpenFinishMenu()
+            For Each corner In {(1150, 2125), (1250, 2125), (1250, 2175), (1150, 2175), (1150, 2125)}
+                Click(canvasControl, ToScreen(form, corner.Item1, corner.Item2))
+            Next
+            ' A kind the deactivation does not take is reported in a message box: it is closed as soon as it shows.
+            Dim closeDialogs = CloseDialogsBut(form)
+            AddHandler Application.Idle, closeDialogs
+            Try
+                Dim inside = finishMenu.Items.OfType(Of ToolStripMenuItem)().Single(Function(i) i.Text = "[UnitDeactivation.Inside]")
+                ' Its first kind entry: layer units.
+                inside.DropDownItems(0).PerformClick()
+            Finally
+                RemoveHandler Application.Idle, closeDialogs
+                finishMenu.Close()
+            End Try
+            Assert.Equal({False, True}, layer.Units.Select(Function(u) u.Active))
+            Assert.True(project.Puntos.Points(0).Active)
+            Assert.True(project.Undo())
+            Assert.All(layer.Units, Sub(u) Assert.True(u.Active))
+        End Using
+    End Sub
+
     ''' <summary>The finish menu FrmDraw has just shown: Mono keeps every tool strip in ToolStripManager's list.</summary>
     Private Shared Function OpenFinishMenu() As ContextMenuStrip
         Dim strips = CType(GetType(ToolStripManager).GetField("toolstrips", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), List(Of WeakReference))
