@@ -15,8 +15,8 @@ public sealed record KmlExportReport(long Features, long Invalid, int SkippedGro
 public static class KmlExporter
 {
     public static bool Supports(TipoEntidad type) =>
-        type is TipoEntidad.Linea or TipoEntidad.Triangulo or TipoEntidad.Nota or
-            TipoEntidad.Punto or TipoEntidad.Imagen;
+        type is TipoEntidad.Linea or TipoEntidad.Triangulo or TipoEntidad.Superficie or
+            TipoEntidad.Nota or TipoEntidad.Punto or TipoEntidad.Imagen;
 
     static SpatialReference Reference(int epsg)
     {

@@ -51,6 +51,22 @@ public class KmlExporterTests : IDisposable
     }
 
     [Fact]
+    public void ASelectedSurfaceIsWrittenAsItsSegments()
+    {
+        using var project = UtmProject();
+        int s = project.Superficies.AddGroup("Pit floor");
+        project.Superficies.AddSegmentToGroup(s, new SurfaceSegment { StartPoint = new Point3D(500000, 4649776.22482, 1150), EndPoint = new Point3D(500500, 4649776.22482, 1150) });
+        var path = Path.Combine(_folder, "floor.kml");
+
+        var report = KmlExporter.Export(project, new[] { new EntityRef { Tipo = TipoEntidad.Superficie, GroupIndex = s } }, path, 32630);
+
+        Assert.Equal((1L, 0), (report.Features, report.SkippedGroups));
+        var folder = Assert.Single(XDocument.Load(path).Descendants(Kml + "Folder"));
+        Assert.Equal("Pit floor", folder.Element(Kml + "name")!.Value);
+        Assert.Single(folder.Descendants(Kml + "LineString"));
+    }
+
+    [Fact]
     public void KmzHoldsTheDocumentAndAnEmptySelectionIsRefused()
     {
         using var project = UtmProject();
