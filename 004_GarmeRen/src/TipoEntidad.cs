@@ -12,6 +12,8 @@ namespace GarmeRen;
 // Note/Notes/Notas/Texto/Textos/Etiquetas -> Nota; Block/Blocks/Bloques/BlockGroup/BlockModels/MALLA_BLOQUES/
 // EBloqueModelo/EconomicBlock -> Bloque; Capas/Layers/Layer3D/GrupoCapas/Units -> Capa; Sondeos/Hole/Holes/
 // Drillhole(s)/Collar/Perforacion/Litologia/Zone/Composite -> Sondeo; Raster/Rasters/RasterImage/ImagenRaster -> Imagen.
+// Where a spelling named another kind at one place (Poligono, Arista, Frontera, Perforacion, Composite, Solid,
+// Triangulacion), that place takes the member its code works on.
 public enum TipoEntidad
 {
     Linea = 0,
