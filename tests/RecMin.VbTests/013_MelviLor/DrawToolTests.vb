@@ -119,15 +119,7 @@ Public Class DrawToolTests
     <Fact>
     Public Sub ClippingByADrawnSquareKeepsWhatIsInsideItsPrism()
         Using project = DrawViewTests.SampleProject(), form = DrawViewTests.OpenView(project)
-            Dim canvasControl = Canvas(form)
-            Dim tool As New DrawPolylineTool(project)
-            form.SetPolylineTool(tool)
-            form.ActivarDibujoPolilinea()
-            Dim finishMenu As ContextMenuStrip = Nothing
-            AddHandler tool.RequestFinishMenu, Sub(closed) finishMenu = OpenFinishMenu()
-            For Each corner In {(1150, 2125), (1250, 2125), (1250, 2175), (1150, 2175), (1150, 2125)}
-                Click(canvasControl, ToScreen(form, corner.Item1, corner.Item2))
-            Next
+            Dim finishMenu = DrawSquare(project, form)
             Try
                 finishMenu.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = "[FrmDraw.Clip.Inside]").PerformClick()
             Finally
@@ -156,15 +148,7 @@ Public Class DrawToolTests
             layer.Units.Add(New CapaEntity With {.V0 = 0, .V1 = 1, .V2 = 2})
             layer.Units.Add(New CapaEntity With {.V0 = 3, .V1 = 4, .V2 = 5})
             project.Capas.Groups.Add(layer)
-            Dim canvasControl = Canvas(form)
-            Dim tool As New DrawPolylineTool(project)
-            form.SetPolylineTool(tool)
-            form.ActivarDibujoPolilinea()
-            Dim finishMenu As ContextMenuStrip = Nothing
-            AddHandler tool.RequestFinishMenu, Sub(closed) finishMenu = OpenFinishMenu()
-            For Each corner In {(1150, 2125), (1250, 2125), (1250, 2175), (1150, 2175), (1150, 2125)}
-                Click(canvasControl, ToScreen(form, corner.Item1, corner.Item2))
-            Next
+            Dim finishMenu = DrawSquare(project, form)
             ' A kind the deactivation does not take is reported in a message box: it is closed as soon as it shows.
             Dim closeDialogs = CloseDialogsBut(form)
             AddHandler Application.Idle, closeDialogs
@@ -182,6 +166,20 @@ Public Class DrawToolTests
             Assert.All(layer.Units, Sub(u) Assert.True(u.Active))
         End Using
     End Sub
+
+    ''' <summary>Draws the closed square 1150..1250 x 2125..2175 and returns the finish menu it opens.</summary>
+    Private Shared Function DrawSquare(project As ProyectoGeom, form As FrmDraw) As ContextMenuStrip
+        Dim canvasControl = Canvas(form)
+        Dim tool As New DrawPolylineTool(project)
+        form.SetPolylineTool(tool)
+        form.ActivarDibujoPolilinea()
+        Dim finishMenu As ContextMenuStrip = Nothing
+        AddHandler tool.RequestFinishMenu, Sub(closed) finishMenu = OpenFinishMenu()
+        For Each corner In {(1150, 2125), (1250, 2125), (1250, 2175), (1150, 2175), (1150, 2125)}
+            Click(canvasControl, ToScreen(form, corner.Item1, corner.Item2))
+        Next
+        Return finishMenu
+    End Function
 
     ''' <summary>The finish menu FrmDraw has just shown: Mono keeps every tool strip in ToolStripManager's list.</summary>
     Private Shared Function OpenFinishMenu() As ContextMenuStrip
