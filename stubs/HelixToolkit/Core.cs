@@ -1,5 +1,6 @@
 // A plain stand-in for the 3D renderer library (HelixToolkit.SharpDX core), which can't be had here: the
 // geometry, texture, text and effects types 015 WpfRecMin uses. They hold what they are given; nothing is drawn.
+// The effects manager holds a real Direct3D 11 device, made through the served SharpDX.Direct3D11 package.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -122,19 +123,37 @@ namespace HelixToolkit.SharpDX
         public Vector2 TexCoordOffset { get; set; }
     }
 
-    /// <summary>The renderer's device and effects: the stand-in keeps the adapter index it is given.</summary>
+    /// <summary>The renderer's device and effects: the stand-in holds the Direct3D 11 device (made through SharpDX)
+    /// on the adapter it is given, and no effects. Where no Direct3D 11 can be had, making the device throws.</summary>
     public class EffectsManager : IDisposable
     {
         public int AdapterIndex { get; protected set; }
-        /// <summary>The Direct3D 11 device; the stand-in creates none.</summary>
         public global::SharpDX.Direct3D11.Device Device { get; protected set; }
-        public virtual void Dispose() { }
+        public virtual void Dispose()
+        {
+            Device?.Dispose();
+            Device = null;
+        }
     }
 
     public class DefaultEffectsManager : EffectsManager
     {
-        public DefaultEffectsManager() { }
-        public DefaultEffectsManager(int adapterIndex) { AdapterIndex = adapterIndex; }
+        private const global::SharpDX.Direct3D11.DeviceCreationFlags Flags = global::SharpDX.Direct3D11.DeviceCreationFlags.BgraSupport;
+
+        /// <summary>A device on the default hardware adapter.</summary>
+        public DefaultEffectsManager()
+        {
+            Device = new global::SharpDX.Direct3D11.Device(global::SharpDX.Direct3D.DriverType.Hardware, Flags);
+        }
+
+        /// <summary>A device on the DXGI adapter of that index.</summary>
+        public DefaultEffectsManager(int adapterIndex)
+        {
+            AdapterIndex = adapterIndex;
+            using (var factory = new global::SharpDX.DXGI.Factory1())
+            using (var adapter = factory.GetAdapter1(adapterIndex))
+                Device = new global::SharpDX.Direct3D11.Device(adapter, Flags);
+        }
     }
 
     public static class Converter
