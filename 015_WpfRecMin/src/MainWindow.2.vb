@@ -215,11 +215,13 @@ Partial Public Class MainWindow
     Private Async Sub OpenProjectFile(fileName As String, Optional format As String = Nothing)
         Dim ext = System.IO.Path.GetExtension(fileName).ToUpperInvariant()
         Dim formatType = If(format, If(ext = ".SU", "SUP", If(ext = ".DWG", "DXF", ext.TrimStart("."c))))
-        Dim asDocument = formatType = "RMRX" OrElse Not HayProyectoActivo()
-        Dim view = ObtenerProyectoDestino(asDocument, System.IO.Path.GetFileName(fileName))
+        ' Only a .rmrx is opened as the document (ProyectoGeom.MarkDocumentOpened takes no other kind).
+        Dim asDocument = formatType = "RMRX"
+        Dim newProject = asDocument OrElse Not HayProyectoActivo()
+        Dim view = ObtenerProyectoDestino(newProject, System.IO.Path.GetFileName(fileName))
         If view Is Nothing Then Return
         Dim opened = Await ImportarEnProyectoAsync(view, fileName, formatType, Nothing, GetActiveProyecto(), asDocument, False)
-        If opened AndAlso asDocument Then view.Frm?.VerTodo()
+        If opened AndAlso newProject Then view.Frm?.VerTodo()
     End Sub
 
     Friend Shared Function RecoveryText(key As String, ParamArray args() As Object) As String
