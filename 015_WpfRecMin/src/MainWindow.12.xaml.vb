@@ -152,9 +152,8 @@ Partial Public Class MainWindow
         GetActiveWinFormsView()?.RefreshProjectInterface()
     End Sub
 
-    ''' <summary>The view buttons follow the active view; previous and next view follow its history.</summary>
+    ''' <summary>Previous and next view follow the active view's history.</summary>
     Private Sub ActualizarEstadoBotonesVista()
-        ActualizarUI_TipoVistaSeleccionado()
         Dim frm = GetActiveFrmDraw()
         btnVistaPrev.IsEnabled = frm IsNot Nothing AndAlso frm.CanUndoView()
         btnVistaSig.IsEnabled = frm IsNot Nothing AndAlso frm.CanRedoView()

@@ -331,6 +331,11 @@ Partial Public Class MainWindow
             If pair.Item3 Then AddHandler pair.Item1.Unchecked, pair.Item2
         Next
         AddHandler btnVerArbol.Unchecked, AddressOf btnVerArbol_Unchecked
+        ' After a view button's own handler, the radios follow the view: plan/section and 3D are two
+        ' radio groups, and a radio left checked in the other group could not be clicked back.
+        For Each radio In {btnVista3DConico, btnVista3DOrtogonal, btnVistaSuperior, btnVistaSur, btnVistaEste, btnVistaInferior, btnVistaNorte, btnVistaOeste}
+            AddHandler radio.Checked, Sub(s, args) If Not _updatingVistaUI Then ActualizarUI_TipoVistaSeleccionado()
+        Next
         ' Only the tab control's own selection counts: the selectors inside the tabs raise the same
         ' routed event.
         AddHandler tabProyectos.SelectionChanged, Sub(s, args) If args.OriginalSource Is tabProyectos Then tabProyectos_SelectionChanged(s, args)
