@@ -547,6 +547,7 @@ Partial Public Class MainWindow
         If Not String.Equals(referenciaCultural, settings.CultureName, StringComparison.OrdinalIgnoreCase) Then
             referenciaCultural = settings.CultureName
             InicializarCulture()
+            ApplyLocalization()
         End If
     End Sub
 

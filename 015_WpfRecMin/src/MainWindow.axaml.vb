@@ -344,6 +344,8 @@ Partial Public Class MainWindow
         AddHandler DragEnter, AddressOf Window_DragEnter
         AddHandler DragOver, AddressOf Window_DragOver
         AddHandler Drop, AddressOf Window_Drop
+        ' The top toolbar's tooltips and states, once the toolbars and tabs above exist.
+        ApplyLocalization()
     End Sub
 
 #End Region
