@@ -50,6 +50,50 @@ public class CoreSettingsTests
         Assert.Equal(new[] { "en-GB", "es-ES" }, LocalizationService.GetAvailableCultures().Select(c => c.Name).OrderBy(n => n));
     }
 
+    /// <summary>
+    /// The language file 015 ships (linked into this output at the program's Resources\Localization), loaded as
+    /// Application.OnStartup loads it for its default culture, es-ES, which falls back to en-GB: every filter that a
+    /// file dialog of 009 or 015 reads is taken by a WinForms dialog, which refuses a missing key ("[Section.Key]")
+    /// or a malformed filter.
+    /// </summary>
+    [Theory]
+    [InlineData("MainWindow", "OpenFiles.LinesFilter")]
+    [InlineData("MainWindow", "OpenFiles.SceneFilter")]
+    [InlineData("MainWindow", "OpenFiles.SurfacesFilter")]
+    [InlineData("MainWindow", "OpenFiles.PointsFilter")]
+    [InlineData("MainWindow", "OpenFiles.TriangulationsFilter")]
+    [InlineData("MainWindow", "OpenFiles.RmrxFilter")]
+    [InlineData("MainWindow", "OpenFiles.DxfFilter")]
+    [InlineData("MainWindow", "OpenFiles.RasterFilter")]
+    [InlineData("MainWindow", "OpenFiles.AllFilter")]
+    [InlineData("MainWindow", "SaveRmrx.Filter")]
+    [InlineData("MainWindow", "Document.SaveAsFilter")]
+    [InlineData("ShapeImport", "Filter")]
+    [InlineData("EntityFileExport", "CsvFilter")]
+    [InlineData("EntityFileExport", "PointFilter")]
+    [InlineData("EntityFileExport", "LineFilter")]
+    [InlineData("EntityFileExport", "SurfaceFilter")]
+    [InlineData("EntityFileExport", "TriangleFilter")]
+    [InlineData("LineVertexExport", "Filter")]
+    [InlineData("GradeTonnage", "CsvFilter")]
+    [InlineData("GradeTonnage", "PngFilter")]
+    [InlineData("ModelingHelp", "TextFilter")]
+    [InlineData("Deposits", "AccessFilter")]
+    [InlineData("Deposits", "ProCatalogFilter")]
+    [InlineData("BlockTableImport", "DataFilter")]
+    [InlineData("BlockTableImport", "MetadataFilter")]
+    [InlineData("RasterContours", "Filter")]
+    [InlineData("Pentahedral", "DatabaseFilter")]
+    [InlineData("LinearGeometry", "SectionFilter")]
+    [InlineData("FrmBlockSelect", "ExternalDb.DialogFilter")]
+    [InlineData("TechnicalPrint", "TitleBlockLogoFilter")]
+    public void TheShippedLanguageFileHoldsAValidFilterForEachFileDialog(string section, string key)
+    {
+        LocalizationService.Initialize("es-ES", Path.Combine(AppContext.BaseDirectory, "Resources", "Localization"));
+        using var dialog = new OpenFileDialog();
+        dialog.Filter = LocalizationService.T(section, key);
+    }
+
     sealed class FileSettings(string file) : PersistentSettingsProvider
     {
         protected override string SettingsFilePath => file;
