@@ -343,7 +343,7 @@ public static class ProjectSceneBuilder
       double w=bitmap.Width*unit,h=bitmap.Height*unit;double r=1/Math.Sqrt(2),u=1/Math.Sqrt(6);
       Point3D Corner(double x,double y)=>new(position.X+r*x-u*y,position.Y+r*x+u*y,position.Z+2*u*y);
       part.Positions.AddRange(new[]{Corner(0,0),Corner(w,0),Corner(w,-h),Corner(0,-h)});
-      part.Indices.AddRange(new[]{0,2,1,0,3,2});part.UV.AddRange(new[]{(0d,0d),(1d,0d),(1d,1d),(0d,1d)});scene.Parts.Add(part);
+      part.Indices.AddRange(new[]{0,2,1,0,3,2});part.UV.AddRange(new[]{(0d,1d),(1d,1d),(1d,0d),(0d,0d)});scene.Parts.Add(part);
     }
   }
 }
