@@ -113,7 +113,8 @@ public class SurfaceManager
 
     /// <summary>
     /// Splices the group's range in place, then shifts the StartIndex of every group whose range
-    /// starts after it by the size change.
+    /// starts after it by the size change. A group that is not contiguous is replaced by rebuilding
+    /// the whole list instead.
     /// </summary>
     public void ReplaceSegmentsOfGroup(int groupIndex, IEnumerable<SurfaceSegment> segments)
     {
@@ -123,6 +124,11 @@ public class SurfaceManager
         // Checked before any mutation so an invalid range leaves the list untouched.
         if (start < 0 || start + oldCount > Segments.Count)
             throw new System.InvalidOperationException("Rango de segmentos de superficie no válido.");
+        if (!IsGroupContiguous(groupIndex))
+        {
+            ReplaceSegmentGroups(new Dictionary<int, SurfaceSegment[]> { [groupIndex] = replacement });
+            return;
+        }
         for (int i = 0; i < replacement.Length; i++)
         {
             replacement[i].GroupIndex = groupIndex;
