@@ -133,9 +133,9 @@ public static class BlockFieldFilter
     private static bool TryNumber(object? raw, out double value)
     {
         value = 0;
-        // Null, DBNull and blank strings succeed and read as 0, so they take part in comparisons
-        // and in min and max instead of counting as missing.
-        if (raw is null or DBNull || raw is string text && string.IsNullOrWhiteSpace(text)) return true;
+        // Null, DBNull and blank strings fail, so they count as missing and take no part in
+        // comparisons or in min and max.
+        if (raw is null or DBNull || raw is string text && string.IsNullOrWhiteSpace(text)) return false;
         // Booleans and dates are rejected before the numeric type test.
         if (raw is bool or DateTime) return false;
         if (raw is string parseText)
