@@ -132,6 +132,10 @@ namespace GalvaRo.Blocks
                     // later in the file are not seen here.
                     if (sample) break;
                 }
+                // A sample has not seen the whole file, so later invalid bytes are replaced
+                // rather than raised while the rows are read.
+                if (sample)
+                    encoding = new UTF8Encoding(false, false);
             }
             catch (DecoderFallbackException)
             {
@@ -302,12 +306,14 @@ namespace GalvaRo.Blocks
                     // to.
                     int id2 = (int?)xfs[i].Attribute("numFmtId") ?? 0;
                     // Built-in format ids 14–22 and 45–47 are date and time formats. A custom
-                    // format counts as a date when y, d or h remains after quoted literals and
-                    // backslash-escaped characters are removed. So 0.00"d" stays numeric.
+                    // format counts as a date when y, d or h remains after quoted literals,
+                    // backslash-escaped characters and bracketed sections other than elapsed time
+                    // ([h], [mm], [ss]) are removed. So 0.00"d" and [Red]0.00 stay numeric.
                     if ((id2 >= 14 && id2 <= 22) || id2 is 45  or  46  or  47
                         || customFormats.TryGetValue(id2, out string? format)
                         && System.Text.RegularExpressions.Regex.IsMatch(
-                            System.Text.RegularExpressions.Regex.Replace(format, "\"[^\"]*\"|\\\\.", ""),
+                            System.Text.RegularExpressions.Regex.Replace(format,
+                                "\"[^\"]*\"|\\\\.|\\[(?![hHmMsS]+\\])[^\\]]*\\]", ""),
                             "[ydh]", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
                         dateStyles.Add(i);
                 }
