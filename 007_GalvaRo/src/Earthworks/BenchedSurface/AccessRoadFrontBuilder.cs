@@ -233,7 +233,7 @@ static class AccessRoadFrontBuilder
                 for (var iteration = 0; iteration < 64; iteration++)
                 {
                     var middle = (low + high) / 2; var at = AtNode(previous.Inner.Z + sign * middle);
-                    if (middle >= grade * Distance(previous.Center, at.Center)) low = middle; else high = middle;
+                    if (middle <= grade * Distance(previous.Center, at.Center)) low = middle; else high = middle;
                 }
                 var section = AtNode(previous.Inner.Z + sign * (low + high) / 2);
                 // The road must stay on the generation side of the terrain at this corner, or it
@@ -272,7 +272,8 @@ static class AccessRoadFrontBuilder
         var connector = new bool[inputPoints.Count];
         // Vertices from the outer portal corner through the target carry the road and are marked
         // as connector for the floor resolution.
-        for (var i = outerIndex; i <= target; i++) connector[i] = true;
+        var start = exact && outerIndex >= target ? outerIndex + 1 : outerIndex;
+        for (var i = start; i != (target + 1) % connector.Length; i = (i + 1) % connector.Length) connector[i] = true;
         var innerSource = inner.ToArray(); var outerSource = outer.ToArray();
         var innerLimits = VariableElevationOffsetEngine.ResolveRoadFloor(result, innerSource, outerSource,
             connector, level, portal.Inner.Z, p, localSide, token);
