@@ -191,15 +191,15 @@ internal static class BenchedSurfaceDesign
 		double lowValue = residual(low), highValue = residual(high);
 		if (Math.Abs(lowValue) < .00000000001) return low;
 		if (Math.Abs(highValue) < .00000000001) return high;
-		// The bracket must have a negative residual at the low end and a positive one at the high
+		// The bracket must have a positive residual at the low end and a negative one at the high
 		// end; otherwise no root is bracketed and the input is rejected.
-		if (lowValue > 0 || highValue < 0)
+		if (lowValue < 0 || highValue > 0)
 			throw new ArgumentException("Rosette.SpatialConvergence");
 		for (int i = 0; i < 64; i++)
 		{
 			double middle = (low + high) / 2, value = residual(middle);
 			if (Math.Abs(value) < .00000000001) return middle;
-			if (value > 0) high = middle; else low = middle;
+			if (value > 0) low = middle; else high = middle;
 		}
 		return (low + high) / 2;
 	}
