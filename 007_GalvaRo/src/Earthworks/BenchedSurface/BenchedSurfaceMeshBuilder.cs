@@ -43,7 +43,17 @@ internal sealed class BenchedSurfaceMeshBuilder
         {
             // TryAdd keeps the first index for duplicate points, and later lookups then go to that
             // copy.
-            vertices.TryAdd(result.TriangleVertices[i], i);
+            Point3D point = result.TriangleVertices[i];
+            if (vertices.TryAdd(point, i) && localSlopeLimit is not null)
+            {
+                var key = (Math.Floor(point.X / 1e-8),
+                    Math.Floor(point.Y / 1e-8), Math.Floor(point.Z / 1e-8));
+                if (!numericalVertices.TryGetValue(key, out List<int>? values))
+                {
+                    numericalVertices[key] = values = new List<int>();
+                }
+                values.Add(i);
+            }
         }
 
         for (int i = 0; i < result.Triangles.Count; i++)
