@@ -110,7 +110,7 @@ public static class PointTableReader {
         // A lone comma with no dot is taken as a decimal comma, so "12,5" reads as 12.5; "1,234.5"
         // stays as written and relies on the invariant culture.
         if (s.Contains(',') && !s.Contains('.')) s = s.Replace(',', '.');
-        return double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, out value) && double.IsFinite(value);
+        return double.TryParse(s, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out value) && double.IsFinite(value);
     }
 
     static char DetectDelimiter(string line) {
