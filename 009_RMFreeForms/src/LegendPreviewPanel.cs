@@ -9,7 +9,7 @@ internal sealed class LegendPreviewPanel:Control {
  /// count line fits. With the constants, 16 rows fit, so a 20-row legend shows 15 plus the count
  /// line.
  /// </summary>
- void CalculateSize(){if(_preview==null||_preview.Rows==null){Size=new(MinimumWidth,OuterPadding*2+HeaderHeight);return;}int maximumRows=Math.Max(1,(MaximumHeight-(OuterPadding*2+HeaderHeight))/RowHeight);_visibleRows=Math.Min(_preview.Rows.Count,maximumRows);_hasHiddenRows=_visibleRows<_preview.Rows.Count;if(_hasHiddenRows&&_visibleRows>1)_visibleRows--;int requiredWidth=MeasureRequiredWidth();int width=Math.Max(MinimumWidth,Math.Min(MaximumWidth,requiredWidth));int rows=_visibleRows+(_hasHiddenRows?1:0);int height=OuterPadding*2+HeaderHeight+rows*RowHeight;Size=new(width,height);}
+ void CalculateSize(){if(_preview==null||_preview.Rows==null){_visibleRows=0;_hasHiddenRows=false;Size=new(MinimumWidth,OuterPadding*2+HeaderHeight);return;}int maximumRows=Math.Max(1,(MaximumHeight-(OuterPadding*2+HeaderHeight))/RowHeight);_visibleRows=Math.Min(_preview.Rows.Count,maximumRows);_hasHiddenRows=_visibleRows<_preview.Rows.Count;if(_hasHiddenRows&&_visibleRows>1)_visibleRows--;int requiredWidth=MeasureRequiredWidth();int width=Math.Max(MinimumWidth,Math.Min(MaximumWidth,requiredWidth));int rows=_visibleRows+(_hasHiddenRows?1:0);int height=OuterPadding*2+HeaderHeight+rows*RowHeight;Size=new(width,height);}
  /// <summary>
  /// Width is clamped by the caller to 230–380 px; the extra terms allow padding, swatch and the
  /// gaps around the text.
