@@ -230,7 +230,7 @@ namespace RMFreeForms {
                     // decimal comma is not accepted as a decimal point. Text that does not parse
                     // is coloured as null rather than failing the load.
                     if (!double.TryParse(
-                        valorVisual.ToString(),
+                        Convert.ToString(valorVisual, CultureInfo.InvariantCulture),
                         NumberStyles.Any,
                         CultureInfo.InvariantCulture,
                         out double valorNumerico)) {
