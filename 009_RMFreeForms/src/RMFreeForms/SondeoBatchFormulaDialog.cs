@@ -127,8 +127,8 @@ public sealed partial class SondeoBatchFormulaDialog : SondeoBatchForm
                 preview.Columns[name].HeaderText = T(key);
             // Recorded only after the preview has succeeded. A failed preview leaves apply
             // blocked.
-            previewExpression = formula.Text;
-            previewZero = zero.Checked;
+            previewExpression = expression;
+            previewZero = missing;
 
             // The second count is the intervals whose Resultado came back null.
             status.Text = T("FormulaRows",
