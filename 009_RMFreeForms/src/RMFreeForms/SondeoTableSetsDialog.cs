@@ -99,7 +99,7 @@ namespace RMFreeForms
             // Each load takes a new generation number. Create stays disabled until the list for
             // this deposit has arrived, so a set cannot be made against the previous deposit's
             // source.
-            int current = ++generation; create.Enabled = false; status.Text = T("Reading");
+            int current = ++generation; SelectedSource = null; create.Enabled = false; status.Text = T("Reading");
             try
             {
                 var source = RMFreeCore.Data.Factory.SondeoTableSetService.Context(deposit);
