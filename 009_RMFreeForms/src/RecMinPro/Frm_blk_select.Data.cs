@@ -433,8 +433,8 @@ public partial class Frm_blk_select
                 return ("[", "]", "\"");
 
             case BlockDatabaseType.Firebird:
-                // Firebird usa backticks
-                return ("`", "`", "'");
+                // Firebird usa comillas dobles
+                return ("\"", "\"", "'");
 
             case BlockDatabaseType.PostgreSql:
                 // PostgreSQL usa comillas dobles
