@@ -52,6 +52,7 @@ namespace OreControl
         private System.Windows.Forms.Timer? _timer;
         private string _statusBase = "";
         private bool _refreshing;
+        private bool _refreshPending;
         private int _secondsToRefresh;
         private DateTime _lastUpdate;
 
@@ -663,7 +664,10 @@ namespace OreControl
             // A refresh already in progress or a missing connection makes this a no-op. The flag
             // is cleared in finally, so an exception cannot leave refreshes blocked.
             if (_refreshing || _mining == null)
+            {
+                _refreshPending = _refreshing;
                 return;
+            }
 
             try
             {
@@ -775,6 +779,11 @@ namespace OreControl
             finally
             {
                 _refreshing = false;
+                if (_refreshPending && !IsDisposed)
+                {
+                    _refreshPending = false;
+                    await RefrescarDatos();
+                }
             }
         }
         // Actualiza el cuandro de avisos con las incidencias calculadas
@@ -1226,9 +1235,23 @@ namespace OreControl
         /// <param name="e"></param>
         private async void btnActualizarZonas_Click(object sender, EventArgs e)
         {
+            if (_mining == null)
+                return;
+
             lblEstado.Text = OreControlUi.T("UpdatingZones");
 
-            await _mining.LoadZonas();
+            try
+            {
+                await _mining.LoadZonas();
+            }
+            catch (Exception ex)
+            {
+                if (IsDisposed)
+                    return;
+
+                lblEstado.Text = OreControlUi.T("ErrorPrefix") + ex.Message;
+                return;
+            }
 
             if (IsDisposed)
                 return;
