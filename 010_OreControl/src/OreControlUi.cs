@@ -70,7 +70,7 @@ public static class OreControlUi
                 if (c is ComboBox combo)
                 {
                     combo.FormattingEnabled = true;
-                    combo.Format += (_, e) => e.Value = Display(e.ListItem?.ToString() ?? "");
+                    combo.Format += (_, e) => e.Value = Display(e.Value?.ToString() ?? "");
                     // Owner drawing is used so list items follow the dark palette, which the
                     // native combo box does not provide.
                     combo.DrawMode = DrawMode.OwnerDrawFixed;
