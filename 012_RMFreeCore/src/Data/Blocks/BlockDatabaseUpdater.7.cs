@@ -164,7 +164,7 @@ namespace RMFreeCore.Data.Blocks
                 {
                     cancellation.ThrowIfCancellationRequested();
                     using var select = transaction.CreateCommand(cancellation); var filter = KeyPredicate(engine, select, names, batch, whereClause);
-                    select.CommandText = $"SELECT {string.Join(",", names.Concat(updated.Select(static u => u.Column.Name.ToLower()).Select(engine.EscapeIdentifier)))} FROM {table} WHERE {filter}";
+                    select.CommandText = $"SELECT {string.Join(",", names.Concat(updated.Select(static u => u.Column.Name).Select(engine.EscapeIdentifier)))} FROM {table} WHERE {filter}";
                     var found = new HashSet<BlockDatabaseKey>(); var different = new HashSet<BlockDatabaseKey>(); var requested = batch.ToHashSet();
                     // A row outside the requested batch, or the same key seen twice, means the key
                     // columns do not identify rows uniquely, so the whole write is refused. A row
