@@ -24,7 +24,7 @@ public sealed partial class BlockDatabaseUpdater {
       string fullJoin = $"{table} INNER JOIN {stage} ON {joinPredicate}";
       bool streamDmi = keys.Count >= 100_000;
       string packageTable = Quote(stage.Trim('[', ']') + "_package");
-      string packageJoinPredicate = string.Join(" AND ", axes.Select((axis, i) => $"{packageTable}.{Quote(axis)}={stagedAxes[i]}"));
+      string packageJoinPredicate = string.Join(" AND ", axes.Select((axis, i) => $"{table}.{Quote(axis)}={packageTable}.{stagedAxes[i]}"));
       string joinSource = targetField != null ? $"{packageTable} INNER JOIN {table} ON {table}.{Quote(targetField.Name)} = {packageTable}.[rm_target_id]" : fullJoin;
       string scope = string.IsNullOrWhiteSpace(context.WhereClause) ? "" : " AND (" + context.WhereClause + ")";
       int staged = 0, deleted = 0;
@@ -47,7 +47,7 @@ public sealed partial class BlockDatabaseUpdater {
          {using var cmd = loadConnection.CreateCommand();
          cmd.CommandTimeout = 0;
          if (field != null) {
-            var selectedColumns = edits.SelectMany((edit, i) => new[] { $"[{IndexField(i)}]", $"[{OriginalField(i)}]" });
+            var selectedColumns = edits.SelectMany((edit, i) => new[] { $"{Quote(edit.Column.Name)} AS [{IndexField(i)}]", $"{Quote(edit.Column.Name)} AS [{OriginalField(i)}]" });
             cmd.CommandText = $"SELECT {string.Join(",", selectedColumns)} INTO {stage} FROM {table} WHERE 1=0";
             cmd.ExecuteNonQuery(); stageCreated = true;
             foreach (string metadata in new[] { "[rm_x] LONG", "[rm_y] LONG", "[rm_z] LONG", "[rm_batch] LONG", "[rm_found] LONG" }) {
@@ -66,7 +66,7 @@ public sealed partial class BlockDatabaseUpdater {
          cmd.CommandTimeout = 0;
          cmd.CommandText = field == null
             ? "INSERT INTO " + stage + " ([rm_x],[rm_y],[rm_z],[rm_batch],[rm_found]) VALUES (?,?,?,?,0)"
-       : $"INSERT INTO {stage} ([rm_x],[rm_y],[rm_z],[rm_batch],[rm_found],{string.Join(",", edits.Select((edit, i) => $"[{IndexField(i)}],[{OriginalField(i)}]"))}) VALUES (?,?,?,?,0,{string.Join(",", edits.Select(_ => "?"))})";
+       : $"INSERT INTO {stage} ([rm_x],[rm_y],[rm_z],[rm_batch],[rm_found],{string.Join(",", edits.Select((edit, i) => $"[{IndexField(i)}]"))}) VALUES (?,?,?,?,0,{string.Join(",", edits.Select(_ => "?"))})";
          foreach (string id in new[] { "@x", "@y", "@z", "@batch" })
             cmd.Parameters.Add(id, OleDbType.Integer);
          foreach (var edit in edits) {
@@ -165,13 +165,13 @@ public sealed partial class BlockDatabaseUpdater {
                throw new ArgumentException("AmbiguousKeys");
             }
             string identityUpdate = targetField == null ? "" : $", {stage}.[rm_target_id] = {table}.{Quote(targetField.Name)}";
-            string additionalUpdate = field == null ? "" : "," + string.Join(",", edits.Select((_, i) => $"{stage}.[{OriginalField(i)}] = {table}.[{OriginalField(i)}]"));
+            string additionalUpdate = field == null ? "" : "," + string.Join(",", edits.Select((edit, i) => $"{stage}.[{OriginalField(i)}] = {table}.{Quote(edit.Column.Name)}"));
             session!.Execute($"UPDATE {fullJoin} SET {stage}.[rm_found] = 1{identityUpdate}{additionalUpdate} WHERE 1=1{scope}", cancellation);
             int found = Count("[rm_found] = 1", ref session);
             if (requireAll && found != keys.Count) throw new ArgumentException("DatabaseChanged");
             int equal = 0, batches = (int)((keys.Count + 5000L - 1) / 5000L);
             if (field != null) {
-               string sameEdits = string.Join(" AND ", edits.Select((_, i) => $"{table}.{Quote(IndexField(i))}={stage}.[{OriginalField(i)}]"));
+               string sameEdits = string.Join(" AND ", edits.Select((_, i) => $"{stage}.{Quote(IndexField(i))}={stage}.[{OriginalField(i)}]"));
                for (int batch = 0; batch < batches; batch++) {
                   cancellation.ThrowIfCancellationRequested();
                   string compare = $"UPDATE {stage} SET [rm_found] = 2 WHERE [rm_batch] = {batch.ToString(CultureInfo.InvariantCulture)} AND [rm_found] = 1 AND ({sameEdits})";
