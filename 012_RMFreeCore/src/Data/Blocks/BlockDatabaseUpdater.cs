@@ -130,7 +130,7 @@ namespace RMFreeCore.Data.Blocks
                 }
             }
             catch (Exception error) when (replaced && !committed) { throw new BlockDatabaseDeleteException(error); }
-            finally { OleDbConnection.ReleaseObjectPool(); foreach (var path in new[] { candidate, previous }) try { if (File.Exists(path)) File.Delete(path); } catch (Exception error) when (error is IOException || error is UnauthorizedAccessException) { } }
+            finally { OleDbConnection.ReleaseObjectPool(); if (!replaced || committed) foreach (var path in new[] { candidate, previous }) try { if (File.Exists(path)) File.Delete(path); } catch (Exception error) when (error is IOException || error is UnauthorizedAccessException) { } }
         }
     }
 }
