@@ -38,7 +38,7 @@ if(columns.Length==0||columns.Select(c=>c.Name).Distinct(target==BlockDatabaseTy
 foreach(var c in columns){if(string.IsNullOrWhiteSpace(c.Name)||c.Name.Any(char.IsControl)||System.Text.Encoding.UTF8.GetByteCount(c.Name)>(target is BlockDatabaseType.MySql or BlockDatabaseType.PostgreSql or BlockDatabaseType.Firebird?63:64))throw new ArgumentException("TableInvalidName");
 // Called only for its exception on types the target cannot store; skipped when a kept column is
 // cloned to the same database type with a native definition.
-if(plan.Fields.Single(f=>f.Name==c.Name).Type!="Keep"|| (cloning&&(target!=s.Source.TipoDb||!s.NativeColumns.ContainsKey(c.Name))))_=StorageType(c,target);
+if(plan.Fields.Single(f=>!f.Delete&&f.Name==c.Name).Type!="Keep"|| (cloning&&(target!=s.Source.TipoDb||!s.NativeColumns.ContainsKey(c.Name))))_=StorageType(c,target);
 if(c.DataType==typeof(string)&&c.MaxLength is <0)throw new ArgumentException("TableInvalidType");
 if(c.DataType==typeof(decimal)&&c.NumericPrecision is not null&&(c.NumericPrecision<1||c.NumericPrecision>28||c.NumericScale<0||c.NumericScale>c.NumericPrecision))throw new ArgumentException("TableInvalidType");}
 // Origin or size changes are refused once the table holds rows, except when cloning.
