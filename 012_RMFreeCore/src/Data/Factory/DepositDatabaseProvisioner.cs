@@ -407,7 +407,7 @@ public static class DepositDatabaseProvisioner
                     catch (IOException ex) { throw new ArgumentException("FreeSourceBusy", ex); }
                     using (source)
                     using (var output = new FileStream(temporary, FileMode.CreateNew, FileAccess.Write, FileShare.None))
-                        await source.CopyToAsync(output, token).ConfigureAwait(false);
+                        source.CopyToAsync(output, token).GetAwaiter().GetResult();
                 }
                 else CreateAccess(temporary, p.TipoBd);
                 using (var engine = new AccessDatabaseEngine(temporary))
