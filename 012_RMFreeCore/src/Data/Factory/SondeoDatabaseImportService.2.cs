@@ -613,9 +613,11 @@ public static class SondeoDatabaseImportService
                 }
                 Add("Assays",$"{r.From:R} – {r.To:R}",values,new(){{"desde",r.From},{"hasta",r.To}},true);
             }
-            // Replace mode lists every stored interval of the hole as a Delete.
+            // Replace mode lists every stored interval of the hole as a Delete for each kind that
+            // has input intervals.
             if(input.ReplaceIntervals&&!input.UpsertRecords&&id!=null)
-                foreach(var pair in tables.Where(t=>t.Key!="Survey"))
+                foreach(var pair in tables.Where(t=>t.Key!="Survey"&&(t.Key=="Assays"?h.Assays.Count:
+                    t.Key=="Lithology"?h.Lithology.Count:h.Zones.Count)>0))
                     foreach(DataRow r in pair.Value.Rows.Cast<DataRow>().Where(r=>Convert.ToInt32(r["idsondeo"])==id))
                         rows.Add(new(pair.Key,h.Name,"","Delete",Join(r.Table.Columns.Cast<DataColumn>()
                             .Select(c=>new KeyValuePair<string,object?>(c.ColumnName,r[c]))),"",""));
