@@ -68,14 +68,14 @@ public abstract class ServerDatabaseEngineBase : DatabaseEngineBase
         {
             PostgreSql.PostgreSqlDatabaseEngine =>
                 "SELECT EXISTS (SELECT 1 FROM information_schema.tables " +
-                "WHERE table_name = @t);",
+                "WHERE lower(table_name) = @t);",
             MySql.MySqlDatabaseEngine =>
                 "SELECT COUNT(*) FROM information_schema.tables " +
-                "WHERE table_schema = DATABASE() AND table_name = @t;",
+                "WHERE table_schema = DATABASE() AND lower(table_name) = @t;",
             _ => throw new NotSupportedException()
         };
-        // The name is lowercased before comparison, so a mixed-case table name is reported as
-        // missing.
+        // Both the given name and the stored name are lowercased before comparison, so
+        // matching ignores case.
         var param = CreateParameter("@t", tableName.ToLower());
         var result = ExecuteScalar(sql, new[] { param });
         // PostgreSQL returns a boolean from EXISTS; MySQL returns a count.
