@@ -214,6 +214,7 @@ namespace RMFreeCore.Geometry.Triangulation
                 if (v.X > maxX) maxX = v.X;
                 if (v.Y > maxY) maxY = v.Y;
             }
+            double srcMinX = minX, srcMinY = minY, srcMaxX = maxX, srcMaxY = maxY;
             // A 5% margin of the larger extent keeps the bounding frame away from the data. For
             // example, a 200×100 TIN gets 10 units on every side.
             double bboxMargin = Math.Max(maxX - minX, maxY - minY) * 0.05;
@@ -341,6 +342,12 @@ namespace RMFreeCore.Geometry.Triangulation
                 int i = vertIdxMap[v1Id];
                 int j = vertIdxMap[v2Id];
                 int k = vertIdxMap[v3Id];
+
+                // Triangles with a vertex outside the source TIN bounds have no source elevation.
+                if (OutsideXY(result.Vertices[i], srcMinX, srcMinY, srcMaxX, srcMaxY) ||
+                    OutsideXY(result.Vertices[j], srcMinX, srcMinY, srcMaxX, srcMaxY) ||
+                    OutsideXY(result.Vertices[k], srcMinX, srcMinY, srcMaxX, srcMaxY))
+                    continue;
 
                 // A triangle that repeats a vertex index is degenerate and is not emitted.
                 if (i != j && j != k && k != i)
@@ -686,6 +693,11 @@ namespace RMFreeCore.Geometry.Triangulation
         // =====================================================================
         //  Helpers
         // =====================================================================
+        private static bool OutsideXY(TriPoint p, double minX, double minY, double maxX, double maxY)
+        {
+            return p.X < minX || p.X > maxX || p.Y < minY || p.Y > maxY;
+        }
+
         private bool IsBBoxVertex(Vertex v, double minX, double minY, double maxX, double maxY)
         {
             // The test uses positions rather than the four frame vertices, because the mesher can
@@ -874,6 +886,7 @@ namespace RMFreeCore.Geometry.Triangulation
             // Densificar: inyectar puntos a lo largo de cada segmento espaciados
             // a lo sumo gridSize/2.
             var denseSamples = new List<TriPoint>();
+            var starts = new HashSet<(double, double)>(segs.Select(s => (s.P0.X, s.P0.Y)));
             foreach (var s in segs)
             {
                 denseSamples.Add(s.P0);
@@ -882,14 +895,15 @@ namespace RMFreeCore.Geometry.Triangulation
                 double dz = s.P1.Z - s.P0.Z;
                 double len = Math.Sqrt(dx * dx + dy * dy);
                 // Step length is at most gridSize/2. For example, length 7 with gridSize 2 gives 7
-                // steps of 1. P1 is added only as another segment's P0, so a free end is not
-                // sampled.
+                // steps of 1. P1 is added here only when it is not another segment's P0.
                 int steps = Math.Max(1, (int)(len / (gridSize * 0.5)));
                 for (int i = 1; i < steps; i++)
                 {
                     double t = i / (double)steps;
                     denseSamples.Add(new TriPoint(s.P0.X + t * dx, s.P0.Y + t * dy, s.P0.Z + t * dz));
                 }
+                if (!starts.Contains((s.P1.X, s.P1.Y)))
+                    denseSamples.Add(s.P1);
             }
 
             int cols = (int)Math.Ceiling((maxX - minX) / gridSize) + 1;
