@@ -254,14 +254,16 @@ public sealed class MinetrackClient : IDisposable
                 await socket.SendAsync(new ArraySegment<byte>(Encoding.UTF8.GetBytes(subscription)),
                     WebSocketMessageType.Text, true, cancellation).ConfigureAwait(false);
                 connectionState = MinetrackConnectionState.Live;
-                // The backoff resets only after a successful subscribe.
-                backoff = 1000;
                 while (!cancellation.IsCancellationRequested)
                 {
                     string? frame = await ReceiveTextAsync(socket, cancellation).ConfigureAwait(false);
-                    // A close frame ends the inner loop and causes a reconnect.
-                    if (frame is null) break;
+                    // A close frame is treated as a failure, so the reconnect waits for the backoff.
+                    if (frame is null)
+                        throw new WebSocketException(WebSocketError.ConnectionClosedPrematurely);
                     Fleet.Apply(MinetrackJson.Positions(frame), workId);
+                    // The backoff resets only once the server has sent positions for the
+                    // subscription.
+                    backoff = 1000;
                 }
             }
             catch (OperationCanceledException) when (cancellation.IsCancellationRequested)
