@@ -43,4 +43,17 @@ public class ProjectSceneBuilderTests : IDisposable
         Assert.Equal(all.Max(p => Math.Sqrt(p.X * p.X + p.Y * p.Y + p.Z * p.Z)), scene.Radius, 9);
         Assert.Equal((0d, 0d, 100d), (Math.Round(fill.Positions[0].X + scene.Origin.X, 9), Math.Round(fill.Positions[0].Y + scene.Origin.Y, 9), Math.Round(fill.Positions[0].Z + scene.Origin.Z, 9)));
     }
+
+    [Fact]
+    public void TextQuadShowsItsImageUpright()
+    {
+        using var project = Pdf3DExporterTests.Project(_folder);
+
+        var label = ProjectSceneBuilder.Build(project, _folder).Parts.First(p => p.FaceCamera);
+
+        // V grows upward, as on the raster quads: the top edge of the text takes V = 1.
+        var corners = label.Positions.Zip(label.UV, (p, uv) => (p.Z, V: uv.Item2)).ToList();
+        var bottom = corners.Min(c => c.Z);
+        Assert.All(corners, c => Assert.Equal(c.Z > bottom + 1e-9 ? 1d : 0d, c.V));
+    }
 }
