@@ -43,6 +43,22 @@ public class GarmeRenManagerTests
     }
 
     [Fact]
+    public void SurfaceManagerReplaceOfAnInterleavedGroupKeepsTheOtherGroup()
+    {
+        var manager = new SurfaceManager();
+        int a = manager.AddGroup("a"), b = manager.AddGroup("b");
+        manager.AddSegmentToGroup(a, new SurfaceSegment { Id = 1 });
+        manager.AddSegmentToGroup(b, new SurfaceSegment { Id = 2 });
+        manager.AddSegmentToGroup(a, new SurfaceSegment { Id = 3 });
+
+        manager.ReplaceSegmentsOfGroup(a, new[] { new SurfaceSegment { Id = 4 } });
+
+        Assert.Equal(new[] { 4 }, manager.GetSegmentsOfGroup(a).Select(s => s.Id));
+        Assert.Equal(new[] { 2 }, manager.GetSegmentsOfGroup(b).Select(s => s.Id));
+        Assert.Equal(2, manager.Segments.Count);
+    }
+
+    [Fact]
     public void LineManagerReplaceRebuildsContiguousGroups()
     {
         var manager = new LineManager();
