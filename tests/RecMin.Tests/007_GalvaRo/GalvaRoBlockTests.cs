@@ -37,13 +37,13 @@ public class GalvaRoBlockTests
     }
 
     [Fact]
-    public void BlockFieldFilter_marks_blocks_above_a_threshold_reading_empty_values_as_zero()
+    public void BlockFieldFilter_marks_blocks_above_a_threshold_leaving_empty_values_out()
     {
         var blocks = new[] { Block(0, 8.0, 0.5), Block(2, 8.0, 1.5), Block(4, 8.0, null) };
         var result = BlockFieldFilter.Calculate(blocks, 1, BlockFieldComparison.Greater, 1);
         Assert.Equal([false, true, false], result.Remove);
         Assert.Equal(1, result.Removed);
-        Assert.Equal(0, result.Minimum);
+        Assert.Equal(0.5, result.Minimum);
         Assert.Equal(1.5, result.Maximum);
         var text = BlockFieldFilter.CalculateText([Block(0, 8.0, "Oxide"), Block(2, 8.0, "Sulphide")], 1, BlockTextComparison.StartsWith, "ox");
         Assert.Equal([true, false], text.Remove);
