@@ -14,9 +14,9 @@ public static class BlockTableImport
         if (Missing(value)) return false;
         value = value.Trim();
         // A comma is read as the decimal separator only when there is no dot, so "1,5" becomes
-        // 1.5. "1,000.5" does not parse, because thousands separators are not allowed.
+        // 1.5, and "1,000.5" reads as 1000.5.
         if (value.Contains(',') && !value.Contains('.')) value = value.Replace(',', '.');
-        return double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, out result) && double.IsFinite(result);
+        return double.TryParse(value, NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out result) && double.IsFinite(result);
     }
     private static bool Boolean(string text, out bool value)
     {
