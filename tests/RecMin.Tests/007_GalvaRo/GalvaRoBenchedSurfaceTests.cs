@@ -84,4 +84,18 @@ public class GalvaRoBenchedVariantTests
         Assert.All(result.AccessRoadCenterlines, road => Assert.True(road.Vertices.Max(v => v.Z) > road.Vertices.Min(v => v.Z)));
         Assert.NotEmpty(result.Triangles);
     }
+
+    [Fact]
+    public void BenchedSurface_access_road_climbs_at_its_grade()
+    {
+        var p = new BenchedSurfaceParameters { BenchHeight = 10, BenchWidth = 8, BenchCount = 2, IncludeAccessRoad = true, AccessRoadWidth = 10, AccessRoadGradePercent = 10 };
+        var result = BenchedSurfaceGenerator.Generate(new OrderedPolyline3D([new(0, 0, 0), new(400, 0, 0), new(400, 400, 0), new(0, 400, 0)], true), p);
+        // Every step of a road centerline rises 10 m per 100 m of plan run.
+        foreach (var road in result.AccessRoadCenterlines)
+            for (int i = 1; i < road.Vertices.Count; i++)
+            {
+                Point3D a = road.Vertices[i - 1], b = road.Vertices[i];
+                Assert.Equal(0.1, (b.Z - a.Z) / Math.Sqrt((b.X - a.X) * (b.X - a.X) + (b.Y - a.Y) * (b.Y - a.Y)), 6);
+            }
+    }
 }
