@@ -52,6 +52,19 @@ public class GalvaRoBlockModelTests
     }
 
     [Fact]
+    public void BlockImportFile_samples_a_legacy_encoded_file_whose_first_accent_comes_late()
+    {
+        string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".csv");
+        // 5000 rows of plain text before a code page 1252 byte (0xF1, an n with tilde).
+        File.WriteAllBytes(path, [.. System.Text.Encoding.ASCII.GetBytes("x;y;z;rock\n" + string.Concat(Enumerable.Repeat("1;1;1;ox\n", 5000)) + "1;1;1;pe"), 0xF1, (byte)'a', (byte)'\n']);
+        try
+        {
+            Assert.Equal(5001, BlockImportFile.ReadTextSample(path).Rows.Count);
+        }
+        finally { File.Delete(path); }
+    }
+
+    [Fact]
     public void BlockImportFile_reads_an_xlsx_sheet_with_shared_strings()
     {
         string path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".xlsx");
