@@ -106,4 +106,18 @@ public class GalvaRoPointTableTests
         }
         finally { File.Delete(csv); File.Delete(gslib); }
     }
+
+    [Fact]
+    public void PointTable_reads_csv_numbers_with_a_thousands_comma()
+    {
+        string csv = Path.GetTempFileName();
+        try
+        {
+            File.WriteAllText(csv, "x;y;z;tonnes\n1,000.5;2;3;12,345.5\n");
+            var table = PointTableReader.Csv(csv);
+            Assert.Equal(new Point3D(1000.5, 2, 3), Assert.Single(table.Points).Position);
+            Assert.Equal(12345.5, table.Points[0].Values[0]);
+        }
+        finally { File.Delete(csv); }
+    }
 }
