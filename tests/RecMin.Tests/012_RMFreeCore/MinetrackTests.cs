@@ -52,4 +52,43 @@ public class MinetrackTests
         var trip = Assert.Single(client.Trips);
         Assert.Equal((1, "ROM", 30.0), (trip.MachineId, trip.Unload, trip.Quantity));
     }
+
+    [Fact]
+    public async Task FeedWaitsBeforeReconnectingWhenTheServerClosesItsSubscription()
+    {
+        string data = Path.GetTempFileName();
+        File.WriteAllText(data, """
+            {"users":[{"email":"ana@mina.test","password":"clave","works":[7]}],
+             "works":[{"id":7,"name":"Mina Norte"}],"positions":[]}
+            """);
+        int Port()
+        {
+            var probe = new TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            int port = ((IPEndPoint)probe.LocalEndpoint).Port;
+            probe.Stop();
+            return port;
+        }
+        using var server = new MinetrackServer(data, $"http://127.0.0.1:{Port()}/");
+        server.Start();
+        // The feed of another server doesn't know the client's token and closes each subscription.
+        int feedPort = Port();
+        using var feed = new MinetrackServer(data, $"http://127.0.0.1:{feedPort}/");
+        feed.Start();
+        using var client = new MinetrackClient(new MinetrackCredentials("ana@mina.test", "clave"),
+            serviceUri: server.BaseAddress, socketUri: new Uri($"ws://127.0.0.1:{feedPort}/ws/"));
+        await client.ConnectAsync(CancellationToken.None);
+
+        using var stop = new CancellationTokenSource();
+        Task listening = client.ListenAsync(7, stop.Token);
+        var end = DateTime.Now.AddSeconds(20);
+        while (client.ConnectionState != MinetrackConnectionState.Error && DateTime.Now < end && !listening.IsCompleted)
+            await Task.Delay(5);
+        Assert.Equal(MinetrackConnectionState.Error, client.ConnectionState);
+        // The reconnect waits a second, so the feed is not asked again at once.
+        await Task.Delay(300);
+        Assert.Equal(MinetrackConnectionState.Error, client.ConnectionState);
+        stop.Cancel();
+        await Assert.ThrowsAnyAsync<OperationCanceledException>(() => listening);
+    }
 }
