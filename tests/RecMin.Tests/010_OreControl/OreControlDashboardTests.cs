@@ -132,4 +132,16 @@ public class OreControlDashboardTests
         Assert.Contains(new[] { "Z-101", "1,999 [2v]", "1.20", "2.00", "0.1235", "812" }, rows);
         Assert.Equal(new[] { T("Totals"), "3,099 (2,899)", "1.01", "1.69", "0.1235", "812" }, rows.Last());
     }
+
+    [Fact]
+    public void ReportChosenDuringARefreshIsShownWhenItEnds()
+    {
+        using var form = Open(out var refreshes);
+        int before = refreshes();
+        var combo = Field<ComboBox>(form, "cmbInforme");
+        combo.SelectedItem = "Descarga";
+        combo.SelectedItem = "Zonas";
+        Pump(() => refreshes() > before && !Field<bool>(form, "_refreshing"));
+        Assert.Equal(T("ZoneUnload"), Field<DataGridView>(form, "dataGridView1").Columns[0].HeaderText);
+    }
 }
