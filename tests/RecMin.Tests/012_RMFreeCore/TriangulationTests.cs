@@ -30,4 +30,17 @@ public class TriangulationTests
         Assert.Equal(8, grid.Triangles.Count);
         Assert.All(grid.Vertices, v => Assert.Equal(v.X, v.Z, 6));
     }
+
+    [Fact]
+    public void RegularConstrainedRemeshKeepsNoZeroElevationSkirt()
+    {
+        // A plane z = x + 50 over a 10 x 10 square, re-meshed on a 2-unit grid as 015's regular constrained triangulation does.
+        var p = new List<TriPoint> { new(0, 0, 50), new(10, 0, 60), new(10, 10, 60), new(0, 10, 50) };
+        var square = Enumerable.Range(0, 4).Select(i => new TriSegment(p[i], p[(i + 1) % 4])).ToList();
+        var triangulator = new PointCloudTriangulator();
+        TriangulationResult tin = triangulator.TriangulateSurfaceConstrained(square, new TriangulationOptions { Mode = TriangulationMode.SurfaceConstrained });
+        TriangulationResult regular = triangulator.TriangulateRegularConstrained(square, tin, 2);
+        Assert.Equal(100, PlanArea(regular), 6);
+        Assert.All(regular.Triangles.SelectMany(t => new[] { t.A, t.B, t.C }), i => Assert.Equal(regular.Vertices[i].X + 50, regular.Vertices[i].Z, 6));
+    }
 }
