@@ -87,6 +87,7 @@ Public Class DxfImporter
             ' Taken before any layer is read, so everything at or after this index was added by
             ' this import.
             Dim firstImportedPoint As Integer = proy.Puntos.Points.Count
+            Dim firstImportedTriangle As Integer = proy.Triangulos.Triangles.Count
 
             For i As Integer = 0 To ds.GetLayerCount() - 1
                 Dim layer As OSGeo.OGR.Layer = ds.GetLayerByIndex(i)
@@ -103,6 +104,17 @@ Public Class DxfImporter
             ' Must run after all layers are read. Points from different groups arrive interleaved
             ' in file order, and groups need contiguous ranges.
             NormalizeImportedPointGroups(proy, importContext, firstImportedPoint)
+
+            ' Faces of different groups also arrive interleaved in file order, so the imported faces
+            ' are placed group by group, keeping the file order within a group.
+            Dim importedFaces As GarmeRen.Triangle() = proy.Triangulos.Triangles.Skip(firstImportedTriangle).OrderBy(Function(t) t.GroupIndex).ToArray()
+            proy.Triangulos.Triangles.RemoveRange(firstImportedTriangle, importedFaces.Length)
+            proy.Triangulos.Triangles.AddRange(importedFaces)
+            Dim nextFace As Integer = firstImportedTriangle
+            For Each gi As Integer In importContext.TriangleGroups.Values.OrderBy(Function(value) value)
+                proy.Triangulos.Groups(gi).StartIndex = nextFace
+                nextFace += proy.Triangulos.Groups(gi).Count
+            Next
 
             ' Colors are recomputed only when this import created at least one triangle group.
             If importContext.TriangleGroups.Count > 0 Then
