@@ -25,6 +25,27 @@ Public Class DxfImportTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DxfImportKeepsEachLayersFacesInItsTriangleGroup()
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "RecMinDxf" & Guid.NewGuid().ToString("N") & ".dxf")
+        Try
+            Dim lines As New List(Of String) From {"0", "SECTION", "2", "ENTITIES"}
+            For Each face In {("A", 0), ("B", 10), ("A", 20), ("B", 30)}
+                lines.AddRange({"0", "3DFACE", "8", face.Item1, "10", $"{face.Item2}", "20", "0", "30", "0", "11", $"{face.Item2 + 5}", "21", "0", "31", "0",
+                                "12", $"{face.Item2}", "22", "5", "32", "1", "13", $"{face.Item2}", "23", "5", "33", "1"})
+            Next
+            lines.AddRange({"0", "ENDSEC", "0", "EOF"})
+            File.WriteAllLines(path, lines)
+
+            Dim opened As New ProyectoGeom()
+            RecMinImporter.CargarRecMinEnProyecto(opened, path, "DXF", 0)
+
+            Assert.Equal({2, 2}, Enumerable.Range(0, opened.Triangulos.Groups.Count).Select(Function(g) opened.Triangulos.GetTrianglesOfGroup(g).Count()))
+        Finally
+            File.Delete(path)
+        End Try
+    End Sub
+
     Private Shared Function Text(p As Point3D) As String
         Return $"{p.X} {p.Y} {p.Z}"
     End Function
