@@ -428,7 +428,7 @@ public sealed class BlockDatabaseConverter
                 {
                     token.ThrowIfCancellationRequested();
                     if (free && column.Name.Equals("id1", StringComparison.OrdinalIgnoreCase)) continue;
-                    var field = plan.Fields.Single(f => f.Name == column.Name);
+                    var field = plan.Fields.Single(f => !f.Delete && f.Name == column.Name);
                     string type;
                     if (sameTable && field.Type == "Keep" &&
                         source.NativeColumns.TryGetValue(column.Name, out string? native))
@@ -461,7 +461,7 @@ public sealed class BlockDatabaseConverter
                     if (index.Unique && index.Columns.Length == 1 && actual.Any(c => c.Name == index.Columns[0] && c.IsAutoIncrement)) continue;
                     if (index.Columns.Any(n => !actual.Any(c => c.Name == n))) continue;
                     bool simple = index.Simple && index.Columns.Length == 1;
-                    if (simple && !plan.Fields.Single(f => f.Name == index.Columns[0]).Indexed) continue;
+                    if (simple && !plan.Fields.Single(f => !f.Delete && f.Name == index.Columns[0]).Indexed) continue;
                     if (!index.Simple && !plan.KeepComplexIndexes) continue;
                     if (!sameTable && (!index.Simple && index.Method.ToUpperInvariant() != "BTREE" || index.Columns.Length == 0 || index.NativeDefinition.Contains(" WHERE ", StringComparison.OrdinalIgnoreCase) || index.NativeDefinition.Contains(" INCLUDE ", StringComparison.OrdinalIgnoreCase))) throw new ArgumentException("TableIndexNotPortable");
                     string name = q("rm_clone_" + Guid.NewGuid().ToString("N"));
