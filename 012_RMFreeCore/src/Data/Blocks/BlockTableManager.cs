@@ -274,7 +274,7 @@ public sealed class BlockTableManager
         // column removes its index itself.
         foreach (var index in p.Original.Indexes.Where(i => i.Simple && i.Columns.Length == 1))
         {
-            var field = p.Fields.Single(f => f.Name == index.Columns[0]);
+            var field = p.Fields.Single(f => f.OriginalName == index.Columns[0]);
             if (field.Delete || field.Indexed) continue;
             result.Add("DROP INDEX " + Q(index.Name));
         }
