@@ -85,4 +85,21 @@ public class BlockUpdaterTests
         }
         finally { CoreTestDatabases.Drop(type, info.NombreTablaBlks); }
     }
+
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void MixedCaseFieldIsUpdatedBlockByBlock(BlockDatabaseType type)
+    {
+        DbBlkInfo info = CoreTestDatabases.BlockTable(type, (1, 1, 1, 0.5, "A"));
+        try
+        {
+            using (IDatabaseEngine e = DatabaseEngineFactory.Create(info))
+                e.ExecuteNonQuery($"ALTER TABLE {e.EscapeIdentifier(info.NombreTablaBlks)} ADD COLUMN {e.EscapeIdentifier("Au")} DOUBLE PRECISION");
+            var context = new BlockDataSourceContext { DatabaseInfo = info };
+            var updater = new BlockDatabaseUpdater();
+            DbColumnInfo au = updater.ReadFields(context).Single(c => c.Name == "Au");
+            Assert.Equal(1, updater.UpdateFields(context, [new(1, 1, 1)], [new(au, 3.0)]).Updated);
+        }
+        finally { CoreTestDatabases.Drop(type, info.NombreTablaBlks); }
+    }
 }
