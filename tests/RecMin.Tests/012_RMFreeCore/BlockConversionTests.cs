@@ -76,4 +76,29 @@ public class BlockConversionTests
         Assert.False(check.TableExists("blk_model"));
         Assert.Equal(0L, Convert.ToInt64(check.ExecuteScalar("SELECT COUNT(*) FROM " + check.EscapeIdentifier("_blks_index"))));
     }
+
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void DeletedFieldIsReplacedByANewOneOfTheSameNameInACopy(BlockDatabaseType type)
+    {
+        using var db = new CoreTestDatabases.Scratch(type);
+        DbBlkInfo info = db.Info;
+        info.NombreTablaBlks = "blk_model";
+        using (IDatabaseEngine e = db.Open())
+        {
+            string q(string n) => e.EscapeIdentifier(n);
+            e.ExecuteNonQuery($"CREATE TABLE {q("blk_model")} ({q("idx")} INTEGER NOT NULL, {q("idy")} INTEGER NOT NULL, {q("idz")} INTEGER NOT NULL, {q("lito")} VARCHAR(20), PRIMARY KEY ({q("idx")}, {q("idy")}, {q("idz")}))");
+        }
+        Catalogue(info);
+        var manager = new BlockTableManager();
+        BlockTableSnapshot before = manager.Read(info);
+        var fields = BlockTableDefinition.Fields(before);
+        fields.Single(f => f.Name == "lito").Delete = true;
+        fields.Add(new BlockTableField { Name = "lito", Type = "Double" });
+        DbBlkInfo copy = BlockTableDefinition.Copy(info);
+        copy.NombreTablaBlks = "blk_copy";
+        manager.CloneEmpty(new BlockTablePlan(before, before.Metadata, fields), copy);
+
+        Assert.Contains(manager.Read(copy).Columns, c => c.Name == "lito" && c.DataType == typeof(double));
+    }
 }
