@@ -21,7 +21,7 @@ public static class ProjectSceneBuilder
     {
       var g=project.Lineas.Groups[gi];
       if(!Visible(g)) continue;
-      S(TipoEntidad.Linea,gi,g.Name);
+      BeginGroup(TipoEntidad.Linea,gi,g.Name);
       foreach(var segment in project.Lineas.GetSegmentsOfGroup(gi))
       {
         cancellation.ThrowIfCancellationRequested();
@@ -92,16 +92,16 @@ public static class ProjectSceneBuilder
     {
       var g=project.Superficies.Groups[gi];
       if(!Visible(g)) continue;
-      S(TipoEntidad.Superficie,gi,g.Name);
+      BeginGroup(TipoEntidad.Superficie,gi,g.Name);
       foreach(var segment in project.Superficies.GetSegmentsOfGroup(gi))
       {
         cancellation.ThrowIfCancellationRequested();
         Line($"SUP {gi+1} {g.Name}",segment.StartPoint,segment.EndPoint,C(g.ColorArgb));
       }
     }
-    for(var gi=0;gi<project.Puntos.Groups.Count;gi++) { var g=project.Puntos.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Punto,gi,g.Name);
+    for(var gi=0;gi<project.Puntos.Groups.Count;gi++) { var g=project.Puntos.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Punto,gi,g.Name);
       foreach(var p in project.Puntos.GetPointsOfGroup(gi)) { cancellation.ThrowIfCancellationRequested(); var part=Part($"PTS {gi+1} {g.Name}",Primitive.Points,C(UnitActivityAppearance.Apply(g.UseGroupColor?g.ColorArgb:p.ColorArgb,p.Active)));part.Indices.Add(part.Positions.Count);part.Positions.Add(p.Position);} }
-    for(var gi=0;gi<project.Triangulos.Groups.Count;gi++) { var g=project.Triangulos.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Triangulo,gi,g.Name);
+    for(var gi=0;gi<project.Triangulos.Groups.Count;gi++) { var g=project.Triangulos.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Triangulo,gi,g.Name);
       var map=new Dictionary<ScenePart,Dictionary<int,int>>();
       foreach(var t in project.Triangulos.GetTrianglesOfGroup(gi)) { cancellation.ThrowIfCancellationRequested();
         var color = t.RenderColorArgb != 0 ? t.RenderColorArgb : (t.ColorArgb != 0 ? t.ColorArgb : g.ColorArgb);
@@ -139,7 +139,7 @@ public static class ProjectSceneBuilder
         }
       }
     }
-    for(var gi=0;gi<project.Bloques.Groups.Count;gi++) { var g=project.Bloques.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Bloque,gi,g.Name);
+    for(var gi=0;gi<project.Bloques.Groups.Count;gi++) { var g=project.Bloques.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Bloque,gi,g.Name);
       foreach(var b in project.Bloques.GetBlocksOfGroup(gi)) { cancellation.ThrowIfCancellationRequested(); if(!b.Active) continue;
         var part=Part($"BLK {gi+1} {g.Name}",Primitive.Mesh,C(b.ColorArgb==0?g.ColorArgb:b.ColorArgb,g.Opacity));
         var first=part.Positions.Count; var sizeFactor=g.DrawSizePercent/100d;
@@ -151,7 +151,7 @@ public static class ProjectSceneBuilder
         foreach(var tri in new[]{0,2,1,0,3,2,4,5,6,4,6,7,0,1,5,0,5,4,1,2,6,1,6,5,2,3,7,2,7,6,3,0,4,3,4,7}) part.Indices.Add(first+tri);
       }
     }
-    for(var gi=0;gi<project.Sondeos.Groups.Count;gi++) { var g=project.Sondeos.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Sondeo,gi,g.Name);
+    for(var gi=0;gi<project.Sondeos.Groups.Count;gi++) { var g=project.Sondeos.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Sondeo,gi,g.Name);
       foreach(var s in project.Sondeos.GetSondeosOfGroup(gi)) { cancellation.ThrowIfCancellationRequested();
         var name=$"SON {gi+1} {g.Name} / {s.Nombre}";
         var raw=string.IsNullOrWhiteSpace(s.Nombre)?s.Id:s.Nombre;
@@ -196,7 +196,7 @@ public static class ProjectSceneBuilder
         // A borehole without at least two trace points is shown as a single collar point.
         if(s.Puntos3D.Count<2) { var p=Part(name,Primitive.Points,C(g.ColorArgbInicio));p.Indices.Add(p.Positions.Count);p.Positions.Add(new Point3D(s.X0,s.Y0,s.Z0)); }
       } }
-    for(var gi=0;gi<project.Rasters.Groups.Count;gi++) { var g=project.Rasters.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Imagen,gi,g.Name);
+    for(var gi=0;gi<project.Rasters.Groups.Count;gi++) { var g=project.Rasters.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Imagen,gi,g.Name);
       foreach(var r in project.Rasters.GetRastersOfGroup(gi).Where(r=>r.Visible)) { cancellation.ThrowIfCancellationRequested();
         var part=new ScenePart{Entity=entity,Name=$"IMG {gi+1} {g.Name}",Primitive=Primitive.Mesh,Color=C(Color.White.ToArgb(),g.Opacity*r.Opacity)};
         part.Texture=CachedTexture(r.FilePath);part.Positions.AddRange(r.GetWorldCorners());
@@ -225,7 +225,7 @@ public static class ProjectSceneBuilder
       |(boreholeNameStyle.SondeoNameItalic?FontStyle.Italic:FontStyle.Regular),GraphicsUnit.Pixel))
       foreach(var label in boreholeLabels) { entity=label.Entity;
         AddText(label.Name,label.Position,label.Text,boreholeFont,Color.FromArgb(35,45,55),true); }
-    for(var gi=0;gi<project.Notas.Groups.Count;gi++) { var g=project.Notas.Groups[gi]; if(!Visible(g)) continue; S(TipoEntidad.Nota,gi,g.Name);
+    for(var gi=0;gi<project.Notas.Groups.Count;gi++) { var g=project.Notas.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Nota,gi,g.Name);
       foreach(var n in project.Notas.GetNotesOfGroup(gi)) { cancellation.ThrowIfCancellationRequested(); if(string.IsNullOrEmpty(n.Text)) continue;
         using var font=new Font(string.IsNullOrWhiteSpace(n.FontFamily)?"Arial":n.FontFamily,(float)Math.Clamp(n.FontSize,1d,512d),(n.Bold?FontStyle.Bold:FontStyle.Regular)|(n.Italic?FontStyle.Italic:FontStyle.Regular),GraphicsUnit.Pixel);
         AddText($"TXT {gi+1} {g.Name}",n.Position,n.Text,font,C(g.UseGroupColor?g.ColorArgb:n.ColorArgb),false,n);
@@ -323,8 +323,8 @@ public static class ProjectSceneBuilder
     // Con canal alfa el valor es ARGB; sin él se interpreta como OLE (0x00BBGGRR).
     static Color BoreholeInk(int value)=>((uint)value&0xFF000000)!=0
       ?Color.FromArgb(value):ColorTranslator.FromOle(value);
-    // S sets the entity for all following parts and counts groups per type.
-    void S(TipoEntidad type,int index,string name) { entity=new SceneEntity(type,index,name);scene.Groups[type]=scene.Groups.TryGetValue(type,out var n)?n+1:1;cancellation.ThrowIfCancellationRequested(); }
+    // BeginGroup sets the entity for all following parts and counts groups per type.
+    void BeginGroup(TipoEntidad type,int index,string name) { entity=new SceneEntity(type,index,name);scene.Groups[type]=scene.Groups.TryGetValue(type,out var n)?n+1:1;cancellation.ThrowIfCancellationRequested(); }
     void Line(string name,Point3D a,Point3D b,Color color) { var p=Part(name,Primitive.Lines,color);var first=p.Positions.Count;p.Positions.AddRange(new[]{a,b});p.Indices.AddRange(new[]{first,first+1}); }
     void AddText(string name,Point3D position,string text,Font font,Color color,bool halo=false,NoteEntity? note=null)
     {
