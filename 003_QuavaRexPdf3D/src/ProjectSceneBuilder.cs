@@ -25,7 +25,7 @@ public static class ProjectSceneBuilder
       foreach(var segment in project.Lineas.GetSegmentsOfGroup(gi))
       {
         cancellation.ThrowIfCancellationRequested();
-        Line($"LIN {gi+1} {g.Name}",segment.StartPoint,segment.EndPoint,C(g.ColorArgb));
+        Line($"LIN {gi+1} {g.Name}",segment.StartPoint,segment.EndPoint,PartColor(g.ColorArgb));
       }
       if(g.Closed&&g.FillMode!=(int)LineFillStyle.None
         &&project.Lineas.TryBuildSegmentsForClosedState(gi,true,out var closedSegments,out _))
@@ -34,7 +34,7 @@ public static class ProjectSceneBuilder
         List<int>? faceTriangles=null;
         if(PolygonTriangulator3D.TryTriangulate(faceRing,out faceTriangles))
         {
-          var fillPart=Part($"LIN {gi+1} {g.Name} / fill",Primitive.Mesh,C(g.FillColorArgb,g.FillOpacityPercent/100d));
+          var fillPart=Part($"LIN {gi+1} {g.Name} / fill",Primitive.Mesh,PartColor(g.FillColorArgb,g.FillOpacityPercent/100d));
           fillPart.Positions.AddRange(faceRing);
           fillPart.Indices.AddRange(faceTriangles);
           if(g.FillMode!=(int)LineFillStyle.Solid)
@@ -96,16 +96,16 @@ public static class ProjectSceneBuilder
       foreach(var segment in project.Superficies.GetSegmentsOfGroup(gi))
       {
         cancellation.ThrowIfCancellationRequested();
-        Line($"SUP {gi+1} {g.Name}",segment.StartPoint,segment.EndPoint,C(g.ColorArgb));
+        Line($"SUP {gi+1} {g.Name}",segment.StartPoint,segment.EndPoint,PartColor(g.ColorArgb));
       }
     }
     for(var gi=0;gi<project.Puntos.Groups.Count;gi++) { var g=project.Puntos.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Punto,gi,g.Name);
-      foreach(var p in project.Puntos.GetPointsOfGroup(gi)) { cancellation.ThrowIfCancellationRequested(); var part=Part($"PTS {gi+1} {g.Name}",Primitive.Points,C(UnitActivityAppearance.Apply(g.UseGroupColor?g.ColorArgb:p.ColorArgb,p.Active)));part.Indices.Add(part.Positions.Count);part.Positions.Add(p.Position);} }
+      foreach(var p in project.Puntos.GetPointsOfGroup(gi)) { cancellation.ThrowIfCancellationRequested(); var part=Part($"PTS {gi+1} {g.Name}",Primitive.Points,PartColor(UnitActivityAppearance.Apply(g.UseGroupColor?g.ColorArgb:p.ColorArgb,p.Active)));part.Indices.Add(part.Positions.Count);part.Positions.Add(p.Position);} }
     for(var gi=0;gi<project.Triangulos.Groups.Count;gi++) { var g=project.Triangulos.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Triangulo,gi,g.Name);
       var map=new Dictionary<ScenePart,Dictionary<int,int>>();
       foreach(var t in project.Triangulos.GetTrianglesOfGroup(gi)) { cancellation.ThrowIfCancellationRequested();
         var color = t.RenderColorArgb != 0 ? t.RenderColorArgb : (t.ColorArgb != 0 ? t.ColorArgb : g.ColorArgb);
-        var part=Part($"T3 {gi+1} {g.Name}",Primitive.Mesh,C(color,g.Opacity));
+        var part=Part($"T3 {gi+1} {g.Name}",Primitive.Mesh,PartColor(color,g.Opacity));
         // Source vertex indices are remapped per part, so shared triangle vertices are stored once
         // in each colour part.
         if(!map.TryGetValue(part,out var verts)) map[part]=verts=new Dictionary<int,int>();
@@ -141,7 +141,7 @@ public static class ProjectSceneBuilder
     }
     for(var gi=0;gi<project.Bloques.Groups.Count;gi++) { var g=project.Bloques.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Bloque,gi,g.Name);
       foreach(var b in project.Bloques.GetBlocksOfGroup(gi)) { cancellation.ThrowIfCancellationRequested(); if(!b.Active) continue;
-        var part=Part($"BLK {gi+1} {g.Name}",Primitive.Mesh,C(b.ColorArgb==0?g.ColorArgb:b.ColorArgb,g.Opacity));
+        var part=Part($"BLK {gi+1} {g.Name}",Primitive.Mesh,PartColor(b.ColorArgb==0?g.ColorArgb:b.ColorArgb,g.Opacity));
         var first=part.Positions.Count; var sizeFactor=g.DrawSizePercent/100d;
         // Corners are reordered so 0-3 walk the bottom face in a loop and 4-7 the top face in the
         // same loop, which the fixed index list below relies on.
@@ -161,7 +161,7 @@ public static class ProjectSceneBuilder
         if(label.Length>0) boreholeLabels.Add((entity,name+" / label",label,
           s.Puntos3D.Count>0?s.Puntos3D[^1]:new Point3D(s.X0,s.Y0,s.Z0)));
         if(g.DrawAxis)
-          for(int i=1;i<s.Puntos3D.Count;i++) Line(name,s.Puntos3D[i-1],s.Puntos3D[i],C(g.ColorArgb));
+          for(int i=1;i<s.Puntos3D.Count;i++) Line(name,s.Puntos3D[i-1],s.Puntos3D[i],PartColor(g.ColorArgb));
         if(g.DrawLithology)
           foreach(var interval in s.Lithologias)
             Cylinder(Part(name+" / "+interval.Valor,Primitive.Mesh,BoreholeInk(interval.ColorArgb)),interval.PuntoInicio,interval.PuntoFin,
@@ -194,11 +194,11 @@ public static class ProjectSceneBuilder
             }
           }
         // A borehole without at least two trace points is shown as a single collar point.
-        if(s.Puntos3D.Count<2) { var p=Part(name,Primitive.Points,C(g.ColorArgbInicio));p.Indices.Add(p.Positions.Count);p.Positions.Add(new Point3D(s.X0,s.Y0,s.Z0)); }
+        if(s.Puntos3D.Count<2) { var p=Part(name,Primitive.Points,PartColor(g.ColorArgbInicio));p.Indices.Add(p.Positions.Count);p.Positions.Add(new Point3D(s.X0,s.Y0,s.Z0)); }
       } }
     for(var gi=0;gi<project.Rasters.Groups.Count;gi++) { var g=project.Rasters.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Imagen,gi,g.Name);
       foreach(var r in project.Rasters.GetRastersOfGroup(gi).Where(r=>r.Visible)) { cancellation.ThrowIfCancellationRequested();
-        var part=new ScenePart{Entity=entity,Name=$"IMG {gi+1} {g.Name}",Primitive=Primitive.Mesh,Color=C(Color.White.ToArgb(),g.Opacity*r.Opacity)};
+        var part=new ScenePart{Entity=entity,Name=$"IMG {gi+1} {g.Name}",Primitive=Primitive.Mesh,Color=PartColor(Color.White.ToArgb(),g.Opacity*r.Opacity)};
         part.Texture=CachedTexture(r.FilePath);part.Positions.AddRange(r.GetWorldCorners());
         using var image=Image.FromFile(part.Texture);double u=1d/image.Width,v=1d/image.Height;
         // UVs are inset by one pixel to stay inside the transparent border added by CopyTexture.
@@ -228,7 +228,7 @@ public static class ProjectSceneBuilder
     for(var gi=0;gi<project.Notas.Groups.Count;gi++) { var g=project.Notas.Groups[gi]; if(!Visible(g)) continue; BeginGroup(TipoEntidad.Nota,gi,g.Name);
       foreach(var n in project.Notas.GetNotesOfGroup(gi)) { cancellation.ThrowIfCancellationRequested(); if(string.IsNullOrEmpty(n.Text)) continue;
         using var font=new Font(string.IsNullOrWhiteSpace(n.FontFamily)?"Arial":n.FontFamily,(float)Math.Clamp(n.FontSize,1d,512d),(n.Bold?FontStyle.Bold:FontStyle.Regular)|(n.Italic?FontStyle.Italic:FontStyle.Regular),GraphicsUnit.Pixel);
-        AddText($"TXT {gi+1} {g.Name}",n.Position,n.Text,font,C(g.UseGroupColor?g.ColorArgb:n.ColorArgb),false,n);
+        AddText($"TXT {gi+1} {g.Name}",n.Position,n.Text,font,PartColor(g.UseGroupColor?g.ColorArgb:n.ColorArgb),false,n);
       } }
     if(scene.Groups.ContainsKey(TipoEntidad.Nota)||boreholeLabels.Count>0)scene.Warnings.Add(Pdf3DExporter.T("TextConversion"));
     // Parts can stay empty, for example when every cylinder was too short, and are dropped before
@@ -319,7 +319,7 @@ public static class ProjectSceneBuilder
     }
     static bool Visible(IEntityGroup g)=>g.Visible&&!g.Deleted;
     // The colour's own alpha is multiplied by opacity and clamped to 0..255.
-    static Color C(int argb,double opacity=1)=>Color.FromArgb((int)Math.Clamp(Color.FromArgb(argb).A*opacity,0,255),Color.FromArgb(argb));
+    static Color PartColor(int argb,double opacity=1)=>Color.FromArgb((int)Math.Clamp(Color.FromArgb(argb).A*opacity,0,255),Color.FromArgb(argb));
     // Con canal alfa el valor es ARGB; sin él se interpreta como OLE (0x00BBGGRR).
     static Color BoreholeInk(int value)=>((uint)value&0xFF000000)!=0
       ?Color.FromArgb(value):ColorTranslator.FromOle(value);
