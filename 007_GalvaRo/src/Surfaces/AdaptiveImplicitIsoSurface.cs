@@ -28,13 +28,13 @@ internal sealed class AdaptiveImplicitIsoSurface
     private long cellCount, patchCount;
     private int color;
     private int Divisions => options.ImplicitDetail == ImplicitDetailLevel.Fine ? 6 : 4;
-    private readonly Dictionary<G, Sample> values = [];
+    private readonly Dictionary<GridPoint, Sample> values = [];
     private readonly List<Cell> leaves = [];
     private readonly List<Feature> features = [];
     private readonly List<Point3D> vertices = [];
     private readonly List<BlockEnvelopeTriangle> triangles = [];
     private readonly Dictionary<(int, int), int> isoEdges = [];
-    private readonly record struct G(int X, int Y, int Z)
+    private readonly record struct GridPoint(int X, int Y, int Z)
     {
         public int At(int axis) => axis == 0 ? X : axis == 1 ? Y : Z;
     }
@@ -43,9 +43,9 @@ internal sealed class AdaptiveImplicitIsoSurface
     {
         public Cell(int x, int y, int z, int size, int level)
         { Min = new(x, y, z); Size = size; Level = level; }
-        public readonly G Min;
+        public readonly GridPoint Min;
         public readonly int Size, Level;
-        public G Center => new(Min.X + Size / 2, Min.Y + Size / 2, Min.Z + Size / 2);
+        public GridPoint Center => new(Min.X + Size / 2, Min.Y + Size / 2, Min.Z + Size / 2);
         public Cell[]? Children;
     }
     private readonly record struct PatchKey(int Axis, int Plane, int U, int V, int Size);
@@ -53,7 +53,7 @@ internal sealed class AdaptiveImplicitIsoSurface
     {
         public Patch(PatchKey key) { Key = key; }
         public readonly PatchKey Key;
-        public readonly List<G> Centers = new(2);
+        public readonly List<GridPoint> Centers = new(2);
     }
     private readonly record struct LineKey(int Axis, int A, int B);
     private AdaptiveImplicitIsoSurface(Func<Point3D, double> field, LithologyModelParameters options,
@@ -89,9 +89,9 @@ internal sealed class AdaptiveImplicitIsoSurface
         // largest over the extent projected on the direction.
         return step * largest / projected;
     }
-    private Point3D World(G g) => new(options.MinX + dimensions[0] * (g.X / (double)Extent),
+    private Point3D World(GridPoint g) => new(options.MinX + dimensions[0] * (g.X / (double)Extent),
         options.MinY + dimensions[1] * (g.Y / (double)Extent), options.MinZ + dimensions[2] * (g.Z / (double)Extent));
-    private Sample Value(G g)
+    private Sample Value(GridPoint g)
     {
         if (values.TryGetValue(g, out Sample sample)) return sample;
         // Cancellation and the memory estimate are checked once every 256 new samples, which keeps
@@ -114,7 +114,7 @@ internal sealed class AdaptiveImplicitIsoSurface
     }
     private static int U(int axis) => axis == 0 ? 1 : 0;
     private static int V(int axis) => axis == 2 ? 1 : 2;
-    private static G FacePoint(int axis, int plane, int u, int v) => axis switch
+    private static GridPoint FacePoint(int axis, int plane, int u, int v) => axis switch
     {
         0 => new(plane, u, v), 1 => new(u, plane, v), _ => new(u, v, plane)
     };
@@ -326,14 +326,14 @@ internal sealed class AdaptiveImplicitIsoSurface
         }
         return patches;
     }
-    private static (LineKey, int, int) Line(G a, G b)
+    private static (LineKey, int, int) Line(GridPoint a, GridPoint b)
     {
         int axis = a.X != b.X ? 0 : a.Y != b.Y ? 1 : 2;
         return (new LineKey(axis, a.At(U(axis)), a.At(V(axis))), Math.Min(a.At(axis), b.At(axis)),
             Math.Max(a.At(axis), b.At(axis)));
     }
-    private static G OnLine(LineKey line, int value) => FacePoint(line.Axis, value, line.A, line.B);
-    private static G[] Corners(PatchKey k) =>
+    private static GridPoint OnLine(LineKey line, int value) => FacePoint(line.Axis, value, line.A, line.B);
+    private static GridPoint[] Corners(PatchKey k) =>
     [
         FacePoint(k.Axis, k.Plane, k.U, k.V), FacePoint(k.Axis, k.Plane, k.U + k.Size, k.V),
         FacePoint(k.Axis, k.Plane, k.U + k.Size, k.V + k.Size), FacePoint(k.Axis, k.Plane, k.U, k.V + k.Size)
