@@ -304,13 +304,13 @@ namespace GalvaRo.Blocks
                 {
                     // The position in cellXfs is the style index that a cell's s attribute refers
                     // to.
-                    int id2 = (int?)xfs[i].Attribute("numFmtId") ?? 0;
+                    int formatId = (int?)xfs[i].Attribute("numFmtId") ?? 0;
                     // Built-in format ids 14–22 and 45–47 are date and time formats. A custom
                     // format counts as a date when y, d or h remains after quoted literals,
                     // backslash-escaped characters and bracketed sections other than elapsed time
                     // ([h], [mm], [ss]) are removed. So 0.00"d" and [Red]0.00 stay numeric.
-                    if ((id2 >= 14 && id2 <= 22) || id2 is 45  or  46  or  47
-                        || customFormats.TryGetValue(id2, out string? format)
+                    if ((formatId >= 14 && formatId <= 22) || formatId is 45  or  46  or  47
+                        || customFormats.TryGetValue(formatId, out string? format)
                         && System.Text.RegularExpressions.Regex.IsMatch(
                             System.Text.RegularExpressions.Regex.Replace(format,
                                 "\"[^\"]*\"|\\\\.|\\[(?![hHmMsS]+\\])[^\\]]*\\]", ""),
