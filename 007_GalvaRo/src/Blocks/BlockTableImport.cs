@@ -44,8 +44,8 @@ public static class BlockTableImport
         if (Number(text, out double x))
         {
             if (type == BlockFieldType.Double) return x;
-            if (type == BlockFieldType.Single && x is >= -3.4028234663852886E+38 and <= 3.4028234663852886E+38) return (float)x;
-            if (type == BlockFieldType.Integer && x == Math.Truncate(x) && x is >= -2147483648 and <= 2147483647) return (int)x;
+            if (type == BlockFieldType.Single && x is >= -float.MaxValue and <= float.MaxValue) return (float)x;
+            if (type == BlockFieldType.Integer && x == Math.Truncate(x) && x is >= int.MinValue and <= int.MaxValue) return (int)x;
         }
         // Reached also when a Boolean or Date cell does not parse, and when a number is out of
         // range for its type.
@@ -73,7 +73,7 @@ public static class BlockTableImport
             bool isNumber = Number(cell, out double v);
             // Int32 requires every value to be a whole number within the int range; a single
             // fraction or out-of-range value drops the column to Double.
-            integer &= isNumber && v == Math.Truncate(v) && v is >= -2147483648 and <= 2147483647;
+            integer &= isNumber && v == Math.Truncate(v) && v is >= int.MinValue and <= int.MaxValue;
             numeric &= isNumber;
             // Avoid lossy double conversion of large integer identifiers.
             if (isNumber && Math.Abs(v) > 9007199254740991D) return BlockFieldType.String;
@@ -161,7 +161,7 @@ public static class BlockTableImport
     {
         // Values must be within 0.00001 of a whole number that fits in an int, or the row is
         // rejected as off the grid.
-        if (!double.IsFinite(value) || value is < -2147483648 or > 2147483647 || Math.Abs(value - Math.Round(value)) > 0.00001) throw new ArgumentException("OffGrid");
+        if (!double.IsFinite(value) || value is < int.MinValue or > int.MaxValue || Math.Abs(value - Math.Round(value)) > 0.00001) throw new ArgumentException("OffGrid");
         return checked((int)Math.Round(value));
     }
 
@@ -184,7 +184,7 @@ public static class BlockTableImport
         token.ThrowIfCancellationRequested();
         // Sizes must stay non-zero when converted to float, because block sizes are stored as
         // floats.
-        if (settings.Size.Length != 3 || settings.Origin.Length != 3 || settings.Size.Any(s => !double.IsFinite(s) || s <= 0 || s > 3.4028234663852886E+38 || (float)s == 0) || settings.Origin.Any(o => !double.IsFinite(o) || Math.Abs(o) > 3.4028234663852886E+38)) throw new ArgumentException("InvalidGrid");
+        if (settings.Size.Length != 3 || settings.Origin.Length != 3 || settings.Size.Any(s => !double.IsFinite(s) || s <= 0 || s > float.MaxValue || (float)s == 0) || settings.Origin.Any(o => !double.IsFinite(o) || Math.Abs(o) > float.MaxValue)) throw new ArgumentException("InvalidGrid");
         var included = columns.Where(c => c.Include).ToArray();
         bool modelFields = settings.RequireModelFields || !string.IsNullOrEmpty(settings.WeightField) || !string.IsNullOrEmpty(settings.DensityField) || !string.IsNullOrEmpty(settings.LithologyField);
         int Field(string name) => Array.FindIndex(included, c => c.Name.Equals(name, StringComparison.OrdinalIgnoreCase));
@@ -227,7 +227,7 @@ public static class BlockTableImport
                     if (settings.Position == BlockImportPosition.Indices) point[a] = Index(point[a]);
                     double axisSize = settings.Size[a];
                     if (size[a] >= 0 && (!Number(Cell(data, size[a]), out axisSize) || axisSize <= 0)) throw new ArgumentException("InvalidSize");
-                    if (axisSize <= 0 || axisSize > 3.4028234663852886E+38 || (float)axisSize == 0) throw new ArgumentException("InvalidSize");
+                    if (axisSize <= 0 || axisSize > float.MaxValue || (float)axisSize == 0) throw new ArgumentException("InvalidSize");
                     blockSize[a] = (float)axisSize;
                 }
                 for (int c = 0; c < included.Length; c++)
@@ -317,7 +317,7 @@ public static class BlockTableImport
                     irregular++;
                 }
             }
-            if (!double.IsFinite(origin[axis]) || Math.Abs(origin[axis]) > 3.4028234663852886E+38) throw new ArgumentException("InvalidGrid");
+            if (!double.IsFinite(origin[axis]) || Math.Abs(origin[axis]) > float.MaxValue) throw new ArgumentException("InvalidGrid");
         }
         int FastIndex(double center, int axis) => centerMaps[axis] is null ? Index((center - origin[axis]) / settings.Size[axis]) : centerMaps[axis]![center];
         var entities = new List<BlockEntity>(valid);
@@ -343,7 +343,7 @@ public static class BlockTableImport
                     // origin, while the block index carries the positive-index offset.
                     if (settings.Position == BlockImportPosition.Indices) { block[axis] = checked((int)((long)position2[axis] + offsetBlocks[axis])); p[axis] = settings.Origin[axis] + position2[axis] * settings.Size[axis]; }
                     else { p[axis] = position2[axis]; block[axis] = FastIndex(p[axis], axis); }
-                    if (!double.IsFinite(p[axis]) || Math.Abs(p[axis]) > 3.4028234663852886E+38) throw new ArgumentException("InvalidPosition");
+                    if (!double.IsFinite(p[axis]) || Math.Abs(p[axis]) > float.MaxValue) throw new ArgumentException("InvalidPosition");
                     if (settings.PositiveIndices && block[axis] < 1) throw new ArgumentException("IndexOverflow");
                 }
                 // Two rows that map to the same cell are rejected; only the first row seen keeps

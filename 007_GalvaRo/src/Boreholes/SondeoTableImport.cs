@@ -160,7 +160,7 @@ public static class SondeoTableImport
                     y = Number(Cell(collarFile, source, SondeoImportRole.Y), "InvalidCoordinate"),
                     z = Number(Cell(collarFile, source, SondeoImportRole.Z), "InvalidCoordinate");
                 // Coordinates must fit in a single-precision float; the value is float.MaxValue.
-                if (new[] { x, y, z }.Any(v => Math.Abs(v) > 3.4028234663852886E+38)) throw new ArgumentException("InvalidCoordinate");
+                if (new[] { x, y, z }.Any(v => Math.Abs(v) > float.MaxValue)) throw new ArgumentException("InvalidCoordinate");
                 double? length = null; string l = Cell(collarFile, source, SondeoImportRole.Length);
                 if (!Blocks.BlockTableImport.Missing(l)) { length = Number(l, "InvalidLength"); if (length <= 0) throw new ArgumentException("InvalidLength"); }
                 string name = Cell(collarFile, source, SondeoImportRole.Name).Trim(); if (name.Length == 0) name = key;
@@ -319,7 +319,7 @@ public static class SondeoTableImport
                 // The trajectory must give one finite point per station within float range,
                 // because atPoint indexes Puntos3D by station position.
                 if (hole.Puntos3D.Count != surveys.Count || hole.Puntos3D.Any(p => !double.IsFinite(p.X) || !double.IsFinite(p.Y) ||
-                    !double.IsFinite(p.Z) || Math.Abs(p.X) > 3.4028234663852886E+38 || Math.Abs(p.Y) > 3.4028234663852886E+38 || Math.Abs(p.Z) > 3.4028234663852886E+38))
+                    !double.IsFinite(p.Z) || Math.Abs(p.X) > float.MaxValue || Math.Abs(p.Y) > float.MaxValue || Math.Abs(p.Z) > float.MaxValue))
                 { add(SondeoImportKind.Collar,collar.Row,collar.Key,"InvalidTrajectory"); skipped++; continue; }
             }
             var depths = surveys.Select(s => s.Distancia).ToArray();
