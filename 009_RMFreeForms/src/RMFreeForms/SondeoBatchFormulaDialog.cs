@@ -54,15 +54,15 @@ public sealed partial class SondeoBatchFormulaDialog : SondeoBatchForm
         formula.Dock = DockStyle.Fill;
         form.Controls.Add(formula, 1, 5);
         tools.Controls.Add(zero);
-        tools.Controls.Add(Tool("Preview", issuepreview));
+        tools.Controls.Add(Tool("Preview", PreviewClick));
         body.Controls.Add(preview);
         body.Controls.Add(tools);
         body.Controls.Add(form);
-        element.SelectionChangeCommitted += issueelement;
-        create.CheckedChanged += issuetarget;
-        formula.TextChanged += issueformula;
-        zero.CheckedChanged += issue;
-        apply.Click += issuevalue;
+        element.SelectionChangeCommitted += ElementCommitted;
+        create.CheckedChanged += CreateCheckedChanged;
+        formula.TextChanged += FormulaTextChanged;
+        zero.CheckedChanged += ZeroCheckedChanged;
+        apply.Click += ApplyClick;
         Theme(body);
         CompleteBatchLayout();
     }
@@ -99,13 +99,13 @@ public sealed partial class SondeoBatchFormulaDialog : SondeoBatchForm
         status.Text = T("PreviewRequired");
     }
 
-    private void issueelement(object? sender, EventArgs e)
+    private void ElementCommitted(object? sender, EventArgs e)
     {
         if (element.SelectedItem is SondeoBatchElement selected)
             formula.SelectedText = $"[{selected.Name}]";
     }
 
-    private async void issuepreview(object? sender, EventArgs e)
+    private async void PreviewClick(object? sender, EventArgs e)
     {
         await Work(async () =>
         {
@@ -138,7 +138,7 @@ public sealed partial class SondeoBatchFormulaDialog : SondeoBatchForm
         });
     }
 
-    private void issuetarget(object? sender, EventArgs e)
+    private void CreateCheckedChanged(object? sender, EventArgs e)
     {
         target.Enabled = create.Checked ? false : true;
         name.Enabled = create.Checked ? true : false;
@@ -148,11 +148,11 @@ public sealed partial class SondeoBatchFormulaDialog : SondeoBatchForm
     /// <summary>
     /// Any edit to the formula invalidates the last preview.
     /// </summary>
-    private void issueformula(object? sender, EventArgs e) => previewExpression = null;
+    private void FormulaTextChanged(object? sender, EventArgs e) => previewExpression = null;
 
-    private void issue(object? sender, EventArgs e) => previewExpression = null;
+    private void ZeroCheckedChanged(object? sender, EventArgs e) => previewExpression = null;
 
-    private async void issuevalue(object? sender, EventArgs e)
+    private async void ApplyClick(object? sender, EventArgs e)
     {
         if (snapshot == null) return;
         // Changing the formula or the zero option after previewing forces a new preview before

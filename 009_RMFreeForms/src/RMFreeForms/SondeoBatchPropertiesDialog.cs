@@ -142,7 +142,7 @@ public sealed class SondeoBatchPropertiesDialog : SondeoBatchForm
         status.Text = T("Ready");
     }
 
-    private async void issue(object? sender, EventArgs e)
+    private async void ApplyClick(object? sender, EventArgs e)
     {
         await Work(async () =>
         {
