@@ -42,8 +42,8 @@ Public Class PitEngine
     Private SQL_num_reg_conos As Integer
     Private list_posiciones_cono_add As New List(Of pointccf3)
     Private indiceUnico As New HashSet(Of (Integer, Integer))
-    Private miHashSetarcos As IDictionary(Of (Integer, Integer), Boolean) = New CompactArcDictionary()
-    Private miHashSet As New HashSet(Of Integer)
+    Private arcs As IDictionary(Of (Integer, Integer), Boolean) = New CompactArcDictionary()
+    Private nodeIds As New HashSet(Of Integer)
     Private list_nodos As New List(Of long_y_dou)
     Private coneCacheStamp() As Integer = New Integer() {}
     Private coneCacheAzimuth() As Short = New Short() {}
@@ -438,16 +438,16 @@ Public Class PitEngine
 
     Private Sub ADD_nodo(nn As long_y_dou)
         ' A node is added only once per block id. A repeated id is ignored.
-        If miHashSet.Add(nn.n) Then
+        If nodeIds.Add(nn.n) Then
             list_nodos.Add(nn)
         End If
     End Sub
 
     Sub ADD_arco(ByVal nuevo As (Integer, Integer))
-        If TypeOf miHashSetarcos Is CompactArcDictionary Then
-            DirectCast(miHashSetarcos, CompactArcDictionary).TryAdd(nuevo)
-        ElseIf Not miHashSetarcos.ContainsKey(nuevo) Then
-            miHashSetarcos(nuevo) = True
+        If TypeOf arcs Is CompactArcDictionary Then
+            DirectCast(arcs, CompactArcDictionary).TryAdd(nuevo)
+        ElseIf Not arcs.ContainsKey(nuevo) Then
+            arcs(nuevo) = True
         End If
     End Sub
 
@@ -686,7 +686,7 @@ Public Class PitEngine
         ' extra slot and index 0 stays unused.
         ReDim blkposx(blocks.Count), blkposy(blocks.Count), blkposz(blocks.Count), SQL_valor(blocks.Count)
         ' Limpiamos las colecciones globales para la ejecución desacoplada
-        miHashSetarcos = New CompactArcDictionary() : miHashSet.Clear() : list_nodos.Clear()
+        arcs = New CompactArcDictionary() : nodeIds.Clear() : list_nodos.Clear()
         ' Índice para mapear la posición (X, Y) del bloque a su ID interno
         Dim dictionaryXY As Dictionary(Of (Integer, Integer), Integer)
 
@@ -722,13 +722,13 @@ Public Class PitEngine
             End If
         Next
         Report(progress, "Cones", blocks.Count, blocks.Count)
-        DirectCast(miHashSetarcos, CompactArcDictionary).Seal()
+        DirectCast(arcs, CompactArcDictionary).Seal()
 
         dictionaryXY = New Dictionary(Of (Integer, Integer), Integer)()
         ' For each (x, y) column this keeps the lowest block that is an end of any arc or is
         ' positive (a cone that reaches no other column adds no arc). The vertical chain is then
         ' built upward from that block.
-        For Each keynn In miHashSetarcos.Keys.Concat(Enumerable.Range(1, blocks.Count).Where(Function(i) envelopePositive(i)).Select(Function(i) (i, i)))
+        For Each keynn In arcs.Keys.Concat(Enumerable.Range(1, blocks.Count).Where(Function(i) envelopePositive(i)).Select(Function(i) (i, i)))
             _token.ThrowIfCancellationRequested()
             For arcN = 0 To 1
                 Dim old = If(arcN = 0, keynn.Item1, keynn.Item2)
@@ -749,12 +749,12 @@ Public Class PitEngine
             vertical += 1
             If coneProgress.ElapsedMilliseconds >= 200 Then Report(progress, "Vertical", vertical, dictionaryXY.Count) : coneProgress.Restart()
         Next
-        Dim graph = PrecedenceGraph.Create(blocks.Count + 1, DirectCast(miHashSetarcos, CompactArcDictionary), _token)
+        Dim graph = PrecedenceGraph.Create(blocks.Count + 1, DirectCast(arcs, CompactArcDictionary), _token)
         Dim initialValue = CType(SQL_valor.Clone(), Single())
         Dim envelope = New Boolean(blocks.Count) {}
         ' Only blocks that entered the node list through the vertical pass get a value. Every
         ' other block scores 0 at every price.
-        For Each id In miHashSet : envelope(id) = True : Next
+        For Each id In nodeIds : envelope(id) = True : Next
         Dim valueFunctionPrice As Func(Of Integer, Integer, Long) = Function(priceIndex, id) As Long
                                                                         If id = 0 OrElse Not envelope(id) Then Return 0
                                                                         ' Index 0 is the highest price and uses InitialValue
@@ -822,7 +822,7 @@ Public Class PitEngine
                 Dim nestedGraph = PrecedenceGraph.Create(
                     blocks.Count + 1,
                     Function()
-                        Return miHashSetarcos.Keys.
+                        Return arcs.Keys.
                             Where(Function(a) combinedArcFilter(currentProgramId, a.Item1, a.Item2)).
                             [Select](Function(a) New Precedence(a.Item1, a.Item2))
                     End Function,
