@@ -177,17 +177,14 @@ public sealed class MinetrackClient : IDisposable
         // Operators and statuses are filled but left out of the returned catalog.
         foreach (var source in sources)
         {
-            string path = source.Path;
-            Dictionary<int, string> target = source.Target;
-            using JsonDocument document = await RequestAsync(path, null, cancellation)
+            using JsonDocument document = await RequestAsync(source.Path, null, cancellation)
                 .ConfigureAwait(false);
-            MinetrackJson.ApplyNames(target, document.RootElement);
+            MinetrackJson.ApplyNames(source.Target, document.RootElement);
         }
-        MinetrackCatalog catalog = new(
+        return new MinetrackCatalog(
             Fleet.Names.OrderBy(item => item.Key).ToArray(),
             Fleet.UnloadPoints.OrderBy(item => item.Key).ToArray(),
             Fleet.Materials.OrderBy(item => item.Key).ToArray());
-        return catalog;
     }
 
     public async Task RefreshPositionsAsync(int workId, CancellationToken cancellation)
