@@ -107,7 +107,7 @@ public sealed partial class BlockDatabaseUpdater
                 command.Parameters.Add(new OleDbParameter("@error", OleDbType.Integer));
                 command.Parameters.Add(new OleDbParameter("@reason", OleDbType.VarWChar, 128));
                 cancellation.ThrowIfCancellationRequested();
-                foreach (var partition in rows.Values.Chunk(5000))
+                foreach (var partition in rows.Values.Chunk(AccessInsertPackageSize))
                 {
                     using var transaction = local.BeginTransaction(); command.Transaction = transaction;
                     foreach (var row in partition)
@@ -141,7 +141,7 @@ public sealed partial class BlockDatabaseUpdater
                         for (int i = 0; i < values.Length; i++) { object? value = values[i] is char c ? c.ToString() : values[i]; if (value is string text) command.Parameters[i].Size = Math.Max(1, text.Length); command.Parameters[i].Value = value ?? DBNull.Value; }
                         // The batch number is the row's position divided by 5000, so it matches
                         // the chunk it was committed in. For example, row 12000 goes to package 2.
-                        command.Parameters[insertColumns.Length].Value = current / 5000;
+                        command.Parameters[insertColumns.Length].Value = current / AccessInsertPackageSize;
                         // Every row starts with action 0. Classify later changes the action of
                         // rows that are to be kept, overwritten or left equal.
                         command.Parameters[insertColumns.Length + 1].Value = 0;
@@ -172,7 +172,7 @@ public sealed partial class BlockDatabaseUpdater
                 // Marks staged rows that have a destination row (and meet the condition) with an action.
                 void Classify(int value, string? where) => Execute($"UPDATE {from} SET {flag} = {value}" + (where is null ? "" : " WHERE " + where));
                 // This is ceiling division. For example, 12001 rows make 3 packages.
-                int totalPackages = (rows.Count + 5000 - 1) / 5000;
+                int totalPackages = (rows.Count + AccessInsertPackageSize - 1) / AccessInsertPackageSize;
                 Report("Comparing", current, 70);
                 RefreshStatistics(target);
                 // A staged row whose legacy id matches a destination row with different X, Y, Z
@@ -225,7 +225,7 @@ public sealed partial class BlockDatabaseUpdater
                     }
                     // Processed rows are capped at the total. For example, 12000 rows in package 2
                     // gives min(12000, 15000) = 12000, which is 75 + 24 = 99 percent.
-                    int processed = (int)Math.Min(rows.Count, (package + 1L) * 5000);
+                    int processed = (int)Math.Min(rows.Count, (package + 1L) * AccessInsertPackageSize);
                     Report("Writing", processed, 75 + (int)(processed * 24L / rows.Count));
                 }
                 // The totals across all packages must match the counts classified up front, or the

@@ -72,7 +72,7 @@ public sealed partial class BlockDatabaseUpdater {
          foreach (var edit in edits) {
             cmd.Parameters.Add(engine.CreateFieldParameter("@value" + cmd.Parameters.Count, edit.Column, valueMode ? null : edit.Value));
          }
-         BlockDatabaseKey[][] packages = keys.Chunk(valueMode ? 5000 : AccessWriteLoadPackageSize).ToArray();
+         BlockDatabaseKey[][] packages = keys.Chunk(valueMode ? AccessWritePackageSize : AccessWriteLoadPackageSize).ToArray();
          Directory.CreateDirectory(bulkPath);
          var schema = new StringBuilder();
          int inserted = 0;
@@ -85,7 +85,7 @@ public sealed partial class BlockDatabaseUpdater {
             writer.WriteLine("rm_x,rm_y,rm_z,rm_batch,rm_found");
             foreach (BlockDatabaseKey key in packages[p]) {
                cancellation.ThrowIfCancellationRequested();
-               int batch = inserted++ / 5000;
+               int batch = inserted++ / AccessWritePackageSize;
                writer.WriteLine(FormattableString.Invariant($"{key.X},{key.Y},{key.Z},{batch},0"));
             }
          }
@@ -126,7 +126,7 @@ public sealed partial class BlockDatabaseUpdater {
                   ((OleDbParameter)cmd.Parameters[0]).Value = key.X;
                   ((OleDbParameter)cmd.Parameters[1]).Value = key.Y;
                   ((OleDbParameter)cmd.Parameters[2]).Value = key.Z;
-                  ((OleDbParameter)cmd.Parameters[3]).Value = batch++ / 5000;
+                  ((OleDbParameter)cmd.Parameters[3]).Value = batch++ / AccessWritePackageSize;
                   if (valueMode) {
                      object? v = rowValues![key];
                      if (v is string text) ((OleDbParameter)cmd.Parameters[4]).Size = Math.Max(1, text.Length);
@@ -169,14 +169,14 @@ public sealed partial class BlockDatabaseUpdater {
             session!.Execute($"UPDATE {fullJoin} SET {stage}.[rm_found] = 1{identityUpdate}{additionalUpdate} WHERE 1=1{scope}", cancellation);
             int found = Count("[rm_found] = 1", ref session);
             if (requireAll && found != keys.Count) throw new ArgumentException("DatabaseChanged");
-            int equal = 0, batches = (int)((keys.Count + 5000L - 1) / 5000L);
+            int equal = 0, batches = (int)((keys.Count - 1L + AccessWritePackageSize) / AccessWritePackageSize);
             if (field != null) {
                string sameEdits = string.Join(" AND ", edits.Select((_, i) => $"{stage}.{Quote(IndexField(i))}={stage}.[{OriginalField(i)}]"));
                for (int batch = 0; batch < batches; batch++) {
                   cancellation.ThrowIfCancellationRequested();
                   string compare = $"UPDATE {stage} SET [rm_found] = 2 WHERE [rm_batch] = {batch.ToString(CultureInfo.InvariantCulture)} AND [rm_found] = 1 AND ({sameEdits})";
                   session!.Execute(compare, cancellation);
-                  int processed = (int)Math.Min((long)keys.Count, (batch + 1L) * 5000);
+                  int processed = (int)Math.Min((long)keys.Count, (batch + 1L) * AccessWritePackageSize);
                   Report("Comparing", processed, 70 + (int)(processed * 4L / keys.Count));
                }
                equal = Count("[rm_found] = 2", ref session);
@@ -217,7 +217,7 @@ public sealed partial class BlockDatabaseUpdater {
                      }
                      deleted+=affected;
                   }
-                  int processed = (int)Math.Min((long)keys.Count, (batch + 1L) * 5000);
+                  int processed = (int)Math.Min((long)keys.Count, (batch + 1L) * AccessWritePackageSize);
                   Report("Writing", processed, 75 + (int)(processed * 24L / keys.Count));
                }
             }
