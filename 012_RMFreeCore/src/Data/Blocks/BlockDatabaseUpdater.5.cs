@@ -177,7 +177,7 @@ public sealed partial class BlockDatabaseUpdater
         switch (context.DatabaseInfo.TipoDb)
         {
             case BlockDatabaseType.DBase: case BlockDatabaseType.MDB: case BlockDatabaseType.MDBFREE:
-                if (_connectionGuard is null)
+                if (_engineFactory is null)
                 {
                     BlockMiningWriteResult result = null;
                     BlockTableManager.AtomicAccess(context.DatabaseInfo, shadow => { var shadowContext = BlockTableDefinition.Copy(context); shadowContext.DatabaseInfo = shadow; result = SaveMiningCore(snapshot with { Context = shadowContext }, assignments, targetName, gradeName, weightName, token, progress); }, token);

@@ -201,7 +201,7 @@ namespace RMFreeCore.Data.Blocks
 
         public BlockDatabaseUpdater(Func<DbBlkInfo, IDatabaseEngine> engineFactory = null)
         {
-            _connectionGuard = engineFactory;
+            _engineFactory = engineFactory;
         }
 
         /// <summary>
@@ -227,7 +227,7 @@ namespace RMFreeCore.Data.Blocks
         {
             if (!HasSource(context)) throw new ArgumentException("NoDatabaseSource");
             // Without an injected factory, engines come from the default factory for each call.
-            return (DatabaseEngineBase)(_connectionGuard ?? (info => DatabaseEngineFactory.Create(info)))(context.DatabaseInfo);
+            return (DatabaseEngineBase)(_engineFactory ?? (info => DatabaseEngineFactory.Create(info)))(context.DatabaseInfo);
         }
 
         public List<DbColumnInfo> ReadFields(BlockDataSourceContext context, CancellationToken cancellation = default)

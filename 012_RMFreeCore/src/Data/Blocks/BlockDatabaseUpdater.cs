@@ -26,7 +26,7 @@ namespace RMFreeCore.Data.Blocks
 {
     public sealed partial class BlockDatabaseUpdater
     {
-        private Func<DbBlkInfo, IDatabaseEngine> _connectionGuard;
+        private Func<DbBlkInfo, IDatabaseEngine> _engineFactory;
         private const int AccessWritePackageSize = 5000;
         private const int AccessInsertPackageSize = 5000;
         private const int AccessWriteLoadPackageSize = 50000;
@@ -99,8 +99,8 @@ namespace RMFreeCore.Data.Blocks
                             foreach (var batch in byValue.Chunk(identity == null ? 32 : 128))
                             {
                                 token.ThrowIfCancellationRequested(); if (tx == null) tx = connection.BeginTransaction();
-                                using var command = connection.CreateCommand(); command.Transaction = tx; command.CommandTimeout = 60; string access1 = PostgreSqlDatabaseEngine.AccessLiteral(column, batch[0].Value);
-                                string filter = identity != null ? cq(identity.Name) + " IN (" + string.Join(",", batch.Select(r => PostgreSqlDatabaseEngine.AccessLiteral(identity, r.Id))) + ")" : "(" + string.Join(" OR ", batch.Select(r => "(" + cq("idx") + "=" + PostgreSqlDatabaseEngine.AccessLiteral(coordinate, r.Key.X) + " AND " + cq("idy") + "=" + PostgreSqlDatabaseEngine.AccessLiteral(coordinate, r.Key.Y) + " AND " + cq("idz") + "=" + PostgreSqlDatabaseEngine.AccessLiteral(coordinate, r.Key.Z) + ")")) + ")"; command.CommandText = $"UPDATE {table} SET {cq(column.Name)}={access1} WHERE {filter}"; int rowsAffected = command.ExecuteNonQuery();
+                                using var command = connection.CreateCommand(); command.Transaction = tx; command.CommandTimeout = 60; string literal = PostgreSqlDatabaseEngine.AccessLiteral(column, batch[0].Value);
+                                string filter = identity != null ? cq(identity.Name) + " IN (" + string.Join(",", batch.Select(r => PostgreSqlDatabaseEngine.AccessLiteral(identity, r.Id))) + ")" : "(" + string.Join(" OR ", batch.Select(r => "(" + cq("idx") + "=" + PostgreSqlDatabaseEngine.AccessLiteral(coordinate, r.Key.X) + " AND " + cq("idy") + "=" + PostgreSqlDatabaseEngine.AccessLiteral(coordinate, r.Key.Y) + " AND " + cq("idz") + "=" + PostgreSqlDatabaseEngine.AccessLiteral(coordinate, r.Key.Z) + ")")) + ")"; command.CommandText = $"UPDATE {table} SET {cq(column.Name)}={literal} WHERE {filter}"; int rowsAffected = command.ExecuteNonQuery();
                                 // A batch touching fewer or more rows than planned aborts the
                                 // save, and the finally block rolls back the open transaction. The
                                 // copy is committed about every 4096 rows so no transaction grows
