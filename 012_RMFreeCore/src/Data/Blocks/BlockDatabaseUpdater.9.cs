@@ -123,14 +123,14 @@ public sealed partial class BlockDatabaseUpdater {
                int batch = staged;
                foreach (BlockDatabaseKey key in packages[package]) {
                   cancellation.ThrowIfCancellationRequested();
-                  ((OleDbParameter)cmd.Parameters[0]).Value = key.X;
-                  ((OleDbParameter)cmd.Parameters[1]).Value = key.Y;
-                  ((OleDbParameter)cmd.Parameters[2]).Value = key.Z;
-                  ((OleDbParameter)cmd.Parameters[3]).Value = batch++ / AccessWritePackageSize;
+                  cmd.Parameters[0].Value = key.X;
+                  cmd.Parameters[1].Value = key.Y;
+                  cmd.Parameters[2].Value = key.Z;
+                  cmd.Parameters[3].Value = batch++ / AccessWritePackageSize;
                   if (valueMode) {
                      object? v = rowValues![key];
-                     if (v is string text) ((OleDbParameter)cmd.Parameters[4]).Size = Math.Max(1, text.Length);
-                     ((OleDbParameter)cmd.Parameters[4]).Value = v ?? DBNull.Value;
+                     if (v is string text) cmd.Parameters[4].Size = Math.Max(1, text.Length);
+                     cmd.Parameters[4].Value = v ?? DBNull.Value;
                   }
                   cmd.ExecuteNonQuery();
                }
@@ -149,12 +149,11 @@ public sealed partial class BlockDatabaseUpdater {
          AccessBulkWriteSession? session = null;
          session = new(connection.ConnectionString, AccessBulkWriteSession.RequiredLocks(keys.Count));
          try {
-         var boundedSession = session;
-         boundedSession.Note($"Prepared {keys.Count} keys in {prepare.Elapsed.TotalSeconds:F3} s; identity={targetField?.Name ?? "XYZ"}; loading={(valueMode ? "per-row values" : textLoadError == null ? "text import" : "parameterized fallback: " + textLoadError)}");
+         session.Note($"Prepared {keys.Count} keys in {prepare.Elapsed.TotalSeconds:F3} s; identity={targetField?.Name ?? "XYZ"}; loading={(valueMode ? "per-row values" : textLoadError == null ? "text import" : "parameterized fallback: " + textLoadError)}");
          session.Execute("CREATE UNIQUE INDEX [rm_identity] ON " + stage + " ([rm_x],[rm_y],[rm_z])", cancellation);
          session.Execute("CREATE INDEX [rm_packages] ON " + stage + " ([rm_batch])", cancellation);
          if (targetField != null && !streamDmi) {
-            boundedSession.Execute($"SELECT * INTO {packageTable} FROM {stage} WHERE 1=0", cancellation); packageCreated = true;
+            session.Execute($"SELECT * INTO {packageTable} FROM {stage} WHERE 1=0", cancellation); packageCreated = true;
             session.Execute("CREATE UNIQUE INDEX [rm_target] ON " + packageTable + " ([rm_target_id])", cancellation);
          }
          session.Begin(); bool committed = false;
