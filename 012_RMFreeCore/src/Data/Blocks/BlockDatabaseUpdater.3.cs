@@ -240,7 +240,7 @@ public sealed partial class BlockDatabaseUpdater
                 target.Commit();
                 Report("Completed", rows.Count, 100);
                 // Without overwrite, rows that already exist are reported as skipped. With
-                // overwrite they are reported as overwritten.
+                // overwrite, existing rows left outside the where clause are reported as outside the filter.
                 return new BlockDatabaseInsertResult(rows.Count, inserted, updated, overwrite ? 0 : overwritable, overwrite ? overwritable : 0, matching, repeated);
             }
             catch (Exception exception)
