@@ -63,7 +63,7 @@ namespace RMFreeCore.Data.Blocks
                     using (var connector = Open(candidateContext))
                     {
                         var access = (AccessDatabaseEngine)connector; var connection = (OleDbConnection)access.WriteConnection!;
-                        var tableRows = ((DbConnection)connection).GetSchema("Tables").Rows.Cast<DataRow>().Where(r => string.Equals(Convert.ToString(r["TABLE_NAME"]), candidateInfo.NombreTablaBlks, StringComparison.OrdinalIgnoreCase)).ToArray();
+                        var tableRows = connection.GetSchema("Tables").Rows.Cast<DataRow>().Where(r => string.Equals(Convert.ToString(r["TABLE_NAME"]), candidateInfo.NombreTablaBlks, StringComparison.OrdinalIgnoreCase)).ToArray();
                         // The name must match exactly one table entry, and it must be a local
                         // table rather than a view or linked table.
                         if (tableRows.Length != 1 || !string.Equals(Convert.ToString(tableRows[0]["TABLE_TYPE"]), "TABLE", StringComparison.OrdinalIgnoreCase)) throw new ArgumentException("El guardado de cálculos requiere una tabla local del archivo Access.");
