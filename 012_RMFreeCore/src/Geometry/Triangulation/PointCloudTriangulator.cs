@@ -310,8 +310,8 @@ namespace RMFreeCore.Geometry.Triangulation
 
             foreach (var v in meshVertices)
             {
-                double worldX = ((Point)v).X + cX;
-                double worldY = ((Point)v).Y + cY;
+                double worldX = v.X + cX;
+                double worldY = v.Y + cY;
                 // Every output vertex takes Z from the source TIN, including vertices the mesher
                 // inserted and segment endpoints. A segment's own Z is not used.
                 double worldZ = tinIndex.FindZ(worldX, worldY);
@@ -474,10 +474,10 @@ namespace RMFreeCore.Geometry.Triangulation
 
             foreach (var v in meshVertices)
             {
-                double z = tinIndex.FindZ(((Point)v).X, ((Point)v).Y);
+                double z = tinIndex.FindZ(v.X, v.Y);
 
                 int newIdx = result.Vertices.Count;
-                result.Vertices.Add(new TriPoint(((Point)v).X, ((Point)v).Y, z));
+                result.Vertices.Add(new TriPoint(v.X, v.Y, z));
                 vertIdxMap[v.ID] = newIdx;
                 meshVertexMap[v.ID] = v;
             }
@@ -641,8 +641,8 @@ namespace RMFreeCore.Geometry.Triangulation
                 // real vertex lying on the frame would be dropped in the same way.
                 if (IsBBoxVertex(v, bMinX, bMinY, bMaxX, bMaxY)) continue;
 
-                double worldX = ((Point)v).X + cX;
-                double worldY = ((Point)v).Y + cY;
+                double worldX = v.X + cX;
+                double worldY = v.Y + cY;
                 double z;
                 // Input endpoints keep their own Z. Vertices the mesher inserts, for example at
                 // crossing constraints, get Z from the segment they lie on.
@@ -702,10 +702,10 @@ namespace RMFreeCore.Geometry.Triangulation
         {
             // The test uses positions rather than the four frame vertices, because the mesher can
             // insert extra vertices along the frame edges.
-            return ((Point)v).X <= minX + 1e-9
-                || ((Point)v).X >= maxX - 1e-9
-                || ((Point)v).Y <= minY + 1e-9
-                || ((Point)v).Y >= maxY - 1e-9;
+            return v.X <= minX + 1e-9
+                || v.X >= maxX - 1e-9
+                || v.Y <= minY + 1e-9
+                || v.Y >= maxY - 1e-9;
         }
 
         private List<TriSegment> CleanSegments(List<TriSegment> segs, CancellationToken cancellation = default, IProgress<TriangulationProgress> progress = null)
