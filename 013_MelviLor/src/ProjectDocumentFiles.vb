@@ -87,7 +87,7 @@ Public NotInheritable Class ProjectDocumentFiles
     ''' only point positions and basic style.
     ''' </summary>
     Public Shared Function SceneLosesData(project As ProyectoGeom) As Boolean
-        Return {CType(7, TipoEntidad), CType(4, TipoEntidad), CType(5, TipoEntidad), CType(6, TipoEntidad), CType(8, TipoEntidad)}.
+        Return {TipoEntidad.Nota, TipoEntidad.Bloque, TipoEntidad.Sondeo, TipoEntidad.Imagen, TipoEntidad.Capa}.
                     Any(Function(kind) project.GetGroups(kind).Any(Function(group) Not group.Deleted)) OrElse
                project.Puntos.Groups.Any(Function(group) Not group.Deleted AndAlso
                                                           (group.HasData OrElse group.HasText OrElse group.HasNetText OrElse group.Fields.Count > 0))
