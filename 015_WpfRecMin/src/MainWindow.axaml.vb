@@ -49,7 +49,7 @@ Partial Public Class MainWindow
         ' break the loop. Content that is not a DrawViewWinForms passes Nothing as the project.
         ' The first refusal cancels the whole close.
         For Each tab As TabItem In tabProyectos.Items.OfType(Of TabItem)().ToArray()
-            If Not ConfirmDocumentClose(TryCast(TryCast(tab.Content, DrawViewWinForms)?.Proyecto, ProyectoGeom)) Then
+            If Not ConfirmDocumentClose(TryCast(tab.Content, DrawViewWinForms)?.Proyecto) Then
                 e.Cancel = True
                 Return
             End If

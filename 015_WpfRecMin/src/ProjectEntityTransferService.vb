@@ -173,8 +173,8 @@ Public NotInheritable Class ProjectEntityTransferService
             entidadCopia.GroupIndex = nuevoIndice
             ' The Values array is cloned so the destination block does not share it with the
             ' source. Array.Clone is shallow, so the element objects themselves are still shared.
-            If DirectCast(entidadOrigen.Values, Object()) IsNot Nothing Then
-                entidadCopia.Values = DirectCast(DirectCast(entidadOrigen.Values, Object()).Clone(), Object())
+            If entidadOrigen.Values IsNot Nothing Then
+                entidadCopia.Values = DirectCast(entidadOrigen.Values.Clone(), Object())
             End If
             destino.Bloques.AddBlockToGroup(nuevoIndice, entidadCopia)
         Next
