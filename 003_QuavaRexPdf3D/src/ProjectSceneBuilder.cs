@@ -155,8 +155,7 @@ public static class ProjectSceneBuilder
       foreach(var s in project.Sondeos.GetSondeosOfGroup(gi)) { cancellation.ThrowIfCancellationRequested();
         var name=$"SON {gi+1} {g.Name} / {s.Nombre}";
         var raw=string.IsNullOrWhiteSpace(s.Nombre)?s.Id:s.Nombre;
-        string raw2=raw??"";
-        var label=raw2.Replace('\r',' ').Replace('\n',' ').Trim();
+        var label=(raw??"").Replace('\r',' ').Replace('\n',' ').Trim();
         // The label anchors at the last trace point, or at the collar when there is no trace.
         if(label.Length>0) boreholeLabels.Add((entity,name+" / label",label,
           s.Puntos3D.Count>0?s.Puntos3D[^1]:new Point3D(s.X0,s.Y0,s.Z0)));
@@ -305,7 +304,7 @@ public static class ProjectSceneBuilder
       if(!full) part.Indices.AddRange(new[]{first,first+count-1,first+2*count-1,first,first+2*count-1,first+count});
     }
     // Parts are merged by entity, name, primitive and colour, so items with the same key share one
-    // part. S must run before Part so the right entity is used.
+    // part. BeginGroup must run before Part so the right entity is used.
     ScenePart Part(string name,Primitive type,Color color)
     { var key=(entity,name,type,color.ToArgb()); if(!cache.TryGetValue(key,out var part)){part=new ScenePart{Entity=entity,Name=name,Primitive=type,Color=color};cache.Add(key,part);scene.Parts.Add(part);} return part; }
     string CachedTexture(string path,double opacity=1)
@@ -335,7 +334,7 @@ public static class ProjectSceneBuilder
         ?MelviLor.NoteDrawing.CreateBitmap(note.Value,color)
         :new Bitmap(Math.Clamp((int)Math.Ceiling(estimate.Width)+outline+4,8,4096),
           Math.Clamp((int)Math.Ceiling(estimate.Height)+8,8,4096));
-      if(!note.HasValue){using var raster=Graphics.FromImage(bitmap);raster.Clear(Color.Transparent);using var brush=new SolidBrush(color);if(halo){raster.SmoothingMode=SmoothingMode.AntiAlias;using var path=new GraphicsPath();path.AddString(text,font.FontFamily,(int)font.Style,font.Size,new PointF(outline,4),format);using var outline2=new Pen(Color.FromArgb(230,Color.White),2.5f){LineJoin=LineJoin.Round};raster.DrawPath(outline2,path);raster.FillPath(brush,path);}else raster.DrawString(text,font,brush,new PointF(outline,4),format);}
+      if(!note.HasValue){using var raster=Graphics.FromImage(bitmap);raster.Clear(Color.Transparent);using var brush=new SolidBrush(color);if(halo){raster.SmoothingMode=SmoothingMode.AntiAlias;using var path=new GraphicsPath();path.AddString(text,font.FontFamily,(int)font.Style,font.Size,new PointF(outline,4),format);using var haloPen=new Pen(Color.FromArgb(230,Color.White),2.5f){LineJoin=LineJoin.Round};raster.DrawPath(haloPen,path);raster.FillPath(brush,path);}else raster.DrawString(text,font,brush,new PointF(outline,4),format);}
       var texture=Path.Combine(directory,$"text-{scene.Parts.Count}.png");bitmap.Save(texture,ImageFormat.Png);
       var part=new ScenePart{Entity=entity,Name=name,Primitive=Primitive.Mesh,Color=Color.White,Texture=texture,FaceCamera=true,TextWorldUnitsPerPixel=unit};
       // (r,r,0) and (-u,u,2u) are orthogonal unit vectors, giving a fixed tilted plane for the
