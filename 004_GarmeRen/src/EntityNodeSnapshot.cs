@@ -65,7 +65,7 @@ public static class EntityNodeSnapshotCodec
     /// </summary>
     private sealed class XmlUtf8TextStream(XmlWriter xml) : Stream
     {
-        private XmlWriter mx = xml;
+        private XmlWriter target = xml;
         private readonly Decoder decoder = Encoding.UTF8.GetDecoder();
         private readonly char[] chars = new char[8192];
 
@@ -89,7 +89,7 @@ public static class EntityNodeSnapshotCodec
             while (count > 0)
             {
                 decoder.Convert(buffer, offset, count, chars, 0, chars.Length, false, out var used, out var produced, out _);
-                mx.WriteChars(chars, 0, produced);
+                target.WriteChars(chars, 0, produced);
                 offset += used;
                 count -= used;
             }
@@ -102,7 +102,7 @@ public static class EntityNodeSnapshotCodec
                 // Flushes the decoder with an empty input so any bytes still held from an
                 // incomplete sequence are emitted before disposal.
                 var produced = decoder.GetChars([], 0, 0, chars, 0, true);
-                if (produced > 0) mx.WriteChars(chars, 0, produced);
+                if (produced > 0) target.WriteChars(chars, 0, produced);
             }
             base.Dispose(disposing);
         }

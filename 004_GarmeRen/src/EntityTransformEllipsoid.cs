@@ -50,17 +50,17 @@ namespace GarmeRen
             // Sorts by decreasing eigenvalue, so RadiusA ≥ RadiusB ≥ RadiusC.
             int[] order = Enumerable.Range(0, 3).OrderByDescending(k => matrix[k, k]).ToArray();
             static double Dot(Point3D left, Point3D right) => left.X * right.X + left.Y * right.Y + left.Z * right.Z;
-            Point3D do0 = new(vectors[0, order[0]], vectors[1, order[0]], vectors[2, order[0]]), do1 = new(vectors[0, order[1]], vectors[1, order[1]], vectors[2, order[1]]);
+            Point3D majorAxis = new(vectors[0, order[0]], vectors[1, order[0]], vectors[2, order[0]]), middleAxis = new(vectors[0, order[1]], vectors[1, order[1]], vectors[2, order[1]]);
             var result = source.Clone(); Point3D center = p.Apply(new Point3D(source.X, source.Y, source.Z)); result.X = center.X; result.Y = center.Y; result.Z = center.Z;
             // Eigenvalues are squared radii. Example: an axis of radius 2 scaled by 3 gives 36, so
             // the radius is 6.
             result.RadiusA = Math.Sqrt(matrix[order[0], order[0]]); result.RadiusB = Math.Sqrt(matrix[order[1], order[1]]); result.RadiusC = Math.Sqrt(matrix[order[2], order[2]]);
             // Azimuth comes from the major axis and is measured from +Y toward +X, folded into 0
             // to 360. The clamp keeps Asin defined when rounding pushes Z past ±1.
-            result.Azimuth = (Math.Atan2(do0.X, do0.Y) * 180 / Math.PI + 360) % 360; result.Dip = -Math.Asin(Math.Clamp(do0.Z, -1, 1)) * 180 / Math.PI;
-            var b1 = new EllipsoidDefinition { Azimuth = result.Azimuth, Dip = result.Dip }.Axes();
+            result.Azimuth = (Math.Atan2(majorAxis.X, majorAxis.Y) * 180 / Math.PI + 360) % 360; result.Dip = -Math.Asin(Math.Clamp(majorAxis.Z, -1, 1)) * 180 / Math.PI;
+            var unrolledAxes = new EllipsoidDefinition { Azimuth = result.Azimuth, Dip = result.Dip }.Axes();
             // Roll is the angle of the second axis within the plane of the unrolled frame.
-            result.Roll = Math.Atan2(Dot(do1, b1[2]), Dot(do1, b1[1])) * 180 / Math.PI;
+            result.Roll = Math.Atan2(Dot(middleAxis, unrolledAxes[2]), Dot(middleAxis, unrolledAxes[1])) * 180 / Math.PI;
             if (!result.IsValid) throw new ArgumentException("InvalidResult");
             return result;
         }
