@@ -35,8 +35,7 @@ public class SurfaceManager
         if (reqFree < 0) reqFree = 0;
         if (reqFree == 0) return;
 
-        int newCap = Math.Max(curCap, curCap + reqFree);
-        Segments.Capacity = newCap;
+        Segments.Capacity = Math.Max(curCap, curCap + reqFree);
     }
 
     /// <summary>
