@@ -225,17 +225,17 @@ public static class AssayComposites
             windows.Add((a, b, Math.Abs(stop - (options.Reverse ? start : end)) < Eps));
             pos = stop;
         }
-        var last2 = 0;
-        // Reverse runs produce their windows from the end backwards. Sorting by From lets last2
+        var firstPiece = 0;
+        // Reverse runs produce their windows from the end backwards. Sorting by From lets firstPiece
         // move forward only.
         foreach (var window in windows.OrderBy(w => w.From))
         {
             token.ThrowIfCancellationRequested();
             var a = window.From;
             var b = window.To;
-            while (last2 < run.Count && run[last2].To <= a + Tiny) last2++;
+            while (firstPiece < run.Count && run[firstPiece].To <= a + Tiny) firstPiece++;
             var part = new List<Piece>();
-            for (var i = last2; i < run.Count && run[i].From < b - Tiny; i++) part.Add(run[i]);
+            for (var i = firstPiece; i < run.Count && run[i].From < b - Tiny; i++) part.Add(run[i]);
             var covered = part.ToArray();
             // A tail is short only when it falls below the length minus its tolerance.
             var shortTail = window.Tail && b - a < options.Length * (1 - options.TolerancePercent / 100) - Eps;

@@ -54,7 +54,7 @@ public static class BlockIdwInterpolation
         var minFactor = Math.Min(options.FactorA, Math.Min(options.FactorB, options.FactorC));
         var all = Enumerable.Range(0, samples.Count).ToArray();
 
-        Node BuildS(int[] indices)
+        Node BuildTree(int[] indices)
         {
             token.ThrowIfCancellationRequested();
             Node n = new() {
@@ -97,8 +97,8 @@ public static class BlockIdwInterpolation
                 return c == 0 ? a.CompareTo(b) : c;
             });
             var split = indices.Length / 2;
-            n.Left = BuildS(indices[..split]);
-            n.Right = BuildS(indices[split..]);
+            n.Left = BuildTree(indices[..split]);
+            n.Right = BuildTree(indices[split..]);
             return n;
         }
 
@@ -162,7 +162,7 @@ public static class BlockIdwInterpolation
             return c != 0 ? c : a.Index.CompareTo(b.Index);
         }
 
-        var root = BuildS(all);
+        var root = BuildTree(all);
         var values = new double?[centres.Count][];
         var categoryCounts = new int[centres.Count];
         var categoryLengths = new int[centres.Count];

@@ -36,8 +36,8 @@ public static partial class BlockReport
  public static BlockReportResult Calculate(IEnumerable<BlockEntity> source,BlockFieldDef weight,BlockFieldDef? factor,IReadOnlyList<BlockFieldDef> grades,BlockFieldDef? cutoffField=null,double cutoff=0.0,CancellationToken cancellation=default)
  {
   // Four scopes share one grade buffer, refilled for each block before any Add.
-  if(!double.IsFinite(cutoff))throw new ArgumentException("InvalidCutoff");var t=new Totals(grades);var below=new Totals(grades);var above=new Totals(grades);var missing=new Totals(grades);var vals=new double?[grades.Count];int sel=-1;
-  if(cutoffField is not null)for(int i=0;i<grades.Count;i++)if(grades[i].Index==cutoffField.Index){sel=i;break;}
+  if(!double.IsFinite(cutoff))throw new ArgumentException("InvalidCutoff");var t=new Totals(grades);var below=new Totals(grades);var above=new Totals(grades);var missing=new Totals(grades);var vals=new double?[grades.Count];int cutoffIndex=-1;
+  if(cutoffField is not null)for(int i=0;i<grades.Count;i++)if(grades[i].Index==cutoffField.Index){cutoffIndex=i;break;}
   foreach(var b in source)
   {
    // A factor field whose value is missing counts as 1.0, the whole block, instead of failing.
@@ -50,7 +50,7 @@ public static partial class BlockReport
    for(int i=0;i<vals.Length;i++)vals[i]=Number(b,grades[i],"InvalidGrade");t.Add(volume,tonnes,vals);
    // Classification reuses the already read grade when the cut-off field is one of the report
    // grades, and reads it separately only otherwise.
-   if(cutoffField is not null){var c=sel>=0?vals[sel]:Number(b,cutoffField,"InvalidGrade");if(c is null)missing.Add(volume,tonnes,vals);else if(c>=cutoff)above.Add(volume,tonnes,vals);else below.Add(volume,tonnes,vals);}
+   if(cutoffField is not null){var c=cutoffIndex>=0?vals[cutoffIndex]:Number(b,cutoffField,"InvalidGrade");if(c is null)missing.Add(volume,tonnes,vals);else if(c>=cutoff)above.Add(volume,tonnes,vals);else below.Add(volume,tonnes,vals);}
   }var r=new BlockReportResult(t.Result(),below.Result(),above.Result(),missing.Result(),cutoffField?.Name,cutoffField is null?null:cutoff);if(r.Total.Blocks==0)throw new ArgumentException("EmptySource");return r;
  }
  /// <summary>Mutable aggregate counters for one report scope.</summary>

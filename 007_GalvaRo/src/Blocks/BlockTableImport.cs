@@ -258,7 +258,7 @@ public static class BlockTableImport
             }
         }
 
-        var position2 = new double[3];
+        var coordinates = new double[3];
         var sizeValue = new float[3];
         int line = table.HasHeader ? 1 : 0;
         int estimated = 0;
@@ -271,17 +271,17 @@ public static class BlockTableImport
             estimated++;
             // Cancellation is checked, and progress reported, every 4096 rows.
             if ((estimated & 4095) == 0) { token.ThrowIfCancellationRequested(); progress?.Report(0); }
-            if (Read(data, line, true, position2, sizeValue, null))
+            if (Read(data, line, true, coordinates, sizeValue, null))
             {
                 valid++;
                 for (int axis = 0; axis < 3; axis++)
                 {
-                    minimum[axis] = Math.Min(minimum[axis], position2[axis]);
-                    centers?[axis].Add(position2[axis]);
+                    minimum[axis] = Math.Min(minimum[axis], coordinates[axis]);
+                    centers?[axis].Add(coordinates[axis]);
                     // Offset is the block count from the grid origin; a centre counts as aligned
                     // when it is within 0.00001 of a whole number, or within a 1e-12 share of the
                     // offset for large values. One off-grid row marks the whole axis as irregular.
-                    double offset = (position2[axis] - settings.Origin[axis]) / settings.Size[axis];
+                    double offset = (coordinates[axis] - settings.Origin[axis]) / settings.Size[axis];
                     aligned[axis] &= double.IsFinite(offset) && Math.Abs(offset - Math.Round(offset)) <= Math.Max(0.00001, Math.Abs(offset) * 1e-12);
                 }
             }
@@ -334,15 +334,15 @@ public static class BlockTableImport
             scanned++;
             if ((scanned & 4095) == 0) { token.ThrowIfCancellationRequested(); progress?.Report((int)(scanned * 100L / Math.Max(1, estimated))); }
             var values = new object?[included.Length + (calculate ? 1 : 0)];
-            if (!Read(data, line, false, position2, sizeValue, values)) continue;
+            if (!Read(data, line, false, coordinates, sizeValue, values)) continue;
             try
             {
                 for (int axis = 0; axis < 3; axis++)
                 {
                     // In index mode the stored centre is computed from the unshifted settings
                     // origin, while the block index carries the positive-index offset.
-                    if (settings.Position == BlockImportPosition.Indices) { block[axis] = checked((int)((long)position2[axis] + offsetBlocks[axis])); p[axis] = settings.Origin[axis] + position2[axis] * settings.Size[axis]; }
-                    else { p[axis] = position2[axis]; block[axis] = FastIndex(p[axis], axis); }
+                    if (settings.Position == BlockImportPosition.Indices) { block[axis] = checked((int)((long)coordinates[axis] + offsetBlocks[axis])); p[axis] = settings.Origin[axis] + coordinates[axis] * settings.Size[axis]; }
+                    else { p[axis] = coordinates[axis]; block[axis] = FastIndex(p[axis], axis); }
                     if (!double.IsFinite(p[axis]) || Math.Abs(p[axis]) > float.MaxValue) throw new ArgumentException("InvalidPosition");
                     if (settings.PositiveIndices && block[axis] < 1) throw new ArgumentException("IndexOverflow");
                 }

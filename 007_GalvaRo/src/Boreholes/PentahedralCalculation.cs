@@ -1061,22 +1061,22 @@ namespace GalvaRo.Boreholes
                     double[] raw = [.. used.Select(c => Math.Pow(min / c.Distance, p.Power))];
                     double sum = raw.Sum(); return [.. raw.Select(w => w / sum)];
                 }
-                (int Index, double Distance)[] exact = [.. all.Where(c => c.Distance <= 1e-7)], used2 = exact.Length != 0 ? exact : all;
+                (int Index, double Distance)[] exact = [.. all.Where(c => c.Distance <= 1e-7)], contributing = exact.Length != 0 ? exact : all;
                 double[]
-                    weights = Weights(used2, exact, p),
-                    positionWeights = Weights(used2, exact, p with
+                    weights = Weights(contributing, exact, p),
+                    positionWeights = Weights(contributing, exact, p with
                     {
                         Power = p.PositionPower
                     });
                 double vertexSpread = Spread(all.Select(c => c.Index));
 
-                for (int k = 0; k < used2.Length; k++)
+                for (int k = 0; k < contributing.Length; k++)
                 {
                     contributions.Add(
                         new Contribution(
-                            intersections[used2[k].Index].Id,
+                            intersections[contributing[k].Index].Id,
                             v,
-                            used2[k].Distance,
+                            contributing[k].Distance,
                             vertexSpread,
                             weights[k],
                             positionWeights[k]
@@ -1088,11 +1088,11 @@ namespace GalvaRo.Boreholes
                 {
                     // Grades are weighted by true thickness as well as distance, then divided by
                     // the interpolated thickness, giving thickness-weighted average grades.
-                    double[] w = [.. used2.Select(i => intersections[i.Index].Intervals[c].TrueThickness)];
+                    double[] w = [.. contributing.Select(i => intersections[i.Index].Intervals[c].TrueThickness)];
                     double[] g = [.. Enumerable
                         .Range(0, source.Fields.Length)
                         .Select(f =>
-                            used2
+                            contributing
                                 .Select(
                                     (i, k) =>
                                         intersections[i.Index].Intervals[c].Grades[f]
@@ -1101,7 +1101,7 @@ namespace GalvaRo.Boreholes
                                 )
                                 .Sum()
                         )];
-                    double thickness = used2
+                    double thickness = contributing
                         .Select((i, k) => w[k] * weights[k])
                         .Sum();
 
@@ -1117,15 +1117,15 @@ namespace GalvaRo.Boreholes
 
                     Point3D shift = new(0, 0, 0);
 
-                    for (int k = 0; k < used2.Length; k++)
+                    for (int k = 0; k < contributing.Length; k++)
                     {
                         // Position uses its own exponent, so the surface can be moved more
                         // smoothly or sharply than thickness and grades are averaged.
-                        shift = Add(shift, Mul(intersections[used2[k].Index].Intervals[c].Shift, positionWeights[k]));
+                        shift = Add(shift, Mul(intersections[contributing[k].Index].Intervals[c].Shift, positionWeights[k]));
                     }
 
                     byCategory[c][v] = new VertexResult(
-                        used2.Length != 0,
+                        contributing.Length != 0,
                         chosen,
                         thickness,
                         g,

@@ -49,7 +49,7 @@ public static class PentahedralCalculationTables {
     // Vertex key is meshId followed by two five-digit blocks from IdHigh and IdLow. With meshId 7
     // and i 10000 it gives "7" + "00020" + "00020" = "70002000020". That is at most 13 characters
     // for meshId up to 999, which matches the string columns that hold these keys.
-    string dys(int i) => meshId.ToString(invariant) + ((i / 9999 + 1) * 10).ToString("D5", invariant) + ((i % 9999 + 1) * 10).ToString("D5", invariant);
+    string VertexKey(int i) => meshId.ToString(invariant) + ((i / 9999 + 1) * 10).ToString("D5", invariant) + ((i % 9999 + 1) * 10).ToString("D5", invariant);
     // Validate before any table is built. meshId above 999 would make the vertex key longer than
     // 13 characters and would not fit the short IDNOMBRE values.
     if (meshId is < 1 or > 999 || firstTriangle < 1) throw new ArgumentException("Identificadores no válidos.");
@@ -62,11 +62,11 @@ public static class PentahedralCalculationTables {
     var npsid = Table("NPSID", ("ID1", typeof(int), 0), ("ID2", typeof(int), 0), ("ID", typeof(string), 13), ("Vx", typeof(double), 0), ("Vy", typeof(double), 0), ("Vz", typeof(double), 0), ("Nx", typeof(float), 0), ("Ny", typeof(float), 0), ("Nz", typeof(float), 0), ("IDNOMBRE", typeof(short), 0), ("NUM_N", typeof(short), 0));
     // checked makes a vertex with more than 32767 adjacent faces throw instead of wrapping in
     // NUM_N.
-    for (var i = 0; i < mesh.Vertices.Length; i++) { token.ThrowIfCancellationRequested(); var v = mesh.Vertices[i]; var nn = normals[i]; npsid.Rows.Add(IdHigh(i), IdLow(i), dys(i), v.X, v.Y, v.Z, F(nn.X), F(nn.Y), F(nn.Z), (short)meshId, checked((short)adjacentFaces[i])); }
+    for (var i = 0; i < mesh.Vertices.Length; i++) { token.ThrowIfCancellationRequested(); var v = mesh.Vertices[i]; var nn = normals[i]; npsid.Rows.Add(IdHigh(i), IdLow(i), VertexKey(i), v.X, v.Y, v.Z, F(nn.X), F(nn.Y), F(nn.Z), (short)meshId, checked((short)adjacentFaces[i])); }
     var tv3 = Table("TV3", ("ID", typeof(int), 0), ("IDNOMBRE", typeof(short), 0), ("NPSID1", typeof(string), 13), ("NPSID2", typeof(string), 13), ("NPSID3", typeof(string), 13), ("AREA", typeof(float), 0));
     // Triangle IDs run on from firstTriangle, so consecutive batches can share a table. checked
     // stops int overflow for large batches.
-    for (var i = 0; i < mesh.Faces.Length; i++) { var f = mesh.Faces[i]; tv3.Rows.Add(checked(firstTriangle + i), (short)meshId, dys(f.A), dys(f.B), dys(f.C), F(areas[i])); }
+    for (var i = 0; i < mesh.Faces.Length; i++) { var f = mesh.Faces[i]; tv3.Rows.Add(checked(firstTriangle + i), (short)meshId, VertexKey(f.A), VertexKey(f.B), VertexKey(f.C), F(areas[i])); }
     var idCalculos = Table("IDCALCULOS", ("IDNOMBRE", typeof(short), 0), ("NOMBRE", typeof(string), 50), ("CORTE", typeof(float), 0), ("POTMIN", typeof(float), 0), ("SOBRE", typeof(float), 0), ("ZONA", typeof(string), 50), ("PLANO", typeof(string), 50), ("DENSIDAD", typeof(float), 0), ("ESTERIL", typeof(float), 0), ("NUMCORTE", typeof(short), 0), ("DILUCION", typeof(float), 0));
     foreach (var i in Enumerable.Range(1, 4)) Column(idCalculos, "DIST_CAT" + i, typeof(float));
     Column(idCalculos, "ORIGEN_X", typeof(float)); Column(idCalculos, "ORIGEN_Y", typeof(float));
@@ -96,7 +96,7 @@ public static class PentahedralCalculationTables {
     var ccc = Table("CCC-" + name, ("IDCALC", typeof(int), 0), ("IDINTER", typeof(int), 0), ("NPSID", typeof(string), 13), ("DIST", typeof(float), 0), ("ANG", typeof(float), 0), ("POTENCIA", typeof(float), 0), ("PORCIEN", typeof(float), 0), ("USAR", typeof(short), 0), ("PORCIENPOS", typeof(float), 0), ("VX", typeof(double), 0), ("VY", typeof(double), 0), ("VZ", typeof(double), 0), ("NX", typeof(float), 0), ("NY", typeof(float), 0), ("NZ", typeof(float), 0));
     // IDCALC is filled by the DataTable's auto-increment, so rows are added without setting it.
     ccc.Columns["IDCALC"].AutoIncrement = true; ccc.PrimaryKey = new[] { ccc.Columns["IDCALC"] };
-    foreach (var c in result.Contributions) { var r = ccc.NewRow(); r["IDINTER"] = c.IntersectionId; r["NPSID"] = dys(c.Vertex); r["DIST"] = F(c.Distance); r["ANG"] = F(c.Spread); r["POTENCIA"] = F(p.Power); r["PORCIEN"] = F(c.Weight); r["USAR"] = (short)1; r["PORCIENPOS"] = F(c.PositionWeight); Point(r, mesh.Vertices[c.Vertex], "VX", "VY", "VZ"); var nn = normals[c.Vertex]; r["NX"] = F(nn.X); r["NY"] = F(nn.Y); r["NZ"] = F(nn.Z); ccc.Rows.Add(r); }
+    foreach (var c in result.Contributions) { var r = ccc.NewRow(); r["IDINTER"] = c.IntersectionId; r["NPSID"] = VertexKey(c.Vertex); r["DIST"] = F(c.Distance); r["ANG"] = F(c.Spread); r["POTENCIA"] = F(p.Power); r["PORCIEN"] = F(c.Weight); r["USAR"] = (short)1; r["PORCIENPOS"] = F(c.PositionWeight); Point(r, mesh.Vertices[c.Vertex], "VX", "VY", "VZ"); var nn = normals[c.Vertex]; r["NX"] = F(nn.X); r["NY"] = F(nn.Y); r["NZ"] = F(nn.Z); ccc.Rows.Add(r); }
     var pp1 = Table("PP1-" + name, ("IDPP", typeof(int), 0), ("NPSID1", typeof(string), 13), ("NPSID2", typeof(string), 13), ("NPSID3", typeof(string), 13), ("AREA", typeof(float), 0)); Coordinates(pp1); foreach (var i in Enumerable.Range(1, 3)) Column(pp1, "P_R" + i, typeof(float)); pp1.PrimaryKey = new[] { pp1.Columns["IDPP"] };
     var campos = Table("CAMPOS-" + name, ("IDPP", typeof(int), 0), ("ACTIVO", typeof(bool), 0), ("COMODIN", typeof(short), 0)); campos.PrimaryKey = new[] { campos.Columns["IDPP"] };
     var rr = result.Variants.Select(v => { var x = Table("RR" + v.Category + "-" + name, ("IDPP", typeof(int), 0), ("TIPO", typeof(short), 0), ("P_R", typeof(float), 0), ("P_R1", typeof(float), 0), ("P_R2", typeof(float), 0), ("P_R3", typeof(float), 0), ("DENSIDAD", typeof(float), 0), ("AREA", typeof(float), 0), ("NPSIDA1", typeof(string), 13), ("NPSIDA2", typeof(string), 13), ("NPSIDA3", typeof(string), 13)); Coordinates(x); Grades(x, s.Fields); x.PrimaryKey = new[] { x.Columns["IDPP"] }; return x; }).ToArray();
@@ -110,12 +110,12 @@ public static class PentahedralCalculationTables {
         // PP1 area is the mean over all variants, but geometry and thicknesses come from
         // Variants[2]. This assumes at least three variants.
         var r = pp1.NewRow(); r["IDPP"] = id; r["AREA"] = F(result.Variants.Average(v => v.Areas[i])); SetTriangle(r, result.Variants[2].Mesh, result.Variants[2].Normals, face);
-        for (var j = 0; j < 3; j++) { r["NPSID" + (j + 1)] = dys(ids[j]); r["P_R" + (j + 1)] = F(result.Variants[2].Vertices[ids[j]].Thickness); }
+        for (var j = 0; j < 3; j++) { r["NPSID" + (j + 1)] = VertexKey(ids[j]); r["P_R" + (j + 1)] = F(result.Variants[2].Vertices[ids[j]].Thickness); }
         pp1.Rows.Add(r); campos.Rows.Add(id, true, (short)0);
         // The RR table is chosen by Category − 1, so categories must run from 1 up to the variant
         // count. TIPO takes the highest confidence of the three vertices.
         foreach (var v in result.Variants) { var r2 = rr[v.Category - 1].NewRow(); var avg = ids.Average(id => v.Vertices[id].Thickness); r2["IDPP"] = id; r2["TIPO"] = (short)ids.Max(id => v.Vertices[id].Confidence); r2["P_R"] = F(avg); r2["DENSIDAD"] = F(p.Density); r2["AREA"] = F(v.Areas[i]); SetTriangle(r2, v.Mesh, v.Normals, face);
-          for (var j = 0; j < 3; j++) { r2["P_R" + (j + 1)] = F(v.Vertices[ids[j]].Thickness); r2["NPSIDA" + (j + 1)] = dys(ids[j]); }
+          for (var j = 0; j < 3; j++) { r2["P_R" + (j + 1)] = F(v.Vertices[ids[j]].Thickness); r2["NPSIDA" + (j + 1)] = VertexKey(ids[j]); }
           // Grade is thickness-weighted: Σ(gradeᵢ·thicknessᵢ)/(3·mean thickness) equals
           // Σ(gradeᵢ·thicknessᵢ)/Σthicknessᵢ. For example, grades 2, 4, 6 with thicknesses 1, 1, 2
           // give (2+4+12)/4 = 4.5. If all three thicknesses are zero, the division gives NaN and F
@@ -133,7 +133,7 @@ public static class PentahedralCalculationTables {
     Grades(ttt, s.Fields);
     // Uncalculated vertices are skipped. The grade columns here hold grade × thickness
     // (accumulation), not the grade itself.
-    foreach (var v in result.Variants) for (var i = 0; i < v.Vertices.Length; i++) { var rv = v.Vertices[i]; if (!rv.Calculated) continue; var r = ttt.NewRow(); r["NPSID"] = dys(i); r["CATEGORIA"] = (short)v.Category; r["TIPO"] = (short)rv.Confidence; r["P_R"] = F(rv.Thickness); Point(r, mesh.Vertices[i], "VX", "VY", "VZ"); Point(r, rv.Shift, "CUTX", "CUTY", "CUTZ"); r["NX"] = F(normals[i].X); r["NY"] = F(normals[i].Y); r["NZ"] = F(normals[i].Z); for (var field = 0; field < s.Fields.Length; field++) r[Grade(s.Fields[field])] = F(rv.Grades[field] * rv.Thickness); ttt.Rows.Add(r); }
+    foreach (var v in result.Variants) for (var i = 0; i < v.Vertices.Length; i++) { var rv = v.Vertices[i]; if (!rv.Calculated) continue; var r = ttt.NewRow(); r["NPSID"] = VertexKey(i); r["CATEGORIA"] = (short)v.Category; r["TIPO"] = (short)rv.Confidence; r["P_R"] = F(rv.Thickness); Point(r, mesh.Vertices[i], "VX", "VY", "VZ"); Point(r, rv.Shift, "CUTX", "CUTY", "CUTZ"); r["NX"] = F(normals[i].X); r["NY"] = F(normals[i].Y); r["NZ"] = F(normals[i].Z); for (var field = 0; field < s.Fields.Length; field++) r[Grade(s.Fields[field])] = F(rv.Grades[field] * rv.Thickness); ttt.Rows.Add(r); }
     // Shared tables are keyed only by meshId. Calculation tables carry the name in their table
     // names, and RR tables follow variant order.
     return new([idt3, npsid, tv3, idCalculos], [eee, iii, ccc, pp1, campos, ..rr, par, inc, ttt]);

@@ -415,11 +415,11 @@ public static class ImplicitIntervalLinks
             var orientedB = Sub(b[^1], b[0]);
             // Only the part of each path across the link direction is compared, so paths that both
             // run along the link do not decide the orientation.
-            var temporalA = Add(orientedA, direction, -Dot(orientedA, direction));
-            var temporalB = Add(orientedB, direction, -Dot(orientedB, direction));
+            var acrossA = Add(orientedA, direction, -Dot(orientedA, direction));
+            var acrossB = Add(orientedB, direction, -Dot(orientedB, direction));
             // A negative dot product means the two paths run opposite ways across the link, so b
             // is reversed to pair its start with a's start.
-            var reversed = Dot(temporalA, temporalB) < 0;
+            var reversed = Dot(acrossA, acrossB) < 0;
             if (reversed) b = [.. b.Reverse()];
             lengthsA = Lengths(a);
             lengthsB = Lengths(b);

@@ -578,15 +578,15 @@ public static partial class SurfaceBoundary
 			}
 
 			List<(double, double)> hits = new List<(double, double)>();
-			int index2 = 0;
+			int processed = 0;
 			foreach ((int, int) piece in sourcePieces)
 			{
-				if ((index2++ & 0x1FFF) == 0)
+				if ((processed++ & 0x1FFF) == 0)
 				{
 					cancellation.ThrowIfCancellationRequested();
 					if (progress != null)
 					{
-						progress.Report(new BoundaryProgress("Coverage", index2, sourcePieces.Length, 0, 0));
+						progress.Report(new BoundaryProgress("Coverage", processed, sourcePieces.Length, 0, 0));
 					}
 				}
 				if (!remaining.Contains(EdgeKey(piece.Item1, piece.Item2)))

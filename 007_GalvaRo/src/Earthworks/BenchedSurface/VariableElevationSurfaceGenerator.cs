@@ -201,7 +201,7 @@ internal static class VariableElevationSurfaceGenerator
 
             var elevation = initialElevation + z * parameters.BenchHeight * (bench + 1);
             var join = parameters.SegmentIntersection == SegmentIntersectionMode.Both;
-            VariableElevationOffsetEngine.OffsetResult bench2;
+            VariableElevationOffsetEngine.OffsetResult benchResult;
             (int Original, int Offset)[] corners;
             if (join)
             {
@@ -214,27 +214,27 @@ internal static class VariableElevationSurfaceGenerator
                 var benchOffset = VariableElevationOffsetEngine.Bench(parentOffset.Polyline, elevation, parameters.BenchWidth,
                     parameters.Side, null, token);
                 var corner = parentOffset.Corners.Select(c => benchOffset.Corners[c.Start]).ToArray();
-                bench2 = new VariableElevationOffsetEngine.OffsetResult(parentOffset.Input, benchOffset.Polyline, corner);
+                benchResult = new VariableElevationOffsetEngine.OffsetResult(parentOffset.Input, benchOffset.Polyline, corner);
                 corners = lastOffset.Corners;
             }
             else
             {
-                bench2 = VariableElevationOffsetEngine.Bench(current, elevation, parameters.BenchWidth, parameters.Side,
+                benchResult = VariableElevationOffsetEngine.Bench(current, elevation, parameters.BenchWidth, parameters.Side,
                     quality, token);
                 corners = BenchedSurfaceGenerator.IdentityCorners(current.Count);
             }
-            if (hasContourField && !join) mesh.RefineBoundary(current, bench2.Input, meshLimit, token);
-            mesh.AddStrip(current, bench2.Polyline, corners, bench2.Corners, token, 0, true, null);
+            if (hasContourField && !join) mesh.RefineBoundary(current, benchResult.Input, meshLimit, token);
+            mesh.AddStrip(current, benchResult.Polyline, corners, benchResult.Corners, token, 0, true, null);
             if (parameters.IncludeVertexConnections)
-                AddConnections(current, bench2.Polyline, corners, bench2.Corners);
+                AddConnections(current, benchResult.Polyline, corners, benchResult.Corners);
             result.Steps.Add(new BenchedSurfaceStep
             {
                 Type = BenchedSurfaceStepType.GenerateBench,
                 Value = parameters.BenchWidth,
                 InputPolyline = current,
-                OutputPolyline = bench2.Polyline
+                OutputPolyline = benchResult.Polyline
             });
-            current = bench2.Polyline;
+            current = benchResult.Polyline;
             BenchedSurfaceGenerator.AddContour(result, current);
         }
 
