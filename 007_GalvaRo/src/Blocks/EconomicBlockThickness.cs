@@ -14,7 +14,7 @@ internal static class EconomicBlockThickness
         foreach (var b in input)
         {
             cancellation.ThrowIfCancellationRequested();
-            if (!available.TryAdd(Esd(b.Block), b)) throw new ArgumentException("DuplicateBlocks");
+            if (!available.TryAdd(CellOf(b.Block), b)) throw new ArgumentException("DuplicateBlocks");
         }
         var lower = new int[3];
         var upper = new int[3];
@@ -29,7 +29,7 @@ internal static class EconomicBlockThickness
             lower[a] = (int)lowerValue;
             upper[a] = (int)upperValue;
         }
-        var modelled = initial.Blocks.Select(Esd).ToHashSet();
+        var modelled = initial.Blocks.Select(CellOf).ToHashSet();
         var touched = new Dictionary<Row, SortedSet<int>>();
         var pending = new HashSet<Row>();
         var queue = new Queue<Row>();
@@ -100,7 +100,7 @@ internal static class EconomicBlockThickness
         foreach (var b in input.Where(b => b.Grade > cutoff).OrderByDescending(b => (b.Grade - cutoff) * b.Tonnes).ThenBy(b => b.Block.Center.X).ThenBy(b => b.Block.Center.Y).ThenBy(b => b.Block.Center.Z))
         {
             cancellation.ThrowIfCancellationRequested();
-            var cell = Esd(b.Block);
+            var cell = CellOf(b.Block);
             if (modelled.Contains(cell)) continue;
             Candidate? chosen = null;
             // Tries every placement of a minimum-size box that contains the block. x, y and z are
@@ -174,10 +174,10 @@ internal static class EconomicBlockThickness
         double volume = 0, tonnes = 0, totalMetal = 0;
         var keptWaste = 0;
         var excludedOre = 0;
-        var originalKeys = input.Select(b => Esd(b.Block)).ToHashSet();
+        var originalKeys = input.Select(b => CellOf(b.Block)).ToHashSet();
         // Original blocks are output in input order, followed by created cells sorted by X, Y, Z,
         // so the output order is stable.
-        foreach (var cell in input.Select(b => Esd(b.Block)).Concat(modelled.Where(c => !originalKeys.Contains(c)).OrderBy(c => c.X).ThenBy(c => c.Y).ThenBy(c => c.Z)))
+        foreach (var cell in input.Select(b => CellOf(b.Block)).Concat(modelled.Where(c => !originalKeys.Contains(c)).OrderBy(c => c.X).ThenBy(c => c.Y).ThenBy(c => c.Z)))
         {
             cancellation.ThrowIfCancellationRequested();
             if (!modelled.Contains(cell)) continue;
@@ -207,7 +207,7 @@ internal static class EconomicBlockThickness
         // Maps a block to integer grid indices relative to the first block. All blocks must share
         // the first block's sizes and sit on its grid within a small tolerance, otherwise the call
         // throws.
-        Cell Esd(BlockEntity b)
+        Cell CellOf(BlockEntity b)
         {
             var centre = new[] { b.Center.X, b.Center.Y, b.Center.Z };
             var sizeValues = new[] { b.SizeX, b.SizeY, b.SizeZ };
