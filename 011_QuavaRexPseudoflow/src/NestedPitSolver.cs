@@ -25,13 +25,13 @@ public static class NestedPitSolver
         CancellationToken token = cancellationToken;
         token.ThrowIfCancellationRequested();
         NestedPitSolution[] result = new NestedPitSolution[priceCount];
-        Stopwatch root = Stopwatch.StartNew();
+        Stopwatch stopwatch = Stopwatch.StartNew();
         long[] values = new long[graph.NodeCount];
         // Cancellation is polled once every 8192 blocks to keep the check cheap.
         for (int block = 0; block < values.Length; block++) { values[block] = value(priceCount - 1, block); if ((block & 8191) == 0) { token.ThrowIfCancellationRequested(); } }
         PitSolution largest = PseudoflowSolver.Solve(graph, values, token);
         // The highest price gives the widest pit, which bounds every smaller pit from above.
-        result[^1] = new NestedPitSolution(largest.SelectedBlocks, largest.EconomicValue, graph.NodeCount, graph.ArcCount, largest.RootIterations, root.Elapsed, false);
+        result[^1] = new NestedPitSolution(largest.SelectedBlocks, largest.EconomicValue, graph.NodeCount, graph.ArcCount, largest.RootIterations, stopwatch.Elapsed, false);
         int completed = 1;
         progress?.Invoke(priceCount - 1, completed);
 
@@ -101,8 +101,8 @@ public static class NestedPitSolver
             int[] localLower = lower;
             long[] local = new long[ids.Count];
             for (int i = 0; i < ids.Count; i++) { local[i] = value(middle, ids[i]); if ((i & 8191) == 0) { token.ThrowIfCancellationRequested(); } }
-            PrecedenceGraph components = PrecedenceGraph.Create(ids.Count, Arcs, token);
-            PitSolution solved = PseudoflowSolver.Solve(components, local, token);
+            PrecedenceGraph localGraph = PrecedenceGraph.Create(ids.Count, Arcs, token);
+            PitSolution solved = PseudoflowSolver.Solve(localGraph, local, token);
             int[] merged = new int[localLower.Length + solved.SelectedBlocks.Length];
             // Merges the fixed lower blocks with the mapped solution in ascending order;
             // int.MaxValue marks an exhausted solution list.
@@ -115,7 +115,7 @@ public static class NestedPitSolver
             long economic = solved.EconomicValue;
             // Fixed blocks are outside the local problem, so their values are added back here.
             foreach (int block in localLower) { economic = checked(economic + value(middle, block)); }
-            return new NestedPitSolution(merged, economic, ids.Count, components.ArcCount, solved.RootIterations, timer.Elapsed, false);
+            return new NestedPitSolution(merged, economic, ids.Count, localGraph.ArcCount, solved.RootIterations, timer.Elapsed, false);
 
             IEnumerable<Precedence> Arcs()
             {
