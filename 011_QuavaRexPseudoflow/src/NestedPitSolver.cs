@@ -98,23 +98,22 @@ public static class NestedPitSolver
                 else { map[block] = ids.Count; ids.Add(block); }
             }
             if (pinned != lower.Length) { throw new InvalidOperationException("Nested pit bounds are inconsistent."); }
-            int[] localLower = lower;
             long[] local = new long[ids.Count];
             for (int i = 0; i < ids.Count; i++) { local[i] = value(middle, ids[i]); if ((i & 8191) == 0) { token.ThrowIfCancellationRequested(); } }
             PrecedenceGraph localGraph = PrecedenceGraph.Create(ids.Count, Arcs, token);
             PitSolution solved = PseudoflowSolver.Solve(localGraph, local, token);
-            int[] merged = new int[localLower.Length + solved.SelectedBlocks.Length];
+            int[] merged = new int[lower.Length + solved.SelectedBlocks.Length];
             // Merges the fixed lower blocks with the mapped solution in ascending order;
             // int.MaxValue marks an exhausted solution list.
             for (int a = 0, b = 0, i = 0; i < merged.Length; i++)
             {
                 int next = b < solved.SelectedBlocks.Length ? ids[solved.SelectedBlocks[b]] : int.MaxValue;
-                if (a < localLower.Length && localLower[a] < next) { merged[i] = localLower[a++]; }
+                if (a < lower.Length && lower[a] < next) { merged[i] = lower[a++]; }
                 else { merged[i] = next; b++; }
             }
             long economic = solved.EconomicValue;
             // Fixed blocks are outside the local problem, so their values are added back here.
-            foreach (int block in localLower) { economic = checked(economic + value(middle, block)); }
+            foreach (int block in lower) { economic = checked(economic + value(middle, block)); }
             return new NestedPitSolution(merged, economic, ids.Count, localGraph.ArcCount, solved.RootIterations, timer.Elapsed, false);
 
             IEnumerable<Precedence> Arcs()
