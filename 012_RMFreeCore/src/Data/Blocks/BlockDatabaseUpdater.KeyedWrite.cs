@@ -34,7 +34,7 @@ public sealed partial class BlockDatabaseUpdater
         // Server engines use staged tables from 256 distinct keys, and only on Npgsql or
         // MySqlConnector connections. Smaller sets use the chunked path below.
         if(ServerBatch(engine, distinct.Count))
-            return ExecuteServerStaged((DatabaseEngineBase)engine,context,distinct,blocks.Count-distinct.Count,field==null?[]:[new(field,value,null)],rowValues,where,requireAll,cancellation,progress,deleteProgress,expected);
+            return ExecuteServerStaged(engine,context,distinct,blocks.Count-distinct.Count,field==null?[]:[new(field,value,null)],rowValues,where,requireAll,cancellation,progress,deleteProgress,expected);
         // Access switches to a staged path at the same 256-key threshold, but only when the write
         // connection is OleDb.
         if(distinct.Count>=256&&engine is AccessDatabaseEngine access&&access.WriteConnection is OleDbConnection connection)return ExecuteAccessStaged(access,connection,context,distinct,blocks.Count-distinct.Count,field,value,rowValues,cancellation,progress,deleteProgress,null,requireAll);

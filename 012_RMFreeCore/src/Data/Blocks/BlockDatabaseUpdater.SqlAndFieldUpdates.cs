@@ -152,7 +152,7 @@ namespace RMFreeCore.Data.Blocks
                     updated[0].Column, updated[0].Value, null, cancellation, progress, null, updated.Skip(1).ToArray(), true);
             var table = engine.EscapeIdentifier(context.DatabaseInfo.NombreTablaBlks); var names = new[] { "idx", "idy", "idz" }.Select(n => n.ToLower()).Select(engine.EscapeIdentifier).ToArray();
             var whereClause = PostgreSqlSqlNames.Prepare(engine, context.DatabaseInfo.NombreTablaBlks, context.WhereClause, schema);
-            if (ServerBatch(engine, selected.Count)) return ExecuteServerStaged((DatabaseEngineBase)engine, context, selected, blocks.Count - selected.Count, updated, null, whereClause, true, cancellation, progress, null, null);
+            if (ServerBatch(engine, selected.Count)) return ExecuteServerStaged(engine, context, selected, blocks.Count - selected.Count, updated, null, whereClause, true, cancellation, progress, null, null);
             using var transaction = engine.BeginWriteTransaction(context.DatabaseInfo.NombreTablaBlks);
             var transactionComplete = false;
             try
