@@ -96,8 +96,8 @@ public sealed class BlockMiningNodePlan
             // Values are cloned so that writing database columns or ids into the plan never
             // changes the caller's blocks; a null array becomes an empty one sized for every
             // field.
-            block.Values = original.Values is null ? new object[length] : (object[])((object[])original.Values).Clone();
-            if (((object[])block.Values).Length < length)
+            block.Values = original.Values is null ? new object[length] : (object[])original.Values.Clone();
+            if (block.Values.Length < length)
             {
                 object[] v = block.Values;
                 Array.Resize(ref v, length);
@@ -166,11 +166,11 @@ public sealed class BlockMiningNodePlan
         int i = meta.GetFieldIndex(meta.ColorFieldName);
         // Grade is refreshed only for a present, non-null, non-DBNull value; otherwise the block's
         // previous color state stays as it is.
-        if (i >= 0 && b.Values != null && i < ((object[])b.Values).Length && ((object[])b.Values)[i] is not null and not DBNull)
+        if (i >= 0 && b.Values != null && i < b.Values.Length && b.Values[i] is not null and not DBNull)
         {
             b.HasColorValue = true;
             b.ColorTextValue = null;
-            b.ColorNumericValue = Convert.ToDouble(((object[])b.Values)[i], CultureInfo.InvariantCulture);
+            b.ColorNumericValue = Convert.ToDouble(b.Values[i], CultureInfo.InvariantCulture);
         }
     }
 
@@ -225,12 +225,12 @@ public sealed class BlockMiningNodePlan
                     SizeX = (float)SizeX, SizeY = (float)SizeY, SizeZ = (float)SizeZ,
                     ColorArgb = Metadata.ColorArgb, Values = new object[length]
                 };
-                ((object[])block.Values)[grade.Index] = 0.0;
-                ((object[])block.Values)[weight.Index] = density * SizeX * SizeY * SizeZ;
+                block.Values[grade.Index] = 0.0;
+                block.Values[weight.Index] = density * SizeX * SizeY * SizeZ;
                 Synthetic.Add(key);
             }
-            else block.Values = block.Values is null ? new object[length] : (object[])((object[])block.Values).Clone();
-            if (((object[])block.Values).Length < length)
+            else block.Values = block.Values is null ? new object[length] : (object[])block.Values.Clone();
+            if (block.Values.Length < length)
             {
                 object[] v = block.Values;
                 Array.Resize(ref v, length);
@@ -238,12 +238,12 @@ public sealed class BlockMiningNodePlan
             }
             foreach (var f in fields)
             {
-                if (f.Name.Equals("idx", StringComparison.OrdinalIgnoreCase)) ((object[])block.Values)[f.Index] = key.X;
-                if (f.Name.Equals("idy", StringComparison.OrdinalIgnoreCase)) ((object[])block.Values)[f.Index] = key.Y;
-                if (f.Name.Equals("idz", StringComparison.OrdinalIgnoreCase)) ((object[])block.Values)[f.Index] = key.Z;
+                if (f.Name.Equals("idx", StringComparison.OrdinalIgnoreCase)) block.Values[f.Index] = key.X;
+                if (f.Name.Equals("idy", StringComparison.OrdinalIgnoreCase)) block.Values[f.Index] = key.Y;
+                if (f.Name.Equals("idz", StringComparison.OrdinalIgnoreCase)) block.Values[f.Index] = key.Z;
             }
             block.Active = true;
-            if (target != null) ((object[])block.Values)[target.Index] = target.DataType == BlockFieldType.String ? number.ToString(CultureInfo.InvariantCulture) : number;
+            if (target != null) block.Values[target.Index] = target.DataType == BlockFieldType.String ? number.ToString(CultureInfo.InvariantCulture) : number;
             RefreshGrade(ref block, Metadata);
             Output.Add(block);
             // Only boxes numbered above zero produce assignments; grouped blocks are output
@@ -252,17 +252,17 @@ public sealed class BlockMiningNodePlan
             {
                 var values = new Dictionary<string, object?>();
                 if (exists)
-                    foreach (var f in fields.Where(f => f.Index < ((object[])block.Values).Length))
+                    foreach (var f in fields.Where(f => f.Index < block.Values.Length))
                     {
                         // Insert values keep only the original fields, or every field when the
                         // database already holds the row, so columns added here are not sent for
                         // rows that lack them.
                         if (!OriginalFields.Contains(f.Name) && Database?.Rows.ContainsKey(key) != true) continue;
-                        values[f.Name] = ((object[])block.Values)[f.Index];
+                        values[f.Name] = block.Values[f.Index];
                     }
-                object? gv = ((object[])block.Values)[grade.Index];
+                object? gv = block.Values[grade.Index];
                 Assignments.Add(new(key, number, gv is null or DBNull ? 0 : Convert.ToDouble(gv, CultureInfo.InvariantCulture),
-                    Convert.ToDouble(((object[])block.Values)[weight.Index], CultureInfo.InvariantCulture)) { InsertValues = exists ? values : null });
+                    Convert.ToDouble(block.Values[weight.Index], CultureInfo.InvariantCulture)) { InsertValues = exists ? values : null });
             }
         }
         foreach (var box in boxes)
