@@ -22,7 +22,7 @@ public sealed partial class BlockDatabaseUpdater {
       string joinPredicate = string.Join(" AND ", axes.Select((axis, i) => $"{table}.{Quote(axis)}={stage}.{stagedAxes[i]}"));
       DbColumnInfo? targetField = AccessWriteIdentity(engine, connection, context.DatabaseInfo.NombreTablaBlks, field);
       string fullJoin = $"{table} INNER JOIN {stage} ON {joinPredicate}";
-      bool streamDmi = keys.Count >= 100_000;
+      bool writeInOneStatement = keys.Count >= 100_000;
       string packageTable = Quote(stage.Trim('[', ']') + "_package");
       string packageJoinPredicate = string.Join(" AND ", axes.Select((axis, i) => $"{table}.{Quote(axis)}={packageTable}.{stagedAxes[i]}"));
       string joinSource = targetField != null ? $"{packageTable} INNER JOIN {table} ON {table}.{Quote(targetField.Name)} = {packageTable}.[rm_target_id]" : fullJoin;
@@ -152,7 +152,7 @@ public sealed partial class BlockDatabaseUpdater {
          session.Note($"Prepared {keys.Count} keys in {prepare.Elapsed.TotalSeconds:F3} s; identity={targetField?.Name ?? "XYZ"}; loading={(valueMode ? "per-row values" : textLoadError == null ? "text import" : "parameterized fallback: " + textLoadError)}");
          session.Execute("CREATE UNIQUE INDEX [rm_identity] ON " + stage + " ([rm_x],[rm_y],[rm_z])", cancellation);
          session.Execute("CREATE INDEX [rm_packages] ON " + stage + " ([rm_batch])", cancellation);
-         if (targetField != null && !streamDmi) {
+         if (targetField != null && !writeInOneStatement) {
             session.Execute($"SELECT * INTO {packageTable} FROM {stage} WHERE 1=0", cancellation); packageCreated = true;
             session.Execute("CREATE UNIQUE INDEX [rm_target] ON " + packageTable + " ([rm_target_id])", cancellation);
          }
@@ -182,7 +182,7 @@ public sealed partial class BlockDatabaseUpdater {
             }
             int expected = found - equal;
             Report("Writing", 0, 75);
-            if (streamDmi) {
+            if (writeInOneStatement) {
                if (expected > 0) {
                   string stagedJoin = targetField == null ? fullJoin : $"{stage} INNER JOIN {table} ON {table}.{Quote(targetField.Name)} = {stage}.[rm_target_id]";
                   string find = stage + ".[rm_found] = 1 AND " + joinPredicate + scope;
