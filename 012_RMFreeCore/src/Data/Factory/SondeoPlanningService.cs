@@ -118,8 +118,8 @@ public static class SondeoPlanningService
             // A vertical hole (±90°) has no meaningful azimuth, so it is stored as 0; otherwise
             // 360 becomes 0 through the modulo.
             var dv = new (string Name, object? Value)[] { ("idsondeo", id), ("distancia", d), ("direccion", Math.Abs(hole.Inclination) == 90 ? 0 : hole.Azimuth % 360), ("inclinacion", hole.Inclination) };
-            var placeholdersSdeo = dv.Select((v, i) => Pm("@s" + i, v.Value, Column(ss, v.Name))).ToArray();
-            cmd.CommandText = $"INSERT INTO {Esc(dipTable)} ({string.Join(", ", dv.Select(v => DipCol(v.Name)))}) VALUES ({string.Join(", ", placeholdersSdeo)})";
+            var surveyPlaceholders = dv.Select((v, i) => Pm("@s" + i, v.Value, Column(ss, v.Name))).ToArray();
+            cmd.CommandText = $"INSERT INTO {Esc(dipTable)} ({string.Join(", ", dv.Select(v => DipCol(v.Name)))}) VALUES ({string.Join(", ", surveyPlaceholders)})";
             if (cmd.ExecuteNonQuery() != 1) throw new InvalidOperationException("No se pudieron guardar los ángulos.");
         }
         // Nothing is committed unless both survey rows were inserted; disposing the transaction
