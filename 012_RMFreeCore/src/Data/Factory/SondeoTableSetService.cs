@@ -163,24 +163,24 @@ public static class SondeoTableSetService
         {
             if (!maria) { tx = engine.BeginWriteTransaction(source.DataTable); cmd = tx.CreateCommand(token); }
             string v(string n) => engine.EscapeIdentifier(n);
-            void say(string sql) { token.ThrowIfCancellationRequested(); if (cmd is null) engine.ExecuteNonQuery(sql); else { cmd.Parameters.Clear(); cmd.CommandText = sql; cmd.ExecuteNonQuery(); } }
+            void execute(string sql) { token.ThrowIfCancellationRequested(); if (cmd is null) engine.ExecuteNonQuery(sql); else { cmd.Parameters.Clear(); cmd.CommandText = sql; cmd.ExecuteNonQuery(); } }
             void make(string table, List<DbColumnInfo> schema, string key)
             {
                 // The primary key is the first auto-increment column, or else the named key
                 // column; a table with neither is refused.
                 var identity = schema.FirstOrDefault(c => c.IsAutoIncrement)?.Name ?? schema.FirstOrDefault(c => c.Name.Equals(key, StringComparison.OrdinalIgnoreCase))?.Name ?? "";
                 if (identity.Length == 0) throw new ArgumentException("InvalidSchema");
-                say("CREATE TABLE " + v(table) + " (" + string.Join(",", schema.Select(c => v(c.Name) + " " + SqlType(c, type) + (c.IsAutoIncrement ? "" : c.IsNullable ? " NULL" : " NOT NULL"))) + ",PRIMARY KEY (" + v(identity) + "))" + (maria ? " ENGINE=InnoDB" : ""));
+                execute("CREATE TABLE " + v(table) + " (" + string.Join(",", schema.Select(c => v(c.Name) + " " + SqlType(c, type) + (c.IsAutoIncrement ? "" : c.IsNullable ? " NULL" : " NOT NULL"))) + ",PRIMARY KEY (" + v(identity) + "))" + (maria ? " ENGINE=InnoDB" : ""));
                 created.Add(table);
             }
             make(sample, fields, "id"); make(catTarget, schema, kind == SondeoTableSetKind.Samples ? "elemento" : "idlito");
             // Index names carry the same random stamp, so they cannot clash with indexes left by
             // another set.
-            foreach (var col in new[] { "idsondeo", "desde", "hasta", "idlito" }.Where(n => fields.Any(c => c.Name.Equals(n, StringComparison.OrdinalIgnoreCase)))) say("CREATE INDEX " + v("rmx_" + stamp + "_" + col) + " ON " + v(sample) + " (" + v(fields.First(c => c.Name.Equals(col, StringComparison.OrdinalIgnoreCase)).Name) + ")");
+            foreach (var col in new[] { "idsondeo", "desde", "hasta", "idlito" }.Where(n => fields.Any(c => c.Name.Equals(n, StringComparison.OrdinalIgnoreCase)))) execute("CREATE INDEX " + v("rmx_" + stamp + "_" + col) + " ON " + v(sample) + " (" + v(fields.First(c => c.Name.Equals(col, StringComparison.OrdinalIgnoreCase)).Name) + ")");
             var key = kind == SondeoTableSetKind.Samples ? "elemento" : "idlito";
             // When the catalog's identity is some other column, the element or lithology key still
             // gets a unique index, keeping catalog entries distinct.
-            if (schema.Any(c => c.IsAutoIncrement && !c.Name.Equals(key, StringComparison.OrdinalIgnoreCase))) say("CREATE UNIQUE INDEX " + v("rmx_" + stamp + "_key") + " ON " + v(catTarget) + " (" + v(schema.First(c => c.Name.Equals(key, StringComparison.OrdinalIgnoreCase)).Name) + ")");
+            if (schema.Any(c => c.IsAutoIncrement && !c.Name.Equals(key, StringComparison.OrdinalIgnoreCase))) execute("CREATE UNIQUE INDEX " + v("rmx_" + stamp + "_key") + " ON " + v(catTarget) + " (" + v(schema.First(c => c.Name.Equals(key, StringComparison.OrdinalIgnoreCase)).Name) + ")");
             // On MySQL and MariaDB the transaction opens only after all DDL, so it covers just the
             // catalog row copy.
             if (maria) { tx = engine.BeginWriteTransaction(catTarget); cmd = tx.CreateCommand(token); }
