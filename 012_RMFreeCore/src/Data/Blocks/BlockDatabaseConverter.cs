@@ -468,8 +468,8 @@ public sealed class BlockDatabaseConverter
                     string unique = index.Unique ? "UNIQUE " : "";
                     if (sameTable && Postgres(work.TipoDb) && index.NativeDefinition.Contains(" USING ", StringComparison.Ordinal))
                     {
-                        string definition = index.NativeDefinition; int position = index.NativeDefinition.IndexOf(" USING ", StringComparison.Ordinal) + 1;
-                        output.ExecuteNonQuery("CREATE " + unique + "INDEX " + name + " ON " + outputTable + " " + definition[position..]);
+                        int position = index.NativeDefinition.IndexOf(" USING ", StringComparison.Ordinal) + 1;
+                        output.ExecuteNonQuery("CREATE " + unique + "INDEX " + name + " ON " + outputTable + " " + index.NativeDefinition[position..]);
                         continue;
                     }
                     string columns_sql = sameTable && !access && !Postgres(work.TipoDb) && index.NativeDefinition.Length > 0

@@ -76,8 +76,7 @@ public sealed class PostgreSqlDatabaseEngine : Server.ServerDatabaseEngineBase
         // sent as UTC, plain timestamp has its Kind cleared.
         if (column.DataType == typeof(DateTime))
         {
-            var postgresType = column.SqlTypeName;
-            var withTimeZone = postgresType is
+            var withTimeZone = column.SqlTypeName is
                 "timestamp with time zone" or "timestamptz";
             var domain = column.SqlTypeName == "date";
             var date = new NpgsqlParameter(name, domain ? NpgsqlDbType.Date :
