@@ -86,7 +86,7 @@ public sealed partial class BlockDatabaseUpdater
                 completed+=group.Length;
                 // Percent progress is reported only when the integer changes. For example, 300 of
                 // 1000 keys gives 30. The multiply uses long so it cannot overflow.
-                deleteProgress?.Report(new BlockDatabaseDeleteProgress("Writing",completed,distinct.Count,updated));var value2=(int)(completed*100L/distinct.Count);if(value2!=percent){progress?.Report(value2);percent=value2;}
+                deleteProgress?.Report(new BlockDatabaseDeleteProgress("Writing",completed,distinct.Count,updated));var currentPercent=(int)(completed*100L/distinct.Count);if(currentPercent!=percent){progress?.Report(currentPercent);percent=currentPercent;}
             }
             // The committed flag is set before Commit. A failure during Commit is then wrapped as
             // BlockDatabaseDeleteException instead of being treated as a normal rollback.
