@@ -84,7 +84,7 @@ namespace RMFreeCore.Data.Factory
             // The number pattern accepts "2", "2.", ".5" and "1e-3" with an invariant decimal
             // point; a leading sign is handled by Unary.
             Match number=Regex.Match(text[pos..],@"^(?:\d+(?:\.\d*)?|\.\d+)(?:[eE][+-]?\d+)?");
-            if(number.Success){pos+=number.Length;double number1=double.Parse(number.Value,CultureInfo.InvariantCulture);return _=>number1;}
+            if(number.Success){pos+=number.Length;double constant=double.Parse(number.Value,CultureInfo.InvariantCulture);return _=>constant;}
             string name;
             // Bracketed names allow spaces or symbols, e.g. "[Cu ppm]"; a missing closing bracket
             // is an error.
