@@ -76,11 +76,11 @@ public class PersistentSettingsProvider : SettingsProvider
         {
             foreach (SettingsProperty property in properties)
             {
-                var safeAlternative = legacyProvider.GetPreviousVersion(context, property);
-                if (safeAlternative?.PropertyValue != null && safeAlternative.UsingDefaultValue == false)
+                var previousVersion = legacyProvider.GetPreviousVersion(context, property);
+                if (previousVersion?.PropertyValue != null && previousVersion.UsingDefaultValue == false)
                 {
                     legacyValues.Remove(property.Name);
-                    legacyValues.Add(safeAlternative);
+                    legacyValues.Add(previousVersion);
                 }
             }
         }
