@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Data;
@@ -45,7 +46,7 @@ public sealed class DatabaseConnectionsCatalog
  public bool IsReferenced(DataRow row)=>int.TryParse(Text(row,"CODIGO"),out int id)&&DepositsXmlReader.LoadDeposits(DirectoryPath).Any(p=>!p.IsAccess&&p.IdConnection==id);
  public void Remove(DataRow row){if(IsReferenced(row))throw new ArgumentException("Referenced");Table.Rows.Remove(row);}
  public static ConnectionInfo Connection(DataRow row)=>new(){Nombre=Text(row,"NOMBRE"),Host=Text(row,"HOST"),Port=Text(row,"PORT"),User=Text(row,"USER"),Password=Text(row,PasswordColumn),Tipo=Text(row,"TIPO"),Database=Text(row,"DATABASE")};
- public static void Validate(ConnectionInfo connection){if(string.IsNullOrWhiteSpace(connection.Nombre)||string.IsNullOrWhiteSpace(connection.Host)||!int.TryParse(connection.Port,out int p)||p<1||p>65535||!new[]{"PostgreSQL","MySQL","MySQL (MariaDB)","MariaDb"}.Contains(connection.Tipo,StringComparer.OrdinalIgnoreCase))throw new ArgumentException("Invalid");}
+ public static void Validate(ConnectionInfo connection){if(string.IsNullOrWhiteSpace(connection.Nombre)||string.IsNullOrWhiteSpace(connection.Host)||!int.TryParse(connection.Port,out int p)||p<1||p>IPEndPoint.MaxPort||!new[]{"PostgreSQL","MySQL","MySQL (MariaDB)","MariaDb"}.Contains(connection.Tipo,StringComparer.OrdinalIgnoreCase))throw new ArgumentException("Invalid");}
  private string Revision()=>Convert.ToHexString(SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(File.ReadAllText(schema)+"\0"+File.ReadAllText(data))));
  public void Save()
  {

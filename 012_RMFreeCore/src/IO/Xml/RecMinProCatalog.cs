@@ -1,4 +1,5 @@
 using System.Data;
+using System.Net;
 using System.Text;
 using System.Security.Cryptography;
 using RMFreeCore.Models;
@@ -117,7 +118,7 @@ public sealed class RecMinProCatalog
     {
         string value = DepositsCatalog.Text(connection, "PORT").Trim();
         return !string.IsNullOrWhiteSpace(DepositsCatalog.Text(connection, "HOST")) &&
-            (value.Length == 0 || value == "0" || int.TryParse(value, out int port) && port >= 1 && port <= 65535);
+            (value.Length == 0 || value == "0" || int.TryParse(value, out int port) && port >= 1 && port <= IPEndPoint.MaxPort);
     }
     /// <summary>
     /// Relative directory and MDB paths are resolved against the source catalogue's directory, not
