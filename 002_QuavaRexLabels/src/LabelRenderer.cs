@@ -55,13 +55,13 @@ public static class LabelRenderer
             code=new RectangleF(code.X+(code.Width-codeWidth)/2,code.Y+(code.Height-codeHeight)/2,codeWidth,codeHeight);
             var matrix=LabelCodes.Encode(record.Code,o.Symbol);
             // One-dimensional symbols take one row of modules stretched to the full code height.
-            bool hexLinear=o.Symbol is LabelSymbol.Code128 or LabelSymbol.Code39 or LabelSymbol.Ean13;
+            bool linear=o.Symbol is LabelSymbol.Code128 or LabelSymbol.Code39 or LabelSymbol.Ean13;
             // Modules are whole pixels so every bar has the same width; under 2 px per module the
             // code is rejected as unreadable.
-            int module=(int)Math.Floor(hexLinear?code.Width/matrix.Width:Math.Min(code.Width/matrix.Width,code.Height/matrix.Height));
+            int module=(int)Math.Floor(linear?code.Width/matrix.Width:Math.Min(code.Width/matrix.Width,code.Height/matrix.Height));
             if(module<2) throw new ArgumentException("LabelTooSmall");
             int left=(int)Math.Round(code.X+(code.Width-module*matrix.Width)/2f);
-            int top=(int)Math.Round(code.Y+(hexLinear?0:(code.Height-module*matrix.Height)/2f));
+            int top=(int)Math.Round(code.Y+(linear?0:(code.Height-module*matrix.Height)/2f));
             for(int y=0;y<matrix.Height;y++)
             {
                 for(int x=0;x<matrix.Width;)
@@ -70,7 +70,7 @@ public static class LabelRenderer
                     // Runs of dark modules are drawn as one rectangle, so adjacent bars leave no
                     // seams.
                     int start=x;while(x<matrix.Width&&matrix[x,y])x++;
-                    g.FillRectangle(Brushes.Black,left+start*module,hexLinear?top:top+y*module,(x-start)*module,hexLinear?(int)code.Height:module);
+                    g.FillRectangle(Brushes.Black,left+start*module,linear?top:top+y*module,(x-start)*module,linear?(int)code.Height:module);
                 }
             }
             if(textHeight>0)Text(record.Text,font,new(inner.X,o.TextAbove?inner.Y:code.Bottom,inner.Width,textHeight));
