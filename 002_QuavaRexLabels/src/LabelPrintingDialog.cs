@@ -583,7 +583,7 @@ public sealed class LabelPrintingDialog : Form
                 document.ValidatePrinter();
                 // Drivers can report zero or negative resolution values, so anything under 72
                 // falls back to the configured dpi.
-                int printerDpi = (int)document.DefaultPageSettings.PrinterResolution.X;
+                int printerDpi = document.DefaultPageSettings.PrinterResolution.X;
                 if (printerDpi < 72) printerDpi = printJob.Options.Dpi;
                 // The job is validated again at the real printer resolution chosen in the dialog,
                 // because it can differ from the configured dpi.
