@@ -121,7 +121,7 @@ public sealed class LabelPrintingDialog : Form
         }
         // While profiles are being listed, selecting an item does not apply it. The user's
         // selection does apply it.
-        profiles.SelectedIndexChanged += (_, _) => { if (!loading && profiles.SelectedItem is Profile tested) Apply(tested.Options); };
+        profiles.SelectedIndexChanged += (_, _) => { if (!loading && profiles.SelectedItem is Profile selected) Apply(selected.Options); };
         page.ValueChanged += (_, _) => { if (!loading) RenderPreview(); };
         debounce.Tick += (_, _) => { debounce.Stop(); RenderPreview(); };
         Theme(this);
