@@ -64,7 +64,7 @@ public static class ShapeImporter
                             using (var f = def.GetFieldDefn(i)) details[f.GetName()] = feature.GetFieldAsString(i);
                         var detailsJson = JsonSerializer.Serialize(details);
                         var values = fields.Select(Get).ToArray();
-                        Bucket B(string kind)
+                        Bucket BucketOf(string kind)
                         {
                             // Buckets are separated by name, kind and colour, so one node with two
                             // colours becomes two groups.
@@ -82,7 +82,7 @@ public static class ShapeImporter
                                 if (!double.IsFinite(p.X) || !double.IsFinite(p.Y) || !double.IsFinite(p.Z)) throw new InvalidDataException("SHP_COORDINATES");
                                 return p;
                             }
-                            if (kind == "POINT") B("PTS").Points.Add(new() { Position = P(0), ColorArgb = color, PointSize = 4, Text = text, HasText = text.Length > 0, Text2 = detailsJson, Values = values, HasData = values.Length != 0 });
+                            if (kind == "POINT") BucketOf("PTS").Points.Add(new() { Position = P(0), ColorArgb = color, PointSize = 4, Text = text, HasText = text.Length > 0, Text2 = detailsJson, Values = values, HasData = values.Length != 0 });
                             else if (kind is "LINESTRING" or "LINEARRING")
                             {
                                 for (var i = 1; i < g.GetPointCount(); i++)
@@ -91,7 +91,7 @@ public static class ShapeImporter
                                     var b = P(i);
                                     // Zero-length segments from repeated vertices are skipped.
                                     if (a.Equals(b)) continue;
-                                    B("LIN").Lines.Add(new() { StartPoint = a, EndPoint = b, ColorArgb = color, LineWidth = 1, Text = text, HasText = text.Length > 0, Text2 = detailsJson });
+                                    BucketOf("LIN").Lines.Add(new() { StartPoint = a, EndPoint = b, ColorArgb = color, LineWidth = 1, Text = text, HasText = text.Length > 0, Text2 = detailsJson });
                                 }
                             }
                             else if (kind == "POLYGON" || kind == "TRIANGLE")
@@ -117,8 +117,8 @@ public static class ShapeImporter
                                     // holed polygons fall through to outline edges.
                                     if ((patch || kind == "TRIANGLE") && g.GetGeometryCount() == 1 && vertices.Count <= 4)
                                     {
-                                        B("T3").Faces.Add((vertices[0], vertices[1], vertices[2]));
-                                        if (vertices.Count == 4) B("T3").Faces.Add((vertices[0], vertices[2], vertices[3]));
+                                        BucketOf("T3").Faces.Add((vertices[0], vertices[1], vertices[2]));
+                                        if (vertices.Count == 4) BucketOf("T3").Faces.Add((vertices[0], vertices[2], vertices[3]));
                                         continue;
                                     }
                                     for (var i = 0; i < vertices.Count; i++)
@@ -127,7 +127,7 @@ public static class ShapeImporter
                                         // The modulo wraps the last vertex back to the first,
                                         // closing the outline.
                                         var b = vertices[(i + 1) % vertices.Count];
-                                        if (!a.Equals(b)) B("SUP").Surfaces.Add(new() { StartPoint = a, EndPoint = b, ColorArgb = color, LineWidth = 1 });
+                                        if (!a.Equals(b)) BucketOf("SUP").Surfaces.Add(new() { StartPoint = a, EndPoint = b, ColorArgb = color, LineWidth = 1 });
                                     }
                                 }
                             }
