@@ -262,7 +262,7 @@ namespace OreControl.Mining
         /// A block with no cu value, or a null one, scores double.MinValue and sorts after every
         /// block that has cu.
         /// </summary>
-        internal static double BlockCu(List<ZoneFieldValue> block) => (double?)block.FirstOrDefault(x => NormField(x.field_name) == "cu")?.numeric_value ?? double.MinValue;
+        internal static double BlockCu(List<ZoneFieldValue> block) => block.FirstOrDefault(x => NormField(x.field_name) == "cu")?.numeric_value ?? double.MinValue;
 
         // --------------------------------------------------
         // PROCESAR MINERAL Y MARGINAL (por puntos de descarga)
