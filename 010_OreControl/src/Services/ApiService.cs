@@ -78,12 +78,12 @@ namespace OreControl.Services
         public async Task<List<ShiftTrip>> GetTripsLast24hAsync(string token, int workId)
         {
             var endpoint = $"/api/v1/work/{workId}/query/trips";
-            var data1 = await client.GetAsync<List<ShiftTrip>>(endpoint);
+            var trips = await client.GetAsync<List<ShiftTrip>>(endpoint);
             var nowUtc = DateTime.UtcNow;
             var cutoff = nowUtc.AddHours(-24);
             var filteredData = new List<ShiftTrip>();
 
-            foreach (var obj in data1)
+            foreach (var obj in trips)
             {
                 if (string.IsNullOrWhiteSpace(obj.date_start))
                     continue;
@@ -123,10 +123,10 @@ namespace OreControl.Services
             filters.AddFilter("from_date", fechaIni.ToString("yyyy-MM-dd") + " 00:00:00");
             filters.AddFilter("to_date", fechaFin.ToString("yyyy-MM-dd") + " 23:59:59");
             var endpoint = $"/api/v1/work/{workId}/query/shift_info";
-            var data2 = await client.PostAsync<List<Shift_info>, SearchFilters>(endpoint, filters);
+            var shifts = await client.PostAsync<List<Shift_info>, SearchFilters>(endpoint, filters);
             // Offsets are cut from both dates in place so the returned strings show wall-clock
             // time only.
-            foreach (var item in data2)
+            foreach (var item in shifts)
             {
                 if (!string.IsNullOrEmpty(item.date_end) && item.date_end.Length > 6 &&
                     (item.date_end[item.date_end.Length - 6] == '+' || item.date_end[item.date_end.Length - 6] == '-'))
@@ -140,7 +140,7 @@ namespace OreControl.Services
                     item.date_start = item.date_start.Substring(0, item.date_start.Length - 6);
                 }
             }
-            return data2;
+            return shifts;
         }
 
         public async Task<List<ShiftTrip>> GetTripsAsync(string token, int workId, DateTime from, DateTime to)
