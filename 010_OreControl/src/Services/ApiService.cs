@@ -79,8 +79,7 @@ namespace OreControl.Services
         {
             var endpoint = $"/api/v1/work/{workId}/query/trips";
             var trips = await client.GetAsync<List<ShiftTrip>>(endpoint);
-            var nowUtc = DateTime.UtcNow;
-            var cutoff = nowUtc.AddHours(-24);
+            var cutoff = DateTime.UtcNow.AddHours(-24);
             var filteredData = new List<ShiftTrip>();
 
             foreach (var obj in trips)
