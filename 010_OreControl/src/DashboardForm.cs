@@ -64,7 +64,7 @@ namespace OreControl
         private int font_size_dgv = 10;
         private readonly Color _ColPartialTotal = Color.FromArgb(255, 242, 204);
 
-        private ToolTip tt = new ToolTip();
+        private ToolTip toolTip = new ToolTip();
 
         private readonly List<string> _currentGradeFields = new();
 
@@ -1276,12 +1276,12 @@ namespace OreControl
                 gridMenu = new ContextMenuStrip();
 
                 // Configuración de tooltip de controles
-                tt.SetToolTip(button1,OreControlUi.T("BorderStyle"));
-                tt.SetToolTip(button2,OreControlUi.T("ReportColors"));
-                tt.SetToolTip(btnRefrescar,OreControlUi.T("RefreshNow"));
-                tt.SetToolTip(btGuardarTurno,OreControlUi.T("SaveShiftHint"));
-                tt.SetToolTip(btBorrarTurno,OreControlUi.T("DeleteShiftHint"));
-                tt.SetToolTip(btnActualizarZonas,OreControlUi.T("ReadZones"));
+                toolTip.SetToolTip(button1,OreControlUi.T("BorderStyle"));
+                toolTip.SetToolTip(button2,OreControlUi.T("ReportColors"));
+                toolTip.SetToolTip(btnRefrescar,OreControlUi.T("RefreshNow"));
+                toolTip.SetToolTip(btGuardarTurno,OreControlUi.T("SaveShiftHint"));
+                toolTip.SetToolTip(btBorrarTurno,OreControlUi.T("DeleteShiftHint"));
+                toolTip.SetToolTip(btnActualizarZonas,OreControlUi.T("ReadZones"));
 
                 // Efectos en los botones
                 button1.FlatAppearance.MouseOverBackColor = Color.LightSteelBlue;
@@ -1299,7 +1299,7 @@ namespace OreControl
                 font_size_dgv = Settings.Default.SizeDGV;
 
                 // The tooltip shows the grid font size saved in settings.
-                tt.SetToolTip(button3,OreControlUi.T("Size")+font_size_dgv.ToString());
+                toolTip.SetToolTip(button3,OreControlUi.T("Size")+font_size_dgv.ToString());
 
                 //avisos
                 avisos.Checked = Settings.Default.Avisos;
@@ -1433,7 +1433,7 @@ namespace OreControl
             // The size steps up by one and wraps from 15 back to 8, so it stays in 8 to 14. The
             // new size takes effect when BindGrid next rebuilds the grid.
             if (font_size_dgv==15) font_size_dgv = 8;
-            tt.SetToolTip(button3, OreControlUi.T("Size") + font_size_dgv);
+            toolTip.SetToolTip(button3, OreControlUi.T("Size") + font_size_dgv);
 
             Settings.Default.SizeDGV = font_size_dgv;
             Settings.Default.Save();
