@@ -373,7 +373,7 @@ namespace OreControl.Mining
             foreach (var f in gradeFields) { granSumas[f] = 0; granTonValidas[f] = 0; }
 
             // Agrupar por punto de descarga — cada descarga aparece una sola vez
-                        var zones = data.GroupBy(r => r.unload_point_name);
+                        var descargas = data.GroupBy(r => r.unload_point_name);
 
             double romTon = 0, romTonValidas = 0;
             var romSumas = gradeFields.ToDictionary(f => f, _ => 0.0);
@@ -382,18 +382,18 @@ namespace OreControl.Mining
             var acopioSumas = gradeFields.ToDictionary(f => f, _ => 0.0);
             var acopioTonValidasByField = gradeFields.ToDictionary(f => f, _ => 0.0);
 
-            foreach (var zona in zones)
+            foreach (var descarga in descargas)
             {
                 // Título del punto de descarga
-                output.Add(new MiningRow { Descarga = zona.Key, Zona = zona.Key ?? "", IsTitle = true });
+                output.Add(new MiningRow { Descarga = descarga.Key, Zona = descarga.Key ?? "", IsTitle = true });
 
                         // Iterar sobre las zonas de esta descarga - cada fila es una zona con sus viajes
-                foreach (var viaje in zona)
+                foreach (var zona in descarga)
                 {
                     // The quantity cell shows the summed tonnage and the trip count, for example
                     // "3,450 [12v]".
-                    var fila = new MiningRow { Descarga = zona.Key, Zona = viaje.zone_name, Cantidad = $"{viaje.cantidad:N0} [{viaje.viajes}v]" };
-                    if (AppData.ZoneCharLookup.TryGetValue(viaje.zone_id, out var vFields))
+                    var fila = new MiningRow { Descarga = descarga.Key, Zona = zona.zone_name, Cantidad = $"{zona.cantidad:N0} [{zona.viajes}v]" };
+                    if (AppData.ZoneCharLookup.TryGetValue(zona.zone_id, out var vFields))
                     {
                         foreach (var field in gradeFields)
                         {
@@ -410,17 +410,17 @@ namespace OreControl.Mining
                 }
 
                 // Totales del punto de descarga
-                string zonaUnidad = zona.First().unidad;
+                string zonaUnidad = descarga.First().unidad;
                 // Total tonnage includes zones without assays. The valid tonnage below counts only
                 // zones that have at least one of the selected grades.
-                double totalCant = zona.Sum(x => x.cantidad);
+                double totalCant = descarga.Sum(x => x.cantidad);
                 double totalCantTonValidas = 0;
-                foreach (var viaje in zona)
+                foreach (var zona in descarga)
                 {
-                    if (AppData.ZoneCharLookup.TryGetValue(viaje.zone_id, out var zoneFields))
+                    if (AppData.ZoneCharLookup.TryGetValue(zona.zone_id, out var zoneFields))
                     {
                         bool anyField = gradeFields.Any(f => zoneFields.TryGetValue(f, out var cf) && cf.numeric_value != null);
-                        if (anyField) totalCantTonValidas += viaje.cantidad;
+                        if (anyField) totalCantTonValidas += zona.cantidad;
                     }
                 }
 
@@ -428,13 +428,13 @@ namespace OreControl.Mining
                 foreach (var field in gradeFields)
                 {
                     double suma = 0, tonValidasField = 0;
-                    foreach (var viaje in zona)
+                    foreach (var zona in descarga)
                     {
-                        if (AppData.ZoneCharLookup.TryGetValue(viaje.zone_id, out var zoneFields)
+                        if (AppData.ZoneCharLookup.TryGetValue(zona.zone_id, out var zoneFields)
                             && zoneFields.TryGetValue(field, out var cf) && cf.numeric_value != null)
                         {
-                            suma += viaje.cantidad * cf.numeric_value.Value;
-                            tonValidasField += viaje.cantidad;
+                            suma += zona.cantidad * cf.numeric_value.Value;
+                            tonValidasField += zona.cantidad;
                         }
                     }
                     // The average is null when no tonnage in this unload point has the field, and
@@ -443,21 +443,21 @@ namespace OreControl.Mining
                     granSumas[field] += suma;
                     granTonValidas[field] += tonValidasField;
                     // ROM/Acopio acumulados
-                    bool isRom = zona.Key!.Contains("ROM", StringComparison.OrdinalIgnoreCase);
-                    bool isAcopio = zona.Key!.Contains("ACOPIO", StringComparison.OrdinalIgnoreCase) && !zona.Key!.Contains("TAJO", StringComparison.OrdinalIgnoreCase);
+                    bool isRom = descarga.Key!.Contains("ROM", StringComparison.OrdinalIgnoreCase);
+                    bool isAcopio = descarga.Key!.Contains("ACOPIO", StringComparison.OrdinalIgnoreCase) && !descarga.Key!.Contains("TAJO", StringComparison.OrdinalIgnoreCase);
                     if (isRom) { romSumas[field] += suma; romTonValidasByField[field] += tonValidasField; }
                     if (isAcopio) { acopioSumas[field] += suma; acopioTonValidasByField[field] += tonValidasField; }
                 }
 
                 granTotal += totalCant;
                 granTotalTonValidas += totalCantTonValidas;
-                if (zona.Key!.Contains("ROM", StringComparison.OrdinalIgnoreCase)) { romTon += totalCant; romTonValidas += totalCantTonValidas; }
-                if (zona.Key!.Contains("ACOPIO", StringComparison.OrdinalIgnoreCase) && !zona.Key!.Contains("TAJO", StringComparison.OrdinalIgnoreCase)) { acopioTon += totalCant; acopioTonValidas += totalCantTonValidas; }
+                if (descarga.Key!.Contains("ROM", StringComparison.OrdinalIgnoreCase)) { romTon += totalCant; romTonValidas += totalCantTonValidas; }
+                if (descarga.Key!.Contains("ACOPIO", StringComparison.OrdinalIgnoreCase) && !descarga.Key!.Contains("TAJO", StringComparison.OrdinalIgnoreCase)) { acopioTon += totalCant; acopioTonValidas += totalCantTonValidas; }
 
                 var totFila = new MiningRow
                 {
-                    Descarga = zona.Key,
-                    Zona = OreControlUi.T("Totals") + " " + zona.Key,
+                    Descarga = descarga.Key,
+                    Zona = OreControlUi.T("Totals") + " " + descarga.Key,
                     Cantidad = totalCant == totalCantTonValidas ? $"{totalCant:N0}" : $"{totalCant:N0} ({totalCantTonValidas:N0})",
                     IsTotal = true
                 };
