@@ -147,12 +147,12 @@ namespace RecMinPro
             if (a.Items.Count != b.Items.Count)
                 return false;
 
-            var aa = a.Items.Select(x => x.MinValue).OrderBy(x => x).ToList();
-            var bb = b.Items.Select(x => x.MinValue).OrderBy(x => x).ToList();
+            var aMinimums = a.Items.Select(x => x.MinValue).OrderBy(x => x).ToList();
+            var bMinimums = b.Items.Select(x => x.MinValue).OrderBy(x => x).ToList();
 
-            for (int i = 0; i < aa.Count; i++)
+            for (int i = 0; i < aMinimums.Count; i++)
             {
-                if (Math.Abs(aa[i].Value - bb[i].Value) > 1e-6)
+                if (Math.Abs(aMinimums[i].Value - bMinimums[i].Value) > 1e-6)
                     return false;
             }
 
