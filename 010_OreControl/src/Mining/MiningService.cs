@@ -401,8 +401,7 @@ namespace OreControl.Mining
                             {
                                 // Decimals come from the field metadata set in LoadZonas. A grade
                                 // without metadata is not shown.
-                                string formatted = val.numeric_value.Value.ToString($"F{fieldMeta.Decimals}");
-                                fila.Leyes[field.ToUpper()] = formatted;
+                                fila.Leyes[field.ToUpper()] = val.numeric_value.Value.ToString($"F{fieldMeta.Decimals}");
                             }
                         }
                     }
@@ -541,8 +540,7 @@ namespace OreControl.Mining
                 {
                     if (cf.numeric_value != null && AppData.ZoneFieldByName.TryGetValue(f, out var meta))
                     {
-                        string formatted = cf.numeric_value.Value.ToString($"F{meta.Decimals}");
-                        result[f.ToUpper()] = formatted;
+                        result[f.ToUpper()] = cf.numeric_value.Value.ToString($"F{meta.Decimals}");
                     }
                 }
             }
@@ -753,8 +751,7 @@ namespace OreControl.Mining
                 {
                     if (cf.numeric_value != null && AppData.ZoneFieldByName.TryGetValue(f, out var meta))
                     {
-                        string formatted = cf.numeric_value.Value.ToString($"F{meta.Decimals}");
-                        result[f.ToUpper()] = formatted;
+                        result[f.ToUpper()] = cf.numeric_value.Value.ToString($"F{meta.Decimals}");
                     }
                 }
             }
