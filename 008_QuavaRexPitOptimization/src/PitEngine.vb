@@ -8,7 +8,7 @@ Public Class PitEngine
     Private BLK_ID(,,) As Integer
     Private blk_EXISTE(,,) As Byte
     Private blkang(,,) As Single 'parametro 4 matriz de angulos tridimensional
-    Private SQL_valor() As Single
+    Private valor_inicial() As Single
     Private blkposx() As Integer
     Private blkposy() As Integer
     Private blkposz() As Integer
@@ -419,7 +419,7 @@ Public Class PitEngine
         kz = blkposz(numid) - ininumblkz
         kzold = kz
         newnod.n = BLK_ID(kx, ky, kz)
-        newnod.v = SQL_valor(BLK_ID(kx, ky, kz))
+        newnod.v = valor_inicial(BLK_ID(kx, ky, kz))
         ADD_nodo(newnod)
         ' Each existing block is chained to the next existing block above it, and gaps are
         ' skipped. Example: blocks at local z 2, 3 and 5 give the arcs 2→3 and 3→5.
@@ -429,7 +429,7 @@ Public Class PitEngine
                 m1.Item2 = BLK_ID(kx, ky, val)
                 ADD_arco(m1)
                 newnod.n = BLK_ID(kx, ky, val)
-                newnod.v = SQL_valor(BLK_ID(kx, ky, val))
+                newnod.v = valor_inicial(BLK_ID(kx, ky, val))
                 ADD_nodo(newnod)
                 kzold = val
             End If
@@ -684,7 +684,7 @@ Public Class PitEngine
         ReDim blkang(CInt(widthLong) - 1, CInt(heightLong) - 1, CInt(depthLong) - 1)
         ' Ids run from 1 to Count and BLK_ID = 0 marks an empty cell, so these arrays get one
         ' extra slot and index 0 stays unused.
-        ReDim blkposx(blocks.Count), blkposy(blocks.Count), blkposz(blocks.Count), SQL_valor(blocks.Count)
+        ReDim blkposx(blocks.Count), blkposy(blocks.Count), blkposz(blocks.Count), valor_inicial(blocks.Count)
         ' Limpiamos las colecciones globales para la ejecución desacoplada
         arcs = New CompactArcDictionary() : nodeIds.Clear() : list_nodos.Clear()
         ' Índice para mapear la posición (X, Y) del bloque a su ID interno
@@ -701,9 +701,9 @@ Public Class PitEngine
             BLK_ID(lx, ly, lz) = i
             blk_EXISTE(lx, ly, lz) = 1
             blkang(lx, ly, lz) = If(b.Angle > 0, b.Angle, defaultSlope)
-            blkposx(i) = b.X : blkposy(i) = b.Y : blkposz(i) = b.Z : SQL_valor(i) = b.InitialValue
-            If Not IsFinite(SQL_valor(i)) Then Throw New ArgumentException("Valor económico no finito.")
-            envelopePositive(i) = SQL_valor(i) > 0
+            blkposx(i) = b.X : blkposy(i) = b.Y : blkposz(i) = b.Z : valor_inicial(i) = b.InitialValue
+            If Not IsFinite(valor_inicial(i)) Then Throw New ArgumentException("Valor económico no finito.")
+            envelopePositive(i) = valor_inicial(i) > 0
         Next
 
         Report(progress, "Cones", 0, blocks.Count)
@@ -712,7 +712,7 @@ Public Class PitEngine
         For i = 1 To blocks.Count
             _token.ThrowIfCancellationRequested()
             ' Cones are built only from blocks whose initial value is positive.
-            If SQL_valor(i) > 0 Then
+            If valor_inicial(i) > 0 Then
                 If variableSlope Then flow_calcular_cono_ang_variable(blkposx(i), blkposy(i), blkposz(i))
                 If variableSlope = False Then flow_calcular_cono_ang_constante(blkposx(i), blkposy(i), blkposz(i))
             End If
@@ -750,7 +750,7 @@ Public Class PitEngine
             If coneProgress.ElapsedMilliseconds >= 200 Then Report(progress, "Vertical", vertical, dictionaryXY.Count) : coneProgress.Restart()
         Next
         Dim graph = PrecedenceGraph.Create(blocks.Count + 1, DirectCast(arcs, CompactArcDictionary), _token)
-        Dim initialValue = CType(SQL_valor.Clone(), Single())
+        Dim initialValue = CType(valor_inicial.Clone(), Single())
         Dim envelope = New Boolean(blocks.Count) {}
         ' Only blocks that entered the node list through the vertical pass get a value. Every
         ' other block scores 0 at every price.
