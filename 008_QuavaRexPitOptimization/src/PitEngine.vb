@@ -454,21 +454,21 @@ Public Class PitEngine
     Private Sub BeginConeGeometryCache()
         Dim width As Integer = finnumblkx - ininumblkx + 1
         Dim height As Integer = finnumblky - ininumblky + 1
-        Dim widthLong As Long = CLng(width) * CLng(height)
+        Dim cellCount As Long = CLng(width) * CLng(height)
 
         ' Above 4,000,000 columns or on an empty grid the epoch stays 0, which turns caching off
         ' in GetConeGeometry.
-        If widthLong <= 0L OrElse widthLong > 4000000L Then
+        If cellCount <= 0L OrElse cellCount > 4000000L Then
             coneCacheEpoch = 0
             Return
         End If
 
         ' The arrays are reallocated only when the grid size changes. Otherwise the epoch stamp
         ' alone invalidates old entries, so there is no clearing per cone.
-        If width <> coneCacheWidth OrElse height <> coneCacheHeight OrElse coneCacheStamp.Length <> widthLong Then
-            ReDim coneCacheStamp(CInt(widthLong - 1))
-            ReDim coneCacheAzimuth(CInt(widthLong - 1))
-            ReDim coneCacheDistance(CInt(widthLong - 1))
+        If width <> coneCacheWidth OrElse height <> coneCacheHeight OrElse coneCacheStamp.Length <> cellCount Then
+            ReDim coneCacheStamp(CInt(cellCount - 1))
+            ReDim coneCacheAzimuth(CInt(cellCount - 1))
+            ReDim coneCacheDistance(CInt(cellCount - 1))
             coneCacheWidth = width
             coneCacheHeight = height
             coneCacheEpoch = 0
@@ -812,18 +812,18 @@ Public Class PitEngine
                 _token,
                 Sub(priceIndex, completed) Report(progress, "Solving", completed, prices.Length),
                 Function(priceIndex, source, target) combinedArcFilter(prices.Length - 1 - priceIndex, source, target))
-        Catch invalidProgram As InvalidOperationException
+        Catch notNested As InvalidOperationException
             ' The fallback solves one price at a time from highest to lowest, each time with its
             ' own filtered arc set.
             solutions = New NestedPitSolution(prices.Length - 1) {}
             Dim floorBlocks As New HashSet(Of Integer)(Enumerable.Range(1, blocks.Count))
             For descendingIndex = 0 To prices.Length - 1
-                Dim currentProgramId = descendingIndex
+                Dim currentPriceIndex = descendingIndex
                 Dim nestedGraph = PrecedenceGraph.Create(
                     blocks.Count + 1,
                     Function()
                         Return arcs.Keys.
-                            Where(Function(a) combinedArcFilter(currentProgramId, a.Item1, a.Item2)).
+                            Where(Function(a) combinedArcFilter(currentPriceIndex, a.Item1, a.Item2)).
                             [Select](Function(a) New Precedence(a.Item1, a.Item2))
                     End Function,
                     _token)
