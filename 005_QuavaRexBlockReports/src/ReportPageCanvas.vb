@@ -58,8 +58,8 @@ Public Class ReportPageCanvas
         Get
             ' Pixels per centimetre at the control's DPI. At 96 DPI this is about 37.8, so a 21 cm
             ' wide page is about 794 px at zoom 1.
-            Dim matsPorCm = DeviceDpiOf(Me) / 2.54!
-            Return New SizeF(_pages.SizeCm.Width * matsPorCm, _pages.SizeCm.Height * matsPorCm)
+            Dim pixelsPerCm = DeviceDpiOf(Me) / 2.54!
+            Return New SizeF(_pages.SizeCm.Width * pixelsPerCm, _pages.SizeCm.Height * pixelsPerCm)
         End Get
     End Property
 
