@@ -327,7 +327,7 @@ Partial Public Class ParallelBlockReportForm
         RegisterChanges(Me)
         AddHandler cuantosele.ValueChanged, Sub() ResizeElements()
         AddHandler Button4.Click, Sub() CloseClick()
-        AddHandler Button5.Click, Async Sub() Await RunAsync(AddressOf _visualizarClick)
+        AddHandler Button5.Click, Async Sub() Await RunAsync(AddressOf PreviewAsync)
         AddHandler gjson.Click, Sub() gjson_Click()
         AddHandler gjson1.Click, Sub() gjson1_Click()
         AddHandler envia_csv.Click, Sub() envia_csv_Click()

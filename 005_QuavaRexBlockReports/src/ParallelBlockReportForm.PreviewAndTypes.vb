@@ -13,7 +13,7 @@ Imports QuavaRex.Display
 Partial Public Class ParallelBlockReportForm
     Inherits Form
 
-    Private Async Function _visualizarClick() As Task
+    Private Async Function PreviewAsync() As Task
         Await CalculateAsync()
         ' The preview reads LastResult only after the calculation has been awaited.
         ReportPreview.ShowReport(LastResult, _configuration, Me)
