@@ -123,7 +123,7 @@ Public NotInheritable Class BlockFieldFilterOperations
                                                                                       Throw New InvalidOperationException("Duplicate block indices in source.")
                                                                                   End If
                                                                                   For Each index In matches
-                                                                                      DirectCast(blocks(index).Values, Object())(snapshot.FieldIndex) = raw
+                                                                                      blocks(index).Values(snapshot.FieldIndex) = raw
                                                                                   Next
                                                                               End If
                                                                           End Sub

@@ -24,7 +24,7 @@ Public NotInheritable Class BlockSurfaceConeOperations
         SyncLock project.SyncGeom
             If Not Sources(project).Contains(index) Then Throw New ArgumentException("EmptySource")
             Return project.Bloques.GetBlocksOfGroup(index).Select(Function(b)
-                b.Values = If(includeValues AndAlso CType(b.Values, Object()) IsNot Nothing, CType(CType(b.Values, Object()).Clone(), Object()), Nothing) : Return b
+                b.Values = If(includeValues AndAlso b.Values IsNot Nothing, CType(b.Values.Clone(), Object()), Nothing) : Return b
             End Function).ToArray()
         End SyncLock
     End Function
@@ -71,7 +71,7 @@ Public NotInheritable Class BlockSurfaceConeOperations
             For Each block In result.Blocks.Concat(oreBlocks)
                 ' Gives each block its own Values array, so element changes in the new group do
                 ' not reach the source arrays.
-                If CType(block.Values, Object()) IsNot Nothing Then block.Values = CType(CType(block.Values, Object()).Clone(), Object())
+                If block.Values IsNot Nothing Then block.Values = CType(block.Values.Clone(), Object())
                 If modelColorArgb.HasValue Then block.ColorArgb = modelColorArgb.Value
                 manager.AddBlockToGroup(index, block)
             Next

@@ -66,8 +66,8 @@ Public NotInheritable Class EconomicMiningPopulation
 		If weight Is Nothing OrElse color < 0 Then Throw New ArgumentException("NoWeight")
 		' Missing grade counts as 0; missing weight throws.
 		Return plan.Available.Select(Function(block)
-										 Dim value = DirectCast(block.Values, Object())(weight.Index)
-										 Dim ore = DirectCast(block.Values, Object())(color)
+										 Dim value = block.Values(weight.Index)
+										 Dim ore = block.Values(color)
 										 If value Is Nothing OrElse value Is DBNull.Value Then Throw New ArgumentException("MissingWeight")
 										 Return New EconomicBlockInput(block, If(ore Is Nothing OrElse ore Is DBNull.Value, 0.0, Convert.ToDouble(ore, CultureInfo.InvariantCulture)), Convert.ToDouble(value, CultureInfo.InvariantCulture))
 									 End Function).ToList()
