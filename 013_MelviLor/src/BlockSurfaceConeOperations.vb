@@ -64,8 +64,8 @@ Public NotInheritable Class BlockSurfaceConeOperations
             ' The JSON round trip gives the new group its own context object. Only a
             ' BlockDataSourceContext is copied.
             If TypeOf source.DataSourceContext Is BlockDataSourceContext Then _
-                group.DataSourceContext = CObj(System.Text.Json.JsonSerializer.Deserialize(Of BlockDataSourceContext)(
-                    System.Text.Json.JsonSerializer.Serialize(CType(source.DataSourceContext, BlockDataSourceContext))))
+                group.DataSourceContext = System.Text.Json.JsonSerializer.Deserialize(Of BlockDataSourceContext)(
+                    System.Text.Json.JsonSerializer.Serialize(CType(source.DataSourceContext, BlockDataSourceContext)))
 
             manager.EnsureBlockCapacity(result.Blocks.Count + oreBlocks.Length)
             For Each block In result.Blocks.Concat(oreBlocks)
