@@ -93,13 +93,13 @@ Partial Public Class FrmDraw
         ' CAMBIO: Obtenemos datos en lugar de dibujar
         Dim previewData = _polyTool.GetPreviewData()
         ' The value is read from SnapTolerancePx and used directly as a radius in pixels.
-        Dim snapToleranceWorld = Me.ViewportState.SnapTolerancePx
+        Dim snapTolerancePx = Me.ViewportState.SnapTolerancePx
 
         If previewData IsNot Nothing Then
             ' Pintura para dispositivos (InputDevice) - usa CurrentSnap
             If previewData.CurrentSnap IsNot Nothing AndAlso previewData.CurrentSnap.IsValid Then
                 Dim pt = WorldToScreen(previewData.CurrentSnap.WorldPoint)
-                Dim rPx = CInt(snapToleranceWorld)
+                Dim rPx = CInt(snapTolerancePx)
 
                 Using penT As New Pen(Color.Orange, 2.0F)
                     g.DrawEllipse(penT, pt.X - rPx, pt.Y - rPx, rPx * 2, rPx * 2)
