@@ -341,8 +341,7 @@ Public Class SnapEngine
         Dim pPantalla As Point = WorldToPanel(pWorld, vista)
         ' This snaps around the projection of pWorld itself, using the view's own tolerance
         ' and the per-kind snap flags, because allGeometry is left False.
-        Dim tolerPixels As Double = _proj.Vista.SnapTolerancePx
-        Return TrySnap(pPantalla, vista, tolerPixels)
+        Return TrySnap(pPantalla, vista, _proj.Vista.SnapTolerancePx)
 
     End Function
 
