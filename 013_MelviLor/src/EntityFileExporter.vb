@@ -209,7 +209,7 @@ Public NotInheritable Class EntityFileExporter
                 seenNames.TryGetValue(baseName, occurrence)
 
                 seenNames(baseName) = occurrence + 1
-                Dim key = baseName & ChrW(0) & occurrence.ToString(Globalization.CultureInfo.InvariantCulture)
+                Dim key = baseName & ControlChars.NullChar & occurrence.ToString(Globalization.CultureInfo.InvariantCulture)
                 Dim columnIndex As Integer
                 If Not columnIndexes.TryGetValue(key, columnIndex) Then
                     Dim columnName = baseName
@@ -251,7 +251,7 @@ Public NotInheritable Class EntityFileExporter
             If dat Then
                 ' DAT lists one column name per line after the count, so a line break in a name
                 ' would shift every following line.
-                If header.Any(Function(h) h.Contains(ChrW(13)) OrElse h.Contains(ChrW(10))) Then
+                If header.Any(Function(h) h.Contains(ControlChars.Cr) OrElse h.Contains(ControlChars.Lf)) Then
                     Throw New ArgumentException("InvalidFieldName")
                 End If
                 writer.WriteLine("RecMin points")

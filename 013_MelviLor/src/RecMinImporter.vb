@@ -189,7 +189,7 @@ Partial Public Class RecMinImporter
                 If (bytes(0) = 255 AndAlso bytes(1) = 254) OrElse (bytes(0) = 254 AndAlso bytes(1) = 255) Then
                     Using reader As New StreamReader(New MemoryStream(bytes), Encoding.UTF8, True)
                         Dim text As String = reader.ReadToEnd()
-                        Dim terminator As Integer = text.IndexOf(ChrW(0))
+                        Dim terminator As Integer = text.IndexOf(ControlChars.NullChar)
                         Return If(terminator < 0, text, text.Substring(0, terminator))
                     End Using
                 End If
