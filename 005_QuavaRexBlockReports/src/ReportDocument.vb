@@ -179,7 +179,7 @@ Public NotInheritable Class ReportDocument
 
     Private Shared Function Wrap(g As Object, value As String, font As XFont, width As Double) As String()
         Dim lines As New List(Of String)
-        For Each paragraph In If(value, "").Replace(vbCr, "").Split(ChrW(10))
+        For Each paragraph In If(value, "").Replace(vbCr, "").Split(ControlChars.Lf)
             If paragraph.Length = 0 Then
                 lines.Add("")
                 Continue For
