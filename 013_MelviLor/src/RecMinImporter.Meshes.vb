@@ -539,7 +539,7 @@ Partial Public Class RecMinImporter
             rr = Math.Max(0, Math.Min(255, rr))
             gg = Math.Max(0, Math.Min(255, gg))
             bb = Math.Max(0, Math.Min(255, bb))
-            Return (CInt(255) << 24) Or (CInt(rr) << 16) Or (CInt(gg) << 8) Or CInt(bb)
+            Return (255 << 24) Or (rr << 16) Or (gg << 8) Or bb
         End If
         Return defaultArgb
     End Function
