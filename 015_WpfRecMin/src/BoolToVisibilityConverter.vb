@@ -50,9 +50,8 @@ Public Class BoolToVisibilityConverter
             Return False
         End If
 
-        ' Visible has underlying value 0, so only Visible returns True. The Invert parameter is
-        ' not applied here.
-        Dim b As Boolean = (CByte(value) = 0)
+        ' Only Visible returns True. The Invert parameter is not applied here.
+        Dim b As Boolean = (CByte(value) = Visibility.Visible)
         Return b
     End Function
 End Class

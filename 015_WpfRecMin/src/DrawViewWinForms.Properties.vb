@@ -120,8 +120,8 @@ Partial Public Class DrawViewWinForms
                                 End Sub
                     result.Add(fillModeProp)
 
-                    ' Colour and opacity rows are shown for every fill mode except 1.
-                    If g.FillMode <> 1 Then
+                    ' Colour and opacity rows are shown for every fill mode except None.
+                    If g.FillMode <> LineFillStyle.None Then
 
                         Dim fillColorProp As New PropVM With {
                             .Name = TranslateDrawView("Property.FillColor"),

@@ -366,7 +366,7 @@ Partial Public Class Viewport3DView
 
         ' Region selection works purely in screen space and returns before any edit plane is set
         ' up.
-        If editor.SelectionMode <> 0 Then
+        If editor.SelectionMode <> GeometrySelectionMode.Pointer Then
             editor.RegionPointerDown(New PointF(CSng(position.X), CSng(position.Y)), AddressOf EditProjection3D, Me,
                                     (Keyboard.Modifiers And ModifierKeys.Shift) <> 0,
                                     (Keyboard.Modifiers And ModifierKeys.Control) <> 0,

@@ -192,7 +192,7 @@ Partial Public Class Viewport3DView
         If manager Is Nothing OrElse groupIndex < 0 OrElse groupIndex >= manager.Groups.Count Then Exit Sub
 
         Dim gr = manager.Groups(groupIndex)
-        If gr Is Nothing OrElse gr.Deleted OrElse Not gr.Visible OrElse Not gr.RenderFlag OrElse gr.Count <= 0 OrElse gr.LineType = 5 Then Exit Sub
+        If gr Is Nothing OrElse gr.Deleted OrElse Not gr.Visible OrElse Not gr.RenderFlag OrElse gr.Count <= 0 OrElse gr.LineType = LineStrokeStyle.None Then Exit Sub
 
         Dim geo = CreateStyledSurfaceGeometry3D(manager, groupIndex, CInt(gr.LineType))
         If geo Is Nothing OrElse geo.Positions Is Nothing OrElse geo.Positions.Count = 0 Then Exit Sub
