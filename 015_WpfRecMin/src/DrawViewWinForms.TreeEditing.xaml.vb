@@ -117,7 +117,7 @@ Private _showActiveInTree As Boolean = False
             ' Both formats go on one data object: this tree's Drop reads the node list, and other
             ' targets can read the entity keys.
             data.SetData(GetType(List(Of NodeVM)), selected) ' conserva el soporte existente de interacción de nodos
-            data.SetData("RMFree.EntityDragData", New EntityDragData(_proyecto, keys))
+            data.SetData(EntityDragData.EntityDragFormat, New EntityDragData(_proyecto, keys))
 
             ' DoDragDrop blocks until the drag ends, so clearing _draggedNode afterwards disarms
             ' the next mouse move.

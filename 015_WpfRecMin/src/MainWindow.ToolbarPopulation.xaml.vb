@@ -56,7 +56,7 @@ Partial Public Class MainWindow
                 ' Any nonzero Copy bit becomes True, so Copy counts as allowed whenever the source
                 ' offers it among other effects.
                 Dim allowCopy As Boolean = e.AllowedEffects And DragDropEffects.Copy
-                Dim dragData As EntityDragData = TryCast(e.Data.GetData("RMFree.EntityDragData"), EntityDragData)
+                Dim dragData As EntityDragData = TryCast(e.Data.GetData(EntityDragData.EntityDragFormat), EntityDragData)
                 Dim targetDraw As DrawViewWinForms = TryCast(targetItem.Content, DrawViewWinForms)
                 ' Comparing by reference refuses a drop onto the tab of the project the entities
                 ' came from. Only a different project instance accepts the copy.
@@ -81,7 +81,7 @@ Partial Public Class MainWindow
             ' result. An empty or missing entity list ends with no effect.
             If targetItem IsNot Nothing AndAlso Not e.Data.GetDataPresent(DataFormats.FileDrop) AndAlso
              (e.AllowedEffects And DragDropEffects.Copy) <> 0 Then
-                Dim dragData As EntityDragData = TryCast(e.Data.GetData("RMFree.EntityDragData"), EntityDragData)
+                Dim dragData As EntityDragData = TryCast(e.Data.GetData(EntityDragData.EntityDragFormat), EntityDragData)
                 Dim targetDraw As DrawViewWinForms = TryCast(targetItem.Content, DrawViewWinForms)
                 If (dragData IsNot Nothing) AndAlso (targetDraw IsNot Nothing) AndAlso
                  (dragData.Origen IsNot Nothing) AndAlso (targetDraw.Proyecto IsNot Nothing) AndAlso

@@ -203,7 +203,7 @@ Public NotInheritable Class SondeoSearchWindow
 
         Dim shell As New DockPanel()
         _query.Margin = New Thickness(0)
-        Dim queryCard As Border = DialogCard(WorkspaceField("SondeoSearch", "Filter", _query))
+        Dim queryCard As Border = DialogCard(WorkspaceField(LocalizationPrefix, "Filter", _query))
         queryCard.Margin = New Thickness(0, 0, 0, 14)
         DockPanel.SetDock(queryCard, Dock.Top)
         shell.Children.Add(queryCard)
