@@ -77,15 +77,15 @@ Partial Public Class DrawViewWinForms
             activeProp.ApplyBooleanToModel = Sub(value) ChangeTreeNote(groupIndex, -1, "Active", value)
             result.Add(activeProp)
         End If
-        Dim groupIndex1 = item.Key.GroupIndex
-        Dim group = _proyecto.Notas.Groups(groupIndex1)
+        Dim noteGroupIndex = item.Key.GroupIndex
+        Dim group = _proyecto.Notas.Groups(noteGroupIndex)
         For i = group.StartIndex To group.StartIndex + group.Count - 1
 
             ' Copies the loop index so each lambda keeps its own note. Capturing the For variable
             ' would leave every editor pointing at the index after the loop ends.
             Dim noteIndex = i
             Dim note = _proyecto.Notas.Notes(noteIndex)
-            Dim change As Action(Of String, Object) = Sub(name, value) ChangeTreeNote(groupIndex1, noteIndex, name, value)
+            Dim change As Action(Of String, Object) = Sub(name, value) ChangeTreeNote(noteGroupIndex, noteIndex, name, value)
 
             For Each key In {"Text", "Font"}
                 Dim prop As New PropVM

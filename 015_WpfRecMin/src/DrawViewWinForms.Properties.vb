@@ -44,10 +44,10 @@ Partial Public Class DrawViewWinForms
                     }
                     ' The group index is copied into a local when the rows are built, so the
                     ' closure writes to the group that was selected at that moment.
-                    Dim groupIndexLine As Integer = item.Key.GroupIndex
+                    Dim activeGroupIndex As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            ApplyLineActiveState(groupIndexLine, value)
+                            ApplyLineActiveState(activeGroupIndex, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -62,10 +62,10 @@ Partial Public Class DrawViewWinForms
                     widthProp.Options.Add(opt)
                 Next
 
-                Dim groupIndexLine2 = item.Key.GroupIndex
+                Dim widthGroupIndex = item.Key.GroupIndex
                 widthProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            ApplyLineWidth(groupIndexLine2, value)
+                            ApplyLineWidth(widthGroupIndex, value)
                         End Sub
                 result.Add(widthProp)
 
@@ -79,10 +79,10 @@ Partial Public Class DrawViewWinForms
                     typeProp.Options.Add(opt)
                 Next
 
-                Dim groupIndexLine3 = item.Key.GroupIndex
+                Dim lineTypeGroupIndex = item.Key.GroupIndex
                 typeProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            ApplyLineType(groupIndexLine3, value)
+                            ApplyLineType(lineTypeGroupIndex, value)
                         End Sub
                 result.Add(typeProp)
 
@@ -113,10 +113,10 @@ Partial Public Class DrawViewWinForms
                         fillModeProp.Options.Add(opt)
                     Next
 
-                    Dim groupIndexLine4 = item.Key.GroupIndex
+                    Dim fillModeGroupIndex = item.Key.GroupIndex
                     fillModeProp.ApplyIntegerToModel =
                                 Sub(value As Integer)
-                                    ApplyLineFillMode(groupIndexLine4, value)
+                                    ApplyLineFillMode(fillModeGroupIndex, value)
                                 End Sub
                     result.Add(fillModeProp)
 
@@ -128,10 +128,10 @@ Partial Public Class DrawViewWinForms
                             .IsColorEditor = True,
                             .ColorArgb = g.FillColorArgb
                         }
-                        Dim groupIndexLine5 = item.Key.GroupIndex
+                        Dim fillColorGroupIndex = item.Key.GroupIndex
                         fillColorProp.ApplyColorToModel =
                                     Sub(value As Integer)
-                                        ApplyLineFillColor(groupIndexLine5, value)
+                                        ApplyLineFillColor(fillColorGroupIndex, value)
                                     End Sub
                         result.Add(fillColorProp)
 
@@ -145,10 +145,10 @@ Partial Public Class DrawViewWinForms
                             opacityProp.Options.Add(opt)
                         Next
 
-                        Dim groupIndexLine6 = item.Key.GroupIndex
+                        Dim fillOpacityGroupIndex = item.Key.GroupIndex
                         opacityProp.ApplyIntegerToModel =
                                     Sub(value As Integer)
-                                        ApplyLineFillOpacity(groupIndexLine6, value)
+                                        ApplyLineFillOpacity(fillOpacityGroupIndex, value)
                                     End Sub
                         result.Add(opacityProp)
 
@@ -185,10 +185,10 @@ Partial Public Class DrawViewWinForms
                         .BoolValue = g.Active,
                         .IsEnabled = True
                     }
-                    Dim groupIndexSurface As Integer = item.Key.GroupIndex
+                    Dim activeGroupIndex As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            ApplySurfaceActiveState(groupIndexSurface, value)
+                            ApplySurfaceActiveState(activeGroupIndex, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -206,10 +206,10 @@ Partial Public Class DrawViewWinForms
                     widthProp.Options.Add(opt)
                 Next
 
-                Dim groupIndexSurface2 = item.Key.GroupIndex
+                Dim widthGroupIndex = item.Key.GroupIndex
                 widthProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            ApplySurfaceLineWidth(groupIndexSurface2, value)
+                            ApplySurfaceLineWidth(widthGroupIndex, value)
                         End Sub
                 result.Add(widthProp)
 
@@ -223,10 +223,10 @@ Partial Public Class DrawViewWinForms
                     typeProp.Options.Add(opt)
                 Next
 
-                Dim groupIndexSurface3 = item.Key.GroupIndex
+                Dim lineTypeGroupIndex = item.Key.GroupIndex
                 typeProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            ApplySurfaceLineType(groupIndexSurface3, value)
+                            ApplySurfaceLineType(lineTypeGroupIndex, value)
                         End Sub
                 result.Add(typeProp)
 
@@ -250,10 +250,10 @@ Partial Public Class DrawViewWinForms
                         .BoolValue = g.Active,
                         .IsEnabled = True
                     }
-                    Dim groupIndexPoint As Integer = item.Key.GroupIndex
+                    Dim activeGroupIndex As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            ApplyPointActiveState(groupIndexPoint, value)
+                            ApplyPointActiveState(activeGroupIndex, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -268,10 +268,10 @@ Partial Public Class DrawViewWinForms
                     sizeProp.Options.Add(opt)
                 Next
 
-                Dim groupIndexPoint2 = item.Key.GroupIndex
+                Dim pointSizeGroupIndex = item.Key.GroupIndex
                 sizeProp.ApplyIntegerToModel =
                         Sub(value As Integer)
-                            ApplyPointSize(groupIndexPoint2, value)
+                            ApplyPointSize(pointSizeGroupIndex, value)
                         End Sub
                 result.Add(sizeProp)
 
@@ -303,10 +303,10 @@ Partial Public Class DrawViewWinForms
                         .BoolValue = g.Active,
                         .IsEnabled = True
                     }
-                    Dim groupIndexTriangle As Integer = item.Key.GroupIndex
+                    Dim activeGroupIndex As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            ApplyTriangleActiveState(groupIndexTriangle, value)
+                            ApplyTriangleActiveState(activeGroupIndex, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -346,10 +346,10 @@ Partial Public Class DrawViewWinForms
                     .IsBooleanEditor = True,
                     .BoolValue = g.FillEnabled
                 }
-                Dim groupIndexTriangle2 = item.Key.GroupIndex
+                Dim fillGroupIndex = item.Key.GroupIndex
                 fillProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            ApplyTriangleFillEnabled(groupIndexTriangle2, value)
+                            ApplyTriangleFillEnabled(fillGroupIndex, value)
                         End Sub
                 result.Add(fillProp)
 
@@ -358,10 +358,10 @@ Partial Public Class DrawViewWinForms
                     .IsBooleanEditor = True,
                     .BoolValue = g.ShowBackFaces
                 }
-                Dim groupIndexTriangle3 = item.Key.GroupIndex
+                Dim backFacesGroupIndex = item.Key.GroupIndex
                 backFacesProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            ApplyTriangleShowBackFaces(groupIndexTriangle3, value)
+                            ApplyTriangleShowBackFaces(backFacesGroupIndex, value)
                         End Sub
                 result.Add(backFacesProp)
 
@@ -381,10 +381,10 @@ Partial Public Class DrawViewWinForms
                     .SliderWheelChange = 10,
                     .NumericValue = Math.Round(transparency)
                 }
-                Dim groupIndexTriangle4 = item.Key.GroupIndex
+                Dim transparencyGroupIndex = item.Key.GroupIndex
                 opProp.ApplyNumericToModel =
                         Sub(value As Double)
-                            ApplyTriangleTransparency(groupIndexTriangle4, value)
+                            ApplyTriangleTransparency(transparencyGroupIndex, value)
                         End Sub
                 result.Add(opProp)
 
@@ -402,10 +402,10 @@ Partial Public Class DrawViewWinForms
                     .IsBooleanEditor = True,
                     .BoolValue = g.Suavizado
                 }
-                Dim groupIndexTriangle5 = item.Key.GroupIndex
+                Dim smoothingGroupIndex = item.Key.GroupIndex
                 smoothProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            ApplyTriangleSmoothing(groupIndexTriangle5, value)
+                            ApplyTriangleSmoothing(smoothingGroupIndex, value)
                         End Sub
                 result.Add(smoothProp)
 
@@ -421,10 +421,10 @@ Partial Public Class DrawViewWinForms
                         smoothingModeProp.Options.Add(opt)
                     Next
 
-                    Dim groupIndexTriangle6 = item.Key.GroupIndex
+                    Dim smoothingModeGroupIndex = item.Key.GroupIndex
                     smoothingModeProp.ApplyIntegerToModel =
                                 Sub(value As Integer)
-                                    ApplyTriangleSmoothingMode(groupIndexTriangle6, value)
+                                    ApplyTriangleSmoothingMode(smoothingModeGroupIndex, value)
                                 End Sub
                     result.Add(smoothingModeProp)
 
@@ -442,10 +442,10 @@ Partial Public Class DrawViewWinForms
                             .SliderWheelChange = 1,
                             .NumericValue = g.SmoothingAngleDeg
                         }
-                        Dim groupIndexTriangle7 = item.Key.GroupIndex
+                        Dim smoothingAngleGroupIndex = item.Key.GroupIndex
                         smoothingAngleProp.ApplyNumericToModel =
                                 Sub(value As Double)
-                                    ApplyTriangleSmoothingAngle(groupIndexTriangle7, value)
+                                    ApplyTriangleSmoothingAngle(smoothingAngleGroupIndex, value)
                                 End Sub
                         result.Add(smoothingAngleProp)
                     End If
@@ -462,10 +462,10 @@ Partial Public Class DrawViewWinForms
                     edgeWidthProp.Options.Add(opt)
                 Next
 
-                Dim groupIndexTriangle8 = item.Key.GroupIndex
+                Dim edgeWidthGroupIndex = item.Key.GroupIndex
                 edgeWidthProp.ApplyIntegerToModel =
                             Sub(value As Integer)
-                                ApplyTriangleEdgeWidth(groupIndexTriangle8, value)
+                                ApplyTriangleEdgeWidth(edgeWidthGroupIndex, value)
                             End Sub
                 result.Add(edgeWidthProp)
 
@@ -478,10 +478,10 @@ Partial Public Class DrawViewWinForms
                         .IsBooleanEditor = True,
                         .BoolValue = g.EdgeSameAsFill
                     }
-                    Dim groupIndexTriangle9 = item.Key.GroupIndex
+                    Dim edgeSameAsFillGroupIndex = item.Key.GroupIndex
                     edgeSameAsFillProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            ApplyTriangleEdgeSameAsFill(groupIndexTriangle9, value)
+                            ApplyTriangleEdgeSameAsFill(edgeSameAsFillGroupIndex, value)
                         End Sub
                     result.Add(edgeSameAsFillProp)
 
@@ -493,10 +493,10 @@ Partial Public Class DrawViewWinForms
                             .IsColorEditor = True,
                             .ColorArgb = g.EdgeColorArgb
                         }
-                        Dim groupIndexTriangle10 = item.Key.GroupIndex
+                        Dim edgeColorGroupIndex = item.Key.GroupIndex
                         edgeColorProp.ApplyColorToModel =
                             Sub(value As Integer)
-                                ApplyTriangleEdgeColor(groupIndexTriangle10, value)
+                                ApplyTriangleEdgeColor(edgeColorGroupIndex, value)
                             End Sub
                         result.Add(edgeColorProp)
                     End If
@@ -520,10 +520,10 @@ Partial Public Class DrawViewWinForms
                         textureOpacityProp.Options.Add(opt)
                     Next
 
-                    Dim groupIndexTriangle11 = item.Key.GroupIndex
+                    Dim textureOpacityGroupIndex = item.Key.GroupIndex
                     textureOpacityProp.ApplyIntegerToModel =
                             Sub(value As Integer)
-                                ApplyTriangleTextureOpacity(groupIndexTriangle11, value)
+                                ApplyTriangleTextureOpacity(textureOpacityGroupIndex, value)
                             End Sub
                     result.Add(textureOpacityProp)
                 End If
@@ -562,14 +562,14 @@ Partial Public Class DrawViewWinForms
                     .SliderWheelChange = 0.1,
                     .NumericValue = g.LithologyWidth
                 }
-                Dim groupIndexBorehole As Integer = item.Key.GroupIndex
+                Dim lithologyWidthGroupIndex As Integer = item.Key.GroupIndex
                 lithologyWidthProp.ApplyNumericPreviewToModel =
                     Sub(value As Double)
-                        PreviewSondeoLithologyWidth(groupIndexBorehole, value)
+                        PreviewSondeoLithologyWidth(lithologyWidthGroupIndex, value)
                     End Sub
                 lithologyWidthProp.ApplyNumericToModel =
                     Sub(value As Double)
-                        ApplySondeoLithologyWidth(groupIndexBorehole, value)
+                        ApplySondeoLithologyWidth(lithologyWidthGroupIndex, value)
                     End Sub
                 result.Add(lithologyWidthProp)
 
@@ -581,10 +581,10 @@ Partial Public Class DrawViewWinForms
                         .BoolValue = g.Active,
                         .IsEnabled = True
                     }
-                    Dim groupIndexBorehole2 As Integer = item.Key.GroupIndex
+                    Dim activeGroupIndex As Integer = item.Key.GroupIndex
                     activeProp.ApplyBooleanToModel =
                         Sub(value As Boolean)
-                            ApplySondeoActiveState(groupIndexBorehole2, value)
+                            ApplySondeoActiveState(activeGroupIndex, value)
                         End Sub
                     result.Add(activeProp)
                 End If
@@ -594,16 +594,16 @@ Partial Public Class DrawViewWinForms
                     .IsBooleanEditor = True,
                     .BoolValue = g.DrawNames
                 }
-                Dim groupIndexBorehole3 As Integer = item.Key.GroupIndex
+                Dim namesGroupIndex As Integer = item.Key.GroupIndex
                 namesProp.ApplyBooleanToModel =
                     Sub(value As Boolean)
-                        ApplySondeoBooleanProperty(groupIndexBorehole3, Function(group) group.DrawNames, Sub(group, newValue) group.DrawNames = newValue, value, "Command.ChangeSondeoNames")
+                        ApplySondeoBooleanProperty(namesGroupIndex, Function(group) group.DrawNames, Sub(group, newValue) group.DrawNames = newValue, value, "Command.ChangeSondeoNames")
                     End Sub
                 result.Add(namesProp)
 
                 ' The name position row is only relevant while names are drawn.
                 If g.DrawNames Then
-                    AddSondeoNamePositionProperty(result, groupIndexBorehole3, g)
+                    AddSondeoNamePositionProperty(result, namesGroupIndex, g)
                 End If
 
                 Dim axisProp As New PropVM With {
@@ -611,10 +611,10 @@ Partial Public Class DrawViewWinForms
                     .IsBooleanEditor = True,
                     .BoolValue = g.DrawAxis
                 }
-                Dim groupIndexBorehole5 As Integer = item.Key.GroupIndex
+                Dim axisGroupIndex As Integer = item.Key.GroupIndex
                 axisProp.ApplyBooleanToModel =
                     Sub(value As Boolean)
-                        ApplySondeoDrawAxis(groupIndexBorehole5, value)
+                        ApplySondeoDrawAxis(axisGroupIndex, value)
                     End Sub
                 result.Add(axisProp)
 
@@ -626,10 +626,10 @@ Partial Public Class DrawViewWinForms
                         .IsColorEditor = True,
                         .ColorArgb = g.ColorArgbInicio
                     }
-                    Dim groupIndexBorehole6 As Integer = item.Key.GroupIndex
+                    Dim startColorGroupIndex As Integer = item.Key.GroupIndex
                     collarColorProp.ApplyColorToModel =
                         Sub(value As Integer)
-                            ApplySondeoStartColor(groupIndexBorehole6, value)
+                            ApplySondeoStartColor(startColorGroupIndex, value)
                         End Sub
                     result.Add(collarColorProp)
 
@@ -641,10 +641,10 @@ Partial Public Class DrawViewWinForms
                     .IsBooleanEditor = True,
                     .BoolValue = g.DrawLithology
                 }
-                Dim groupIndexBorehole7 As Integer = item.Key.GroupIndex
+                Dim lithologyGroupIndex As Integer = item.Key.GroupIndex
                 lithologyProp.ApplyBooleanToModel =
                     Sub(value As Boolean)
-                        ApplySondeoDrawLithology(groupIndexBorehole7, value)
+                        ApplySondeoDrawLithology(lithologyGroupIndex, value)
                     End Sub
                 result.Add(lithologyProp)
 
@@ -653,10 +653,10 @@ Partial Public Class DrawViewWinForms
                     .IsBooleanEditor = True,
                     .BoolValue = g.DrawAssays
                 }
-                Dim groupIndexBorehole8 As Integer = item.Key.GroupIndex
+                Dim assaysGroupIndex As Integer = item.Key.GroupIndex
                 assaysProp.ApplyBooleanToModel =
                     Sub(value As Boolean)
-                        ApplySondeoDrawAssays(groupIndexBorehole8, value)
+                        ApplySondeoDrawAssays(assaysGroupIndex, value)
                     End Sub
                 result.Add(assaysProp)
 
