@@ -193,6 +193,7 @@ Public NotInheritable Class FormatoInformeParalelo
             Dim columna = "C" & i.ToString(CultureInfo.InvariantCulture)
             If config.Columnas(i).NivelGrupo > 0 Then grupos.Add(columna) Else leyes.Add(columna)
         Next
+        grupos = grupos.OrderBy(Function(c) config.Columnas(Integer.Parse(c.Substring(1), CultureInfo.InvariantCulture)).NivelGrupo).ToList()
         Dim columnasCabecera As New List(Of String)(grupos)
         If config.MostrarVolumen Then columnasCabecera.Add("Volumen")
         If config.MostrarPeso Then columnasCabecera.Add("Peso")
