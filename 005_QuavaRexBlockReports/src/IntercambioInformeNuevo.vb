@@ -59,10 +59,10 @@ Public NotInheritable Class IntercambioInformeNuevo
             Dim hayDatosVolumen As Boolean = False
             Dim AcumuladoVolumen As Decimal = 0D
             For Each registro In registros
-                ' Rows with null or zero weight add no volume, and rows with a null factor are
-                ' skipped when the factor is used.
+                ' Rows with null or zero weight add no volume, and rows with a null factor or
+                ' block volume are skipped when that field is used.
                 If Not IsDBNull(registro(cfg.CampoPeso)) AndAlso Convert.ToDecimal(registro(cfg.CampoPeso), CultureInfo.InvariantCulture) <> 0D Then
-                    If Not cfg.UsarFactor OrElse Not IsDBNull(registro(cfg.CampoFactor)) Then
+                    If (Not cfg.UsarFactor OrElse Not IsDBNull(registro(cfg.CampoFactor))) AndAlso (cfg.CampoVolumenBloque = "" OrElse Not IsDBNull(registro(cfg.CampoVolumenBloque))) Then
                         ' An empty field name means every block uses the fixed VolumenBloque. For
                         ' example, three blocks of 1000 with factor 0.5 give 1500.
                         Dim volBloque = If(cfg.CampoVolumenBloque = "", cfg.VolumenBloque, Convert.ToDecimal(registro(cfg.CampoVolumenBloque), CultureInfo.InvariantCulture))
