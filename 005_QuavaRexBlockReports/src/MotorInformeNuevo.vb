@@ -233,7 +233,7 @@ Public NotInheritable Class MotorInformeNuevo
         If config.MostrarVolumen Then
             ' Volume is block count times VolumenBloque, or the sum of the per-block volume field.
             ' Adding a value of 0 in that field keeps the total unchanged.
-            Dim volumenBloques As Decimal = If(config.CampoVolumenBloque = "", filas.Count * config.VolumenBloque, filas.Sum(Function(fila) Numero(fila(config.CampoVolumenBloque))))
+            Dim volumenBloques As Decimal = If(config.CampoVolumenBloque = "", filas.Count * config.VolumenBloque, filas.Sum(Function(fila) If(IsDBNull(fila(config.CampoVolumenBloque)), 0D, Numero(fila(config.CampoVolumenBloque)))))
             ' With a factor, volume is scaled by weighted weight over raw weight. Two blocks of 10
             ' with raw weights 5 and 5 and factor 1.2 give 12 / 10 × 20 = 24.
             If config.UsarFactor Then
