@@ -220,11 +220,14 @@ Partial Public Class ParallelBlockReportForm
         ' For example, columns "Au" and "CU" with weight "cu" and the factor off read only "Au"
         ' and "CU", plus the volume field if it is set.
         Dim fields = config.Columnas.Select(Function(c) c.Campo).Concat(New String() {config.CampoPeso, If(config.UsarFactor, config.CampoFactor, ""), _source.VolumeField}).Where(Function(n) n <> "").Distinct(StringComparer.OrdinalIgnoreCase).ToArray()
+        ' The token is taken once: a close during the run cancels it and renews _cancel for later
+        ' runs, and this run must still see the cancelled one.
+        Dim cancel = _cancel.Token
         ' The read happens outside the Try. If it fails, there is no table yet for the Catch to
         ' dispose.
-        Dim blocks = Await _source.Read.Invoke(fields, _cancel.Token)
+        Dim blocks = Await _source.Read.Invoke(fields, cancel)
         Try
-            Dim result = Await Task.Run(Function() MotorInformeNuevo.Calcular(blocks, config), _cancel.Token)
+            Dim result = Await Task.Run(Function() MotorInformeNuevo.Calcular(blocks, config), cancel)
             ' The old block table and result are disposed only after the new report is generated.
             ' A failed or cancelled run keeps the previous report and leaves _current unchanged.
             _data?.Dispose()

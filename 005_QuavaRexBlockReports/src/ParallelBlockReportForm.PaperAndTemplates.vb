@@ -244,7 +244,7 @@ Partial Public Class ParallelBlockReportForm
     Private ReadOnly _paperWidth As New NumericUpDown() With {.Minimum = 10, .Maximum = 200, .DecimalPlaces = 1, .Value = 29.7D, .Width = 75}
     Private ReadOnly _paperHeight As New NumericUpDown() With {.Minimum = 10, .Maximum = 200, .DecimalPlaces = 1, .Value = 21D, .Width = 75}
     Private ReadOnly _timer As New Timer() With {.Interval = 700}
-    Private ReadOnly _cancel As New Threading.CancellationTokenSource()
+    Private _cancel As New Threading.CancellationTokenSource()
     ''' <summary>
     ''' Starts True so the constructor's setup does not mark the report as stale; it is cleared once
     ''' setup ends.
@@ -337,7 +337,9 @@ Partial Public Class ParallelBlockReportForm
                                     ' cancellation and keeps the form open. The user must close
                                     ' again once it finishes.
                                     If _busy Then
-                                        _cancel.Cancel()
+                                        Dim cancelled = _cancel
+                                        _cancel = New Threading.CancellationTokenSource()
+                                        cancelled.Cancel()
                                         e.Cancel = True
                                     End If
                                 End Sub
