@@ -309,7 +309,7 @@ Friend NotInheritable Class ReportWorkbook
                     Next
                     numberFormats.Add(New XElement(S + "numFmt",
                                          New XAttribute("numFmtId", 180),
-                                         New XAttribute("formatCode", "0.###############")))
+                                         New XAttribute("formatCode", "General")))
 
                     Dim fonts As New XElement(S + "fonts", New XAttribute("count", 4))
                     For index As Integer = 0 To 3
