@@ -296,7 +296,7 @@ Public Class PitEngine
         xy_maxdist = ladox
         xxpos = ppx * ladox - ladox / 2
         yypos = ppy * ladoy - ladoy / 2
-        blkdist_ang_constante = (ladoy + ladoy) / 4
+        blkdist_ang_constante = (ladox + ladoy) / 4
 
         Dim punt2 As pointccf3
         punt2.X = ppx - ininumblkx
