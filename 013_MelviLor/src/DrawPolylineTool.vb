@@ -218,6 +218,8 @@ Public Class DrawPolylineTool
             If v.CoordinateStep > 0 Then
                 v.GridPoint = DrawingCoordinateGrid.RoundPoint(v.Point, v.CoordinateStep)
                 v.Point = v.GridPoint
+            Else
+                v.DrawPlane = New DrawPlane3D With {.Origin = v.Point, .Normal = v.DrawPlane.Normal}
             End If
             v.HasResolvedPerpCoord = True
         Next
