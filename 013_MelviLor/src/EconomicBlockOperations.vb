@@ -54,8 +54,8 @@ Public NotInheritable Class EconomicBlockOperations
                 Select(Function(b)
                            cancellation.ThrowIfCancellationRequested()
                            ' Values is replaced by a copy while the lock is held, so the grade and
-                           ' weight written later, outside the lock, go into that copy and not the
-                           ' array read here.
+                           ' weight written later, under the lock again, go into that copy and not
+                           ' the array read here.
                            If b.Values IsNot Nothing Then b.Values = CType(b.Values.Clone(), Object())
                            Return b
                        End Function).ToList()
@@ -135,12 +135,14 @@ Public NotInheritable Class EconomicBlockOperations
             If Not IsFinite(grade) Then Throw New ArgumentException("MissingGrade")
 
             ' Se materializan en Values la ley y el peso usados.
-            Dim values = If(block.Values, Array.Empty(Of Object)())
-            ' Resize keeps existing values and pads with Nothing up to the slot count.
-            If values.Length < valueCount Then Array.Resize(values, valueCount)
-            values(gradeField.Index) = grade
-            values(weightDef.Index) = weights(i)
-            block.Values = values
+            SyncLock project.SyncGeom
+                Dim values = If(block.Values, Array.Empty(Of Object)())
+                ' Resize keeps existing values and pads with Nothing up to the slot count.
+                If values.Length < valueCount Then Array.Resize(values, valueCount)
+                values(gradeField.Index) = grade
+                values(weightDef.Index) = weights(i)
+                block.Values = values
+            End SyncLock
             inputs.Add(New EconomicBlockInput(block, grade, weights(i)))
         Next
         Return inputs
