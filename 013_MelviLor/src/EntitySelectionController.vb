@@ -65,8 +65,8 @@ Public NotInheritable Class EntitySelectionController
     ''' Deselecciona todo y cancela cualquier región a medias.
     ''' </summary>
     Public Sub Clear()
-        Cancel()
         _project.ClearSelection()
+        Cancel()
     End Sub
 
     ''' <summary>
