@@ -140,6 +140,7 @@ Partial Public Class FrmDraw
 
         If _measurementResults Is Nothing Then
             _measurementResults = New Panel With {
+                .Visible = False,
                 .Size = New Size(430, 310),
                 .BorderStyle = BorderStyle.FixedSingle
             }
