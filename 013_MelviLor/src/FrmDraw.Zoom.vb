@@ -487,6 +487,7 @@ Partial Public Class FrmDraw
         AddBlockSectionsMenu2D(menu, clientPosition)
         AddNoteMenu2D(menu, clientPosition)
 
+        AddHandler menu.Closed, Sub() BeginInvoke(New Action(AddressOf menu.Dispose))
         menu.Show(pnlCanvas, clientPosition)
     End Sub
 
@@ -523,6 +524,7 @@ Partial Public Class FrmDraw
         ' Opción Cancelar que deshace la última edición
         menu.Items.Add(Translate("Finish.Cancel"), Nothing, Sub() DeshacerCambios())
 
+        AddHandler menu.Closed, Sub() BeginInvoke(New Action(AddressOf menu.Dispose))
         menu.Show(pnlCanvas, screenPos)
     End Sub
 
