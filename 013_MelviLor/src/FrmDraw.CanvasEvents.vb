@@ -17,6 +17,7 @@ Partial Public Class FrmDraw
     Inherits System.Windows.Forms.Form
 
     Private _lastViewportCanvasSize As Size
+    Private _vistaInicialAplicada As Boolean
 
     ' --- Estado del zoom de ventana (2D) ---
     ' Solo operativo en modo 2D; controlado por los handlers MouseDown/Move/Up del pnlCanvas.
@@ -47,8 +48,9 @@ Partial Public Class FrmDraw
 
     Private Sub FrmDraw_Activated(sender As Object, e As EventArgs) Handles Me.Activated
 
-        ' VerTodo runs on every activation after initialization, not only the first.
-        If _inicializado Then
+        ' VerTodo runs only on the first activation after initialization.
+        If _inicializado AndAlso Not _vistaInicialAplicada Then
+            _vistaInicialAplicada = True
             VerTodo()
         End If
     End Sub
@@ -570,7 +572,7 @@ Partial Public Class FrmDraw
         If zoomDragging AndAlso zoomBoxActive AndAlso e.Button = MouseButtons.Left Then
             If zoomHasLastRect Then
                 ControlPaint.DrawReversibleFrame(zoomLastScreenRect,
-                                                 Color.Black,
+                                                 Color.Cyan,
                                                  FrameStyle.Dashed)
             End If
             zoomDragging = False
