@@ -245,7 +245,7 @@ Public Class LegendOverlayPanel2D
     End Sub
 
     Private Sub ResizeGrip_MouseDoubleClick(sender As Object, e As MouseEventArgs)
-        If e.Button <> MouseButtons.Left OrElse _state Is Nothing Then Exit Sub
+        If e.Button <> MouseButtons.Left OrElse _state Is Nothing OrElse _state.IsLocked Then Exit Sub
         _resizing = False
         _resizeGrip.Capture = False
         ' Double-click clears the stored size, so the legend returns to auto-fit here and in later
