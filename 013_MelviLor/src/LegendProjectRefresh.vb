@@ -131,9 +131,10 @@ Public NotInheritable Class LegendProjectRefresh
                         Dim text As String = Convert.ToString(assay.Value, CultureInfo.InvariantCulture)
                         Dim number As Double
                         ' Invariant parsing accepts thousands separators: "1,234.5" gives 1234.5.
-                        ' The current culture is the fallback.
-                        Dim valid As Boolean = Double.TryParse(text, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, number) OrElse
-                                              Double.TryParse(text, NumberStyles.Float, CultureInfo.CurrentCulture, number)
+                        ' The current culture is tried before thousands separators are accepted.
+                        Dim valid As Boolean = Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, number) OrElse
+                                              Double.TryParse(text, NumberStyles.Float, CultureInfo.CurrentCulture, number) OrElse
+                                              Double.TryParse(text, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, number)
                         assay.ColorArgb = If(valid, lookup.Numeric(number), definition.NullColor)
                     End If
                 Next
