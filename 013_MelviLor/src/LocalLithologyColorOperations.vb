@@ -145,7 +145,7 @@ Public NotInheritable Class LocalLithologyColorOperations
                         map.Add(entryKey, entryItem)
                     End If
                     entryItem.Intervals += 1
-                    intervals.Add(New IntervalColor With {.Target = item, .Key = entryKey, .Before = item.ColorArgb})
+                    intervals.Add(New IntervalColor With {.Target = item, .Key = entryItem.Key, .Before = item.ColorArgb})
                 Next
             Next
 
