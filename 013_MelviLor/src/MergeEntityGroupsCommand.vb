@@ -570,7 +570,7 @@ Public NotInheritable Class MergeEntityGroupsCommand
 
                         ' Para puntos antiguos sin el concepto de Fields pero que tenían un dato (Lectura antigua)
                         If srcGroupForP.Fields.Count = 0 AndAlso p.HasData Then
-                            Dim newIdx As Integer = _mergedPointFields.First(Function(f) f.Name = "Dato").Index
+                            Dim newIdx As Integer = _mergedPointFields.First(Function(f) String.Equals(f.Name, "Dato", StringComparison.OrdinalIgnoreCase)).Index
                             newData(newIdx) = New Double?(CDbl(p.DataValue))
                         End If
 
