@@ -490,6 +490,12 @@ Partial Public Class ProyectoGeom
         ProyectoModificadoEvent = Nothing
         DocumentStateChangedEvent = Nothing
         BlockSliceChangedEvent = Nothing
+        SondeoZonesChangedEvent = Nothing
+        SondeoSurveyChangedEvent = Nothing
+        SondeoIntervalMarkChangedEvent = Nothing
+        TriangulacionModificadaEvent = Nothing
+        SelectionChangedEvent = Nothing
+        DynamicInformationPointChangedEvent = Nothing
         _cleanupOwner = Nothing
         _CleanupDiagnosticEdges = Array.Empty(Of GarmeRen.LineSegment)()
         _CleanupDiagnosticPoints = Array.Empty(Of GarmeRen.Point3D)()
