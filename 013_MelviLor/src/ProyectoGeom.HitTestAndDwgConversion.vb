@@ -116,7 +116,7 @@ Public NotInheritable Class DynamicInformationHitTest
                         Dim d = (CDbl(p.X) - mouse.X) ^ 2 + (CDbl(p.Y) - mouse.Y) ^ 2
                         If d < bestDistance Then
                             bestDistance = d
-                            best = New Result With {.Group = group, .Position = centroid, .Capa = unit}
+                            best = New Result With {.Group = group, .Position = centroid, .Capa = unit, .Kind = kind}
                         End If
                     Next
                 Next
@@ -178,7 +178,7 @@ Public NotInheritable Class DynamicInformationHitTest
                     Dim d = (CDbl(p.X) - mouse.X) ^ 2 + (CDbl(p.Y) - mouse.Y) ^ 2
                     If d < bestDistance Then
                         bestDistance = d
-                        best = New Result With {.Group = group, .Position = block.Center, .Block = block}
+                        best = New Result With {.Group = group, .Position = block.Center, .Block = block, .Kind = kind}
                     End If
                 Next
         End Select
