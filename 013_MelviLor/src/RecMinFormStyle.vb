@@ -6,6 +6,7 @@ Public NotInheritable Class RecMinFormStyle
     Private NotInheritable Class Appearance
         Public Dark As Boolean
         Public Primary As Boolean
+        Public Marked As Boolean
     End Class
 
     ''' <summary>
@@ -19,7 +20,7 @@ Public NotInheritable Class RecMinFormStyle
         ' Only buttons already registered by Apply are affected. For any other button this does
         ' nothing.
         If States.TryGetValue(button, state) Then
-            state.Primary = True : button.BackColor = Accent : button.ForeColor = Color.FromArgb(31, 31, 31) : button.Invalidate()
+            state.Marked = True : state.Primary = True : button.BackColor = Accent : button.ForeColor = Color.FromArgb(31, 31, 31) : button.Invalidate()
         End If
     End Sub
 
@@ -66,9 +67,9 @@ Public NotInheritable Class RecMinFormStyle
             If Not States.TryGetValue(button, state) Then
                 state = New Appearance : States.Add(button, state) : AddHandler button.Paint, AddressOf PaintButton
             End If
-            ' This recomputes Primary on every call, which replaces a flag set earlier by
+            ' This recomputes Primary on every call, keeping a flag set earlier by
             ' PrimaryAction.
-            state.Dark = dark : state.Primary = ReferenceEquals(form.AcceptButton, button) OrElse button.DialogResult = DialogResult.OK
+            state.Dark = dark : state.Primary = state.Marked OrElse ReferenceEquals(form.AcceptButton, button) OrElse button.DialogResult = DialogResult.OK
             button.FlatStyle = FlatStyle.Flat : button.FlatAppearance.BorderSize = 0 : button.UseVisualStyleBackColor = False
             button.BackColor = If(state.Primary, Accent, If(dark, Color.FromArgb(41, 41, 41), Color.White))
             button.ForeColor = If(state.Primary, Color.FromArgb(31, 31, 31), foreground)
