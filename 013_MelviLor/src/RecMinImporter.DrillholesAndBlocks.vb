@@ -395,7 +395,7 @@ Partial Public Class RecMinImporter
                 Case "capa"
                     ImportCapaNode(proj, ns, nd, utmE - addE + tx, utmN - addN + ty, tz)
                 Case "textnote"
-                    ImportNoteNode(proj, ns, nd, utmE + addE, utmN + addN, ParseDbl(utmLoc?.Element(ns + "altitude")?.Value, 0), nodeColor)
+                    ImportNoteNode(proj, ns, nd, utmE - addE, utmN - addN, ParseDbl(utmLoc?.Element(ns + "altitude")?.Value, 0), nodeColor)
                 Case "line"
                     ImportNode_Line(proj, ns, nd, nodeName, nodeVisible, nodeColor, nodeWidth, utmE, utmN, tx, ty, tz, addE, addN)
                 Case "surface"
