@@ -258,8 +258,8 @@ Partial Public Class RecMinImporter
 
         Dim groupIndex = proj.Lineas.AddGroup(groupName)
         Dim gf = proj.Lineas.Groups(groupIndex)
-        gf.Visible = True
-        gf.Active = visible
+        gf.Visible = visible
+        gf.Active = True
         gf.ColorArgb = colorArgb
         gf.LineWidth = CInt(width)
         gf.ZIncrement = ReadLineSurfaceZIncrement(node)
