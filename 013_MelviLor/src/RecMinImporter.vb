@@ -106,7 +106,9 @@ Partial Public Class RecMinImporter
                     ' A JSON round trip gives a separate copy, so blanking the password does not
                     ' alter the live group's settings.
                     Dim copy As CapaDataSourceContext = JsonSerializer.Deserialize(Of CapaDataSourceContext)(JsonSerializer.Serialize(Of CapaDataSourceContext)(source))
-                    copy.DatabaseInfo.Conexion.Password = ""
+                    If copy.DatabaseInfo?.Conexion IsNot Nothing Then
+                        copy.DatabaseInfo.Conexion.Password = ""
+                    End If
                     node.Add(New XElement(EntityState + "source", JsonSerializer.Serialize(Of CapaDataSourceContext)(copy)))
                 End If
                 children.Add(node)
