@@ -797,6 +797,7 @@ Public Class Renderer
         If group Is Nothing Then Return
         If group.Deleted OrElse Not group.Visible OrElse group.Count <= 0 Then Return
 
+        Dim previousSmoothing = g.SmoothingMode
         g.SmoothingMode = If(highQuality AndAlso group.Suavizado, Drawing2D.SmoothingMode.AntiAlias, Drawing2D.SmoothingMode.None)
 
         Dim activeAlpha = If(group.Active, 1.0, 0.3)
@@ -880,6 +881,7 @@ Public Class Renderer
                 End If
             Next
         Finally
+            g.SmoothingMode = previousSmoothing
             For Each brush In fills.Values
                 brush.Dispose()
             Next
