@@ -71,12 +71,17 @@ Public NotInheritable Class SceneFrame2D
         Dim offsetX As Double = view.OffsetX - _view.OffsetX * ratio
         Dim offsetY As Double = view.OffsetY - _view.OffsetY * ratio
         ' The scaled image may not cover the bounds after zooming out or panning.
-        g.Clear(background)
         Dim state As GraphicsState = g.Save()
         Try
+            g.SetClip(bounds, CombineMode.Intersect)
+            g.CompositingMode = CompositingMode.SourceCopy
+            Using brush As New SolidBrush(background)
+                g.FillRectangle(brush, bounds)
+            End Using
+            g.CompositingMode = CompositingMode.SourceOver
             g.InterpolationMode = InterpolationMode.NearestNeighbor
             g.PixelOffsetMode = PixelOffsetMode.Half
-            g.DrawImage(_image, New RectangleF(CSng(offsetX), CSng(offsetY),
+            g.DrawImage(_image, New RectangleF(CSng(bounds.X + offsetX), CSng(bounds.Y + offsetY),
                                                CSng(_image.Width * ratio), CSng(_image.Height * ratio)))
         Finally
             g.Restore(state)
