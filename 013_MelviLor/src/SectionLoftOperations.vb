@@ -28,7 +28,7 @@ Public NotInheritable Class SectionLoftOperations
 
     Public Shared Function Capture(project As ProyectoGeom, sources As IEnumerable(Of EntityRef)) As LoftSection()
         ' The sources are materialised once so the same references are both checked and captured.
-        Dim selected = sources.ToArray()
+        Dim selected = sources.Distinct().ToArray()
         If Not CanGenerate(project, selected) Then Throw New ArgumentException("NeedSections")
 
         Return selected.Select(

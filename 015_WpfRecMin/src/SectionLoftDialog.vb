@@ -293,8 +293,9 @@ Partial Public Class SectionLoftDialog
     Public Sub New(ByVal project As ProyectoGeom, ByVal sources As GarmeRen.EntityRef(), Optional preferences As SectionLoftPreferences = Nothing)
         Me._project = project
         ' The dialog keeps its own array, so later changes to the caller's array do not alter
-        ' which lines are lofted.
-        Me._sources = sources.ToArray
+        ' which lines are lofted. Repeats are dropped as in SectionLoftOperations.Capture, so
+        ' _sources and _snapshot share their indices.
+        Me._sources = sources.Distinct().ToArray
         Me._preferences = If(preferences, New SectionLoftPreferences(Nothing))
         Dim options = Me._preferences.GetOptions()
         Me._color = ModelColors.Read("Model", options.ColorArgb)
