@@ -226,7 +226,7 @@ Public Class SnapEngine
                                Function(i) points.Points(i).Position,
                                Function(i)
                                    Dim gr = points.Groups(points.Points(i).GroupIndex)
-                                   Return gr.Visible AndAlso gr.Active AndAlso Not gr.Deleted
+                                   Return points.Points(i).Active AndAlso gr.Visible AndAlso gr.Active AndAlso Not gr.Deleted
                                End Function,
                                mousePx, view, best, bestDist)
 
@@ -379,8 +379,8 @@ Public Class SnapEngine
     '  Euclidean distance in pixels between two points
     ' ----------------------------------------------------------------------
     Private Function Distance(a As Point, b As Point) As Double
-        Dim dx = a.X - b.X
-        Dim dy = a.Y - b.Y
+        Dim dx As Double = CDbl(a.X) - b.X
+        Dim dy As Double = CDbl(a.Y) - b.Y
         Return Math.Sqrt(dx * dx + dy * dy)
     End Function
 
