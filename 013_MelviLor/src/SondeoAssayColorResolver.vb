@@ -34,8 +34,9 @@ Public NotInheritable Class SondeoAssayColorResolver
     End Function
 
     ''' <summary>
-    ''' Invariant parsing is tried before the current culture. Any conversion exception, NaN or
-    ''' infinity returns False, so the caller falls back to NullColor.
+    ''' Invariant parsing is tried before the current culture, and invariant thousands separators
+    ''' only after both, so "1,5" is 1.5 where the comma is the decimal separator. Any conversion
+    ''' exception, NaN or infinity returns False, so the caller falls back to NullColor.
     ''' </summary>
     Private Shared Function TryConvertNumericValue(ByVal value As Object, ByRef numericValue As Double) As Boolean
         numericValue = 0.0
@@ -51,9 +52,10 @@ Public NotInheritable Class SondeoAssayColorResolver
                 Dim svalue = Convert.ToString(value, CultureInfo.InvariantCulture)
                 If Not Double.TryParse(svalue, NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite Or
                                               NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint Or
-                                              NumberStyles.AllowThousands Or NumberStyles.AllowExponent,
+                                              NumberStyles.AllowExponent,
                                        CultureInfo.InvariantCulture, numericValue) Then
-                    If Not Double.TryParse(svalue, NumberStyles.Float, CultureInfo.CurrentCulture, numericValue) Then
+                    If Not Double.TryParse(svalue, NumberStyles.Float, CultureInfo.CurrentCulture, numericValue) AndAlso
+                       Not Double.TryParse(svalue, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, numericValue) Then
                         Return False
                     End If
                 End If
