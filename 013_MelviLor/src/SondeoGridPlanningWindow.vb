@@ -342,7 +342,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
                                            Return items.Select(Function(h) If(names.ContainsKey(h.Name), New DrillGridHole(h.Name, h.Collar, h.Azimuth, h.Inclination, h.Length, h.Section, names(h.Name)), h)).ToArray()
                                        End Function)
             OnUI(Sub()
-                     _preview = holes : _previewOptions = options : _grid.SuspendLayout()
+                     _preview = If(holes.Length = 0, Nothing, holes) : _previewOptions = options : _grid.SuspendLayout()
                      For Each hole In holes
                          ' The end elevation is Z + Length * sin(Inclination). For example, Z =
                          ' 500, Length = 100 and Inclination = -60 give 500 - 86.603 = 413.397.
