@@ -76,6 +76,8 @@ Public Class SurfaceGridGenerator
             feature.SetGeometry(geom)
             feature.SetField("Z", p.Z)
             layer.CreateFeature(feature)
+            geom.Dispose()
+            feature.Dispose()
         Next
 
         ' 3. Calcular dimensiones de la grilla
@@ -84,6 +86,8 @@ Public Class SurfaceGridGenerator
         ' bounds.
         layer.GetExtent(extent, 1)
         Dim xMin = extent.MinX, xMax = extent.MaxX, yMin = extent.MinY, yMax = extent.MaxY
+        zField.Dispose()
+        tempVec.Dispose()
         ' CInt rounds to nearest, with ties to even. Example: width 105 with step 10 gives 10.5
         ' and then 10 columns; width 115 gives 11.5 and then 12.
         Dim nx = CInt((xMax - xMin) / gridStep)
@@ -101,10 +105,10 @@ Public Class SurfaceGridGenerator
         Dim values(nx * ny - 1) As Single
         For iy = 0 To ny - 1
             For ix = 0 To nx - 1
-                ' The sample position is the cell's upper-left corner, matching the geotransform
-                ' origin at xMin, yMax.
-                Dim cx = xMin + ix * gridStep
-                Dim cy = yMax - iy * gridStep
+                ' The sample position is the cell's center, half a step from the cell's
+                ' upper-left corner given by the geotransform origin at xMin, yMax.
+                Dim cx = xMin + (ix + 0.5) * gridStep
+                Dim cy = yMax - (iy + 0.5) * gridStep
                 Dim sumZ = 0.0
                 ' Holds the sum of weights, not a point count.
                 Dim count = 0.0
