@@ -59,6 +59,7 @@ Public NotInheritable Class TriangleLineClipOperations
             ' The draw item count is taken before EnsureDrawItem, so a rollback removes only
             ' the items this run added.
             Dim drawCount As Integer = _project.DrawItemCount
+            Dim wasDeleted As Boolean = _added IsNot Nothing AndAlso _added.Deleted
             Try
                 If _added IsNot Nothing Then
                     ' The outside index is the group count taken in Apply. On a redo the group
@@ -85,6 +86,8 @@ Public NotInheritable Class TriangleLineClipOperations
                 If addedGroup Then
                     _project.Triangulos.Groups.RemoveAt(_index)
                     _project.RemoveDrawItemsFrom(drawCount)
+                ElseIf _added IsNot Nothing Then
+                    _added.Deleted = wasDeleted
                 End If
                 Throw
             End Try
