@@ -135,6 +135,7 @@ Public Class BlockDatabaseConversionDialog
             _lithologyField.SelectedItem = _lithologyField.Items.Cast(Of String)().
                 FirstOrDefault(Function(n) n.Equals(info.FieldLithology, StringComparison.OrdinalIgnoreCase))
         Catch ex As Exception
+            _status.Text = ex.Message
         End Try
 
         Dim fieldText = LocalizationService.T("BlockModelFields", "WeightField")
