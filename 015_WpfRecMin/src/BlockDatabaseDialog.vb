@@ -458,7 +458,8 @@ Public Class BlockDatabaseDialog
         _source.SelectedItem = If(items.FirstOrDefault(Function(c) c.Index = selected),
             items.FirstOrDefault())
         _refreshing = False
-        RefreshInsertDestinations(selected)
+        Dim chosen = TryCast(_source.SelectedItem, Choice)
+        RefreshInsertDestinations(If(chosen Is Nothing, -1, chosen.Index))
         UpdateDestination()
     End Sub
 
