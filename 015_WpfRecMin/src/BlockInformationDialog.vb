@@ -560,7 +560,7 @@ Public Class BlockInformationDialog
                 If BlockDatabaseUpdater.CanUpdateField(column) AndAlso Not StringComparer.OrdinalIgnoreCase.Equals(column.Name, "id1") Then
                     ' When linked, a field missing from the database is listed but disabled and
                     ' unchecked. When unlinked, every listed field is writable.
-                    Dim hasDatabase = Not databaseCache OrElse schemaColumns.Any(Function(c) c.Name.Equals(field.Name, StringComparison.OrdinalIgnoreCase))
+                    Dim hasDatabase = Not databaseCache OrElse (schemaColumns IsNot Nothing AndAlso schemaColumns.Any(Function(c) c.Name.Equals(field.Name, StringComparison.OrdinalIgnoreCase)))
                     Dim check = New CheckBox() With {.Content = field.Name, .Tag = field.Name, .IsChecked = hasDatabase AndAlso displayed.Contains(field.Name), .IsEnabled = hasDatabase, .Margin = New Thickness(3)}
                     _columns.Add(field.Name, column)
                     _checks.Add(field.Name, check)
