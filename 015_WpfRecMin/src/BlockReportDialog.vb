@@ -127,7 +127,7 @@ Public Class BlockReportDialog
         _cutoffField.ItemsSource = numeric
         ' Keeps the previous cutoff field by name, else the group's color field, else the first
         ' numeric field. It is Nothing when no numeric fields remain.
-        _cutoffField.SelectedItem = If(numeric.FirstOrDefault(Function(f) f.Name.Equals(If(cutoffName, _group.ColorFieldName), StringComparison.OrdinalIgnoreCase)), numeric.FirstOrDefault())
+        _cutoffField.SelectedItem = If(numeric.FirstOrDefault(Function(f) f.Name.Equals(cutoffName, StringComparison.OrdinalIgnoreCase)), If(numeric.FirstOrDefault(Function(f) f.Name.Equals(_group.ColorFieldName, StringComparison.OrdinalIgnoreCase)), numeric.FirstOrDefault()))
         UpdateGradeButtons()
     End Sub
 
