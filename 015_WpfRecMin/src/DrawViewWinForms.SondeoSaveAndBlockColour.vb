@@ -229,10 +229,10 @@ Partial Public Class DrawViewWinForms
         ' latest field gets applied.
         If _blockFieldReloadTokens.TryGetValue(groupIndex, previousToken) Then
             previousToken.Cancel()
-            previousToken.Dispose()
         End If
         ' Linked so that both the caller's token and a newer selection can cancel this reload.
         Dim reloadToken = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken)
+        Dim proyecto = _proyecto
         _blockFieldReloadTokens(groupIndex) = reloadToken
         SetBlockGroupUpdating(groupIndex, True)
 
@@ -246,6 +246,10 @@ Partial Public Class DrawViewWinForms
                 groupIndex, selection.FieldName, reloadToken.Token)
             reloadToken.Token.ThrowIfCancellationRequested()
 
+            ' The project may have been closed or replaced during the load, which drops the result.
+            If _proyecto IsNot proyecto OrElse proyecto.IsDisposed Then
+                Throw New OperationCanceledException(reloadToken.Token)
+            End If
             ' Groups may have been removed during the load, so the index is checked again before
             ' writing to the group.
             If groupIndex < 0 OrElse groupIndex >= _proyecto.Bloques.Groups.Count Then
@@ -268,9 +272,9 @@ Partial Public Class DrawViewWinForms
             If _blockFieldReloadTokens.TryGetValue(groupIndex, currentToken) AndAlso
                ReferenceEquals(currentToken, reloadToken) Then
                 _blockFieldReloadTokens.Remove(groupIndex)
-                reloadToken.Dispose()
                 SetBlockGroupUpdating(groupIndex, False)
             End If
+            reloadToken.Dispose()
         End Try
     End Function
 
