@@ -326,6 +326,8 @@ Partial Public Class DrawViewWinForms
         If _viewPanes.Count = 0 Then Exit Sub
         For Each pane In _viewPanes
             RemoveHandler pane.Form.LinearGeometryPreviewChanged, AddressOf OnLinearPreviewChanged
+            RemoveHandler pane.Form.ViewportInteraction, AddressOf Pane_ViewportInteraction
+            RemoveHandler pane.Host.SizeChanged, AddressOf PnlBody2D_SizeChanged
             pane.Form.SetSharedLinearPreview(Nothing)
             pane.ThreeD.SetSharedLinearPreview(Nothing)
         Next
