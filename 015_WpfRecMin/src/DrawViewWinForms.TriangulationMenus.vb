@@ -144,7 +144,7 @@ Partial Public Class DrawViewWinForms
             ' zero or a negative number, it ends the action with no message.
             If Not String.IsNullOrWhiteSpace(value) AndAlso
                Double.TryParse(value, NumberStyles.Float, CultureInfo.CurrentCulture, parsed) AndAlso
-               Not (parsed <= 0) Then
+               parsed > 0 Then
                 Dim mainWin = TryCast(Window.GetWindow(Me), MainWindow)
                 mainWin?.TriangularSuperficieConstrained(Me, root.GroupIndex, parsed)
             End If
