@@ -464,7 +464,8 @@ Private _showActiveInTree As Boolean = False
                 node.CommitTitle(textBox.Text)
                 e.Handled = True
             ElseIf e.Key = Key.Escape Then
-                ' Escape only leaves edit mode; CommitTitle is not called here.
+                ' Escape restores the current title and leaves edit mode; CommitTitle is not called here.
+                textBox.Text = node.Title
                 node.IsEditing = False
                 e.Handled = True
             End If
