@@ -251,6 +251,15 @@ Partial Public Class DrawViewWinForms
             ' When BuildImportCommand returns Nothing, no undo entry is registered.
             If pasteCommand IsNot Nothing Then project.RegistrarComandoEjecutado(pasteCommand)
             If mainWindow IsNot Nothing Then mainWindow.PostImportRefresh(Me)
+        Catch ex As Exception
+            MessageBox.Show(
+                "No se pudo pegar la geometría." & Environment.NewLine &
+                Environment.NewLine &
+                ex.Message,
+                TranslateDrawView("Command.PasteRmrx"),
+                MessageBoxButton.OK,
+                MessageBoxImage.Error)
+            RefreshProjectInterface()
         Finally
             ' The progress indicator is ended even when the paste throws.
             If mainWindow IsNot Nothing Then mainWindow.EndImporterProgress()
