@@ -53,18 +53,19 @@ Partial Public Class DrawViewWinForms
                 numericValue = Convert.ToDouble(value, CultureInfo.InvariantCulture)
             Else
                 Dim text As String = Convert.ToString(value, CultureInfo.InvariantCulture)
-                ' Invariant culture is tried first, allowing thousands separators and exponents.
-                ' The current culture is used only when that fails.
+                ' Invariant culture is tried first, allowing exponents but not thousands separators,
+                ' then the current culture, and only then invariant thousands separators.
                 If Not Double.TryParse(text,
                                        NumberStyles.AllowLeadingWhite Or NumberStyles.AllowTrailingWhite _
                                        Or NumberStyles.AllowLeadingSign Or NumberStyles.AllowDecimalPoint _
-                                       Or NumberStyles.AllowThousands Or NumberStyles.AllowExponent,
+                                       Or NumberStyles.AllowExponent,
                                        CultureInfo.InvariantCulture,
                                        numericValue) Then
                     If Not Double.TryParse(text,
                                            NumberStyles.Float,
                                            CultureInfo.CurrentCulture,
-                                           numericValue) Then
+                                           numericValue) AndAlso
+                       Not Double.TryParse(text, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, numericValue) Then
                         Return False
                     End If
                 End If
