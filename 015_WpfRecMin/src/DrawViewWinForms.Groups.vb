@@ -210,7 +210,8 @@ Partial Public Class DrawViewWinForms
     End Sub
 
     Private Sub ChangeCapaColours(index As Integer, field As String, legendName As String)
-        If _proyecto Is Nothing OrElse _proyecto.IsDisposed Then Return
+        If _proyecto Is Nothing OrElse _proyecto.IsDisposed OrElse
+           index < 0 OrElse index >= _proyecto.Capas.Groups.Count Then Return
         Dim capa As CapaGroup = _proyecto.Capas.Groups(index)
         Dim legend As LegendDefinition = If(String.IsNullOrEmpty(legendName),
                                             Nothing,
