@@ -25,7 +25,7 @@ Partial Public Class DrawViewWinForms
 
     Private Sub CtxEditarNota_Click(sender As Object, e As RoutedEventArgs)
 
-        Dim tag = SelectedNodes.SingleOrDefault
+        Dim tag = If(SelectedNodes.Count = 1, SelectedNodes.Single, Nothing)
         If tag IsNot Nothing AndAlso
            tag.Tipo = GarmeRen.TipoEntidad.Nota Then
             Dim group = _proyecto.Notas.Groups(tag.GroupIndex)
