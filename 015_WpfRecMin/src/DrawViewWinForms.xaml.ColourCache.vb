@@ -32,7 +32,9 @@ Partial Public Class DrawViewWinForms
 
         If numericField Then
             Try
-                Dim numericValue = Convert.ToDouble(rawValue, System.Globalization.CultureInfo.InvariantCulture)
+                Dim numericValue = If(TypeOf rawValue Is String,
+                                      Double.Parse(CStr(rawValue), Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture),
+                                      Convert.ToDouble(rawValue, System.Globalization.CultureInfo.InvariantCulture))
                 ' NaN and infinities count as no value, which keeps them out of the minimum
                 ' and maximum and out of the legend lookup.
                 If Not Double.IsNaN(numericValue) AndAlso Not Double.IsInfinity(numericValue) Then
@@ -41,13 +43,16 @@ Partial Public Class DrawViewWinForms
                 End If
             Catch
                 ' When direct conversion throws, the text form is parsed with the invariant
-                ' culture first and then the current one, with thousands separators allowed.
+                ' culture first, then the current one, and only then with invariant thousands
+                ' separators, so "1,5" is 1.5 where the comma is the decimal separator.
                 Dim inputText As String = Convert.ToString(rawValue, System.Globalization.CultureInfo.InvariantCulture)
                 Dim numericValue As Double
-                If Double.TryParse(inputText, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands,
+                If Double.TryParse(inputText, Globalization.NumberStyles.Float,
                                    System.Globalization.CultureInfo.InvariantCulture, numericValue) _
                    OrElse Double.TryParse(inputText, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands,
-                                          Globalization.CultureInfo.CurrentCulture, numericValue) Then
+                                          Globalization.CultureInfo.CurrentCulture, numericValue) _
+                   OrElse Double.TryParse(inputText, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands,
+                                          System.Globalization.CultureInfo.InvariantCulture, numericValue) Then
                     If Not Double.IsNaN(numericValue) AndAlso Not Double.IsInfinity(numericValue) Then
                         cache.NumericValues(relativeIndex) = numericValue
                         cache.HasValues(relativeIndex) = True
