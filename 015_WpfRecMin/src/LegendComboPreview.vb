@@ -68,7 +68,7 @@ Public NotInheritable Class LegendComboPreview
         Dim fingerprint = LegendLibrary.Fingerprint(RecMinPaths.AppDrawPath)
         If fingerprint = _fingerprint Then Return ' File unchanged
 
-        Dim options = _reload().ToArray
+        Dim options = _reload().Where(Function(p) p IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(p.Name)).ToArray
         ' Read before ItemsSource is replaced, because replacing it changes the selection.
         Dim selected = TryCast(_picker.SelectedItem, String)
         ' Hide before the previews are rebuilt, so _displayed cannot hold an old instance that
@@ -77,7 +77,7 @@ Public NotInheritable Class LegendComboPreview
         ' Clear keeps the case-insensitive comparer from the constructor.
         _previews.Clear()
         For Each preview In options
-            _previews(preview.Name) = preview
+            If Not _previews.ContainsKey(preview.Name) Then _previews(preview.Name) = preview
         Next
 
         ' The blank entry stays first, and Distinct keeps the first of names that differ only by
