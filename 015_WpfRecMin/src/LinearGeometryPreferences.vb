@@ -39,7 +39,8 @@ Public NotInheritable Class LinearGeometryPreferences
             ' Replaces the stored file only after the whole write has succeeded.
             FileMove(tmpPath, _path, overwrite:=True)
             ' Updated only after saving, so a failed save keeps the old settings.
-            _parameters = parameters
+            _parameters = JsonSerializer.Deserialize(Of LinearGeometryParameters)(
+                JsonSerializer.Serialize(parameters))
         Finally
             If File.Exists(tmpPath) Then File.Delete(tmpPath)
         End Try
