@@ -155,7 +155,7 @@ Partial Public Class LithologyModelDialog
 
     ''' <summary>Muestra la geometría actual recortada por el plano pedido.</summary>
     Private Sub DrawImplicitBody(scene As Media3D.Model3DGroup, cutAxis As Integer, coordinate As Double)
-        If _implicitResult IsNot Nothing Then
+        If _implicitResult IsNot Nothing AndAlso _implicitResult.Mesh.Triangles.Any() Then
             Dim mesh As New Media3D.MeshGeometry3D()
             Dim indices As New Dictionary(Of Point3D, Integer)()
             Dim index = Function(point As Point3D) As Integer
