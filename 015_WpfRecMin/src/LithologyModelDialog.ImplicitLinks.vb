@@ -242,7 +242,9 @@ Partial Public Class LithologyModelDialog
         Next
         _settings.Children.Add(row)
         CreateImplicitLinkContextMenu()
-        AddHandler _linkList.SelectionChanged, Sub() UpdateImplicitLinkRangeEditor()
+        AddHandler _linkList.SelectionChanged, Sub()
+                                                   If Not _changingLink Then UpdateImplicitLinkRangeEditor()
+                                               End Sub
         AddHandler _linkThickness.TextChanged, Sub() UpdateImplicitLink(False)
         ' Delete removes the selected link and is marked handled so the list does not process the
         ' key further.
