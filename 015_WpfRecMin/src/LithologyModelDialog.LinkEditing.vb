@@ -25,7 +25,13 @@ Partial Public Class LithologyModelDialog
         Try
             Dim modelParameters = ReadOptions(False)
             For index = 0 To _intervalLinks.Count - 1
-                Dim ellipsoid = ImplicitLocalEllipsoids.FromLink(_intervalLinks(index), modelParameters, "").Definition
+                ' A link whose ellipsoid cannot be built is skipped, so the links after it can still be picked.
+                Dim ellipsoid As GarmeRen.EllipsoidDefinition
+                Try
+                    ellipsoid = ImplicitLocalEllipsoids.FromLink(_intervalLinks(index), modelParameters, "").Definition
+                Catch ex As ArgumentException
+                    Continue For
+                End Try
                 ' Each axis is divided by its radius in scene units, so the ellipsoid becomes a
                 ' unit sphere and the ray test is |o + t·d|² = 1.
                 Dim originLocal = origin - ToScene(New GarmeRen.Point3D(ellipsoid.X, ellipsoid.Y, ellipsoid.Z))
@@ -173,7 +179,12 @@ Partial Public Class LithologyModelDialog
             Try
                 If _ellipsoidMode.SelectedIndex = 1 Then
                     For Each ellipsoid In CaptureLocalEllipsoidInputs() : DrawLocalEllipsoid(scene, ellipsoid.Definition, Color.FromArgb(25, 100, 220, 100)) : Next
-                    For index = 0 To _intervalLinks.Count - 1 : DrawLocalEllipsoid(scene, ImplicitLocalEllipsoids.FromLink(_intervalLinks(index), ReadOptions(False), "").Definition, If(index = _linkList.SelectedIndex, Color.FromArgb(55, 255, 220, 0), Color.FromArgb(35, 0, 220, 255))) : Next
+                    For index = 0 To _intervalLinks.Count - 1
+                        Try
+                            DrawLocalEllipsoid(scene, ImplicitLocalEllipsoids.FromLink(_intervalLinks(index), ReadOptions(False), "").Definition, If(index = _linkList.SelectedIndex, Color.FromArgb(55, 255, 220, 0), Color.FromArgb(35, 0, 220, 255)))
+                        Catch ex As ArgumentException
+                        End Try
+                    Next
                 End If
             Catch ex As ArgumentException
             End Try
