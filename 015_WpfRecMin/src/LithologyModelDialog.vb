@@ -65,6 +65,7 @@ Partial Public Class LithologyModelDialog
     Private _closingRequested As Boolean
 
     Private Const WorkspaceSection As String = "LithologyWorkspace"
+    Private Const AdvancedGuideTag As String = "AdvancedContactGuide"
 
     Private _workspaceSectionKey As String
     Private _workspaceSectionStart As Integer
@@ -123,6 +124,9 @@ Partial Public Class LithologyModelDialog
     ''' </summary>
     Private Sub DrawAdvancedContactGuides()
         If Not _advancedMode Then Return
+        For Each oldGuide In _overlay.Children.OfType(Of Line)().Where(Function(x) AdvancedGuideTag.Equals(x.Tag)).ToArray()
+            _overlay.Children.Remove(oldGuide)
+        Next
         Try
             Dim options = ReadOptions(False)
             For Each l In _intervalLinks
@@ -136,7 +140,7 @@ Partial Public Class LithologyModelDialog
                             ' Hit testing is off so guide lines never take mouse input from the
                             ' overlay.
                             _overlay.Children.Add(New Line() With {
-                                .X1 = a.Value.X, .Y1 = a.Value.Y, .X2 = b.Value.X, .Y2 = b.Value.Y, .Stroke = If(useTop, Brushes.LimeGreen, Brushes.OrangeRed), .StrokeThickness = 2, .IsHitTestVisible = False})
+                                .X1 = a.Value.X, .Y1 = a.Value.Y, .X2 = b.Value.X, .Y2 = b.Value.Y, .Stroke = If(useTop, Brushes.LimeGreen, Brushes.OrangeRed), .StrokeThickness = 2, .IsHitTestVisible = False, .Tag = AdvancedGuideTag})
                         End If
                     Next
                 Next
