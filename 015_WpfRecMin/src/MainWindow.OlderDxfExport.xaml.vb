@@ -268,7 +268,7 @@ Partial Public Class MainWindow
                 If session.IsEmpty Then
                     session.Add(proj.BenchedDiagnostic, dialog.BenchedSurfaceParameters)
                 Else
-                    session.GenerateFromReference(proj.BenchedDiagnostic, proj.Polyline,
+                    session.GenerateFromReference(proj.BenchedDiagnostic, polilinea,
                                                   dialog.BenchedSurfaceParameters, recordUndo:=False)
                 End If
 
