@@ -237,7 +237,7 @@ Partial Public Class MainWindow
         If String.IsNullOrWhiteSpace(filePath) Then
             ' The suggested name is the existing file name, or else the project name. Invalid
             ' file-name characters become underscores, so "Pit 1/2" is suggested as "Pit 1_2".
-            Dim baseName = Path.GetFileNameWithoutExtension(If(Not String.IsNullOrWhiteSpace(project.DocumentPath), project.DocumentPath, project.Nombre))
+            Dim baseName = If(Not String.IsNullOrWhiteSpace(project.DocumentPath), Path.GetFileNameWithoutExtension(project.DocumentPath), project.Nombre)
             If String.IsNullOrWhiteSpace(baseName) Then baseName = DocumentText("Untitled")
             For Each invalid In Path.GetInvalidFileNameChars()
                 baseName = baseName.Replace(invalid, "_"c)
