@@ -248,7 +248,7 @@ Partial Public Class MainWindow
 
     ' --- 2. DRAG OVER: aceptar la copia ---
     Private Sub Window_DragOver(sender As Object, e As System.Windows.DragEventArgs)
-        e.Effects = DragDropEffects.Copy
+        e.Effects = If(e.Data.GetDataPresent(DataFormats.FileDrop), DragDropEffects.Copy, DragDropEffects.None)
         ' Marking the event handled keeps other handlers from changing the effect set here.
         e.Handled = True
     End Sub
@@ -427,7 +427,7 @@ Partial Public Class MainWindow
 
         Dim cellInput As String = InputBox(TranslateMainWindow("Triangulation.CellSizePrompt"), TranslateMainWindow("Triangulation.RegularTitle"), "10")
         Dim cellSize As Double
-        If Not Double.TryParse(cellInput, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, cellSize) OrElse cellSize <= 0.0 Then
+        If Not Double.TryParse(cellInput, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, cellSize) OrElse Double.IsNaN(cellSize) OrElse Double.IsInfinity(cellSize) OrElse cellSize <= 0.0 Then
             Return
         End If
 
