@@ -180,7 +180,7 @@ Public Class PentahedralDialog
 
     Private Function InterpolationStamp() As String
         Dim parameters = ReadCalculationParameters()
-        Return String.Join("|", PreparationStamp(), parameters.Density, parameters.Radius, parameters.Power, parameters.PositionPower, String.Join(";", parameters.Categories.Select(Function(c) c.ToString)))
+        Return String.Join("|", PreparationStamp(), parameters.Density, parameters.Radius, parameters.Power, parameters.PositionPower, String.Join(";", parameters.Categories.Select(Function(c) c.ToString)), _calculationName.Text.Trim)
     End Function
 
     Private Sub ShowIntervals(ByVal prepared As PentahedralCalculation.Preparation)
