@@ -255,15 +255,15 @@ Public NotInheritable Class PitModelData
                 Dim wasteCost As Single = If(config.WastePerVolume, CSng(number("Waste") * block.SizeX * block.SizeY * block.SizeZ * factor), CSng(number("Waste") * weight)),
                     oreCost As Single = If(config.OrePerVolume, CSng(number("Ore") * block.SizeX * block.SizeY * block.SizeZ * factor), CSng(number("Ore") * weight)),
                     plantCost As Single = CSng(number("Plant") * weight),
-                    oreBase As Single = If(config.OrePerVolume, If(weight > 0, config.Parameter("Ore").Value * block.SizeX * block.SizeY * block.SizeZ * factor / weight, 0R), config.Parameter("Ore").Value),
-                    wasteBase As Single = If(config.WastePerVolume, If(weight > 0, config.Parameter("Waste").Value * block.SizeX * block.SizeY * block.SizeZ * factor / weight, 0R), config.Parameter("Waste").Value),
+                    oreBase As Single = CSng(If(config.OrePerVolume, If(weight > 0, number("Ore") * block.SizeX * block.SizeY * block.SizeZ * factor / weight, 0R), number("Ore"))),
+                    wasteBase As Single = CSng(If(config.WastePerVolume, If(weight > 0, number("Waste") * block.SizeX * block.SizeY * block.SizeZ * factor / weight, 0R), number("Waste"))),
                     farPrice As Double = prices(0),
                     initialValue As Single = -wasteCost
 
                 ' The cut-off grade is (plant + ore − waste) × 100 / (price × recovery), using the
                 ' first price. Example: plant 10, ore 2, waste 2, price 50, recovery 80 → 0.25. At
                 ' or above it the block is valued as ore, otherwise as −waste cost.
-                If grade >= (config.Parameter("Plant").Value + oreBase - wasteBase) * 100.0 / (farPrice * recovery) Then initialValue = CSng(farPrice * weight * grade * recovery / 100.0 - plantCost - oreCost)
+                If grade >= (number("Plant") + oreBase - wasteBase) * 100.0 / (farPrice * recovery) Then initialValue = CSng(farPrice * weight * grade * recovery / 100.0 - plantCost - oreCost)
 
                 ' Recovery is stored as a fraction, e.g. 80 becomes 0.8.
                 result.Add(New PitBlock With {.X = block.Idx, .Y = block.Idy, .Z = block.Idz, .Weight = weight, .Grade = grade, .Recovery = recovery / 100.0F, .WasteCost = wasteCost, .OreCost = oreCost, .PlantCost = plantCost, .Angle = angle, .InitialValue = initialValue})
@@ -334,7 +334,7 @@ Public NotInheritable Class PitModelData
     ''' <summary> Write the optimization result to the output field. </summary>
     Public Shared Sub Apply(ByVal project As ProyectoGeom, ByVal group As BlockGroup, ByVal index As Integer, ByVal config As PitConfiguration, ByVal snapshot As PitSnapshot, ByVal result As PitResult, ByVal legend As String, Optional ByVal legendDirectory As String = Nothing)
         SyncLock project.SyncGeom
-            If project.IsDisposed OrElse Not ReferenceEquals(project.Bloques.Groups(index), group) Then Throw New InvalidOperationException(PitText.T("ProjectMissing"))
+            If project.IsDisposed OrElse index >= project.Bloques.Groups.Count OrElse Not ReferenceEquals(project.Bloques.Groups(index), group) OrElse group.Deleted Then Throw New InvalidOperationException(PitText.T("ProjectMissing"))
 
             ' Find the output field or create it as a DOUBLE column.
             Dim field As BlockFieldDef = group.Fields.FirstOrDefault(Function(f As BlockFieldDef) String.Equals(f.Name, config.Output, StringComparison.OrdinalIgnoreCase))
