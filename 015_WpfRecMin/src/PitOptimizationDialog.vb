@@ -30,6 +30,7 @@ Public Class PitOptimizationDialog
   Private ReadOnly _template As ComboBox = New ComboBox With {.IsEditable = True, .MinWidth = 180, .Margin = New Thickness(4)}
   Private ReadOnly _status As TextBlock = New TextBlock With {.TextWrapping = TextWrapping.Wrap, .Margin = New Thickness(0, 8, 0, 8)}
   Private ReadOnly _templates As Dictionary(Of String, PitConfiguration)
+  Private _templateError As String
   Private ReadOnly _lastPath As String
   Private Const WorkspaceSection As String = "PitWorkspace"
   Private ReadOnly _workspaceTabs As New TabControl()
@@ -58,7 +59,13 @@ Public Class PitOptimizationDialog
     Dim source As String = view.Proyecto.Nombre & "|" & PitModelData.SourceKey(_group) & "|" & _group.Name
     Dim hash As String = ToHexString(Sha256HashData(Encoding.UTF8.GetBytes(source)))
     _lastPath = System.IO.Path.Combine(PitConfiguration.Folder, "Last", hash & ".json")
-    _templates = LoadTemplates()
+    Try
+      _templates = LoadTemplates()
+    Catch ex As Exception
+      _templates = New Dictionary(Of String, PitConfiguration)(StringComparer.OrdinalIgnoreCase)
+      _templateError = PitText.T("ReadConfigurationError") & ex.Message
+      _status.Text = _templateError
+    End Try
     _config = New PitConfiguration()
     Dim context As BlockDataSourceContext = TryCast(_group.DataSourceContext, BlockDataSourceContext)
     _config.Parameter("Grade").Field = If(_group.Fields.FirstOrDefault(Function(f As BlockFieldDef) f.IsLey)?.Name, _group.ColorFieldName)
@@ -88,12 +95,9 @@ Public Class PitOptimizationDialog
 
   Private Shared Function LoadTemplates() As Dictionary(Of String, PitConfiguration)
     If IO.File.Exists(TemplatePath) Then
-      Try
-        ' An unreadable template file gives an empty set without any message. A newly created set
-        ' compares names without regard to case.
-        Return JsonSerializer.Deserialize(Of Dictionary(Of String, PitConfiguration))(IO.File.ReadAllText(TemplatePath))
-      Catch ex As Exception
-      End Try
+      ' An unreadable template file passes its error to the caller. A newly created set
+      ' compares names without regard to case.
+      Return JsonSerializer.Deserialize(Of Dictionary(Of String, PitConfiguration))(IO.File.ReadAllText(TemplatePath))
     End If
     Return New Dictionary(Of String, PitConfiguration)(StringComparer.OrdinalIgnoreCase)
   End Function
@@ -165,6 +169,7 @@ Public Class PitOptimizationDialog
 
   Private Sub SaveTemplate()
     Try
+      If _templateError IsNot Nothing Then Throw New InvalidOperationException(_templateError)
       ReadConfiguration()
       Dim templateName As String = _template.Text.Trim()
       If templateName = "" Then Throw New ArgumentException(PitText.T("TemplateName"))
