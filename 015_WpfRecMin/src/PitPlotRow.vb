@@ -83,8 +83,11 @@ Public Class PitPlotRow
 
         ' Ascending price makes the totals build up shell by shell.
         For Each row In ordered.Values.OrderBy(Function(r) r.Price)
-            ' Shells with no ore are dropped, and their waste never enters TotalRatio.
+            ' Shells with no ore are dropped, but their waste still enters TotalRatio and their
+            ' cost TotalBenefit.
             If row.OreTonnes <= 0 Then
+                cumWaste = CSng(cumWaste + row.WasteTonnes)
+                cumBenefit = CSng(cumBenefit + row.Income - row.Cost)
                 Continue For
             End If
 
