@@ -103,7 +103,12 @@ Public NotInheritable Class ProjectFileFolderPreferences
             project.FileDialogDirectories(preferenceKey) = folder
             If project.DefaultDeposit Is Nothing Then Return
 
-            Dim preferences = Load()
+            ' The file is read without swallowing errors, so an unreadable file is left untouched.
+            Dim preferences As Dictionary(Of String, String) = Nothing
+            If File.Exists(_path) Then
+                preferences = JsonSerializer.Deserialize(Of Dictionary(Of String, String))(File.ReadAllText(_path))
+            End If
+            If preferences Is Nothing Then preferences = New Dictionary(Of String, String)(StringComparer.Ordinal)
             preferences(preferenceKey) = folder
             Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(_path)))
             ' The file is written to a uniquely named temp file and then moved over the
