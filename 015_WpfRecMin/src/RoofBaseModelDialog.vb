@@ -862,7 +862,7 @@ Public Class RoofBaseModelDialog
             _category.ItemsSource = categories
             ' The previous category is kept if it still exists; otherwise the first one is used.
             _category.SelectedItem = categories.FirstOrDefault(
-                Function(s) s = category)
+                Function(s) String.Equals(s, category, StringComparison.OrdinalIgnoreCase))
             If _category.SelectedIndex < 0 AndAlso categories.Length > 0 Then _category.SelectedIndex = 0
             _updating = False
             RefreshUpper()
@@ -892,7 +892,8 @@ Public Class RoofBaseModelDialog
         _rows.Clear()
         _intervals.Children.Clear()
         Dim category As String = TryCast(_category.SelectedItem, String)
-        Dim items = _source.Intervals.Where(Function(i) i.Category = category).ToArray
+        Dim items = _source.Intervals.Where(Function(i) String.Equals(i.Category, category,
+            StringComparison.OrdinalIgnoreCase)).ToArray
         For Each interval In items
             Dim text = T("IntervalRow", interval.HoleName, interval.Occurrence,
                 interval.FromDepth, interval.ToDepth)
@@ -1045,7 +1046,7 @@ Public Class RoofBaseModelDialog
 
     Private Sub ShowError(ex As Exception)
         Dim text = ErrorText(ex)
-        If text = ex.Message Then
+        If text <> T(ex.Message) Then
             _status.Text = text
         Else
             Localize(_status, TextBlock.TextProperty, "RoofBaseModel", ex.Message)
