@@ -290,7 +290,7 @@ Partial Public Class SondeoTableImportDialog
             grid.ItemsSource = file.Columns
             AddHandler grid.BeginningEdit, Sub() ClearDipSelection()
             ' The mapping is refreshed when an edit ends, not on every keystroke.
-            AddHandler grid.CellEditEnding, Sub() RefreshMapping()
+            AddHandler grid.CellEditEnding, Sub() grid.Dispatcher.BeginInvoke(New Action(Sub() RefreshMapping()), System.Windows.Threading.DispatcherPriority.Background)
             _mappingTabs.Items.Add(New TabItem() With {
                 .Header = $"{T(file.Kind.ToString())} · {file.Table.Rows.Count:N0}",
                 .Content = grid
