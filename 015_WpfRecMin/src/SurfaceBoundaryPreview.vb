@@ -14,22 +14,15 @@ Public Class SurfaceBoundaryPreview : Inherits FrameworkElement
     Public Sub New(segments As GarmeRen.SurfaceSegment(), Optional fitPoints As IEnumerable(Of Point3D) = Nothing)
         _segments = segments
         ClipToBounds = True : MinHeight = 220
-        ' With no segments the bounds stay zero and fitPoints are not considered.
-        If segments.Length = 0 Then Return
-        _minX = segments.Min(Function(s) Math.Min(s.StartPoint.X, s.EndPoint.X))
-        _minY = segments.Min(Function(s) Math.Min(s.StartPoint.Y, s.EndPoint.Y))
-        ' The 1e-6 floor keeps the scale finite when all points share an X or a Y.
-        _width = Math.Max(1.0E-6, segments.Max(Function(s) Math.Max(s.StartPoint.X, s.EndPoint.X)) - _minX)
-        _height = Math.Max(1.0E-6, segments.Max(Function(s) Math.Max(s.StartPoint.Y, s.EndPoint.Y)) - _minY)
-        If fitPoints IsNot Nothing Then
-            For Each point In fitPoints
-                ' The maxima are taken before the minima move, because _width and _height are
-                ' measured from the old minima.
-                Dim maximumX = Math.Max(_minX + _width, point.X), maximumY = Math.Max(_minY + _height, point.Y)
-                _minX = Math.Min(_minX, point.X) : _minY = Math.Min(_minY, point.Y)
-                _width = Math.Max(1.0E-6, maximumX - _minX) : _height = Math.Max(1.0E-6, maximumY - _minY)
-            Next
+        ' With no segments the bounds come from fitPoints, or from the first loops shown.
+        If segments.Length > 0 Then
+            _minX = segments.Min(Function(s) Math.Min(s.StartPoint.X, s.EndPoint.X))
+            _minY = segments.Min(Function(s) Math.Min(s.StartPoint.Y, s.EndPoint.Y))
+            ' The 1e-6 floor keeps the scale finite when all points share an X or a Y.
+            _width = Math.Max(1.0E-6, segments.Max(Function(s) Math.Max(s.StartPoint.X, s.EndPoint.X)) - _minX)
+            _height = Math.Max(1.0E-6, segments.Max(Function(s) Math.Max(s.StartPoint.Y, s.EndPoint.Y)) - _minY)
         End If
+        If fitPoints IsNot Nothing Then IncludePoints(fitPoints)
         AddHandler MouseWheel, Sub(sender, e)
                                    Dim previous = _zoom, cursor = e.GetPosition(Me)
                                    ' Each wheel notch changes zoom by 1.3 times, kept between 0.1
@@ -61,11 +54,25 @@ Public Class SurfaceBoundaryPreview : Inherits FrameworkElement
 
     Public Sub SetLoops(loops As IReadOnlyList(Of Point3D()))
         ' Plain loops carry no uncovered spans, so earlier problems are cleared.
+        If _width = 0 Then IncludePoints(loops.SelectMany(Function(l) l))
         _loops = loops : _problems = Array.Empty(Of SurfaceSegment)() : InvalidateVisual()
     End Sub
 
     Public Sub SetTrial(result As BoundaryTrialResult)
+        If _width = 0 Then IncludePoints(result.Paths.SelectMany(Function(l) l).Concat(result.UncoveredSegments.SelectMany(Function(s) {s.StartPoint, s.EndPoint})))
         _loops = result.Paths : _problems = result.UncoveredSegments : InvalidateVisual()
+    End Sub
+
+    Private Sub IncludePoints(points As IEnumerable(Of Point3D))
+        For Each point In points
+            ' Empty bounds start at the first point.
+            If _width = 0 Then _minX = point.X : _minY = point.Y : _width = 1.0E-6 : _height = 1.0E-6
+            ' The maxima are taken before the minima move, because _width and _height are
+            ' measured from the old minima.
+            Dim maximumX = Math.Max(_minX + _width, point.X), maximumY = Math.Max(_minY + _height, point.Y)
+            _minX = Math.Min(_minX, point.X) : _minY = Math.Min(_minY, point.Y)
+            _width = Math.Max(1.0E-6, maximumX - _minX) : _height = Math.Max(1.0E-6, maximumY - _minY)
+        Next
     End Sub
 
     Public Sub Fit()
