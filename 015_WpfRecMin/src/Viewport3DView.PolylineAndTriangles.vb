@@ -329,6 +329,10 @@ Partial Public Class Viewport3DView
             snapPx = ViewportState.SnapTolerancePx
         End If
 
+        For Each oldModel As Element3D In New Element3D() {_previewSnapVertices, _previewSnap, _previewLine, _previewPoints, _previewResolvedPoints}
+            If oldModel IsNot Nothing Then viewport.Items.Remove(oldModel)
+        Next
+
         _previewLine = New LineGeometryModel3D With {
             .Color = Colors.DarkBlue,
             .Smoothness = 1,
