@@ -44,7 +44,7 @@ Partial Public Class Viewport3DView
         If fn.LengthSquared() < 0.00001F Then Return
         fn = Vector3.Normalize(fn)
         ' Atan2(X, Y) measures the heading from +Y (N) towards +X (E). Looking due north gives
-        ' heading 0, so with a zero offset the light direction is (0, 0.707, 0.707).
+        ' heading 0, so with a zero offset the light direction is (0, 0.707, -0.707).
         Dim headingRad = Math.Atan2(fn.X, fn.Y) * SUN_AZIMUTH_FACTOR + _sunAzimuthOffsetDeg * Math.PI / 180.0
         ' Elevation is fixed at 45 degrees; only the azimuth follows the camera.
         Dim elevRad = 45.0 * Math.PI / 180.0
@@ -52,7 +52,7 @@ Partial Public Class Viewport3DView
         Dim dir = New Media3D.Vector3D(
             Math.Sin(headingRad) * cosE,
             Math.Cos(headingRad) * cosE,
-            Math.Sin(elevRad))
+            -Math.Sin(elevRad))
         _sunLight.Direction = dir
     End Sub
 
@@ -348,7 +348,7 @@ Partial Public Class Viewport3DView
         ' The plane z = 0 is in the recentred space, so the returned world point lies at Z =
         ' _center.Z, not at world zero.
         If viewport.UnProjectOnPlane(pp, planeOrigin, planeNormal, wp) Then
-            Return New GarmeRen.Point3D(CDbl(wp.X + _center.X), CDbl(wp.Y + _center.Y), CDbl(wp.Z + _center.Z))
+            Return New GarmeRen.Point3D(CDbl(wp.X) + CDbl(_center.X), CDbl(wp.Y) + CDbl(_center.Y), CDbl(wp.Z) + CDbl(_center.Z))
         End If
 
         Return Nothing
