@@ -234,7 +234,7 @@ Partial Public Class FrmDraw
         CancelBenchedSurfaceVertexSelection(False)
         Proyecto.ElementEditor.Deactivate()
         ' Drawing the last reversible frame again erases the zoom rubber band from the screen.
-        If zoomHasLastRect Then ControlPaint.DrawReversibleFrame(zoomLastScreenRect, Color.Black, FrameStyle.Dashed)
+        If zoomHasLastRect Then ControlPaint.DrawReversibleFrame(zoomLastScreenRect, Color.Cyan, FrameStyle.Dashed)
         zoomBoxActive = False
         zoomDragging = False
         zoomHasLastRect = False
