@@ -239,7 +239,7 @@ Partial Public Class FrmDraw
         ' removes a zoom box left on screen before its flags are cleared.
         Dim shiftInProgress = zoomHasLastRect
         If shiftInProgress Then
-            ControlPaint.DrawReversibleFrame(zoomLastScreenRect, Color.Black, FrameStyle.Dashed)
+            ControlPaint.DrawReversibleFrame(zoomLastScreenRect, Color.Cyan, FrameStyle.Dashed)
         End If
         zoomBoxActive = False
         zoomDragging = False
