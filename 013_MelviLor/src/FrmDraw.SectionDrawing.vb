@@ -302,7 +302,7 @@ Partial Public Class FrmDraw
             ' DrawReversibleFrame draws by inversion, so drawing the last rubber-band rectangle
             ' again erases it from the screen.
             If zoomHasLastRect Then
-                ControlPaint.DrawReversibleFrame(zoomLastScreenRect, Color.Black, FrameStyle.Dashed)
+                ControlPaint.DrawReversibleFrame(zoomLastScreenRect, Color.Cyan, FrameStyle.Dashed)
             End If
             zoomBoxActive = False
             zoomDragging = False
