@@ -167,6 +167,20 @@ Public Class DrawToolTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TypedMissingHeightStaysWhenALaterPointIsUndone()
+        Using project = DrawViewTests.SampleProject()
+            project.Vista = New ViewState()
+            Dim tool As New DrawPolylineTool(project) With {.IsActive = True}
+            For Each x In {5000, 5100, 5200}
+                tool.CommitPoint(New Point3D(x, 7000, 0), TipoVista.XY)
+            Next
+            tool.ResolveMissingCoordinate(555)
+            Assert.True(tool.CancelLastPoint())
+            Assert.Equal({555.0, 555.0}, tool.Vertices3D.Select(Function(p) p.Z))
+        End Using
+    End Sub
+
     ''' <summary>Draws the closed square 1150..1250 x 2125..2175 and returns the finish menu it opens.</summary>
     Private Shared Function DrawSquare(project As ProyectoGeom, form As FrmDraw) As ContextMenuStrip
         Dim canvasControl = Canvas(form)
