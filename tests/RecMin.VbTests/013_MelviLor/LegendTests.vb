@@ -28,6 +28,30 @@ Public Class LegendTests
     End Sub
 
     <Fact>
+    Public Sub RefreshedLegendReadsADecimalCommaAssayInACommaCulture()
+        Dim project As New ProyectoGeom()
+        Dim g = AddHoles(project, (10, 5, 0.0, "ox"))
+        project.Sondeos.Groups(g).AssayFields(0).DefaultLegendName = "Cu"
+        Dim assay = project.Sondeos.Sondeos(0).Assays(0).Valores(0)
+        assay.Value = "1,5"
+        Dim legend As New LegendDefinition With {.Name = "Cu", .IsNumeric = True, .NullColor = Color.Gray.ToArgb()}
+        legend.Items.Add(New LegendItem With {.MinValue = 10, .ColorArgb = Color.Red.ToArgb()})
+        legend.Items.Add(New LegendItem With {.MinValue = 0, .ColorArgb = Color.Blue.ToArgb()})
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        Try
+            Assert.True(LegendProjectRefresh.Apply(project, "Cu", legend))
+            ' The drillhole colour resolver reads the same text alike, and invariant thousands still read.
+            Assert.Equal(Color.Blue.ToArgb(), SondeoAssayColorResolver.ResolveColor("1,5", legend, 0))
+            Assert.Equal(Color.Red.ToArgb(), SondeoAssayColorResolver.ResolveColor("1,234.5", legend, 0))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        ' 1.5, not 15.
+        Assert.Equal(Color.Blue.ToArgb(), assay.ColorArgb)
+    End Sub
+
+    <Fact>
     Public Sub DrillholeLithologyLegendIsOverlaidOnTheDrawingAndHiddenAgain()
         Dim project As New ProyectoGeom()
         AddHoles(project, (10, 5, 1.0, "ox"), (30, 5, 3.0, "sf"))
