@@ -57,4 +57,16 @@ Public Class DrawViewTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ActivatingTheViewAgainKeepsTheUsersZoom()
+        Using project = SampleProject(), form = OpenView(project)
+            Dim activate = Sub() GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(form, {EventArgs.Empty})
+            activate()
+            form.ViewportState.Zoom *= 4
+            Dim zoom = form.ViewportState.Zoom
+            activate()
+            Assert.Equal(zoom, form.ViewportState.Zoom)
+        End Using
+    End Sub
+
 End Class
