@@ -102,4 +102,19 @@ Public Class ProjectImportAndUndoTests
         Assert.Equal({(11.0, 2.0, 2.0), (14.0, 5.0, 5.0)}, positions())
     End Sub
 
+    <Fact>
+    Public Sub MergingAnOldValuedPointGroupIntoOneWithADatoFieldKeepsTheValuesAndUndoes()
+        Dim project As New ProyectoGeom()
+        EntitiesSaveHelper.GuardarComoPuntos(project, New List(Of Point3D) From {New Point3D(1, 0, 0)})
+        EntitiesSaveHelper.GuardarComoPuntos(project, New List(Of Point3D) From {New Point3D(2, 0, 0)})
+        project.Puntos.Groups(0).Fields.Add(New PointFieldDef With {.Name = "dato", .Index = 0})
+        Dim kept = project.Puntos.Points(0) : kept.Values = {1.5} : project.Puntos.Points(0) = kept
+        ' A point read from an old file: a value but no fields.
+        Dim old = project.Puntos.Points(1) : old.HasData = True : old.DataValue = 7 : project.Puntos.Points(1) = old
+        project.EjecutarComando(New MergeEntityGroupsCommand(project, TipoEntidad.Punto, {0, 1}, "Merge"))
+        Assert.Equal({1.5, 7.0}, project.Puntos.GetPointsOfGroup(0).Select(Function(p) p.Values(0).Value))
+        Assert.True(project.Undo())
+        Assert.Equal(2.0, project.Puntos.GetPointsOfGroup(1).Single().Position.X)
+    End Sub
+
 End Class
