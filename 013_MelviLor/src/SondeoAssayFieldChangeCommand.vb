@@ -134,8 +134,9 @@ Public Class SondeoAssayFieldChangeCommand
             Return legend.NullColor
         End If
 
-        ' Same lookup as SondeoAssayColorResolver, except numeric text is parsed only with the
-        ' invariant culture. Text that does not parse gives NullColor.
+        ' Same lookup as SondeoAssayColorResolver: numeric text is parsed with the invariant
+        ' culture, then the current one, then with invariant thousands separators. Text that does
+        ' not parse gives NullColor.
         If Not legend.IsNumeric Then
             Dim svalue = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
             Dim item = legend.Items.FirstOrDefault(Function(candidate) String.Equals(candidate.ExactValue, svalue, StringComparison.OrdinalIgnoreCase))
@@ -143,7 +144,9 @@ Public Class SondeoAssayFieldChangeCommand
         End If
 
         Dim numericValue As Double
-        If Not Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture),
+        If Not Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, numericValue) AndAlso
+           Not Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture), Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, numericValue) AndAlso
+           Not Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture),
                                Globalization.NumberStyles.AllowLeadingWhite Or Globalization.NumberStyles.AllowTrailingWhite Or
                                Globalization.NumberStyles.AllowLeadingSign Or Globalization.NumberStyles.AllowDecimalPoint Or
                                Globalization.NumberStyles.AllowThousands Or Globalization.NumberStyles.AllowExponent,
