@@ -193,7 +193,9 @@ Public Class SondeoLegendAssignmentCommand
         End If
 
         Dim numericValue As Double
-        If Not Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture),
+        If Not Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, numericValue) AndAlso
+           Not Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture), Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, numericValue) AndAlso
+           Not Double.TryParse(Convert.ToString(value, Globalization.CultureInfo.InvariantCulture),
                                Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands,
                                Globalization.CultureInfo.InvariantCulture,
                                numericValue) Then
