@@ -411,9 +411,13 @@ Partial Public Class ProyectoGeom
                     ' ---------- Modo numérico ----------
                     ' Busca en qué rango cae el valor
                     Dim dblVal As Double
-                    ' Parsing uses the invariant culture with thousands separators allowed, so
-                    ' "1,234.5" becomes 1234.5. Text that does not parse gets NullColor.
-                    If Double.TryParse(Convert.ToString(rawValue, Globalization.CultureInfo.InvariantCulture),
+                    ' Parsing uses the invariant culture, then the current one, and only then
+                    ' invariant thousands separators, so "1,234.5" becomes 1234.5 and, where the
+                    ' comma is the decimal separator, "1,5" becomes 1.5. Text that does not parse
+                    ' gets NullColor.
+                    If Double.TryParse(Convert.ToString(rawValue, Globalization.CultureInfo.InvariantCulture), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dblVal) OrElse
+                       Double.TryParse(Convert.ToString(rawValue, Globalization.CultureInfo.InvariantCulture), Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, dblVal) OrElse
+                       Double.TryParse(Convert.ToString(rawValue, Globalization.CultureInfo.InvariantCulture),
                                    Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands,
                                    Globalization.CultureInfo.InvariantCulture,
                                    dblVal) Then
