@@ -227,4 +227,21 @@ Public Class DrawToolTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PlanSnapSkipsAnInactivePointAndSurvivesAFarBoreholeAtHighZoom()
+        Using project = DrawViewTests.SampleProject()
+            ' The sample point (1200, 2150) lies on the canvas origin.
+            project.Vista = New ViewState With {.OrigenX = 1200, .OrigenY = 2150}
+            project.Snap.SnapPoints = True
+            Dim snap As New SnapEngine(project)
+            Assert.Equal(New Point3D(1200, 2150, 130), snap.TrySnap(Point.Empty, TipoVista.XY, 8).WorldPoint)
+            Dim p = project.Puntos.Points(0) : p.Active = False : project.Puntos.Points(0) = p
+            Assert.Null(snap.TrySnap(Point.Empty, TipoVista.XY, 8))
+            ' A hole 100 m away at zoom 1000 lies 100,000 px from the cursor.
+            AddHoles(project, (1300, 2150, 1.0, "ox"))
+            project.Vista.Zoom = 1000
+            Assert.Null(snap.TrySnap(Point.Empty, TipoVista.XY, 8))
+        End Using
+    End Sub
+
 End Class
