@@ -66,6 +66,7 @@ Public Class SectionOperationTests
             Dim sources = {SurfaceOperationTests.Ref(TipoEntidad.Linea, 0), SurfaceOperationTests.Ref(TipoEntidad.Linea, 1)}
             Assert.True(SectionLoftOperations.CanGenerate(project, sources))
             Assert.False(SectionLoftOperations.CanGenerate(project, {sources(0), sources(0)}))
+            Assert.Equal(2, SectionLoftOperations.Capture(project, {sources(0), sources(0), sources(1)}).Length)
             Dim result = SectionLoft.GenerateWithCompatibleClosures(SectionLoftOperations.Capture(project, sources), New SectionLoftParameters(), CancellationToken.None)
             Dim mesh = SectionLoftOperations.AddResult(project, result, "Loft", 0, "Loft")
             Dim faces = ClosedTriangleVolumeOperations.Capture(project, SurfaceOperationTests.Ref(TipoEntidad.Triangulo, mesh))
