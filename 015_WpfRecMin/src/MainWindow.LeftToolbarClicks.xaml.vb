@@ -53,17 +53,21 @@ Partial Public Class MainWindow
             Dim pasteView As DrawViewWinForms = GetActiveWinFormsView()
             Dim project As ProyectoGeom = pasteView?.Proyecto
             If Not project Is Nothing Then
-              ' The before and after snapshots bracket the paste so the change becomes a single
-              ' undoable command. No command is registered when none is built.
-              Dim beforeSnapshot = ImportEditService.TakeSnapshot(project)
-              MelviLor.RecMinImporter.leer_portapapeles_y_pegar_en_proyecto(project)
-              ' Bounds are recalculated before the after-snapshot, so the recorded state and the
-              ' refresh see the pasted data.
-              project.RecalcularLimites3D()
-              Dim afterSnapshot = ImportEditService.TakeSnapshot(project)
-              Dim importCommand = ImportEditService.BuildImportCommand(project, beforeSnapshot, afterSnapshot, TranslateMainWindow("Command.PasteRmrx"))
-              If Not importCommand Is Nothing Then project.RegistrarComandoEjecutado(importCommand)
-              PostImportRefresh(pasteView)
+              Try
+                ' The before and after snapshots bracket the paste so the change becomes a single
+                ' undoable command. No command is registered when none is built.
+                Dim beforeSnapshot = ImportEditService.TakeSnapshot(project)
+                MelviLor.RecMinImporter.leer_portapapeles_y_pegar_en_proyecto(project)
+                ' Bounds are recalculated before the after-snapshot, so the recorded state and the
+                ' refresh see the pasted data.
+                project.RecalcularLimites3D()
+                Dim afterSnapshot = ImportEditService.TakeSnapshot(project)
+                Dim importCommand = ImportEditService.BuildImportCommand(project, beforeSnapshot, afterSnapshot, TranslateMainWindow("Command.PasteRmrx"))
+                If Not importCommand Is Nothing Then project.RegistrarComandoEjecutado(importCommand)
+                PostImportRefresh(pasteView)
+              Catch ex As Exception
+                MessageBox.Show(ex.Message, TranslateMainWindow("Error.Title"))
+              End Try
             End If
           Case "undoescena"
             Dim undoView As DrawViewWinForms = GetActiveWinFormsView()
