@@ -368,9 +368,10 @@ Public Class EllipsoidDialog
                             If fields(fieldIndex) < 0 Then Continue For
                             Dim assay = interval.GetAssayValue(fields(fieldIndex))
                             Dim value As Double
-                            ' Assay values are parsed in the invariant culture. Null, DBNull,
-                            ' unparsable or non-finite values draw nothing.
-                            If assay?.Value Is Nothing OrElse Convert.IsDBNull(assay.Value) OrElse Not Double.TryParse(Convert.ToString(assay.Value, CultureInfo.InvariantCulture), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, value) OrElse Not IsFinite(value) Then Continue For
+                            ' Assay values are parsed in the invariant culture, then the current one, then
+                            ' with invariant thousands separators. Null, DBNull, unparsable or non-finite
+                            ' values draw nothing.
+                            If assay?.Value Is Nothing OrElse Convert.IsDBNull(assay.Value) OrElse Not (Double.TryParse(Convert.ToString(assay.Value, CultureInfo.InvariantCulture), NumberStyles.Float, CultureInfo.InvariantCulture, value) OrElse Double.TryParse(Convert.ToString(assay.Value, CultureInfo.InvariantCulture), NumberStyles.Float, CultureInfo.CurrentCulture, value) OrElse Double.TryParse(Convert.ToString(assay.Value, CultureInfo.InvariantCulture), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, value)) OrElse Not IsFinite(value) Then Continue For
                             Dim width = assayDisplays(fieldIndex).CalculateDisplayWidth(value)
                             Dim assayColor = SondeoAssayColorResolver.ResolveColor(assay.Value, legends(fieldIndex), assay.ColorArgb)
                             AddReferenceTube(interval.PuntoInicio, interval.PuntoFin, width, SondeoZoneDisplay.DisplayColor(assayColor, interval), If(canPair, If(fieldIndex = 0, 1, -1), 0))
