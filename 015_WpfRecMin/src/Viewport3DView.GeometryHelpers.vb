@@ -165,15 +165,17 @@ Partial Public Class Viewport3DView
 
         Dim parsed As Double
         ' Any other value is formatted and parsed with the invariant culture, so '.' is the
-        ' decimal point. For example, " 1.5E2 " gives 150. Values that cannot be parsed return
-        ' Nothing.
+        ' decimal point. For example, " 1.5E2 " gives 150. Then the current culture is tried, and
+        ' only then invariant thousands separators. Values that cannot be parsed return Nothing.
         If Double.TryParse(Convert.ToString(raw, CultureInfo.InvariantCulture),
                         NumberStyles.Integer Or NumberStyles.AllowLeadingSign Or
-                        NumberStyles.AllowDecimalPoint Or NumberStyles.AllowThousands Or
+                        NumberStyles.AllowDecimalPoint Or
                         NumberStyles.AllowExponent Or NumberStyles.AllowLeadingWhite Or
                         NumberStyles.AllowTrailingWhite,
                         CultureInfo.InvariantCulture,
-                        parsed) Then
+                        parsed) OrElse
+           Double.TryParse(Convert.ToString(raw, CultureInfo.InvariantCulture), NumberStyles.Float, CultureInfo.CurrentCulture, parsed) OrElse
+           Double.TryParse(Convert.ToString(raw, CultureInfo.InvariantCulture), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, parsed) Then
             Return parsed
         End If
 
