@@ -40,6 +40,16 @@ Public Class DialogPreferencesTests
     End Sub
 
     <Fact>
+    Public Sub EditsAfterSavingDoNotReachTheStoredParameters()
+        Dim linear = New LinearGeometryPreferences(FileIn("linear.json"))
+        Dim parameters = linear.GetParameters()
+        parameters.Width = 12.5
+        linear.Save(parameters)
+        parameters.Width = 99
+        Assert.Equal(12.5, linear.GetParameters().Width)
+    End Sub
+
+    <Fact>
     Public Sub RefusedValuesAreNotSavedAndDamagedFilesGiveDefaults()
         Dim cone = New BlockSurfaceConePreferences(FileIn("cone.json"))
         Assert.Throws(Of ArgumentException)(Sub() cone.SaveAngle(90))
