@@ -316,7 +316,7 @@ Partial Public Class Viewport3DView
         Dim local As Vector3
         If Not viewport.UnProjectOnPlane(New Vector2(CSng(position.X), CSng(position.Y)),
                                          _editPlaneOrigin, _editPlaneNormal, local) Then Return Nothing
-        Return New Point3D(local.X + _center.X, local.Y + _center.Y, local.Z + _center.Z)
+        Return New Point3D(CDbl(local.X) + _center.X, CDbl(local.Y) + _center.Y, CDbl(local.Z) + _center.Z)
     End Function
 
     ''' <summary>
