@@ -85,6 +85,29 @@ Public Class PitJobDataTests
         Assert.Contains("OutputMissing", Assert.Throws(Of ArgumentException)(Sub() PitModelData.Read(_project, group, index, config, CancellationToken.None)).Message)
     End Sub
 
+    <Fact>
+    Public Sub CutOffUsesTheBlockValuesOfMappedCosts()
+        ' A plant cost read from DENS (1000 a tonne) puts the cut-off above grade 0.2: that block
+        ' is waste, valued at minus its waste cost (1 a tonne, 1000 t).
+        Dim index = Node()
+        Dim config = Configuration()
+        config.Parameter("Plant").Field = "DENS"
+        Dim snapshot = PitModelData.Read(_project, _project.Bloques.Groups(index), index, config, CancellationToken.None)
+        Assert.Equal(-1000.0F, snapshot.Blocks.Single(Function(b) b.Grade > 0).InitialValue)
+    End Sub
+
+    <Fact>
+    Public Sub ShellWithoutOreStillCountsInTheTotalsOfLaterShells()
+        ' Shell 10 is one waste block; shell 20 one ore block (50000 at market 50) and one waste
+        ' block. Each block is 1000 t with plant cost 2000 and waste cost 1000.
+        Dim block = Function(grade As Single) New PitBlock With {.Weight = 1000, .Grade = grade, .Recovery = 1, .PlantCost = 2000, .WasteCost = 1000}
+        Dim result As New PitResult With {.Values = {10.0F, 20.0F, 20.0F}}
+        result.Statistics.AddRange({New PitStatistics With {.Price = 10}, New PitStatistics With {.Price = 20}})
+        Dim row = PitPlotRow.Build({block(0), block(1), block(0)}, result, 50).Single()
+        Assert.Equal(2.0, row.TotalRatio)
+        Assert.Equal(50000.0 - 2000 - 1000 - 1000, row.TotalBenefit)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _project.Dispose()
         If Directory.Exists(_legends) Then Directory.Delete(_legends, True)
