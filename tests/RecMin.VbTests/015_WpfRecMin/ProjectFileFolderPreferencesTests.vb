@@ -54,6 +54,16 @@ Public Class ProjectFileFolderPreferencesTests
         Assert.Null(Store().InitialDirectory(Project(7), "JPG"))
     End Sub
 
+    <Fact>
+    Public Sub UnreadableFileIsNotWrittenOver()
+        Dim drawings = Folder("drawings")
+        Dim stored = Path.Combine(_folder, "FileDialogFolders.json")
+        File.WriteAllText(stored, "{")
+        Store().Remember(Project(7), "DXF", Path.Combine(drawings, "pit.dxf"))
+        ' A damaged file, or one another program holds, keeps the folders it stores.
+        Assert.Equal("{", File.ReadAllText(stored))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each p In _projects : p.Dispose() : Next
         If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
