@@ -71,7 +71,7 @@ Public NotInheritable Class ReportDocument
         Culture = IdiomaInformes.Cultura(Me.Config)
         ' Fields are looked up in Data under these "C" plus position names, so the prepared table
         ' must carry them.
-        Groups = Me.Config.Columnas.Select(Function(c, i) New With {.Column = c, .Name = "C" & i.ToString(CultureInfo.InvariantCulture)}).Where(Function(c) c.Column.NivelGrupo > 0).Select(Function(c) c.Name).ToArray()
+        Groups = Me.Config.Columnas.Select(Function(c, i) New With {.Column = c, .Name = "C" & i.ToString(CultureInfo.InvariantCulture)}).Where(Function(c) c.Column.NivelGrupo > 0).OrderBy(Function(c) c.Column.NivelGrupo).Select(Function(c) c.Name).ToArray()
         Dim other = Me.Config.Columnas.Select(Function(c, i) New With {.Column = c, .Name = "C" & i.ToString(CultureInfo.InvariantCulture)}).Where(Function(c) c.Column.NivelGrupo = 0).Select(Function(c) c.Name).ToArray()
         Dim fixedFields As New List(Of String)(Groups)
         If config.MostrarVolumen Then fixedFields.Add("Volumen")
