@@ -3,7 +3,7 @@ Imports System.Threading
 Public NotInheritable Class ReportExchangeForm
 
     Private ReadOnly _session As RMFreeCore.Integrations.Minetrack.BlockReportApiSession
-    Private ReadOnly _cancel As New CancellationTokenSource()
+    Private _cancel As New CancellationTokenSource()
     Private ReadOnly _credentials As Func(Of RMFreeCore.Integrations.Minetrack.MinetrackCredentials)
     Private ReadOnly _data As DataTable
     Private ReadOnly _config As ConfiguracionInformeNuevo
@@ -71,7 +71,9 @@ Public NotInheritable Class ReportExchangeForm
         ' await.
         AddHandler FormClosing, Sub(sender, e)
                                     If _busy Then
-                                        _cancel.Cancel()
+                                        Dim cancelled = _cancel
+                                        _cancel = New CancellationTokenSource()
+                                        cancelled.Cancel()
                                         e.Cancel = True
                                     End If
                                 End Sub
