@@ -38,6 +38,16 @@ Public Class BlockReportEngineTests
     End Sub
 
     <Fact>
+    Public Sub ABlockWithoutVolumeAddsNoneToTheReportOrTheExchange()
+        Dim blocks = BlockReportData.Blocks()
+        blocks.Rows(1)("VOL") = DBNull.Value
+        Dim config = Configuration(useFactor:=False)
+
+        Assert.Equal({40D, 80D, 120D}, Rows(MotorInformeNuevo.Calcular(blocks, config)).Select(Function(x) CDec(x("Volumen"))))
+        Assert.StartsWith("""OX"",""40"",""400""", IntercambioInformeNuevo.CsvClasico(blocks, config).Split(ControlChars.Lf)(1))
+    End Sub
+
+    <Fact>
     Public Sub RejectsConfigurationsTheTableCannotAnswer()
         Dim blocks = BlockReportData.Blocks()
         Dim gap = Configuration()
