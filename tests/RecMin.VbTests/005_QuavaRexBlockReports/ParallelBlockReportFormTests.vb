@@ -7,13 +7,14 @@ Imports RMFreeCore.Licensing
 Public Class ParallelBlockReportFormTests
 
     ''' <summary>The block table as the program hands it over: its schema and a reader of the fields asked for.</summary>
-    Private Shared Function Source(requested As List(Of String())) As ReportBlockSource
+    Private Shared Function Source(requested As List(Of String()), gate As Task) As ReportBlockSource
         Dim blocks = BlockReportData.Blocks()
         Return New ReportBlockSource With {.Name = "Blocks", .Origin = "Mina Norte", .Count = blocks.Rows.Count, .Schema = blocks.Clone(),
             .VolumeField = "VOL", .WeightField = "TONS", .FactorField = "F", .GradeFields = {"AU", "CU"}, .GroupField = "LITO",
-            .Read = Function(fields, cancel)
+            .Read = Async Function(fields, cancel)
                         requested.Add(fields)
-                        Return Task.FromResult(blocks.DefaultView.ToTable(False, fields))
+                        Await gate
+                        Return blocks.DefaultView.ToTable(False, fields)
                     End Function}
     End Function
 
@@ -21,11 +22,11 @@ Public Class ParallelBlockReportFormTests
     ''' Opens the form on this thread with the WinForms synchronization context, as the program does,
     ''' so that its awaits come back through the message loop that <paramref name="test"/> pumps.
     ''' </summary>
-    Private Shared Sub WithForm(requested As List(Of String()), test As Action(Of ParallelBlockReportForm))
+    Private Shared Sub WithForm(requested As List(Of String()), test As Action(Of ParallelBlockReportForm), Optional gate As Task = Nothing)
         Dim previous = Threading.SynchronizationContext.Current
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Try
-            Using form As New ParallelBlockReportForm(Source(requested), "en-US", Function() Nothing)
+            Using form As New ParallelBlockReportForm(Source(requested, If(gate, Task.CompletedTask)), "en-US", Function() Nothing)
                 form.Show()
                 test(form)
                 form.Close()
@@ -71,6 +72,39 @@ Public Class ParallelBlockReportFormTests
                 Assert.Equal({400D, 300D, 700D}, rows.Select(Function(r) CDec(r("Peso"))))
                 Assert.Equal({160D, 120D, 280D}, rows.Select(Function(r) CDec(r("Volumen"))))
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingDuringARunCancelsOnlyThatRun()
+        Dim gate As New TaskCompletionSource(Of Boolean)
+        WithForm(New List(Of String()),
+            Sub(form)
+                ' The close is refused while the block table is being read, and cancels that run:
+                ' no preview opens (a timer closes any that does, so the test cannot hang).
+                Dim previews = 0
+                Using closer As New Timer With {.Interval = 100}
+                    AddHandler closer.Tick, Sub()
+                                                For Each preview In Application.OpenForms.OfType(Of ReportPreviewWindow)().ToArray()
+                                                    previews += 1
+                                                    preview.Close()
+                                                Next
+                                            End Sub
+                    closer.Start()
+                    DirectCast(form.AcceptButton, Button).PerformClick()
+                    ' Windows raises FormClosing when the disabled form is closed; Mono drops that close.
+                    form.Enabled = True
+                    form.Close()
+                    gate.SetResult(True)
+                    Pump(Function() Not form.UseWaitCursor)
+                End Using
+                Assert.True(form.Visible)
+                Assert.Equal(0, previews)
+
+                Dim run = form.CalculateAsync()
+                Pump(Function() run.IsCompleted)
+                Assert.Equal(TaskStatus.RanToCompletion, run.Status)
+                Assert.Equal(3, form.LastResult.Rows.Count)
+            End Sub, gate.Task)
     End Sub
 
     <Fact>
