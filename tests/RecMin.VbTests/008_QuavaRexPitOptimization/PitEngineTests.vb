@@ -60,6 +60,15 @@ Public Class PitEngineTests
     End Sub
 
     <Fact>
+    Public Sub ConstantSlopeConeStartsFromBothBlockSides()
+        ' 10 x 20 m blocks start the cone at (10 + 20) / 4 = 7.5 m, 10 m wider a level: one level up
+        ' it takes the X neighbours (10 m) but not the Y ones (20 m), so 14 waste blocks go with the
+        ' ore, and the outcrop makes 16.
+        Dim result = New PitEngine().Calculate(Grid(), 10, 20, 10, {10.0F}, 45, False, CancellationToken.None, Nothing, 1)
+        Assert.Equal(16, result.Statistics(0).Blocks)
+    End Sub
+
+    <Fact>
     Public Sub BadInputAndCancellationStopTheCalculation()
         Dim engine As New PitEngine()
         Dim prices = {10.0F, 5.0F}
