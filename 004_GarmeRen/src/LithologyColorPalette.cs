@@ -31,7 +31,7 @@ public static class LithologyColorPalette
                 {
                     // Stepping by 37, coprime to 64, visits every basis slot once before
                     // repeating.
-                    int candidate = Basis[(int)(((uint)hash + (uint)attempt * 37) % BaseSize)];
+                    int candidate = Basis[(int)((hash + (uint)attempt * 37) % BaseSize)];
                     if (used.Add(candidate)) { color = candidate; break; }
                 }
             // Zero means the basis is exhausted; fall back to generated colours.

@@ -22,7 +22,7 @@ public static class PointDisplay
     public static double? Value(PointEntity point, int index)
     {
         double? value = index < 0
-            ? point.HasData ? (double?)point.DataValue : null
+            ? point.HasData ? point.DataValue : null
             : point.Values != null && index < point.Values.Length ? point.Values[index] : null;
         // NaN and infinite values are treated as missing.
         return value is { } v && double.IsFinite(v) ? v : null;
