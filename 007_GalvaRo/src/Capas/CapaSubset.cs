@@ -21,7 +21,7 @@ public static class CapaSubset
 			V2 = Map(u.V2),
 			Active = u.Active,
 			ColorArgb = u.ColorArgb,
-			Values = (object[])u.Values,
+			Values = u.Values,
 			Area = u.Area,
 			AverageThickness = u.AverageThickness,
 			Density = u.Density

@@ -214,7 +214,7 @@ public static class SurfaceEnvelope
             {
                 // Triangle generation accounts for the first 90 percent, and contact trimming for
                 // up to 99 percent. The final 100 is reported only at the end.
-                progress?.Report(new EnvelopeProgress((int)(90 * (source.Id + 1) / faces.Count), 100));
+                progress?.Report(new EnvelopeProgress(90 * (source.Id + 1) / faces.Count, 100));
                 sw.Restart();
             }
         }
@@ -253,7 +253,7 @@ public static class SurfaceEnvelope
             cancellation.ThrowIfCancellationRequested();
             if (sw.ElapsedMilliseconds >= 100)
             {
-                progress?.Report(new EnvelopeProgress(90 + (int)(9 * contactIndex / Math.Max(1, contact.Count)), 100));
+                progress?.Report(new EnvelopeProgress(90 + 9 * contactIndex / Math.Max(1, contact.Count), 100));
                 sw.Restart();
             }
             contactIndex++;
