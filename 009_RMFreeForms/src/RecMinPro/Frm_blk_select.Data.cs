@@ -70,7 +70,7 @@ public partial class Frm_blk_select
         int groupIndex = project.Bloques.AddGroup(
             databaseInfo.NombreTablaBlks,
             new Point3D(blockInfo.OrigenX, blockInfo.OrigenY, blockInfo.OrigenZ),
-            (int)blockInfo.Type);
+            blockInfo.Type);
 
         BlockGroup group = project.Bloques.Groups[groupIndex];
 

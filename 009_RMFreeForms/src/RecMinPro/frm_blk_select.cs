@@ -136,7 +136,7 @@ namespace RecMinPro;
         private Action<string, MessageBoxIcon> _showSqlMessage;
         private Func<DbBlkInfo, string, List<string>> _distinctValuesReader = ReadDistinctValues;
         private Func<DbBlkInfo, string, int> _queryCounter = (table, condition) => BlockDataSourceFactory.Create(table.TipoDb).CountBlocks(table, condition);
-        private BlockDatabaseUpdater _sqlUpdater = new((Func<DbBlkInfo, IDatabaseEngine>)null);
+        private BlockDatabaseUpdater _sqlUpdater = new(null);
         /// <summary>The selected block table with the typed SQL, as the SQL update and delete run on it.</summary>
         private Func<BlockDataSourceContext?> _sqlContextFactory => () => CurrentDbBlkInfo == null ? null
             : new BlockDataSourceContext { DatabaseInfo = CurrentDbBlkInfo, WhereClause = sqltxt.Text, BlockInformation = CurrentBlkInfo ?? new() };
