@@ -438,7 +438,7 @@ namespace OreControl.Mining
                     }
                     // The average is null when no tonnage in this unload point has the field, and
                     // the cell stays empty rather than showing 0.
-                    sumas[field] = tonValidasField > 0 ? suma / tonValidasField : (double?)null;
+                    sumas[field] = tonValidasField > 0 ? suma / tonValidasField : null;
                     granSumas[field] += suma;
                     granTonValidas[field] += tonValidasField;
                     // ROM/Acopio acumulados
