@@ -175,7 +175,7 @@ public sealed partial class BlockDatabaseUpdater {
                   cancellation.ThrowIfCancellationRequested();
                   string compare = $"UPDATE {stage} SET [rm_found] = 2 WHERE [rm_batch] = {batch.ToString(CultureInfo.InvariantCulture)} AND [rm_found] = 1 AND ({sameEdits})";
                   session!.Execute(compare, cancellation);
-                  int processed = (int)Math.Min((long)keys.Count, (batch + 1L) * AccessWritePackageSize);
+                  int processed = (int)Math.Min(keys.Count, (batch + 1L) * AccessWritePackageSize);
                   Report("Comparing", processed, 70 + (int)(processed * 4L / keys.Count));
                }
                equal = Count("[rm_found] = 2", ref session);
@@ -216,7 +216,7 @@ public sealed partial class BlockDatabaseUpdater {
                      }
                      deleted+=affected;
                   }
-                  int processed = (int)Math.Min((long)keys.Count, (batch + 1L) * AccessWritePackageSize);
+                  int processed = (int)Math.Min(keys.Count, (batch + 1L) * AccessWritePackageSize);
                   Report("Writing", processed, 75 + (int)(processed * 24L / keys.Count));
                }
             }

@@ -100,7 +100,7 @@ namespace RMFreeCore.Data.Factory
                     if(name is not ("ABS" or "SQRT" or "ROUND" or "MIN" or "MAX" or "POWER") || count<1||count>2 || ((name is "ABS" or "SQRT") && count!=1) || ((name is "MIN" or "MAX" or "POWER") && count!=2))throw new ArgumentException("InvalidFormula");
                     // ROUND digits must be a whole number from 0 to 15; a one-argument ROUND uses
                     // 0 digits.
-                    return r=>{double? a=args[0](r),b=count>1?args[1](r):0; if(a is null||b is null)return (double?)null; if(name=="ROUND" && (!double.IsFinite(b.Value)||b<0||b>15||b!=Math.Truncate(b.Value)))throw new ArgumentException("InvalidFormula");
+                    return r=>{double? a=args[0](r),b=count>1?args[1](r):0; if(a is null||b is null)return null; if(name=="ROUND" && (!double.IsFinite(b.Value)||b<0||b>15||b!=Math.Truncate(b.Value)))throw new ArgumentException("InvalidFormula");
                         return name switch{"ABS"=>Math.Abs(a.Value),"SQRT"=>Math.Sqrt(a.Value),"ROUND"=>Math.Round(a.Value,(int)b.Value),"MIN"=>Math.Min(a.Value,b.Value),"MAX"=>Math.Max(a.Value,b.Value),_=>Math.Pow(a.Value,b.Value)};};
                 }
             }

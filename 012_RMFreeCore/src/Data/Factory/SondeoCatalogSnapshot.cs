@@ -38,7 +38,7 @@ public sealed class SondeoCatalogSnapshot
             var value = field.Name.ToLowerInvariant() switch
             {
                 "tabla" or "calculo" or "ver" => field.DataType == typeof(bool)
-                    ? (object)true
+                    ? true
                     : Convert.ChangeType(1, field.DataType, CultureInfo.InvariantCulture),
                 "decimales" => Convert.ChangeType(2, field.DataType, CultureInfo.InvariantCulture),
                 "orden" => Convert.ChangeType(Draft.Rows.Count + 1, field.DataType, CultureInfo.InvariantCulture),
