@@ -68,7 +68,7 @@ public static class KmlExporter
                         ? new ZipArchive(stream, ZipArchiveMode.Create, leaveOpen: true) : null)
                     using (var document = archive?.CreateEntry("doc.kml",
                         CompressionLevel.Optimal).Open())
-                    using (var xml = XmlWriter.Create(document ?? (Stream)stream,
+                    using (var xml = XmlWriter.Create(document ?? stream,
                         new XmlWriterSettings { Encoding = new UTF8Encoding(false),
                             CloseOutput = false }))
                     {
