@@ -378,7 +378,7 @@ public static class PentahedralPreparation
         // triangulation conforms to the source outline and the grid.
         var contour=new OffsetPlan(eps,token,8000000);
         Point3D P(int i)=>local[i];
-        var grid1=new Dictionary<(int,int),Point3D>(); var centers=0;
+        var gridNodes=new Dictionary<(int,int),Point3D>(); var centers=0;
         (Point3D[],Face[]) raw; List<Point3D> vertices; List<InterpolationVertexKind> kinds; List<int> ids1,ids2; Dictionary<int,int> map;
         int ID(int id)
         {
@@ -401,14 +401,14 @@ public static class PentahedralPreparation
             token.ThrowIfCancellationRequested();
             var point=source.Coordinates.Local(gridPoint);
             var key=((int)Math.Round((point.X-minX)/spacingX),(int)Math.Round((point.Y-minY)/spacingY));
-            grid1.Add(key,point);
+            gridNodes.Add(key,point);
             contour.Point(point);
         }
-        foreach(var current in grid1)
+        foreach(var current in gridNodes)
         {
             token.ThrowIfCancellationRequested();
             var (ix,iy)=current.Key;
-            if(!(grid1.TryGetValue((ix+1,iy),out var n1)&&grid1.TryGetValue((ix+1,iy+1),out var n2)&&grid1.TryGetValue((ix,iy+1),out var n3))) continue;
+            if(!(gridNodes.TryGetValue((ix+1,iy),out var n1)&&gridNodes.TryGetValue((ix+1,iy+1),out var n2)&&gridNodes.TryGetValue((ix,iy+1),out var n3))) continue;
             var center=new Point3D(minX+(ix+0.5)*spacingX,minY+(iy+0.5)*spacingY,0);
             if(!Inside(center,out _)) continue;
             // The point budget counts grid nodes, centres added so far and source vertices against
