@@ -1188,7 +1188,7 @@ namespace RMFreeForms
             var grace = new FlowLayoutPanel { AutoSize = true, WrapContents = false };
             grace.Controls.Add(recoveryGrace); grace.Controls.Add(LayoutLabelInline("Recovery.Seconds")); grace.Controls.Add(recoveryFolder);
             Row(body, 2, LayoutLabel("Recovery.Grace"), grace);
-            void Changed(object? sender, EventArgs event0)
+            void Changed(object? sender, EventArgs e)
             {
                 _workingSettings.AutoRecoveryEnabled = recoveryEnabled.Checked;
                 _workingSettings.AutoRecoveryMinutes = (int)recoveryMinutes.Value;
