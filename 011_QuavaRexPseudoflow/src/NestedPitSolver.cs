@@ -22,14 +22,13 @@ public static class NestedPitSolver
         ArgumentNullException.ThrowIfNull(value);
         ArgumentOutOfRangeException.ThrowIfLessThan(priceCount, 1);
         if (parallelism is not (1 or 2 or 4)) { throw new ArgumentOutOfRangeException(nameof(parallelism)); }
-        CancellationToken token = cancellationToken;
-        token.ThrowIfCancellationRequested();
+        cancellationToken.ThrowIfCancellationRequested();
         NestedPitSolution[] result = new NestedPitSolution[priceCount];
         Stopwatch stopwatch = Stopwatch.StartNew();
         long[] values = new long[graph.NodeCount];
         // Cancellation is polled once every 8192 blocks to keep the check cheap.
-        for (int block = 0; block < values.Length; block++) { values[block] = value(priceCount - 1, block); if ((block & 8191) == 0) { token.ThrowIfCancellationRequested(); } }
-        PitSolution largest = PseudoflowSolver.Solve(graph, values, token);
+        for (int block = 0; block < values.Length; block++) { values[block] = value(priceCount - 1, block); if ((block & 8191) == 0) { cancellationToken.ThrowIfCancellationRequested(); } }
+        PitSolution largest = PseudoflowSolver.Solve(graph, values, cancellationToken);
         // The highest price gives the widest pit, which bounds every smaller pit from above.
         result[^1] = new NestedPitSolution(largest.SelectedBlocks, largest.EconomicValue, graph.NodeCount, graph.ArcCount, largest.RootIterations, stopwatch.Elapsed, false);
         int completed = 1;
@@ -44,7 +43,7 @@ public static class NestedPitSolver
                 long current = value(price, block); if (current < previous) { throw new InvalidOperationException($"Non-monotone economic values at block {block}, price index {price}."); }
                 previous = current;
             }
-            token.ThrowIfCancellationRequested();
+            cancellationToken.ThrowIfCancellationRequested();
         }
 
         // The top index is already solved, so bisection covers the remaining indices 0 to
@@ -60,7 +59,7 @@ public static class NestedPitSolver
             // neighbour.
             for (int price = priceCount - 2; price >= 0; price--)
             {
-                token.ThrowIfCancellationRequested();
+                cancellationToken.ThrowIfCancellationRequested();
                 int inner = 0;
                 bool contained = true;
                 foreach (int block in result[price].SelectedBlocks)
@@ -77,7 +76,7 @@ public static class NestedPitSolver
             }
         }
 
-        token.ThrowIfCancellationRequested();
+        cancellationToken.ThrowIfCancellationRequested();
         return result;
 
         // Solves price index middle over blocks in upper but not in lower. Both arrays must be
@@ -85,7 +84,7 @@ public static class NestedPitSolver
         NestedPitSolution SolveRange(int middle, int[] lower, int[] upper)
         {
             // Dense active-pit local index. Lower-bound pits are already collapsed outside.
-            token.ThrowIfCancellationRequested();
+            cancellationToken.ThrowIfCancellationRequested();
             Stopwatch timer = Stopwatch.StartNew();
             int[] map = new int[graph.NodeCount]; Array.Fill(map, -1);
             List<int> ids = new(upper.Length - lower.Length);
@@ -99,9 +98,9 @@ public static class NestedPitSolver
             }
             if (pinned != lower.Length) { throw new InvalidOperationException("Nested pit bounds are inconsistent."); }
             long[] local = new long[ids.Count];
-            for (int i = 0; i < ids.Count; i++) { local[i] = value(middle, ids[i]); if ((i & 8191) == 0) { token.ThrowIfCancellationRequested(); } }
-            PrecedenceGraph localGraph = PrecedenceGraph.Create(ids.Count, Arcs, token);
-            PitSolution solved = PseudoflowSolver.Solve(localGraph, local, token);
+            for (int i = 0; i < ids.Count; i++) { local[i] = value(middle, ids[i]); if ((i & 8191) == 0) { cancellationToken.ThrowIfCancellationRequested(); } }
+            PrecedenceGraph localGraph = PrecedenceGraph.Create(ids.Count, Arcs, cancellationToken);
+            PitSolution solved = PseudoflowSolver.Solve(localGraph, local, cancellationToken);
             int[] merged = new int[lower.Length + solved.SelectedBlocks.Length];
             // Merges the fixed lower blocks with the mapped solution in ascending order;
             // int.MaxValue marks an exhausted solution list.
@@ -132,7 +131,7 @@ public static class NestedPitSolver
                         // Arcs into fixed blocks are dropped, since those blocks are already in
                         // the pit.
                         if (target >= 0) { yield return new Precedence(mapped, target); }
-                        if ((++visited & 8191) == 0) { token.ThrowIfCancellationRequested(); }
+                        if ((++visited & 8191) == 0) { cancellationToken.ThrowIfCancellationRequested(); }
                     }
                 }
             }
@@ -140,7 +139,7 @@ public static class NestedPitSolver
 
         void Solve(int start, int end, int[] lower, int[] upper, int budget)
         {
-            token.ThrowIfCancellationRequested();
+            cancellationToken.ThrowIfCancellationRequested();
             if (start > end) { return; }
             // Written this way instead of (start + end) / 2 so the sum cannot overflow.
             int middle = start + (end - start) / 2;
@@ -157,7 +156,7 @@ public static class NestedPitSolver
                 // Budget is split between the halves, e.g. 4 gives 2 and 2, so concurrent solves
                 // never exceed the requested parallelism.
                 Parallel.Invoke(
-                    new ParallelOptions { CancellationToken = token, MaxDegreeOfParallelism = 2 },
+                    new ParallelOptions { CancellationToken = cancellationToken, MaxDegreeOfParallelism = 2 },
                     () => Solve(start, middle - 1, lower, selected, budget / 2),
                     () => Solve(middle + 1, end, nextLower, upper, budget - budget / 2));
             }
