@@ -65,7 +65,7 @@ namespace DalleTo
 
             // Segments whose ends merged into one point are dropped. Sorting by MinX lets the
             // inner sweep stop at the first edge starting past this one's right end.
-            var edges = segments.Where(s => map[s.Key.V1] != map[s.Key.V2]).Select(s => new Edge(map[s.Key.V1], map[s.Key.V2], s.Value, points)).ToArray().OrderBy(e => e.MinX).ToArray();
+            var edges = segments.Where(s => map[s.Key.V1] != map[s.Key.V2]).Select(s => new Edge(map[s.Key.V1], map[s.Key.V2], s.Value, points)).OrderBy(e => e.MinX).ToArray();
             resolveSplittingCascade();
 
             return (points, exportResult());
