@@ -20,7 +20,7 @@ public static class SondeoGridPlanningService
     {
         var schema = new Schema(engine, context);
         var values = names.ToArray();
-        DbColumnInfo column = schema.C("sondeo");
+        DbColumnInfo column = schema.CollarColumn("sondeo");
         var results = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         foreach (var draft in values.GroupBy(n => n, StringComparer.OrdinalIgnoreCase))
         {
@@ -56,7 +56,7 @@ public static class SondeoGridPlanningService
         // A batch must hold between 1 and 10000 holes.
         if (holes.Count is < 1 or > 10000) throw new ArgumentException("TooMany");
         var schema = new Schema(engine, context);
-        DbColumnInfo nameColumn = schema.C("sondeo");
+        DbColumnInfo nameColumn = schema.CollarColumn("sondeo");
         DbColumnInfo? controlColumn = schema.CollarColumns.FirstOrDefault(c => c.Name.Equals("CONTROL", StringComparison.OrdinalIgnoreCase));
         // Grade-control holes need a CONTROL column; without one the save fails instead of
         // dropping the flag.
@@ -86,7 +86,7 @@ public static class SondeoGridPlanningService
         foreach (var row in holes)
         {
             cmd.Parameters.Clear();
-            cmd.CommandText = $"SELECT {schema.Q(schema.C("idsondeo").Name)} FROM {schema.Q(schema.Collar)} WHERE {schema.Q(nameColumn.Name)} = {schema.Parameter(cmd, nameColumn, row.Hole.Name)}";
+            cmd.CommandText = $"SELECT {schema.Q(schema.CollarColumn("idsondeo").Name)} FROM {schema.Q(schema.Collar)} WHERE {schema.Q(nameColumn.Name)} = {schema.Parameter(cmd, nameColumn, row.Hole.Name)}";
             using var reader = cmd.ExecuteReader();
             if (reader.Read()) throw new InvalidOperationException("ExistingName");
         }
@@ -94,10 +94,10 @@ public static class SondeoGridPlanningService
         // transaction; an empty table starts at 1, e.g. a maximum of 41 gives ids 42, 43, and so
         // on.
         int nextId = 1;
-        if (!schema.C("idsondeo").IsAutoIncrement)
+        if (!schema.CollarColumn("idsondeo").IsAutoIncrement)
         {
             cmd.Parameters.Clear();
-            cmd.CommandText = "SELECT MAX(" + schema.Q(schema.C("idsondeo").Name) + ") FROM " + schema.Q(schema.Collar);
+            cmd.CommandText = "SELECT MAX(" + schema.Q(schema.CollarColumn("idsondeo").Name) + ") FROM " + schema.Q(schema.Collar);
             using var maxReader = cmd.ExecuteReader();
             // checked makes an id past int.MaxValue throw instead of wrapping to a negative value.
             if (maxReader.Read() && !maxReader.IsDBNull(0)) nextId = checked(Convert.ToInt32(maxReader[0]) + 1);
@@ -109,8 +109,8 @@ public static class SondeoGridPlanningService
             PlannedSondeo p = item.Hole;
             var values = new List<(DbColumnInfo Column, object? Value)>
             {
-                (nameColumn, p.Name), (schema.C("idsector"), p.Sector), (schema.C("este"), p.East), (schema.C("norte"), p.North),
-                (schema.C("elevacion"), p.Elevation), (schema.C("prioridad"), p.Priority), (schema.C("plan"), Flag(schema.C("plan"), true)), (schema.C("cat"), item.Category)
+                (nameColumn, p.Name), (schema.CollarColumn("idsector"), p.Sector), (schema.CollarColumn("este"), p.East), (schema.CollarColumn("norte"), p.North),
+                (schema.CollarColumn("elevacion"), p.Elevation), (schema.CollarColumn("prioridad"), p.Priority), (schema.CollarColumn("plan"), Flag(schema.CollarColumn("plan"), true)), (schema.CollarColumn("cat"), item.Category)
             };
             if (controlColumn is not null) values.Add((controlColumn, Flag(controlColumn, item.GradeControl)));
             foreach (var (name, value) in new[] { ("CL ESTE", p.East), ("CL NORTE", p.North), ("CL Z", p.Elevation) })
@@ -119,14 +119,14 @@ public static class SondeoGridPlanningService
                 if (column is not null) values.Add((column, value));
             }
             int id = nextId;
-            if (!schema.C("idsondeo").IsAutoIncrement) { values.Add((schema.C("idsondeo"), id)); nextId = checked(nextId + 1); }
+            if (!schema.CollarColumn("idsondeo").IsAutoIncrement) { values.Add((schema.CollarColumn("idsondeo"), id)); nextId = checked(nextId + 1); }
             Insert(schema, cmd, schema.Collar, values);
             // With auto-increment the new id is read back by name; this works because the name was
             // checked as unused within the same transaction.
-            if (schema.C("idsondeo").IsAutoIncrement)
+            if (schema.CollarColumn("idsondeo").IsAutoIncrement)
             {
                 cmd.Parameters.Clear();
-                cmd.CommandText = $"SELECT {schema.Q(schema.C("idsondeo").Name)} FROM {schema.Q(schema.Collar)} WHERE {schema.Q(nameColumn.Name)} = {schema.Parameter(cmd, nameColumn, p.Name)}";
+                cmd.CommandText = $"SELECT {schema.Q(schema.CollarColumn("idsondeo").Name)} FROM {schema.Q(schema.Collar)} WHERE {schema.Q(nameColumn.Name)} = {schema.Parameter(cmd, nameColumn, p.Name)}";
                 using var reader = cmd.ExecuteReader();
                 if (!reader.Read()) throw new InvalidOperationException("SaveFailed");
                 id = Convert.ToInt32(reader[0]);
@@ -136,9 +136,9 @@ public static class SondeoGridPlanningService
             foreach (double length in new[] { 0.0, p.Length })
                 Insert(schema, cmd, schema.Survey, new()
                 {
-                    (schema.S("idsondeo"), id), (schema.S("distancia"), length),
-                    (schema.S("direccion"), Math.Abs(p.Inclination) == 90 ? 0.0 : p.Azimuth % 360.0),
-                    (schema.S("inclinacion"), p.Inclination)
+                    (schema.SurveyColumn("idsondeo"), id), (schema.SurveyColumn("distancia"), length),
+                    (schema.SurveyColumn("direccion"), Math.Abs(p.Inclination) == 90 ? 0.0 : p.Azimuth % 360.0),
+                    (schema.SurveyColumn("inclinacion"), p.Inclination)
                 });
             saved.Add(new SavedGridSondeo(id, item));
             snapshots.Add(Snapshot(schema, cmd, id));
@@ -210,7 +210,7 @@ public static class SondeoGridPlanningService
         {
             // Survey rows are ordered by distancia so the snapshot does not depend on the order
             // the database returns them in.
-            cmd.CommandText = "SELECT * FROM " + schema.Q(survey ? schema.Survey : schema.Collar) + " WHERE " + schema.WhereId(cmd, id, survey) + (survey ? " ORDER BY " + schema.Q(schema.S("distancia").Name) : "");
+            cmd.CommandText = "SELECT * FROM " + schema.Q(survey ? schema.Survey : schema.Collar) + " WHERE " + schema.WhereId(cmd, id, survey) + (survey ? " ORDER BY " + schema.Q(schema.SurveyColumn("distancia").Name) : "");
             using var reader = cmd.ExecuteReader();
             while (reader.Read())
             {
@@ -251,15 +251,15 @@ public static class SondeoGridPlanningService
             CollarColumns = engine.GetTableSchema(Collar); SurveyColumns = engine.GetTableSchema(Survey);
             // Every required column is looked up once here, so a missing column fails before
             // anything is written.
-            foreach (string s in new[] { "idsondeo", "sondeo", "idsector", "este", "norte", "elevacion", "prioridad", "plan", "cat" }) C(s);
-            foreach (string s in new[] { "idsondeo", "distancia", "direccion", "inclinacion" }) S(s);
+            foreach (string s in new[] { "idsondeo", "sondeo", "idsector", "este", "norte", "elevacion", "prioridad", "plan", "cat" }) CollarColumn(s);
+            foreach (string s in new[] { "idsondeo", "distancia", "direccion", "inclinacion" }) SurveyColumn(s);
             string T(string name) => names.FirstOrDefault(n => n.Equals(name, StringComparison.OrdinalIgnoreCase)) ?? throw new InvalidOperationException("Falta la tabla " + name);
         }
-        internal DbColumnInfo C(string name) => Find(CollarColumns, name);
-        internal DbColumnInfo S(string name) => Find(SurveyColumns, name);
+        internal DbColumnInfo CollarColumn(string name) => Find(CollarColumns, name);
+        internal DbColumnInfo SurveyColumn(string name) => Find(SurveyColumns, name);
         internal static DbColumnInfo Find(List<DbColumnInfo> columns, string name) => columns.FirstOrDefault(c => c.Name.Equals(name, StringComparison.OrdinalIgnoreCase)) ?? throw new InvalidOperationException("Falta el campo " + name);
         internal string Q(string name) => Engine.EscapeIdentifier(name);
         internal string Parameter(DatabaseWriteCommand cmd, DbColumnInfo column, object? value) { string n = "@p" + cmd.Parameters.Count; cmd.Parameters.Add(Engine.CreateFieldParameter(n, column, value)); return Engine.ParameterPlaceholder(n); }
-        internal string WhereId(DatabaseWriteCommand cmd, int id, bool survey = false) { cmd.Parameters.Clear(); var column = survey ? S("idsondeo") : C("idsondeo"); return Q(column.Name) + " = " + Parameter(cmd, column, id); }
+        internal string WhereId(DatabaseWriteCommand cmd, int id, bool survey = false) { cmd.Parameters.Clear(); var column = survey ? SurveyColumn("idsondeo") : CollarColumn("idsondeo"); return Q(column.Name) + " = " + Parameter(cmd, column, id); }
     }
 }
