@@ -78,7 +78,6 @@ public sealed partial class BlockDatabaseUpdater
         // Staged rows pair with destination rows by the legacy id when there is one, else by X, Y, Z.
         string PairSql(DbColumnInfo key) => Column(destinationTable, key) + " = " + Column(s, key);
         string Join() => legacy ? PairSql(legacyId!) : string.Join(" AND ", keys.Select(PairSql));
-        string Sel(DbColumnInfo column) => Column(s, column);
         string SelSql(DbColumnInfo column) => Column(s, column);
         string SetSql(DbColumnInfo column) => Column(destinationTable, column) + " = " + Column(s, column);
         string DataEqualSql(DbColumnInfo column) => "(" + Column(destinationTable, column) + " = " + Column(s, column) +
@@ -191,7 +190,7 @@ public sealed partial class BlockDatabaseUpdater
                 int overwritable = Count(flag + " = 1"); int skippedDifferent = Count(flag + " = 0");
                 // Conversion errors matter only for rows that will be written, meaning action 0
                 // (insert) or 2 (update).
-                var errorRow = target.First($"SELECT {string.Join(", ", keys.Select(Sel))}, {s}.{Quote(error)}, {s}.{Quote(reason)} FROM {quotedStaging} AS {s} WHERE {flag} IN (0,2) AND {s}.{Quote(error)} >= 0", cancellation);
+                var errorRow = target.First($"SELECT {string.Join(", ", keys.Select(SelSql))}, {s}.{Quote(error)}, {s}.{Quote(reason)} FROM {quotedStaging} AS {s} WHERE {flag} IN (0,2) AND {s}.{Quote(error)} >= 0", cancellation);
                 if (errorRow != null) { var key = new BlockDatabaseKey(Convert.ToInt32(errorRow[0]), Convert.ToInt32(errorRow[1]), Convert.ToInt32(errorRow[2])); throw new BlockDatabaseInsertValueException(dataColumns[Convert.ToInt32(errorRow[3])].Name, key, Convert.ToString(errorRow[4]), null); }
                 string dataValueEqual = dataColumns.Length == 0 ? "1=1" : string.Join(" AND ", dataColumns.Select(DataEqualSql));
                 // Rows whose data already equals the destination are marked 3, so they are not
