@@ -496,7 +496,7 @@ namespace GalvaRo.Surfaces;
                 result.Vertices.Select(p => new TriVertex(p, 0, 0f)).ToArray(),
                 result.Triangles.Select(t => new GarmeRen.Triangle { V0 = t.A, V1 = t.B, V2 = t.C }).ToArray());
 
-            var roof = GalvaRo.Surfaces.RoofBaseModel.EmptyBlock(); var bottom = RoofBaseModel.EmptyBlock(); var solid = RoofBaseModel.EmptyBlock();
+            var roof = GalvaRo.Surfaces.RoofBaseModel.EmptyMesh(); var bottom = RoofBaseModel.EmptyMesh(); var solid = RoofBaseModel.EmptyMesh();
             foreach (var node in nodes)
             {
                 roof.Vertices.Add(node.Roof);
@@ -849,7 +849,6 @@ namespace GalvaRo.Surfaces;
             return new(Convert(bottom), Convert(solid), Convert(roof), area, extrapolated, clipped);
         }
 
-        internal static BlockEnvelopeResult EmptyBlock() => new([], [], 0, 0, 0);
         internal static BlockEnvelopeResult EmptyMesh() => new([], [], 0, 0, 0);
         sealed record CutResult(BlockEnvelopeResult Roof, BlockEnvelopeResult Base, BlockEnvelopeResult Solid, double Area, double ExtrapolatedArea, int ClippedNodes);
         sealed record CutFace(List<Point3D> Points, int Kind, bool Extrapolated = false);
