@@ -179,7 +179,7 @@ namespace OreControl.Mining
             var fields = await _api.GetZoneCharacterizationConfigAsync(_conn.Token, _conn.WorkId);
             var cleanFields = fields
                 .Where(f => !string.IsNullOrWhiteSpace(f.name))
-                .GroupBy(f => NormField(f.name))
+                .GroupBy(f => Norm(f.name))
                 .Select(g => g.OrderByDescending(f => !string.IsNullOrWhiteSpace(f.unit_symbol))
                              .ThenByDescending(f => f.field_type_id == 1)
                              .First())
@@ -190,7 +190,7 @@ namespace OreControl.Mining
             foreach (var f in cleanFields)
             {
                 if (!f.IsNumeric) continue;
-                string n = NormField(f.name);
+                string n = Norm(f.name);
                 string u = (f.unit_symbol ?? "").ToLowerInvariant();
 
                 if (n == "peso" || n == "volumen")
@@ -220,10 +220,10 @@ namespace OreControl.Mining
 
             // ZoneFieldByName is overwritten two lines later with the same keys. Names are already
             // non-blank after the cleaning step.
-            AppData.ZoneFieldByName = cleanFields.ToDictionary(f => NormField(f.name), f => f);
+            AppData.ZoneFieldByName = cleanFields.ToDictionary(f => Norm(f.name), f => f);
             var allowedFields = cleanFields
                 .Where(f => !string.IsNullOrWhiteSpace(f.name))
-                .ToDictionary(f => NormField(f.name), f => f);
+                .ToDictionary(f => Norm(f.name), f => f);
             AppData.ZoneFieldByName = allowedFields;
 
             // ToDictionary here throws if the characterization data lists the same zone_id twice.
@@ -238,7 +238,7 @@ namespace OreControl.Mining
                         .ToList()
                         .OrderByDescending(BlockCu)
                         .FirstOrDefault() ?? new List<ZoneFieldValue>())
-                    .Select(c => new { Key = NormField(c.field_name), Val = c })
+                    .Select(c => new { Key = Norm(c.field_name), Val = c })
                     .Where(x => allowedFields.ContainsKey(x.Key))
                     .GroupBy(x => x.Key)
                     .ToDictionary(
@@ -253,16 +253,14 @@ namespace OreControl.Mining
         }
 
         /// <summary>
-        /// Norm and NormField give the same result. Both treat null as empty, so such names end up
-        /// with an empty key.
+        /// Treats a null name as empty, so such names end up with an empty key.
         /// </summary>
         internal static string Norm(string? s) => (s ?? "").Trim().ToLowerInvariant();
-        internal static string NormField(string? s) => (s ?? "").Trim().ToLowerInvariant();
         /// <summary>
         /// A block with no cu value, or a null one, scores double.MinValue and sorts after every
         /// block that has cu.
         /// </summary>
-        internal static double BlockCu(List<ZoneFieldValue> block) => block.FirstOrDefault(x => NormField(x.field_name) == "cu")?.numeric_value ?? double.MinValue;
+        internal static double BlockCu(List<ZoneFieldValue> block) => block.FirstOrDefault(x => Norm(x.field_name) == "cu")?.numeric_value ?? double.MinValue;
 
         // --------------------------------------------------
         // PROCESAR MINERAL Y MARGINAL (por puntos de descarga)
