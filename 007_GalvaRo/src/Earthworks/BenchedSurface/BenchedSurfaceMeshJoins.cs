@@ -18,8 +18,6 @@ public static class BenchedSurfaceMeshJoins
         IReadOnlyList<Triangle> triangles,
         CancellationToken token = default)
     {
-        // Same list as the caller's, so vertices added here are visible to the caller.
-        var localVertices = vertices;
         var refinedTriangles = triangles.ToList();
 
         var representatives = new Dictionary<(double X, double Y, double Z), List<int>>();
@@ -29,7 +27,7 @@ public static class BenchedSurfaceMeshJoins
         foreach (var id in refinedTriangles.SelectMany(t => new[] { t.V0, t.V1, t.V2 }).Distinct().Order())
         {
             token.ThrowIfCancellationRequested();
-            var position = localVertices[id].Position;
+            var position = vertices[id].Position;
             // Cell size equals the weld tolerance, so any match lies in the same or an adjacent
             // cell; that is why all 27 neighbouring cells are searched.
             const double scale = 1e-8;
@@ -46,7 +44,7 @@ public static class BenchedSurfaceMeshJoins
                     continue;
                 foreach (var candidateId in candidates)
                 {
-                    var candidate = localVertices[candidateId].Position;
+                    var candidate = vertices[candidateId].Position;
                     // Per-axis (box) test rather than Euclidean distance, with 1e-8 on each axis.
                     if (Math.Abs(position.X - candidate.X) <= 1e-8
                         && Math.Abs(position.Y - candidate.Y) <= 1e-8
@@ -115,7 +113,7 @@ public static class BenchedSurfaceMeshJoins
 
             double GetAxis(int id, int axis)
             {
-                var point = localVertices[id].Position;
+                var point = vertices[id].Position;
                 return axis == 0 ? point.X : axis == 1 ? point.Y : point.Z;
             }
 
@@ -129,8 +127,8 @@ public static class BenchedSurfaceMeshJoins
             foreach (var edge in boundaryEdges)
             {
                 token.ThrowIfCancellationRequested();
-                var start = localVertices[edge.A].Position;
-                var end = localVertices[edge.B].Position;
+                var start = vertices[edge.A].Position;
+                var end = vertices[edge.B].Position;
                 var dx = end.X - start.X;
                 var dy = end.Y - start.Y;
                 var dz = end.Z - start.Z;
@@ -165,7 +163,7 @@ public static class BenchedSurfaceMeshJoins
                     var id = sorted[i];
                     if (id == edge.A || id == edge.B)
                         continue;
-                    var point = localVertices[id].Position;
+                    var point = vertices[id].Position;
                     // Projection parameter along the edge: 0 at A, 1 at B. For example, A=(0,0,0),
                     // B=(2,0,0), point (0.5,0,0) gives 0.25.
                     var fraction = ((point.X - start.X) * dx
@@ -249,13 +247,13 @@ public static class BenchedSurfaceMeshJoins
 
                 // With two or three cut edges, a new centroid vertex is fanned to every boundary
                 // vertex instead.
-                var p0 = localVertices[source.V0].Position;
-                var p1 = localVertices[source.V1].Position;
-                var p2 = localVertices[source.V2].Position;
-                var newId = localVertices.Count;
+                var p0 = vertices[source.V0].Position;
+                var p1 = vertices[source.V1].Position;
+                var p2 = vertices[source.V2].Position;
+                var newId = vertices.Count;
                 // Centroid, p0 + ((p1-p0)+(p2-p0))/3. The remaining arguments are passed as 0 and
                 // 0f.
-                localVertices.Add(new TriVertex(
+                vertices.Add(new TriVertex(
                     new Point3D(
                         p0.X + (p1.X - p0.X + (p2.X - p0.X)) / 3d,
                         p0.Y + (p1.Y - p0.Y + (p2.Y - p0.Y)) / 3d,
