@@ -942,12 +942,11 @@ namespace OreControl
                 string title  = field.name ?? f;
                 string unit   = field.unit_symbol ?? "";
                 string header = string.IsNullOrWhiteSpace(unit) ? title : $"{title} {unit}";
-                var headerText = header;
                 
                 dataGridView1.Columns.Add(new DataGridViewTextBoxColumn
                                           {
                                               Name = "law_" + f.ToUpper(),
-                                              HeaderText = headerText,
+                                              HeaderText = header,
                                               Width = 70,
                                               SortMode = DataGridViewColumnSortMode.NotSortable,
                                               DefaultCellStyle = new DataGridViewCellStyle
