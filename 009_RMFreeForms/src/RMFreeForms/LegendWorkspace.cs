@@ -1,6 +1,5 @@
 using System.Windows.Forms;
-using RecMinDpi = MelviLor.RecMinDpiLayout;
-using RMFormStyle = MelviLor.RecMinFormStyle;
+using MelviLor;
 
 namespace RMFreeForms;
 
@@ -67,7 +66,7 @@ static class LegendWorkspace
     /// </summary>
     internal static void Apply(Form form, bool dark, params Control[] preserve)
     {
-        RMFormStyle.Apply(form, dark, preserve);
+        RecMinFormStyle.Apply(form, dark, preserve);
         Visit(form);
 
         void Visit(Control control)

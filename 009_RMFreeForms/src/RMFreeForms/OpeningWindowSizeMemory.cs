@@ -1,7 +1,7 @@
 using System.Windows.Forms;
 using System.Text.Json;
-using RecMinDpi = MelviLor.RecMinDpiLayout;
-using RMPaths = RMFreeCore.Common.RecMinPaths;
+using MelviLor;
+using RMFreeCore.Common;
 using System.Runtime.InteropServices;
 
 namespace RMFreeForms;
@@ -57,7 +57,7 @@ static class OpeningWindowSizeMemory
         int? WorkTop = null,
         int? Dpi = null);
 
-    private static string FilePath => Path.Combine(RMPaths.AppDrawPath, "OpeningWindowSizes.json");
+    private static string FilePath => Path.Combine(RecMinPaths.AppDrawPath, "OpeningWindowSizes.json");
 
     /// <summary>
     /// Rejects missing, NaN, infinite or non-positive sizes so a damaged entry cannot produce a
@@ -126,7 +126,7 @@ static class OpeningWindowSizeMemory
             // size at least 1 on tiny areas.
             var maxClient = new Size(Math.Max(1, area.Width - 24), Math.Max(1, area.Height - 24));
             // The minimum size never exceeds what fits on the target screen.
-            form.MinimumSize = new Size(Math.Min(RecMinDpi.Pixels(form, 1000), maxClient.Width), Math.Min(RecMinDpi.Pixels(form, 680), maxClient.Height));
+            form.MinimumSize = new Size(Math.Min(RecMinDpiLayout.Pixels(form, 1000), maxClient.Width), Math.Min(RecMinDpiLayout.Pixels(form, 680), maxClient.Height));
             if (Valid(saved))
             {
                 form.ClientSize = new Size(

@@ -1,6 +1,6 @@
 using System.Windows.Forms;
 using System.Drawing.Printing;
-using RMPaths = RMFreeCore.Common.RecMinPaths;
+using RMFreeCore.Common;
 
 namespace RMFreeForms;
 
@@ -21,7 +21,7 @@ public sealed class PrintPreferences
     public decimal Margin { get; set; } = 10;
     public decimal Dpi { get; set; } = 300;
     public MelviLor.PrintTitleBlock TitleBlock { get; set; } = new();
-    public static string DefaultPath => Path.Combine(RMPaths.AppDrawPath, "PrintPreferences.json");
+    public static string DefaultPath => Path.Combine(RecMinPaths.AppDrawPath, "PrintPreferences.json");
 
     public static PrintPreferences Load(string path)
     {
