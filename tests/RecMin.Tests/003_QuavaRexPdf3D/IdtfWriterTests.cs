@@ -49,7 +49,7 @@ public class IdtfWriterTests : IDisposable
         // 32-bit uncompressed TGA, top-left origin, BGRA rows.
         var tga = File.ReadAllBytes(Path.Combine(_folder, "texture0.tga"));
         Assert.Equal(new byte[] { 0, 0, 2 }, tga.Take(3));
-        Assert.Equal((3, 2, 32, 40), (tga[12], tga[14], (int)tga[16], (int)tga[17]));
+        Assert.Equal((3, 2, 32, 40), (tga[12], tga[14], tga[16], tga[17]));
         Assert.Equal(new byte[] { 40, 30, 20, 10 }, tga.Skip(18).Take(4));
         Assert.Equal(18 + 3 * 2 * 4, tga.Length);
     }

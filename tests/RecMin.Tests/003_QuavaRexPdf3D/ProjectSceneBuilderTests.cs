@@ -20,7 +20,7 @@ public class ProjectSceneBuilderTests : IDisposable
         ScenePart Part(string name) => scene.Parts.Single(p => p.Name == name);
         Assert.Equal((Primitive.Lines, 8), (Part("LIN 1 Pit outline").Primitive, Part("LIN 1 Pit outline").Indices.Count));
         var fill = Part("LIN 1 Pit outline / fill");
-        Assert.Equal((Primitive.Mesh, 6, (string?)null), (fill.Primitive, fill.Indices.Count, fill.Texture));   // solid: no hatch texture
+        Assert.Equal((Primitive.Mesh, 6, null), (fill.Primitive, fill.Indices.Count, fill.Texture));   // solid: no hatch texture
         Assert.Equal(2, Part("PTS 1 Samples").Positions.Count);
         var mesh = Part("T3 1 Surface");
         Assert.Equal((4, 6), (mesh.Positions.Count, mesh.Indices.Count));                        // shared corners kept once
