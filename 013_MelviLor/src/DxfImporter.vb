@@ -315,22 +315,22 @@ Public Class DxfImporter
                                         context As DxfImportContext)
         ' A triangle geometry may hold its points in a child ring. In that case the first child is
         ' read instead of the geometry itself.
-        Dim layerStride As OSGeo.OGR.Geometry = geom
+        Dim ring As OSGeo.OGR.Geometry = geom
         If geom Is Nothing Then Exit Sub
         If geom.GetGeometryCount() > 0 Then
             Dim g = geom.GetGeometryRef(0)
-            If Not g Is Nothing Then layerStride = g
+            If Not g Is Nothing Then ring = g
         End If
 
         ' Only the first three points are used. A closing fourth point is ignored.
-        If layerStride.GetPointCount() < 3 Then Exit Sub
+        If ring.GetPointCount() < 3 Then Exit Sub
 
         Dim groupIndex As Integer = GetOrCreateTriangleGroup(proy, key, context)
         Dim vertexMap As Dictionary(Of Point3DKey, Integer) = GetTriVertexMapForGroup(context, groupIndex)
         Dim vertexIndices(2) As Integer
 
         For i = 0 To 2
-            Dim p As New GarmeRen.Point3D(layerStride.GetX(i), layerStride.GetY(i), layerStride.GetZ(i))
+            Dim p As New GarmeRen.Point3D(ring.GetX(i), ring.GetY(i), ring.GetZ(i))
             vertexIndices(i) = GetOrCreateTriVertex(proy, vertexMap, p)
         Next
 
