@@ -515,15 +515,15 @@ Public Class DxfImporter
         Dim groupIndex As Integer = GetOrCreatePointGroup(proy, layerKey, context)
         Dim g As GarmeRen.PointGroup = proy.Puntos.Groups(groupIndex)
 
-        Dim part As New GarmeRen.PointEntity()
-        part.Position = New GarmeRen.Point3D(geom.GetX(0), geom.GetY(0), geom.GetZ(0))
-        part.ColorArgb = g.ColorArgb
-        part.PointSize = g.PointSize
-        part.HasText = False
-        part.HasNetText = False
-        part.HasData = False
+        Dim point As New GarmeRen.PointEntity()
+        point.Position = New GarmeRen.Point3D(geom.GetX(0), geom.GetY(0), geom.GetZ(0))
+        point.ColorArgb = g.ColorArgb
+        point.PointSize = g.PointSize
+        point.HasText = False
+        point.HasNetText = False
+        point.HasData = False
 
-        proy.Puntos.AddPointToGroup(groupIndex, part)
+        proy.Puntos.AddPointToGroup(groupIndex, point)
     End Sub
 
 
