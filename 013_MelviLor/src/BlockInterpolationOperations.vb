@@ -513,7 +513,7 @@ Public NotInheritable Class BlockInterpolationOperations
             Throw New ArgumentException("InvalidComposite")
         ' The ellipsoid is centred on the first evaluated block centre. Without anisotropy all
         ' factors are 1, so every radius equals the category distance.
-        Dim center = source.Centres(0), papers = (New LithologyModelParameters With {
+        Dim center = source.Centres(0), axes = (New LithologyModelParameters With {
                 .Azimuth = options.Azimuth, .Dip = options.Dip, .Roll = options.Roll}).Axes(),
             factors = If(options.AnisotropicDistance, {options.FactorA, options.FactorB, options.FactorC}, {1.0R, 1.0R, 1.0R}),
             displayColors = {Color.DodgerBlue, Color.SeaGreen, Color.DarkOrange, Color.MediumOrchid},
@@ -593,9 +593,9 @@ Public NotInheritable Class BlockInterpolationOperations
                     ' derived from azimuth, dip and roll.
                     Dim dx = unit.X * radii(0), dy = unit.Y * radii(1), dz = unit.Z * radii(2),
                         point = New Point3D(
-                            center.X + papers(0).X * dx + papers(1).X * dy + papers(2).X * dz,
-                            center.Y + papers(0).Y * dx + papers(1).Y * dy + papers(2).Y * dz,
-                            center.Z + papers(0).Z * dx + papers(1).Z * dy + papers(2).Z * dz)
+                            center.X + axes(0).X * dx + axes(1).X * dy + axes(2).X * dz,
+                            center.Y + axes(0).Y * dx + axes(1).Y * dy + axes(2).Y * dz,
+                            center.Z + axes(0).Z * dx + axes(1).Z * dy + axes(2).Z * dz)
                     If Not IsFinite(point.X) OrElse
                        Not IsFinite(point.Y) OrElse
                        Not IsFinite(point.Z) Then _
