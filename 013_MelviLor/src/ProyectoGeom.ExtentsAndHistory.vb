@@ -81,11 +81,11 @@ Partial Public Class ProyectoGeom
                 End If
             Next
             'Superficies
-            Dim allSegments2 = (If(Superficies?.Segments, Enumerable.Empty(Of SurfaceSegment)())).ToArray()
-            Dim allGroups2 = (If(Superficies?.Groups, Enumerable.Empty(Of SurfaceGroup)())).ToArray()
-            For Each segs In allSegments2
-                If segs.GroupIndex >= 0 AndAlso segs.GroupIndex < allGroups2.Length Then
-                    Dim ent = allGroups2(segs.GroupIndex)
+            Dim surfaceSegments = (If(Superficies?.Segments, Enumerable.Empty(Of SurfaceSegment)())).ToArray()
+            Dim surfaceGroups = (If(Superficies?.Groups, Enumerable.Empty(Of SurfaceGroup)())).ToArray()
+            For Each segs In surfaceSegments
+                If segs.GroupIndex >= 0 AndAlso segs.GroupIndex < surfaceGroups.Length Then
+                    Dim ent = surfaceGroups(segs.GroupIndex)
                     ' Surfaces also need RenderFlag, so a visible surface that is not rendered
                     ' does not widen the extents.
                     If Not ent.Deleted AndAlso ent.Visible AndAlso ent.RenderFlag Then
@@ -122,15 +122,15 @@ Partial Public Class ProyectoGeom
             'Cuñas
             Dim allblocks = (If(Bloques?.Blocks, Enumerable.Empty(Of BlockEntity)())).ToArray()
             Dim allGroupsB = (If(Bloques?.Groups, Enumerable.Empty(Of BlockGroup)())).ToArray()
-            For Each vertex As BlockEntity In allblocks
-                If vertex.GroupIndex >= 0 AndAlso vertex.GroupIndex < allGroupsB.Length Then
-                    Dim ent = allGroupsB(vertex.GroupIndex)
+            For Each block As BlockEntity In allblocks
+                If block.GroupIndex >= 0 AndAlso block.GroupIndex < allGroupsB.Length Then
+                    Dim ent = allGroupsB(block.GroupIndex)
                     If Not ent.Deleted AndAlso ent.Visible Then
                         ' The two opposite corners, centre minus and plus the half extents, are
                         ' enough to cover the whole box.
-                        Dim h = BlockSolid.HalfExtents(vertex)
-                        ActualizarBounds3D(_limites3D, New Point3D(vertex.Center.X - h.X, vertex.Center.Y - h.Y, vertex.Center.Z - h.Z))
-                        ActualizarBounds3D(_limites3D, New Point3D(vertex.Center.X + h.X, vertex.Center.Y + h.Y, vertex.Center.Z + h.Z))
+                        Dim h = BlockSolid.HalfExtents(block)
+                        ActualizarBounds3D(_limites3D, New Point3D(block.Center.X - h.X, block.Center.Y - h.Y, block.Center.Z - h.Z))
+                        ActualizarBounds3D(_limites3D, New Point3D(block.Center.X + h.X, block.Center.Y + h.Y, block.Center.Z + h.Z))
                     End If
                 End If
             Next
@@ -163,12 +163,12 @@ Partial Public Class ProyectoGeom
                 Dim endIdx = Math.Min(allSondeos.Length - 1, grp.StartIndex + grp.Count - 1)
                 If endIdx < startIdx Then Continue For
 
-                For [iS] = startIdx To endIdx
-                    Dim box = allSondeos([iS])
-                    If box Is Nothing OrElse box.Puntos3D Is Nothing Then Continue For
+                For i = startIdx To endIdx
+                    Dim sondeo = allSondeos(i)
+                    If sondeo Is Nothing OrElse sondeo.Puntos3D Is Nothing Then Continue For
 
-                    For Each col As Point3D In box.Puntos3D
-                        ActualizarBounds3D(_limites3D, col)
+                    For Each point As Point3D In sondeo.Puntos3D
+                        ActualizarBounds3D(_limites3D, point)
                     Next
                 Next
             Next
