@@ -417,12 +417,12 @@ Partial Public Class FrmDraw
         Dim maxHeight = pnlCanvas.ClientSize.Height - 1R
         If maxWidth <= 0R OrElse maxHeight <= 0R OrElse Not IsFinite(vista.Zoom) OrElse vista.Zoom <= 0R Then Return rays.ToArray()
 
-        Dim offsetX = If(vista.Lado = LadoVista.Inferior, -1R, 1R)
+        Dim displayScale = If(vista.Lado = LadoVista.Inferior, -1R, 1R)
         Dim factorMetrosPorPixel = vista.Zoom
         ' World offset times Zoom, with x mirrored on the lower side and y negated. Example:
         ' OriginX 10 beyond OrigenX at Zoom 2 with OffsetX 50 lands at x 70, or at 30 on the lower
         ' side.
-        Dim originX = (_rosetteGuide.OriginX - vista.OrigenX) * factorMetrosPorPixel * offsetX + vista.OffsetX
+        Dim originX = (_rosetteGuide.OriginX - vista.OrigenX) * factorMetrosPorPixel * displayScale + vista.OffsetX
         Dim originY = -(_rosetteGuide.OriginY - vista.OrigenY) * factorMetrosPorPixel + vista.OffsetY
         If Not (IsFinite(originX) AndAlso IsFinite(originY)) Then Return rays.ToArray()
 
@@ -431,7 +431,7 @@ Partial Public Class FrmDraw
             ' Azimuth runs in degrees clockwise from screen up: sin gives x, and y is negated
             ' because screen y grows downward. On the lower side x is mirrored. Example: 90° gives
             ' unit (1, ~0), or (-1, ~0) on the lower side.
-            Dim unitX = Math.Sin(azimuthRad) * offsetX
+            Dim unitX = Math.Sin(azimuthRad) * displayScale
             Dim unitY = -Math.Cos(azimuthRad)
             ' tMin starts at 0, so only the part from the origin forward is drawn, never behind
             ' it. tMax starts unbounded and is narrowed by both axes.
