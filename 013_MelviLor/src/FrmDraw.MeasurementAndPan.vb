@@ -418,12 +418,11 @@ Partial Public Class FrmDraw
         If maxWidth <= 0R OrElse maxHeight <= 0R OrElse Not IsFinite(vista.Zoom) OrElse vista.Zoom <= 0R Then Return rays.ToArray()
 
         Dim displayScale = If(vista.Lado = LadoVista.Inferior, -1R, 1R)
-        Dim factorMetrosPorPixel = vista.Zoom
         ' World offset times Zoom, with x mirrored on the lower side and y negated. Example:
         ' OriginX 10 beyond OrigenX at Zoom 2 with OffsetX 50 lands at x 70, or at 30 on the lower
         ' side.
-        Dim originX = (_rosetteGuide.OriginX - vista.OrigenX) * factorMetrosPorPixel * displayScale + vista.OffsetX
-        Dim originY = -(_rosetteGuide.OriginY - vista.OrigenY) * factorMetrosPorPixel + vista.OffsetY
+        Dim originX = (_rosetteGuide.OriginX - vista.OrigenX) * vista.Zoom * displayScale + vista.OffsetX
+        Dim originY = -(_rosetteGuide.OriginY - vista.OrigenY) * vista.Zoom + vista.OffsetY
         If Not (IsFinite(originX) AndAlso IsFinite(originY)) Then Return rays.ToArray()
 
         For Each sector In _rosetteGuide.Sectors
