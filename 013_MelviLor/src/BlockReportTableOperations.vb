@@ -244,7 +244,7 @@ Public NotInheritable Class BlockReportTableOperations
                 cancellation.ThrowIfCancellationRequested()
 
                 Dim block = snapshot.Blocks(i)
-                Dim row As Boolean = False
+                Dim needsDatabaseRead As Boolean = False
                 Dim values(0 To table.Columns.Count - 1) As Object
 
                 For Each column As DataColumn In table.Columns
@@ -295,7 +295,7 @@ Public NotInheritable Class BlockReportTableOperations
                         ' only when a source exists. Otherwise a missing value stays DBNull.
                         If value Is Nothing AndAlso hasSource AndAlso String.IsNullOrEmpty(field.CalculationSource) Then
                             storedFieldNames.Add(field.Name)
-                            row = True
+                            needsDatabaseRead = True
                         End If
 
                     End If
@@ -307,7 +307,7 @@ Public NotInheritable Class BlockReportTableOperations
                 ' writes into it.
                 table.Rows.Add(values)
 
-                If row Then
+                If needsDatabaseRead Then
                     Dim key As (Integer, Integer, Integer) =
                         (block.Idx, block.Idy, block.Idz)
                     Dim rows As List(Of Integer) = Nothing
