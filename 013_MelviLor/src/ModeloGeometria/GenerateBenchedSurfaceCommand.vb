@@ -332,9 +332,9 @@ Namespace ModeloGeometria
             ' stays -1, and Execute and Undo skip the triangle steps.
             If _triangles.Length = 0 Then Return Nothing
 
-            Dim project As TriangleManager = _project.Triangulos
-            _triangleGroupIndex = If(_existingTriangleIndex >= 0, _existingTriangleIndex, project.AddGroup(_surfaceName & "_TRI"))
-            Dim triangleGroup As TriangleGroup = project.Groups(TriangleGroupIndex)
+            Dim manager As TriangleManager = _project.Triangulos
+            _triangleGroupIndex = If(_existingTriangleIndex >= 0, _existingTriangleIndex, manager.AddGroup(_surfaceName & "_TRI"))
+            Dim triangleGroup As TriangleGroup = manager.Groups(TriangleGroupIndex)
             _beforeTriangleFamily = triangleGroup.BenchedSurfaceId
             triangleGroup.BenchedSurfaceId = _familyId
             _triangleWasDeleted = triangleGroup.Deleted
@@ -347,7 +347,7 @@ Namespace ModeloGeometria
 
             ' The old triangles are read even for a deleted group, so Undo can restore its full
             ' contents.
-            _beforeTriangles = project.GetTrianglesOfGroup(TriangleGroupIndex).ToArray()
+            _beforeTriangles = manager.GetTrianglesOfGroup(TriangleGroupIndex).ToArray()
             ' Si el grupo ya fue borrado, partimos de array vacio: _afterTriangles
             ' tendra solo los triangulos nuevos.
             Dim triangles As New List(Of Triangle)(If(triangleGroup.Deleted,
@@ -360,7 +360,7 @@ Namespace ModeloGeometria
 
             For Each existingTriangle As Triangle In triangles
                 For Each vertexIndex As Integer In {existingTriangle.V0, existingTriangle.V1, existingTriangle.V2}
-                    vertexIndexByPosition(project.Vertices(vertexIndex).Position) = vertexIndex
+                    vertexIndexByPosition(manager.Vertices(vertexIndex).Position) = vertexIndex
                 Next
             Next
 
@@ -371,7 +371,7 @@ Namespace ModeloGeometria
             For index As Integer = 0 To _triangleVertices.Length - 1
                 Dim mappedIndex As Integer
                 If Not vertexIndexByPosition.TryGetValue(_triangleVertices(index), mappedIndex) Then
-                    mappedIndex = project.AddVertex(_triangleVertices(index), 0, 0.0F)
+                    mappedIndex = manager.AddVertex(_triangleVertices(index), 0, 0.0F)
                     ' The new vertex is registered so a repeated position in the new data reuses
                     ' it.
                     vertexIndexByPosition.Add(_triangleVertices(index), mappedIndex)
@@ -393,9 +393,9 @@ Namespace ModeloGeometria
             If _existingTriangleIndex >= 0 Then
                 ' Joining runs only when merging into an existing group. A new group holds just
                 ' the new mesh.
-                triangles = GalvaRo.Earthworks.BenchedSurface.BenchedSurfaceMeshJoins.Conform(project.Vertices, triangles, Threading.CancellationToken.None).ToList
+                triangles = GalvaRo.Earthworks.BenchedSurface.BenchedSurfaceMeshJoins.Conform(manager.Vertices, triangles, Threading.CancellationToken.None).ToList
             End If
-            project.ReplaceTrianglesOfGroup(TriangleGroupIndex, triangles)
+            manager.ReplaceTrianglesOfGroup(TriangleGroupIndex, triangles)
             triangleGroup.ColorArgb = _triangleColor
             triangleGroup.Deleted = False
 
@@ -403,7 +403,7 @@ Namespace ModeloGeometria
             _project.UpdateTriangleSunShading(TriangleGroupIndex)
             ' This is read back from the group after joining and replacement. Redo must reapply
             ' exactly what ended up stored, not the raw input.
-            _afterTriangles = project.GetTrianglesOfGroup(TriangleGroupIndex).ToArray()
+            _afterTriangles = manager.GetTrianglesOfGroup(TriangleGroupIndex).ToArray()
             Return triangleGroup
         End Function
 
