@@ -56,8 +56,8 @@ Public NotInheritable Class BlockSectionsWindow
         If dark Then
             BackColor = Drawing.Color.FromArgb(35, 39, 44) : ForeColor = Drawing.Color.White
             _axis.BackColor = Drawing.Color.FromArgb(48, 48, 48) : _axis.ForeColor = Drawing.Color.White
-            For Each row As Button In buttons.Controls
-                row.BackColor = Drawing.Color.FromArgb(55, 55, 55) : row.ForeColor = Drawing.Color.White : row.FlatStyle = FlatStyle.Flat
+            For Each button As Button In buttons.Controls
+                button.BackColor = Drawing.Color.FromArgb(55, 55, 55) : button.ForeColor = Drawing.Color.White : button.FlatStyle = FlatStyle.Flat
             Next
         End If
         ' Shows the first step at once. Until here the group still has its previous slice.
