@@ -207,14 +207,14 @@ Partial Public Class ProyectoGeom
 
                     ' With no usable survey, every interval is placed at the collar, so none of
                     ' them is left pointing at an old path.
-                    For Each coord In hole.Lithologias.Concat(hole.Zonas)
-                        coord.PuntoInicio = hole.Puntos3D(0)
-                        coord.PuntoFin = hole.Puntos3D(0)
+                    For Each interval In hole.Lithologias.Concat(hole.Zonas)
+                        interval.PuntoInicio = hole.Puntos3D(0)
+                        interval.PuntoFin = hole.Puntos3D(0)
                     Next
 
-                    For Each coord In hole.Assays
-                        coord.PuntoInicio = hole.Puntos3D(0)
-                        coord.PuntoFin = hole.Puntos3D(0)
+                    For Each interval In hole.Assays
+                        interval.PuntoInicio = hole.Puntos3D(0)
+                        interval.PuntoFin = hole.Puntos3D(0)
                     Next
                 End If
             Next
