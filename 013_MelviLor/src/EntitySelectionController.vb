@@ -403,8 +403,8 @@ Public NotInheritable Class EntitySelectionController
                             Yield (key, raster.GetWorldCorners(), True)
                         Next
                     Case TipoEntidad.Capa
-                        For Each layer In _project.Capas.Groups(groupIndex).Units
-                            For Each face In GalvaRo.Capas.CapaGeometry.Faces(_project.Capas.Groups(groupIndex), layer)
+                        For Each unit In _project.Capas.Groups(groupIndex).Units
+                            For Each face In GalvaRo.Capas.CapaGeometry.Faces(_project.Capas.Groups(groupIndex), unit)
                                 Yield (key, {face.A, face.B, face.C}, True)
                             Next
                         Next
