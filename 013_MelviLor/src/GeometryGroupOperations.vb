@@ -31,10 +31,9 @@ Public NotInheritable Class GeometryGroupOperations
     ''' </summary>
     Public Shared Function Elements(project As ProyectoGeom, selection As IEnumerable(Of EntityRef)) As List(Of GeometryEditElement)
         Dim result As New List(Of GeometryEditElement)
-        Dim append As Action(Of Point3D()) = Sub(points) result.Add(New GeometryEditElement() With {.Points = points, .Sources = {}})
+        Dim emit As Action(Of Point3D()) = Sub(points) result.Add(New GeometryEditElement() With {.Points = points, .Sources = {}})
 
         For Each key In selection
-            Dim emit = append
             ' Triangles and surfaces preview only as a bounding-box wireframe. When Item3 reports
             ' no valid box, they add nothing.
             If key.Tipo = TipoEntidad.Triangulo OrElse key.Tipo = TipoEntidad.Superficie Then
