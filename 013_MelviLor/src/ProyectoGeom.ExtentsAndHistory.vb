@@ -236,10 +236,6 @@ Partial Public Class ProyectoGeom
             Return
         End If
 
-        Dim W = canvasW
-        Dim H = canvasH
-
-        If W <= 0 OrElse H <= 0 Then Return
         'Extents originales (en coordenadas del proyecto)
         Dim origMinU = extents.MinU
         Dim origMinV = extents.MinV
@@ -273,8 +269,8 @@ Partial Public Class ProyectoGeom
         '------------------------------
         ' 3) Calcular zoom para que cabe todo
         '------------------------------
-        Dim zoomX As Double = W / dataWidth
-        Dim zoomY As Double = H / dataHeight
+        Dim zoomX As Double = canvasW / dataWidth
+        Dim zoomY As Double = canvasH / dataHeight
         ' The smaller factor is used for both axes, so everything fits and the aspect ratio is
         ' kept.
         Dim zoomFit As Double = Math.Min(zoomX, zoomY)
@@ -287,8 +283,8 @@ Partial Public Class ProyectoGeom
         Dim centerWorldV As Double = (relMinV + relMaxV) / 2.0
 
         ' Centro de la ventana en píxeles
-        Dim centerScreenX As Double = W / 2.0
-        Dim centerScreenY As Double = H / 2.0
+        Dim centerScreenX As Double = canvasW / 2.0
+        Dim centerScreenY As Double = canvasH / 2.0
 
         Dim isMirror As Boolean = False
         Select Case vista.TipoVista
@@ -307,8 +303,8 @@ Partial Public Class ProyectoGeom
 
         ' Desplazamiento horizontal: centra el eje u (con el signo del espejo) en la ventana
         Dim newOffsetXpixels As Double = centerScreenX - (cwu * zoomFit)
-        ' Desplazamiento vertical: offsetY = H/2 + cv * Zoom
-        Dim newOffsetYpixels As Double = (H / 2.0) + (centerWorldV * zoomFit)
+        ' Desplazamiento vertical: offsetY = canvasH/2 + cv * Zoom
+        Dim newOffsetYpixels As Double = (canvasH / 2.0) + (centerWorldV * zoomFit)
 
         ' ─── 7) Actualizar la propiedad Vista ───
         Select Case tipoVista
