@@ -453,7 +453,7 @@ Public Class DxfImporter
         If geom Is Nothing Then Exit Sub
 
         Dim gt As OSGeo.OGR.wkbGeometryType = FlattenGeomType(geom.GetGeometryType())
-        If gt <> OSGeo.OGR.wkbGeometryType.wkbPolygon AndAlso CInt(gt) <> -2147483645 Then Exit Sub
+        If gt <> OSGeo.OGR.wkbGeometryType.wkbPolygon AndAlso gt <> OSGeo.OGR.wkbGeometryType.wkbPolygon25D Then Exit Sub
 
         Dim ring As OSGeo.OGR.Geometry = geom.GetGeometryRef(0)
         If ring Is Nothing Then Exit Sub
@@ -495,7 +495,7 @@ Public Class DxfImporter
             If g Is Nothing Then Continue For
 
             Dim gt As OSGeo.OGR.wkbGeometryType = FlattenGeomType(g.GetGeometryType())
-            If gt = OSGeo.OGR.wkbGeometryType.wkbPolygon OrElse CInt(gt) = -2147483645 Then
+            If gt = OSGeo.OGR.wkbGeometryType.wkbPolygon OrElse gt = OSGeo.OGR.wkbGeometryType.wkbPolygon25D Then
                 ImportarPoligonoComoTriangulos(proy, key, g, context)
             End If
         Next
