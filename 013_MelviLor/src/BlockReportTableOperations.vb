@@ -124,7 +124,7 @@ Public NotInheritable Class BlockReportTableOperations
 
                 Dim columna = table.Columns.Add(campo.Name, BlockInformationOperations.Column(campo).DataType)
                 columna.Caption = campo.Name
-                columna.ExtendedProperties(CType("Unit", Object)) = campo.Unit
+                columna.ExtendedProperties("Unit") = campo.Unit
             Next
 
             Dim nombreVolumen As String = "VolumenGeometrico"
