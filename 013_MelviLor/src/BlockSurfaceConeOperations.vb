@@ -49,7 +49,7 @@ Public NotInheritable Class BlockSurfaceConeOperations
             ' taken, the result is "Cone (3)".
             Dim resultName = name, suffix = 2
             While names.Contains(resultName)
-                resultName = name & " (" & CStr(suffix) & ")" : suffix += 1
+                resultName = name & " (" & suffix & ")" : suffix += 1
             End While
 
             Dim index = manager.AddGroup(resultName, New Point3D(source.OriginX, source.OriginY, source.OriginZ),

@@ -36,7 +36,7 @@ Public NotInheritable Class BlockTableImportOperations
                 ' Names are compared ignoring case, so "Model" becomes "Model (2)", then "Model
                 ' (3)".
                 While names.Contains(group)
-                    group = baseName & " (" & CStr(suffix) & ")"
+                    group = baseName & " (" & suffix & ")"
                     suffix += 1
                 End While
                 Dim index = manager.AddGroup(group, New Point3D(result.Origin(0), result.Origin(1), result.Origin(2)), 1)

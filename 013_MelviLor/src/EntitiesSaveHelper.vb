@@ -35,7 +35,7 @@ Public Module EntitiesSaveHelper
 
         While existing.Contains(name)
 
-            name = groupName & " (" & CStr(suffix) & ")"
+            name = groupName & " (" & suffix & ")"
             suffix += 1
 
         End While
