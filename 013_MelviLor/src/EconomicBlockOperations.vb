@@ -211,7 +211,7 @@ Public NotInheritable Class EconomicBlockOperations
                 ' Names compare case-insensitively; with "Pit" and "Pit (2)" taken, the group is
                 ' named "Pit (3)".
                 While names.Contains(uniqueName) : uniqueName = $"{name} ({suffix})" : suffix += 1 : End While
-                Dim newGroupIndex = manager.AddGroup(uniqueName, New Point3D(CDbl(source.OriginX), CDbl(source.OriginY), CDbl(source.OriginZ)), source.BlockType)
+                Dim newGroupIndex = manager.AddGroup(uniqueName, New Point3D(source.OriginX, source.OriginY, source.OriginZ), source.BlockType)
                 Dim target = manager.Groups(newGroupIndex)
                 target.ColorArgb = source.ColorArgb
                 target.Opacity = source.Opacity

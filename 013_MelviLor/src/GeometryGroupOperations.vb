@@ -287,7 +287,7 @@ Public NotInheritable Class GeometryGroupOperations
 
         For Each key In refs.Where(Function(r) r.Tipo = TipoEntidad.Bloque)
             Dim group = project.Bloques.Groups(key.GroupIndex)
-            Dim old As New Point3D(CDbl(group.OriginX), CDbl(group.OriginY), CDbl(group.OriginZ))
+            Dim old As New Point3D(group.OriginX, group.OriginY, group.OriginZ)
             Dim after As New Point3D(old.X + delta.X, old.Y + delta.Y, old.Z + delta.Z)
             ' Origins are stored as Single, so the check runs after narrowing. A Double sum such
             ' as 3e38 + 1e38 = 4e38 is finite but becomes infinity as Single.
