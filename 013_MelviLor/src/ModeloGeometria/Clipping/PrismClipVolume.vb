@@ -106,7 +106,7 @@ Public Class PrismClipVolume
 
     Public ReadOnly Property Polygon2D As IReadOnlyList(Of Point)
         Get
-            Return CType(_polygon, IReadOnlyList(Of Point))
+            Return _polygon
         End Get
     End Property
 
@@ -316,7 +316,7 @@ Public Class PrismClipVolume
             sumY += vertex.Point2D.Y
         Next
 
-        Return New Point(sumX / CDbl(vertices.Count), sumY / CDbl(vertices.Count))
+        Return New Point(sumX / vertices.Count, sumY / vertices.Count)
     End Function
 
     ''' <summary>
@@ -375,7 +375,7 @@ Public Class PrismClipVolume
 
         For i As Integer = 0 To _polygon.Count - 1
             Dim polygonA As Point = _polygon(i)
-            Dim polygonB As Point = _polygon(CInt(((i + 1) Mod _polygon.Count)))
+            Dim polygonB As Point = _polygon((i + 1) Mod _polygon.Count)
             Dim parameter As Double
             If TrySegmentIntersectionParameter(startPoint2D, endPoint2D, polygonA, polygonB, parameter) Then
                 Return True
@@ -415,7 +415,7 @@ Public Class PrismClipVolume
         ' no cut.
         For i As Integer = 0 To _polygon.Count - 1
             Dim polygonA As Point = _polygon(i)
-            Dim polygonB As Point = _polygon(CInt(((i + 1) Mod _polygon.Count)))
+            Dim polygonB As Point = _polygon((i + 1) Mod _polygon.Count)
             Dim parameter As Double
             If Not PrismClipVolume.TrySegmentIntersectionParameter(startPoint2D, endPoint2D, polygonA, polygonB, parameter) Then
                 Continue For
