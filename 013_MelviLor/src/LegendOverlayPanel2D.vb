@@ -518,13 +518,13 @@ Public Class LegendOverlayPanel2D
             ' maxX is 0 when the panel is at least as wide as the parent. Storing 0 avoids
             ' dividing by zero.
             If maxX > 0 Then
-                _state.Position2DX = Clamp01(CDbl(Left) / maxX)
+                _state.Position2DX = Clamp01(Left / maxX)
             Else
                 _state.Position2DX = 0
             End If
 
             If maxY > 0 Then
-                _state.Position2DY = Clamp01(CDbl(Top) / maxY)
+                _state.Position2DY = Clamp01(Top / maxY)
             Else
                 _state.Position2DY = 0
             End If

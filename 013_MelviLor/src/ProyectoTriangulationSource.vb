@@ -91,7 +91,7 @@ Public Class ProyectoTriangulationSource
             ' Both ends are included, so an endpoint shared with the next segment is caught by
             ' the key check.
             For i = 0 To n
-                Dim t = CDbl(i) / n
+                Dim t = i / n
                 Dim x = p0.X + t * dx
                 Dim y = p0.Y + t * dy
                 Dim z = p0.Z + t * dz
@@ -175,7 +175,7 @@ Public Class ProyectoTriangulationSource
                 Dim prev = s.P0
 
                 For i = 1 To n
-                    Dim t = CDbl(i) / n
+                    Dim t = i / n
                     Dim p = New TriPoint(s.P0.X + dx * t, s.P0.Y + dy * t, s.P0.Z + dz * t)
                     ' Each piece starts at the previous end point, so the pieces form a
                     ' continuous chain. The last piece ends at the point computed for t = 1,
