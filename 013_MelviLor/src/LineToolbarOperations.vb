@@ -160,7 +160,7 @@ Public NotInheritable Class LineToolbarOperations
     Private Shared Function NextColor(used As HashSet(Of Integer)) As Integer
         Dim base = 0
         Do
-            Dim hue = CDbl(base * 137.508) Mod 360.0, val = 0.8, c = val * (1 - Math.Abs(hue / 60 Mod 2 - 1)), m = 0.15
+            Dim hue = (base * 137.508) Mod 360.0, val = 0.8, c = val * (1 - Math.Abs(hue / 60 Mod 2 - 1)), m = 0.15
             Dim r = 0.0, g = 0.0, b = 0.0
             Select Case CInt(Math.Floor(hue / 60))
                 Case 0 : r = val : g = c

@@ -68,7 +68,7 @@ Public NotInheritable Class NoteDrawing
                             Case NoteOutline.Rounded
                                 ' AddArc takes the arc's diameter. Capping it at half the shorter
                                 ' side keeps opposite arcs from overlapping.
-                                Dim corner As Single = CSng(Math.Min(24.0F, Math.Min(bounds.Width, bounds.Height) / 2.0F))
+                                Dim corner As Single = Math.Min(24.0F, Math.Min(bounds.Width, bounds.Height) / 2.0F)
                                 path.AddArc(bounds.Left, bounds.Top, corner, corner, 180.0F, 90.0F)
                                 path.AddArc(bounds.Right - corner, bounds.Top, corner, corner, 270.0F, 90.0F)
                                 path.AddArc(bounds.Right - corner, bounds.Bottom - corner, corner, corner, 0.0F, 90.0F)

@@ -152,7 +152,7 @@ Partial Public Class ProyectoGeom
                     hole.Zonas.Clear()
                     For Each row In samplesFor(zoneTable, holeId)
                         Dim idZona = Convert.ToInt32(row(zoneTable.Column("idzona")))
-                        Dim zone = RMFreeCore.Data.Factory.SondeoBatchService.Choices(data, "zonas", "idzona", "zona").FirstOrDefault(Function(i) CInt(i.Id) = idZona)
+                        Dim zone = RMFreeCore.Data.Factory.SondeoBatchService.Choices(data, "zonas", "idzona", "zona").FirstOrDefault(Function(i) i.Id = idZona)
                         ' A zone id with no matching choice is shown by its number.
                         Dim zoneName = If(zone?.Name, idZona.ToString())
                         hole.Zonas.Add(New SondeoIntervalo() With {.Desde = RMFreeCore.Data.Factory.SondeoBatchService.Number(row(zoneTable.Column("desde"))), .Hasta = RMFreeCore.Data.Factory.SondeoBatchService.Number(row(zoneTable.Column("hasta"))), .IdItem = idZona, .Valor = zoneName, .ColorArgb = SondeoZoneDisplay.ColorFor(zoneName)})
