@@ -571,7 +571,7 @@ Public NotInheritable Class MergeEntityGroupsCommand
                         ' Para puntos antiguos sin el concepto de Fields pero que tenían un dato (Lectura antigua)
                         If srcGroupForP.Fields.Count = 0 AndAlso p.HasData Then
                             Dim newIdx As Integer = _mergedPointFields.First(Function(f) String.Equals(f.Name, "Dato", StringComparison.OrdinalIgnoreCase)).Index
-                            newData(newIdx) = New Double?(CDbl(p.DataValue))
+                            newData(newIdx) = New Double?(p.DataValue)
                         End If
 
                         p.Values = newData

@@ -97,7 +97,7 @@ Public NotInheritable Class MeshIntersectionOperations
                     If nextColorNumber < 8 Then
                         color = TriangulationColors.ForGroup(nextColorNumber)
                     Else
-                        Dim mixed = (CLng(nextColorNumber - 8) * 104729L + 3579139L) Mod (192L * 192L * 192L)
+                        Dim mixed = ((nextColorNumber - 8) * 104729L + 3579139L) Mod (192L * 192L * 192L)
                         color = Drawing.Color.FromArgb(
                             40 + CInt(mixed Mod 192L),
                             40 + CInt((mixed \ 192L) Mod 192L),
