@@ -257,7 +257,7 @@ Public NotInheritable Class EntitySelectionController
             Dim points = shape.Points.Select(projector).ToArray()
             ' One non-finite projected coordinate drops the whole shape. This also keeps
             ' shape.Points non-empty for the Average below.
-            If points.Length = 0 OrElse points.Any(Function(point1) Not IsFinite(point1.X) OrElse Not IsFinite(point1.Y)) Then Continue For
+            If points.Length = 0 OrElse points.Any(Function(p) Not IsFinite(p.X) OrElse Not IsFinite(p.Y)) Then Continue For
 
             Dim pointDistance = If(shape.Closed AndAlso GeometrySelectionRegion.Contains(points, point), 0.0, Double.PositiveInfinity)
             If points.Length = 1 Then pointDistance = Distance(point, points(0), points(0))
@@ -386,11 +386,11 @@ Public NotInheritable Class EntitySelectionController
                         Next
                     Case TipoEntidad.Punto
                         ' Inactive points cannot be selected.
-                        For Each point In _project.Puntos.Points.Where(Function(point1) point1.GroupIndex = groupIndex AndAlso point1.Active)
+                        For Each point In _project.Puntos.Points.Where(Function(p) p.GroupIndex = groupIndex AndAlso p.Active)
                             Yield (key, {point.Position}, False)
                         Next
                     Case TipoEntidad.Nota
-                        For Each note In _project.Notas.Notes.Where(Function(note1) note1.GroupIndex = groupIndex)
+                        For Each note In _project.Notas.Notes.Where(Function(n) n.GroupIndex = groupIndex)
                             Yield (key, {note.Position}, False)
                         Next
                     Case TipoEntidad.Sondeo
@@ -399,7 +399,7 @@ Public NotInheritable Class EntitySelectionController
                             Yield (key, If(sondeo.Puntos3D.Count > 0, sondeo.Puntos3D.ToArray(), {New Point3D(sondeo.X0, sondeo.Y0, sondeo.Z0)}), False)
                         Next
                     Case TipoEntidad.Imagen
-                        For Each raster In _project.Rasters.Images.Where(Function(raster1) raster1.GroupIndex = groupIndex)
+                        For Each raster In _project.Rasters.Images.Where(Function(r) r.GroupIndex = groupIndex)
                             Yield (key, raster.GetWorldCorners(), True)
                         Next
                     Case TipoEntidad.Capa
