@@ -247,7 +247,7 @@ Namespace ModeloGeometria
                 finalLineGroup.LineWidth = _lineWidth
                 finalLineGroup.Closed = _finalLine.IsClosed
                 finalLineGroup.IsSection = False
-                finalLineGroup.FillMode = 1
+                finalLineGroup.FillMode = LineFillStyle.None
                 ' (edge + 1) Mod Count wraps the last edge of a closed line back to vertex 0. For
                 ' example, with 4 vertices, edge 3 runs from vertex 3 to vertex 0.
                 For edge As Integer = 0 To _finalLine.EdgeCount - 1
