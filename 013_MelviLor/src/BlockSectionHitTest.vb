@@ -93,7 +93,7 @@ Public NotInheritable Class BlockSectionHitTest
                 ' The leave distance starts at the current best, so blocks farther than it fail
                 ' early. Entry starts at 0, so hits behind the origin are cut off.
                 Dim hitDistance As Double = bestDistance
-                Dim touchedFaces As BlockFaces = 0
+                Dim touchedFaces As BlockFaces = BlockFaces.None
                 If Slab(localOrigin.X, localDirection.X, 0, bloque.SizeX * scale / 2, BlockFaces.NegativeX, BlockFaces.PositiveX, candidate, hitDistance, touchedFaces) AndAlso
                    Slab(localOrigin.Y, localDirection.Y, 0, bloque.SizeY * scale / 2, BlockFaces.NegativeY, BlockFaces.PositiveY, candidate, hitDistance, touchedFaces) AndAlso
                    Slab(localOrigin.Z, localDirection.Z, 0, bloque.SizeZ * scale / 2, BlockFaces.NegativeZ, BlockFaces.PositiveZ, candidate, hitDistance, touchedFaces) AndAlso
