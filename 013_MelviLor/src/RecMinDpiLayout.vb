@@ -6,7 +6,7 @@ Public NotInheritable Class RecMinDpiLayout
     End Function
 
     Public Shared Sub Complete(form As Form)
-        Dim factor = CSng(DeviceDpiOf(form) / 96.0F)
+        Dim factor = DeviceDpiOf(form) / 96.0F
         ScaleConstraints(form, factor)
         ' Setting AutoScaleDimensions to the current DPI gives the framework's own autoscaling
         ' a factor of 1, so the constraints already scaled are not scaled again.

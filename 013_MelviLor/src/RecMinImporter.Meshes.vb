@@ -519,7 +519,7 @@ Partial Public Class RecMinImporter
                 Dim r = Convert.ToByte(s.Substring(0, 2), 16)
                 Dim g = Convert.ToByte(s.Substring(2, 2), 16)
                 Dim b = Convert.ToByte(s.Substring(4, 2), 16)
-                Return (CInt(255) << 24) Or (CInt(r) << 16) Or (CInt(g) << 8) Or CInt(b)
+                Return (255 << 24) Or (CInt(r) << 16) Or (CInt(g) << 8) Or CInt(b)
             ElseIf s.Length = 8 Then
                 Dim a = Convert.ToByte(s.Substring(0, 2), 16)
                 Dim r = Convert.ToByte(s.Substring(2, 2), 16)

@@ -186,7 +186,7 @@ Partial Public NotInheritable Class SondeoDatabaseImportBridge
             hole.Zones.AddRange(sondeo.Zonas.Select(Function(i) New SondeoImportInterval(i.Desde, i.Hasta, i.Valor)))
             For Each row In sondeo.Assays
                 ' A row with two values for the same FieldIndex makes ToDictionary throw.
-                hole.Assays.Add(New SondeoImportAssay(row.Desde, row.Hasta, row.Valores.ToDictionary(Function(v) v.FieldIndex.ToString(CultureInfo.InvariantCulture), Function(v) DirectCast(v.Value, Object))))
+                hole.Assays.Add(New SondeoImportAssay(row.Desde, row.Hasta, row.Valores.ToDictionary(Function(v) v.FieldIndex.ToString(CultureInfo.InvariantCulture), Function(v) v.Value)))
             Next
             importRequest.Holes.Add(hole)
         Next

@@ -169,7 +169,7 @@ Public Class SondeoSurveyEditDialog : Inherits LocalizedToolForm
 
     Private Sub UpdateRemoveEnabled()
 
-        Dim row As DataRow = TryCast(TryCast(_grid.CurrentRow?.DataBoundItem, DataRowView)?.Row, DataRow)
+        Dim row As DataRow = TryCast(_grid.CurrentRow?.DataBoundItem, DataRowView)?.Row
         _remove.Enabled = (Not _busy AndAlso row IsNot Nothing)
         ' Rows with an OriginalIndex came from the loaded snapshot and need confirmation. Rows
         ' added here have none and are dropped directly.
@@ -200,7 +200,7 @@ Public Class SondeoSurveyEditDialog : Inherits LocalizedToolForm
     Private Sub RemoveStation(sender As Object, e As EventArgs)
 
         If _busy Then Return
-        Dim row As DataRow = TryCast(TryCast(_grid.CurrentRow?.DataBoundItem, DataRowView)?.Row, DataRow)
+        Dim row As DataRow = TryCast(_grid.CurrentRow?.DataBoundItem, DataRowView)?.Row
         If row Is Nothing Then Return
         ' Drops any uncommitted edit in the row so removing it does not trigger cell validation.
         _grid.CancelEdit()
