@@ -1,7 +1,6 @@
 ''' <summary>
 ''' Dark palette for toolbars and menus. Only the overridden members change; every other color
-''' keeps the ProfessionalColorTable default. Vs2022Renderer repeats these RGB values as
-''' literals, so a change here must also be made there.
+''' keeps the ProfessionalColorTable default. Vs2022Renderer paints with these colors too.
 ''' </summary>
 Public Class Vs2022ColorTable
     Inherits ProfessionalColorTable

@@ -1,6 +1,5 @@
 ''' <summary>
-''' Uses Vs2022ColorTable, but paints the strip and item backgrounds with its own literal
-''' colors, which must match the table's fields.
+''' Uses Vs2022ColorTable, and paints the strip and item backgrounds with its colors.
 ''' </summary>
 Public Class Vs2022Renderer
     Inherits ToolStripProfessionalRenderer
@@ -12,7 +11,7 @@ Public Class Vs2022Renderer
     Protected Overrides Sub OnRenderToolStripBackground(e As ToolStripRenderEventArgs)
         ' Clears the whole strip with one flat color, so the table's ToolStripGradient colors
         ' do not show behind the items.
-        e.Graphics.Clear(Color.FromArgb(45, 45, 48))
+        e.Graphics.Clear(ColorTable.ToolStripGradientBegin)
     End Sub
 
     Protected Overrides Sub OnRenderMenuItemBackground(e As ToolStripItemRenderEventArgs)
@@ -20,7 +19,7 @@ Public Class Vs2022Renderer
         ' A menu item that is neither selected nor pressed gets no fill and shows the strip
         ' background.
         If e.Item.Selected OrElse (TypeOf e.Item Is ToolStripMenuItem AndAlso CType(e.Item, ToolStripMenuItem).Pressed) Then
-            Using b As New SolidBrush(Color.FromArgb(63, 63, 70))
+            Using b As New SolidBrush(ColorTable.MenuItemSelected)
                 e.Graphics.FillRectangle(b, r)
             End Using
         End If
@@ -36,13 +35,13 @@ Public Class Vs2022Renderer
             ' Checked is tested before Selected, so a checked button under the mouse stays
             ' blue rather than hover gray.
             If btn.Checked Then
-                c = Color.FromArgb(0, 122, 204)   ' “Blue-ish”
+                c = ColorTable.CheckBackground
             ElseIf btn.Selected Then
-                c = Color.FromArgb(63, 63, 70)  ' hover
+                c = ColorTable.ButtonSelectedHighlight
             End If
         Else
             ' Otros items (dropdown, etc.)
-            If e.Item.Selected Then c = Color.FromArgb(63, 63, 70)
+            If e.Item.Selected Then c = ColorTable.ButtonSelectedHighlight
         End If
 
         ' Transparent means no fill at all.
