@@ -59,8 +59,8 @@ Public Class SurfaceGridGenerator
         OSGeo.OGR.Ogr.RegisterAll()
 
         ' 1. Obtener puntos muestreados de la superficie
-        Dim tris = ProyectoTriangulationSource.SamplePointsFromSurfaceGroup(proy, groupIndex, gridStep)
-        If tris.Count < 3 Then Throw New InvalidOperationException(TranslateGrid("Error.InsufficientPoints"))
+        Dim samples = ProyectoTriangulationSource.SamplePointsFromSurfaceGroup(proy, groupIndex, gridStep)
+        If samples.Count < 3 Then Throw New InvalidOperationException(TranslateGrid("Error.InsufficientPoints"))
 
         ' 2. Crear capa temporal de puntos con campo Z
         Dim tempVec = OSGeo.OGR.Ogr.GetDriverByName("Memory").CreateDataSource("mem", Nothing)
@@ -68,7 +68,7 @@ Public Class SurfaceGridGenerator
         Dim zField As New OSGeo.OGR.FieldDefn("Z", OSGeo.OGR.FieldType.OFTReal)
         layer.CreateField(zField, 0)
 
-        For Each p In tris
+        For Each p In samples
             Dim featureDefn = layer.GetLayerDefn()
             Dim feature As New OSGeo.OGR.Feature(featureDefn)
             Dim geom As New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbPoint)
@@ -110,26 +110,25 @@ Public Class SurfaceGridGenerator
                 Dim cx = xMin + (ix + 0.5) * gridStep
                 Dim cy = yMax - (iy + 0.5) * gridStep
                 Dim sumZ = 0.0
-                ' Holds the sum of weights, not a point count.
-                Dim count = 0.0
+                Dim weightSum = 0.0
 
-                For Each pt In tris
+                For Each pt In samples
                     Dim dx = pt.X - cx, dy = pt.Y - cy
                     Dim dist = Math.Sqrt(dx * dx + dy * dy)
                     ' A sample closer than 0.0001 replaces the weighted average outright. This
                     ' also avoids dividing by zero.
                     If dist < 0.0001 Then
                         sumZ = pt.Z
-                        count = 1
+                        weightSum = 1
                         Exit For
                     End If
                     ' Example: z=10 at distance 1 and z=20 at distance 2 give weights 1 and 0.25,
                     ' so (10+5)/1.25 = 12.
                     Dim w = 1.0 / (dist * dist)
-                    count += w
+                    weightSum += w
                     sumZ += pt.Z * w
                 Next
-                values(iy * nx + ix) = CSng(sumZ / count)
+                values(iy * nx + ix) = CSng(sumZ / weightSum)
             Next
         Next
         band.WriteRaster(0, 0, nx, ny, values, nx, ny, 0, 0)
