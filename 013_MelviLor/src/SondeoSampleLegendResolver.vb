@@ -47,12 +47,12 @@ Public NotInheritable Class SondeoSampleLegendResolver
 
         ' Fields match by trimmed, case-insensitive name and only the first match counts, so a
         ' later field with the same name never gets a project legend.
-        Dim activeFieldIsResolvedField = group.AssayFields.
+        Dim displayedField = group.AssayFields.
             FirstOrDefault(Function(candidate) candidate IsNot Nothing AndAlso
                                               String.Equals(candidate.Name?.Trim(),
                                                             fieldName?.Trim(),
                                                             StringComparison.OrdinalIgnoreCase))
-        If Not Object.ReferenceEquals(activeFieldIsResolvedField, field) Then
+        If Not Object.ReferenceEquals(displayedField, field) Then
             Return ""
         End If
 
