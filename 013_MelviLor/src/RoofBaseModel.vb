@@ -134,10 +134,10 @@ Public NotInheritable Class RoofBaseModelOperations
                 For Each item In envelopes
                     ' Clashing names, including ones added earlier in this call, get " (2)", "
                     ' (3)" and so on, compared case-insensitively.
-                    Dim groupName = name.Trim() + " — " + item.Suffix, planeSuffix = 2, rootName = groupName
+                    Dim groupName = name.Trim() + " — " + item.Suffix, copyNumber = 2, rootName = groupName
                     While usedNames.Contains(groupName)
-                        groupName = rootName + " (" + CStr(planeSuffix) + ")"
-                        planeSuffix += 1
+                        groupName = rootName + " (" + CStr(copyNumber) + ")"
+                        copyNumber += 1
                     End While
                     usedNames.Add(groupName)
                     ' Result triangle indices are local, so they are offset by the vertex count
