@@ -29,7 +29,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
     Private ReadOnly _angleAxis As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList}
     Private ReadOnly _surface As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList}
     Private ReadOnly _sector As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .DisplayMember = "Name"}
-    Private ReadOnly _control As New CheckBox() With {.AutoSize = True}
+    Private ReadOnly _gradeControl As New CheckBox() With {.AutoSize = True}
     Private ReadOnly _fixedEnd As New CheckBox() With {.AutoSize = True}
     Private ReadOnly _grid As New DataGridView() With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AllowUserToResizeRows = False, .RowHeadersVisible = False, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill, .SelectionMode = DataGridViewSelectionMode.FullRowSelect}
     Private ReadOnly _previewButton As New Button() With {.AutoSize = True}
@@ -130,7 +130,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
         Span(survey, New Label() With {.Text = T("EndElevationHint"), .AutoSize = True, .MaximumSize = New Size(380, 0)})
         Row(survey, "Sector", _sector)
         For Each key In {"Priority", "Category"} : Row(survey, key, Field(key)) : Next
-        _control.Text = T("GradeControl") : Span(survey, _control)
+        _gradeControl.Text = T("GradeControl") : Span(survey, _gradeControl)
 
         Row(names, "Prefix", Field("Prefix")) : _naming.Items.AddRange({T("Sequential"), T("Coordinates"), T("Combined")}) : _naming.SelectedIndex = 0 : Row(names, "Naming", _naming)
         For Each key In {"FirstNumber", "NumberDigits", "EastDigits", "NorthDigits", "ElevationDigits"} : Row(names, key, Field(key)) : Next
@@ -149,7 +149,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
         AddHandler _naming.SelectedIndexChanged, AddressOf UpdateNaming
         For Each value In _fields.Values : AddHandler value.TextChanged, AddressOf InvalidatePreview : Next
         For Each value In {_mode, _stagger, _order, _naming, _coordinateOrder, _angleAxis, _surface, _sector} : AddHandler value.SelectedIndexChanged, AddressOf InvalidatePreview : Next
-        AddHandler _control.CheckedChanged, AddressOf InvalidatePreview
+        AddHandler _gradeControl.CheckedChanged, AddressOf InvalidatePreview
         AddHandler _fixedEnd.CheckedChanged, Sub()
                                                  UpdateLengthMode()
                                                  InvalidatePreview()
@@ -229,7 +229,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
         ' an unparsable value on the hidden panel still makes this throw. With a fixed end, Length
         ' is a placeholder of 100 and the Length field is not parsed; otherwise EndElevation is
         ' Nothing.
-        Return New DrillGridOptions() With {.Mode = CType(_mode.SelectedIndex, DrillGridMode), .Origin = New Point3D(Number(origin & "E"), Number(origin & "N"), Number(origin & "Z")), .LastCollar = New Point3D(Number("LastE"), Number("LastN"), Number("LastZ")), .StepE = Number("StepE"), .StepN = Number("StepN"), .StepZ = Number("StepZ"), .FromE = Whole("FromE"), .FromN = Whole("FromN"), .FromZ = Whole("FromZ"), .ToE = Whole("ToE"), .ToN = Whole("ToN"), .ToZ = Whole("ToZ"), .Rotation = Number("Rotation"), .Stagger = CType(_stagger.SelectedIndex, DrillGridStagger), .EastFirst = _order.SelectedIndex = 0, .Sections = Whole("Sections"), .HolesPerSection = Whole("HolesPerSection"), .AngleAxis = CType(_angleAxis.SelectedIndex, DrillGridAngle), .AngleIncrement = Number("AngleIncrement"), .Azimuth = Number("Azimuth"), .Inclination = Number("Inclination"), .Length = If(fixedEnd, 100.0, Number("Length")), .EndElevation = If(Not fixedEnd, Nothing, CType(Number("EndElevation"), Double?)), .Prefix = _fields("Prefix").Text, .Naming = CType(_naming.SelectedIndex, DrillGridNaming), .FirstNumber = Whole("FirstNumber"), .NumberDigits = Whole("NumberDigits"), .EastDigits = Whole("EastDigits"), .NorthDigits = Whole("NorthDigits"), .ElevationDigits = Whole("ElevationDigits"), .CoordinateOrder = CStr(_coordinateOrder.SelectedItem), .Sector = sector.Id, .Priority = Whole("Priority"), .Category = Whole("Category"), .GradeControl = _control.Checked}
+        Return New DrillGridOptions() With {.Mode = CType(_mode.SelectedIndex, DrillGridMode), .Origin = New Point3D(Number(origin & "E"), Number(origin & "N"), Number(origin & "Z")), .LastCollar = New Point3D(Number("LastE"), Number("LastN"), Number("LastZ")), .StepE = Number("StepE"), .StepN = Number("StepN"), .StepZ = Number("StepZ"), .FromE = Whole("FromE"), .FromN = Whole("FromN"), .FromZ = Whole("FromZ"), .ToE = Whole("ToE"), .ToN = Whole("ToN"), .ToZ = Whole("ToZ"), .Rotation = Number("Rotation"), .Stagger = CType(_stagger.SelectedIndex, DrillGridStagger), .EastFirst = _order.SelectedIndex = 0, .Sections = Whole("Sections"), .HolesPerSection = Whole("HolesPerSection"), .AngleAxis = CType(_angleAxis.SelectedIndex, DrillGridAngle), .AngleIncrement = Number("AngleIncrement"), .Azimuth = Number("Azimuth"), .Inclination = Number("Inclination"), .Length = If(fixedEnd, 100.0, Number("Length")), .EndElevation = If(Not fixedEnd, Nothing, CType(Number("EndElevation"), Double?)), .Prefix = _fields("Prefix").Text, .Naming = CType(_naming.SelectedIndex, DrillGridNaming), .FirstNumber = Whole("FirstNumber"), .NumberDigits = Whole("NumberDigits"), .EastDigits = Whole("EastDigits"), .NorthDigits = Whole("NorthDigits"), .ElevationDigits = Whole("ElevationDigits"), .CoordinateOrder = CStr(_coordinateOrder.SelectedItem), .Sector = sector.Id, .Priority = Whole("Priority"), .Category = Whole("Category"), .GradeControl = _gradeControl.Checked}
     End Function
     Private Sub LoadOptions(o As DrillGridOptions)
         ' _loading suppresses InvalidatePreview while many fields change. It is always reset at
@@ -242,7 +242,7 @@ Public NotInheritable Class SondeoGridPlanningWindow
         ' Grid origin and first section collar share one stored point, so both field sets show it.
         For Each prefix In {"Origin", "Section"} : _fields(prefix & "E").Text = o.Origin.X.ToString(CultureInfo.CurrentCulture) : _fields(prefix & "N").Text = o.Origin.Y.ToString(CultureInfo.CurrentCulture) : _fields(prefix & "Z").Text = o.Origin.Z.ToString(CultureInfo.CurrentCulture) : Next
         _fields("LastE").Text = o.LastCollar.X.ToString(CultureInfo.CurrentCulture) : _fields("LastN").Text = o.LastCollar.Y.ToString(CultureInfo.CurrentCulture) : _fields("LastZ").Text = o.LastCollar.Z.ToString(CultureInfo.CurrentCulture)
-        _mode.SelectedIndex = CInt(o.Mode) : _stagger.SelectedIndex = CInt(o.Stagger) : _order.SelectedIndex = If(o.EastFirst, 0, 1) : _angleAxis.SelectedIndex = CInt(o.AngleAxis) : _naming.SelectedIndex = CInt(o.Naming) : _coordinateOrder.SelectedItem = o.CoordinateOrder : _control.Checked = o.GradeControl : _fixedEnd.Checked = o.EndElevation.HasValue
+        _mode.SelectedIndex = CInt(o.Mode) : _stagger.SelectedIndex = CInt(o.Stagger) : _order.SelectedIndex = If(o.EastFirst, 0, 1) : _angleAxis.SelectedIndex = CInt(o.AngleAxis) : _naming.SelectedIndex = CInt(o.Naming) : _coordinateOrder.SelectedItem = o.CoordinateOrder : _gradeControl.Checked = o.GradeControl : _fixedEnd.Checked = o.EndElevation.HasValue
         ' The sector list is empty until LoadSectors runs on Shown. In that case the sector is
         ' restored there instead.
         If _sector.Items.Count > 0 Then
