@@ -434,8 +434,8 @@ Public Class SondeoZoneIntersectionDialog
             If _editing IsNot Nothing Then
                 ' The lambda runs on a worker thread, so it captures this local rather than
                 ' reading _editing there.
-                Dim selected_Zone = _editing
-                _SavedZoneState = Await Task.Run(Function() _updater(selected_Zone, editFrom, editTo, cancel.Token),
+                Dim editedZone = _editing
+                _SavedZoneState = Await Task.Run(Function() _updater(editedZone, editFrom, editTo, cancel.Token),
                                                  cancel.Token)
             Else
                 _result = Await Task.Run(Function() _writer(editFrom, editTo, zone, name, cancel.Token),
