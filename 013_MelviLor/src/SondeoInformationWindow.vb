@@ -66,12 +66,12 @@ Partial Public Class SondeoInformationWindow
 
     Private Sub ConfigureSampleLabels()
         If Not IsSamples Then Return
-        Dim add = New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .WrapContents = True, .Padding = New Padding(4)}
+        Dim labelButtons = New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .WrapContents = True, .Padding = New Padding(4)}
         _printSampleLabels = New Button With {.Text = LabelPrintingDialog.T("AllSampleLabels"), .AutoSize = True, .MinimumSize = New Size(190, 32)}
         _printSelectedSampleLabels = New Button With {.Text = LabelPrintingDialog.T("SelectedSampleLabels"), .AutoSize = True, .MinimumSize = New Size(190, 32)}
-        add.Controls.Add(_printSampleLabels)
-        add.Controls.Add(_printSelectedSampleLabels)
-        Controls.Add(add)
+        labelButtons.Controls.Add(_printSampleLabels)
+        labelButtons.Controls.Add(_printSelectedSampleLabels)
+        Controls.Add(labelButtons)
         AddHandler _printSampleLabels.Click, Async Sub() Await OpenSampleLabels(False)
         AddHandler _printSelectedSampleLabels.Click, Async Sub() Await OpenSampleLabels(True)
         ' Printing selected labels needs at least one selected row.
