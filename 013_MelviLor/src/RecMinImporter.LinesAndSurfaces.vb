@@ -188,13 +188,13 @@ Partial Public Class RecMinImporter
                                       addE As Double, addN As Double)
 
         Dim groupIndex = proj.Lineas.AddGroup(groupName)
-        Dim gf = proj.Lineas.Groups(groupIndex)
-        gf.Visible = visible
-        gf.Active = True
-        gf.ColorArgb = colorArgb
-        gf.LineWidth = CInt(width)
-        gf.ZIncrement = ReadLineSurfaceZIncrement(node)
-        ReadBenchedLine(node, gf)
+        Dim group = proj.Lineas.Groups(groupIndex)
+        group.Visible = visible
+        group.Active = True
+        group.ColorArgb = colorArgb
+        group.LineWidth = CInt(width)
+        group.ZIncrement = ReadLineSurfaceZIncrement(node)
+        ReadBenchedLine(node, group)
         proj.EnsureDrawItem(TipoEntidad.Linea, groupIndex)
         Dim segmentos = node.Descendants(ns + "lineGeometry").
                          Descendants(ns + "lines").
@@ -237,7 +237,7 @@ Partial Public Class RecMinImporter
                 proj.Lineas.Segments.Add(newSeg)
                 ' Count must match the segments appended for this group, because normalization
                 ' removes the range StartIndex..StartIndex+Count.
-                gf.Count += 1
+                group.Count += 1
 
             End If
 
@@ -257,20 +257,20 @@ Partial Public Class RecMinImporter
                                             addE As Double, addN As Double)
 
         Dim groupIndex = proj.Lineas.AddGroup(groupName)
-        Dim gf = proj.Lineas.Groups(groupIndex)
-        gf.Visible = visible
-        gf.Active = True
-        gf.ColorArgb = colorArgb
-        gf.LineWidth = CInt(width)
-        gf.ZIncrement = ReadLineSurfaceZIncrement(node)
-        ReadBenchedLine(node, gf)
+        Dim group = proj.Lineas.Groups(groupIndex)
+        group.Visible = visible
+        group.Active = True
+        group.ColorArgb = colorArgb
+        group.LineWidth = CInt(width)
+        group.ZIncrement = ReadLineSurfaceZIncrement(node)
+        ReadBenchedLine(node, group)
         proj.EnsureDrawItem(TipoEntidad.Linea, groupIndex)
 
         Dim polylineThickness = node.Descendants(ns + "surfaceGeometry").Descendants(ns + "polylineThickness").FirstOrDefault()
         If polylineThickness IsNot Nothing Then
             ' polylineThickness overrides the node width. An unparsable value keeps the current
             ' width.
-            gf.LineWidth = CInt(ParseDbl(polylineThickness.Value, gf.LineWidth))
+            group.LineWidth = CInt(ParseDbl(polylineThickness.Value, group.LineWidth))
         End If
 
         Dim polylines = node.Descendants(ns + "surfaceGeometry").Descendants(ns + "polylines").Descendants(ns + "p")
@@ -309,7 +309,7 @@ Partial Public Class RecMinImporter
                         .StartPoint = points(i),
                         .EndPoint = points(i + 1)
                     })
-                gf.Count += 1
+                group.Count += 1
             Next
 
             If closed AndAlso points.Count >= 2 Then
@@ -318,7 +318,7 @@ Partial Public Class RecMinImporter
                     .StartPoint = points(points.Count - 1),
                     .EndPoint = points(0)
                 })
-                gf.Count += 1
+                group.Count += 1
             End If
         Next
         ' No declared closure is passed here, because each polyline's closing segment has already
@@ -336,19 +336,19 @@ Partial Public Class RecMinImporter
                                       addE As Double, addN As Double)
 
         Dim groupIndex = proj.Superficies.AddGroup(groupName, 0)
-        Dim gf = proj.Superficies.Groups(groupIndex)
-        gf.Visible = visible
-        gf.Active = True
-        gf.RenderFlag = True
-        gf.ColorArgb = colorArgb
-        gf.LineWidth = CLng(width)
-        gf.ZIncrement = ReadLineSurfaceZIncrement(node)
-        gf.BenchedSurfaceId = ReadBenchedFamily(node)
+        Dim group = proj.Superficies.Groups(groupIndex)
+        group.Visible = visible
+        group.Active = True
+        group.RenderFlag = True
+        group.ColorArgb = colorArgb
+        group.LineWidth = CLng(width)
+        group.ZIncrement = ReadLineSurfaceZIncrement(node)
+        group.BenchedSurfaceId = ReadBenchedFamily(node)
         proj.EnsureDrawItem(TipoEntidad.Superficie, groupIndex)
 
         Dim polylineThickness = node.Descendants(ns + "surfaceGeometry").Descendants(ns + "polylineThickness").FirstOrDefault()
         If polylineThickness IsNot Nothing Then
-            gf.LineWidth = CLng(ParseDbl(polylineThickness.Value, gf.LineWidth))
+            group.LineWidth = CLng(ParseDbl(polylineThickness.Value, group.LineWidth))
         End If
 
         Dim polylines = node.Descendants(ns + "surfaceGeometry").Descendants(ns + "polylines").Descendants(ns + "p")
@@ -400,7 +400,7 @@ Partial Public Class RecMinImporter
                         .StartPoint = points(i),
                         .EndPoint = points(i + 1)
                     })
-                gf.Count += 1
+                group.Count += 1
             Next
 
             If closed AndAlso points.Count >= 2 Then
@@ -409,7 +409,7 @@ Partial Public Class RecMinImporter
                     .StartPoint = points(points.Count - 1),
                     .EndPoint = points(0)
                 })
-                gf.Count += 1
+                group.Count += 1
             End If
 
         Next
@@ -476,10 +476,10 @@ Partial Public Class RecMinImporter
         End If
 
         Dim groupIndex = proj.Puntos.AddGroup(groupName)
-        Dim gf = proj.Puntos.Groups(groupIndex)
-        gf.Visible = visible
-        gf.Active = True
-        gf.ColorArgb = colorArgb
+        Dim group = proj.Puntos.Groups(groupIndex)
+        group.Visible = visible
+        group.Active = True
+        group.ColorArgb = colorArgb
         proj.EnsureDrawItem(TipoEntidad.Punto, groupIndex)
 
         Dim geometry = node.Element(ns + "pointCloudGeometry")
@@ -493,7 +493,7 @@ Partial Public Class RecMinImporter
                 ' A thickness that is not an integer, or is not positive, keeps the group's
                 ' default point size.
                 If Integer.TryParse(thickness.Value.Trim(), ptSize) AndAlso ptSize > 0 Then
-                    gf.PointSize = ptSize
+                    group.PointSize = ptSize
                 End If
             End If
 
@@ -514,7 +514,7 @@ Partial Public Class RecMinImporter
                                                            y + increUtmY - addN + ty,
                                                            z + tz),
                     .ColorArgb = 0,
-                    .PointSize = gf.PointSize,
+                    .PointSize = group.PointSize,
                     .HasData = False,
                     .DataValue = 0.0F
                 }
