@@ -124,8 +124,9 @@ Partial Public Class LithologyModelDialog
     End Function
 
     Private Sub RefreshCategories()
-        ' Skipped while bounds are being written by AutoBounds. The exception is when no
-        ' numeric inputs exist yet.
+        ' Skipped only while the window is still being built and no numeric input exists yet.
+        ' Once the inputs exist it runs even with _updating set: the constructor calls it on
+        ' purpose before it clears _updating.
         If _updating AndAlso _inputs.Count = 0 Then
             Return
         End If
