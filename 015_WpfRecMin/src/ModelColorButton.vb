@@ -57,8 +57,7 @@ Public Class ModelColorButton
             Using dialog As New GeometryColorDialog(GeometryColorPicker.IsDark(Me)) With {.Color = System.Drawing.Color.FromArgb(_argb)}
                 If GeometryColorPicker.Show(dialog, Me) <> Forms.DialogResult.OK Then Return
                 Try
-                    Dim color = dialog.Color
-                    SelectedColorArgb = color.ToArgb()
+                    SelectedColorArgb = dialog.Color.ToArgb()
                 Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
                     MessageBox.Show(LocalizationService.T("ModelAppearance", "SaveFailed"), CStr(ToolTip),
                         MessageBoxButton.OK, MessageBoxImage.Warning)
