@@ -277,17 +277,13 @@ Partial Public Class MainWindow
     Private Function GetActiveWinFormsView() As DrawViewWinForms
         If tabProyectos Is Nothing Then Return Nothing
         Dim selectedTab = TryCast(tabProyectos.SelectedItem, TabItem)
-        Dim view = TryCast(selectedTab?.Content, DrawViewWinForms)
-        Return view
+        Return TryCast(selectedTab?.Content, DrawViewWinForms)
     End Function
     Private Function GetActiveFrmDraw() As MelviLor.FrmDraw
-        Dim win = GetActiveWinFormsView()
-        Return win?.Frm
+        Return GetActiveWinFormsView()?.Frm
     End Function
     Private Function GetActiveProyecto() As MelviLor.ProyectoGeom
-        Dim winF = GetActiveWinFormsView()
-        Dim proyecto As MelviLor.ProyectoGeom = winF?.Proyecto
-        Return proyecto
+        Return GetActiveWinFormsView()?.Proyecto
 
     End Function
     Private Sub btnZoomWin_Click(sender As Object, e As RoutedEventArgs)
