@@ -221,7 +221,7 @@ Public Class GradeTonnageChart
             minimum -= spread / 2.0
             maximum += spread / 2.0
         End If
-        Dim magnitude = CDbl(10.0 ^ Math.Floor(Math.Log10(spread / 4.0)))
+        Dim magnitude = 10.0 ^ Math.Floor(Math.Log10(spread / 4.0))
         Dim best As New AxisScale()
         Dim bestScore = Double.PositiveInfinity
         For Each candidate In {1, 2, 3, 4, 5, 10}

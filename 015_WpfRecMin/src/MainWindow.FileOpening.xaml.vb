@@ -89,7 +89,7 @@ Partial Public Class MainWindow
             ' "MariaDB". Any other type uses its enum name.
             Dim databaseType = If(databaseContext Is Nothing, "MDBFREE",
                 If(databaseContext.TipoDb = BlockDatabaseType.PostgreSql, "PostgreSQL",
-                If(databaseContext.TipoDb = BlockDatabaseType.MariaDB OrElse databaseContext.TipoDb = BlockDatabaseType.MySQL, "MariaDB", CObj(databaseContext.TipoDb).ToString())))
+                If(databaseContext.TipoDb = BlockDatabaseType.MariaDB OrElse databaseContext.TipoDb = BlockDatabaseType.MySQL, "MariaDB", databaseContext.TipoDb.ToString())))
             Dim reportSource = New ReportBlockSource With {
                 .Name = snapshot.Snapshot.Name,
                 .Origin = snapshot.Origin,

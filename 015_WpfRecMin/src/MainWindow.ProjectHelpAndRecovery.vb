@@ -48,7 +48,7 @@ Partial Public Class MainWindow
         If _leftToolbars.ContainsKey(LeftToolbarKind.Puntos) Then
             Dim proyecto As ProyectoGeom = GetActiveProyecto()
             ' Every child of the points toolbar panel must be a Control, or this cast fails.
-            For Each toolbarControl As Control In DirectCast(_leftToolbars(LeftToolbarKind.Puntos).Grid, Panel).Children
+            For Each toolbarControl As Control In _leftToolbars(LeftToolbarKind.Puntos).Grid.Children
                 Select Case toolbarControl.Name
                     ' The filter and CSV buttons have their own checks. Every other button needs
                     ' only a project.
