@@ -300,7 +300,7 @@ Partial Public Class MainWindow
         InitLeftToolbars()
         InitializeRecovery()
         ' The importer reports its progress through a shared event; the status bar shows it while a file loads.
-        AddHandler RecMinImporter.ProgressChanged, AddressOf PthProgressReport
+        AddHandler RecMinImporter.ProgressChanged, AddressOf ReportImporterProgress
 
         _btnUndoProyecto.Tag = "undoescena"
         _btnRedoProyecto.Tag = "redoescena"

@@ -335,7 +335,7 @@ Partial Public Class MainWindow
     ''' Procesa el progreso del importador (que está MUY desacoplado) y lo muestra en el
     ''' barras y campos de estado del MainWindow
     ''' </summary>
-    Private Sub PthProgressReport(progress As ImportProgress)
+    Private Sub ReportImporterProgress(progress As ImportProgress)
         ' InvokeAsync keeps the importer thread from waiting on the UI.
         Me.Dispatcher.InvokeAsync(
             Sub()
@@ -353,9 +353,9 @@ Partial Public Class MainWindow
 
 
     ''' <summary>
-    ''' Unlike PthProgressReport, this always shows progress, whatever _showImporterProgress holds.
+    ''' Unlike ReportImporterProgress, this always shows progress, whatever _showImporterProgress holds.
     ''' </summary>
-    Private Sub Pth_ImportProgressReport(progress As ImportProgress)
+    Private Sub ReportImporterProgressAlways(progress As ImportProgress)
         Me.Dispatcher.InvokeAsync(
             Sub()
                 Me.pbStatus.Visibility = Windows.Visibility.Visible
