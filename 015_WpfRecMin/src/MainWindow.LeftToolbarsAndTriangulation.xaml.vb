@@ -208,9 +208,9 @@ Partial Public Class MainWindow
     ''' padding.
     ''' </summary>
     Private Function ComputeBestColumns(visibles As List(Of LeftToolbarInfo), availableH As Double) As Integer
-        If visibles Is Nothing OrElse visibles.Count = 0 Then Return 2
+        If visibles Is Nothing OrElse visibles.Count = 0 Then Return MinCols
 
-        For cols = 2 To 6
+        For cols = MinCols To MaxCols
             Dim totalH As Double = 0
             For Each info In visibles
                 ' A toolbar with no buttons still reserves one row.
@@ -233,7 +233,7 @@ Partial Public Class MainWindow
             Next
             If totalH <= availableH Then Return cols
         Next
-        Return 6
+        Return MaxCols
     End Function
 
     ' --- 1. DRAG ENTER: Solo permitir si hay archivos ---
