@@ -315,9 +315,9 @@ Partial Public Class MainWindow
         Dim btn As New Button With {
             .Tag = key,
             .ToolTip = tip,
-            .Margin = New Thickness(1),
+            .Margin = New Thickness(TOOLBTN_MARGIN),
             .Background = TOOLBTN_BACKGROUND,
-            .Padding = New Thickness(1),
+            .Padding = New Thickness(TOOLBTN_PADDING),
             .Content = img
         }
 
@@ -414,8 +414,8 @@ Partial Public Class MainWindow
             .Tag = tag,
             .ToolTip = tooltip,
             .Background = TOOLBTN_BACKGROUND,
-            .Margin = New Thickness(1),
-            .Padding = New Thickness(1),
+            .Margin = New Thickness(TOOLBTN_MARGIN),
+            .Padding = New Thickness(TOOLBTN_PADDING),
             .Content = img
         }
 

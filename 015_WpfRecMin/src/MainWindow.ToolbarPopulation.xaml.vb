@@ -148,8 +148,8 @@ Partial Public Class MainWindow
             .Background = TOOLBTN_BACKGROUND,
             .ToolTip = tooltipText,
             .Content = iconImage,
-            .Margin = New Thickness(1),
-            .Padding = New Thickness(1)
+            .Margin = New Thickness(TOOLBTN_MARGIN),
+            .Padding = New Thickness(TOOLBTN_PADDING)
         }
             AplicarTemaBotonToolbar(b)
             AddHandler b.Click, handler
@@ -160,8 +160,8 @@ Partial Public Class MainWindow
             .Background = TOOLBTN_BACKGROUND,
             .ToolTip = tooltipText,
             .Content = iconImage,
-            .Margin = New Thickness(1),
-            .Padding = New Thickness(1)
+            .Margin = New Thickness(TOOLBTN_MARGIN),
+            .Padding = New Thickness(TOOLBTN_PADDING)
         }
             AplicarTemaBotonToolbar(b)
             AddHandler b.Click, handler
