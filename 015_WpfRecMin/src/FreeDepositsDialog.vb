@@ -134,11 +134,11 @@ Public Class FreeDepositsDialog
             _grid.Columns.Add(New DataGridTextColumn With {.Header = DepositsDialog.T(item.Item2), .Binding = New Binding(item.Item1), .IsReadOnly = True, .MinWidth = item.Item3, .Width = New DataGridLength(1.0, DataGridLengthUnitType.Star)})
         Next
         For Each c In _grid.Columns.OfType(Of DataGridTextColumn)()
-            Dim se As New Style(GetType(TextBlock))
-            se.Setters.Add(New Setter(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Center))
-            se.Setters.Add(New Setter(FrameworkElement.MarginProperty, New Thickness(6.0, 0.0, 6.0, 0.0)))
-            se.Setters.Add(New Setter(TextBlock.TextTrimmingProperty, TextTrimming.CharacterEllipsis))
-            c.ElementStyle = se
+            Dim textStyle As New Style(GetType(TextBlock))
+            textStyle.Setters.Add(New Setter(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Center))
+            textStyle.Setters.Add(New Setter(FrameworkElement.MarginProperty, New Thickness(6.0, 0.0, 6.0, 0.0)))
+            textStyle.Setters.Add(New Setter(TextBlock.TextTrimmingProperty, TextTrimming.CharacterEllipsis))
+            c.ElementStyle = textStyle
         Next
         Dim file As New Style(GetType(DataGridCell))
         file.Setters.Add(New Setter(ToolTipProperty, New Binding("File")))

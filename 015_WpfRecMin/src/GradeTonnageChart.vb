@@ -257,7 +257,7 @@ Public Class GradeTonnageChart
             Dim y = plot.Bottom - CDbl(i) / CDbl(axis.Intervals) * plot.Height
             ' Rounding to the axis decimals removes floating-point noise; Math.Round accepts at
             ' most 15 digits.
-            Dim valueValue = Math.Round(axis.Minimum + i * axis.StepSize, Math.Min(15, axis.Decimals))
+            Dim tickValue = Math.Round(axis.Minimum + i * axis.StepSize, Math.Min(15, axis.Decimals))
             ' "#" drops trailing zeros, so 2.50 shows as 2.5.
             Dim format = If(axis.Decimals = 0, "#,0", "#,0." & New String("#"c, axis.Decimals))
             ' Only the left axis draws horizontal grid lines, so the grid follows the tonnage
@@ -265,7 +265,7 @@ Public Class GradeTonnageChart
             If Not right Then dc.DrawLine(grid, New Point(plot.Left, y), New Point(plot.Right, y))
             dc.DrawLine(New Pen(brush, 1), New Point(If(right, plot.Right, plot.Left), y),
                         New Point(If(right, plot.Right + 4, plot.Left - 4), y))
-            DrawText(dc, valueValue.ToString(format, CultureInfo.CurrentCulture), brush,
+            DrawText(dc, tickValue.ToString(format, CultureInfo.CurrentCulture), brush,
                      New Point(If(right, plot.Right + 8, plot.Left - 8), y - 7), right:=Not right)
         Next
     End Sub

@@ -100,8 +100,8 @@ Public Class LinearGeometryDialog
 		MinWidth = 340
         SizeToContent = SizeToContent.Height
         ''We should limit the height and the width to the WorkingArea adjusting to windows screens
-        Dim parea = System.Windows.SystemParameters.WorkArea
-		MaxHeight = parea.Height - 40  '' 40 = screen margin
+        Dim workArea = System.Windows.SystemParameters.WorkArea
+		MaxHeight = workArea.Height - 40  '' 40 = screen margin
 		ResizeMode = ResizeMode.CanResizeWithGrip
 		WindowStartupLocation = WindowStartupLocation.CenterOwner
 		ShowInTaskbar = False
