@@ -44,7 +44,7 @@ Partial Public Class ParallelBlockReportForm
             _paperUpdating = False
         End If
         ' The thumbnail is redrawn even when the radio sync above is skipped.
-        _paperPicture.PageSizeCm = New SizeF(CSng(_paperWidth.Value), CSng(_paperHeight.Value))
+        _paperPicture.PageSizeCm = New SizeF(_paperWidth.Value, _paperHeight.Value)
         _paperPicture.Invalidate()
         _portrait.BackColor = If(_portrait.Checked, Color.FromArgb(225, 238, 252), Color.White)
         _landscape.BackColor = If(_landscape.Checked, Color.FromArgb(225, 238, 252), Color.White)
@@ -63,7 +63,7 @@ Partial Public Class ParallelBlockReportForm
         ' Presets are matched as short side by long side, so one preset covers both orientations.
         ' The 0.05 tolerance absorbs the Single conversion of one-decimal values; for example,
         ' 29.7 x 21 matches a 21 x 29.7 preset.
-        Dim index = Array.FindIndex(PresetSizes, Function(size) Math.Abs(size.Width - CSng(shortSide)) < 0.05F AndAlso Math.Abs(size.Height - CSng(longSide)) < 0.05F)
+        Dim index = Array.FindIndex(PresetSizes, Function(size) Math.Abs(size.Width - shortSide) < 0.05F AndAlso Math.Abs(size.Height - longSide) < 0.05F)
         ' An index one past the presets selects the custom entry. The preset combo must therefore
         ' hold PresetSizes.Length + 1 items, or this assignment throws.
         _paperPreset.SelectedIndex = If(index < 0, PresetSizes.Length, index)

@@ -26,13 +26,13 @@ Public NotInheritable Class ReportDocument
     End Sub
     Public ReadOnly Property Width As Double
         Get
-            Return CDbl(Config.AnchoPagina) * Cm
+            Return Config.AnchoPagina * Cm
         End Get
     End Property
 
     Public ReadOnly Property Height As Double
         Get
-            Return CDbl(Config.AltoPagina) * Cm
+            Return Config.AltoPagina * Cm
         End Get
     End Property
 
@@ -91,7 +91,7 @@ Public NotInheritable Class ReportDocument
                 Dim widths = fields.Select(Function(f) If(Groups.Contains(f), If(f = Groups.First, 0.9, 1.5), If(f = "Peso" OrElse f = "Volumen", 1.4, 1.1))).ToArray()
                 ' Weights are scaled to the usable width and floored to 0.001 cm before converting
                 ' to points, so their sum never exceeds the usable width.
-                widths = widths.Select(Function(w) Math.Floor(CDbl(config.AnchoPagina - 2.1D) * w / widths.Sum * 1000) / 1000 * Cm).ToArray()
+                widths = widths.Select(Function(w) Math.Floor((config.AnchoPagina - 2.1D) * w / widths.Sum * 1000) / 1000 * Cm).ToArray()
                 Dim titleText = config.Titulo & If(slices > 1, " · " & IdiomaInformes.Texto(config, "Leyes", "Grades") & " " & (i * maxName + 1).ToString(CultureInfo.InvariantCulture) & "-" & Math.Min(other.Length, (i + 1) * maxName).ToString(CultureInfo.InvariantCulture) & " / " & other.Length.ToString(CultureInfo.InvariantCulture), "")
                 Dim fieldLines = fields.Select(Function(f, k) Wrap(measure, IdiomaInformes.TituloMedida(config, f, Me.Data.Columns(f).Caption), _bold, widths(k) - 4)).ToArray()
                 ' The title spans every column but the last, which holds the brand cell in

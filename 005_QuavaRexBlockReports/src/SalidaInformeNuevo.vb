@@ -77,7 +77,7 @@ Public NotInheritable Class SalidaInformeNuevo
         Dim cols = Columnas(datos)
         ' The usable width is the page width minus the two 1 cm margins and 0.1 cm of slack. A 21
         ' cm page gives 18.9 cm.
-        Dim anchoUtil As Decimal = CDec(config.AnchoPagina) - CDec(2.1)
+        Dim anchoUtil As Decimal = config.AnchoPagina - 2.1D
         ' The width is rounded down to thousandths so the columns never exceed the usable width.
         ' For example, 18.9 / 8 = 2.3625 becomes 2.362. Max(1, ...) avoids division by zero when
         ' there are no columns.
