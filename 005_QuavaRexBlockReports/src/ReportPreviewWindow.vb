@@ -78,11 +78,11 @@ Public Class ReportPreviewWindow
         tool.Items.Add(New ToolStripSeparator())
         AddHandler _page.KeyDown, Sub(sender, e)
                                       If e.KeyCode = Keys.Enter Then
-                                          Dim descriptor As Integer
+                                          Dim pageNumber As Integer
                                           ' The box is 1-based. Unparsable text leaves the page
                                           ' unchanged, and SyncView then restores the shown
                                           ' number.
-                                          If Integer.TryParse(_page.Text, descriptor) Then _canvas.PageIndex = descriptor - 1
+                                          If Integer.TryParse(_page.Text, pageNumber) Then _canvas.PageIndex = pageNumber - 1
                                           SyncView()
                                           e.SuppressKeyPress = True
                                       End If
