@@ -102,7 +102,7 @@ Public NotInheritable Class ReportDocument
                 ' Cm/2 totals row, and the heading band (at least Cm/2, or 11.25 pt per line plus
                 ' 4). DrawPage recomputes the title band and gets the heading band by subtraction,
                 ' so both formulas must stay identical.
-                currentSection.HeaderHeight = Math.Max(22.67716535433071, titleLines.Length * 17.5 + 4) + Cm / 2 + Math.Max(Cm / 2, currentSection.Headings.Max(Function(h) h.Length) * Leading + 4)
+                currentSection.HeaderHeight = Math.Max(0.8 * Cm, titleLines.Length * 17.5 + 4) + Cm / 2 + Math.Max(Cm / 2, currentSection.Headings.Max(Function(h) h.Length) * Leading + 4)
                 ' The check leaves room for the top margin, the footer and at least one body line,
                 ' so pagination cannot stall on an empty page.
                 If currentSection.HeaderHeight > Height - 4 * Cm Then Throw New ArgumentException("Los encabezados no caben en la página seleccionada.")
@@ -243,7 +243,7 @@ Public NotInheritable Class ReportDocument
         g.DrawRectangle(XBrushes.White, 0, 0, Width, Height)
         ' Must match the title-band term in the constructor's HeaderHeight, or the headings drawn
         ' below will be the wrong height.
-        Dim titleHeight = Math.Max(22.67716535433071, currentSection.TitleLines.Length * 17.5 + 4)
+        Dim titleHeight = Math.Max(0.8 * Cm, currentSection.TitleLines.Length * 17.5 + 4)
         Dim titleWidth = widths.Sum - If(widths.Length > 1, widths.Last, 0)
         Cell(g, New XRect(Cm, y, titleWidth, titleHeight), currentSection.TitleLines, _title, "#FFFFFF", False, False, False, True, False, False)
         If widths.Length > 1 Then Cell(g, New XRect(Cm + titleWidth, y, widths.Last, titleHeight), {"RecMin"}, _brand, "#FFFFFF", True, False, False, True, False, False)
