@@ -44,8 +44,8 @@ Partial Public Class ParallelBlockReportForm
         bottomBar.RowStyles.Add(New RowStyle(SizeType.Absolute, 48.0F))
         bottomBar.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
 
-        Dim tfl As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = False, .Margin = New Padding(0)}
-        BuildTemplateControls(tfl)
+        Dim templateBar As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = False, .Margin = New Padding(0)}
+        BuildTemplateControls(templateBar)
         _apiButton = Secondary(TextOf("Enviar a… ▾", "Send to… ▾"))
         _apiButton.Name = "apiMenu"
         Dim apiMenu As New ContextMenuStrip(components)
@@ -54,13 +54,13 @@ Partial Public Class ParallelBlockReportForm
         apiMenu.Items.Add("MINETRACK", Nothing, Sub() OpenExchange(2))
         ' The menu opens below the button, aligned to its left edge.
         AddHandler _apiButton.Click, Sub() apiMenu.Show(_apiButton, New Point(0, _apiButton.Height))
-        tfl.Controls.Add(_apiButton)
+        templateBar.Controls.Add(_apiButton)
         mensa.Visible = True : mensa.AutoSize = False : mensa.Dock = DockStyle.Fill : mensa.ForeColor = Muted : mensa.AutoEllipsis = True
         mensa.TextAlign = ContentAlignment.MiddleLeft : mensa.Text = ""
         ' The message label takes the whole second row under the buttons.
         bottomBar.Controls.Add(mensa, 0, 1)
         bottomBar.SetColumnSpan(mensa, 3)
-        bottomBar.Controls.Add(tfl, 0, 0)
+        bottomBar.Controls.Add(templateBar, 0, 0)
         Button4.Text = TextOf("Cerrar", "Close") : Button4.AutoSize = False : Button4.Size = New Size(92, 38) : Button4.Image = Nothing
         Button4.FlatStyle = FlatStyle.Flat : Button4.FlatAppearance.BorderColor = Color.FromArgb(210, 219, 230) : Button4.Margin = New Padding(0, 0, 12, 0)
         bottomBar.Controls.Add(Button4, 1, 0)
@@ -98,42 +98,42 @@ Partial Public Class ParallelBlockReportForm
         Dim groups As New TableLayoutPanel With {.Dock = DockStyle.Fill, .RowCount = 2, .ColumnCount = 1, .Margin = New Padding(0, 0, 12, 0)}
         groups.RowStyles.Add(New RowStyle(SizeType.Absolute, 276.0F)) : groups.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
         Dim grp As New ReportCard(TextOf("Agrupación y subtotales", "Groups and subtotals")) With {.Dock = DockStyle.Fill, .Margin = New Padding(0, 0, 0, 12)}
-        Dim gl As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 4, .RowCount = 7}
-        gl.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 28.0F)) : gl.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 45.0F))
-        gl.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 35.0F)) : gl.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 110.0F))
-        gl.RowStyles.Add(New RowStyle(SizeType.Absolute, 24.0F))
-        gl.Controls.Add(LabelFor(TextOf("Campo", "Field")), 1, 0) : gl.Controls.Add(LabelFor(TextOf("Título", "Title")), 2, 0) : gl.Controls.Add(LabelFor(TextOf("Orden", "Order")), 3, 0)
+        Dim groupLayout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 4, .RowCount = 7}
+        groupLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 28.0F)) : groupLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 45.0F))
+        groupLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 35.0F)) : groupLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 110.0F))
+        groupLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, 24.0F))
+        groupLayout.Controls.Add(LabelFor(TextOf("Campo", "Field")), 1, 0) : groupLayout.Controls.Add(LabelFor(TextOf("Título", "Title")), 2, 0) : groupLayout.Controls.Add(LabelFor(TextOf("Orden", "Order")), 3, 0)
         ' Grid row 0 holds the headers, rows 1 to 5 hold the five grouping levels, and row 6 holds
         ' nosub, which matches RowCount = 7.
         For i = 0 To 4
-            gl.RowStyles.Add(New RowStyle(SizeType.Absolute, 33.0F))
-            Dim check = GroupChecks()(i) : check.Text = "" : check.AutoSize = True : check.Anchor = AnchorStyles.Left : check.Margin = New Padding(1, 4, 0, 0) : gl.Controls.Add(check, 0, i + 1)
+            groupLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, 33.0F))
+            Dim check = GroupChecks()(i) : check.Text = "" : check.AutoSize = True : check.Anchor = AnchorStyles.Left : check.Margin = New Padding(1, 4, 0, 0) : groupLayout.Controls.Add(check, 0, i + 1)
             For Each ctl In {DirectCast(GroupFields()(i), Control), GroupTitles()(i), GroupOrders()(i)}
                 ctl.Dock = DockStyle.Fill : ctl.Margin = New Padding(0, 2, 6, 2)
             Next
-            gl.Controls.Add(GroupFields()(i), 1, i + 1) : gl.Controls.Add(GroupTitles()(i), 2, i + 1) : gl.Controls.Add(GroupOrders()(i), 3, i + 1)
+            groupLayout.Controls.Add(GroupFields()(i), 1, i + 1) : groupLayout.Controls.Add(GroupTitles()(i), 2, i + 1) : groupLayout.Controls.Add(GroupOrders()(i), 3, i + 1)
         Next
         nosub.Text = TextOf("Omitir subtotales", "Omit subtotals") : nosub.AutoSize = True : nosub.Margin = New Padding(0, 10, 0, 0)
-        gl.Controls.Add(nosub, 0, 6) : gl.SetColumnSpan(nosub, 4)
-        grp.Body.Controls.Add(gl)
+        groupLayout.Controls.Add(nosub, 0, 6) : groupLayout.SetColumnSpan(nosub, 4)
+        grp.Body.Controls.Add(groupLayout)
         groups.Controls.Add(grp, 0, 0)
         groups.Controls.Add(BuildPaperCard(), 0, 1)
         root.Controls.Add(groups, 0, 2)
 
         Dim leyes As New ReportCard(TextOf("Campos de ley", "Grade fields")) With {.Dock = DockStyle.Fill, .Margin = New Padding(0)}
-        Dim legend As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 3}
-        legend.RowStyles.Add(New RowStyle(SizeType.Absolute, 40.0F)) : legend.RowStyles.Add(New RowStyle(SizeType.Absolute, 26.0F)) : legend.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
-        Dim count As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = False}
-        count.Controls.Add(New Label With {.Text = TextOf("Número de leyes", "Grade count"), .AutoSize = True, .Margin = New Padding(0, 5, 12, 0), .ForeColor = Muted}) : cuantosele.Width = 76 : cuantosele.Margin = New Padding(0) : count.Controls.Add(cuantosele)
-        legend.Controls.Add(count, 0, 0)
+        Dim gradeLayout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 3}
+        gradeLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, 40.0F)) : gradeLayout.RowStyles.Add(New RowStyle(SizeType.Absolute, 26.0F)) : gradeLayout.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
+        Dim countRow As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .WrapContents = False}
+        countRow.Controls.Add(New Label With {.Text = TextOf("Número de leyes", "Grade count"), .AutoSize = True, .Margin = New Padding(0, 5, 12, 0), .ForeColor = Muted}) : cuantosele.Width = 76 : cuantosele.Margin = New Padding(0) : countRow.Controls.Add(cuantosele)
+        gradeLayout.Controls.Add(countRow, 0, 0)
         Dim gridHead As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 4, .BackColor = Color.FromArgb(246, 248, 251)}
         gridHead.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 32.0F)) : gridHead.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 46.0F))
         gridHead.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 54.0F)) : gridHead.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 83.0F))
         gridHead.Controls.Add(LabelFor(TextOf("Campo", "Field")), 1, 0) : gridHead.Controls.Add(LabelFor(TextOf("Título", "Title")), 2, 0) : gridHead.Controls.Add(LabelFor(TextOf("Dec.", "Dec.")), 3, 0)
-        legend.Controls.Add(gridHead, 0, 1)
+        gradeLayout.Controls.Add(gridHead, 0, 1)
         panelele.Dock = DockStyle.Fill : panelele.AutoScroll = True : panelele.BackColor = Color.White
-        legend.Controls.Add(panelele, 0, 2)
-        leyes.Body.Controls.Add(legend)
+        gradeLayout.Controls.Add(panelele, 0, 2)
+        leyes.Body.Controls.Add(gradeLayout)
         root.Controls.Add(leyes, 1, 2)
         AddHandler panelele.Resize, Sub() LayoutElementRows()
 
