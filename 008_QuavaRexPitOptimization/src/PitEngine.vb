@@ -39,7 +39,7 @@ Public Class PitEngine
     Private blkdist_ang_constante As Single
     Private min_x, min_y, max_x, max_y, maxdia As Single
     Private poli_numblkx1, poli_numblky1, poli_numblkx2, poli_numblky2 As Integer
-    Private SQL_num_reg_conos As Integer
+    Private num_reg_conos As Integer
     Private list_posiciones_cono_add As New List(Of pointccf3)
     Private indiceUnico As New HashSet(Of (Integer, Integer))
     Private arcs As IDictionary(Of (Integer, Integer), Boolean) = New CompactArcDictionary()
@@ -118,7 +118,7 @@ Public Class PitEngine
         punto.z = ppz - ininumblkz
         punto.blks = BLK_ID(punto.X, punto.y, punto.z)
         punto.blkc = BLK_ID(punto.X, punto.y, punto.z)
-        SQL_num_reg_conos += 1
+        num_reg_conos += 1
         list_posiciones_cono_add.Clear()
         list_posiciones_cono_add.Add(punto)
         BeginConeTraversal()
@@ -279,7 +279,7 @@ Public Class PitEngine
                         ' arcs added later, so later levels skip the column.
                         AcceptConeColumn(xx, yy)
                         flow_calcular_blk_in = True 'lo guardo en el conocg
-                        SQL_num_reg_conos += 1
+                        num_reg_conos += 1
                     End If
                 End If
                 xx = NextPendingConeX(xx + 1, yy)
@@ -305,7 +305,7 @@ Public Class PitEngine
         punt2.blks = BLK_ID(punt2.X, punt2.y, punt2.z)
         punt2.blkc = BLK_ID(punt2.X, punt2.y, punt2.z)
 
-        SQL_num_reg_conos += 1
+        num_reg_conos += 1
         list_posiciones_cono_add.Clear()
         list_posiciones_cono_add.Add(punt2)
         BeginConeTraversal()
@@ -385,7 +385,7 @@ Public Class PitEngine
                         ADD_arco(mm1)
                         AcceptConeColumn(XX, YY)
                         flow_calcular_blk_in_ang_constante = True 'lo guardo en el conocg
-                        SQL_num_reg_conos += 1
+                        num_reg_conos += 1
                     End If
                 End If
                 XX = NextPendingConeX(XX + 1, YY)
