@@ -76,7 +76,6 @@ Public Class PitEngine
         Dim distanc3 As Single
         Dim xx, yy As Integer
         Dim xxx, yyy, zzz As Single
-        Dim xt, yt As Single
         Dim xtt, ytt, xttt, yttt As Single
         Dim contx, conty As Integer
         Dim distan As Single
@@ -146,14 +145,12 @@ Public Class PitEngine
                 x = xxpos + (blkdist(angulo_actual, 1) + blk_actual) * coneSin(angulo_actual)
                 y = yypos + (blkdist(angulo_actual, 1) + blk_actual) * coneCos(angulo_actual)
 
-                xt = x
-                yt = y
                 'pos x
-                xx = Int(xt / ladox) + 1
+                xx = Int(x / ladox) + 1
                 ' This gives the 1-based cell index, so the cell centre is index * lado - lado /
                 ' 2. Example: ladox = 10 and x = 25 give cell 3, whose centre is 25. Cells outside
                 ' the grid or without a block keep the previous angle.
-                yy = Int(yt / ladoy) + 1
+                yy = Int(y / ladoy) + 1
 
                 'si esta fuera de la malla continura y no guarda
                 If xx < ininumblkx Or xx > finnumblkx Or yy < ininumblky Or yy > finnumblky Then
@@ -213,7 +210,6 @@ Public Class PitEngine
         'apartir de ang,dist y distx e disty
         'obtener las posiciones x e y de los bloques que cumplen
         Dim xx, yy, zz As Integer
-        Dim contadorz As Integer
         Dim angulo_xy As Single
         Dim distxy As Integer
         Dim distancia_cuadrado_cono As Single
@@ -225,7 +221,6 @@ Public Class PitEngine
         Dim xval As Integer, yval As Single
 
         flow_calcular_blk_in = False
-        contadorz = ppz1
         xxpos = ppx1 * ladox - ladox / 2
         yypos = ppy1 * ladoy - ladoy / 2
         ' The half-width in cells is Int(maxdia / lado) + 1. Example: maxdia = 25 and ladox = 10
@@ -258,7 +253,7 @@ Public Class PitEngine
             xx = NextPendingConeX(poli_numblkx1, yy)
             While xx <= poli_numblkx2
                 'para cada posicion de x e y dentro del rectangulo miro si existe
-                If blk_EXISTE(xx - ininumblkx, yy - ininumblky, contadorz - ininumblkz) = 1 Then
+                If blk_EXISTE(xx - ininumblkx, yy - ininumblky, ppz1 - ininumblkz) = 1 Then
                     GetConeGeometry(xx, yy, xxpos, yypos, distxy, distancia_cuadrado_cono)
 
                     ' The value in distancia_cuadrado_cono here is a plain distance, compared with
@@ -268,7 +263,7 @@ Public Class PitEngine
                     If distancia_cuadrado_cono <= blkdist(distxy, 2) Then
                         puntu.X = xx - ininumblkx
                         puntu.y = yy - ininumblky
-                        puntu.z = contadorz - ininumblkz
+                        puntu.z = ppz1 - ininumblkz
                         puntu.blks = BLK_ID(puntu.X, puntu.y, puntu.z)
                         puntu.blkc = BLK_ID(ppx1 - ininumblkx, ppy1 - ininumblky, curenZ - ininumblkz)
                         nm1.Item1 = puntu.blkc
@@ -328,7 +323,6 @@ Public Class PitEngine
         'apartir de ang,dist y distx e disty
         'obtener las posiciones x e y de los bloques que cumplen
         Dim XX, YY, myZ As Integer
-        Dim contadorz As Integer
         Dim angulo_xy As Single
         Dim distancia_cuadrado_cono As Single
         Dim xxpos, yypos, distx, disty As Single 'posicion del centro del bloque
@@ -338,7 +332,6 @@ Public Class PitEngine
         Dim ax, ay As Single
         Dim yval As Single
 
-        contadorz = ppz1
         xxpos = ppx1 * ladox - ladox / 2
         yypos = ppy1 * ladoy - ladoy / 2
         distancia_cuadrado_cono = blkdist_ang_constante * blkdist_ang_constante
@@ -368,7 +361,7 @@ Public Class PitEngine
             XX = NextPendingConeX(poli_numblkx1, YY)
             While XX <= poli_numblkx2
                 'para cada posicion de x e y dentro del rectangulo miro si existe
-                If blk_EXISTE(XX - ininumblkx, YY - ininumblky, contadorz - ininumblkz) = 1 Then
+                If blk_EXISTE(XX - ininumblkx, YY - ininumblky, ppz1 - ininumblkz) = 1 Then
                     mm1 = (XX - ininumblkx, YY - ininumblky)
                     ' Squared distances are compared, which avoids a square root per block.
                     distx = Math.Abs(XX - ppx1) * ladox
@@ -377,7 +370,7 @@ Public Class PitEngine
                     If distx * distx + disty * disty <= distancia_cuadrado_cono Then
                         puntu.X = XX - ininumblkx
                         puntu.y = YY - ininumblky
-                        puntu.z = contadorz - ininumblkz
+                        puntu.z = ppz1 - ininumblkz
                         puntu.blks = BLK_ID(puntu.X, puntu.y, puntu.z)
                         puntu.blkc = BLK_ID(ppx1 - ininumblkx, ppy1 - ininumblky, curenZ - ininumblkz)
                         mm1.Item1 = puntu.blkc
