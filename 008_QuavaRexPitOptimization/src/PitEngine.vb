@@ -203,7 +203,7 @@ Public Class PitEngine
         Next
     End Function
 
-    Private Function flow_calcular_blk_in(ppx1 As Integer, ppy1 As Integer, ppz1 As Integer, curenZ As Integer) As Boolean
+    Private Function flow_calcular_blk_in(ppx1 As Integer, ppy1 As Integer, ppz1 As Integer, apexZ As Integer) As Boolean
         'get columna
         'si es ang var de toda la col tomo el ang de la posx,posy
         'si es constante los angulos de todos los bloques de la posx,posy
@@ -218,21 +218,21 @@ Public Class PitEngine
         Dim nm1, nm2 As (Integer, Integer)
         Dim ax, ay As Single
         Dim dis1 As Single
-        Dim xval As Integer, yval As Single
+        Dim xval As Integer, halfWidthCells As Single
 
         flow_calcular_blk_in = False
         xxpos = ppx1 * ladox - ladox / 2
         yypos = ppy1 * ladoy - ladoy / 2
         ' The half-width in cells is Int(maxdia / lado) + 1. Example: maxdia = 25 and ladox = 10
         ' search 3 cells each side.
-        yval = Int(maxdia / ladox) + 1
+        halfWidthCells = Int(maxdia / ladox) + 1
 
-        poli_numblkx1 = ppx1 - yval
-        poli_numblkx2 = ppx1 + yval
-        yval = Int(maxdia / ladoy) + 1
+        poli_numblkx1 = ppx1 - halfWidthCells
+        poli_numblkx2 = ppx1 + halfWidthCells
+        halfWidthCells = Int(maxdia / ladoy) + 1
 
-        poli_numblky1 = ppy1 - yval
-        poli_numblky2 = ppy1 + yval
+        poli_numblky1 = ppy1 - halfWidthCells
+        poli_numblky2 = ppy1 + halfWidthCells
 
         '   validacion de los velores
         If poli_numblkx1 < ininumblkx Then
@@ -265,7 +265,7 @@ Public Class PitEngine
                         puntu.y = yy - ininumblky
                         puntu.z = ppz1 - ininumblkz
                         puntu.blks = BLK_ID(puntu.X, puntu.y, puntu.z)
-                        puntu.blkc = BLK_ID(ppx1 - ininumblkx, ppy1 - ininumblky, curenZ - ininumblkz)
+                        puntu.blkc = BLK_ID(ppx1 - ininumblkx, ppy1 - ininumblky, apexZ - ininumblkz)
                         nm1.Item1 = puntu.blkc
                         nm1.Item2 = puntu.blks
                         ADD_arco(nm1)
@@ -316,7 +316,7 @@ Public Class PitEngine
         Next
     End Function
 
-    Private Function flow_calcular_blk_in_ang_constante(ppx1 As Integer, ppy1 As Integer, ppz1 As Integer, curenZ As Integer) As Boolean
+    Private Function flow_calcular_blk_in_ang_constante(ppx1 As Integer, ppy1 As Integer, ppz1 As Integer, apexZ As Integer) As Boolean
         'get columna
         'si es ang var de toda la col tomo el ang de la posx,posy
         'si es constante los angulos de todos los bloques de la posx,posy
@@ -330,18 +330,18 @@ Public Class PitEngine
         Dim existe_valor As Boolean = False
         Dim mm1, mm2 As (Integer, Integer)
         Dim ax, ay As Single
-        Dim yval As Single
+        Dim halfWidthCells As Single
 
         xxpos = ppx1 * ladox - ladox / 2
         yypos = ppy1 * ladoy - ladoy / 2
         distancia_cuadrado_cono = blkdist_ang_constante * blkdist_ang_constante
 
-        yval = Int(blkdist_ang_constante / ladox) + 1
-        poli_numblkx1 = ppx1 - yval
-        poli_numblkx2 = ppx1 + yval
-        yval = Int(blkdist_ang_constante / ladoy) + 1
-        poli_numblky1 = ppy1 - yval
-        poli_numblky2 = ppy1 + yval
+        halfWidthCells = Int(blkdist_ang_constante / ladox) + 1
+        poli_numblkx1 = ppx1 - halfWidthCells
+        poli_numblkx2 = ppx1 + halfWidthCells
+        halfWidthCells = Int(blkdist_ang_constante / ladoy) + 1
+        poli_numblky1 = ppy1 - halfWidthCells
+        poli_numblky2 = ppy1 + halfWidthCells
         '   validacion de los velores
         If poli_numblkx1 < ininumblkx Then
             poli_numblkx1 = ininumblkx
@@ -372,7 +372,7 @@ Public Class PitEngine
                         puntu.y = YY - ininumblky
                         puntu.z = ppz1 - ininumblkz
                         puntu.blks = BLK_ID(puntu.X, puntu.y, puntu.z)
-                        puntu.blkc = BLK_ID(ppx1 - ininumblkx, ppy1 - ininumblky, curenZ - ininumblkz)
+                        puntu.blkc = BLK_ID(ppx1 - ininumblkx, ppy1 - ininumblky, apexZ - ininumblkz)
                         mm1.Item1 = puntu.blkc
                         mm1.Item2 = puntu.blks
                         ADD_arco(mm1)
