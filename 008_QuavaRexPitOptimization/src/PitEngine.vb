@@ -721,24 +721,24 @@ Public Class PitEngine
         ' For each (x, y) column this keeps the lowest block that is an end of any arc or is
         ' positive (a cone that reaches no other column adds no arc). The vertical chain is then
         ' built upward from that block.
-        For Each keynn In arcs.Keys.Concat(Enumerable.Range(1, blocks.Count).Where(Function(i) envelopePositive(i)).Select(Function(i) (i, i)))
+        For Each arc In arcs.Keys.Concat(Enumerable.Range(1, blocks.Count).Where(Function(i) envelopePositive(i)).Select(Function(i) (i, i)))
             _token.ThrowIfCancellationRequested()
             For arcN = 0 To 1
-                Dim old = If(arcN = 0, keynn.Item1, keynn.Item2)
-                Dim newpos = (blkposx(old), blkposy(old))
+                Dim blockId = If(arcN = 0, arc.Item1, arc.Item2)
+                Dim column = (blkposx(blockId), blkposy(blockId))
                 Dim v As Integer
                 ' When TryGetValue fails, the column has no entry yet and the block is stored at
                 ' once.
-                If Not dictionaryXY.TryGetValue(newpos, v) OrElse blkposz(old) < blkposz(v) _
-                    Then dictionaryXY.Item(newpos) = old
+                If Not dictionaryXY.TryGetValue(column, v) OrElse blkposz(blockId) < blkposz(v) _
+                    Then dictionaryXY.Item(column) = blockId
             Next
         Next
 
         Report(progress, "Vertical", 0, dictionaryXY.Count)
         Dim vertical = 0
-        For Each x In dictionaryXY.Values
+        For Each lowestId In dictionaryXY.Values
             _token.ThrowIfCancellationRequested()
-            flow_add_nodos_y_arcos_verticales_desde(x)
+            flow_add_nodos_y_arcos_verticales_desde(lowestId)
             vertical += 1
             If coneProgress.ElapsedMilliseconds >= 200 Then Report(progress, "Vertical", vertical, dictionaryXY.Count) : coneProgress.Restart()
         Next
