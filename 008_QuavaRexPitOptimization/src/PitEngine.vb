@@ -12,11 +12,11 @@ Public Class PitEngine
     Private blkposx() As Integer
     Private blkposy() As Integer
     Private blkposz() As Integer
-    Private Structure long_y_dou
+    Private Structure nodo_valor
         Public n As Integer
         Public v As Double
     End Structure
-    Private Structure pointccf3
+    Private Structure punto_cono
         Public X As Integer
         Public y As Integer
         Public z As Integer
@@ -40,11 +40,11 @@ Public Class PitEngine
     Private min_x, min_y, max_x, max_y, maxdia As Single
     Private poli_numblkx1, poli_numblky1, poli_numblkx2, poli_numblky2 As Integer
     Private num_reg_conos As Integer
-    Private list_posiciones_cono_add As New List(Of pointccf3)
+    Private list_posiciones_cono_add As New List(Of punto_cono)
     Private indiceUnico As New HashSet(Of (Integer, Integer))
     Private arcs As IDictionary(Of (Integer, Integer), Boolean) = New CompactArcDictionary()
     Private nodeIds As New HashSet(Of Integer)
-    Private list_nodos As New List(Of long_y_dou)
+    Private list_nodos As New List(Of nodo_valor)
     Private coneCacheStamp() As Integer = New Integer() {}
     Private coneCacheAzimuth() As Short = New Short() {}
     Private coneCacheDistance() As Single = New Single() {}
@@ -80,7 +80,7 @@ Public Class PitEngine
         Dim contx, conty As Integer
         Dim distan As Single
         Dim contador_existe As Boolean
-        Dim punto As pointccf3
+        Dim punto As punto_cono
         Dim xxpos As Single
         Dim yypos As Single
         Dim centrocelda_x, centrocelda_y As Single
@@ -214,7 +214,7 @@ Public Class PitEngine
         Dim distxy As Integer
         Dim distancia_cuadrado_cono As Single
         Dim xxpos, yypos As Single 'posicion del centro del bloque
-        Dim puntu As pointccf3
+        Dim puntu As punto_cono
         Dim nm1, nm2 As (Integer, Integer)
         Dim ax, ay As Single
         Dim dis1 As Single
@@ -293,7 +293,7 @@ Public Class PitEngine
         yypos = ppy * ladoy - ladoy / 2
         blkdist_ang_constante = (ladox + ladoy) / 4
 
-        Dim punt2 As pointccf3
+        Dim punt2 As punto_cono
         punt2.X = ppx - ininumblkx
         punt2.y = ppy - ininumblky
         punt2.z = ppz - ininumblkz
@@ -326,7 +326,7 @@ Public Class PitEngine
         Dim angulo_xy As Single
         Dim distancia_cuadrado_cono As Single
         Dim xxpos, yypos, distx, disty As Single 'posicion del centro del bloque
-        Dim puntu As pointccf3
+        Dim puntu As punto_cono
         Dim existe_valor As Boolean = False
         Dim mm1, mm2 As (Integer, Integer)
         Dim ax, ay As Single
@@ -406,7 +406,7 @@ Public Class PitEngine
         Dim kx, ky, kz, val As Integer
         Dim m1 As (Integer, Integer)
         Dim kzold As Integer
-        Dim newnod As long_y_dou
+        Dim newnod As nodo_valor
         kx = blkposx(numid) - ininumblkx
         ky = blkposy(numid) - ininumblky
         kz = blkposz(numid) - ininumblkz
@@ -429,7 +429,7 @@ Public Class PitEngine
         Next
     End Sub
 
-    Private Sub ADD_nodo(nn As long_y_dou)
+    Private Sub ADD_nodo(nn As nodo_valor)
         ' A node is added only once per block id. A repeated id is ignored.
         If nodeIds.Add(nn.n) Then
             list_nodos.Add(nn)
