@@ -5,8 +5,9 @@ Imports System.Windows.Media.Media3D
 Public NotInheritable Class CameraWheelNavigation
 #Region "Public Shared Methods"
     ''' <summary>
-    ''' Moves the camera in the plane parallel to the screen without changing the look target. Positive
-    ''' pixel coordinates increase right/up on screen and therefore mirror the camera translation.
+    ''' Moves the camera in the plane parallel to the screen without changing the look direction. The
+    ''' delta is in screen pixels, growing right and down; the camera moves the other way, so the scene
+    ''' follows the cursor.
     ''' </summary>
     Public Shared Function TryPan(camera As HelixToolkit.Wpf.SharpDX.ProjectionCamera, size As Size, delta As Vector) As Boolean
         ' Invalid input returns False and leaves the camera untouched. Every check runs before the
