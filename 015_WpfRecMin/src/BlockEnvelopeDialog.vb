@@ -258,7 +258,7 @@ Public Class BlockEnvelopeDialog
                                                                      ' Smoothing progress fills the remaining 65–100
                                                                      ' range, so a report of 40 shows as 65 + 40 × 0.35 =
                                                                      ' 79.
-                                                                     If _cancellation Is cancellation Then _progress.Value = 65.0 + CDbl(value) * 0.35
+                                                                     If _cancellation Is cancellation Then _progress.Value = 65.0 + value * 0.35
                                                                  End Sub)
                 result = Await Task.Run(Function() BlockEnvelopeSmoother.Smooth(result, smoothingLevel, preserveBoundary.Value, cancellation.Token, smoothingProgress), cancellation.Token)
             End If

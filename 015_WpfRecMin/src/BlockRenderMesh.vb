@@ -31,7 +31,7 @@ Public NotInheritable Class BlockRenderMesh
             Dim first = Math.Max(0, group.StartIndex)
             ' Clamps the range to the block list. For example, StartIndex 900, Count 200 and 1000
             ' blocks give 100 candidates.
-            Dim count = CInt(Math.Max(0, Math.Min(group.Count, manager.Blocks.Count - first)))
+            Dim count = Math.Max(0, Math.Min(group.Count, manager.Blocks.Count - first))
             candidates = Enumerable.Range(first, count)
         Else
             candidates = visibility.ExteriorBlockIndices

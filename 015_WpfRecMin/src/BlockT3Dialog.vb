@@ -93,7 +93,7 @@ Public Class BlockT3Dialog
     End Sub
 
     Private Sub UpdateFractionControls()
-        _fractionOptions.Visibility = CType(If(_saveFraction.IsChecked, Visibility.Visible, Visibility.Collapsed), Visibility)
+        _fractionOptions.Visibility = If(_saveFraction.IsChecked, Visibility.Visible, Visibility.Collapsed)
         ' In only-calculate mode nothing is filtered, so mode and criterion have no effect.
         _mode.IsEnabled = _active AndAlso Not _onlyCalculate.IsChecked
         _criterion.IsEnabled = _mode.IsEnabled
@@ -264,9 +264,9 @@ Public Class BlockT3Dialog
         Dim keepAbove = _mode.SelectedIndex >= 4
         ' Indexed by _mode.SelectedIndex, so this order must match the _mode items. Both keep
         ' modes set keepAbove to True, and this region is what tells them apart.
-        Dim region = CType({BlockT3Region.Inside, BlockT3Region.Outside,
-                           BlockT3Region.Below, BlockT3Region.Above,
-                           BlockT3Region.Above, BlockT3Region.Below}(_mode.SelectedIndex), BlockT3Region)
+        Dim region = {BlockT3Region.Inside, BlockT3Region.Outside,
+                      BlockT3Region.Below, BlockT3Region.Above,
+                      BlockT3Region.Above, BlockT3Region.Below}(_mode.SelectedIndex)
         ' Casting the index relies on Centroid and WholeBlock being added in BlockT3Criterion's
         ' numeric order.
         Dim criterion = CType(_criterion.SelectedIndex, BlockT3Criterion)

@@ -175,7 +175,7 @@ Partial Public Class DrawViewWinForms
                 note.FontFamily = If(String.IsNullOrWhiteSpace(CStr(value)), "Arial", CStr(value).Trim)
             Case "Size"
                 ' Clamps to the same 1–512 range as the numeric editor.
-                note.FontSize = CDbl(Clamp(CDbl(value), 1.0, 512.0))
+                note.FontSize = Clamp(CDbl(value), 1.0, 512.0)
             Case "Bold"
                 note.Bold = CBool(value)
             Case "Italic"

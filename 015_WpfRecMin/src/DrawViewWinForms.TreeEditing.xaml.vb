@@ -60,7 +60,7 @@ Partial Public Class DrawViewWinForms
 #End Region
 
 #Region "Acceso a la configuración de novedades"
-    Private ReadOnly _sondeoAppearancePreferences As New SondeoAppearancePreferences(CType(Nothing, String))
+    Private ReadOnly _sondeoAppearancePreferences As New SondeoAppearancePreferences(Nothing)
 #End Region
 
 #Region "Árbol de entidades"
@@ -456,7 +456,7 @@ Private _showActiveInTree As Boolean = False
     End Sub
     Private Sub NodeTitleEditor_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs)
         Dim textBox = TryCast(sender, TextBox)
-        Dim node = TryCast(CType(textBox, FrameworkElement)?.DataContext, NodeVM)
+        Dim node = TryCast(textBox?.DataContext, NodeVM)
         If node IsNot Nothing Then
             If e.Key = Key.Enter Then
                 ' Edit mode is closed before the new title is committed.
@@ -473,7 +473,7 @@ Private _showActiveInTree As Boolean = False
     End Sub
     Private Sub NodeTitleEditor_LostFocus(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim textBox = TryCast(sender, TextBox)
-        Dim node = TryCast(CType(textBox, FrameworkElement)?.DataContext, NodeVM)
+        Dim node = TryCast(textBox?.DataContext, NodeVM)
         If node IsNot Nothing Then
             node.IsEditing = False
             node.CommitTitle(textBox.Text)
@@ -498,7 +498,7 @@ Private _showActiveInTree As Boolean = False
         Dim textBox = TryCast(sender, TextBox)
         If textBox Is Nothing Then Return
 
-        Dim prop = TryCast(CType(textBox, FrameworkElement).DataContext, PropVM)
+        Dim prop = TryCast(textBox.DataContext, PropVM)
         ' While a wheel change on this property is pending, the wheel value is committed and the
         ' box is refreshed from it instead of parsing its stale text.
         If prop IsNot Nothing AndAlso ReferenceEquals(_numericWheelProperty, prop) Then
@@ -510,7 +510,7 @@ Private _showActiveInTree As Boolean = False
     End Sub
 
     Private Sub CommitNumericProperty(textBox As TextBox)
-        Dim prop = TryCast(CType(textBox, FrameworkElement).DataContext, PropVM)
+        Dim prop = TryCast(textBox.DataContext, PropVM)
         ' A missing or disabled property keeps its previous value and the box reverts.
         If prop Is Nothing OrElse Not prop.IsEnabled Then
             RestoreNumericPropertyText(textBox)
@@ -540,7 +540,7 @@ Private _showActiveInTree As Boolean = False
     End Sub
 
     Private Sub RestoreNumericPropertyText(textBox As TextBox)
-        Dim prop = TryCast(CType(textBox, FrameworkElement).DataContext, PropVM)
+        Dim prop = TryCast(textBox.DataContext, PropVM)
         If prop Is Nothing Then Return
 
         textBox.Text = prop.NumericText
