@@ -548,14 +548,13 @@ Public Class BlockInformationDialog
             _checks.Clear()
             _columns.Clear()
             For Each field In capture.Fields
-                Dim found As DbColumnInfo = Nothing
+                Dim column As DbColumnInfo = Nothing
                 ' Model fields are matched to schema columns ignoring case. Fields absent from the
                 ' schema get a column description built from the model field.
-                found = If(schemaColumns Is Nothing, Nothing, schemaColumns.FirstOrDefault(Function(c) c.Name.Equals(field.Name, StringComparison.OrdinalIgnoreCase)))
-                If found Is Nothing Then
-                    found = MelviLor.BlockInformationOperations.Column(field)
+                column = If(schemaColumns Is Nothing, Nothing, schemaColumns.FirstOrDefault(Function(c) c.Name.Equals(field.Name, StringComparison.OrdinalIgnoreCase)))
+                If column Is Nothing Then
+                    column = MelviLor.BlockInformationOperations.Column(field)
                 End If
-                Dim column As DbColumnInfo = found
                 ' Fields the updater cannot write, and the id1 key column, are never offered.
                 If BlockDatabaseUpdater.CanUpdateField(column) AndAlso Not StringComparer.OrdinalIgnoreCase.Equals(column.Name, "id1") Then
                     ' When linked, a field missing from the database is listed but disabled and

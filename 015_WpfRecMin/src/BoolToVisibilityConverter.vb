@@ -51,7 +51,6 @@ Public Class BoolToVisibilityConverter
         End If
 
         ' Only Visible returns True. The Invert parameter is not applied here.
-        Dim b As Boolean = (CByte(value) = Visibility.Visible)
-        Return b
+        Return CByte(value) = Visibility.Visible
     End Function
 End Class

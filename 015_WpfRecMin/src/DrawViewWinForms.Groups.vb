@@ -31,9 +31,8 @@ Partial Public Class DrawViewWinForms
                 End If
             End Sub
         If EstaEnVista3D Then
-            Dim frm3D As MelviLor.FrmDraw = Frm
             ' Any linear geometry input on the form is ended before the 3D pick starts.
-            If frm3D IsNot Nothing Then frm3D.EndLinearGeometry()
+            Frm?.EndLinearGeometry()
             View3D.BeginNotePlacement(onPicked)
         Else
             Frm.BeginNotePlacement(onPicked)

@@ -32,10 +32,6 @@ Partial Public Class DrawViewWinForms
         oldGrid.Children.Add(_multipleGrid)
 
         ' CREAMOS 4 PANELES, EN EL PRIMERO LE AJUSTAMOS EL FORMULARIO CON EL DIBUJO
-        Dim frm0 = oldForm
-
-        Dim pnl1 As WinForms.Panel
-
         For i = 0 To 3
 
             Dim pane As New ViewPane With {.State = oldState.Clonar}
@@ -44,7 +40,7 @@ Partial Public Class DrawViewWinForms
             ' bound to the project, so only panes 1 to 3 need new controls. For the same reason
             ' pane 0 starts with its 3D view ready.
             pane.Host = If(i = 0, DefaultHost2D, New WindowsFormsHost)
-            pane.Form = If(i = 0, frm0, New FrmDraw With {.TopLevel = False, .FormBorderStyle = WinForms.FormBorderStyle.None, .Dock = WinForms.DockStyle.Fill})
+            pane.Form = If(i = 0, oldForm, New FrmDraw With {.TopLevel = False, .FormBorderStyle = WinForms.FormBorderStyle.None, .Dock = WinForms.DockStyle.Fill})
             pane.Form.SetRosetteGuide(_rosetteGuide)
             pane.ThreeD = If(i = 0, DefaultView3D, New Viewport3DView With {.Visibility = Visibility.Hidden})
             pane.Form.IndependentView = pane.State
@@ -57,9 +53,8 @@ Partial Public Class DrawViewWinForms
             ' HABILITAMOS EL FORMULARIO 2D
             If i > 0 Then
                 Dim panel2D As New WinForms.Panel With {.Dock = WinForms.DockStyle.Fill}
-                pnl1 = panel2D
-                pnl1.Controls.Add(pane.Form)
-                pane.Host.Child = pnl1
+                panel2D.Controls.Add(pane.Form)
+                pane.Host.Child = panel2D
                 pane.Form.SetProyecto(_proyecto)
                 pane.Form.Show()
                 pane.Form.SetViewBackgroundColor(_multiBackground2D)
