@@ -232,12 +232,12 @@ Public Class CapaDialog
             Next
             For Each depositReference In RMFreeCore.IO.Xml.DepositsXmlReader.LoadDeposits(
                     RMFreeCore.Common.RecMinPaths.AppDataPath).Where(Function(d) d.IsServer)
-                Dim conection = RMFreeCore.IO.Xml.ConnectionsXmlReader.LoadConnectionByCodigo(RMFreeCore.Common.RecMinPaths.AppDataPath, depositReference.IdConnection)
+                Dim connection = RMFreeCore.IO.Xml.ConnectionsXmlReader.LoadConnectionByCodigo(RMFreeCore.Common.RecMinPaths.AppDataPath, depositReference.IdConnection)
                 ' A deposit whose connection code can't be found is left out of the list.
-                If conection Is Nothing Then Continue For
+                If connection Is Nothing Then Continue For
                 _source.Items.Add(New SourceChoice() With {.Name = depositReference.Nombre & " — " & depositReference.BdGeodata,
                     .Deposit = depositReference,
-                    .Info = New DbBlkInfo() With {.TipoDb = depositReference.TipoBd, .Conexion = conection,
+                    .Info = New DbBlkInfo() With {.TipoDb = depositReference.TipoBd, .Conexion = connection,
                                                  .GeodataDb = depositReference.BdGeodata}})
             Next
             ' If no listed deposit matches, FirstOrDefault returns Nothing and no source is

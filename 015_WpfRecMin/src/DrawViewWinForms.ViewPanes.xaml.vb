@@ -71,9 +71,9 @@ Partial Public Class DrawViewWinForms
             pane.Body.Children.Add(pane.Host)
             pane.Body.Children.Add(pane.ThreeD)
             pane.Header = New DockPanel With {.LastChildFill = True, .Margin = New Thickness(3)}
-            Dim Btn = New Button With {.Content = "⛶", .ToolTip = MultiText("Maximize"), .Padding = New Thickness(8, 1, 8, 1)}
-            DockPanel.SetDock(Btn, Dock.Right)
-            pane.Header.Children.Add(Btn)
+            Dim maximizeButton = New Button With {.Content = "⛶", .ToolTip = MultiText("Maximize"), .Padding = New Thickness(8, 1, 8, 1)}
+            DockPanel.SetDock(maximizeButton, Dock.Right)
+            pane.Header.Children.Add(maximizeButton)
             pane.Selector = New ComboBox With {.MinWidth = 115, .Foreground = Brushes.Black, .Background = Brushes.White, .Margin = New Thickness(0, 0, 4, 0)}
             For Each strTag In {"XY", "XZ", "YZ", "Perspective", "Orthographic", "Bottom", "North", "West"}
                 pane.Selector.Items.Add(MultiText(strTag))
@@ -95,7 +95,7 @@ Partial Public Class DrawViewWinForms
             AddHandler pane.Frame.PreviewMouseWheel, AddressOf Pane_PreviewMouseWheel
             AddHandler pane.Form.ViewportInteraction, AddressOf Pane_ViewportInteraction
             AddHandler pane.Selector.SelectionChanged, AddressOf ChangeViewPane
-            AddHandler Btn.Click, AddressOf MaximizePane
+            AddHandler maximizeButton.Click, AddressOf MaximizePane
             AddHandler pane.Host.SizeChanged, AddressOf PnlBody2D_SizeChanged
 
             _paneChanging = True
@@ -113,15 +113,15 @@ Partial Public Class DrawViewWinForms
 
         Next
 
-        Dim splt1 As New GridSplitter With {.Width = 5, .HorizontalAlignment = HorizontalAlignment.Stretch, .VerticalAlignment = VerticalAlignment.Stretch, .ResizeDirection = GridResizeDirection.Columns, .ResizeBehavior = GridResizeBehavior.PreviousAndNext}
-        Grid.SetColumn(splt1, 1)
-        Grid.SetRowSpan(splt1, 3)
-        _multipleGrid.Children.Add(splt1)
+        Dim columnSplitter As New GridSplitter With {.Width = 5, .HorizontalAlignment = HorizontalAlignment.Stretch, .VerticalAlignment = VerticalAlignment.Stretch, .ResizeDirection = GridResizeDirection.Columns, .ResizeBehavior = GridResizeBehavior.PreviousAndNext}
+        Grid.SetColumn(columnSplitter, 1)
+        Grid.SetRowSpan(columnSplitter, 3)
+        _multipleGrid.Children.Add(columnSplitter)
 
-        Dim splt2 As New GridSplitter With {.Height = 5, .HorizontalAlignment = HorizontalAlignment.Stretch, .VerticalAlignment = VerticalAlignment.Stretch, .ResizeDirection = GridResizeDirection.Rows, .ResizeBehavior = GridResizeBehavior.PreviousAndNext}
-        Grid.SetRow(splt2, 1)
-        Grid.SetColumnSpan(splt2, 3)
-        _multipleGrid.Children.Add(splt2)
+        Dim rowSplitter As New GridSplitter With {.Height = 5, .HorizontalAlignment = HorizontalAlignment.Stretch, .VerticalAlignment = VerticalAlignment.Stretch, .ResizeDirection = GridResizeDirection.Rows, .ResizeBehavior = GridResizeBehavior.PreviousAndNext}
+        Grid.SetRow(rowSplitter, 1)
+        Grid.SetColumnSpan(rowSplitter, 3)
+        _multipleGrid.Children.Add(rowSplitter)
 
         ' Clearing the active pane makes ActivatePane run in full even if pane 0 was already
         ' active, and skips saving state for a pane that no longer exists.
@@ -131,8 +131,8 @@ Partial Public Class DrawViewWinForms
         ' Panes 1 to 3 get their views applied here. Pane 0 keeps the view the project already
         ' had.
         For i = 1 To 3
-            Dim pno = _viewPanes(i)
-            SetPaneView(pno, pno.Selector.SelectedIndex)
+            Dim pane = _viewPanes(i)
+            SetPaneView(pane, pane.Selector.SelectedIndex)
         Next
 
         ' Deferred to Loaded priority so that it runs after layout has sized the new hosts.
@@ -242,8 +242,8 @@ Partial Public Class DrawViewWinForms
         pane.Form.IsActiveViewport = True
         pane.ThreeD.IsActiveViewport = True
 
-        For Each pno In _viewPanes
-            pno.Frame.BorderBrush = If(pno Is pane, Brushes.DodgerBlue, Brushes.Gray)
+        For Each eachPane In _viewPanes
+            eachPane.Frame.BorderBrush = If(eachPane Is pane, Brushes.DodgerBlue, Brushes.Gray)
         Next
 
         SyncPaneSelector()

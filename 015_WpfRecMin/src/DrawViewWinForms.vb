@@ -27,24 +27,24 @@ Partial Public Class DrawViewWinForms
    Private Sub CtxAlongLineProfiles_Click(sender As Object, e As RoutedEventArgs)
       e.Handled = True
       If Not CanGenerateAlongLineProfiles() Then Return
-      Dim pr = _proyecto
+      Dim project = _proyecto
       Dim groupIndex = SelectedNodes.Single.GroupIndex
-      Dim line = pr.Lineas.Groups(groupIndex)
-      Dim revision = pr.GeometryRevision
+      Dim line = project.Lineas.Groups(groupIndex)
+      Dim revision = project.GeometryRevision
       _alongProfilesRunning = True
       Try
-         Dim snapshot = AlongLineProfileOperations.Capture(pr, groupIndex)
+         Dim snapshot = AlongLineProfileOperations.Capture(project, groupIndex)
          Dim dialog As New AlongLineProfilesDialog(snapshot, line.Name) With {.Owner = Window.GetWindow(Me)}
          ' A closed or disposed project, or a different project loaded while the dialog was open,
          ' ends the action with no message.
-         If dialog.ShowDialog <> True OrElse pr.IsDisposed OrElse
-            Not ReferenceEquals(pr, _proyecto) Then Return
+         If dialog.ShowDialog <> True OrElse project.IsDisposed OrElse
+            Not ReferenceEquals(project, _proyecto) Then Return
          ' The dialog works on the snapshot taken before it opened. If the geometry revision
          ' moved, or the line object at this index was replaced, the result is rejected with
          ' "SourceChanged" instead of being added.
-         If revision <> pr.GeometryRevision OrElse
-            Not ReferenceEquals(line, pr.Lineas.Groups(groupIndex)) Then Throw New ArgumentException("SourceChanged")
-         Dim index = AlongLineProfileOperations.AddResult(pr, dialog.Result, line.Name,
+         If revision <> project.GeometryRevision OrElse
+            Not ReferenceEquals(line, project.Lineas.Groups(groupIndex)) Then Throw New ArgumentException("SourceChanged")
+         Dim index = AlongLineProfileOperations.AddResult(project, dialog.Result, line.Name,
                                                           AlongLineProfilesDialog.T("Title"))
          ' A negative index means nothing was added, so the tree and views are not refreshed.
          If index < 0 Then

@@ -206,27 +206,27 @@ Partial Public Class DrawViewWinForms
     ''' </summary>
     Private Sub NumericSliderValueTextBox_PreviewMouseWheel(sender As Object, e As MouseWheelEventArgs)
         Dim textBox = TryCast(sender, TextBox)
-        Dim property_vm = TryCast(textBox?.DataContext, PropVM)
-        If property_vm Is Nothing OrElse Not property_vm.IsEnabled OrElse Not property_vm.IsNumericEditor Then Return
+        Dim prop = TryCast(textBox?.DataContext, PropVM)
+        If prop Is Nothing OrElse Not prop.IsEnabled OrElse Not prop.IsNumericEditor Then Return
         ' A pending edit on another property is committed first, so switching boxes never
         ' drops it.
-        If _numericWheelProperty IsNot Nothing AndAlso Not ReferenceEquals(_numericWheelProperty, property_vm) Then
+        If _numericWheelProperty IsNot Nothing AndAlso Not ReferenceEquals(_numericWheelProperty, prop) Then
             CommitPendingNumericWheel()
         End If
 
-        _numericWheelProperty = property_vm
-        If property_vm.IsSliderEditor Then property_vm.BeginSliderEdit()
-        Dim change = property_vm.SliderWheelChange
+        _numericWheelProperty = prop
+        If prop.IsSliderEditor Then prop.BeginSliderEdit()
+        Dim change = prop.SliderWheelChange
         If Double.IsNaN(change) OrElse Double.IsInfinity(change) OrElse change <= 0 Then change = 0.1
         Dim direction = If(e.Delta > 0, change, -change)
         ' Negative decimals are treated as 0, and midpoints round away from zero. For example,
         ' 2.0 plus a step of 0.25 with 1 decimal gives 2.25, which becomes 2.3.
-        Dim value = Math.Round(property_vm.NumericValue + direction, Math.Max(0, property_vm.NumericDecimals), MidpointRounding.AwayFromZero)
+        Dim value = Math.Round(prop.NumericValue + direction, Math.Max(0, prop.NumericDecimals), MidpointRounding.AwayFromZero)
         ' The minimum is applied before the maximum, so if the minimum exceeds the maximum,
         ' the maximum wins.
-        If property_vm.NumericMinimum.HasValue Then value = Math.Max(property_vm.NumericMinimum.Value, value)
-        If property_vm.NumericMaximum.HasValue Then value = Math.Min(property_vm.NumericMaximum.Value, value)
-        property_vm.NumericValue = value
+        If prop.NumericMinimum.HasValue Then value = Math.Max(prop.NumericMinimum.Value, value)
+        If prop.NumericMaximum.HasValue Then value = Math.Min(prop.NumericMaximum.Value, value)
+        prop.NumericValue = value
 
         EnsureNumericWheelCommitTimer()
         ' Restarting the timer pushes the commit back on every wheel event.
@@ -238,17 +238,17 @@ Partial Public Class DrawViewWinForms
 
     Private Sub CommitPendingNumericWheel()
         If _numericWheelCommitTimer IsNot Nothing Then _numericWheelCommitTimer.Stop()
-        Dim property_vm = _numericWheelProperty
+        Dim prop = _numericWheelProperty
         ' The field is cleared before committing, so a re-entrant call cannot commit the same
         ' edit twice.
         _numericWheelProperty = Nothing
-        If property_vm Is Nothing Then Return
-        If property_vm.IsSliderEditor Then
+        If prop Is Nothing Then Return
+        If prop.IsSliderEditor Then
             ' Slider editors finish the edit begun in the wheel handler. Other editors push
             ' the value through the model delegate, if one is set.
-            property_vm.CommitSliderEdit()
+            prop.CommitSliderEdit()
         Else
-            property_vm.ApplyNumericToModel?.Invoke(property_vm.NumericValue)
+            prop.ApplyNumericToModel?.Invoke(prop.NumericValue)
         End If
     End Sub
 

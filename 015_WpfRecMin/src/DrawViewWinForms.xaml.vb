@@ -160,32 +160,32 @@ Partial Public Class DrawViewWinForms
 
     Private Sub CtxAdvancedImplicitLithology_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
-        Dim co = TryCast(Window.GetWindow(Me), MainWindow)
-        If co Is Nothing Then Exit Sub
+        Dim mainWindow = TryCast(Window.GetWindow(Me), MainWindow)
+        If mainWindow Is Nothing Then Exit Sub
         ' Only drillhole nodes are passed (the menu shows for drillhole selections); other selected
         ' types are ignored.
-        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex), True, True)
+        mainWindow.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex), True, True)
     End Sub
 
     Private Sub CtxRoofBaseModel_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
-        Dim co = TryCast(Window.GetWindow(Me), MainWindow)
-        If co Is Nothing Then Exit Sub
-        co.OpenRoofBaseModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex))
+        Dim mainWindow = TryCast(Window.GetWindow(Me), MainWindow)
+        If mainWindow Is Nothing Then Exit Sub
+        mainWindow.OpenRoofBaseModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex))
     End Sub
 
     Private Sub CtxImplicitLithology_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
-        Dim co = TryCast(Window.GetWindow(Me), MainWindow)
-        If co Is Nothing Then Exit Sub
-        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex), True, False)
+        Dim mainWindow = TryCast(Window.GetWindow(Me), MainWindow)
+        If mainWindow Is Nothing Then Exit Sub
+        mainWindow.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex), True, False)
     End Sub
 
     Private Sub CtxLithologyModel_Click(sender As Object, e As RoutedEventArgs)
         e.Handled = True
-        Dim co = TryCast(Window.GetWindow(Me), MainWindow)
-        If co Is Nothing Then Exit Sub
-        co.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex), False, False)
+        Dim mainWindow = TryCast(Window.GetWindow(Me), MainWindow)
+        If mainWindow Is Nothing Then Exit Sub
+        mainWindow.OpenLithologyModel(SelectedNodes.Where(Function(n) n.Tipo = TipoEntidad.Sondeo).Select(Function(n) n.GroupIndex), False, False)
     End Sub
 
     Private Sub OnLinearPreviewChanged(sender As FrmDraw, preview As Lines.LinearGeometryPreview)
