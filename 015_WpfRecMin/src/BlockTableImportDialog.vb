@@ -546,7 +546,7 @@ Partial Public Class BlockTableImportDialog
             If String.IsNullOrEmpty(name) Then Throw New ArgumentException("MissingSheet")
             ' The NUL separator and Integer.MaxValue row limit read the whole sheet without
             ' text splitting.
-            Return BlockImportFile.FromRows(path, BlockSpreadsheetReader.Read(path, name, token), header, name, names, Chr(0), token, False, Integer.MaxValue)
+            Return BlockImportFile.FromRows(path, BlockSpreadsheetReader.Read(path, name, token), header, name, names, ControlChars.NullChar, token, False, Integer.MaxValue)
         End If
         Return BlockImportFile.Read(path, sheet, separator, header, token)
     End Function
@@ -626,7 +626,7 @@ Partial Public Class BlockTableImportDialog
         Dim sheetName = TryCast(_sheet.SelectedItem, String), separator As Char? = Nothing
         ' Index 0 is Auto, which leaves the separator unset. Other indices map one-for-one,
         ' offset by one, to the separator items. For example, index 2 (Semicolon) gives ';'.
-        If _separator.SelectedIndex > 0 Then separator = {","c, ";"c, Chr(9), "|"c, " "c}(_separator.SelectedIndex - 1)
+        If _separator.SelectedIndex > 0 Then separator = {","c, ";"c, ControlChars.Tab, "|"c, " "c}(_separator.SelectedIndex - 1)
         Dim header = _header.IsChecked, sampleRows = CInt(_sampleRows.SelectedItem)
         Dim source = BeginWork()
         _status.Text = T("Reading")
