@@ -22,7 +22,7 @@ Imports WpfRecMin.View
 
 
 Imports ACadSharp
-Imports WinForms.DataVisualization.Charting
+Imports System.Windows.Forms.DataVisualization.Charting
 Imports HelixToolkit.Wpf.SharpDX
 Imports SharpDX
 

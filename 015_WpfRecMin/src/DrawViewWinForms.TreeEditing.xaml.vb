@@ -19,8 +19,8 @@ Imports RMFreeCore.Configuration
 Imports GarmeRen
 Imports DalleTo.Utilitats
 
-Imports WinForms.DataVisualization
-Imports WinForms.DataVisualization.Charting
+Imports System.Windows.Forms.DataVisualization
+Imports System.Windows.Forms.DataVisualization.Charting
 
 Partial Public Class DrawViewWinForms
     Inherits UserControl
