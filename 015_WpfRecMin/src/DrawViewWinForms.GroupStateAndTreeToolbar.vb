@@ -4,10 +4,10 @@ Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Markup
 Imports System.Windows.Media
-Imports gdal_csharp
-Imports ogr_csharp
+Imports OSGeo.GDAL
+Imports OSGeo.OGR
 Imports OreControl
-Imports osr_csharp
+Imports OSGeo.OSR
 Imports QuavaRex.Dxf
 Imports MelviLor
 Imports MelviLor.DatosSondeosWPF
