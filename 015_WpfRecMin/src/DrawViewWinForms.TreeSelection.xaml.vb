@@ -304,16 +304,16 @@ Partial Public Class DrawViewWinForms
     Private Sub SincronizarSeleccionProyectoDesdeArbol()
         If _proyecto Is Nothing Then Exit Sub
 
-        Dim temp As New List(Of EntityRef)
+        Dim selection As New List(Of EntityRef)
         For Each n In SelectedNodes
             ' Nodes with a negative GroupIndex are left out; when nothing qualifies, SetSelection
             ' receives an empty list.
             If n IsNot Nothing AndAlso n.GroupIndex >= 0 Then
-                temp.Add(New EntityRef With {.Tipo = n.Tipo, .GroupIndex = n.GroupIndex})
+                selection.Add(New EntityRef With {.Tipo = n.Tipo, .GroupIndex = n.GroupIndex})
             End If
         Next
 
-        _proyecto.SetSelection(temp)
+        _proyecto.SetSelection(selection)
     End Sub
 
     ''' <summary>Nodos raíz visibles teniendo en cuenta el filtro activo.</summary>

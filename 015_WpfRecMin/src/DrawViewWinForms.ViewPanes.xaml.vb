@@ -294,11 +294,11 @@ Partial Public Class DrawViewWinForms
             Grid.SetColumnSpan(pane.Frame, If(singleFrame OrElse stacked, 3, 1))
         Next
 
-        For Each splt In _multipleGrid.Children.OfType(Of GridSplitter)()
+        For Each splitter In _multipleGrid.Children.OfType(Of GridSplitter)()
             Dim resizeDirection = If(stacked, GridResizeDirection.Rows, GridResizeDirection.Columns)
             ' In two-pane mode only the splitter between the two panes is shown: the row splitter
             ' when stacked, the column splitter otherwise.
-            splt.Visibility = If(singleFrame OrElse (_viewPaneCount = 2 AndAlso splt.ResizeDirection <> resizeDirection), Visibility.Hidden, Visibility.Visible)
+            splitter.Visibility = If(singleFrame OrElse (_viewPaneCount = 2 AndAlso splitter.ResizeDirection <> resizeDirection), Visibility.Hidden, Visibility.Visible)
         Next
 
     End Sub
