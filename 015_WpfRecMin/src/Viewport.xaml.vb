@@ -104,21 +104,21 @@ Partial Public Class Viewport3DView
 
     ''' <summary>
     ''' Creates the selectable image used by the technical print composer with the
-    ''' projection-neutral visible height.
+    ''' projection-neutral visible width.
     ''' </summary>
     Public Function CreatePrintPanel(bounds As System.Drawing.RectangleF) As TechnicalPrintPanel
         Dispatcher.VerifyAccess()
 
         Dim orthographicCamera = TryCast(viewport.Camera, OrthographicCamera)
         Dim perspectiveCamera = TryCast(viewport.Camera, PerspectiveCamera)
-        Dim visibleHeight As Double
+        Dim visibleWidth As Double
         If orthographicCamera IsNot Nothing Then
-            visibleHeight = orthographicCamera.Width
+            visibleWidth = orthographicCamera.Width
         ElseIf perspectiveCamera IsNot Nothing Then
             ' This is the visible extent at the look target. With a LookDirection length of 100
             ' and a 60° field of view, it is 2 × 100 × tan 30° ≈ 115.5.
-            visibleHeight = 2.0 * perspectiveCamera.LookDirection.Length *
-                             Math.Tan(perspectiveCamera.FieldOfView * Math.PI / 360.0)
+            visibleWidth = 2.0 * perspectiveCamera.LookDirection.Length *
+                            Math.Tan(perspectiveCamera.FieldOfView * Math.PI / 360.0)
         Else
             ' Other camera types fail before any bitmap is allocated.
             Throw New InvalidOperationException(LocalizationService.T("TechnicalPrint", "CaptureFailed"))
@@ -126,7 +126,7 @@ Partial Public Class Viewport3DView
 
         Dim image = CapturePrintImage(3000, 3000)
         Try
-            Return New TechnicalPrintPanel(bounds, image, visibleHeight, perspectiveCamera IsNot Nothing)
+            Return New TechnicalPrintPanel(bounds, image, visibleWidth, perspectiveCamera IsNot Nothing)
         Catch
             ' The panel owns the image only once it is constructed; if construction fails, the
             ' image is disposed here.
