@@ -123,9 +123,9 @@ Partial Public Class Viewport3DView
         ActualizarHeadLight()
 
         AddHandler viewport.CameraChanged, AddressOf Viewport_CameraChanged
-        AddHandler sldAmbient.ValueChanged, AddressOf ambServer
-        AddHandler sldDiffuse.ValueChanged, AddressOf difServer
-        AddHandler sldSpecular.ValueChanged, AddressOf speServer
+        AddHandler sldAmbient.ValueChanged, AddressOf sldAmbient_ValueChanged
+        AddHandler sldDiffuse.ValueChanged, AddressOf sldDiffuse_ValueChanged
+        AddHandler sldSpecular.ValueChanged, AddressOf sldSpecular_ValueChanged
 
         AplicarModoIluminacion(ModoIluminacion3D.ColorTecnico)
 
@@ -528,15 +528,15 @@ Partial Public Class Viewport3DView
     End Sub
 
     ' The three light sliders of the lighting panel re-apply the lights.
-    Private Sub ambServer(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
+    Private Sub sldAmbient_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
         ActualizarIluminacion()
     End Sub
 
-    Private Sub difServer(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
+    Private Sub sldDiffuse_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
         ActualizarIluminacion()
     End Sub
 
-    Private Sub speServer(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
+    Private Sub sldSpecular_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
         ActualizarIluminacion()
     End Sub
 
