@@ -202,13 +202,13 @@ Partial Public Class Viewport3DView
 
                     End If
 
-                    Dim index2 = 0
+                    Dim labelIndex = 0
                     ' Labels per billboard image shrink with the square of the font size: size 8
                     ' gives 128, size 16 gives 32, size 32 gives 8, and size 4 gives 512, clamped
                     ' to 128. SondeoNameFontSize must be positive; zero makes the ratio infinite
                     ' and CInt overflows.
-                    Dim slize = Clamp(CInt(128 * (8.0 / drillNameStyle.SondeoNameFontSize) ^ 2), 8, 128)
-                    For Each slice In Chunk(Labels, slize)
+                    Dim labelsPerImage = Clamp(CInt(128 * (8.0 / drillNameStyle.SondeoNameFontSize) ^ 2), 8, 128)
+                    For Each slice In Chunk(Labels, labelsPerImage)
                         Dim sourceImage = slice.ToBillboardImage3D(viewport.EffectsManager)
                         Dim label = New HelixToolkit.Wpf.SharpDX.BillboardTextModel3D() With {
                                 .Geometry = sourceImage,
@@ -220,8 +220,8 @@ Partial Public Class Viewport3DView
                         ' Label keys restart at labels-0 on each pass, so the active and inactive
                         ' passes produce the same keys. The axis, marks, lito and assay keys
                         ' repeat across passes in the same way.
-                        RegisterModel(New EntityKey(TipoEntidad.Sondeo, groupIndex, "labels-" & index2), label)
-                        index2 += 1
+                        RegisterModel(New EntityKey(TipoEntidad.Sondeo, groupIndex, "labels-" & labelIndex), label)
+                        labelIndex += 1
                     Next
                 End If
 
@@ -232,28 +232,28 @@ Partial Public Class Viewport3DView
                     Dim theta As Integer = 20
                     ' One mesh per final display color, so each color becomes a single model
                     ' instead of one per interval.
-                    Dim group0 As New Dictionary(Of Integer, HelixToolkit.Geometry.MeshBuilder)
+                    Dim meshesByColor As New Dictionary(Of Integer, HelixToolkit.Geometry.MeshBuilder)
                     For Each sondeo In manager.GetSondeosOfGroup(groupIndex).Where(Function(h) h.Active = unitActive.Value)
                         If sondeo IsNot Nothing AndAlso sondeo.Lithologias IsNot Nothing Then
                             For Each intervalo In New GarmeRen.SondeoZoneDisplay(sondeo, group).LithologyIntervals()
                                 If intervalo IsNot Nothing Then
                                     Dim colorInt = GarmeRen.SondeoIntervalColor.ToArgb(intervalo.ColorArgb)
                                     colorInt = GarmeRen.SondeoZoneDisplay.DisplayColor(colorInt, intervalo)
-                                    If Not group0.ContainsKey(colorInt) Then
-                                        group0(colorInt) = New HelixToolkit.Geometry.MeshBuilder(True, True, False)
+                                    If Not meshesByColor.ContainsKey(colorInt) Then
+                                        meshesByColor(colorInt) = New HelixToolkit.Geometry.MeshBuilder(True, True, False)
                                     End If
                                     ' A joint sphere of the tube radius covers the seam where this
                                     ' interval meets the previous one.
                                     If GarmeRen.SondeoZoneDisplay.LithologyJointAtStart(intervalo) Then
-                                        group0(colorInt).AddSphere(ToVec3(intervalo.PuntoInicio), CSng(mitadDiam), theta, 10)
+                                        meshesByColor(colorInt).AddSphere(ToVec3(intervalo.PuntoInicio), CSng(mitadDiam), theta, 10)
                                     End If
-                                    group0(colorInt).AddCylinder(ToVec3(intervalo.PuntoInicio), ToVec3(intervalo.PuntoFin), CSng(mitadDiam), theta, True, True)
+                                    meshesByColor(colorInt).AddCylinder(ToVec3(intervalo.PuntoInicio), ToVec3(intervalo.PuntoFin), CSng(mitadDiam), theta, True, True)
                                 End If
                             Next
                         End If
                     Next
 
-                    For Each acc In group0
+                    For Each acc In meshesByColor
 
                         Dim mesh = HelixToolkit.SharpDX.Converter.ToMeshGeometry3D(acc.Value)
                         If mesh IsNot Nothing AndAlso mesh.Positions IsNot Nothing AndAlso mesh.Positions.Count <> 0 Then
