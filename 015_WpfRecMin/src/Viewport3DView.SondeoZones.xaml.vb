@@ -161,19 +161,19 @@ Partial Public Class Viewport3DView
         Dim counter = 0
 
         For Each chunk As TextInfoExt() In RecMinCompat.Chunk(labels, labelChunkSize)
-            Dim _image = BitmapExtensions.ToBillboardImage3D(
+            Dim sourceImage = BitmapExtensions.ToBillboardImage3D(
                 chunk, viewport.EffectsManager,
                 4096, 4096, False)
 
-            Dim _text = New BillboardTextModel3D() With {
-                .Geometry = _image,
+            Dim label = New BillboardTextModel3D() With {
+                .Geometry = sourceImage,
                 .FixedSize = True,
                 .IsHitTestVisible = False,
                 .Tag = chunk
                     }
-            viewport.Items.Add(_text)
+            viewport.Items.Add(label)
             ' The counter keeps each chunk's key unique within the group.
-            RegisterModel(New EntityKey(TipoEntidad.Sondeo, index, $"zone_labels-{counter}"), _text)
+            RegisterModel(New EntityKey(TipoEntidad.Sondeo, index, $"zone_labels-{counter}"), label)
 
             counter += 1
         Next
@@ -249,7 +249,7 @@ Partial Public Class Viewport3DView
             addNeighbor(indices(i + 2), indices(i))
         Next
 
-        For _pass = 1 To 3
+        For pass = 1 To 3
             ' Each pass reads only the previous pass's values, so the result does not depend on
             ' vertex order.
             Dim temp = result.ToArray()
@@ -336,11 +336,11 @@ Partial Public Class Viewport3DView
     Public Sub SetBackgroundColor(argb As Integer)
         ' The value is packed as AARRGGBB. Masking after the shift also works for negative values,
         ' so &HFF102030 gives A 255, R 16, G 32, B 48.
-        Dim _a As Byte = CType((argb >> 24) And &HFF, Byte)
-        Dim _r As Byte = CType((argb >> 16) And &HFF, Byte)
-        Dim _g As Byte = CType((argb >> 8) And &HFF, Byte)
-        Dim _b As Byte = CType(argb And &HFF, Byte)
-        viewport.BackgroundColor = System.Windows.Media.Color.FromArgb(_a, _r, _g, _b)
+        Dim alpha As Byte = CType((argb >> 24) And &HFF, Byte)
+        Dim red As Byte = CType((argb >> 16) And &HFF, Byte)
+        Dim green As Byte = CType((argb >> 8) And &HFF, Byte)
+        Dim blue As Byte = CType(argb And &HFF, Byte)
+        viewport.BackgroundColor = System.Windows.Media.Color.FromArgb(alpha, red, green, blue)
         ' Sondeo name colours are recomputed after every background change.
         RefreshSondeoNameColors3D()
     End Sub
