@@ -252,7 +252,7 @@ Partial Public Class Viewport3DView
         For pass = 1 To 3
             ' Each pass reads only the previous pass's values, so the result does not depend on
             ' vertex order.
-            Dim temp = result.ToArray()
+            Dim smoothed = result.ToArray()
 
             For i = 0 To result.Length - 1
                 Dim sum = Vector3.Zero
@@ -276,10 +276,10 @@ Partial Public Class Viewport3DView
 
                 ' The blend is kept only while it stays within about 69.5 degrees (cos 0.35) of
                 ' the vertex's original normal. Otherwise the value from the previous pass stays.
-                If Vector3.Dot(averaged, unit(i)) >= 0.35F Then temp(i) = averaged
+                If Vector3.Dot(averaged, unit(i)) >= 0.35F Then smoothed(i) = averaged
             Next
 
-            result = temp
+            result = smoothed
         Next
 
         Return result.ToList()
