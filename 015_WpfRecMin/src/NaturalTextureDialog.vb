@@ -105,20 +105,20 @@ Partial Public Class NaturalTextureDialog
             Next
         Next
 
-        Dim preview_panel As New StackPanel() With {.Margin = New Thickness(10, 0, 0, 0)}
-        Grid.SetColumn(preview_panel, 1)
-        layout.Children.Add(preview_panel)
-        preview_panel.Children.Add(_preview)
-        preview_panel.Children.Add(_name)
+        Dim previewPanel As New StackPanel() With {.Margin = New Thickness(10, 0, 0, 0)}
+        Grid.SetColumn(previewPanel, 1)
+        layout.Children.Add(previewPanel)
+        previewPanel.Children.Add(_preview)
+        previewPanel.Children.Add(_name)
         ' The cast to Control gives the tuple array one common element type.
         For Each item In {("Scale", DirectCast(_scale, Control)), ("Angle", DirectCast(_angle, Control)), ("Intensity", DirectCast(_opacity, Control))}
-            preview_panel.Children.Add(New TextBlock() With {.Text = T(item.Item1), .Margin = New Thickness(0, 12, 0, 5)})
-            preview_panel.Children.Add(item.Item2)
-            If item.Item1 = "Angle" Then preview_panel.Children.Add(_angleValue)
-            If item.Item1 = "Intensity" Then preview_panel.Children.Add(_opacityValue)
+            previewPanel.Children.Add(New TextBlock() With {.Text = T(item.Item1), .Margin = New Thickness(0, 12, 0, 5)})
+            previewPanel.Children.Add(item.Item2)
+            If item.Item1 = "Angle" Then previewPanel.Children.Add(_angleValue)
+            If item.Item1 = "Intensity" Then previewPanel.Children.Add(_opacityValue)
         Next
-        preview_panel.Children.Add(New TextBlock() With {.Text = T("PreviewHint"), .TextWrapping = TextWrapping.Wrap, .Margin = New Thickness(0, 12, 0, 0)})
-        preview_panel.Children.Add(_error)
+        previewPanel.Children.Add(New TextBlock() With {.Text = T("PreviewHint"), .TextWrapping = TextWrapping.Wrap, .Margin = New Thickness(0, 12, 0, 0)})
+        previewPanel.Children.Add(_error)
 
         ' Handlers are attached only after initial values are set. UpdatePreview at the end
         ' renders the first state once.

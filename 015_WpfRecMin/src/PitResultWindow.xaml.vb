@@ -278,9 +278,9 @@ Public Class PitResultWindow : Inherits ParameterWindow
         ' The left field goes on the primary axis and the right field on the secondary axis.
         For Each item In {(_left.SelectedValue.ToString(), AxisType.Primary, Color.SteelBlue), (_right.SelectedValue.ToString(), AxisType.Secondary, Color.DarkOrange)}
             Dim lineSeries As New Series(_labels(item.Item1)) With {.ChartArea = "Pit", .ChartType = If(_smooth.IsChecked, SeriesChartType.Spline, SeriesChartType.Line), .BorderWidth = 2, .YAxisType = item.Item2, .Color = item.Item3, .MarkerStyle = MarkerStyle.Circle, .MarkerSize = 5}
-            Dim property_ = GetType(PitPlotRow).GetProperty(item.Item1)
+            Dim fieldProperty = GetType(PitPlotRow).GetProperty(item.Item1)
             For Each row In _rows
-                Dim number As Double = Convert.ToDouble(property_.GetValue(row))
+                Dim number As Double = Convert.ToDouble(fieldProperty.GetValue(row))
                 Dim index = lineSeries.Points.AddXY(row.Price, number)
                 If If(item.Item2 = AxisType.Primary, _leftLabels.IsChecked, _rightLabels.IsChecked) Then lineSeries.Points(index).Label = ValueLabel(number, item.Item1)
                 lineSeries.Points(index).ToolTip = row.Price.ToString("G") & " · " & _labels(item.Item1) & ": " & number.ToString("G", CultureInfo.CurrentCulture)

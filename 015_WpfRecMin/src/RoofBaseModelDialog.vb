@@ -573,8 +573,8 @@ Public Class RoofBaseModelDialog
             ' The end with the larger Z is placed first, so index 0 is always the upper end. That
             ' end gets the salmon marker and the caption.
             If ends(0).Z < ends(1).Z Then Array.Reverse(ends)
-            For end_index = 0 To 1
-                Dim projected = ProjectToScreen(ends(end_index))
+            For endIndex = 0 To 1
+                Dim projected = ProjectToScreen(ends(endIndex))
                 If projected Is Nothing Then Continue For
 
                 Dim markerSize = If(_hover IsNot Nothing AndAlso _hover.Value = interval.Id,
@@ -583,13 +583,13 @@ Public Class RoofBaseModelDialog
                     .Width = markerSize, .Height = markerSize,
                     .Stroke = PreviewBrush("Text"), .StrokeThickness = 1,
                     .Fill = If(pending, Brushes.LimeGreen, If(selected.GetValueOrDefault(),
-                        If(end_index = 0, Brushes.Salmon, Brushes.DeepSkyBlue), Brushes.DimGray))
+                        If(endIndex = 0, Brushes.Salmon, Brushes.DeepSkyBlue), Brushes.DimGray))
                 }
                 Canvas.SetLeft(marker, projected.Value.X - markerSize / 2)
                 Canvas.SetTop(marker, projected.Value.Y - markerSize / 2)
                 _overlay.Children.Add(marker)
 
-                If end_index = 0 Then
+                If endIndex = 0 Then
                     Dim caption As New TextBlock With {
                         .Text = interval.HoleName & " #" & interval.Occurrence,
                         .Foreground = If(selected.GetValueOrDefault(), PreviewBrush("Text"), PreviewBrush("Muted")),

@@ -95,12 +95,12 @@ Partial Class SondeoTableImportDialog
           grupo.DataSourceContext = save.Clone()
           CType(grupo.DataSourceContext, SondeoDataSourceContext).RequireConfiguredDeposit = True
           For i = 0 To grupo.AssayFields.Count - 1
-            Dim element_id As Integer = Nothing
+            Dim elementId As Integer = Nothing
             ' Element ids are keyed by the assay field index as an invariant string, e.g. "0",
             ' "1".
-            If result.ElementIds.TryGetValue(i.ToString(Global.System.Globalization.CultureInfo.InvariantCulture), element_id) Then
-              grupo.AssayFields(i).SourceElementId = element_id
-              grupo.AssayFields(i).SourceColumnName = "elemento " & element_id.ToString(Global.System.Globalization.CultureInfo.InvariantCulture)
+            If result.ElementIds.TryGetValue(i.ToString(Global.System.Globalization.CultureInfo.InvariantCulture), elementId) Then
+              grupo.AssayFields(i).SourceElementId = elementId
+              grupo.AssayFields(i).SourceColumnName = "elemento " & elementId.ToString(Global.System.Globalization.CultureInfo.InvariantCulture)
             End If
           Next
           For Each sondeo In _project.Sondeos.GetSondeosOfGroup(ImportedIndex)
