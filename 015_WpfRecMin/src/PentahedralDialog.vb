@@ -201,13 +201,13 @@ Public Class PentahedralDialog
             ' An intersection with no intervals still gets one row with its zone bounds and
             ' diagnostic, so rejected holes stay visible.
             If h.Intervals.Length = 0 Then
-                Dim row1 = table.NewRow
-                row1(0) = h.HoleName
-                row1(1) = h.Occurrence
-                row1(3) = h.ZoneFrom
-                row1(4) = h.ZoneTo
-                row1(11) = h.Diagnostic
-                table.Rows.Add(row1)
+                Dim noIntervalRow = table.NewRow
+                noIntervalRow(0) = h.HoleName
+                noIntervalRow(1) = h.Occurrence
+                noIntervalRow(3) = h.ZoneFrom
+                noIntervalRow(4) = h.ZoneTo
+                noIntervalRow(11) = h.Diagnostic
+                table.Rows.Add(noIntervalRow)
             End If
             For Each interval In h.Intervals
                 Dim row = table.NewRow

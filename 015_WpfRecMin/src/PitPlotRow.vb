@@ -79,7 +79,7 @@ Public Class PitPlotRow
         Dim cumMetal As Single = 0
         Dim cumBenefit As Single = 0
 
-        Dim result2 As New List(Of PitPlotRow)
+        Dim rows As New List(Of PitPlotRow)
 
         ' Ascending price makes the totals build up shell by shell.
         For Each row In ordered.Values.OrderBy(Function(r) r.Price)
@@ -114,9 +114,9 @@ Public Class PitPlotRow
                 row.BreakevenMinimum = 0
             End If
 
-            result2.Add(row)
+            rows.Add(row)
         Next
 
-        Return result2
+        Return rows
     End Function
 End Class

@@ -247,17 +247,17 @@ Partial Public Class SurfaceEnvelopeDialog
             Function()
                 Dim token = operationCancellation.Token
                 token.ThrowIfCancellationRequested()
-                Dim source1 As ProjectionFace()
-                Dim source2 As ProjectionFace()
+                Dim firstFaces As ProjectionFace()
+                Dim secondFaces As ProjectionFace()
                 Try
-                    source1 = captureFirst()
+                    firstFaces = captureFirst()
                     token = operationCancellation.Token
                     token.ThrowIfCancellationRequested()
-                    source2 = captureSecond()
+                    secondFaces = captureSecond()
                 Catch ex As ArgumentException When ex.Message = "VerticalFaces"
                     Throw New ArgumentException("MultipleHeights", ex)
                 End Try
-                Dim result = SurfaceEnvelope.Generate(source1, source2, upper, operationCancellation.Token, progress, omitVerticalFaces)
+                Dim result = SurfaceEnvelope.Generate(firstFaces, secondFaces, upper, operationCancellation.Token, progress, omitVerticalFaces)
                 captureResults(result, operationCancellation.Token)
                 Return result
             End Function
