@@ -355,8 +355,7 @@ Public Class PitResultWindow : Inherits ParameterWindow
             ' decimal separator. The "R" format keeps full precision.
             Dim lines As New List(Of String) From {String.Join(";", _labels.Values)}
             For Each row In _rows
-                Dim line = row
-                lines.Add(String.Join(";", _labels.Keys.Select(Function(k) Convert.ToDouble(GetType(PitPlotRow).GetProperty(k).GetValue(line)).ToString("R", CultureInfo.CurrentCulture))))
+                lines.Add(String.Join(";", _labels.Keys.Select(Function(k) Convert.ToDouble(GetType(PitPlotRow).GetProperty(k).GetValue(row)).ToString("R", CultureInfo.CurrentCulture))))
             Next
             ' The UTF-8 encoding is created with a byte order mark, so the file starts with
             ' one.

@@ -250,8 +250,7 @@ Partial Public Class SondeoTableImportDialog
         End If
         Dim width = Math.Max(collar.Table.Headers.Length, collar.Columns.Max(Function(c) c.Source) + 1)
         For Each key In missing
-            Dim hole = key
-            Dim row = found.Rows.Cast(Of System.Data.DataRow)().FirstOrDefault(Function(r) String.Equals(Number(r("sondeo")).Trim(), hole, StringComparison.OrdinalIgnoreCase) OrElse Number(r("idsondeo")) = hole)
+            Dim row = found.Rows.Cast(Of System.Data.DataRow)().FirstOrDefault(Function(r) String.Equals(Number(r("sondeo")).Trim(), key, StringComparison.OrdinalIgnoreCase) OrElse Number(r("idsondeo")) = key)
             If row Is Nothing Then
                 settings.ExcludedHoleKeys.Add(key)
                 _skippedReferences.Add(key)

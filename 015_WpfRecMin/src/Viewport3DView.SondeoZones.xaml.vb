@@ -475,15 +475,14 @@ Partial Public Class Viewport3DView
                 .Header = Translate("Context.NoLegends"), .IsEnabled = False})
         Else
             For Each legendName In legendNames
-                Dim localName = legendName
                 Dim item As New MenuItem With {
-                    .Header = localName,
+                    .Header = legendName,
                     .IsCheckable = True,
-                    .IsChecked = IsLegendVisible3D(localName)}
+                    .IsChecked = IsLegendVisible3D(legendName)}
                 AddHandler item.Click,
                     Sub(s, ev)
                         Dim selected = CType(s, MenuItem)
-                        SetLegendVisible3D(localName, CBool(selected.IsChecked))
+                        SetLegendVisible3D(legendName, CBool(selected.IsChecked))
                         RefreshLegendOverlays3D()
                     End Sub
                 legendsMenuItem.Items.Add(item)
