@@ -47,7 +47,7 @@ Partial Public Class Viewport3DView
         ' heading 0, so with a zero offset the light direction is (0, 0.707, -0.707).
         Dim headingRad = Math.Atan2(fn.X, fn.Y) * SUN_AZIMUTH_FACTOR + _sunAzimuthOffsetDeg * Math.PI / 180.0
         ' Elevation is fixed at 45 degrees; only the azimuth follows the camera.
-        Dim elevRad = 45.0 * Math.PI / 180.0
+        Dim elevRad = SUN_ELEV_DEG * Math.PI / 180.0
         Dim cosE = Math.Cos(elevRad)
         Dim dir = New Media3D.Vector3D(
             Math.Sin(headingRad) * cosE,
