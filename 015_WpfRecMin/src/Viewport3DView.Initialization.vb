@@ -180,9 +180,9 @@ Partial Public Class Viewport3DView
         Dim dy = CDbl(newCenter.Y) - CDbl(_center.Y)
         Dim dz = CDbl(newCenter.Z) - CDbl(_center.Z)
 
-        ' The test compares the squared distance, so 25000000 is 5000 squared. A jump of (3000,
-        ' 4000, 0) gives exactly 25000000 and does not trigger a recentre.
-        If firstGeometry OrElse dx * dx + dy * dy + dz * dz > 25000000.0R Then
+        ' The test compares the squared distance with the squared threshold. A jump of (3000,
+        ' 4000, 0) is exactly 5000 long and does not trigger a recentre.
+        If firstGeometry OrElse dx * dx + dy * dy + dz * dz > CenterChangeThreshold * CenterChangeThreshold Then
             ' Con la primera geometria o con un salto de mas de 5 km se recentra
             ' la escena para conservar precision de float.
             _center = newCenter
