@@ -125,7 +125,7 @@ Public NotInheritable Class PitModelData
             Dim existing As Object = Nothing
 
             ' The value is left Nothing when the field index lies outside the block's value array.
-            If outputField IsNot Nothing AndAlso CType(b.Values, Object())?.Length > outputField.Index AndAlso outputField.Index >= 0 Then existing = CType(b.Values, Object()).ToArray()(outputField.Index)
+            If outputField IsNot Nothing AndAlso b.Values?.Length > outputField.Index AndAlso outputField.Index >= 0 Then existing = b.Values.ToArray()(outputField.Index)
 
             ' Inactive blocks are included. If a key repeats, the first block's value is kept.
             allOutput.TryAdd(New BlockDatabaseKey(b.Idx, b.Idy, b.Idz), existing)

@@ -66,7 +66,7 @@ Public Class PitPlotRow
                 ' The cutoff is the grade at which the block's value equals that extra cost.
                 ' Breakeven leaves out the waste-cost credit.
                 Dim cutoff = CSng((blockTotalCost) / sw)
-                Dim breakeven = CSng((block.PlantCost + block.OreCost) / sw)
+                Dim breakeven = (block.PlantCost + block.OreCost) / sw
                 br.CutoffMinimum = Math.Min(br.CutoffMinimum, cutoff)
                 br.CutoffMaximum = Math.Max(br.CutoffMaximum, cutoff)
                 br.BreakevenMinimum = Math.Min(br.BreakevenMinimum, breakeven)

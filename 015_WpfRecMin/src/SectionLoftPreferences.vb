@@ -38,7 +38,7 @@ Public NotInheritable Class SectionLoftPreferences
         ' Validation also normalises the caller's object in place.
         options.ModelName = If(options.ModelName, "")
         ' Forces alpha to 255, so a transparent colour such as &H00C59A52 is saved as &HFFC59A52.
-        options.ColorArgb = options.ColorArgb Or CInt(&HFF000000)
+        options.ColorArgb = options.ColorArgb Or &HFF000000
     End Sub
 
     Public Function GetOptions() As SectionLoftOptions

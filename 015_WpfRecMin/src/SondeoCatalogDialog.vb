@@ -211,7 +211,7 @@ Public Class SondeoCatalogDialog : Inherits ParameterWindow
             ' IndexOf, so it sorts next to the name. Order By is stable, so tied fields keep their
             ' snapshot order.
             For Each field In (From f In _snapshot.Fields Where f.Name <> _snapshot.Key
-                               Order By If(f.Name = _snapshot.Name, -1, CInt(Array.IndexOf({"descripcion", "unidad", "colores", "color", "orden", "decimales", "tabla", "calculo", "ver"}, f.Name.ToLowerInvariant()))))
+                               Order By If(f.Name = _snapshot.Name, -1, Array.IndexOf({"descripcion", "unidad", "colores", "color", "orden", "decimales", "tabla", "calculo", "ver"}, f.Name.ToLowerInvariant())))
                 AddEditor(field)
             Next
         End If

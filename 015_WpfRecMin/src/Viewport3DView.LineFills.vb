@@ -471,7 +471,7 @@ Partial Public Class Viewport3DView
         Dim fillOpacityPercent As Integer = Math.Min(100, Math.Max(1, group.FillOpacityPercent))
         Dim inactiveFactor As Single = If(group.Active, 1.0F, 0.3F)
         ' Example: A = 255, 50% opacity, inactive group gives 1 * 0.5 * 0.3 = 0.15.
-        Dim alpha As Single = CSng(fillColor.A / 255.0F * fillOpacityPercent / 100.0F * inactiveFactor)
+        Dim alpha As Single = fillColor.A / 255.0F * fillOpacityPercent / 100.0F * inactiveFactor
         Dim fillColor4 As New HelixToolkit.Maths.Color4(fillColor.R / 255.0F, fillColor.G / 255.0F, fillColor.B / 255.0F, alpha)
         Dim fillModel As MeshGeometryModel3D
 
