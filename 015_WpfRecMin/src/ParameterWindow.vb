@@ -264,7 +264,7 @@ Public Class ParameterWindow
         ' Hides a first TextBlock that repeats the title, because the caption above already shows
         ' it.
         If existingHeader IsNot Nothing AndAlso existingHeader.Text = Title Then existingHeader.Visibility = Visibility.Collapsed
-        If TypeOf originalContent Is StackPanel OrElse TypeOf originalContent Is WrapPanel Then Dim wrappedContent = New ScrollViewer With {.Content = originalContent, .VerticalScrollBarVisibility = ScrollBarVisibility.Auto} : cardContent = wrappedContent
+        If TypeOf originalContent Is StackPanel OrElse TypeOf originalContent Is WrapPanel Then cardContent = New ScrollViewer With {.Content = originalContent, .VerticalScrollBarVisibility = ScrollBarVisibility.Auto}
         layout.Children.Add(DialogCard(cardContent, 0))
         ' 36 covers the 18 margin on each side and 92 the caption plus margins. For example,
         ' MinHeight 400 becomes 492, never above MaxHeight, which is at least 300 even on a small
