@@ -35,12 +35,12 @@ Public Class PitPlotRow
                 .Price = s.Price, .CutoffMinimum = Double.MaxValue, .BreakevenMinimum = Double.MaxValue
             })
 
-        Dim br As PitPlotRow
+        Dim shellRow As PitPlotRow
         For i = 0 To blocks.Count - 1
-            br = Nothing
+            shellRow = Nothing
             ' result.Values is read in step with blocks and must hold at least blocks.Count
             ' entries. Blocks whose value matches no statistic price are skipped.
-            If Not ordered.TryGetValue(result.Values(i), br) Then
+            If Not ordered.TryGetValue(result.Values(i), shellRow) Then
                 Continue For
             End If
 
@@ -52,25 +52,25 @@ Public Class PitPlotRow
             ' Example: grade 0.02, weight 1000, recovery 0.9 and market 50 give 900, which beats a
             ' cost of 500+200-100=600, so the block counts as ore.
             If blockTotalBenefit > blockTotalCost Then
-                br.Income += blockTotalBenefit
-                br.Cost += block.PlantCost + block.OreCost
-                br.OreTonnes += block.Weight
-                br.Metal += block.Weight * block.Grade
+                shellRow.Income += blockTotalBenefit
+                shellRow.Cost += block.PlantCost + block.OreCost
+                shellRow.OreTonnes += block.Weight
+                shellRow.Metal += block.Weight * block.Grade
             Else
-                br.Cost += block.WasteCost
-                br.WasteTonnes += block.Weight
+                shellRow.Cost += block.WasteCost
+                shellRow.WasteTonnes += block.Weight
             End If
 
             If block.Weight > 0 AndAlso block.Recovery > 0 Then
-                Dim sw = block.Weight * block.Recovery * market
+                Dim valuePerGrade = block.Weight * block.Recovery * market
                 ' The cutoff is the grade at which the block's value equals that extra cost.
                 ' Breakeven leaves out the waste-cost credit.
-                Dim cutoff = CSng((blockTotalCost) / sw)
-                Dim breakeven = (block.PlantCost + block.OreCost) / sw
-                br.CutoffMinimum = Math.Min(br.CutoffMinimum, cutoff)
-                br.CutoffMaximum = Math.Max(br.CutoffMaximum, cutoff)
-                br.BreakevenMinimum = Math.Min(br.BreakevenMinimum, breakeven)
-                br.BreakevenMaximum = Math.Max(br.BreakevenMaximum, breakeven)
+                Dim cutoff = CSng((blockTotalCost) / valuePerGrade)
+                Dim breakeven = (block.PlantCost + block.OreCost) / valuePerGrade
+                shellRow.CutoffMinimum = Math.Min(shellRow.CutoffMinimum, cutoff)
+                shellRow.CutoffMaximum = Math.Max(shellRow.CutoffMaximum, cutoff)
+                shellRow.BreakevenMinimum = Math.Min(shellRow.BreakevenMinimum, breakeven)
+                shellRow.BreakevenMaximum = Math.Max(shellRow.BreakevenMaximum, breakeven)
             End If
         Next
 

@@ -46,8 +46,8 @@ Friend NotInheritable Class SondeoModelChoices
   ''' Devuelve False si las casillas ya reflejan el conjunto actual.
   ''' </summary>
   Public Function Refresh() As Boolean
-    Dim mods = LithologyModelOperations.EligibleHoles(_project).ToArray()
-    Dim eligibles = mods.ToHashSet()
+    Dim eligibleHoles = LithologyModelOperations.EligibleHoles(_project).ToArray()
+    Dim eligibles = eligibleHoles.ToHashSet()
 
     Dim checkBoxes As IEnumerable(Of CheckBox) = _panel.Children.OfType(Of CheckBox)()
     Dim actualesVigentes = checkBoxes.Select(Function(c As CheckBox) CType(c.Tag, Sondeo)).ToHashSet()
@@ -57,7 +57,7 @@ Friend NotInheritable Class SondeoModelChoices
 
     ' A reused CheckBox is still a child of this panel, so clearing first lets it be added again.
     _panel.Children.Clear()
-    For Each hole As Sondeo In mods
+    For Each hole As Sondeo In eligibleHoles
       Dim cb As CheckBox = Nothing
 
       If Not _choices.TryGetValue(hole, cb) Then

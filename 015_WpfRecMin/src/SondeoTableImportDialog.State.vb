@@ -457,16 +457,16 @@ Partial Public Class SondeoTableImportDialog
         root.Children.Add(header)
         Dim reviewGrid = TableGrid()
         reviewGrid.IsReadOnly = True
-        For Each bn In {"Action", "Kind", "Hole", "Key", "Existing", "Incoming", "Detail"}
+        For Each columnKey In {"Action", "Kind", "Hole", "Key", "Existing", "Incoming", "Detail"}
             Dim textStyle As New Style(GetType(TextBlock))
             textStyle.Setters.Add(New Setter(TextBlock.ForegroundProperty, Brushes.Black))
             textStyle.Setters.Add(New Setter(TextBlock.TextWrappingProperty, TextWrapping.Wrap))
             ' The tooltip shows the same value so wrapped or cut text can still be read whole.
-            textStyle.Setters.Add(New Setter(ToolTipProperty, New Binding(bn)))
+            textStyle.Setters.Add(New Setter(ToolTipProperty, New Binding(columnKey)))
             reviewGrid.Columns.Add(New DataGridTextColumn With {
-                .Header = RT(bn),
-                .Binding = New Binding(bn),
-                .Width = New DataGridLength(If(bn = "Existing" OrElse bn = "Incoming" OrElse bn = "Detail", 240, If(bn = "Action" OrElse bn = "Kind", 170, 120))),
+                .Header = RT(columnKey),
+                .Binding = New Binding(columnKey),
+                .Width = New DataGridLength(If(columnKey = "Existing" OrElse columnKey = "Incoming" OrElse columnKey = "Detail", 240, If(columnKey = "Action" OrElse columnKey = "Kind", 170, 120))),
                 .ElementStyle = textStyle
             })
         Next
