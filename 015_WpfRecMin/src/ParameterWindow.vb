@@ -59,7 +59,7 @@ Public Class ParameterWindow
                 ' Local copies take precedence over inherited lookups, so the dialog follows the
                 ' owner's light or dark colours. When there is no owner, the white/black defaults
                 ' from the constructor stay.
-                Dim brush = DirectCast(Owner, FrameworkElement).TryFindResource(key)
+                Dim brush = Owner.TryFindResource(key)
                 If brush IsNot Nothing Then Resources(key) = brush
             Next
         End If

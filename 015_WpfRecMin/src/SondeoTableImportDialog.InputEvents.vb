@@ -111,7 +111,7 @@ Partial Public Class SondeoTableImportDialog
             Function(p) (
                 p.Key,
                 p.Value.Path.Text.Trim,
-                If(p.Value.Separator.SelectedIndex > 0, New Char?((New Char() {","c, ";"c, ControlChars.Tab, "|"c, " "c})(p.Value.Separator.SelectedIndex - 1)), CType(Nothing, Char?)),
+                If(p.Value.Separator.SelectedIndex > 0, New Char?((New Char() {","c, ";"c, ControlChars.Tab, "|"c, " "c})(p.Value.Separator.SelectedIndex - 1)), Nothing),
                 p.Value.Header.IsChecked)).ToArray
         ' Without the database destination, both a collars and an assays file are required;
         ' with it, any single file is enough.
