@@ -914,7 +914,7 @@ Public Class PitEngine
                 End With
             Next
 
-            If CLng(positiveAmplitude) And CLng(Not positiveBlocks > 0) Then
+            If CLng(positiveAmplitude) = 0 AndAlso positiveBlocks > 0 Then
                 For i = 0 To blocks.Count - 1
                     If codes(i) = prices(priceIndex) Then
                         codes(i) = prices(priceIndex - 1)

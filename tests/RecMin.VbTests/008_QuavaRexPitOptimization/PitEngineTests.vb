@@ -60,6 +60,21 @@ Public Class PitEngineTests
     End Sub
 
     <Fact>
+    Public Sub AShellWithNothingToSellAtItsPriceJoinsTheNextHigherPrice()
+        ' Ore of grade 0.2 pays 200 - 120 = 80 at price 10 and nothing at 5; the fill block above it
+        ' earns 10 (a waste cost of -10) at both. The pit of price 5 is the fill alone, which sells
+        ' nothing there, so its shell joins the one of price 10.
+        Dim blocks As New List(Of PitBlock) From {
+            New PitBlock With {.X = 1, .Y = 1, .Z = 1, .Weight = 100, .Recovery = 1, .Grade = 0.2F,
+                .PlantCost = 100, .OreCost = 20, .WasteCost = 10, .InitialValue = 80},
+            New PitBlock With {.X = 1, .Y = 1, .Z = 2, .Weight = 100, .Recovery = 1,
+                .PlantCost = 100, .OreCost = 20, .WasteCost = -10, .InitialValue = 10}}
+        Dim result = New PitEngine().Calculate(blocks, 10, 10, 10, {10.0F, 5.0F}, 45, False, CancellationToken.None, Nothing, 1)
+        Assert.Equal({10.0F, 10.0F}, result.Values)
+        Assert.Equal({2, 0}, result.Statistics.Select(Function(s) s.Blocks))
+    End Sub
+
+    <Fact>
     Public Sub ConstantSlopeConeStartsFromBothBlockSides()
         ' 10 x 20 m blocks start the cone at (10 + 20) / 4 = 7.5 m, 10 m wider a level: one level up
         ' it takes the X neighbours (10 m) but not the Y ones (20 m), so 14 waste blocks go with the
