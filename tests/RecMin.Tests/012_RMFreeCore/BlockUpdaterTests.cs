@@ -88,6 +88,26 @@ public class BlockUpdaterTests
 
     [Theory]
     [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
+    public void ManyBlocksAreWrittenAgainstTheGuardedField(BlockDatabaseType type)
+    {
+        DbBlkInfo info = CoreTestDatabases.BlockTable(type, (1, 1, 1, 0.5, "A"));
+        try
+        {
+            var context = new BlockDataSourceContext { DatabaseInfo = info };
+            var updater = new BlockDatabaseUpdater();
+            var keys = Enumerable.Range(1, 300).Select(x => new BlockDatabaseKey(x, 1, 1)).ToList();
+            updater.Insert(context, keys.Select(k => new BlockDatabaseInsertRow(k, new Dictionary<string, object?> { ["ley"] = k.X * 0.5 })).ToList(),
+                updater.ReadFields(context).Where(c => c.Name == "ley").ToList(), overwrite: true);
+            DbColumnInfo au = updater.CreateNumericField(context, "au");
+            var result = updater.UpdateFieldValuesRequired(context, keys.Select(k => new BlockDatabaseFieldRow(k, 2.0)).ToList(), au,
+                expectedRows: keys.Select(k => new BlockDatabaseExpectedRow(k, new Dictionary<string, object> { ["ley"] = k.X * 0.5 })).ToList());
+            Assert.Equal(300, result.Updated);
+        }
+        finally { CoreTestDatabases.Drop(type, info.NombreTablaBlks); }
+    }
+
+    [Theory]
+    [MemberData(nameof(CoreTestDatabases.Engines), MemberType = typeof(CoreTestDatabases))]
     public void MixedCaseFieldIsUpdatedBlockByBlock(BlockDatabaseType type)
     {
         DbBlkInfo info = CoreTestDatabases.BlockTable(type, (1, 1, 1, 0.5, "A"));
