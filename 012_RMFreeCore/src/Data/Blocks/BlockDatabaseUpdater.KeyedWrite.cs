@@ -66,7 +66,7 @@ public sealed partial class BlockDatabaseUpdater
                     // the key columns are not unique under the filter, so the write stops rather
                     // than touch extra rows.
                     if(!requested.Contains(key)||!deletes.Add(key))throw new ArgumentException("AmbiguousKeys");
-                    expected?.Verify(key,i=>reader.IsDBNull(i+4)?null:reader.GetValue(i+4));
+                    expected?.Verify(key,i=>reader.IsDBNull(i+(field==null?3:4))?null:reader.GetValue(i+(field==null?3:4)));
                     // Rows that already hold the target value are counted as matched but not
                     // written, so the reported update count only includes real changes.
                     if(field!=null&&Equals(reader.IsDBNull(3)?null:reader.GetValue(3),rowValues==null?value:rowValues[key]))continue;
