@@ -36,8 +36,8 @@ public sealed partial class BlockDatabaseUpdater
         if(ServerBatch(engine, distinct.Count))
             return ExecuteServerStaged(engine,context,distinct,blocks.Count-distinct.Count,field==null?[]:[new(field,value,null)],rowValues,where,requireAll,cancellation,progress,deleteProgress,expected);
         // Access switches to a staged path at the same 256-key threshold, but only when the write
-        // connection is OleDb.
-        if(distinct.Count>=256&&engine is AccessDatabaseEngine access&&access.WriteConnection is OleDbConnection connection)return ExecuteAccessStaged(access,connection,context,distinct,blocks.Count-distinct.Count,field,value,rowValues,cancellation,progress,deleteProgress,null,requireAll);
+        // connection is OleDb and no expected rows are given, as that path does not check them.
+        if(expected==null&&distinct.Count>=256&&engine is AccessDatabaseEngine access&&access.WriteConnection is OleDbConnection connection)return ExecuteAccessStaged(access,connection,context,distinct,blocks.Count-distinct.Count,field,value,rowValues,cancellation,progress,deleteProgress,null,requireAll);
         using var transaction=engine.BeginWriteTransaction(context.DatabaseInfo.NombreTablaBlks);var committed=false;
         try
         {
