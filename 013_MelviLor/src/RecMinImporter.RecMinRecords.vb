@@ -491,12 +491,12 @@ Partial Public Class RecMinImporter
     End Sub
 
     ''' <summary>
-    ''' The fourth value is 1 - A / 255, so A = 255 writes 0 and A = 0 writes 1; the invariant
+    ''' The fourth value is A / 255, so A = 255 writes 1 and A = 0 writes 0; the invariant
     ''' culture keeps the decimal point independent of the system locale.
     ''' </summary>
     Private Shared Function ArgbToRgba(argb As Integer) As String
         Dim c As Color = Color.FromArgb(argb)
-        Dim alpha As Double = 1.0 - (CDbl(c.A) / 255.0)
+        Dim alpha As Double = CDbl(c.A) / 255.0
         Return String.Format("rgba({0}, {1}, {2}, {3})", c.R, c.G, c.B, alpha.ToString(System.Globalization.CultureInfo.InvariantCulture))
     End Function
 

@@ -50,4 +50,11 @@ Public Class ProjectDocumentTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SavedProjectWritesAnOpaqueColourWithAlphaOne()
+        Dim ns As XNamespace = "http://lanritra.es/recminpro/xml/rmrx/namespace"
+        Dim document = RecMinImporter.GenerarRMRXDocumento(New ProyectoGeom())
+        Assert.Equal("rgba(0, 0, 0, 1)", document.Descendants(ns + "colour").First().Value)
+    End Sub
+
 End Class
