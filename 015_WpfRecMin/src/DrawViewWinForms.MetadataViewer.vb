@@ -156,6 +156,12 @@ Partial Public Class DrawViewWinForms
 
     Private Sub ChangeTreeNote(groupIndex As Integer, noteIndex As Integer, key As String, value As Object)
         If _proyecto Is Nothing OrElse _proyecto.IsDisposed Then Return
+        ' The group's Active editor passes note index -1: it changes the group, active or not.
+        If key = "Active" Then
+            MelviLor.ProyectoGeom.GroupEditService.ChangeProperty(_proyecto, TipoEntidad.Nota, {groupIndex}, Function(g) g.Active, Sub(g, v) g.Active = v, CBool(value), TranslateDrawView("Command.ChangeActiveState"))
+            RefreshProjectInterface()
+            Return
+        End If
 
         Dim group = _proyecto.Notas.Groups(groupIndex)
         If group.Deleted OrElse Not group.Active Then Return
