@@ -105,7 +105,7 @@ Public Class ThirdPartyNoticesDialog
             lines.Add("----- " & Path.GetFileName(notice) & " -----")
             Try
                 lines.Add(_catalog.ReadNotice(notice))
-            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException
+            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is InvalidDataException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException
                 lines.Add(T("Unavailable"))
             End Try
             lines.Add("")
